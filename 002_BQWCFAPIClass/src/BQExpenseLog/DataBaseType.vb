@@ -1,0 +1,9 @@
+Namespace BQExpenseLog
+	Public Enum DataBaseType
+		MSAccess
+		SQL
+		MSDE
+		Oracle
+	End Enum
+
+End Namespace

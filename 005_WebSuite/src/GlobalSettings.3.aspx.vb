@@ -1,0 +1,4 @@
+Partial Public Class GlobalSettings
+    Inherits BasePage
+
+End Class

@@ -1,0 +1,243 @@
+#Region "IMPORTS"
+Imports System.Data.OleDb
+Imports BQA.DateFormat
+Imports BQA.Validation
+Imports System.Math
+Imports System.Drawing.Color
+Imports System.Web.UI.WebControls
+
+Imports BQTime.AccessControl
+Imports BQTime.DataAccess
+Imports BQTime.Security
+Imports BQTime.Utility
+Imports BQTime.ErrorHandler
+Imports BQTime.Utility.DateFormat
+Imports BQTime.Utility.Validation
+Imports BQTime.Configuration
+Imports BQTime.Diagnostics
+Imports System.Web.UI.HtmlControls
+
+#End Region
+
+Partial Public Class Reviewer
+    Inherits BasePage
+
+#Region "  Variable Declarations  "
+    Private fs_sortField As String
+    Private Shared fb_Toggle As Boolean
+
+#End Region
+
+#Region "Paging events..."
+    Private Sub grdReviewer_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles grdReviewer.PageIndexChanged
+        Try
+            If Not ViewState("SqlSelect_Sorted") Is Nothing Then
+                f_DT = gf_GetDataTable(CType(Session("cnGlobal"), OleDbConnection), CType(ViewState("SqlSelect_Sorted"), String), e.NewPageIndex, CType(ddRows.SelectedValue, Short), CType(Session("MaximumRecords"), Integer), False)
+            ElseIf Not ViewState("CurrentList") Is Nothing Then
+                f_DT = CType(ViewState("CurrentList"), DataTable)
+            Else
+                f_DT = gf_GetDataTable(CType(Session("cnGlobal"), OleDbConnection), CType(ViewState("SqlSelect_Reviewer"), String), e.NewPageIndex, CType(ddRows.SelectedValue, Short), CType(Session("MaximumRecords"), Integer), False)
+            End If
+
+            grdReviewer.CurrentPageIndex = e.NewPageIndex
+            BindGrid(grdReviewer, f_DT)
+            gp_BindSubmitImages(f_DT, grdReviewer, True)
+
+            fp_BindTypeImages()
+            fp_Bind_VendorBillImage()
+            fp_Bind_LinkFileImage()
+            fp_AssignTotals(grdReviewer.PageCount, grdReviewer.CurrentPageIndex)
+            grdReviewer.SelectedIndex = -1
+        Catch
+        End Try
+    End Sub
+#End Region
+
+#Region "Sorting events..."
+
+    Private Sub fp_SortDefaultView()
+        Dim dvSource As DataView = Nothing
+
+        dvSource = Nothing
+        dvSource = f_DT.DefaultView()
+        If fs_sortField <> "" Then
+            dvSource.Sort = ""
+            If Reviewer.fb_Toggle Then
+                dvSource.Sort = fs_sortField & " DESC "
+            Else
+                dvSource.Sort = fs_sortField & " ASC "
+            End If
+            Reviewer.fb_Toggle = Not Reviewer.fb_Toggle
+        End If
+
+        grdReviewer.DataSource = Nothing
+        f_DT = Nothing
+        f_DT = dvSource.ToTable()
+
+    End Sub
+
+    Private Sub grdReviewer_SortCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridSortCommandEventArgs) Handles grdReviewer.SortCommand
+        Dim ls_SortField As String
+        Try
+            If ViewState("Reviewer_LastSortField") = e.SortExpression.ToString Then
+                If ViewState("Reviewer_LastSortOrder") = "ASC" Then
+                    ls_SortField = e.SortExpression.ToString + " DESC"
+                    ViewState("Reviewer_LastSortOrder") = "DESC"
+                Else
+                    ls_SortField = e.SortExpression.ToString + " ASC"
+                    ViewState("Reviewer_LastSortOrder") = "ASC"
+                End If
+            Else
+                ls_SortField = e.SortExpression.ToString + " ASC"
+                ViewState("Reviewer_LastSortOrder") = "ASC"
+            End If
+            ViewState("ReviewerOrderBy") = " ORDER BY " + ls_SortField
+            ViewState("SqlSelect_Sorted") = ViewState("SqlSelect_Reviewer") & ViewState("ReviewerOrderBy") & ";"
+
+            If Not ViewState("CurrentList") Is Nothing Then
+                f_DT = CType(ViewState("CurrentList"), DataTable)
+                'Sort the temp datatable that stores all the record 
+                f_DT.DefaultView.Sort = ls_SortField
+            Else
+                f_DT = gf_GetDataTable(CType(Session("cnGlobal"), OleDbConnection), CType(ViewState("SqlSelect_Sorted"), String), grdReviewer.CurrentPageIndex, CType(ddRows.SelectedValue, Short), CType(Session("MaximumRecords"), Integer), False)
+            End If
+
+            ViewState("Reviewer_LastSortField") = e.SortExpression.ToString
+
+            BindGrid(grdReviewer, f_DT)
+            gp_BindSubmitImages(f_DT, grdReviewer, True)
+
+            fp_BindTypeImages()
+            fp_Bind_VendorBillImage()
+            fp_Bind_LinkFileImage()
+            fp_AssignTotals(grdReviewer.PageCount, grdReviewer.CurrentPageIndex)
+            grdReviewer.SelectedIndex = -1
+            txtFrom.Focus()
+        Catch ex As Exception
+        End Try
+    End Sub
+#End Region
+
+    Protected Sub ddRows_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles ddRows.SelectedIndexChanged
+        gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "NUMBER_OF_ROWS_REVIEWER", ddRows.SelectedIndex, True, UCase(Session("gs_UserID")), False)
+        grdReviewer.SelectedIndex = -1
+        grdReviewer.CurrentPageIndex = 0
+        fp_PopulateTEReviewerGrid(0, False)
+    End Sub
+
+    Private Function ff_getSelectedTEID(ByVal ls_SelectedList As String, ByVal strType As String, ByVal approvalType As mdlGProc.ApprovalTypes) As String
+        Static gs_ListForApprove As String = String.Empty
+        Static gs_ListForReject As String = String.Empty
+        Static gs_ListForUnapprove As String = String.Empty
+        Static gs_ExpenseListForApprove As String = String.Empty
+        Static gs_ExpenseListForReject As String = String.Empty
+        Static gs_ExpenseListForUnapprove As String = String.Empty
+        Static gs_ListForBilledFinal As String = String.Empty
+        Static gs_ListForUnbilledFinal As String = String.Empty
+        Static gs_ListForBilled As String = String.Empty
+        Static gs_ListForUnbilled As String = String.Empty
+
+        Select Case strType
+            Case "Expense"
+                Select Case approvalType
+                    Case mdlGProc.ApprovalTypes.APPROVE
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ExpenseListForApprove = gs_ExpenseListForApprove + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ExpenseListForApprove = gs_ExpenseListForApprove + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ExpenseListForApprove
+                    Case mdlGProc.ApprovalTypes.REJECT
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ExpenseListForReject = gs_ExpenseListForReject + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ExpenseListForReject = gs_ExpenseListForReject + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ExpenseListForReject
+                    Case mdlGProc.ApprovalTypes.UNAPPROVE
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ExpenseListForUnapprove = gs_ExpenseListForUnapprove + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ExpenseListForUnapprove = gs_ExpenseListForUnapprove + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ExpenseListForUnapprove
+                    Case mdlGProc.ApprovalTypes.Billed
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ListForBilled = gs_ListForBilled + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ListForBilled = gs_ListForBilled + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ListForBilled
+                    Case mdlGProc.ApprovalTypes.UnBilled
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ListForUnbilled = gs_ListForUnbilled + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ListForUnbilled = gs_ListForUnbilled + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ListForUnbilled
+                End Select
+            Case "Time"
+                Select Case approvalType
+                    Case mdlGProc.ApprovalTypes.APPROVE
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ListForApprove = gs_ListForApprove + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ListForApprove = gs_ListForApprove + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ListForApprove
+                    Case mdlGProc.ApprovalTypes.REJECT
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ListForReject = gs_ListForReject + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ListForReject = gs_ListForReject + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ListForReject
+                    Case mdlGProc.ApprovalTypes.UNAPPROVE
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ListForUnapprove = gs_ListForUnapprove + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ListForUnapprove = gs_ListForUnapprove + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ListForUnapprove
+                    Case mdlGProc.ApprovalTypes.Billed
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ListForBilledFinal = gs_ListForBilledFinal + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ListForBilledFinal = gs_ListForBilledFinal + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ListForBilledFinal
+                    Case mdlGProc.ApprovalTypes.UnBilled
+                        If UCase(Session.Item("gs_DataProvider")) = "JET" Then
+                            gs_ListForUnbilledFinal = gs_ListForUnbilledFinal + "{guid {" + ls_SelectedList + "}},"
+                        Else
+                            gs_ListForUnbilledFinal = gs_ListForUnbilledFinal + "'{" + ls_SelectedList + "}',"
+                        End If
+                        Return gs_ListForUnbilledFinal
+                End Select
+        End Select
+        Return String.Empty
+    End Function
+
+#Region "Approve Events..."
+    Protected Sub lnkApprove_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+
+        fp_ApproveTEEL()
+
+    End Sub
+    Private Sub lnkUnApprove_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+
+        fp_UnApproveTEEL()
+
+    End Sub
+    Protected Sub lnkRefresh_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        grdReviewer.CurrentPageIndex = 0
+
+        fp_Refresh()
+        fp_SaveDisplaySettings()
+    End Sub
+    Protected Sub lnkSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+        fp_SubmitAll()
+    End Sub
+#End Region
+
+End Class
