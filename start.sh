@@ -1,0 +1,53 @@
+#!/bin/bash
+# Serves the whole program on 127.0.0.1: one FastCGI server (Mono) with the four web parts, nginx in front.
+#   bash start.sh        build, then start;   bash start.sh stop   stop it.
+# PORT (default 8080) is nginx's port, FCGI_PORT (default 9000) the FastCGI server's.
+set -e
+cd "$(dirname "$0")"
+ROOT=$PWD RUN=$PWD/run PORT=${PORT:-8080} FCGI_PORT=${FCGI_PORT:-9000}
+stop() {
+  [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null || true
+  [ -f "$RUN/fastcgi.pid" ] && kill "$(cat "$RUN/fastcgi.pid")" 2>/dev/null || true
+  rm -f "$RUN/nginx.pid" "$RUN/fastcgi.pid"
+}
+if [ "$1" = stop ]; then stop; exit 0; fi
+stop
+[ "$1" = nobuild ] || dotnet build Enterprise.sln -nologo -v:q
+mkdir -p "$RUN/tmp"
+# The host's own config: a finalizer that throws (Mono's OleDb does) must not end the server.
+ln -sf /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$RUN/fastcgi-mono-server4.exe"
+cat > "$RUN/fastcgi-mono-server4.exe.config" <<XML
+<?xml version="1.0" encoding="utf-8"?>
+<configuration>
+  <dllmap dll="fpm_helper" target="libfpm_helper.so"/>
+  <runtime><legacyUnhandledExceptionPolicy enabled="1"/></runtime>
+</configuration>
+XML
+cat > "$RUN/nginx.conf" <<CONF
+pid $RUN/nginx.pid;
+error_log $RUN/nginx-error.log;
+events {}
+http {
+  access_log $RUN/nginx-access.log;
+  client_body_temp_path $RUN/tmp; fastcgi_temp_path $RUN/tmp; proxy_temp_path $RUN/tmp;
+  uwsgi_temp_path $RUN/tmp; scgi_temp_path $RUN/tmp;
+  client_max_body_size 50m;
+  server {
+    listen 127.0.0.1:$PORT;
+    root $ROOT/005_WebSuite/src;
+    location / {
+      include /etc/nginx/fastcgi_params;
+      fastcgi_param PATH_INFO "";
+      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_pass 127.0.0.1:$FCGI_PORT;
+    }
+  }
+}
+CONF
+export MONO_IOMAP=all
+nohup mono "$RUN/fastcgi-mono-server4.exe" \
+  /applications=/:$ROOT/005_WebSuite/src,/ReportCenter:$ROOT/006_ValreLio/src,/Admin:$ROOT/003_WebSuiteAdmin/src,/API:$ROOT/001_BQWCFAPI/src \
+  /socket=tcp:127.0.0.1:$FCGI_PORT > "$RUN/fastcgi.log" 2>&1 &
+echo $! > "$RUN/fastcgi.pid"
+nginx -c "$RUN/nginx.conf"
+echo "serving http://127.0.0.1:$PORT/ (ReportCenter, Admin, API below it); stop with: bash start.sh stop"
