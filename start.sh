@@ -12,7 +12,7 @@ stop() {
 }
 if [ "$1" = stop ]; then stop; exit 0; fi
 stop
-[ "$1" = nobuild ] || dotnet build Enterprise.sln -nologo -v:q
+dotnet build Enterprise.sln -nologo -v:q
 mkdir -p "$RUN/tmp"
 # The host's own config: a finalizer that throws (Mono's OleDb does) must not end the server.
 ln -sf /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$RUN/fastcgi-mono-server4.exe"
