@@ -254,11 +254,6 @@ Partial Public Module mdlAP
             Return Guid.Parse(value).ToString("D")
         End Function
 
-        Private Shared Function SqlText(ByVal value As String) As String
-            If value Is Nothing Then Return value
-            Return value.Replace("'", "''")
-        End Function
-
 
     End Class
 

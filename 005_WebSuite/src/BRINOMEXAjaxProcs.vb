@@ -7,7 +7,6 @@ Imports System.Web.UI
 
 Partial Public Class BRINOMEXAjax : Implements System.Web.IHttpHandler, System.Web.SessionState.IRequiresSessionState
 
-    Private fs_Separator As String
 
 #Region "Expense Log"
 

@@ -5,29 +5,12 @@ Partial Public Module mdlAP
     Partial Class APTransactionDetails
 
         ''' <summary>
-        ''' Guid.Parse throws on any text that is not a GUID, so only GUID-shaped text reaches the
-        ''' inlined SQL. The input is returned unchanged.
-        ''' </summary>
-        Private Shared Function GuidText(ByVal id As String) As String
-            Guid.Parse(id)
-            Return id
-        End Function
-
-        ''' <summary>
         ''' Throws unless the text parses as an invariant-culture number, so "12.50" passes and
         ''' "12,50" does not. The original text is what gets inlined.
         ''' </summary>
         Private Shared Function AmountText(ByVal amount As String) As String
             Decimal.Parse(amount, NumberStyles.Float, CultureInfo.InvariantCulture)
             Return amount
-        End Function
-
-        ''' <summary>
-        ''' Doubles each single quote so the value stays inside its quoted literal, e.g. O'Hara
-        ''' becomes O''Hara.
-        ''' </summary>
-        Private Shared Function SqlText(ByVal value As String) As String
-            Return Replace(value, "'", "''")
         End Function
 
         ''' <summary>

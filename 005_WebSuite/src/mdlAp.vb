@@ -280,17 +280,6 @@ Partial Public Module mdlAP
         Return pRECS
     End Function
 
-    Private Function lf_GuidText(ByVal pValue As String) As String
-        Dim pGuid As Guid
-        ' Only the hyphenated 36-character "D" layout is accepted, with no braces, so callers can
-        ' add their own braces; anything else, including Nothing, throws before any SQL is built.
-        ' The value comes back unchanged.
-        If pValue Is Nothing OrElse Not Guid.TryParseExact(pValue, "D", pGuid) Then
-            Throw New ArgumentException("Identifier is not in GUID format.", "pValue")
-        End If
-        Return pValue
-    End Function
-
     Public Function gf_ExecuteQueryScalarTransaction(ByVal pString As String, ByRef pCN As OleDbConnection, ByRef _
                                                          pTransaction As OleDbTransaction, Optional ByVal returnNumber As Boolean = False) As String
 

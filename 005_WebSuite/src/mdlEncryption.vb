@@ -64,11 +64,11 @@ Public Module mdlEncryption
         Dim tString1 As String = ""
         Dim i As Integer = 0
         Do While (1)
-            tString1 = gf_crypt("D", "<KEY>", StringPassed)
+            tString1 = gf_crypt("D", "BRINOMEX", StringPassed)
             tString1 = tString1.Replace(vbNullChar, "")
-            tString = gf_crypt("E", "<KEY>", tString1)
+            tString = gf_crypt("E", "BRINOMEX", tString1)
             tString = tString.Replace(vbNullChar, "")
-            If (tString1 = gf_crypt("D", "<KEY>", tString)) Then
+            If (tString1 = gf_crypt("D", "BRINOMEX", tString)) Then
                 DoDecrypt = tString1
                 Exit Do
             End If
@@ -84,9 +84,9 @@ Public Module mdlEncryption
         Dim tString1 As String = ""
         Dim i As Integer = 0
         Do While (1)
-            tString = gf_crypt("E", "<KEY>", StringPassed)
+            tString = gf_crypt("E", "BRINOMEX", StringPassed)
             tString = tString.Replace(vbNullChar, "")
-            tString1 = gf_crypt("D", "<KEY>", tString)
+            tString1 = gf_crypt("D", "BRINOMEX", tString)
             tString1 = tString1.Replace(vbNullChar, "")
             If (tString1 = StringPassed) Then
                 DoEncrypt = tString

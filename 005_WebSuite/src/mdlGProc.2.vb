@@ -246,7 +246,7 @@ Partial Public Module mdlGProc
                 ' xLen is the 1-based position of the first digit, or 9999 if there is none. InStr
                 ' converts x to its digit character.
                 For x = 0 To 9
-                    xPos = InStr(1, y, x)
+                    xPos = InStr(1, y, CStr(x))
                     If xPos < xLen And xPos <> 0 Then xLen = xPos
                 Next
                 xCharLen = 9999

@@ -61,6 +61,11 @@ Namespace BQENUMS
         IncomeExpenseAccount
         EmpVenGroup
         EmpGroup
+        EmpVenClient
+        Accounts
+        BankAccount
+        Depositor
+        ReconciliationAccounts
     End Enum
 
     Public Enum BQWS_Status
@@ -76,6 +81,26 @@ Namespace BQENUMS
         SemiMonthly
         Monthly
         Yearly
+    End Enum
+
+    Public Enum BQWS_ViewBY
+        Client
+        Project
+        Invoice
+        ReferenceNum
+    End Enum
+
+    ''' <summary>
+    ''' Payment.PayMethod as stored: the numbers the payment page gives each method in its list.
+    ''' </summary>
+    Public Enum BQWS_PayMethod
+        Writeoff = 4
+        Debit = 6
+        UseRetainer = 10
+        NSF = 11
+        Payment = 15
+        Retainer
+        RetainerLiability
     End Enum
 
 #End Region

@@ -1,0 +1,222 @@
+Imports System.Data.OleDb
+Imports System.Globalization
+Imports System.Web
+
+' Members of mdlGProc that the modules and pages call and that no file held: the settings table
+' (BQSTable, ParamName/ParamValue), the security table, date forms for SQL, the decimal formats
+' and the event log.
+Partial Public Module mdlGProc
+
+    Public Const YES As Short = 1
+    Public Const NO As Short = 0
+
+    ''' <summary>Prefix of per-user settings rows; the yearly settings move (UserPreference) renames BQWS&lt;year&gt;_ rows.</summary>
+    Public Const gs_UserSettingsPrefix As String = "BQWS2017"
+
+    Public Const gs_ProdFlavorPermissionMessage As String = "This feature is not available in your edition of the program."
+
+    Public gs_DecimalPlaces As Short = 2
+    Public gs_DecimalPlacesForRates As Short = 2
+    Public gs_DecimalPlacesForUnits As Short = 2
+    Public gs_NumberFormat As String = "0.00"
+    Public gbAttachInvtoSingleEmail As Boolean
+
+    ''' <summary>Bit numbers inside a module's security string.</summary>
+    Public Class SingleSecuritySetting
+        Public Const SVOnly As Short = 27
+        Public Const STCOnly As Short = 28
+        Public Const SEOnly As Short = 27
+        Public Const SELOnly As Short = 28
+        Public Enum ReportSlideIndex
+            iRead
+            iRptAging
+            iRptActivity
+            iRptExpense
+            iRptBilling
+            iRptClient
+            iRptCompany
+            iRptEmployee
+            iRptProject
+            iRptPayment
+            iRptAnalysis
+            iRptRecent
+        End Enum
+    End Class
+
+    Public Enum SecurityFeatureID
+        Access = 0
+        Print = 3
+        ViewWIPAmount = 5
+    End Enum
+
+    ''' <summary>
+    ''' Row name of a setting: the key itself, or for a user's own setting "BQWS2017_USER_KEY"
+    ''' ("USER_KEY" when pAllVersions, as the e-mail settings are kept across versions).
+    ''' </summary>
+    Public Function gf_SettingName(ByVal pKey As String, ByVal pPerUser As Boolean, ByVal pUserID As String, ByVal pAllVersions As Boolean) As String
+        If Not pPerUser OrElse pUserID & "" = "" Then Return pKey
+        Return If(pAllVersions, "", gs_UserSettingsPrefix & "_") & UCase(pUserID) & "_" & pKey
+    End Function
+
+    Private Function lf_SettingsCommand(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As String) As OleDbCommand
+        Dim cmd As New OleDbCommand(pSQL, pConn)
+        For Each v As String In pValues
+            cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, v)
+        Next
+        If pConn.State = ConnectionState.Closed Then pConn.Open()
+        Return cmd
+    End Function
+
+    ''' <summary>
+    ''' Value of a BQSTable setting, trimmed; pDefault when the row is missing or empty, or the
+    ''' table cannot be read.
+    ''' </summary>
+    Public Function gf_GetSettings(ByVal pConn As OleDbConnection, ByVal pKey As String, Optional ByVal pDefault As String = "",
+                                   Optional ByVal pPerUser As Boolean = False, Optional ByVal pUserID As String = "",
+                                   Optional ByVal pAllVersions As Boolean = False) As String
+        Dim sValue As String = ""
+        Try
+            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "SELECT ParamValue FROM BQSTable WHERE ParamName = ?;", gf_SettingName(pKey, pPerUser, pUserID, pAllVersions))
+                sValue = (cmd.ExecuteScalar() & "").Trim
+            End Using
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "gf_GetSettings " & pKey)
+        End Try
+        If sValue = "" Then Return pDefault & ""
+        Return sValue
+    End Function
+
+    ''' <summary>Writes a BQSTable setting, adding the row when it is not there. False when it cannot be written.</summary>
+    Public Function gf_WriteSettings(ByVal pConn As OleDbConnection, ByVal pKey As String, ByVal pValue As String,
+                                     Optional ByVal pPerUser As Boolean = False, Optional ByVal pUserID As String = "",
+                                     Optional ByVal pAllVersions As Boolean = False) As Boolean
+        Dim sName As String = gf_SettingName(pKey, pPerUser, pUserID, pAllVersions)
+        Try
+            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "UPDATE BQSTable SET ParamValue = ? WHERE ParamName = ?;", pValue & "", sName)
+                If cmd.ExecuteNonQuery() > 0 Then Return True
+            End Using
+            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "INSERT INTO BQSTable(ParamName,ParamValue) VALUES(?, ?);", sName, pValue & "")
+                cmd.ExecuteNonQuery()
+            End Using
+            Return True
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "gf_WriteSettings " & pKey)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>The user's security string for one module ("" when none is stored).</summary>
+    Public Function gf_GetSecuritySettings(ByVal pModuleID As Integer, ByVal pUserID As String, ByVal pConn As OleDbConnection,
+                                           Optional ByVal pRead As Boolean = True, Optional ByVal pArchive As Boolean = False) As String
+        Try
+            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "SELECT Settings FROM SecurityTable WHERE ModuleID = ? AND EmployeeID = ?;", CStr(pModuleID), pUserID & "")
+                Return cmd.ExecuteScalar() & ""
+            End Using
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "gf_GetSecuritySettings " & pModuleID)
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>Single quotes doubled, for a value placed inside a quoted SQL literal.</summary>
+    Public Function gf_CleanString(ByVal pValue As String) As String
+        Return (pValue & "").Replace("'", "''")
+    End Function
+
+    ''' <summary>Month/day/year without padding, e.g. "3/5/2017", or "3/5/2017 14:07:09" with IsLongDate.</summary>
+    Public Function MakeUSDATE(ByVal inDate As DateTime, Optional ByVal IsLongDate As Boolean = False) As String
+        Dim sDate As String = inDate.Month & "/" & inDate.Day & "/" & inDate.Year
+        If IsLongDate Then sDate &= " " & inDate.ToString("HH:mm:ss", CultureInfo.InvariantCulture)
+        Return sDate
+    End Function
+
+    ''' <summary>Date and time as SQL Server reads it in any language setting, e.g. "2017-03-05T14:07:09".</summary>
+    Public Function gf_ConvertDateToISOFormat(ByVal pDate As DateTime) As String
+        Return pDate.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>Date as the Access database stores it: days since 30 Dec 1899 with the time as fraction, written with a ".".</summary>
+    Public Function gf_GetDecimalDate(ByVal pDate As DateTime) As String
+        Return pDate.ToOADate().ToString(CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>The day, month and year as a short date of the current culture; a day past the month's end gives its last day.</summary>
+    Public Function gf_ConvertDateToString(ByVal pDay As String, ByVal pMonth As String, ByVal pYear As String) As String
+        Dim iDays As Integer = DateTime.DaysInMonth(CInt(pYear), CInt(pMonth))
+        Return New DateTime(CInt(pYear), CInt(pMonth), Math.Min(CInt(pDay), iDays)).ToShortDateString()
+    End Function
+
+    ''' <summary>One line in the day's event log in the LogPath folder of the settings file, when a folder is set.</summary>
+    Public Sub WriteToEventLogFile(ByVal sUserID As String, ByVal sType As String, ByVal sDescription As String, Optional ByVal sExtra As String = "")
+        Try
+            Dim sPath As String = HttpContext.Current.Session("LogFilePath") & ""
+            If sPath.Trim = "" Then Exit Sub
+            IO.File.AppendAllText(IO.Path.Combine(sPath, "WS2017EventLog_" & Now.Day & "_" & Now.Month & "_" & Now.Year & ".txt"),
+                                  String.Join(vbTab, Now.ToString(), sUserID, sType, sDescription, sExtra) & Environment.NewLine)
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+    End Sub
+
+    ''' <summary>Separators of the current culture, used by gf_ConvertNumToUSDecimal, and its session values.</summary>
+    Public Sub gp_InitializeGlobilization()
+        Dim nf As NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
+        gs_decChar = nf.NumberDecimalSeparator
+        gs_decGroupSep = nf.NumberGroupSeparator
+        gs_decCurrSym = nf.CurrencySymbol
+        gp_SetCultureSessions()
+    End Sub
+
+    ''' <summary>Decimal places of amounts, rates and units from the global settings, and the number format of amounts.</summary>
+    Public Sub gp_SetDecFormat(Optional ByVal pConn As OleDbConnection = Nothing)
+        If pConn Is Nothing Then pConn = HttpContext.Current.Session("cnGlobal")
+        gs_DecimalPlaces = CShort(gf_GetSettings(pConn, "MISC_DECIMAL_PLACES", "2"))
+        gs_DecimalPlacesForRates = CShort(gf_GetSettings(pConn, "MISC_DECIMAL_PLACES_RATE", "2"))
+        gs_DecimalPlacesForUnits = CShort(gf_GetSettings(pConn, "MISC_DECIMAL_PLACES_UNITS", "2"))
+        gs_NumberFormat = "0" & If(gs_DecimalPlaces > 0, "." & New String("0"c, gs_DecimalPlaces), "")
+        If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Session IsNot Nothing Then
+            HttpContext.Current.Session("DecimalPlacesForAmounts") = gs_DecimalPlaces
+            HttpContext.Current.Session("DecimalPlacesForRates") = gs_DecimalPlacesForRates
+            HttpContext.Current.Session("DecimalPlacesForUnits") = gs_DecimalPlacesForUnits
+        End If
+    End Sub
+
+    ''' <summary>The settings file's values that a new or restored session needs, as gf_DoPostLoginWork reads them.</summary>
+    Public Sub gp_LoadApplicationSettings()
+        gp_InitializeSettingsFilePath()
+        Dim sFile As String = HttpContext.Current.Session("gs_SettingPath")
+        With HttpContext.Current.Session
+            .Item("BQAppMode") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "BQAPPMODE", sFile)
+            .Item("NOOFAJAXRECORDS") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "NOOFAJAXRECORDS", sFile)
+            If .Item("NOOFAJAXRECORDS") = "" Then .Item("NOOFAJAXRECORDS") = 29
+            .Item("gs_DataProvider") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DataProvider", sFile)
+            .Item("DBName") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName", sFile)
+            .Item("gs_InitialCatalog") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "InitialCatalog", sFile)
+            .Item("LinkedFilePath") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "FileAttachmentPath", sFile)
+            .Item("LogFilePath") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "LogPath", sFile)
+            .Item("DisplayExceptions") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "ShowErrors", sFile)
+            If .Item("DisplayExceptions") = "" Then .Item("DisplayExceptions") = 0
+        End With
+    End Sub
+
+    ''' <summary>Name of the browser of the current request, e.g. "Firefox".</summary>
+    Public Function gf_GetBrowserName() As String
+        Return HttpContext.Current.Request.Browser.Browser & ""
+    End Function
+
+    ''' <summary>Deletes the files attached to a record and their LinkedFiles rows.</summary>
+    Public Sub gp_DeleteAttachedFiles(ByVal pRecordID As String, ByVal pModule As String, ByVal pType As FileAttachmentEntryType)
+        Dim sWhere As String = " FROM LinkedFiles WHERE EntryType = " & CInt(pType) & " AND LinkedRecordID = " & gf_GetFileLinkedRecordIDFormat(pType, pRecordID) & ";"
+        Try
+            Dim dt As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), "SELECT FileURL" & sWhere, True)
+            For Each dr As DataRow In dt.Rows
+                If IO.File.Exists(dr("FileURL") & "") Then IO.File.Delete(dr("FileURL") & "")
+            Next
+            gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "DELETE" & sWhere)
+            WriteToEventLogFile(HttpContext.Current.Session("gs_UserID") & "", pModule, "Delete", "Attachments of " & pRecordID)
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+    End Sub
+
+End Module
