@@ -43,6 +43,12 @@ Partial Public Module mdlGProc
         End Enum
     End Class
 
+    ''' <summary>Bit numbers in the time entry and expense log security strings.</summary>
+    Public Enum SecurityLevel
+        Insert = 1
+        DontRequireApproval = 14
+    End Enum
+
     Public Enum SecurityFeatureID
         Access = 0
         Print = 3
@@ -116,6 +122,11 @@ Partial Public Module mdlGProc
             gp_LogExceptionHandler(ex, False, "gf_GetSecuritySettings " & pModuleID)
             Return ""
         End Try
+    End Function
+
+    ''' <summary>Rows of a query on the session's database.</summary>
+    Public Function gf_GetDataRows(ByVal pSQL As String) As DataRowCollection
+        Return gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), pSQL, True).Rows
     End Function
 
     ''' <summary>Single quotes doubled, for a value placed inside a quoted SQL literal.</summary>
