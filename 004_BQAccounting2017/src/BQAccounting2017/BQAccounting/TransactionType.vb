@@ -57,6 +57,11 @@ Namespace BQAccounting2017.BQAccounting
 
         PurchaseTax = 35
 
+        ' A vendor bill's own AP rows, under the names UpdateReimbPayExpenses uses.
+        VendorBill = Bill
+        Reimbursments = PurchaseTax
+        VendorPay = JRNL_PARENT_ENTRY
+
     End Enum
 
 

@@ -1,9 +1,8 @@
 Imports System.Text
 Imports System.Data.OleDb
 Imports System.Math
-Imports GarreRo.LorraZo
-Namespace GarreRo.LorraZo
-Partial Public Class LorraZo
+Namespace BQAccounting2017.BQAccounting
+Partial Public Class BQAccounting
     Implements IDisposable
 
     ''' <summary>
@@ -91,7 +90,7 @@ Partial Public Class LorraZo
                     leDefaultLiabilityAccount = cDefaultRetainerLiabilityAccount
                     leDefaultIncomeAccount = cDefaultIncomeAccount
                 Else
-                    Dim loDT As DataTable = gf_GetDataTable("SELECT LiabilityAccountID,IncomeAccountID FROM Project  WHERE ProjectID='" & leDefaultLiabilityAccount.ToString.Replace("'", "''") & "'", _cnGlobalLorraZo)
+                    Dim loDT As DataTable = gf_GetDataTable("SELECT LiabilityAccountID,IncomeAccountID FROM Project  WHERE ProjectID='" & leDefaultLiabilityAccount.ToString.Replace("'", "''") & "'", _cnGlobalBQAccounting)
                     If loDT IsNot Nothing AndAlso loDT.Rows.Count > 0 Then
                         ' Appending "" turns DBNull into an empty string, so a null column and a
                         ' blank column both fall back to the default.
@@ -491,7 +490,7 @@ Partial Public Class LorraZo
             lsSqlSelectForDetailCount.Clear()
             lsSqlSelectForDetailCount.Append(lsSqlInsert)
 
-            Dim loDKTable As DataTable = gf_GetDataTable(lsSqlInsert.ToString, _cnGlobalLorraZo)
+            Dim loDKTable As DataTable = gf_GetDataTable(lsSqlInsert.ToString, _cnGlobalBQAccounting)
             Dim lnLoDKTableCount As Integer = 0
             If loDKTable IsNot Nothing AndAlso loDKTable.Rows.Count > 0 Then
                 lnLoDKTableCount = loDKTable.Rows.Count
@@ -511,7 +510,7 @@ Partial Public Class LorraZo
                 ' its INSERT from.
                 Dim lsSqlSelect As String = "SELECT *  FROM ARTransactionDetails WHERE 1=2;"
 
-                Dim loDA As New OleDbDataAdapter(lsSqlSelect, _cnGlobalLorraZo)
+                Dim loDA As New OleDbDataAdapter(lsSqlSelect, _cnGlobalBQAccounting)
 
                 Dim loCB As New OleDbCommandBuilder(loDA)
                 loCB.ConflictOption = ConflictOption.OverwriteChanges

@@ -1,7 +1,6 @@
 #Region "Imports statements"
 Imports System.Xml.Serialization
 Imports System.IO.Compression
-Imports GarreRo.LorraZo.LorraZo
 Imports System.Data.OleDb
 Imports System.Security.Cryptography
 Imports System.Text
@@ -10,8 +9,8 @@ Imports System.Text.RegularExpressions
 
 #End Region
 
-Namespace GarreRo.LorraZo
-    Partial Public Class LorraZo
+Namespace BQAccounting2017.BQAccounting
+    Partial Public Class BQAccounting
         Implements IDisposable
 
 #Region "Write To APTransaction Tables"
@@ -30,7 +29,7 @@ Namespace GarreRo.LorraZo
                     ' SQL Server takes the ID as a quoted string, while Access needs a {guid
                     ' {...}} literal.
                     dtVendorAccounts = gf_GetDataTable("SELECT *  FROM  VendorBillDetails  WHERE VendorBillID =" &
-                                                       IIf(_gs_DataProvider.ToUpper = "SQL", "'" & pVBID & "'", "{guid {" & pVBID & "}}") & ";", _cnGlobalLorraZo)
+                                                       IIf(_gs_DataProvider.ToUpper = "SQL", "'" & pVBID & "'", "{guid {" & pVBID & "}}") & ";", _cnGlobalBQAccounting)
                 End If
                 ' An empty bill ID stops here, before anything is deleted or written.
                 If pVBID = "" Then Exit Sub
@@ -73,7 +72,7 @@ Namespace GarreRo.LorraZo
                 'Get The Bill Data
                 Dim dtBillData As DataTable = gf_GetDataTable("SELECT APAccountID,BillDate,BillNumber,VendorID,BillDueDate,BillMemo FROM VendorBill WHERE " &
                                                          " VendorBillID=" & If(_gs_DataProvider.ToUpper = "SQL", "'" & pVBID & "';", "{guid {" & pVBID & "}};") _
-                                                         , _cnGlobalLorraZo)
+                                                         , _cnGlobalBQAccounting)
                 ' DeleteVBFromAPTables has already been called, so a missing bill row returns with
                 ' nothing posted again.
                 If dtBillData.Rows.Count = 0 Then Exit Sub
@@ -253,7 +252,7 @@ Namespace GarreRo.LorraZo
                 ' WHERE 1=2 loads only the table schema. The command builder then generates the
                 ' INSERT that da.Update runs for the new rows.
                 Dim sqlYearPart As String = "SELECT *  FROM APTransactionDetails WHERE 1=2;"
-                Dim da As New System.Data.OleDb.OleDbDataAdapter(sqlYearPart, _cnGlobalLorraZo)
+                Dim da As New System.Data.OleDb.OleDbDataAdapter(sqlYearPart, _cnGlobalBQAccounting)
                 Dim cb As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(da)
                 cb.ConflictOption = ConflictOption.OverwriteChanges
                 Dim dt As New DataTable
@@ -264,7 +263,7 @@ Namespace GarreRo.LorraZo
                     InsertVendorAccountsIntoAPTD(dtVendorAccounts, pVBID)
                 End If
 
-                Dim dtTemp As DataTable = gf_GetDataTable(SQLStr.ToString, _cnGlobalLorraZo)
+                Dim dtTemp As DataTable = gf_GetDataTable(SQLStr.ToString, _cnGlobalBQAccounting)
                 Dim drTemp As DataRow = Nothing
                 Dim drNew As DataRow = Nothing
 
