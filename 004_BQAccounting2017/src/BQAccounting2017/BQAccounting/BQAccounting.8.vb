@@ -25,7 +25,8 @@ Namespace BQAccounting2017.BQAccounting
             sSQL = "SELECT ParamValue FROM BQSTable WHERE ParamName = ?;"
             cmd = New OleDb.OleDbCommand(sSQL, _cnGlobalBQAccounting)
             cmd.Parameters.AddWithValue("@ParamName", sParamName)
-            ' A missing row or a NULL value becomes "" through the & "".
+            sSQL = ""
+            ' A missing row or a NULL value becomes "" through the & "", and a failed read keeps "".
             sSQL = cmd.ExecuteScalar & ""
             ' The default applies only when it is not empty. The result is trimmed either way.
             If sSQL = "" And Not pDefault = "" Then
