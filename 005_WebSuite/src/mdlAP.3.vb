@@ -10,7 +10,6 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI.WebControls.WebControl
 Imports System.Web.UI.HtmlControls
 Imports System.Web.Mail.SmtpMail
-Imports System.IO.File
 Imports System.Web.Mail
 Imports System.Security.Cryptography
 Imports System.Math

@@ -210,6 +210,61 @@ Partial Public Module mdlGProc
         End With
     End Sub
 
+    ''' <summary>
+    ''' Multiplier and data format ("symbol|group separator|decimal character") of a currency, as
+    ''' the payment data class reads them; 1 and "$|,|." when the currency is not found.
+    ''' </summary>
+    Public Sub gp_subGetCurMF(ByVal pCurrencyID As String, ByRef pMultiplier As Single, ByRef pFormat As String)
+        pMultiplier = 1
+        pFormat = "$|,|."
+        Dim gID As Guid
+        If Not Guid.TryParse(pCurrencyID & "", gID) Then Exit Sub
+        Try
+            Using cmd As OleDbCommand = lf_SettingsCommand(HttpContext.Current.Session("cnGlobal"), "SELECT CurrentMultiplier, CurrencySymbol, SeparatorChar, DecimalChar FROM CurrencyMultiplier WHERE CurrencyID = ?;")
+                cmd.Parameters.AddWithValue("@p0", gID)
+                Using dr As OleDbDataReader = cmd.ExecuteReader()
+                    If dr.Read() Then
+                        If Not IsDBNull(dr("CurrentMultiplier")) Then pMultiplier = dr("CurrentMultiplier")
+                        pFormat = If(dr("CurrencySymbol") & "" = "", "$", dr("CurrencySymbol")) & "|" &
+                                  If(dr("SeparatorChar") & "" = "", ",", dr("SeparatorChar")) & "|" &
+                                  If(dr("DecimalChar") & "" = "", ".", dr("DecimalChar"))
+                    End If
+                End Using
+            End Using
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Refreshes the stored definitions of the SQL Server database's views after table changes:
+    ''' first the views over tables only, then (pViewsOnViews) the views built on other views.
+    ''' An Access database keeps no view definitions to refresh.
+    ''' </summary>
+    Public Sub gp_OptimizeViews(ByVal pShowMessage As Boolean, ByVal pViewsOnViews As Boolean)
+        If UCase(HttpContext.Current.Session("gs_DataProvider") & "") <> "SQL" Then Exit Sub
+        Dim iFailed As Integer = 0
+        Try
+            Dim dt As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"),
+                "SELECT v.name FROM sys.views v WHERE " & If(pViewsOnViews, "", "NOT ") & "EXISTS (SELECT 1 FROM sys.sql_expression_dependencies d " &
+                "INNER JOIN sys.views r ON r.object_id = d.referenced_id WHERE d.referencing_id = v.object_id);", True)
+            For Each dr As DataRow In dt.Rows
+                Try
+                    Using cmd As OleDbCommand = lf_SettingsCommand(HttpContext.Current.Session("cnGlobal"), "EXEC sp_refreshview ?;", dr("name") & "")
+                        cmd.ExecuteNonQuery()
+                    End Using
+                Catch ex As Exception
+                    iFailed += 1
+                    gp_LogExceptionHandler(ex, False, "gp_OptimizeViews " & dr("name"))
+                End Try
+            Next
+        Catch ex As Exception
+            iFailed += 1
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+        If pShowMessage Then Alert.Show(If(iFailed = 0, "Views optimized.", "Some views could not be optimized; see the log."), "alert", False, "MID", "Information")
+    End Sub
+
     ''' <summary>Name of the browser of the current request, e.g. "Firefox".</summary>
     Public Function gf_GetBrowserName() As String
         Return HttpContext.Current.Request.Browser.Browser & ""
