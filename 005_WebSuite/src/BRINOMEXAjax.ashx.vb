@@ -61,7 +61,7 @@ Partial Public Class BRINOMEXAjax : Implements System.Web.IHttpHandler, System.W
                 context.Session("TcSVActivityTableAJAX") = DS.GetDataTable(BQENUMS.BQWS_TableName.Activities, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, , 999)
                 context.Session("TcSVIncomeExpenseAccountTableAJAX") = DS.GetDataTable(BQENUMS.BQWS_TableName.IncomeExpenseAccount, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, , 999)
                 GetIncomeAndExpenseAccountIDs(context, "-1", pActivityID, pProjectID, DS.IncomeAccountID, DS.ExpenseAccountID)
-                mdlGProc.GetClassFromProjectActivityExpense(context, pProjectID, pActivityID, DS.ClassID, DS.ClassName)
+                mdlGProc.GetClassFromProjectActivityExpense(context, pProjectID, pActivityID, DS.ClassID, DS.ClassName, False)
                 ' The entry ID comes straight from the request's TEID value, not from the
                 ' parameters.
                 GetTimeEntryDetails(context, context.Request("TEID"), DS.TEDescription)

@@ -30,7 +30,7 @@ Partial Public Class MultiPurposeAJAXFunctions
             lsSQL = ""
             ' The JET FORMAT pattern must use the current culture's decimal separator, e.g. "0,00"
             ' where the comma is the separator.
-            lsDecPlaces = "0.00".Replace(".", Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
+            lsDecPlaces = "0.00".Replace(".", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalSeparator)
             Date1_InvDate = Request.Params("InvDate")
             lsTrans_interID = Request.Params("TransactionID")
             strInvNum = Request.Params("InvNum")

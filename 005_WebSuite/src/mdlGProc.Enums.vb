@@ -125,6 +125,21 @@ Partial Public Module mdlGProc
         Classes = 74
     End Enum
 
+    ''' <summary>RecurringSchedules.BQTableID: what a memorized transaction repeats.</summary>
+    Public Enum BQTableName
+        TimeExpense = 0
+        Invoice = 1
+        Prepayment = 2
+        VendorBill = 3
+        TimeLineApTransaction = 4
+    End Enum
+
+    Public Enum BQTableID
+        VendorBill = BQTableName.VendorBill
+        Check = BQTableName.TimeLineApTransaction
+        MemorizedTransactions = SecurityModuleID.MemorizedInvoices
+    End Enum
+
     Public Enum SecurityGroupID
         MainSecurity = SecurityModuleID.Main
         Reports = 18

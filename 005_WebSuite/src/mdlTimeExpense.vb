@@ -1,0 +1,149 @@
+Imports System.Data.OleDb
+Imports System.Web
+Imports System.Web.UI.WebControls
+
+''' <summary>
+''' Time and expense entry rules shared by the time card, expense log and billing review screens:
+''' project control (ProjectControl / EmployeeControl, types 1 employee or project, 2 activity,
+''' 3 expense), classifications, the link of an entry to accounts payable and the billing review lock.
+''' </summary>
+Public Module mdlTimeExpense
+
+    Private Function lf_Scalar(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Object
+        If pConn Is Nothing Then pConn = HttpContext.Current.Session("cnGlobal")
+        If pConn.State = ConnectionState.Closed Then pConn.Open()
+        Using cmd As New OleDbCommand(pSQL, pConn)
+            For Each v As Object In pValues
+                cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, v)
+            Next
+            If pSQL.StartsWith("SELECT") Then Return cmd.ExecuteScalar()
+            Return cmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    ''' <summary>True when the project uses project control (its ProjectControlOff flag is not set).</summary>
+    Public Function gf_IsProjectControlON(ByVal pProjectID As String, ByVal pConn As OleDbConnection) As Boolean
+        Try
+            Dim v As Object = lf_Scalar(pConn, "SELECT ProjectControlOff FROM Project WHERE ProjectID = ?;", pProjectID & "")
+            Return v IsNot Nothing AndAlso Not IsDBNull(v) AndAlso CInt(v) = 0
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>Number of control items of one type the project has, as text; "" when it cannot be read.</summary>
+    Public Function gf_GetProjectCtrlItems(ByVal pControlType As Integer, ByVal pProjectID As String, ByVal pConn As OleDbConnection) As String
+        Try
+            Return lf_Scalar(pConn, "SELECT COUNT(*) FROM ProjectControl WHERE ProjectID = ? AND ControlType = ?;", pProjectID & "", pControlType) & ""
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The Billable flag of a control row of "PROJECTCONTROL" (pOwnerID a project) or
+    ''' "EMPLOYEECONTROL" (pOwnerID an employee); "" when there is no such row.
+    ''' </summary>
+    Public Function gf_GetControlBillableFlag(ByVal pTable As String, ByVal pOwnerID As String, ByVal pControlID As String, ByVal pControlType As Integer) As String
+        Dim sOwner As String = If(UCase(pTable) = "EMPLOYEECONTROL", "EmployeeID", "ProjectID")
+        Dim sTable As String = If(UCase(pTable) = "EMPLOYEECONTROL", "EmployeeControl", "ProjectControl")
+        Try
+            Return lf_Scalar(Nothing, "SELECT Billable FROM " & sTable & " WHERE " & sOwner & " = ? AND ControlID = ? AND ControlType = ?;", pOwnerID & "", pControlID & "", pControlType) & ""
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The classification of an entry: pCurrent when set, else the one the project's control gives
+    ''' the employee, else the project's class.
+    ''' </summary>
+    Public Function gf_GetClassification(ByVal pCurrent As String, ByVal pProjectID As String, ByVal pEmployeeID As String) As String
+        If pCurrent & "" <> "" Then Return pCurrent
+        Try
+            Dim s As String = lf_Scalar(Nothing, "SELECT Classification FROM ProjectControl WHERE ProjectID = ? AND ControlType = 1 AND ControlID = ?;", pProjectID & "", pEmployeeID & "") & ""
+            If s = "" Then s = lf_Scalar(Nothing, "SELECT ClassID FROM Project WHERE ProjectID = ?;", pProjectID & "") & ""
+            Return s
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Return ""
+        End Try
+    End Function
+
+    ''' <summary>The markup of an expense item, 0 when it has none.</summary>
+    Public Function gf_getMarkUpFromExpense(ByVal pExpenseID As String) As Double
+        Try
+            Dim v As Object = lf_Scalar(Nothing, "SELECT ExpMarkup FROM Expense WHERE ExpID = ?;", pExpenseID & "")
+            If v Is Nothing OrElse IsDBNull(v) Then Return 0
+            Return CDbl(v)
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Return 0
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' True when the time or expense entry (TEID or ELID) came from accounts payable; pAPID then
+    ''' gets its AP transaction, or its vendor bill.
+    ''' </summary>
+    Public Function gf_TEELLinkedToAP(ByVal pEntryID As String, ByRef pAPID As String) As Boolean
+        Dim gID As Guid
+        If Not Guid.TryParse(pEntryID & "", gID) Then Return False
+        Try
+            For Each q As String In {"SELECT APTransactionID, VendorBillID FROM TimeEntry WHERE TEID = ?;", "SELECT APTransactionID, VendorBillID FROM ExpenseLog WHERE ELID = ?;"}
+                Dim cn As OleDbConnection = HttpContext.Current.Session("cnGlobal")
+                If cn.State = ConnectionState.Closed Then cn.Open()
+                Using cmd As New OleDbCommand(q, cn)
+                    cmd.Parameters.AddWithValue("@p0", gID)
+                    Using dr As OleDbDataReader = cmd.ExecuteReader()
+                        If dr.Read() Then
+                            pAPID = If(dr(0) & "" <> "", dr(0) & "", dr(1) & "")
+                            Return pAPID <> ""
+                        End If
+                    End Using
+                End Using
+            Next
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Frees the entries the session's billing review holds (BRID); with pUnlockStatus their "L"
+    ''' (in review) bill status also goes back to "N".
+    ''' </summary>
+    Public Sub gp_ResetTEEL(ByVal pUnlockStatus As Boolean)
+        Dim gBR As Guid
+        If Not Guid.TryParse(HttpContext.Current.Session("BR_SessionGUID") & "", gBR) Then Exit Sub
+        Try
+            If pUnlockStatus Then
+                lf_Scalar(Nothing, "UPDATE TimeEntry SET TEBillStatus = 'N' WHERE TEBillStatus = 'L' AND BRID = ?;", gBR)
+                lf_Scalar(Nothing, "UPDATE ExpenseLog SET ELBilled = 'N' WHERE ELBilled = 'L' AND BRID = ?;", gBR)
+            End If
+            lf_Scalar(Nothing, "UPDATE TimeEntry SET BRID = NULL WHERE BRID = ?;", gBR)
+            lf_Scalar(Nothing, "UPDATE ExpenseLog SET BRID = NULL WHERE BRID = ?;", gBR)
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Fills the start and stop time lists with the times of a day every pMinutes minutes
+    ''' (30 when not set), in the culture's short time form; pAddBlank puts an empty first item.
+    ''' </summary>
+    Public Sub PopulateStartTimeAndEndTimeCombos(ByVal pStart As DropDownList, ByVal pStop As DropDownList, ByVal pMinutes As Object, ByVal pAddBlank As Boolean)
+        Dim iStep As Integer = If(IsNumeric(pMinutes) AndAlso CInt(pMinutes) > 0, CInt(pMinutes), 30)
+        For Each dd As DropDownList In {pStart, pStop}
+            dd.Items.Clear()
+            If pAddBlank Then dd.Items.Add("")
+            For m As Integer = 0 To 24 * 60 - 1 Step iStep
+                dd.Items.Add(Date.Today.AddMinutes(m).ToShortTimeString())
+            Next
+        Next
+    End Sub
+
+End Module
