@@ -145,7 +145,37 @@ Partial Public Module mdlGProc
         Reports = 18
     End Enum
 
+    ''' <summary>Module numbers the screens pass to gf_GetSecuritySettings under other names.</summary>
+    Public Enum SetSecurity
+        Project = SecurityModuleID.Project
+    End Enum
+
+    Public Enum PageNumber
+        CreditCard = 67
+    End Enum
+
+    Public Enum SecurityOptions
+        Reports_And_General_Journal = 66
+    End Enum
+
     ''' <summary>Bit numbers within a module's security string.</summary>
+    Public Enum SecurityModuleSetting
+        Read = 0
+        InvoiceView = 5
+    End Enum
+
+    Public Enum SecurityModuleFunctionsCheck
+        View = 0
+        Create = 1
+    End Enum
+
+    Public Enum SecurityOption
+        EnterMemos = 3
+        EnterExpenseMemos = 3
+        EnterCostRates = 8
+        SeeExpAddlCosts = 9
+    End Enum
+
     Public Enum MenuSecurity
         accView = 0
     End Enum

@@ -20,6 +20,14 @@ Partial Public Module mdlGProc
     Public gs_DecimalPlacesForUnits As Short = 2
     Public gs_NumberFormat As String = "0.00"
     Public gbAttachInvtoSingleEmail As Boolean
+    Public gi_CustomCount As Integer
+    Public gs_LastProjectID As String
+    Public gs_EmailstrOption As String
+    Public gs_LinkTEAttachments() As String
+    Public gs_LinkELAttachments() As String
+    ''' <summary>The culture's number format with the amount decimal places; set by gp_SetDecFormat.</summary>
+    Public gs_BQNumberFormatInfo As NumberFormatInfo = CType(CultureInfo.CurrentCulture.NumberFormat.Clone(), NumberFormatInfo)
+    Public Const gs_SecurityPermissionMessageRoot As String = "You do not have permission to use this screen."
 
     ''' <summary>Bit numbers inside a module's security string.</summary>
     Public Class SingleSecuritySetting
@@ -185,6 +193,8 @@ Partial Public Module mdlGProc
         gs_DecimalPlacesForRates = CShort(gf_GetSettings(pConn, "MISC_DECIMAL_PLACES_RATE", "2"))
         gs_DecimalPlacesForUnits = CShort(gf_GetSettings(pConn, "MISC_DECIMAL_PLACES_UNITS", "2"))
         gs_NumberFormat = "0" & If(gs_DecimalPlaces > 0, "." & New String("0"c, gs_DecimalPlaces), "")
+        gs_BQNumberFormatInfo = CType(CultureInfo.CurrentCulture.NumberFormat.Clone(), NumberFormatInfo)
+        gs_BQNumberFormatInfo.NumberDecimalDigits = gs_DecimalPlaces
         If HttpContext.Current IsNot Nothing AndAlso HttpContext.Current.Session IsNot Nothing Then
             HttpContext.Current.Session("DecimalPlacesForAmounts") = gs_DecimalPlaces
             HttpContext.Current.Session("DecimalPlacesForRates") = gs_DecimalPlacesForRates
