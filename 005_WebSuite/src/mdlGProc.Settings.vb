@@ -275,6 +275,19 @@ Partial Public Module mdlGProc
         If pShowMessage Then Alert.Show(If(iFailed = 0, "Views optimized.", "Some views could not be optimized; see the log."), "alert", False, "MID", "Information")
     End Sub
 
+    ''' <summary>Binds a grid to its rows.</summary>
+    Public Sub gp_BindGrid(ByVal pGrid As BaseDataList, ByVal pData As Object)
+        pGrid.DataSource = pData
+        pGrid.DataBind()
+    End Sub
+
+    ''' <summary>The date itself on a weekday; a Saturday or Sunday moves on to the Monday.</summary>
+    Public Function gp_GetWorkingDay(ByVal pDate As Date) As Date
+        If pDate.DayOfWeek = DayOfWeek.Saturday Then Return pDate.AddDays(2)
+        If pDate.DayOfWeek = DayOfWeek.Sunday Then Return pDate.AddDays(1)
+        Return pDate
+    End Function
+
     ''' <summary>Name of the browser of the current request, e.g. "Firefox".</summary>
     Public Function gf_GetBrowserName() As String
         Return HttpContext.Current.Request.Browser.Browser & ""
