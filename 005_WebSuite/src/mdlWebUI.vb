@@ -1,0 +1,202 @@
+Option Explicit On
+
+''' <summary>
+''' Helpers the pages share for grids, lists, masks and client script.
+''' </summary>
+Public Module mdlWebUI
+
+#Region "Grid columns"
+
+    ''' <summary>
+    ''' Index of the column of pGrid (DataGrid or GridView) whose header text is pHeaderText, else
+    ''' of the bound column whose data field it is (headers renamed to custom labels keep their
+    ''' field); -1 when there is none. Case is ignored.
+    ''' </summary>
+    Public Function gp_GetCellIndex(ByVal pGrid As Object, ByVal pHeaderText As String) As Integer
+        gp_GetCellIndex = ff_FindColumn(pGrid.Columns, pHeaderText, True)
+        If gp_GetCellIndex < 0 Then gp_GetCellIndex = ff_FindColumn(pGrid.Columns, pHeaderText, False)
+    End Function
+
+    ''' <summary>Index of the GridView column whose header text is pHeaderText; -1 when there is none.</summary>
+    Public Function GetIndexByHeaderText(ByVal pGrid As GridView, ByVal pHeaderText As String) As Integer
+        Return ff_FindColumn(pGrid.Columns, pHeaderText, True)
+    End Function
+
+    ''' <summary>Index of the DataGrid bound column whose data field is pDataField; -1 when there is none.</summary>
+    Public Function GetDataGridBoundColumnIndexByName(ByVal pGrid As DataGrid, ByVal pDataField As String) As Integer
+        Return ff_FindColumn(pGrid.Columns, pDataField, False)
+    End Function
+
+    ''' <summary>The DataGrid column whose header text is pHeaderText; Nothing when there is none.</summary>
+    Public Function GetColumnByHeaderText(ByVal pGrid As DataGrid, ByVal pHeaderText As String) As DataGridColumn
+        Dim li_Index As Integer = ff_FindColumn(pGrid.Columns, pHeaderText, True)
+        Return If(li_Index < 0, Nothing, pGrid.Columns(li_Index))
+    End Function
+
+    ''' <summary>
+    ''' Text of the cell of pRow in the column gp_GetCellIndex finds in the row's GridView, as the
+    ''' grid holds it (HTML-encoded, "&amp;nbsp;" when empty).
+    ''' </summary>
+    Public Function gp_GetCellText(ByVal pRow As GridViewRow, ByVal pHeaderText As String) As String
+        Return pRow.Cells(gp_GetCellIndex(pRow.NamingContainer, pHeaderText)).Text
+    End Function
+
+    ''' <summary>
+    ''' Column indexes of pGrid (DataGrid or GridView) by header text and, for bound columns, by data
+    ''' field; the first column wins a name. Case is ignored.
+    ''' </summary>
+    Public Function gf_fillColumnIndexFromGrid(ByVal pGrid As Object) As Dictionary(Of String, Integer)
+        Dim lo_Map As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        Dim li_Index As Integer = 0
+        For Each lo_Col As Object In pGrid.Columns
+            If Not lo_Map.ContainsKey(lo_Col.HeaderText) Then lo_Map.Add(lo_Col.HeaderText, li_Index)
+            If TypeOf lo_Col Is BoundColumn OrElse TypeOf lo_Col Is BoundField Then
+                If Not lo_Map.ContainsKey(lo_Col.DataField) Then lo_Map.Add(lo_Col.DataField, li_Index)
+            End If
+            li_Index += 1
+        Next
+        Return lo_Map
+    End Function
+
+    Private Function ff_FindColumn(ByVal pColumns As ICollection, ByVal pName As String, ByVal pByHeader As Boolean) As Integer
+        Dim li_Index As Integer = 0
+        For Each lo_Col As Object In pColumns
+            If pByHeader Then
+                If String.Equals(lo_Col.HeaderText, pName, StringComparison.OrdinalIgnoreCase) Then Return li_Index
+            ElseIf TypeOf lo_Col Is BoundColumn OrElse TypeOf lo_Col Is BoundField Then
+                If String.Equals(lo_Col.DataField, pName, StringComparison.OrdinalIgnoreCase) Then Return li_Index
+            End If
+            li_Index += 1
+        Next
+        Return -1
+    End Function
+
+#End Region
+
+#Region "Lists"
+
+    ''' <summary>
+    ''' Selects pValue in pCombo (matched by text where pByText is set). A value the list lacks is
+    ''' added as a new item and selected, unless pAddIfMissing is False (terms keyed by id), which
+    ''' leaves the list as it is. True when pValue ends up selected.
+    ''' </summary>
+    Public Function gf_HandleMissingComboItem(ByVal pCombo As ListControl, ByVal pValue As String, Optional ByVal pByText As Boolean = False, Optional ByVal pAddIfMissing As Boolean = True) As Boolean
+        pValue = pValue & ""
+        Dim lo_Item As ListItem = If(pByText, pCombo.Items.FindByText(pValue), pCombo.Items.FindByValue(pValue))
+        If lo_Item Is Nothing Then
+            If Not pAddIfMissing Then Return False
+            lo_Item = New ListItem(pValue, pValue)
+            pCombo.Items.Add(lo_Item)
+        End If
+        pCombo.ClearSelection()
+        lo_Item.Selected = True
+        Return True
+    End Function
+
+    ''' <summary>Fills a rows-per-page list; the pages pick 50 where they want it.</summary>
+    Public Sub gp_FillNumofGridRowsDropdown(ByVal pCombo As ListControl)
+        gp_FillList(pCombo, "10", "20", "30", "40", "50", "100")
+    End Sub
+
+    ''' <summary>Date ranges that gp_selStaticDate works out, and Custom (dates typed by the user).</summary>
+    Public Sub gp_FillDateRangeOptions(ByVal pCombo As ListControl)
+        gp_FillList(pCombo, "Today", "This Week", "This Week To Date", "This Month", "This Month To Date", "This Quarter", "This Quarter To Date",
+                    "This Year", "This Year To Date", "This Fiscal Quarter", "This Fiscal Year", "This Fiscal Year To Date", "Last Week",
+                    "Last Month", "Last Quarter", "Last Year", "Last Fiscal Quarter", "Last Fiscal Year", "Custom")
+    End Sub
+
+    ''' <summary>The date ranges of gp_FillDateRangeOptions after All, for the review and register lists.</summary>
+    Public Sub gp_FillDateRangeOptionsReviewer(ByVal pCombo As ListControl)
+        gp_FillDateRangeOptions(pCombo)
+        pCombo.Items.Insert(0, "All")
+    End Sub
+
+    ''' <summary>The periods of the time and expense lists, as their GetDateFilter reads them.</summary>
+    Public Sub gp_FillDateRangeOptionsTimeExp(ByVal pCombo As ListControl)
+        gp_FillList(pCombo, "Day", "Week", "Bi-Weekly", "Semi-Monthly", "Month", "Bi-Monthly", "Year", "This Fiscal Quarter", "This Fiscal Year",
+                    "This Fiscal Year To Date", "Last Fiscal Quarter", "Last Fiscal Year", "All", "Custom")
+    End Sub
+
+    Private Sub gp_FillList(ByVal pCombo As ListControl, ByVal ParamArray pItems() As String)
+        pCombo.Items.Clear()
+        For Each ls_Item As String In pItems
+            pCombo.Items.Add(ls_Item)
+        Next
+    End Sub
+
+#End Region
+
+#Region "Fields"
+
+    ''' <summary>
+    ''' Shows (display block, inline-block for buttons) or hides a control through its style;
+    ''' Nothing is ignored.
+    ''' </summary>
+    Public Sub SetVisibilityCssStyle(ByVal pObjControl As Object, ByVal pDisplay As Boolean, Optional ByVal pButton As Boolean = False)
+        If pObjControl Is Nothing Then Exit Sub
+        pObjControl.Style.Add("display", If(pDisplay, If(pButton, "inline-block", "block"), "none"))
+        pObjControl.Style.Add("visibility", If(pDisplay, "visible", "hidden"))
+    End Sub
+
+    ''' <summary>A check box state as the database stores it: -1 checked, 0 not.</summary>
+    Public Function gf_GetCheckBoxBooleanValue(ByVal pChecked As Boolean) As Integer
+        Return If(pChecked, -1, 0)
+    End Function
+
+    ''' <summary>
+    ''' Gives pTextBox the field mask pMask (CustomLabel.cFieldMask: 9 digit, ? letter, &amp; any,
+    ''' literals ( ) - . :) as its length limit and hint; False when there is no mask, so the page
+    ''' falls back to its key filter.
+    ''' </summary>
+    Public Function gf_SetMaskAttributes(ByVal pTextBox As TextBox, ByVal pMask As String) As Boolean
+        If (pMask & "").Trim = "" Then Return False
+        pTextBox.MaxLength = pMask.Length
+        pTextBox.Attributes("mask") = pMask
+        pTextBox.Attributes("placeholder") = pMask
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' A phone, fax, Fed ID or zip as stored: without the mask literals ( ) - . : and the typing
+    ''' placeholder _, and without spaces unless pRemoveSpaces is False (zips that hold one).
+    ''' </summary>
+    Public Function gf_CleanPhoneNumber(ByVal pNumber As String, Optional ByVal pRemoveSpaces As Boolean = True) As String
+        Dim lo_Clean As New StringBuilder
+        For Each lc_Char As Char In (pNumber & "").Trim
+            If "()-.:_".IndexOf(lc_Char) < 0 AndAlso Not (pRemoveSpaces AndAlso Char.IsWhiteSpace(lc_Char)) Then lo_Clean.Append(lc_Char)
+        Next
+        Return lo_Clean.ToString
+    End Function
+
+#End Region
+
+#Region "Pages"
+
+    ''' <summary>
+    ''' The page written when the database can't be opened: what went wrong, what to do, and a link
+    ''' to the company file options (pAdminPage) when given. The texts carry their own HTML.
+    ''' </summary>
+    Public Function gf_BuildHTMLErrMsg(ByVal pErrMsg As String, ByVal pSolution As String, ByVal pAdminPage As String) As String
+        gf_BuildHTMLErrMsg = "<html><head><title>Error</title></head><body style='font-family:Verdana,Arial,sans-serif;font-size:10pt'>" &
+            "<h3>Error</h3><p>" & pErrMsg & "</p><p><b>Solution:</b> " & pSolution & "</p>"
+        If (pAdminPage & "") <> "" Then gf_BuildHTMLErrMsg &= "<p><a href='" & HttpUtility.HtmlAttributeEncode(pAdminPage) & "'>Company File Options</a></p>"
+        gf_BuildHTMLErrMsg &= "</body></html>"
+    End Function
+
+    ''' <summary>
+    ''' Declares, once per page, the session's number format, date pattern and custom labels as
+    ''' global variables of the page's scripts, named as in the session.
+    ''' </summary>
+    Public Sub gp_AddGlobalClientVar(ByVal pPage As Page)
+        Dim lo_Script As New StringBuilder
+        For Each ls_Name As String In {"DecimalPlacesForAmounts", "NumberFormat", "gs_Employee_CusLabels_0", "gs_Project_CusLabels_0", "Client_CustomLabel",
+                                       "VNDRCustonLabel", "Activity_CustomLabel", "EC_CustomLabel", "CMainCheck"}
+            lo_Script.Append("var " & ls_Name & "='" & BQJavaScriptGlobalLib.gf_JSText(HttpContext.Current.Session(ls_Name) & "") & "';")
+        Next
+        lo_Script.Append("var gs_ShortDatePattern='" & BQJavaScriptGlobalLib.gf_JSText(System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.ShortDatePattern) & "';")
+        pPage.ClientScript.RegisterClientScriptBlock(GetType(mdlWebUI), "GlobalClientVar", lo_Script.ToString, True)
+    End Sub
+
+#End Region
+
+End Module

@@ -1,0 +1,162 @@
+Imports System.IO
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.HtmlControls
+Imports System.Web.UI.WebControls
+Imports Xunit
+Imports WebSuite
+
+' Grid columns are found by the names the pages use; messages reach the browser as script.
+Public Class WebUITests
+
+    Private Shared Function Grid() As DataGrid
+        Dim lo_Grid As New DataGrid
+        lo_Grid.Columns.Add(New TemplateColumn With {.HeaderText = "Select"})
+        lo_Grid.Columns.Add(New BoundColumn With {.HeaderText = "Project ID", .DataField = "ProjectID"})
+        lo_Grid.Columns.Add(New BoundColumn With {.HeaderText = "Amount Due", .DataField = "AmountDue"})
+        Return lo_Grid
+    End Function
+
+    <Fact>
+    Public Sub CellIndexFindsColumnByHeaderText()
+        Assert.Equal(2, mdlWebUI.gp_GetCellIndex(Grid(), "Amount Due"))
+        Assert.Equal(-1, mdlWebUI.gp_GetCellIndex(Grid(), "Vendor ID"))
+        Assert.Equal("Project ID", mdlWebUI.GetColumnByHeaderText(Grid(), "project id").HeaderText)
+        Assert.Null(mdlWebUI.GetColumnByHeaderText(Grid(), "ProjectID"))
+    End Sub
+
+    <Fact>
+    Public Sub CellIndexFallsBackToDataFieldOnceHeaderIsRelabelled()
+        Dim lo_Grid = Grid()
+        lo_Grid.Columns(1).HeaderText = "Job ID"
+        Assert.Equal(1, mdlWebUI.gp_GetCellIndex(lo_Grid, "ProjectID"))
+        Assert.Equal(2, mdlWebUI.GetDataGridBoundColumnIndexByName(lo_Grid, "AmountDue"))
+        Assert.Equal(-1, mdlWebUI.GetDataGridBoundColumnIndexByName(lo_Grid, "Select"))
+        Dim lo_Map = mdlWebUI.gf_fillColumnIndexFromGrid(lo_Grid)
+        Assert.Equal(1, lo_Map("Job ID"))
+        Assert.Equal(1, lo_Map("ProjectID"))
+    End Sub
+
+    <Fact>
+    Public Sub CellTextComesFromTheNamedColumnOfAGridViewRow()
+        Dim lo_Table As New DataTable
+        lo_Table.Columns.Add("ProjectID")
+        lo_Table.Columns.Add("ContractAmount")
+        lo_Table.Rows.Add("P-1", "1200")
+        lo_Table.Rows.Add("P-2", "800")
+        Dim lo_View As New GridView With {.AutoGenerateColumns = False}
+        lo_View.Columns.Add(New BoundField With {.HeaderText = "ProjectID", .DataField = "ProjectID"})
+        lo_View.Columns.Add(New BoundField With {.HeaderText = "Contract", .DataField = "ContractAmount"})
+        lo_View.DataSource = lo_Table
+        lo_View.DataBind()
+        Assert.Equal("P-2", mdlWebUI.gp_GetCellText(lo_View.Rows(1), "ProjectID"))
+        Assert.Equal("1200", mdlWebUI.gp_GetCellText(lo_View.Rows(0), "ContractAmount"))
+        Assert.Equal(1, mdlWebUI.GetIndexByHeaderText(lo_View, "Contract"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingComboValueIsAddedAndSelectedUnlessTermsForbid()
+        Dim lo_Combo As New DropDownList
+        lo_Combo.Items.Add("Mr.")
+        lo_Combo.Items.Add("Ms.")
+        Assert.True(mdlWebUI.gf_HandleMissingComboItem(lo_Combo, "Dr.", False, True))
+        Assert.Equal("Dr.", lo_Combo.SelectedValue)
+        Assert.True(mdlWebUI.gf_HandleMissingComboItem(lo_Combo, "Ms."))
+        Assert.Equal(3, lo_Combo.Items.Count)
+        Assert.Equal("Ms.", lo_Combo.SelectedValue)
+        Assert.False(mdlWebUI.gf_HandleMissingComboItem(lo_Combo, "{0D3C}", , False))
+        Assert.Equal(3, lo_Combo.Items.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PhoneAndZipLoseTheirMaskLiterals()
+        Assert.Equal("5551234567", mdlWebUI.gf_CleanPhoneNumber("(555) 123-4567"))
+        Assert.Equal("K1A 0B1", mdlWebUI.gf_CleanPhoneNumber(" K1A 0B1 ", False))
+        Assert.Equal("123456789", mdlWebUI.gf_CleanPhoneNumber("12345-6789_", True))
+    End Sub
+
+    <Fact>
+    Public Sub RegisterListsOfferAllAndCustomByValue()
+        Dim lo_Period As New DropDownList
+        mdlWebUI.gp_FillDateRangeOptionsReviewer(lo_Period)
+        Assert.Equal("All", lo_Period.Items(0).Value)
+        lo_Period.SelectedValue = "Custom"
+        mdlWebUI.gp_FillNumofGridRowsDropdown(lo_Period)
+        lo_Period.SelectedValue = "50"
+    End Sub
+
+    <Fact>
+    Public Sub DataTableBecomesOneRowsEntryForTheSerializer()
+        Dim lo_Table As New DataTable
+        lo_Table.Columns.Add("CheckID")
+        lo_Table.Columns.Add("Amount", GetType(Decimal))
+        lo_Table.Rows.Add("C1", DBNull.Value)
+        Dim ls_Json = ""
+        For Each lo_Entry In JSONHelper.DataTableToJson(lo_Table)
+            ls_Json &= New Script.Serialization.JavaScriptSerializer().Serialize(lo_Entry)
+        Next
+        Assert.Equal("{""Key"":""rows"",""Value"":[{""CheckID"":""C1"",""Amount"":null}]}", ls_Json)
+    End Sub
+
+    ' The page being served, with a form; returns the HTML the form sends after pAction.
+    Private Class ScriptPage
+        Inherits BasePage
+        Public Sub LockOn(ByVal pControl As WebControl)
+            LockScreenAfterClick(pControl, "Loading records ...", True)
+        End Sub
+    End Class
+
+    Private Shared Function Serve(ByVal pAction As Action(Of ScriptPage)) As String
+        Dim lo_Out As New StringWriter
+        Dim lo_Page As New ScriptPage With {.ClientIDMode = ClientIDMode.AutoID}
+        Dim lo_Form As New HtmlForm With {.ID = "form1"}
+        lo_Page.Controls.Add(lo_Form)
+        Dim lo_Context As New HttpContext(New HttpRequest("t.aspx", "http://localhost/t.aspx", ""), New HttpResponse(lo_Out))
+        lo_Context.Handler = lo_Page
+        HttpContext.Current = lo_Context
+        Assert.NotNull(HttpContext.Current)
+        Try
+            pAction(lo_Page)
+            lo_Form.RenderControl(New HtmlTextWriter(lo_Out))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Return lo_Out.ToString
+    End Function
+
+    <Fact>
+    Public Sub AlertShowsTheMessageWithQuotesAndLineBreaksEscaped()
+        Dim ls_Html = Serve(Sub(p) Alert.Show("Vendor's bill" & vbCrLf & "is saved.", "alert", False, "MID", "Information"))
+        Assert.Contains("BRINOMEXShowModalAlert('Information','Vendor\'s bill\nis saved.')", ls_Html)
+        Assert.Contains("alert('Vendor\'s bill\nis saved.')", ls_Html)
+    End Sub
+
+    <Fact>
+    Public Sub AlertsUnderOneKeyShowOnceAndPreEncodedTextStaysAsIs()
+        Dim ls_Html = Serve(Sub(p)
+                                Alert.Show("first", "alert")
+                                Alert.Show("second", "alert")
+                                Alert.Show(HttpUtility.JavaScriptStringEncode("a ""b"" \ c"), "other")
+                            End Sub)
+        Assert.Contains("'first'", ls_Html)
+        Assert.DoesNotContain("'second'", ls_Html)
+        Assert.Contains("'a \""b\"" \\ c'", ls_Html)
+    End Sub
+
+    <Fact>
+    Public Sub ConfirmPostsTheAnswerBackInTheNamedField()
+        Dim ls_Html = Serve(Sub(p) BQJavaScriptGlobalLib.Confirm("Merge it?\nIt can't be undone.", "hdnMergeAccounts", "Confirm", "Ok", "Cancel", "false"))
+        Assert.Contains("getElementById('hdnMergeAccounts')", ls_Html)
+        Assert.Contains("h.value=confirm('Merge it?\nIt can\'t be undone.')?'1':'0';f.submit();", ls_Html)
+    End Sub
+
+    <Fact>
+    Public Sub LockScreenRunsBeforeTheControlsOwnScript()
+        Dim lo_List As New DropDownList With {.ID = "ddPeriod"}
+        lo_List.Attributes("onchange") = "check();"
+        Dim ls_Html = Serve(Sub(p) p.LockOn(lo_List))
+        Assert.Equal("LockScreen('Loading records ...');check();", lo_List.Attributes("onchange"))
+        Assert.Contains("function LockScreen(m)", ls_Html)
+    End Sub
+
+End Class
