@@ -58,6 +58,20 @@ Public Module mdlWebUI
         Return lo_Map
     End Function
 
+    ''' <summary>
+    ''' Formats the bound columns pColumns by the kinds paired with them in pKinds: "Amount", "Rate"
+    ''' or "Unit", with the session's decimal places for that kind (DecimalPlacesForAmounts,
+    ''' ...Rates, ...Units). Amounts and rates show the currency symbol where pCurrency is set.
+    ''' </summary>
+    Public Sub gf_ApplyDecimalFormatterToGridColumn(ByVal pColumns() As Object, ByVal pKinds() As Object, ByVal pCurrency As Boolean)
+        For li_Index As Integer = 0 To UBound(pColumns)
+            Dim lo_Col As Object = pColumns(li_Index)
+            If TypeOf lo_Col Is BoundColumn OrElse TypeOf lo_Col Is BoundField Then
+                lo_Col.DataFormatString = "{0:" & If(pCurrency AndAlso pKinds(li_Index) <> "Unit", "C", "N") & HttpContext.Current.Session("DecimalPlacesFor" & pKinds(li_Index) & "s") & "}"
+            End If
+        Next
+    End Sub
+
     Private Function ff_FindColumn(ByVal pColumns As ICollection, ByVal pName As String, ByVal pByHeader As Boolean) As Integer
         Dim li_Index As Integer = 0
         For Each lo_Col As Object In pColumns
