@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Web
+Imports System.Web.SessionState
 Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 Imports System.Web.UI.WebControls
@@ -76,6 +77,15 @@ Public Class WebUITests
     End Sub
 
     <Fact>
+    Public Sub StoredPhoneAndZipAreShownInTheirMask()
+        Assert.Equal("(555) 123-4567", mdlWebUI.gf_FormatPhoneNumber2("5551234567", "", "Phone"))
+        Assert.Equal("555.123.4567", mdlWebUI.gf_FormatPhoneNumber2("(555) 123-4567", "999.999.9999", "Phone"))
+        Assert.Equal("12345", mdlWebUI.gf_FormatPhoneNumber2("12345", "99999-9999", "Zip"))
+        Assert.Equal("K1A 0B1", mdlWebUI.gf_FormatPhoneNumber2("K1A 0B1", "", "Zip"))
+        Assert.Equal("123-45678", mdlWebUI.gf_FormatPhoneNumber2("12345678", "999-99", "Phone"))
+    End Sub
+
+    <Fact>
     Public Sub RegisterListsOfferAllAndCustomByValue()
         Dim lo_Period As New DropDownList
         mdlWebUI.gp_FillDateRangeOptionsReviewer(lo_Period)
@@ -96,6 +106,32 @@ Public Class WebUITests
             ls_Json &= New Script.Serialization.JavaScriptSerializer().Serialize(lo_Entry)
         Next
         Assert.Equal("{""Key"":""rows"",""Value"":[{""CheckID"":""C1"",""Amount"":null}]}", ls_Json)
+    End Sub
+
+    <Fact>
+    Public Sub GridColumnsTakeTheSessionsDecimalPlacesByKind()
+        Dim lo_Context As New HttpContext(New HttpRequest("t.aspx", "http://localhost/t.aspx", ""), New HttpResponse(New StringWriter))
+        SessionStateUtility.AddHttpSessionStateToContext(lo_Context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        lo_Context.Session("DecimalPlacesForAmounts") = 3
+        lo_Context.Session("DecimalPlacesForUnits") = 1
+        Dim lo_Amount As New BoundColumn, lo_Rate As New BoundField, lo_Unit As New BoundColumn
+        HttpContext.Current = lo_Context
+        Try
+            mdlWebUI.gf_ApplyDecimalFormatterToGridColumn({lo_Amount, lo_Rate, lo_Unit, New TemplateColumn}, {"Amount", "Rate", "Unit", "Amount"}, True)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Assert.Equal("{0:C3}", lo_Amount.DataFormatString)
+        Assert.Equal("{0:C}", lo_Rate.DataFormatString)
+        Assert.Equal("{0:N1}", lo_Unit.DataFormatString)
+    End Sub
+
+    <Fact>
+    Public Sub DatabaseErrorPageLinksTheAdminPageOnlyWhenGiven()
+        Dim ls_Page = mdlWebUI.gf_BuildHTMLErrMsg("Cannot open <b>db</b>", "Check the settings.", "/Admin/frmStartupOptions.aspx")
+        Assert.Contains("<p>Cannot open <b>db</b></p>", ls_Page)
+        Assert.Contains("href='/Admin/frmStartupOptions.aspx'", ls_Page)
+        Assert.DoesNotContain("href", mdlWebUI.gf_BuildHTMLErrMsg("Cannot open db", "", ""))
     End Sub
 
     ' The page being served, with a form; returns the HTML the form sends after pAction.

@@ -182,6 +182,38 @@ Public Module mdlWebUI
         Return lo_Clean.ToString
     End Function
 
+    ''' <summary>
+    ''' A stored phone or zip shown in its field mask (see gf_SetMaskAttributes): each 9 ? &amp; takes the
+    ''' next character of the cleaned value, literals come between, and what the mask can't hold
+    ''' follows. Without a mask a phone gets gf_FormatPhoneNumber and a zip stays as stored.
+    ''' </summary>
+    Public Function gf_FormatPhoneNumber2(ByVal pValue As String, ByVal pMask As String, ByVal pKind As String) As String
+        pValue = gf_CleanPhoneNumber(pValue, pKind <> "Zip")
+        If (pMask & "") = "" Then Return If(pKind = "Phone", gf_FormatPhoneNumber(pValue), pValue)
+        Dim lo_Out As New StringBuilder
+        Dim li_Next As Integer = 0
+        For Each lc_Mask As Char In pMask
+            If li_Next >= pValue.Length Then Exit For
+            If "9?&".IndexOf(lc_Mask) >= 0 Then
+                lo_Out.Append(pValue(li_Next))
+                li_Next += 1
+            Else
+                lo_Out.Append(lc_Mask)
+            End If
+        Next
+        Return lo_Out.ToString & pValue.Substring(li_Next)
+    End Function
+
+    ''' <summary>Ten characters as (555) 123-4567, seven as 123-4567; other lengths as they are.</summary>
+    Public Function gf_FormatPhoneNumber(ByVal pValue As String) As String
+        pValue = pValue & ""
+        Select Case pValue.Length
+            Case 10 : Return "(" & pValue.Substring(0, 3) & ") " & pValue.Substring(3, 3) & "-" & pValue.Substring(6)
+            Case 7 : Return pValue.Substring(0, 3) & "-" & pValue.Substring(3)
+        End Select
+        Return pValue
+    End Function
+
 #End Region
 
 #Region "Pages"
