@@ -67,7 +67,7 @@ Partial Public Module mdlGProc
     ''' Row name of a setting: the key itself, or for a user's own setting "BQWS2017_USER_KEY"
     ''' ("USER_KEY" when pAllVersions, as the e-mail settings are kept across versions).
     ''' </summary>
-    Public Function gf_SettingName(ByVal pKey As String, ByVal pPerUser As Boolean, ByVal pUserID As String, ByVal pAllVersions As Boolean) As String
+    Private Function gf_SettingName(ByVal pKey As String, ByVal pPerUser As Boolean, ByVal pUserID As String, ByVal pAllVersions As Boolean) As String
         If Not pPerUser OrElse pUserID & "" = "" Then Return pKey
         Return If(pAllVersions, "", gs_UserSettingsPrefix & "_") & UCase(pUserID) & "_" & pKey
     End Function
