@@ -45,6 +45,8 @@ http {
 }
 CONF
 export MONO_IOMAP=all
+# ASP.NET shadow-copies bin/ assemblies without the native stand-in beside them: let dlopen find it here.
+export LD_LIBRARY_PATH=$ROOT/stubs/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}
 nohup mono "$RUN/fastcgi-mono-server4.exe" \
   /applications=/:$ROOT/005_WebSuite/src,/ReportCenter:$ROOT/006_ValreLio/src,/Admin:$ROOT/003_WebSuiteAdmin/src,/API:$ROOT/001_BQWCFAPI/src \
   /socket=tcp:127.0.0.1:$FCGI_PORT > "$RUN/fastcgi.log" 2>&1 &
