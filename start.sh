@@ -1,5 +1,5 @@
 #!/bin/bash
-# Serves the whole program on 127.0.0.1: one FastCGI server (Mono) with the four web parts, nginx in front.
+# Serves the whole program on 127.0.0.1: one FastCGI server (Mono) with the four web parts and the stand-in host service (stubs/), nginx in front.
 #   bash start.sh        build, then start;   bash start.sh stop   stop it.
 # PORT (default 8080) is nginx's port, FCGI_PORT (default 9000) the FastCGI server's.
 set -e
@@ -48,8 +48,8 @@ export MONO_IOMAP=all
 # ASP.NET shadow-copies bin/ assemblies without the native stand-in beside them: let dlopen find it here.
 export LD_LIBRARY_PATH=$ROOT/stubs/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}
 nohup mono "$RUN/fastcgi-mono-server4.exe" \
-  /applications=/:$ROOT/005_WebSuite/src,/ReportCenter:$ROOT/006_ValreLio/src,/Admin:$ROOT/003_WebSuiteAdmin/src,/API:$ROOT/001_BQWCFAPI/src \
+  /applications=/:$ROOT/005_WebSuite/src,/ReportCenter:$ROOT/006_ValreLio/src,/Admin:$ROOT/003_WebSuiteAdmin/src,/API:$ROOT/001_BQWCFAPI/src,/HostService:$ROOT/stubs \
   /socket=tcp:127.0.0.1:$FCGI_PORT > "$RUN/fastcgi.log" 2>&1 &
 echo $! > "$RUN/fastcgi.pid"
 nginx -c "$RUN/nginx.conf"
-echo "serving http://127.0.0.1:$PORT/ (ReportCenter, Admin, API below it); stop with: bash start.sh stop"
+echo "serving http://127.0.0.1:$PORT/ (ReportCenter, Admin, API, HostService below it); stop with: bash start.sh stop"
