@@ -1,0 +1,58 @@
+Imports System.IO
+Imports System.Web
+Imports System.Web.SessionState
+Imports Xunit
+
+' The stand-ins of stubs/, reached through the program's own callers: the settings file through the
+' INI profile functions, the licence DLL through TimeLockRegLic, the JSON writer through a lookup page.
+Public Class StandInTests
+
+    <Fact>
+    Public Sub SettingsWrittenAreReadBackFromTheIniFile()
+        Dim root = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(root, "Setting"))
+        Dim ini = root & "\Setting\BQWEBIS2017.ini"
+        Assert.NotEqual(0, CInt(WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", "Old", ini)))
+        WebSuite.TimeLockRegLic.ff_WriteSettings("GENERAL", "LogEvents", "-1", ini)
+        WebSuite.TimeLockRegLic.ff_WriteSettings("appsettings", "dbname", "Co 1", ini)
+        WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ReportsPath", New String("r"c, 300), ini)
+        Assert.Equal("Co 1", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName", ini))
+        Assert.Equal("-1", WebSuite.TimeLockRegLic.ff_GetSettings("GENERAL", "LogEvents", ini))
+        Assert.Equal(254, WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "ReportsPath", ini).Length)
+        Assert.Equal("", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "UID", ini))
+        Assert.Equal("", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName", root & "\None\BQWEBIS2017.ini"))
+        Assert.Equal(0, CInt(WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", "x", root & "\None\BQWEBIS2017.ini")))
+    End Sub
+
+    <Fact>
+    Public Sub LicenceChecksRefuseAnyKey()
+        Assert.NotEqual(0, WebSuite.TimeLockRegLic.gf_CheckTimeLock("Acme", "WS2017E", "Suite", "2017V180"))
+        Assert.False(WebSuite.TimeLockRegLic.gf_IsRegKeyOK("ANY-KEY", "Acme", "WS2017E", "2017V180"))
+        Assert.Equal(-1, WebSuite.TimeLockRegLic.gf_ValidateAndSaveRegKey("ANY-KEY", "Acme", "WS2017E", "2017V180"))
+    End Sub
+
+    <Fact>
+    Public Sub AccountLookupAnswersMatchingIdsAsJson()
+        ' A page outside a web host needs the application's paths, as the host sets them.
+        AppDomain.CurrentDomain.SetData(".appPath", Path.GetTempPath())
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        Dim ids As New DataTable
+        ids.Columns.Add("ID")
+        ids.Rows.Add("Acme")
+        ids.Rows.Add("Bolt")
+        ids.Rows.Add("Ace ""Q""")
+        Dim output As New StringWriter
+        Dim page As New WebSuite.ServerEngines_ActEngine
+        Dim context As New HttpContext(New HttpRequest("", "http://127.0.0.1/ActEngine.aspx", "ids=Ac&SnName=Accounts"), New HttpResponse(output))
+        SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        context.Session("Accounts") = ids
+        HttpContext.Current = context
+        Try
+            CType(page, IHttpHandler).ProcessRequest(context)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Assert.StartsWith("[{""ID"":""Acme""},{""ID"":""Ace \""Q\""""}]", output.ToString())
+    End Sub
+
+End Class
