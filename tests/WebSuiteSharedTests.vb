@@ -23,4 +23,53 @@ Public Class WebSuiteSharedTests
                      New WebSuite.clsSearch.WSSearch(WebSuite.clsSearch.enModule.Vendor).GetFullSearchSQL("V1", True))
     End Sub
 
+    <Fact>
+    Public Sub UnreadableSettingGivesItsDefault()
+        Assert.Equal("29", WebSuite.mdlGProc.gf_GetSettings(Nothing, "NOOFAJAXRECORDS", "29"))
+        Assert.Equal("", WebSuite.mdlGProc.gf_GetSettings(Nothing, "SMTP_EMAIL_FROM"))
+        Assert.False(WebSuite.mdlGProc.gf_WriteSettings(Nothing, "SMTP_EMAIL_FROM", "a@b.c"))
+    End Sub
+
+    <Fact>
+    Public Sub CleanStringDoublesQuotesForSqlLiterals()
+        Assert.Equal("O''Hara''s", WebSuite.mdlGProc.gf_CleanString("O'Hara's"))
+        Assert.Equal("", WebSuite.mdlGProc.gf_CleanString(Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub DatesForSqlKeepTheirFormInAnyCulture()
+        Dim saved = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+            Dim d As New DateTime(2017, 3, 5, 14, 7, 9)
+            Assert.Equal("3/5/2017", WebSuite.mdlGProc.MakeUSDATE(d))
+            Assert.Equal("3/5/2017 14:07:09", WebSuite.mdlGProc.MakeUSDATE(d, True))
+            Assert.Equal("2017-03-05T14:07:09", WebSuite.mdlGProc.gf_ConvertDateToISOFormat(d))
+            Assert.Equal("42799.5882", WebSuite.mdlGProc.gf_GetDecimalDate(d).Substring(0, 10))
+            Assert.Equal(New DateTime(2016, 2, 29).ToShortDateString(), WebSuite.mdlGProc.gf_ConvertDateToString("31", "2", "2016"))
+        Finally
+            Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EmailSettingKeysFollowDocumentTypeAndField()
+        Assert.Equal("EMAIL_ATTACHMENT_JINV", WebSuite.mdlGProc.gf_GetDefaultEmailSettingsKey(WebSuite.mdlGProc.EmailSettingType.Invoices, WebSuite.mdlGProc.EmailSettingFields.JointINVPDFFileName))
+        Assert.Equal("EMAIL_MESSAGE_PAYMENTRECEIPT", WebSuite.mdlGProc.gf_GetDefaultEmailSettingsKey(WebSuite.mdlGProc.EmailSettingType.PaymentReceipt, WebSuite.mdlGProc.EmailSettingFields.Message))
+        Assert.Equal("", WebSuite.mdlGProc.gf_GetDefaultEmailSettingsKey(WebSuite.mdlGProc.EmailSettingType.Statements, WebSuite.mdlGProc.EmailSettingFields.JointINVPDFFileName))
+    End Sub
+
+    <Fact>
+    Public Sub AttachmentRecordIDsAreQuotedForTheirEntryType()
+        Assert.Equal("'INV''7'", WebSuite.mdlGProc.gf_GetFileLinkedRecordIDFormat(WebSuite.mdlGProc.FileAttachmentEntryType.Invoice, "INV'7"))
+        Assert.Equal("'{}UnsavedPaymentAttachments{}'", WebSuite.mdlGProc.gf_GetFileLinkedRecordIDFormat(WebSuite.mdlGProc.FileAttachmentEntryType.Payment, "{}UnsavedPaymentAttachments{}"))
+    End Sub
+
+    <Fact>
+    Public Sub ScheduledDatesOnAWeekendMoveToMonday()
+        Assert.Equal(New Date(2017, 3, 6), WebSuite.mdlGProc.gp_GetWorkingDay(New Date(2017, 3, 4)))
+        Assert.Equal(New Date(2017, 3, 6), WebSuite.mdlGProc.gp_GetWorkingDay(New Date(2017, 3, 5)))
+        Assert.Equal(New Date(2017, 3, 3), WebSuite.mdlGProc.gp_GetWorkingDay(New Date(2017, 3, 3)))
+    End Sub
+
 End Class
