@@ -13,13 +13,13 @@ Partial Public Module mdlAP
 #Region "Constants/Enumerations"
 
     ''' <summary>
-    ''' Members take the values 0, 1 and 2 in order.
+    ''' Members take the values of the accounting library's PayeeType (0, 1 and 2).
     ''' </summary>
     Public Enum PayeeType As Short
         'Never change the order of the following 3 fields
-        VENDOR
-        EMPLOYEE
-        CLIENT
+        VENDOR = BQAccounting2017.BQAccounting.PayeeType.VENDOR
+        EMPLOYEE = BQAccounting2017.BQAccounting.PayeeType.EMPLOYEE
+        CLIENT = BQAccounting2017.BQAccounting.PayeeType.CLIENT
     End Enum
 
     Partial Public Class BudgetAccountDetail

@@ -328,7 +328,7 @@ Partial Public Module mdlAP
     End Sub
 
     Public Sub gp_InsertVBIntoAPTables(ByVal pVBID As String, _
-                                         ByVal pPayeeType As PayeeType, _
+                                         ByVal pPayeeType As BQAccounting2017.BQAccounting.PayeeType, _
                                          Optional ByVal dtVendorAccounts As DataTable = Nothing)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
         lo.InsertVBIntoAPTables(pVBID, pPayeeType, dtVendorAccounts)
