@@ -13,7 +13,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
 
     ''' <summary>
     ''' Fills bill and cost rates, classification, billable flag and three taxes for a time entry.
-    ''' Rates come from gp_GetCorrectTimeRates, and billable and taxes come from the activity.
+    ''' Rates come from gp_GetCorrectRates, and billable and taxes come from the activity.
     ''' </summary>
     Private Function GetAjaxTimeRatesAndClassification(ByVal context As System.Web.HttpContext, ByVal pProjectID As String, ByVal pEmployeeID As String, ByVal pActivityID As String, ByRef pBillRate As Double, ByRef pCostRate As Double, ByRef pClassification As String, ByRef pBillable As Integer, _
         ByRef pTax1 As Double, ByRef pTax2 As Double, ByRef pTax3 As Double, Optional ByRef pIsOT As Boolean = False, Optional ByRef pMinHrs As Double = 0) As Boolean
@@ -26,12 +26,12 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
         Dim ldecBillRate As Decimal
         Dim ldecCostRate As Decimal
         Dim lstrTaxCode As String
-        ' Rates pass through Decimal locals for gp_GetCorrectTimeRates and are copied back
+        ' Rates pass through Decimal locals for gp_GetCorrectRates and are copied back
         ' afterwards. The incoming values are its starting point.
         ldecBillRate = CType(pBillRate, Decimal)
         ldecCostRate = CType(pCostRate, Decimal)
 
-        Call gp_GetCorrectTimeRates(pEmployeeID, pActivityID, pProjectID, pIsOT, ldecBillRate, ldecCostRate, lstrTaxCode, pClassification, "", "", pMinHrs, pTax1, pTax2, pTax3)
+        Call gp_GetCorrectRates(pEmployeeID, pActivityID, pProjectID, pIsOT, ldecBillRate, ldecCostRate, lstrTaxCode, pClassification, "", "", pMinHrs, pTax1, pTax2, pTax3)
 
 
         pCostRate = CType(ldecCostRate, Double)
@@ -46,7 +46,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
         lstrSQL = "SELECT NoTax FROM Project WHERE ProjectID='" & Replace(pProjectID, "'", "''") & "'"
         lstrNoTax = gf_ExecuteQueryScalar(lstrSQL, CType(context.Session("cnGlobal"), OleDbConnection))
 
-        ' With no activity row, billable and taxes stay as gp_GetCorrectTimeRates left them, and
+        ' With no activity row, billable and taxes stay as gp_GetCorrectRates left them, and
         ' NoTax is not applied.
         If Not lrstTcADD Is Nothing Then
             If lrstTcADD.Count > 0 Then
@@ -60,7 +60,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
                     pTax3 = 0
                 Else
 
-                    ' A positive tax from gp_GetCorrectTimeRates or the caller wins, and only zero
+                    ' A positive tax from gp_GetCorrectRates or the caller wins, and only zero
                     ' or negative ones take the activity rate. Example: pTax1 = 5 stays 5, while
                     ' pTax2 = 0 becomes the activity's Tax2_Rate.
                     If pTax1 <= 0 Then pTax1 = CDbl(If(IsDBNull(lrstTcADD(0).Item("Tax1_Rate")), 0, lrstTcADD(0).Item("Tax1_Rate")))

@@ -104,7 +104,7 @@ Partial Public Class BRINOMEXAjax
             Dim dBillingRates As Double = 0
             Dim dCostRates As Double = 0
             Dim IsOT As Boolean = CBool(System.Web.HttpContext.Current.Request.Item("isOT") & "")
-            Call gp_GetCorrectTimeRates(sEmp, sActivity, sProject, IsOT, dBillingRates, dCostRates, "", sClassification, "", "", 0, dTax1, dTax2, dTax3)
+            Call gp_GetCorrectRates(sEmp, sActivity, sProject, IsOT, dBillingRates, dCostRates, "", sClassification, "", "", 0, dTax1, dTax2, dTax3)
 
             Dim sRates As String = FormatNumber(dBillingRates, gs_DecimalPlacesForRates) & Chr(254) & FormatNumber(dCostRates, gs_DecimalPlacesForRates)
             System.Web.HttpContext.Current.Response.Write(sRates)

@@ -582,7 +582,7 @@ Partial Public Class MultiPurposeAJAXFunctions
             dNoOfUnits = 0
             ' Both counters start at 0 and the allocation flag starts False. Unless this call sets
             ' them, the reply is the "No hours" message.
-            gp_CheckControlHoursUnits(HttpContext.Current.Session, Request.QueryString("pProjectID").ToString & "", _
+            gp_ControlHoursUnits(Request.QueryString("pProjectID").ToString & "", _
                                       Request.QueryString("pEmployeeID").ToString & "", Request.QueryString("pActivityID").ToString & "", _
                                       0, dUnitsUsed, dNoOfUnits, bIsHourAllocation, _
                                       Request.QueryString("pTEID").ToString & "", sCurrWeekDate & "")

@@ -841,7 +841,7 @@ Namespace BQExpenseLog
             Dim ld_ControlHours As Double = 0
             Dim lb_UseUnits As Boolean = False
 
-            gp_CheckControlHoursUnits(Web.HttpContext.Current.Session, _ProjectID, _EmployeeID, _ExpID, -1, ld_ELUnits, ld_ControlHours, lb_UseUnits, _ELID, _ELDate)
+            gp_ControlHoursUnits(_ProjectID, _EmployeeID, _ExpID, -1, ld_ELUnits, ld_ControlHours, lb_UseUnits, _ELID, _ELDate)
             If lb_UseUnits = True AndAlso ld_ControlHours > 0 Then
                 If ld_ControlHours - (ld_ELUnits + ld_InputELUnits) < 0 Then
                     Dim ls_Setting As String = gf_ExecuteQueryScalar("SELECT StopatCtrlExp FROM Project WHERE ProjectID = '" & fs_SqlText(_ProjectID) & "';", Web.HttpContext.Current.Session.Item("cnGlobal"))
@@ -1089,7 +1089,7 @@ Namespace BQExpenseLog
                 Dim ld_InputELUnits As Double = _ELUnits
                 Dim ld_ControlHours As Double = 0
                 Dim lb_UseUnits As Boolean = False
-                gp_CheckControlHoursUnits(Web.HttpContext.Current.Session, _ProjectID, _EmployeeID, _ExpID, -1, ld_ELUnits, ld_ControlHours, lb_UseUnits, _ELID, ELDate)
+                gp_ControlHoursUnits(_ProjectID, _EmployeeID, _ExpID, -1, ld_ELUnits, ld_ControlHours, lb_UseUnits, _ELID, ELDate)
                 If lb_UseUnits = True AndAlso ld_ControlHours > 0 Then
                     If ld_ControlHours - (ld_ELUnits + ld_InputELUnits) < 0 Then
                         Dim ls_Setting As String = gf_ExecuteQueryScalar("SELECT StopatCtrlExp FROM Project WHERE ProjectID = '" & fs_SqlText(_ProjectID) & "';", Web.HttpContext.Current.Session.Item("cnGlobal"))
