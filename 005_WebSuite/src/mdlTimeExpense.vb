@@ -132,6 +132,25 @@ Public Module mdlTimeExpense
     End Sub
 
     ''' <summary>
+    ''' The reviewer's approve (pApprove True) and un-approve of one time ("Time") or expense entry:
+    ''' approving sets ApprovalStatus to approved with the user as ApprovedBy; un-approving puts an
+    ''' approved entry back to submitted. The other arguments are the row as the reviewer shows it.
+    ''' </summary>
+    Public Sub gp_ApproveUnapproveReviewer(ByVal pType As String, ByVal pInvNum As String, ByVal pApprovalStatus As String,
+                                           ByVal pEmployeeID As String, ByVal pID As String, ByVal pApprove As Boolean)
+        Dim sWhere As String = If(pType = "Time", "TimeEntry SET ApprovalStatus = ?{0} WHERE TEID = ?", "ExpenseLog SET ApprovalStatus = ?{0} WHERE ELID = ?")
+        Try
+            If pApprove Then
+                lf_Scalar(Nothing, "UPDATE " & String.Format(sWhere, ", ApprovedBy = ?") & ";", tCONSTANTS.ConstApprovalStatusApproved, HttpContext.Current.Session("gs_UserID") & "", New Guid(pID))
+            Else
+                lf_Scalar(Nothing, "UPDATE " & String.Format(sWhere, "") & " AND ApprovalStatus = ?;", tCONSTANTS.ConstApprovalStatusSubmitPending, New Guid(pID), tCONSTANTS.ConstApprovalStatusApproved)
+            End If
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Fills the start and stop time lists with the times of a day every pMinutes minutes
     ''' (30 when not set), in the culture's short time form; pAddBlank puts an empty first item.
     ''' </summary>
