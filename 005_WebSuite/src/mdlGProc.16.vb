@@ -412,6 +412,14 @@ gp_AfterEmpCR:
       End Try
 
     End Function
+
+    ''' <summary>The classification of the fee schedule rule gp_GetCorrectRates applies to the entry; "" when no rule applies.</summary>
+    Public Function gf_CheckSFSClassification(ByVal pProjectID As String, ByVal pActivityID As String, ByVal pEmployeeID As String) As String
+      Dim ldBill, ldCost As Decimal
+      Dim lsClassification As String = ""
+      gp_GetCorrectRates(pEmployeeID, pActivityID, pProjectID, False, ldBill, ldCost, "", lsClassification)
+      Return lsClassification
+    End Function
 #End Region
 
 End Module
