@@ -72,4 +72,26 @@ Public Class WebSuiteSharedTests
         Assert.Equal(New Date(2017, 3, 3), WebSuite.mdlGProc.gp_GetWorkingDay(New Date(2017, 3, 3)))
     End Sub
 
+    <Fact>
+    Public Sub SessionTimeoutMessageLinksToTheStartPage()
+        WebSuite.mdlGProc.gp_DisplaySessionTimeOutMessage()
+        Assert.Contains("parent.location.href=""../default.aspx""", WebSuite.mdlGProc.gs_SessionExpireMessage)
+        Assert.Contains("parent.location.href=""default.aspx""", WebSuite.mdlGProc.gs_SessionExpireMessageRoot)
+        WebSuite.mdlGProc.gp_DisplaySessionTimeOutMessage("../../default.aspx")
+        Assert.Contains("parent.location.href=""../../default.aspx""", WebSuite.mdlGProc.gs_SessionExpireMessageRoot)
+    End Sub
+
+    <Fact>
+    Public Sub AjaxIDsAreDecodedOnlyWhenPercentEncoded()
+        Dim handler As New WebSuite.BRINOMEXAjax()
+        Assert.Equal("P 1/A", handler.RemoveEncoding("P%201%2FA"))
+        Assert.Equal("A+B", handler.RemoveEncoding("A+B"))
+        Assert.Equal("50%off", handler.RemoveEncoding("50%off"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportExportNamesLoseFileSystemCharacters()
+        Assert.Equal("A-B-C D  x  y", WebSuite.mdlReports.gf_CleanFileName(" A\B/C:D*?""x<>y "))
+    End Sub
+
 End Class
