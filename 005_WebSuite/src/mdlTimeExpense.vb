@@ -9,7 +9,7 @@ Imports System.Web.UI.WebControls
 ''' </summary>
 Public Module mdlTimeExpense
 
-    Private Function lf_Scalar(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Object
+    Friend Function lf_Scalar(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Object
         If pConn Is Nothing Then pConn = HttpContext.Current.Session("cnGlobal")
         If pConn.State = ConnectionState.Closed Then pConn.Open()
         Using cmd As New OleDbCommand(pSQL, pConn)

@@ -27,15 +27,7 @@ Namespace BQWebSuite_ProjectControl
         End Property
 
         Private Function Run(ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Object
-            Dim cn As OleDbConnection = HttpContext.Current.Session("cnGlobal")
-            If cn.State = ConnectionState.Closed Then cn.Open()
-            Using cmd As New OleDbCommand(pSQL, cn)
-                For Each v As Object In pValues
-                    cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, v)
-                Next
-                If pSQL.StartsWith("SELECT") Then Return cmd.ExecuteScalar()
-                Return cmd.ExecuteNonQuery()
-            End Using
+            Return lf_Scalar(Nothing, pSQL, pValues)
         End Function
 
         ''' <summary>Adds the item to the project unless it is there; pRowID "" takes a new ID.</summary>
