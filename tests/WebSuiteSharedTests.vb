@@ -94,4 +94,41 @@ Public Class WebSuiteSharedTests
         Assert.Equal("A-B-C D  x  y", WebSuite.mdlReports.gf_CleanFileName(" A\B/C:D*?""x<>y "))
     End Sub
 
+    <Fact>
+    Public Sub ApprovalFilterOfTimeAndExpenseListsPicksTheirStatus()
+        Dim filter As New System.Web.UI.WebControls.DropDownList
+        WebSuite.mdlWebUI.gp_FillTimeExpenseMoreFiltersOptions(filter, "TE")
+        filter.SelectedValue = "Show All"
+        Assert.Equal("", WebSuite.mdlTimeExpense.gf_ApplyApprovalFilters(filter))
+        filter.SelectedValue = "Un-Submitted"
+        Assert.Equal(" AND ((TimeEntry.ApprovalStatus IS NULL) OR (TimeEntry.ApprovalStatus = 0)) ", WebSuite.mdlTimeExpense.gf_ApplyApprovalFilters(filter))
+        filter.SelectedValue = "Submitted"
+        Assert.Equal(" AND (ExpenseLog.ApprovalStatus IN (1,3)) ", WebSuite.mdlTimeExpense.gf_ApplyApprovalFiltersEL(filter))
+        filter.SelectedValue = "Rejected"
+        Assert.Equal(" AND (ExpenseLog.ApprovalStatus = 4) ", WebSuite.mdlTimeExpense.gf_ApplyApprovalFiltersEL(filter))
+    End Sub
+
+    <Fact>
+    Public Sub EmptyFooterCellsJoinTheLabelOrTotalBeforeThem()
+        Dim grid As New System.Web.UI.WebControls.DataGrid With {.ShowFooter = True, .AutoGenerateColumns = False}
+        For Each field In {"A", "B", "C", "D", "E"}
+            grid.Columns.Add(New System.Web.UI.WebControls.BoundColumn With {.DataField = field})
+        Next
+        Dim rows As New System.Data.DataTable
+        For Each field In {"A", "B", "C", "D", "E"}
+            rows.Columns.Add(field)
+        Next
+        rows.Rows.Add("1", "2", "3", "4", "5")
+        grid.DataSource = rows
+        grid.DataBind()
+        Dim footer = grid.Controls(0).Controls.OfType(Of System.Web.UI.WebControls.DataGridItem)().Last()
+        footer.Cells(0).Text = "Total"
+        footer.Cells(3).Text = "5.00"
+        WebSuite.mdlWebUI.gp_SpanDataGridFooter(grid)
+        Assert.Equal(3, footer.Cells(0).ColumnSpan)
+        Assert.False(footer.Cells(1).Visible OrElse footer.Cells(2).Visible)
+        Assert.Equal(2, footer.Cells(3).ColumnSpan)
+        Assert.False(footer.Cells(4).Visible)
+    End Sub
+
 End Class

@@ -948,7 +948,7 @@ Public Module mdlGDataAccess
     ''' with the session's SqlClient connection, and pcnGlobal is not used. Errors are logged and
     ''' give Nothing.
     ''' </summary>
-    Public Function gf_GetDataTable(ByRef pcnGlobal As OleDb.OleDbConnection, ByVal pSQL As String, ByVal pCurrentPage As Short, ByVal pPageSize As Short, ByVal maxRecords As Integer, Optional GetAllRows As Boolean = False) As DataTable
+    Public Function gf_GetDataTable(ByRef pcnGlobal As OleDb.OleDbConnection, ByVal pSQL As String, Optional ByVal pCurrentPage As Short = 0, Optional ByVal pPageSize As Short = 0, Optional ByVal maxRecords As Integer = 0, Optional GetAllRows As Boolean = False) As DataTable
         Dim sSQL As String
 
         If pSQL.Trim = "" Then

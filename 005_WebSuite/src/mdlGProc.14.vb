@@ -20,6 +20,9 @@ Partial Public Module mdlGProc
     ''' it must be set before that runs.
     ''' </summary>
     Public gColor_NonBillableGridRowTextColor As System.Drawing.Color
+    ''' <summary>Text colours of time and expense grid rows: plain, and locked in a billing review.</summary>
+    Public gColor_DefaultGridRowTextColor As System.Drawing.Color
+    Public gColor_LockedGridRowTextColor As System.Drawing.Color
 
 #Region "Settings"
 

@@ -9,6 +9,19 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI
 
 Partial Module mdlGProc
+    ''' <summary>
+    ''' The company's working days (GENERAL_CHK_SUN to _SAT, Monday to Friday by default) and their
+    ''' count, as the global settings screen last saved them.
+    ''' </summary>
+    Public SunAsWorkingDay As Boolean = False
+    Public MonAsWorkingDay As Boolean = True
+    Public TueAsWorkingDay As Boolean = True
+    Public WedAsWorkingDay As Boolean = True
+    Public ThuAsWorkingDay As Boolean = True
+    Public FriAsWorkingDay As Boolean = True
+    Public SatAsWorkingDay As Boolean = False
+    Public NumberOfWorkingDays As Integer = 5
+
     Function gf_GetCompanyHolidayList() As String
         'This function returns the company's non-working weekdays as a comma-separated list.
         Dim sList As String = String.Empty

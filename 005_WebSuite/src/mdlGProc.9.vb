@@ -390,4 +390,25 @@ Partial Public Module mdlGProc
         End Try
     End Function
 
+    ''' <summary>
+    ''' Gives the three custom fields the values that the picked item (activity, expense ...) holds
+    ''' in Other1 to Other3 of pSQL's row, where it holds one, and clears those not valid for the
+    ''' field's type. pSource names the item in the log.
+    ''' </summary>
+    Public Sub gp_HandleInheritedCustomValuesAndTypes(ByVal pSQL As String, ByVal txtOther1 As System.Web.UI.WebControls.TextBox, ByVal othertype1 As String,
+                                                      ByVal txtOther2 As System.Web.UI.WebControls.TextBox, ByVal othertype2 As String,
+                                                      ByVal txtOther3 As System.Web.UI.WebControls.TextBox, ByVal othertype3 As String, ByVal pSource As String)
+        Try
+            Dim dt As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), pSQL, True)
+            If dt Is Nothing OrElse dt.Rows.Count = 0 Then Exit Sub
+            Dim boxes() As System.Web.UI.WebControls.TextBox = {txtOther1, txtOther2, txtOther3}
+            For i As Integer = 0 To 2
+                If dt.Rows(0)(i) & "" <> "" Then boxes(i).Text = dt.Rows(0)(i) & ""
+            Next
+            gf_ValidateCustomFields(txtOther1, txtOther2, txtOther3, othertype1 & "", othertype2 & "", othertype3 & "", CType(HttpContext.Current.Handler, System.Web.UI.Page), True)
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, pSource)
+        End Try
+    End Sub
+
 End Module

@@ -71,6 +71,7 @@ Partial Public Module mdlGProc
         Invoice = 9
         Payment = 10
         VendorBill = 11
+        Budget = enTables.Budget
         Purchase_Order = 15
         PTO = 16
     End Enum
@@ -183,5 +184,48 @@ Partial Public Module mdlGProc
     Public Enum OverrideSecurityPermissionIndex
         accChangeExisting = 1
     End Enum
+
+    ''' <summary>AccountList.AccountTypeID (4 credit card, as the account journal tests it).</summary>
+    Public Enum AccountType
+        Credit_Card = 4
+    End Enum
+
+    ''' <summary>APTransactionDetails.AccountLineIDType: 0 when AccountLineID holds a vendor.</summary>
+    Public Enum AccountLineIDTypes
+        AcctLineIDVendor = 0
+    End Enum
+
+    ''' <summary>
+    ''' Employee.VendorType: 0 a plain vendor; the other types are the consultants that the employee
+    ''' lists take in with the employees.
+    ''' </summary>
+    Public Enum VendorType
+        Vendor = 0
+        Consultant = 1
+    End Enum
+
+    ''' <summary>ChangeIDHistory.OperationID: 0 the record's ID changed, 1 the record is gone (both IDs the same).</summary>
+    Public Enum ChangeIDHistTypeEnum
+        Lost = 1
+    End Enum
+
+    ''' <summary>Bit numbers of the expense log's security string: edit billed (14) and approved (15) entries.</summary>
+    Public Enum SecurityAccessType
+        UNBILL = 14
+        RevertApprovedStatus = 15
+    End Enum
+
+    ''' <summary>Bit numbers of the pay bills security string (module 58).</summary>
+    Public Enum SecOptApPayBills
+        AllowDiscounts = 2
+    End Enum
+
+    ''' <summary>Column names of the AccountList table, for its rows and readers.</summary>
+    Public NotInheritable Class AccountListFields
+        Public Const AccountTypeID As String = "AccountTypeID"
+        Public Const AccountDesc As String = "AccountDesc"
+        Public Const OpenBalance As String = "OpenBalance"
+        Public Const OpenBalanceDate As String = "OpenBalanceDate"
+    End Class
 
 End Module

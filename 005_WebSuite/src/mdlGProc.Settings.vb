@@ -25,6 +25,13 @@ Partial Public Module mdlGProc
     Public gs_EmailstrOption As String
     Public gs_LinkTEAttachments() As String
     Public gs_LinkELAttachments() As String
+
+    ''' <summary>The date separator of the current culture, as in "3/5".</summary>
+    Public ReadOnly Property gs_DateSeparator As String
+        Get
+            Return DateTimeFormatInfo.CurrentInfo.DateSeparator
+        End Get
+    End Property
     ''' <summary>The culture's number format with the amount decimal places; set by gp_SetDecFormat.</summary>
     Public gs_BQNumberFormatInfo As NumberFormatInfo = CType(CultureInfo.CurrentCulture.NumberFormat.Clone(), NumberFormatInfo)
     Public Const gs_SecurityPermissionMessageRoot As String = "You do not have permission to use this screen."
@@ -273,6 +280,44 @@ Partial Public Module mdlGProc
             gp_LogExceptionHandler(ex, False, "")
         End Try
         If pShowMessage Then Alert.Show(If(iFailed = 0, "Views optimized.", "Some views could not be optimized; see the log."), "alert", False, "MID", "Information")
+    End Sub
+
+    ''' <summary>Rebuilds the indexes and statistics of the time entry table (SQL Server only).</summary>
+    Public Sub gp_OptimizeTimeEntries()
+        lp_OptimizeTables("name = 'TimeEntry'")
+    End Sub
+
+    ''' <summary>Rebuilds the indexes and statistics of the expense log table (SQL Server only).</summary>
+    Public Sub gp_OptimizeExpenseEntries()
+        lp_OptimizeTables("name = 'ExpenseLog'")
+    End Sub
+
+    ''' <summary>Rebuilds the indexes and statistics of every other table of the database.</summary>
+    Public Sub gp_OptimizeOtherTables()
+        lp_OptimizeTables("name NOT IN ('TimeEntry', 'ExpenseLog')")
+    End Sub
+
+    Private Sub lp_OptimizeTables(ByVal pWhere As String)
+        If UCase(HttpContext.Current.Session("gs_DataProvider") & "") <> "SQL" Then Exit Sub
+        Dim iFailed As Integer = 0
+        Try
+            Dim dt As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), "SELECT name FROM sys.tables WHERE " & pWhere & ";", True)
+            For Each dr As DataRow In dt.Rows
+                Try
+                    Dim sTable As String = "[" & (dr("name") & "").Replace("]", "]]") & "]"
+                    Using cmd As OleDbCommand = lf_SettingsCommand(HttpContext.Current.Session("cnGlobal"), "ALTER INDEX ALL ON " & sTable & " REBUILD; UPDATE STATISTICS " & sTable & ";")
+                        cmd.ExecuteNonQuery()
+                    End Using
+                Catch ex As Exception
+                    iFailed += 1
+                    gp_LogExceptionHandler(ex, False, "lp_OptimizeTables " & dr("name"))
+                End Try
+            Next
+        Catch ex As Exception
+            iFailed += 1
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+        Alert.Show(If(iFailed = 0, "Tables optimized.", "Some tables could not be optimized; see the log."), "alert", False, "MID", "Information")
     End Sub
 
     ''' <summary>Binds a grid to its rows.</summary>

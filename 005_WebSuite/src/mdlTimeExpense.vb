@@ -89,7 +89,7 @@ Public Module mdlTimeExpense
     ''' True when the time or expense entry (TEID or ELID) came from accounts payable; pAPID then
     ''' gets its AP transaction, or its vendor bill.
     ''' </summary>
-    Public Function gf_TEELLinkedToAP(ByVal pEntryID As String, ByRef pAPID As String) As Boolean
+    Public Function gf_TEELLinkedToAP(ByVal pEntryID As String, Optional ByRef pAPID As String = "") As Boolean
         Dim gID As Guid
         If Not Guid.TryParse(pEntryID & "", gID) Then Return False
         Try
@@ -164,5 +164,53 @@ Public Module mdlTimeExpense
             Next
         Next
     End Sub
+
+    ''' <summary>
+    ''' The condition the time card list's approval filter (gp_FillTimeExpenseMoreFiltersOptions)
+    ''' adds to its WHERE clause on TimeEntry.ApprovalStatus; "" for Show All.
+    ''' </summary>
+    Public Function gf_ApplyApprovalFilters(ByVal pFilter As ListControl) As String
+        Return lf_ApprovalFilter("TimeEntry", pFilter)
+    End Function
+
+    ''' <summary>The same condition for the expense log list, on ExpenseLog.ApprovalStatus.</summary>
+    Public Function gf_ApplyApprovalFiltersEL(ByVal pFilter As ListControl) As String
+        Return lf_ApprovalFilter("ExpenseLog", pFilter)
+    End Function
+
+    Private Function lf_ApprovalFilter(ByVal pTable As String, ByVal pFilter As ListControl) As String
+        Select Case pFilter.SelectedValue
+            Case "Un-Submitted"
+                Return " AND ((" & pTable & ".ApprovalStatus IS NULL) OR (" & pTable & ".ApprovalStatus = " & tCONSTANTS.ConstApprovalStatusNotSet & ")) "
+            Case "Submitted"
+                Return " AND (" & pTable & ".ApprovalStatus IN (" & tCONSTANTS.ConstApprovalStatusSubmitPending & "," & tCONSTANTS.ConstApprovalStatusResubmitPending & ")) "
+            Case "Rejected"
+                Return " AND (" & pTable & ".ApprovalStatus = " & tCONSTANTS.ConstApprovalStatusNotApproved & ") "
+        End Select
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' The ID a time or expense list opens with (the user's last one, or their own) when it still
+    ''' names an employee (pViewBy 0), a project (1) or a vendor (2), with pActiveOnly an active one;
+    ''' else "".
+    ''' </summary>
+    Public Function gf_ValidateLastUserInfo(ByVal pID As Object, ByVal pViewBy As Integer, ByVal pActiveOnly As Boolean) As String
+        Dim sID As String = pID & ""
+        If sID = "" Then Return ""
+        Dim sSQL As String
+        If pViewBy = 1 Then
+            sSQL = "SELECT COUNT(*) FROM Project WHERE ProjectID = ?" & If(pActiveOnly, " AND ProjectStatus = 'Active'", "")
+        Else
+            sSQL = "SELECT COUNT(*) FROM Employee WHERE EmployeeID = ?" & If(pViewBy = 2, " AND IsSub = -1", " AND (IsSub <> -1 OR IsSub IS NULL)") &
+                If(pActiveOnly, " AND Status = 'Active'", "")
+        End If
+        Try
+            If CInt(lf_Scalar(Nothing, sSQL & ";", sID)) > 0 Then Return sID
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+        Return ""
+    End Function
 
 End Module

@@ -131,6 +131,15 @@ Public Module mdlWebUI
                     "This Fiscal Year To Date", "Last Fiscal Quarter", "Last Fiscal Year", "All", "Custom")
     End Sub
 
+    ''' <summary>
+    ''' The approval filters of the time card (pLog "TE") and expense log lists, which
+    ''' gf_ApplyApprovalFilters and gf_ApplyApprovalFiltersEL turn into conditions; the index is saved
+    ''' with the user's last view.
+    ''' </summary>
+    Public Sub gp_FillTimeExpenseMoreFiltersOptions(ByVal pCombo As ListControl, ByVal pLog As String)
+        gp_FillList(pCombo, "Show All", "Un-Submitted", "Submitted", "Rejected")
+    End Sub
+
     Private Sub gp_FillList(ByVal pCombo As ListControl, ByVal ParamArray pItems() As String)
         pCombo.Items.Clear()
         For Each ls_Item As String In pItems
@@ -213,6 +222,37 @@ Public Module mdlWebUI
         End Select
         Return pValue
     End Function
+
+    ''' <summary>
+    ''' Shows or hides a collapsible panel and sets its link's text to what a click does next:
+    ''' pShowText while the panel is hidden, pHideText while it shows.
+    ''' </summary>
+    Public Sub gp_HandleCollapsible_Panel(ByVal pLink As IButtonControl, ByVal pPanel As Control, ByVal pShowText As String, ByVal pHideText As String)
+        pPanel.Visible = Not pPanel.Visible
+        pLink.Text = If(pPanel.Visible, pHideText, pShowText)
+    End Sub
+
+    ''' <summary>
+    ''' Joins each empty cell of a grid's footer (no text, no controls) to the visible cell before
+    ''' it, so that the footer's labels and totals stand in cells spanning the empty columns.
+    ''' </summary>
+    Public Sub gp_SpanDataGridFooter(ByVal pGrid As DataGrid)
+        If pGrid.Controls.Count = 0 Then Exit Sub
+        For Each lo_Item As Control In pGrid.Controls(0).Controls
+            Dim lo_Row As DataGridItem = TryCast(lo_Item, DataGridItem)
+            If lo_Row Is Nothing OrElse lo_Row.ItemType <> ListItemType.Footer Then Continue For
+            Dim lo_Span As TableCell = Nothing
+            For Each lo_Cell As TableCell In lo_Row.Cells
+                If Not lo_Cell.Visible Then Continue For
+                If lo_Span IsNot Nothing AndAlso lo_Cell.Controls.Count = 0 AndAlso (lo_Cell.Text = "" OrElse lo_Cell.Text = "&nbsp;") Then
+                    lo_Span.ColumnSpan = Math.Max(lo_Span.ColumnSpan, 1) + 1
+                    lo_Cell.Visible = False
+                Else
+                    lo_Span = lo_Cell
+                End If
+            Next
+        Next
+    End Sub
 
 #End Region
 

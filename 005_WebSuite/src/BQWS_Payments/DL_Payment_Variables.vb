@@ -27,7 +27,17 @@ Namespace BQWS_Payments
         Protected m_CurrentPRA As Double
         Protected m_CurrentPPRA As Double
         Protected m_CurrentCRA As Double
+        Protected m_ReferenceNum As String
 
+        ''' <summary>The reference number a payment is entered against when the payment screen views by reference.</summary>
+        Public Property ReferenceNum() As String
+            Get
+                Return m_ReferenceNum
+            End Get
+            Set(ByVal value As String)
+                m_ReferenceNum = value
+            End Set
+        End Property
         Public Property ProjectID() As String
             Get
                 Return m_ProjectID
