@@ -9,8 +9,8 @@ Namespace BQWS_Payments
         Protected m_ParentProjectID As String
         Protected m_ClientID As String
         Protected m_InvoiceNo As String
-        Protected m_PayID As Integer
-        Protected m_PrevPayID As Integer
+        Protected m_PayID As Guid
+        Protected m_PrevPayID As String
         Protected m_PayDate As Date
         Protected m_payInvDate As Date
         Protected m_payMethod As Integer
@@ -70,19 +70,19 @@ Namespace BQWS_Payments
                 m_InvoiceNo = value
             End Set
         End Property
-        Public Property PayID() As Integer
+        Public Property PayID() As Guid
             Get
                 Return m_PayID
             End Get
-            Set(ByVal value As Integer)
+            Set(ByVal value As Guid)
                 m_PayID = value
             End Set
         End Property
-        Public Property PreviousPayId() As Integer
+        Public Property PreviousPayId() As String
             Get
                 Return m_PrevPayID
             End Get
-            Set(ByVal value As Integer)
+            Set(ByVal value As String)
                 m_PrevPayID = value
             End Set
         End Property
