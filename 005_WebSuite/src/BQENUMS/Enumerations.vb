@@ -103,6 +103,14 @@ Namespace BQENUMS
         RetainerLiability
     End Enum
 
+    ''' <summary>
+    ''' APTransactionDetails.PayeeType beyond the accounting library's vendor (0), employee (1) and
+    ''' client (2): a check written against accounts only.
+    ''' </summary>
+    Public Enum BQWS_PayeeType
+        Other = 3
+    End Enum
+
 #End Region
 
 End Namespace
