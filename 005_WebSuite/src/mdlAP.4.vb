@@ -306,6 +306,21 @@ Partial Public Module mdlAP
         lo.Dispose()
     End Sub
 
+    ''' <summary>
+    ''' Rebuilds the accounts receivable details: every row is removed, then written again from all
+    ''' invoices and all payments.
+    ''' </summary>
+    Public Sub gp_OptimizeARTD()
+        Try
+            gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "DELETE FROM ARTransactionDetails;")
+            gp_InsertInvoicesIntoAR("", True)
+            gp_InsertPaymentsIntoAR("", True)
+            Alert.Show("Accounts Receivable table rebuilt.", "alert", False, "MID", "Information")
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
+    End Sub
+
     Public Sub gp_DeleteARTransactionDetail(ByVal pTransactionID As String)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
         ' The second argument is always passed as Nothing from here.
