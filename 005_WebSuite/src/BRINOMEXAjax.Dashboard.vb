@@ -97,14 +97,8 @@ Partial Public Class BRINOMEXAjax
     ''' </summary>
     Private Sub PostUpdateSelectionFlag(ByVal context As HttpContext, ByVal pAction As String)
         Dim lo_IDs As Object = New JavaScriptSerializer().Deserialize(Of Object)(New StreamReader(context.Request.InputStream).ReadToEnd())
-        Dim conn As OleDbConnection = CType(context.Session("cnGlobal"), OleDbConnection)
-        If conn.State = ConnectionState.Closed Then conn.Open()
         For Each ls_ID As Object In lo_IDs
-            Using cmd As New OleDbCommand("UPDATE Project SET SelectionFlag = ? WHERE ProjectID = ?;", conn)
-                cmd.Parameters.AddWithValue("@p0", If(LCase(pAction) = "select", -1, 0))
-                cmd.Parameters.AddWithValue("@p1", CStr(ls_ID))
-                cmd.ExecuteNonQuery()
-            End Using
+            mdlTimeExpense.lf_Scalar(CType(context.Session("cnGlobal"), OleDbConnection), "UPDATE Project SET SelectionFlag = ? WHERE ProjectID = ?;", If(LCase(pAction) = "select", -1, 0), CStr(ls_ID))
         Next
         context.Response.Write("done")
     End Sub

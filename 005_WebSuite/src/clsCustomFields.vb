@@ -23,12 +23,8 @@ Public Class clsCustomFields
         Dim n As Integer = If(CustomTextBoxes Is Nothing, 0, CustomTextBoxes.Length)
         ReDim _Captions(n - 1) : ReDim _Types(n - 1)
         Try
-            Dim cn As OleDbConnection = HttpContext.Current.Session("cnGlobal")
-            If cn.State = ConnectionState.Closed Then cn.Open()
             For i As Integer = 0 To n - 1
-                Using cmd As New OleDbCommand("SELECT cFieldCaption, cFieldType FROM CustomLabel WHERE cTablename = ? AND cFieldName = ?;", cn)
-                    cmd.Parameters.AddWithValue("@p0", CustomModuleID)
-                    cmd.Parameters.AddWithValue("@p1", "Other" & (i + 1))
+                Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "SELECT cFieldCaption, cFieldType FROM CustomLabel WHERE cTablename = ? AND cFieldName = ?;", CustomModuleID, "Other" & (i + 1))
                     Using dr As OleDbDataReader = cmd.ExecuteReader()
                         If dr.Read() Then _Captions(i) = dr(0) & "" : _Types(i) = dr(1) & ""
                     End Using

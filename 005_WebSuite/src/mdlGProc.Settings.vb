@@ -79,9 +79,10 @@ Partial Public Module mdlGProc
         Return If(pAllVersions, "", gs_UserSettingsPrefix & "_") & UCase(pUserID) & "_" & pKey
     End Function
 
-    Private Function lf_SettingsCommand(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As String) As OleDbCommand
+    ''' <summary>A command for pSQL on pConn (opened if closed), its ? placeholders taking pValues in order.</summary>
+    Friend Function lf_Command(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As OleDbCommand
         Dim cmd As New OleDbCommand(pSQL, pConn)
-        For Each v As String In pValues
+        For Each v As Object In pValues
             cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, v)
         Next
         If pConn.State = ConnectionState.Closed Then pConn.Open()
@@ -97,7 +98,7 @@ Partial Public Module mdlGProc
                                    Optional ByVal pAllVersions As Boolean = False) As String
         Dim sValue As String = ""
         Try
-            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "SELECT ParamValue FROM BQSTable WHERE ParamName = ?;", gf_SettingName(pKey, pPerUser, pUserID, pAllVersions))
+            Using cmd As OleDbCommand = lf_Command(pConn, "SELECT ParamValue FROM BQSTable WHERE ParamName = ?;", gf_SettingName(pKey, pPerUser, pUserID, pAllVersions))
                 sValue = (cmd.ExecuteScalar() & "").Trim
             End Using
         Catch ex As Exception
@@ -113,10 +114,10 @@ Partial Public Module mdlGProc
                                      Optional ByVal pAllVersions As Boolean = False) As Boolean
         Dim sName As String = gf_SettingName(pKey, pPerUser, pUserID, pAllVersions)
         Try
-            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "UPDATE BQSTable SET ParamValue = ? WHERE ParamName = ?;", pValue & "", sName)
+            Using cmd As OleDbCommand = lf_Command(pConn, "UPDATE BQSTable SET ParamValue = ? WHERE ParamName = ?;", pValue & "", sName)
                 If cmd.ExecuteNonQuery() > 0 Then Return True
             End Using
-            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "INSERT INTO BQSTable(ParamName,ParamValue) VALUES(?, ?);", sName, pValue & "")
+            Using cmd As OleDbCommand = lf_Command(pConn, "INSERT INTO BQSTable(ParamName,ParamValue) VALUES(?, ?);", sName, pValue & "")
                 cmd.ExecuteNonQuery()
             End Using
             Return True
@@ -130,7 +131,7 @@ Partial Public Module mdlGProc
     Public Function gf_GetSecuritySettings(ByVal pModuleID As Integer, ByVal pUserID As String, ByVal pConn As OleDbConnection,
                                            Optional ByVal pRead As Boolean = True, Optional ByVal pArchive As Boolean = False) As String
         Try
-            Using cmd As OleDbCommand = lf_SettingsCommand(pConn, "SELECT Settings FROM SecurityTable WHERE ModuleID = ? AND EmployeeID = ?;", CStr(pModuleID), pUserID & "")
+            Using cmd As OleDbCommand = lf_Command(pConn, "SELECT Settings FROM SecurityTable WHERE ModuleID = ? AND EmployeeID = ?;", CStr(pModuleID), pUserID & "")
                 Return cmd.ExecuteScalar() & ""
             End Using
         Catch ex As Exception
@@ -237,8 +238,7 @@ Partial Public Module mdlGProc
         Dim gID As Guid
         If Not Guid.TryParse(pCurrencyID & "", gID) Then Exit Sub
         Try
-            Using cmd As OleDbCommand = lf_SettingsCommand(HttpContext.Current.Session("cnGlobal"), "SELECT CurrentMultiplier, CurrencySymbol, SeparatorChar, DecimalChar FROM CurrencyMultiplier WHERE CurrencyID = ?;")
-                cmd.Parameters.AddWithValue("@p0", gID)
+            Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "SELECT CurrentMultiplier, CurrencySymbol, SeparatorChar, DecimalChar FROM CurrencyMultiplier WHERE CurrencyID = ?;", gID)
                 Using dr As OleDbDataReader = cmd.ExecuteReader()
                     If dr.Read() Then
                         If Not IsDBNull(dr("CurrentMultiplier")) Then pMultiplier = dr("CurrentMultiplier")
@@ -267,7 +267,7 @@ Partial Public Module mdlGProc
                 "INNER JOIN sys.views r ON r.object_id = d.referenced_id WHERE d.referencing_id = v.object_id);", True)
             For Each dr As DataRow In dt.Rows
                 Try
-                    Using cmd As OleDbCommand = lf_SettingsCommand(HttpContext.Current.Session("cnGlobal"), "EXEC sp_refreshview ?;", dr("name") & "")
+                    Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "EXEC sp_refreshview ?;", dr("name") & "")
                         cmd.ExecuteNonQuery()
                     End Using
                 Catch ex As Exception
@@ -305,7 +305,7 @@ Partial Public Module mdlGProc
             For Each dr As DataRow In dt.Rows
                 Try
                     Dim sTable As String = "[" & (dr("name") & "").Replace("]", "]]") & "]"
-                    Using cmd As OleDbCommand = lf_SettingsCommand(HttpContext.Current.Session("cnGlobal"), "ALTER INDEX ALL ON " & sTable & " REBUILD; UPDATE STATISTICS " & sTable & ";")
+                    Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "ALTER INDEX ALL ON " & sTable & " REBUILD; UPDATE STATISTICS " & sTable & ";")
                         cmd.ExecuteNonQuery()
                     End Using
                 Catch ex As Exception

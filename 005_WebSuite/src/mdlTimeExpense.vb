@@ -11,11 +11,7 @@ Public Module mdlTimeExpense
 
     Friend Function lf_Scalar(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Object
         If pConn Is Nothing Then pConn = HttpContext.Current.Session("cnGlobal")
-        If pConn.State = ConnectionState.Closed Then pConn.Open()
-        Using cmd As New OleDbCommand(pSQL, pConn)
-            For Each v As Object In pValues
-                cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, v)
-            Next
+        Using cmd As OleDbCommand = lf_Command(pConn, pSQL, pValues)
             If pSQL.StartsWith("SELECT") Then Return cmd.ExecuteScalar()
             Return cmd.ExecuteNonQuery()
         End Using
@@ -94,10 +90,7 @@ Public Module mdlTimeExpense
         If Not Guid.TryParse(pEntryID & "", gID) Then Return False
         Try
             For Each q As String In {"SELECT APTransactionID, VendorBillID FROM TimeEntry WHERE TEID = ?;", "SELECT APTransactionID, VendorBillID FROM ExpenseLog WHERE ELID = ?;"}
-                Dim cn As OleDbConnection = HttpContext.Current.Session("cnGlobal")
-                If cn.State = ConnectionState.Closed Then cn.Open()
-                Using cmd As New OleDbCommand(q, cn)
-                    cmd.Parameters.AddWithValue("@p0", gID)
+                Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), q, gID)
                     Using dr As OleDbDataReader = cmd.ExecuteReader()
                         If dr.Read() Then
                             pAPID = If(dr(0) & "" <> "", dr(0) & "", dr(1) & "")
