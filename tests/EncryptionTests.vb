@@ -6,18 +6,18 @@ Public Class EncryptionTests
     <Fact>
     Public Sub SettingsValueSurvivesSafeModeRoundTrip()
         Dim plain = "Server=127.0.0.1;UID=sa"
-        Dim sealed = WebSuite.mdlEncryption.DoEncryptSafeMode(plain)
+        Dim sealed = BQWCFAPIClass.mdlEncryption.DoEncryptSafeMode(plain)
         Assert.NotEqual(plain, sealed)
-        Assert.Equal(plain, WebSuite.mdlEncryption.DoDecryptSafeMode(sealed))
-        Assert.Equal("", WebSuite.mdlEncryption.DoEncryptSafeMode(""))
-        Assert.True(WebSuite.mdlEncryption.ValidateEncryptAlgo())
+        Assert.Equal(plain, BQWCFAPIClass.mdlEncryption.DoDecryptSafeMode(sealed))
+        Assert.Equal("", BQWCFAPIClass.mdlEncryption.DoEncryptSafeMode(""))
+        Assert.True(BQWCFAPIClass.mdlEncryption.ValidateEncryptAlgo())
     End Sub
 
     <Fact>
     Public Sub LegacyPasswordCipherRoundTrips()
-        Dim sealed = WebSuite.mdlEncryption.DoEncrypt("Secret#1")
+        Dim sealed = BQWCFAPIClass.mdlEncryption.DoEncrypt("Secret#1")
         Assert.NotEqual("Secret#1", sealed)
-        Assert.Equal("Secret#1", WebSuite.mdlEncryption.DoDecrypt(sealed))
+        Assert.Equal("Secret#1", BQWCFAPIClass.mdlEncryption.DoDecrypt(sealed))
     End Sub
 
     <Fact>

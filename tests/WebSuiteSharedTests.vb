@@ -9,7 +9,7 @@ Public Class WebSuiteSharedTests
     Public Sub SettingsValueWrittenByAdminSiteIsReadByWebSuite()
         ' The admin site and the service class seal INI values with the legacy cipher; the web suite opens them.
         Dim sealed = BQWCFAPIClass.clsBRINOMEXEncryption.DoLegacyEncrypt("Pa55word")
-        Assert.Equal("Pa55word", WebSuite.mdlEncryption.DoDecrypt(sealed))
+        Assert.Equal("Pa55word", BQWCFAPIClass.mdlEncryption.DoDecrypt(sealed))
     End Sub
 
     <Fact>
