@@ -28,7 +28,7 @@ Public Class EmployeeProjectData
     ''' <summary>
     ''' Only DeleteRecord reads this setting.
     ''' </summary>
-    Private _DatabaseType As DataBaseType = DataBaseType.MSAccess
+    Private _DatabaseType As DataBaseType = BQTimeEntry.DataBaseType.MSAccess
     Private _ds_EmployeeProjectData As DataSet = Nothing
     Private _dt_EmployeeProjectData As DataTable = Nothing
     Private _da_EmployeeProjectData As SqlDataAdapter = Nothing
@@ -330,7 +330,7 @@ Public Class EmployeeProjectData
         End If
         Dim delQuery As String = Me._DelQuery
         ' Access takes the braced GUID unquoted. The other branch passes it as quoted text.
-        If Me._DatabaseType = DataBaseType.MSAccess Then
+        If Me._DatabaseType = BQTimeEntry.DataBaseType.MSAccess Then
             delQuery += "{" + lineGuid.ToString + "}"
         Else
             delQuery += "'{" + lineGuid.ToString + "}'"
