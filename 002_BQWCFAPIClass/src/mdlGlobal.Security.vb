@@ -120,12 +120,12 @@ Partial Public Module mdlGlobal
     ''' <summary>
     ''' Gives the employee the security of template pTemplate (EmpSecurityTemplate.SettingName),
     ''' module by module. The password that opens module 0 is kept; without one it is the
-    ''' employee ID, encrypted.
+    ''' employee ID, as gf_IsValidBQPassword reads it.
     ''' </summary>
     Public Sub fp_LoadSecurityTemplate(ByVal pCN As SqlConnection, ByVal pEmpID As String, ByVal pTemplate As String)
         Try
             Dim sPassword As String = lf_SecRun(pCN, "SELECT Settings FROM SecurityTable WHERE ModuleID = 0 AND EmployeeID = @p0;", pEmpID.Trim) & ""
-            sPassword = If(sPassword.Trim = "", DoEncrypt(pEmpID), Split(sPassword, "|")(0)) & "|"
+            sPassword = If(sPassword.Trim = "", pEmpID, Split(sPassword, "|")(0)) & "|"
             Using da As New SqlDataAdapter(lf_SecCommand(pCN, "SELECT ModuleID, Settings FROM EmpSecurityTemplate WHERE SettingName = @p0;", pTemplate.Trim))
                 Dim dt As New DataTable
                 da.Fill(dt)
