@@ -811,7 +811,7 @@ Public Class ExpenseEntry
                 End If
                 ' A tax-exempt project zeroes all three rates even when the schedule row carries
                 ' them.
-                If gf_IsProjectTaxExempted(_ProjectID) Then
+                If gf_IsProjectTaxExempted(_ProjectID, _Connection) Then
                     _ELTax1 = 0
                     _ELTax2 = 0
                     _ELTax3 = 0
