@@ -168,9 +168,9 @@ Partial Public Module mdlGlobal
             Case 5 : sSet = "0" : sWhere = "ApprovalStatus IS NULL OR ApprovalStatus = 1"
             Case Else : Return False
         End Select
-        Dim sTable As String = lf_EntryTable(piEntryType, enTables.TimeEntries, enTables.ExpenseLog)
-        If sTable = "" Then Return False
-        Return CInt(lf_Query("UPDATE " & sTable & " SET ApprovalStatus = " & sSet & ", LastUpdated = @p2 WHERE " & sTable.Substring(sTable.IndexOf(" ") + 1) &
+        Dim sTable() As String = lf_EntryTable(piEntryType, enTables.TimeEntries, enTables.ExpenseLog)
+        If sTable Is Nothing Then Return False
+        Return CInt(lf_Query("UPDATE " & sTable(0) & " SET ApprovalStatus = " & sSet & ", LastUpdated = @p2 WHERE " & sTable(1) &
                              " = @p0 AND (" & sWhere & ");", pCN, False, psLinkedRecordID & "", psSentTo & "", Date.UtcNow)) >= 0
     End Function
 
@@ -179,18 +179,18 @@ Partial Public Module mdlGlobal
     ''' while LinkedFiles holds a file for it, else 0. False for another type, no such entry, or when it fails.
     ''' </summary>
     Public Function gf_UpdateTEELFromLinkedFiles(ByVal psLinkedID As String, ByVal psEntryType As String, ByVal pCN As SqlConnection) As Boolean
-        Dim sTable As String = lf_EntryTable(Val(psEntryType & ""), 2, 1)
-        If sTable = "" Then Return False
-        Return CInt(lf_Query("UPDATE " & sTable & " SET HasLinkedFiles = CASE WHEN EXISTS (SELECT * FROM LinkedFiles WHERE EntryType = @p1 AND LinkedRecordID = @p2)" &
-                             " THEN -1 ELSE 0 END, LastUpdated = @p3 WHERE " & sTable.Substring(sTable.IndexOf(" ") + 1) & " = @p0;", pCN, False,
+        Dim sTable() As String = lf_EntryTable(Val(psEntryType & ""), 2, 1)
+        If sTable Is Nothing Then Return False
+        Return CInt(lf_Query("UPDATE " & sTable(0) & " SET HasLinkedFiles = CASE WHEN EXISTS (SELECT * FROM LinkedFiles WHERE EntryType = @p1 AND LinkedRecordID = @p2)" &
+                             " THEN -1 ELSE 0 END, LastUpdated = @p3 WHERE " & sTable(1) & " = @p0;", pCN, False,
                              psLinkedID & "", CInt(Val(psEntryType)), "{" & psLinkedID & "}", Date.UtcNow)) > 0
     End Function
 
-    ''' <summary>"TimeEntry TEID" for pTimeEntryType, "ExpenseLog ELID" for pExpenseType, else "".</summary>
-    Private Function lf_EntryTable(ByVal pEntryType As Integer, ByVal pTimeEntryType As Integer, ByVal pExpenseType As Integer) As String
-        If pEntryType = pTimeEntryType Then Return "TimeEntry TEID"
-        If pEntryType = pExpenseType Then Return "ExpenseLog ELID"
-        Return ""
+    ''' <summary>Table and key of the time entries for pTimeEntryType, of the expense log for pExpenseType, else Nothing.</summary>
+    Private Function lf_EntryTable(ByVal pEntryType As Integer, ByVal pTimeEntryType As Integer, ByVal pExpenseType As Integer) As String()
+        If pEntryType = pTimeEntryType Then Return {"TimeEntry", "TEID"}
+        If pEntryType = pExpenseType Then Return {"ExpenseLog", "ELID"}
+        Return Nothing
     End Function
 
     ''' <summary>FileURL (the stored file's path) of a LinkedFiles row; "" when there is none or the database fails.</summary>
@@ -213,7 +213,7 @@ Partial Public Module mdlGlobal
     ''' checks use: time at bill rate with taxes, extra work left out; expenses at cost, or when
     ''' expenses are part of the contract billable ones with markup and taxes. With
     ''' pEvaluateBillableOnly only billable entries count. pSpent gets the total, pExpenseSpent
-    ''' the expenses' share; both stay 0 when the database fails.
+    ''' the expenses' share; both are 0 when the database fails.
     ''' </summary>
     Public Sub gp_ContractAmountSpent(ByVal pProjectID As String, ByVal pEvaluateBillableOnly As Boolean, ByVal pExpPartOfContract As Boolean,
                                       ByRef pSpent As Double, ByRef pExpenseSpent As Double, ByVal pCN As SqlConnection)
