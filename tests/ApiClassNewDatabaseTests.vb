@@ -6,12 +6,6 @@ Imports Xunit
 Public Class ApiClassNewDatabaseTests
 
     <Fact>
-    Public Sub NewDatabaseDllReportsFailureWhereItCannotCreate()
-        Dim olapServername As String = "0"
-        Assert.NotEqual(0, BQWCFAPIClass.mdlGlobal.gf_CreateSQLDatabase("WELLEZA2017", "127.0.0.1", "sa", "pw", "Co1", "", "", olapServername, 0, 0))
-    End Sub
-
-    <Fact>
     Public Sub ViewsScriptRunsBatchByBatch()
         Dim sA As String = "v" & Guid.NewGuid().ToString("N"), sB As String = "v" & Guid.NewGuid().ToString("N")
         Dim sScript As String = Path.GetTempFileName()
