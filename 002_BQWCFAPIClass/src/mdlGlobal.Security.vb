@@ -5,20 +5,11 @@ Imports System.Data.SqlClient
 ' templates, web users, project control, unique IDs and the "includes all" groups.
 Partial Public Module mdlGlobal
 
-    ''' <summary>A command for pSQL on pCN, its @p0, @p1 ... taking pValues in order.</summary>
-    Private Function lf_SecCommand(ByVal pCN As SqlConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As SqlCommand
-        Dim cmd As New SqlCommand(pSQL, pCN)
-        For Each v As Object In pValues
-            cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, v)
-        Next
-        Return cmd
-    End Function
-
     ''' <summary>First value of a SELECT, or rows affected by any other statement; pCN is closed again when this opened it.</summary>
     Private Function lf_SecRun(ByVal pCN As SqlConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Object
         Dim bOpened As Boolean = lf_Open(pCN)
         Try
-            Using cmd As SqlCommand = lf_SecCommand(pCN, pSQL, pValues)
+            Using cmd As SqlCommand = lf_Command(pCN, pSQL, pValues)
                 If pSQL.StartsWith("SELECT") Then Return cmd.ExecuteScalar()
                 Return cmd.ExecuteNonQuery()
             End Using
@@ -38,7 +29,7 @@ Partial Public Module mdlGlobal
         pSecurity = ""
         Try
             bOpened = lf_Open(pCN)
-            Using cmd As SqlCommand = lf_SecCommand(pCN, "SELECT Settings FROM SecurityTable WHERE ModuleID = @p0 AND EmployeeID = @p1;", pModuleID, pUserID & "")
+            Using cmd As SqlCommand = lf_Command(pCN, "SELECT Settings FROM SecurityTable WHERE ModuleID = @p0 AND EmployeeID = @p1;", pModuleID, pUserID & "")
                 pSecurity = cmd.ExecuteScalar() & ""
             End Using
             Return 0
@@ -85,7 +76,7 @@ Partial Public Module mdlGlobal
     ''' </summary>
     Public Function gf_GetProjectCtrlItems(ByVal pControlType As Integer, ByVal pProjectID As String, ByVal pCN As SqlConnection) As String
         Try
-            Using da As New SqlDataAdapter(lf_SecCommand(pCN, "SELECT ControlID FROM ProjectControl WHERE ProjectID = @p0 AND ControlType = @p1;", pProjectID & "", pControlType))
+            Using da As New SqlDataAdapter(lf_Command(pCN, "SELECT ControlID FROM ProjectControl WHERE ProjectID = @p0 AND ControlType = @p1;", pProjectID & "", pControlType))
                 Dim dt As New DataTable
                 da.Fill(dt)
                 Return String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) r(0) & ""))
@@ -126,7 +117,7 @@ Partial Public Module mdlGlobal
         Try
             Dim sPassword As String = lf_SecRun(pCN, "SELECT Settings FROM SecurityTable WHERE ModuleID = 0 AND EmployeeID = @p0;", pEmpID.Trim) & ""
             sPassword = If(sPassword.Trim = "", pEmpID, Split(sPassword, "|")(0)) & "|"
-            Using da As New SqlDataAdapter(lf_SecCommand(pCN, "SELECT ModuleID, Settings FROM EmpSecurityTemplate WHERE SettingName = @p0;", pTemplate.Trim))
+            Using da As New SqlDataAdapter(lf_Command(pCN, "SELECT ModuleID, Settings FROM EmpSecurityTemplate WHERE SettingName = @p0;", pTemplate.Trim))
                 Dim dt As New DataTable
                 da.Fill(dt)
                 For Each dr As DataRow In dt.Rows

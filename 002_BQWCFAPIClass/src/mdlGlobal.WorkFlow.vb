@@ -253,7 +253,7 @@ Partial Public Module mdlGlobal
     Private Function lf_Query(ByVal pSQL As String, ByVal pCN As SqlConnection, ByVal pScalar As Boolean, ParamArray pValues() As Object) As String
         Dim bOpened As Boolean = False
         Try
-            Using cmd As SqlCommand = lf_Command(pSQL, pCN, pValues)
+            Using cmd As SqlCommand = lf_Command(pCN, pSQL, pValues)
                 bOpened = lf_Open(pCN)
                 Return If(pScalar, cmd.ExecuteScalar() & "", CStr(cmd.ExecuteNonQuery()))
             End Using
@@ -269,7 +269,7 @@ Partial Public Module mdlGlobal
     Private Function lf_Table(ByVal pSQL As String, ByVal pCN As SqlConnection, ParamArray pValues() As Object) As DataTable
         Try
             Dim dt As New DataTable
-            Using da As New SqlDataAdapter(lf_Command(pSQL, pCN, pValues))
+            Using da As New SqlDataAdapter(lf_Command(pCN, pSQL, pValues))
                 da.Fill(dt)
             End Using
             Return dt
@@ -282,14 +282,6 @@ Partial Public Module mdlGlobal
     ''' <summary>A number as gf_ExecuteQueryScalar writes it (current culture); 0 for "".</summary>
     Private Function lf_Number(ByVal pValue As String) As Double
         Return If(pValue = "", 0, CDbl(pValue))
-    End Function
-
-    Private Function lf_Command(ByVal pSQL As String, ByVal pCN As SqlConnection, ByVal pValues() As Object) As SqlCommand
-        Dim cmd As New SqlCommand(pSQL, pCN)
-        For i As Integer = 0 To pValues.Length - 1
-            cmd.Parameters.AddWithValue("@p" & i, pValues(i))
-        Next
-        Return cmd
     End Function
 
 End Module

@@ -80,6 +80,15 @@ Partial Public Module mdlGlobal
         Return True
     End Function
 
+    ''' <summary>A command for pSQL on pCN, its @p0, @p1 ... taking pValues in order.</summary>
+    Private Function lf_Command(ByVal pCN As SqlConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As SqlCommand
+        Dim cmd As New SqlCommand(pSQL, pCN)
+        For Each v As Object In pValues
+            cmd.Parameters.AddWithValue("@p" & cmd.Parameters.Count, v)
+        Next
+        Return cmd
+    End Function
+
     ''' <summary>The rows of pSQL, or Nothing when it fails.</summary>
     Public Function gf_GetDataTable(ByVal pSQL As String, ByVal pCN As SqlConnection) As DataTable
         Return gf_GetDataTable(pCN, pSQL, 0, 0, 0, True)
