@@ -128,9 +128,7 @@ Partial Public Module mdlGlobal
         For Each dr As DataRow In dt.Rows
             Try
                 Dim sSymbol As String = New RegionInfo(CStr(dr("CountryCode")).Trim).CurrencySymbol
-                Using cmd As New SqlCommand("UPDATE CurrencyMultiplier SET CurrencySymbol = @Symbol WHERE CurrencyID = @ID;", pCN)
-                    cmd.Parameters.AddWithValue("@Symbol", sSymbol)
-                    cmd.Parameters.AddWithValue("@ID", dr("CurrencyID"))
+                Using cmd As SqlCommand = lf_Command(pCN, "UPDATE CurrencyMultiplier SET CurrencySymbol = @p0 WHERE CurrencyID = @p1;", sSymbol, dr("CurrencyID"))
                     Dim bOpened As Boolean = lf_Open(pCN)
                     cmd.ExecuteNonQuery()
                     If bOpened Then pCN.Close()
