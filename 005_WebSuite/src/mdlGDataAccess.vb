@@ -376,6 +376,15 @@ Public Module mdlGDataAccess
     End Sub
 
     ''' <summary>
+    ''' The SqlClient connection that 002's classes work on for a connection a page hands them: itself
+    ''' when it is one, else (the session's OleDb cnGlobal) its SqlClient twin Session("cnGlobalSQLNative").
+    ''' </summary>
+    Public Function gf_SqlNative(ByVal pCN As Object) As SqlClient.SqlConnection
+        If TypeOf pCN Is SqlClient.SqlConnection Then Return pCN
+        Return HttpContext.Current.Session("cnGlobalSQLNative")
+    End Function
+
+    ''' <summary>
     ''' Counterpart of gp_cnGlobal for the SqlClient connection in Session("cnGlobalSQLNative"),
     ''' built from gs_ConnectStringSQLNative. It creates and stores the connection but never opens
     ''' it. The SqlClient helpers below open their own connections from the same string.
