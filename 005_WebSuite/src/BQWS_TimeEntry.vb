@@ -33,6 +33,12 @@ Namespace BQWS_TimeEntry
                 ExpenseAccountID = Value
             End Set
         End Property
+        ''' <summary>First day of the week (1 Sunday ... 7 Saturday) of the comp time and overtime weeks.</summary>
+        Public WriteOnly Property FirstDayOfWeek() As Integer
+            Set(ByVal Value As Integer)
+                ComputeCompTime.FirstDayOfWeek = Value
+            End Set
+        End Property
         Public WriteOnly Property EvaluateApplyToBHoursOnly() As Boolean
             Set(ByVal Value As Boolean)
                 ApplyTimeIncrToBHrsOnly = Value

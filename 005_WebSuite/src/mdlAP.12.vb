@@ -321,7 +321,7 @@ Partial Public Module mdlAP
             APTransactionID = ""
         End Sub
 
-        Public Sub New(ByVal apTrnsactionID As String, ByVal transctionType As TransactionType, ByVal referenceNo As String, ByVal payee_ID As String, ByVal payee_Type As String, ByVal check_Id As String, ByVal transaction_Date As String, ByVal transaction_Memo As String, ByVal transaction_Amount As String, ByVal parent_AccountID As String, ByVal is_Void As Short)
+        Public Sub New(ByVal apTrnsactionID As String, ByVal transctionType As TransactionType, ByVal referenceNo As String, ByVal payee_ID As String, ByVal payee_Type As String, ByVal check_Id As String, ByVal transaction_Date As String, ByVal transaction_Memo As String, ByVal transaction_Amount As String, ByVal parent_AccountID As String, Optional ByVal is_Void As Short = 0)
             APTransactionID = apTrnsactionID
             TransactionType = transctionType
             Ref = referenceNo

@@ -42,7 +42,7 @@ Partial Public Module mdlAP
         Public Sub New()
             APTransDetailID = ""
         End Sub
-        Public Sub New(ByVal ap_TransactionID As String, ByVal transaction_Date As String, ByVal transaction_Type As TransactionType, ByVal referenceno As String, ByVal payee_Type As String, ByVal payee_Id As String, ByVal is_Cleared As Short, ByVal debit_Account As String, ByVal credit_Account As String, ByVal transaction_Memo As String, ByVal Amount As String, ByVal class_ID As String, ByVal Has_Te As Short)
+        Public Sub New(ByVal ap_TransactionID As String, ByVal transaction_Date As String, ByVal transaction_Type As TransactionType, ByVal referenceno As String, ByVal payee_Type As String, ByVal payee_Id As String, Optional ByVal is_Cleared As Short = 0, Optional ByVal debit_Account As String = "", Optional ByVal credit_Account As String = "", Optional ByVal transaction_Memo As String = "", Optional ByVal Amount As String = "", Optional ByVal class_ID As String = "", Optional ByVal Has_Te As Short = 0)
             ApTransactionID = ap_TransactionID
             TransactionDate = transaction_Date
             Me.TransactionType = transaction_Type

@@ -30,7 +30,7 @@ Partial Public Module mdlAP
             CheckID = pcheckID
         End Sub
 
-        Sub New(ByVal chequeNo As String, ByVal chequeDate As String, ByVal amnt As String, ByVal payeeFuName As String, ByVal payeeComp As String, ByVal payeeStrt1 As String, ByVal payeeStrt2 As String, ByVal payeeCty As String, ByVal payeeSte As String, ByVal payeeZp As String, ByVal payeeCntry As String, ByVal prntStatus As Short)
+        Sub New(ByVal chequeNo As String, ByVal chequeDate As String, ByVal amnt As String, ByVal payeeFuName As String, Optional ByVal payeeComp As String = "", Optional ByVal payeeStrt1 As String = "", Optional ByVal payeeStrt2 As String = "", Optional ByVal payeeCty As String = "", Optional ByVal payeeSte As String = "", Optional ByVal payeeZp As String = "", Optional ByVal payeeCntry As String = "", Optional ByVal prntStatus As Short = 0)
 
             CheckNumber = chequeNo.Replace("'", "''")
             If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then

@@ -23,6 +23,37 @@ Partial Public Module mdlGProc
     End Sub
 
     ''' <summary>
+    ''' The expense log's contract rule (ExpenseEntry.LockAtContractAmount) for an entry of pCurrentAmount that stood at
+    ''' pOriginalAmount: True when it is held back, with pMsg and Session("PreventEL") (the project takes no entries) or
+    ''' Session("ELStopAtLimit") and Session("IsContractAmtOver") (it passes the contract amount and the project stops there).
+    ''' Past the contract without a stop, an expense outside the contract is billed (pBillFlag -1).
+    ''' </summary>
+    Public Function gf_CheckLockContractAmount(ByVal pSession As SessionState.HttpSessionState, ByVal pProjectID As String, ByVal pConn As OleDbConnection,
+                                               ByVal pCurrentAmount As Double, ByVal pOriginalAmount As Object, ByRef pBillFlag As Integer,
+                                               ByRef pMsg As String, ByVal pFSExpID As String) As Boolean
+        Dim dt As DataTable = lf_Rows("SELECT * FROM Project WHERE ProjectID = ?;", pProjectID)
+        If dt.Rows.Count = 0 Then Return False
+        Dim r As DataRow = dt.Rows(0)
+        If Val(r("PreventEL") & "") <> 0 Then
+            pMsg = "You cannot record entries, because Prevent EL rule is set ON for the selected project."
+            pSession("PreventEL") = True
+            Return True
+        End If
+        If Val(r("ProjectConAmt") & "") = 0 Then Return False
+        Dim dSpent, dExpenseSpent As Double
+        gp_ContractAmountSpent(pProjectID, CBool(gf_GetSettings(pConn, "FRMTIMECARD_B_HOURS_ONLY", "0")), CBool(r("ExpPartofContract")), dSpent, dExpenseSpent)
+        If Val(r("ProjectConAmt") & "") >= dSpent + pCurrentAmount - Val(pOriginalAmount & "") Then Return False
+        If Val(r("StopatLimit") & "") <> 0 Then
+            pMsg = "Settings for this project prevent entries when over-budget."
+            pSession("ELStopAtLimit") = True
+            pSession("IsContractAmtOver") = True
+            Return True
+        End If
+        If Val(r("SkipELEVal") & "") = 0 AndAlso Val(r("ExpPartofContract") & "") = 0 Then pBillFlag = -1
+        Return False
+    End Function
+
+    ''' <summary>
     ''' Makes pTimeEntry for an entry the program writes itself (a ToDo, an approved PTO request) with its employee,
     ''' project and activity rows, and pTEID when it updates one. "" when it may be saved, else the reason:
     ''' an unknown employee, project or activity, hours or a date that are none, or no memo where the project needs one.
