@@ -147,24 +147,22 @@ Partial Public Module mdlGProc
 
     ''' <summary>Single quotes doubled, for a value placed inside a quoted SQL literal.</summary>
     Public Function gf_CleanString(ByVal pValue As String) As String
-        Return (pValue & "").Replace("'", "''")
+        Return BQWCFAPIClass.mdlGlobal.gf_CleanString(pValue)
     End Function
 
     ''' <summary>Month/day/year without padding, e.g. "3/5/2017", or "3/5/2017 14:07:09" with IsLongDate.</summary>
     Public Function MakeUSDATE(ByVal inDate As DateTime, Optional ByVal IsLongDate As Boolean = False) As String
-        Dim sDate As String = inDate.Month & "/" & inDate.Day & "/" & inDate.Year
-        If IsLongDate Then sDate &= " " & inDate.ToString("HH:mm:ss", CultureInfo.InvariantCulture)
-        Return sDate
+        Return BQWCFAPIClass.mdlGlobal.MakeUSDATE(inDate, IsLongDate)
     End Function
 
     ''' <summary>Date and time as SQL Server reads it in any language setting, e.g. "2017-03-05T14:07:09".</summary>
     Public Function gf_ConvertDateToISOFormat(ByVal pDate As DateTime) As String
-        Return pDate.ToString("yyyy-MM-ddTHH:mm:ss", CultureInfo.InvariantCulture)
+        Return BQWCFAPIClass.mdlGlobal.gf_ConvertDateToISOFormat(pDate)
     End Function
 
     ''' <summary>Date as the Access database stores it: days since 30 Dec 1899 with the time as fraction, written with a ".".</summary>
     Public Function gf_GetDecimalDate(ByVal pDate As DateTime) As String
-        Return pDate.ToOADate().ToString(CultureInfo.InvariantCulture)
+        Return BQWCFAPIClass.mdlGlobal.gf_GetDecimalDate(pDate)
     End Function
 
     ''' <summary>The day, month and year as a short date of the current culture; a day past the month's end gives its last day.</summary>
