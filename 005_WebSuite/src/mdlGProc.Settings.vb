@@ -257,27 +257,9 @@ Partial Public Module mdlGProc
     ''' An Access database keeps no view definitions to refresh.
     ''' </summary>
     Public Sub gp_OptimizeViews(ByVal pShowMessage As Boolean, ByVal pViewsOnViews As Boolean)
-        If UCase(HttpContext.Current.Session("gs_DataProvider") & "") <> "SQL" Then Exit Sub
-        Dim iFailed As Integer = 0
-        Try
-            Dim dt As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"),
-                "SELECT v.name FROM sys.views v WHERE " & If(pViewsOnViews, "", "NOT ") & "EXISTS (SELECT 1 FROM sys.sql_expression_dependencies d " &
-                "INNER JOIN sys.views r ON r.object_id = d.referenced_id WHERE d.referencing_id = v.object_id);", True)
-            For Each dr As DataRow In dt.Rows
-                Try
-                    Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "EXEC sp_refreshview ?;", dr("name") & "")
-                        cmd.ExecuteNonQuery()
-                    End Using
-                Catch ex As Exception
-                    iFailed += 1
-                    gp_LogExceptionHandler(ex, False, "gp_OptimizeViews " & dr("name"))
-                End Try
-            Next
-        Catch ex As Exception
-            iFailed += 1
-            gp_LogExceptionHandler(ex, False, "")
-        End Try
-        If pShowMessage Then Alert.Show(If(iFailed = 0, "Views optimized.", "Some views could not be optimized; see the log."), "alert", False, "MID", "Information")
+        lp_ForEachObject("SELECT v.name FROM sys.views v WHERE " & If(pViewsOnViews, "", "NOT ") & "EXISTS (SELECT 1 FROM sys.sql_expression_dependencies d " &
+                         "INNER JOIN sys.views r ON r.object_id = d.referenced_id WHERE d.referencing_id = v.object_id);",
+                         Function(cn, sName) lf_Command(cn, "EXEC sp_refreshview ?;", sName), pShowMessage, "Views", "gp_OptimizeViews")
     End Sub
 
     ''' <summary>Rebuilds the indexes and statistics of the time entry table (SQL Server only).</summary>
@@ -296,26 +278,38 @@ Partial Public Module mdlGProc
     End Sub
 
     Private Sub lp_OptimizeTables(ByVal pWhere As String)
+        lp_ForEachObject("SELECT name FROM sys.tables WHERE " & pWhere & ";",
+                         Function(cn, sName)
+                             Dim sTable As String = "[" & sName.Replace("]", "]]") & "]"
+                             Return lf_Command(cn, "ALTER INDEX ALL ON " & sTable & " REBUILD; UPDATE STATISTICS " & sTable & ";")
+                         End Function, True, "Tables", "lp_OptimizeTables")
+    End Sub
+
+    ''' <summary>
+    ''' Runs pCommand's statement for each object that pListSQL names (SQL Server only), each failure
+    ''' logged and the rest still run; with pShowMessage tells whether all of pWhat were optimized.
+    ''' </summary>
+    Private Sub lp_ForEachObject(ByVal pListSQL As String, ByVal pCommand As Func(Of OleDbConnection, String, OleDbCommand),
+                                 ByVal pShowMessage As Boolean, ByVal pWhat As String, ByVal pCaller As String)
         If UCase(HttpContext.Current.Session("gs_DataProvider") & "") <> "SQL" Then Exit Sub
         Dim iFailed As Integer = 0
         Try
-            Dim dt As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), "SELECT name FROM sys.tables WHERE " & pWhere & ";", True)
-            For Each dr As DataRow In dt.Rows
+            Dim cn As OleDbConnection = HttpContext.Current.Session("cnGlobal")
+            For Each dr As DataRow In gf_GetDataTable2(cn, pListSQL, True).Rows
                 Try
-                    Dim sTable As String = "[" & (dr("name") & "").Replace("]", "]]") & "]"
-                    Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "ALTER INDEX ALL ON " & sTable & " REBUILD; UPDATE STATISTICS " & sTable & ";")
+                    Using cmd As OleDbCommand = pCommand(cn, dr("name") & "")
                         cmd.ExecuteNonQuery()
                     End Using
                 Catch ex As Exception
                     iFailed += 1
-                    gp_LogExceptionHandler(ex, False, "lp_OptimizeTables " & dr("name"))
+                    gp_LogExceptionHandler(ex, False, pCaller & " " & dr("name"))
                 End Try
             Next
         Catch ex As Exception
             iFailed += 1
             gp_LogExceptionHandler(ex, False, "")
         End Try
-        Alert.Show(If(iFailed = 0, "Tables optimized.", "Some tables could not be optimized; see the log."), "alert", False, "MID", "Information")
+        If pShowMessage Then Alert.Show(If(iFailed = 0, pWhat & " optimized.", "Some " & pWhat.ToLower & " could not be optimized; see the log."), "alert", False, "MID", "Information")
     End Sub
 
     ''' <summary>Binds a grid to its rows.</summary>
