@@ -196,6 +196,9 @@ Partial Public Module mdlGlobal
         Return pFieldName & " = " & gf_AppendSQLInsertString(pValue, pDataType)
     End Function
 
+    ''' <summary>One writer at a time: two requests appending at once would lose a line to the file lock.</summary>
+    Private ReadOnly lo_LogLock As New Object
+
     ''' <summary>
     ''' Appends the error (or, with no exception, pLogInfo alone) to the day's log file of this
     ''' library in the temp folder, unless pIgnoreExceptionLog.
@@ -204,7 +207,9 @@ Partial Public Module mdlGlobal
         If pIgnoreExceptionLog Then Exit Sub
         Try
             Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "BQWCFAPIClassLog_" & Now.Day & "_" & Now.Month & "_" & Now.Year & ".txt")
-            IO.File.AppendAllText(sFile, Now.ToString() & vbTab & If(ex Is Nothing, "", ex.ToString()) & vbTab & pLogInfo & Environment.NewLine)
+            SyncLock lo_LogLock
+                IO.File.AppendAllText(sFile, Now.ToString() & vbTab & If(ex Is Nothing, "", ex.ToString()) & vbTab & pLogInfo & Environment.NewLine)
+            End SyncLock
         Catch
         End Try
     End Sub
