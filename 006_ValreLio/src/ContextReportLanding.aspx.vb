@@ -92,7 +92,7 @@ Public Class ContextReportLanding
                     Response.End()
                 End If
 
-                strQueryString = mdlGProc.DoDecryptSafeMode(strQueryString)
+                strQueryString = DoDecryptSafeMode(strQueryString)
 
                 If strQueryString = "" Then
                     Response.Write("Report Center Application needs calling application")
@@ -101,7 +101,7 @@ Public Class ContextReportLanding
 
                 Dim pNameValueCollection As NameValueCollection
 
-                pNameValueCollection = UriHelper.ParseQueryString(strQueryString)
+                pNameValueCollection = HttpUtility.ParseQueryString(strQueryString)
                 ' CBool accepts "True" or "False". Any other text throws and goes to the Catch.
                 EmailNoPreview = CBool(If(pNameValueCollection.GetValues("pEmailNoPreview") IsNot Nothing, pNameValueCollection.GetValues("pEmailNoPreview")(0), False))
 
@@ -133,7 +133,7 @@ Public Class ContextReportLanding
                 ' Outside batch mode, each field is encrypted and URL-encoded separately inside
                 ' the request.
                 If gbAttachInvtoSingleEmail = False Then
-                    vFormula = System.Web.HttpUtility.UrlDecode(mdlGProc.DoDecryptSafeMode(vFormula))
+                    vFormula = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(vFormula))
                 End If
 
                 ' The formula is a settings key here. The key is read first, then every BQSTable
@@ -156,15 +156,15 @@ Public Class ContextReportLanding
                 vBQSDataSetParamKey = If(pNameValueCollection.GetValues("pBQSDataSetParamKey") IsNot Nothing, pNameValueCollection.GetValues("pBQSDataSetParamKey")(0), "")
 
                 If gbAttachInvtoSingleEmail = False Then
-                    vFormulaValue = System.Web.HttpUtility.UrlDecode(mdlGProc.DoDecryptSafeMode(vFormulaValue))
+                    vFormulaValue = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(vFormulaValue))
                 End If
 
                 If strEmailTo <> "" AndAlso gbAttachInvtoSingleEmail = False Then
-                    strEmailTo = System.Web.HttpUtility.UrlDecode(mdlGProc.DoDecryptSafeMode(strEmailTo))
+                    strEmailTo = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(strEmailTo))
                 End If
 
                 If strInvNumber <> "" AndAlso gbAttachInvtoSingleEmail = False Then
-                    strInvNumber = System.Web.HttpUtility.UrlDecode(mdlGProc.DoDecryptSafeMode(strInvNumber))
+                    strInvNumber = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(strInvNumber))
                 End If
 
                 ' An earlier invoice number stays in the session unless a new one is given.
@@ -228,7 +228,7 @@ Public Class ContextReportLanding
             ' derived.
             If gbAttachInvtoSingleEmail = False Then
                 rptDesc = Path.GetFileNameWithoutExtension(rptName)
-                vReportName = mdlGProcOnline.gf_CleanReportFilePathName(rptDesc)
+                vReportName = gf_CleanReportFilePathName(rptDesc)
             End If
 
             Dim strNewReportPrintResult As String = ""
@@ -307,7 +307,7 @@ Public Class ContextReportLanding
                  End If
             Else
                  If vReportString = "PDF" OrElse vReportString = "PDFEXPORT" OrElse vReportString = "EXCEL" OrElse vReportString = "DOC" Then
-                     mdlGProc.gf_OpenReportInvoiceAsPDF(vReportName, Me.Page, "ContextPDF", vReportString)
+                     mdlGProc.gf_OpenReportInvoiceAsPDF(vReportName, Me.Page, "ContextPDF")
                  Else
                      If EmailNoPreview Then
                          pg.Page.ClientScript.RegisterClientScriptBlock(GetType(mdlGProc), "MyWin", "<script language=Javascript>try{ window.close();}catch(e){};</script>")
@@ -323,7 +323,7 @@ Public Class ContextReportLanding
                Page.ClientScript.RegisterClientScriptBlock(GetType(GlobalEmail), "RemoveLoadingDivC", "<script language=Javascript> document.getElementById('LoadingDivC').style.visibility = 'hidden'; </script>")
             End If
         Catch ex As Exception
-            gp_ExceptionHandler(ex)
+            gp_LogExceptionHandler(ex)
         Finally
             ' handled callback page remove loading div C
             If Not Page.IsPostBack Then
@@ -379,7 +379,7 @@ Public Class ContextReportLanding
                 varRptPrintResult = ""
                 varReportName = ""
                 varRptDesc = Path.GetFileNameWithoutExtension(varRptName)
-                varReportName = mdlGProcOnline.gf_CleanReportFilePathName(varRptDesc)
+                varReportName = gf_CleanReportFilePathName(varRptDesc)
                 varNameArray = Nothing
                 varValueArray = Nothing
 
@@ -398,7 +398,7 @@ Public Class ContextReportLanding
 
             Page.ClientScript.RegisterClientScriptBlock(GetType(Page), "PDFWindow", "<script language=Javascript> " & strPVWindowCall & "</script>")
         Catch ex As Exception
-            gp_ExceptionHandler(ex)
+            gp_LogExceptionHandler(ex)
         Finally
 
         End Try

@@ -331,7 +331,7 @@ Public Class FileAttach_UploadFile
                                 WriteToEventLogFile(Session("gs_UserID").ToString, "Attachments", "New", lsFileName)
                             End If
                         Catch ex As Exception
-                            gp_ExceptionHandler(ex, False)
+                            gp_LogExceptionHandler(ex, False)
                         End Try
                     Else
                         Dim lsSetFile As String
@@ -340,7 +340,7 @@ Public Class FileAttach_UploadFile
                         Me.Page.ClientScript.RegisterClientScriptBlock(GetType(FileAttach_UploadFile), "MyWin", "<script language=Javascript>window.close(); try{ window.opener.document.getElementById('AttachmentTempName').value='" & System.Web.HttpUtility.JavaScriptStringEncode(lsSetFile) & "';window.opener.RefreshOpener()}catch(e){window.close();};</script>")
                     End If
                 Catch lo_Exception
-                    gp_ExceptionHandler(lo_Exception, False)
+                    gp_LogExceptionHandler(lo_Exception, False)
                 End Try
             End If
         End If
@@ -404,7 +404,7 @@ Public Class FileAttach_UploadFile
                 WriteToEventLogFile(Session("gs_UserID").ToString, "Attachments", "New", lsFileURL)
             End If
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         End Try
     End Sub
 

@@ -13,6 +13,7 @@ Partial Public Class GlobalEmail
     Inherits System.Web.UI.Page
 
     Private f_EmailFormat As String
+    Private f_ReportObj As ReportDocument
     Public f_AttachmentName As New ArrayList
     Private lObjAttachment As System.Net.Mail.Attachment = Nothing
 
@@ -602,7 +603,7 @@ Partial Public Class GlobalEmail
 
             HttpContext.Current.Response.End()
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         End Try
     End Sub
 
@@ -626,7 +627,7 @@ Partial Public Class GlobalEmail
                 archive = ZipFile.Open(zipPath, ZipArchiveMode.Create)
             End If
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         End Try
 
         Return archive
@@ -1011,7 +1012,7 @@ STARTEMAIL:
                     System.IO.Directory.Delete(lsAttachmentFolderPath, True)
 
                 Catch ex As Exception
-                    gp_ExceptionHandler(ex, False)
+                    gp_LogExceptionHandler(ex, False)
                 End Try
             End Try
 
@@ -1166,7 +1167,7 @@ STARTEMAIL:
                 End If
             End If
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         Finally
             gp_CloseReader(lRDR)
         End Try
@@ -1222,7 +1223,7 @@ STARTEMAIL:
 
             gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), ls_SQL)
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         End Try
     End Sub
 
@@ -1287,7 +1288,7 @@ STARTEMAIL:
                     End If
                 End While
             Catch ex As Exception
-                gp_ExceptionHandler(ex, False)
+                gp_LogExceptionHandler(ex, False)
             End Try
 
             Return ""

@@ -98,7 +98,7 @@ Module mdlReportCenterConnector
                 QueryStringCollection = HttpUtility.ParseQueryString(ReportCenterInfo)
             Catch ex As Exception
                 response.Write("Report Center Application  - ReportCenterParams Parse Query Collection returned an exception")
-                gp_ExceptionHandler(ex, False)
+                gp_LogExceptionHandler(ex, False)
                 response.End()
             End Try
 
@@ -277,6 +277,10 @@ Module mdlReportCenterConnector
             ls_SettingPath = System.Web.HttpContext.Current.Server.MapPath(".") & "\Setting\BQWEBIS2017.ini"
             HttpContext.Current.Session("gs_SettingPath") = ls_SettingPath
 
+            cnAdo = New OleDbConnection
+            cnAdo.ConnectionString = HttpContext.Current.Session("gs_ConnectString")
+            HttpContext.Current.Session("cnGlobal") = cnAdo
+
             'get setting for reports path
             HttpContext.Current.Session("ReportsPath") = gf_GetSettings(HttpContext.Current.Session("cnGlobal"), "GENERAL_REPORTS_LOCATION", "", False, "", False)
             If HttpContext.Current.Session("ReportsPath") Is Nothing OrElse HttpContext.Current.Session("ReportsPath") = "" OrElse IO.Directory.Exists(HttpContext.Current.Session("ReportsPath")) = False Then
@@ -334,10 +338,6 @@ Module mdlReportCenterConnector
         Else
             HttpContext.Current.Session("MemorizedDashboard") = False
         End If
-
-        cnAdo = New OleDbConnection
-        cnAdo.ConnectionString = HttpContext.Current.Session("gs_ConnectString")
-        HttpContext.Current.Session("cnGlobal") = cnAdo
 
         'get setting for ajax record
         HttpContext.Current.Session("NOOFAJAXRECORDS") = CInt(gf_GetSettings(cnAdo, "NOOFAJAXRECORDS", CInt(29), False, "", False))

@@ -161,7 +161,7 @@ Partial Public Module mdlReports
 
         Catch ex As Exception
             ' Any other failure stops the loop, and connections already replaced stay replaced.
-            Call gp_ExceptionHandler(ex, True)
+            Call gp_LogExceptionHandler(ex, True)
             Exit Sub
         End Try
     End Sub
@@ -350,14 +350,14 @@ Partial Public Module mdlReports
             Catch ex As Exception
                 ' If reading fails midway, the rows already read keep their overrides and the rest
                 ' keep their defaults. The reader is still closed in Finally.
-                Call gp_ExceptionHandler(ex, 0)
+                Call gp_LogExceptionHandler(ex, 0)
             Finally
                 Call gp_CloseReader(RdrCusLabel)
             End Try
 
 
         Catch ex As Exception
-            Call gp_ExceptionHandler(ex, 0)
+            Call gp_LogExceptionHandler(ex, 0)
         End Try
     End Sub
 #End Region

@@ -113,7 +113,7 @@ Partial Public Module mdlReports
 			End If
 
 		Catch ex As Exception
-			gp_ExceptionHandler(ex, False)
+			gp_LogExceptionHandler(ex, False)
 			Return ""
 		End Try
 

@@ -207,7 +207,7 @@ Partial Module mdlReports
             Return lo_DT
 
         Catch ex As Exception
-            Call gp_ExceptionHandler(ex, False)
+            Call gp_LogExceptionHandler(ex, False)
             Return Nothing
         Finally
             If Not lo_DA Is Nothing Then

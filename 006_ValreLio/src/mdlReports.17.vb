@@ -236,7 +236,7 @@ Partial Public Module mdlReports
                     If Not IsDBNull(l_dtrResults("JointInv")) Then lsJointInv = l_dtrResults("JointInv").ToString
                 End While
             Catch ex As Exception
-                gp_ExceptionHandler(ex, False)
+                gp_LogExceptionHandler(ex, False)
             Finally
                 gp_CloseReader(l_dtrResults)
             End Try
@@ -460,7 +460,7 @@ Partial Public Module mdlReports
 
                         End While
                     Catch ex As Exception
-                        gp_ExceptionHandler(ex, False)
+                        gp_LogExceptionHandler(ex, False)
                     Finally
                         gp_CloseReader(l_dtrResults)
                     End Try
@@ -595,7 +595,7 @@ Partial Public Module mdlReports
             End If
             Return larrEmailElements
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
             Return Nothing
         Finally
 

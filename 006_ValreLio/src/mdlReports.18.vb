@@ -77,7 +77,7 @@ Partial Public Module mdlReports
     Catch ex As Exception
 
       ' After a failure, any attachments gathered so far are still returned.
-      gp_ExceptionHandler(ex, False)
+      gp_LogExceptionHandler(ex, False)
 
     Finally
 
@@ -210,7 +210,7 @@ Partial Public Module mdlReports
       archive = ZipFile.Open(zipPath, ZipArchiveMode.Create)
 
     Catch ex As Exception
-      gp_ExceptionHandler(ex, False)
+      gp_LogExceptionHandler(ex, False)
     End Try
 
     ' Nothing on failure. The caller must dispose the archive to finish writing it.

@@ -290,7 +290,7 @@ Partial Public Module mdlReports
                     End If
                 End While
             Catch ex As Exception
-                gp_ExceptionHandler(ex, False)
+                gp_LogExceptionHandler(ex, False)
             Finally
                 gp_CloseReader(rsInv)
             End Try
@@ -354,7 +354,7 @@ Partial Public Module mdlReports
             End If
 
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         End Try
         If lsSetting <> "" Then
             lsSetting = lsSetting.Replace("/", "-")

@@ -109,7 +109,7 @@ Partial Public Module mdlReports
 
 
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
 
         Finally
 
@@ -426,7 +426,7 @@ Partial Public Module mdlReports
             ' The group selection is limited to record number 1.
             pRptCheck.DataDefinition.GroupSelectionFormula = "RecordNumber = 1"
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         End Try
 
         Return pRptCheck

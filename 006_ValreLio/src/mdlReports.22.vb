@@ -97,7 +97,7 @@ Partial Public Module mdlReports
 			Return True
 
 		Catch ex As Exception
-			gp_ExceptionHandler(ex, False)
+			gp_LogExceptionHandler(ex, False)
 		End Try
 	End Function
 
@@ -148,7 +148,7 @@ Partial Public Module mdlReports
 			pReportDocument.ReportClientDocument.DatabaseController.AddTableLink(freportTableLink)
 
 		Catch ex As Exception
-			gp_ExceptionHandler(ex, False)
+			gp_LogExceptionHandler(ex, False)
 		End Try
 	End Sub
 
@@ -242,7 +242,7 @@ Partial Public Module mdlReports
 			gf_CreateConnectionInfoForTable = cConnectionInfo
 
 		Catch ex As Exception
-			gp_ExceptionHandler(ex, False)
+			gp_LogExceptionHandler(ex, False)
 		End Try
 	End Function
 
@@ -276,7 +276,7 @@ Partial Public Module mdlReports
 			End If
 
 		Catch ex As Exception
-			gp_ExceptionHandler(ex, False)
+			gp_LogExceptionHandler(ex, False)
 		End Try
 	End Sub
 

@@ -142,7 +142,7 @@ Partial Public Module mdlReports
             gp_CloseReader(dr_SecurityCheck)
         Catch exErr As Exception
             ' A failed lookup is logged, and loading goes on with no report ID or title.
-            gp_ExceptionHandler(exErr, False)
+            gp_LogExceptionHandler(exErr, False)
         Finally
             gp_CloseReader(dr_SecurityCheck)
         End Try
@@ -706,13 +706,13 @@ Partial Public Module mdlReports
                                 End If
                         End Select
                     Catch ex As Exception
-                        gp_ExceptionHandler(ex, False)
+                        gp_LogExceptionHandler(ex, False)
                     End Try
 
                 Next
 
             Catch exErr As Exception
-                gp_ExceptionHandler(exErr, False)
+                gp_LogExceptionHandler(exErr, False)
             End Try
 
             ' Verification runs after all logon info and formula text have been set.
@@ -972,7 +972,7 @@ Partial Public Module mdlReports
             Return ""
 
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
             ' Any error is logged, and its message is returned as the result.
             Return ex.Message.ToString
         Finally

@@ -403,9 +403,9 @@ EventExitSub:
 			gp_SetParameters_RASAPI = True
 			
 		Catch ex As Exception
-			' Any error goes to gp_ExceptionHandler and the function still returns True. Only the
+			' Any error goes to gp_LogExceptionHandler and the function still returns True. Only the
 			' JET limit returns False.
-			Call gp_ExceptionHandler(ex, False)
+			Call gp_LogExceptionHandler(ex, False)
 			gp_SetParameters_RASAPI = True
 		End Try
 		

@@ -69,7 +69,7 @@ Partial Public Module mdlReports
             End If
 
         Catch ex As Exception
-            gp_ExceptionHandler(ex, False)
+            gp_LogExceptionHandler(ex, False)
         End Try
     End Function
 
