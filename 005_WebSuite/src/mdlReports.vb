@@ -126,7 +126,7 @@ Public Module mdlReports
         gp_PrintReportNET(PRorPV, ls_ReportFile, ls_SelectionFormula, li_FormulaCount, ls_formulaName, ls_formulaValue, emailString, lb_AppendFormula, fs_ArchiveConnectString, pShowGroupTree, ds, "", pEmailNoPreview, pPassParameter, pQueryID, Nothing, InvNum, pSyncSoftware, "")
     End Sub
     'set the common and xml_exports report location
-    Private Sub gp_EnsureReportExportFolder()
+    Public Sub gp_EnsureReportExportFolder()
         Dim ls_ReportExportFolder As String = "ReportExports"
         ls_ReportExportFolder = System.Web.HttpContext.Current.Request.PhysicalApplicationPath & "ReportExports"
         If Not Directory.Exists(ls_ReportExportFolder) Then
@@ -154,7 +154,7 @@ Public Module mdlReports
         End If
     End Sub
 
-    Private Function fp_RemoveSpecialCharactersFileName(ByVal fileName As String)
+    Public Function fp_RemoveSpecialCharactersFileName(ByVal fileName As String)
         Dim invalidCharacters() As Char = {"\", "/", ":", "*", "?", "<", ">", "|"}
         For Each invalidChar As Char In invalidCharacters
             If fileName.Contains(invalidChar) Then
@@ -168,7 +168,7 @@ Public Module mdlReports
     End Function
 
     'this function is used to get the Email attachment name for PDF Invoice and Report
-    Private Function fp_GetPDFInvoiceAttachmentSetting(ByVal pInvNumber As String) As String
+    Public Function fp_GetPDFInvoiceAttachmentSetting(ByVal pInvNumber As String) As String
         Dim ls_PDFInvoiceAttchmentSetting As String
         Dim ls_PDFInvoiceNameSetting As String
         Dim ls_CurName As String = HttpContext.Current.Session("gs_CoName")

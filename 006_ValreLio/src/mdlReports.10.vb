@@ -170,46 +170,6 @@ Partial Public Module mdlReports
 
 #Region "Get Single Custom Label"
 
-    ''' <summary>
-    ''' Returns pdefValue when the lookup yields an empty string or throws. pColumnName goes into
-    ''' the SQL text as is, so callers must pass a known column name.
-    ''' </summary>
-    Public Function gf_GetSingleCustomLabelSetting(ByVal pTableName As String, _
-                                                   ByVal pFieldName As String, _
-                                                   ByVal pColumnName As String, _
-                                                   ByVal pdefValue As String) As String
-
-
-        'Purpose To get the caption from the customlabel table
-        ' 7/1/08 Prevent name clash with Global Proc gf_getsingleCustomLabel
-
-        ' TABLE ==> CustomLabel
-        ' TO BE GET ==>  pColumnName
-        ' WHERE for TABLE Name ==> cTableName = pTableName 
-        ' WHERE for FEILD Name ==> cFieldName = pFieldName 
-
-        Dim ls_str As String
-        Dim ls_cap As String
-
-        Try
-            ' Table and field names have quotes doubled, so O'Brien is sent as O''Brien.
-            ls_str = "SELECT " & pColumnName & " FROM CustomLabel WHERE " &
-                     "cTableName='" & Strings.Replace(pTableName, "'", "''") & "' AND cFieldName='" & Strings.Replace(pFieldName, "'", "''") & "';"
-
-            ls_cap = gf_ExecuteQueryScalar(ls_str, CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection))
-
-            If ls_cap = "" Then
-                gf_GetSingleCustomLabelSetting = pdefValue
-            Else
-                gf_GetSingleCustomLabelSetting = ls_cap
-            End If
-        Catch ex As Exception
-            gf_GetSingleCustomLabelSetting = pdefValue
-        End Try
-
-
-    End Function
-
 
 #End Region
 

@@ -67,59 +67,6 @@ Partial Public Module mdlReports
 	End Sub
 
 	''' <summary>
-	''' Builds an ORDER BY expression ranking AccountList.AccountTypeID. Jet (Access) uses
-	''' IIF/SWITCH and any other provider gets CASE. Both branches must give the same ranks. With
-	''' priority, type 6 ranks 0 (first); without it, type 6 ranks 13, between type 3 (12) and type
-	''' 15 (14). A type ID not listed gets NULL. On any error, including a missing gs_DataProvider
-	''' session value, the result is "" and the caller must cope with an empty expression.
-	''' </summary>
-	Public Function gf_SetAccountOrderBy(Optional ByVal lb_ExpAccountIsPriorty As Boolean = False) As String
-
-		Try
-
-			If lb_ExpAccountIsPriorty = True Then
-
-				If HttpContext.Current.Session("gs_DataProvider").ToUpper = "JET" Then
-
-					Dim ls_Assest As String
-					' IIF sends the first ten type IDs to the first SWITCH and the rest to the
-					' second. The ID list in IIF must match the first SWITCH exactly, or an ID
-					' lands in the SWITCH that does not list it and gets NULL.
-					ls_Assest = "IIF(AccountList.AccountTypeID=6 OR AccountList.AccountTypeID=2 OR AccountList.AccountTypeID=1 OR AccountList.AccountTypeID=11 OR AccountList.AccountTypeID=12 OR AccountList.AccountTypeID=7 OR AccountList.AccountTypeID=0 OR AccountList.AccountTypeID=4 OR AccountList.AccountTypeID=13 OR AccountList.AccountTypeID=9,"
-					ls_Assest &= "SWITCH (AccountList.AccountTypeID=6,0,AccountList.AccountTypeID=2,1,AccountList.AccountTypeID=1,2,AccountList.AccountTypeID=11,3,AccountList.AccountTypeID=12,4,AccountList.AccountTypeID=7,5,AccountList.AccountTypeID=0,6,AccountList.AccountTypeID=4,7,AccountList.AccountTypeID=13,8,AccountList.AccountTypeID=9,9),"
-					ls_Assest &= "SWITCH(AccountList.AccountTypeID=5,10,AccountList.AccountTypeID=8,11,AccountList.AccountTypeID=3,12,AccountList.AccountTypeID=15,13,AccountList.AccountTypeID=14,14,AccountList.AccountTypeID=10,15))"
-					Return ls_Assest
-
-				Else
-					' These ranks must mirror the Jet branch above: 6→0, 2→1 … 10→15.
-					Return "CASE AccountList.AccountTypeID WHEN 6 THEN 0 WHEN 2 THEN 1 WHEN 1 THEN 2 WHEN 11 THEN 3 WHEN 12 THEN 4 WHEN 7 THEN 5 WHEN 0 THEN 6 WHEN 4 THEN 7 WHEN 13 THEN 8 WHEN 9 THEN 9 WHEN 5 THEN 10 WHEN 8 THEN 11 WHEN 3 THEN 12  WHEN 15 THEN 13 WHEN 14 THEN 14 WHEN 10 THEN 15 END"
-				End If
-
-			Else
-
-				If HttpContext.Current.Session("gs_DataProvider").ToUpper = "JET" Then
-
-					Dim ls_NoAssest As String
-					ls_NoAssest = "IIF(AccountList.AccountTypeID=2 OR AccountList.AccountTypeID=1 OR AccountList.AccountTypeID=11 OR AccountList.AccountTypeID=12 OR AccountList.AccountTypeID=7 OR AccountList.AccountTypeID=0 OR AccountList.AccountTypeID=4 OR AccountList.AccountTypeID=13 OR AccountList.AccountTypeID=9 OR AccountList.AccountTypeID=5,"
-					ls_NoAssest &= "SWITCH (AccountList.AccountTypeID=2,1,AccountList.AccountTypeID=1,2,AccountList.AccountTypeID=11,3,AccountList.AccountTypeID=12,4,AccountList.AccountTypeID=7,5,AccountList.AccountTypeID=0,6,AccountList.AccountTypeID=4,7,AccountList.AccountTypeID=13,8,AccountList.AccountTypeID=9,9,AccountList.AccountTypeID=5,10),"
-					ls_NoAssest &= "SWITCH(AccountList.AccountTypeID=8,11,AccountList.AccountTypeID=3,12,AccountList.AccountTypeID=6,13,AccountList.AccountTypeID=15,14,AccountList.AccountTypeID=14,15,AccountList.AccountTypeID=10,16))"
-					Return ls_NoAssest
-
-				Else
-					' These ranks must mirror the Jet branch above: 2→1 … 6→13 … 10→16.
-					Return "CASE AccountList.AccountTypeID WHEN 2 THEN 1 WHEN 1 THEN 2 WHEN 11 THEN 3 WHEN 12 THEN 4 WHEN 7 THEN 5 WHEN 0 THEN 6 WHEN 4 THEN 7 WHEN 13 THEN 8 WHEN 9 THEN 9 WHEN 5 THEN 10 WHEN 8 THEN 11 WHEN 3 THEN 12 WHEN 6 THEN 13 WHEN 15 THEN 14 WHEN 14 THEN 15 WHEN 10 THEN 16 END"
-				End If
-
-			End If
-
-		Catch ex As Exception
-			gp_LogExceptionHandler(ex, False)
-			Return ""
-		End Try
-
-	End Function
-
-	''' <summary>
 	''' pReportName is updated after each step, so an exception leaves it partly relabelled rather
 	''' than unchanged.
 	''' </summary>

@@ -12,30 +12,6 @@ Imports CrystalDecisions.ReportAppServer
 
 Partial Public Module mdlReports
 
-    ''' <summary>
-    ''' Replaces characters that Windows forbids in file and folder names, plus the apostrophe.
-    ''' Because the parameter is ByRef, the caller's variable is changed too. On Error Resume Next
-    ''' means a Nothing input comes back as Nothing.
-    ''' </summary>
-    Public Function gf_CleanFileName(ByRef pFolderOrFileName As String)
-        On Error Resume Next
-        Dim loString As String = pFolderOrFileName.Trim
-        loString = loString.Replace("\", "-")
-        loString = loString.Replace("/", "-")
-        loString = loString.Replace(":", " ")
-        loString = loString.Replace("*", " ")
-        loString = loString.Replace("?", " ")
-        ' Double quotes are removed rather than turned into spaces.
-        loString = loString.Replace("""", "")
-        loString = loString.Replace("<", " ")
-        loString = loString.Replace(">", " ")
-        loString = loString.Replace("|", " ")
-        loString = loString.Replace("'", " ")
-
-        pFolderOrFileName = loString
-        Return pFolderOrFileName
-    End Function
-
     '=======================================================================================
     '=======================================================================================
     Public Sub gp_PrintReportWithFilters(ByRef pReportFullPath As String, ByRef pFilterString As String, Optional ByVal strformulaName() As String = Nothing, Optional ByVal strformulaValue() As String = Nothing)
