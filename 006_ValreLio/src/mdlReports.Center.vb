@@ -18,7 +18,8 @@ Partial Public Module mdlReports
 
     ''' <summary>
     ''' The session's settings once the connector has set the database and user: log folder and
-    ''' error display from the settings file, culture separators, decimal places and custom labels.
+    ''' error display from the settings file, culture separators, decimal places, custom labels and
+    ''' the main security (all granted unless security is on), as the log-in sets them.
     ''' </summary>
     Public Sub gp_LoadInitialApplicationSetting()
         Dim sFile As String = HttpContext.Current.Session("gs_SettingPath")
@@ -28,6 +29,8 @@ Partial Public Module mdlReports
         gp_InitializeGlobilization()
         gp_SetDecFormat()
         gp_GetCustomLabels()
+        HttpContext.Current.Session("MainSecurity_FileAttach") = True
+        If CBool(HttpContext.Current.Session("gb_SecurityOn")) Then gp_GetMainSecurity(HttpContext.Current.Session("gs_UserID"))
     End Sub
 
     ''' <summary>Payment link of an invoice to the PayPal account set in the session (gs_Payment_Link_URL).</summary>
@@ -48,9 +51,9 @@ Partial Public Module mdlReports
         Return Regex.Replace(pSelectionFormula, "\{(?:[^}.]*\.)?([^}]*)\}", "$1").Replace("""", "'").Trim
     End Function
 
-    ''' <summary>The address of the site the report centre belongs to, e.g. "http://host:8080".</summary>
+    ''' <summary>The address of the report centre application, e.g. "http://host:8080/ReportCenter".</summary>
     Public Function gf_CurrentAppURL() As String
-        Return HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority)
+        Return HttpContext.Current.Request.Url.GetLeftPart(UriPartial.Authority) & HttpContext.Current.Request.ApplicationPath.TrimEnd("/"c)
     End Function
 
     ''' <summary>The text with its trailing number raised by one, or "1" appended: "Report" gives "Report1", "Report1" gives "Report2".</summary>
