@@ -134,7 +134,7 @@ Public Class frmNewdatabase
                     ls_Err = ls_Err + "Error Stack Trace :-  " + ex.StackTrace + "<BR>"
                     ls_Err = ls_Err + "Error Source :-  " + ex.Source + "<BR><BR><BR>"
                     ls_Resolution = "Please contact Web Suite administrator and refer to installation guide section - Security Permission.<BR>"
-                    ls_FullErrMsg = mdlGProc.gf_BuildHTMLErrMsg(ls_Err, ls_Resolution, "")
+                    ls_FullErrMsg = mdlWebUI.gf_BuildHTMLErrMsg(ls_Err, ls_Resolution, "")
                     Web.HttpContext.Current.Response.Write(ls_FullErrMsg)
                     Web.HttpContext.Current.Response.End()
                     Exit Sub
@@ -143,19 +143,19 @@ Public Class frmNewdatabase
                 If cn.State = ConnectionState.Open Then
                     cn.Close()
                     cn = Nothing
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "DataProvider", "SQL", Session("gs_SettingPath"))
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "DBName", "", Session("gs_SettingPath"))
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "ServerName", ls_SQLServerName, Session("gs_SettingPath"))
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "InitialCatalog", ls_DatabaseName, Session("gs_SettingPath"))
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "UID", ls_DBUserID, Session("gs_SettingPath"))
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "PWD", DoEncrypt(ls_DBPassword), Session("gs_SettingPath"))
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "UseWinAuth", CInt(chkUseWinAuth.Checked), Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DataProvider", "SQL", Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", "", Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ServerName", ls_SQLServerName, Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "InitialCatalog", ls_DatabaseName, Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "UID", ls_DBUserID, Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "PWD", DoEncrypt(ls_DBPassword), Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "UseWinAuth", CInt(chkUseWinAuth.Checked), Session("gs_SettingPath"))
 
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "ShowErrors", "-1", Session("gs_SettingPath"))
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "BQAPPMODE", "Exists", Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ShowErrors", "-1", Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "BQAPPMODE", "Exists", Session("gs_SettingPath"))
 
                     Dim ls_StartTime As String
-                    ls_StartTime = mdlGProc.ff_GetSettings("APPSETTINGS", "DataMode", Session("gs_SettingPath"))
+                    ls_StartTime = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DataMode", Session("gs_SettingPath"))
 
                     Try
                         If ls_StartTime = "" Then
@@ -163,14 +163,14 @@ Public Class frmNewdatabase
                             ld_StartTime = Now()
                             ld_StartTime = ld_StartTime.AddDays(15)
                             ls_StartTime = DoEncrypt(ld_StartTime.ToShortDateString)
-                            mdlGProc.ff_WriteSettings("APPSETTINGS", "DataMode", ls_StartTime, Session("gs_SettingPath"))
+                            TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DataMode", ls_StartTime, Session("gs_SettingPath"))
                         End If
                     Catch Exp As Exception
                         Dim ld_StartTime As Date
                         ld_StartTime = Now()
                         ld_StartTime = ld_StartTime.AddDays(-1)
                         ls_StartTime = DoEncrypt(ld_StartTime.ToShortDateString)
-                        mdlGProc.ff_WriteSettings("APPSETTINGS", "DataMode", ls_StartTime, Session("gs_SettingPath"))
+                        TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DataMode", ls_StartTime, Session("gs_SettingPath"))
                     End Try
                     lnErrNo = 0
                 End If
@@ -185,31 +185,31 @@ Public Class frmNewdatabase
 
         If lnErrNo = 0 Then
 
-            mdlGProc.ff_WriteSettings("APPSETTINGS", "BQAPPMODE", "Exists", Session("gs_SettingPath"))
+            TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "BQAPPMODE", "Exists", Session("gs_SettingPath"))
 
             If chkSQLDB.Checked = False Then
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "DataProvider", "JET", Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "DBName", ls_DatabaseName, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DataProvider", "JET", Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", ls_DatabaseName, Session("gs_SettingPath"))
 
                 Dim ls_pass As String
                 ls_pass = DoEncrypt(ls_UserID)
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "Password", ls_pass, Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "ProdCode", DoEncrypt("WS2017E"), Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "Password", ls_pass, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ProdCode", DoEncrypt("WS2017E"), Session("gs_SettingPath"))
 
                 txtDatabaseName.Text = ls_DatabaseName
 
                 gp_ApplyFolderFilePermission(ls_DatabaseName)
             Else
 
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "DataProvider", "SQL", Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "DBName", "", Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "ServerName", ls_SQLServerName, Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "InitialCatalog", ls_DatabaseName, Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "UID", ls_DBUserID, Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "PWD", DoEncrypt(ls_DBPassword), Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "UseWinAuth", CInt(chkUseWinAuth.Checked), Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DataProvider", "SQL", Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", "", Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ServerName", ls_SQLServerName, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "InitialCatalog", ls_DatabaseName, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "UID", ls_DBUserID, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "PWD", DoEncrypt(ls_DBPassword), Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "UseWinAuth", CInt(chkUseWinAuth.Checked), Session("gs_SettingPath"))
 
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "ProdCode", DoEncrypt("WS2017E"), Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ProdCode", DoEncrypt("WS2017E"), Session("gs_SettingPath"))
 
             End If
 
@@ -223,21 +223,21 @@ Public Class frmNewdatabase
                 mdlGProc.gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "GENERAL_INVOICE_LOCATION", txtInvoicesLocation.Text.Trim, False, "")
             End If
 
-            mdlGProc.ff_WriteSettings("APPSETTINGS", "ShowErrors", "-1", Session("gs_SettingPath"))
+            TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ShowErrors", "-1", Session("gs_SettingPath"))
 
             If Not txtReportsLocation.Text.Trim = "" Then
                 If System.IO.Directory.Exists(txtReportsLocation.Text.Trim) Then
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "ReportsPath", txtReportsLocation.Text.Trim, Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ReportsPath", txtReportsLocation.Text.Trim, Session("gs_SettingPath"))
                 Else
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "ReportsPath", Server.MapPath("..\Reports"), Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ReportsPath", Server.MapPath("..\Reports"), Session("gs_SettingPath"))
                 End If
             End If
 
             If Not txtInvoicesLocation.Text.Trim = "" Then
                 If IO.Directory.Exists(txtInvoicesLocation.Text.Trim) Then
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "InvoicesPath", txtInvoicesLocation.Text.Trim, Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "InvoicesPath", txtInvoicesLocation.Text.Trim, Session("gs_SettingPath"))
                 Else
-                    mdlGProc.ff_WriteSettings("APPSETTINGS", "InvoicesPath", Server.MapPath("..\Invoices"), Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "InvoicesPath", Server.MapPath("..\Invoices"), Session("gs_SettingPath"))
                 End If
             End If
 
@@ -268,7 +268,7 @@ Public Class frmNewdatabase
 
                     End Try
                 End If
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "FileAttachmentPath", ls_FileAttachmentPath, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "FileAttachmentPath", ls_FileAttachmentPath, Session("gs_SettingPath"))
             End If
 
             Dim ls_CheckPath As String = ""
@@ -298,8 +298,8 @@ Public Class frmNewdatabase
 
                     End Try
                 End If
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "LogPath", ls_CheckPath, Session("gs_SettingPath"))
-                mdlGProc.ff_WriteSettings("APPSETTINGS", "LogEvents", chkLogPath.Checked, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "LogPath", ls_CheckPath, Session("gs_SettingPath"))
+                TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "LogEvents", chkLogPath.Checked, Session("gs_SettingPath"))
 
             End If
 
@@ -309,7 +309,7 @@ Public Class frmNewdatabase
 
                 If Session("gs_DataProvider").ToString.ToUpper = "SQL" Then
                     Try
-                        Call gf_CreateSQLAccounts(CType(Session("cnGlobal"), OleDbConnection), "")
+                        Call BQWCFAPIClass.mdlGlobal.gf_CreateSQLAccounts(gf_SqlNative(Session("cnGlobal")))
                     Catch ex As Exception
 
                     End Try
@@ -436,46 +436,46 @@ Public Class frmNewdatabase
         Dim ls_File As String = ""
         Try
             ls_File = "Fixed Invoices\Fixed Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_FIXEDINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_FIXEDINV", ls_File, False, "")
 
             ls_File = "Hourly Invoices\Hourly Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_HOURLYINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_HOURLYINV", ls_File, False, "")
 
             ls_File = "Hourly Invoices\Hourly Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_HNTEINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_HNTEINV", ls_File, False, "")
 
             ls_File = "Hourly Invoices\Hourly Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_MARKETINGINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_MARKETINGINV", ls_File, False, "")
 
             ls_File = "Hourly Invoices\Hourly Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_OVERHEADINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_OVERHEADINV", ls_File, False, "")
 
             ls_File = "Fixed Invoices\Fixed Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_PERCENTAGEINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_PERCENTAGEINV", ls_File, False, "")
 
             ls_File = "Fixed Invoices\Fixed Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_RECURRINGINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_RECURRINGINV", ls_File, False, "")
 
             ls_File = "Fixed Invoices\Fixed Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_RECURRINGPLUSHOURLYINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_RECURRINGPLUSHOURLYINV", ls_File, False, "")
 
             ls_File = "Fixed Invoices\Fixed Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_RNTEINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_RNTEINV", ls_File, False, "")
 
             ls_File = "Manual Invoices\Manual Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_MANUALINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_MANUALINV", ls_File, False, "")
 
             ls_File = "Joint Invoices\Joint Invoice.rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_JOINTINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_JOINTINV", ls_File, False, "")
 
             ls_File = "Cost Plus Invoices\Cost Plus(by emp title).rpc"
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_COSTPLUSINV", ls_File, False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "REPORTS_COSTPLUSINV", ls_File, False, "")
 
         Catch ex As Exception
         End Try
 
         If Not Globalization.RegionInfo.CurrentRegion.DisplayName.ToString.ToUpper = "UNITED STATES" Then
-            gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "FRMPROJECT_SHOW_GST", "-1", False, "")
+            gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "FRMPROJECT_SHOW_GST", "-1", False, "")
         End If
 
     End Sub
@@ -862,7 +862,7 @@ Public Class frmNewdatabase
     End Sub
 
     Public Sub fp_updateBQSTable()
-        gf_WriteSettingsMain(CType(Session("cnGlobal"), OleDbConnection), "CHANGE_TRANSACTIONTABLE", "TRUE", False, "")
+        gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "CHANGE_TRANSACTIONTABLE", "TRUE", False, "")
     End Sub
 
     Public Sub fp_ImportEmpSecurityTemplate()
@@ -962,20 +962,20 @@ Public Class frmNewdatabase
             End If
             Try
                 If Session("DBProviderType").ToString.ToUpper = "JET" Then
-                    txtDatabaseName.Text = mdlGProc.ff_GetSettings("APPSETTINGS", "DBName", Session("gs_SettingPath"))
+                    txtDatabaseName.Text = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName", Session("gs_SettingPath"))
                 Else
-                    txtSQLServerName.Text = mdlGProc.ff_GetSettings("APPSETTINGS", "ServerName", Session("gs_SettingPath"))
-                    txtDatabaseName.Text = mdlGProc.ff_GetSettings("APPSETTINGS", "InitialCatalog", Session("gs_SettingPath"))
-                    txtSQLUserID.Text = mdlGProc.ff_GetSettings("APPSETTINGS", "UID", Session("gs_SettingPath"))
-                    txtSQLPassword.Text = DoDecrypt(mdlGProc.ff_GetSettings("APPSETTINGS", "PWD", Session("gs_SettingPath")))
-                    chkUseWinAuth.Checked = mdlGProc.ff_GetSettings("APPSETTINGS", "UseWinAuth", Session("gs_SettingPath"))
+                    txtSQLServerName.Text = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "ServerName", Session("gs_SettingPath"))
+                    txtDatabaseName.Text = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "InitialCatalog", Session("gs_SettingPath"))
+                    txtSQLUserID.Text = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "UID", Session("gs_SettingPath"))
+                    txtSQLPassword.Text = DoDecrypt(TimeLockRegLic.ff_GetSettings("APPSETTINGS", "PWD", Session("gs_SettingPath")))
+                    chkUseWinAuth.Checked = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "UseWinAuth", Session("gs_SettingPath"))
                 End If
             Catch ex As Exception
 
             End Try
 
             Try
-                Dim ls_FileAttachmentPath As String = mdlGProc.ff_GetSettings("APPSETTINGS", "FileAttachmentPath", Session("gs_SettingPath"))
+                Dim ls_FileAttachmentPath As String = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "FileAttachmentPath", Session("gs_SettingPath"))
 
                 If ls_FileAttachmentPath = "" Then
                     ls_FileAttachmentPath = Server.MapPath(".").Substring(0, Server.MapPath(".").IndexOf(":") + 1) + "\BillQuickData\2017\FileAttachment\"
@@ -990,7 +990,7 @@ Public Class frmNewdatabase
 
             Try
                 Dim ls_ReportsPath As String = ""
-                ls_ReportsPath = mdlGProc.ff_GetSettings("APPSETTINGS", "ReportsPath", Session("gs_SettingPath"))
+                ls_ReportsPath = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "ReportsPath", Session("gs_SettingPath"))
                 If ls_ReportsPath = "" Then
                     ls_ReportsPath = Server.MapPath("..\Reports")
                 End If
@@ -1003,7 +1003,7 @@ Public Class frmNewdatabase
 
             Try
                 Dim ls_invoicePath As String = ""
-                ls_invoicePath = mdlGProc.ff_GetSettings("APPSETTINGS", "InvoicesPath", Session("gs_SettingPath"))
+                ls_invoicePath = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "InvoicesPath", Session("gs_SettingPath"))
                 If ls_invoicePath = "" Then
                     ls_invoicePath = Server.MapPath("..\Invoices")
                 End If
@@ -1017,7 +1017,7 @@ Public Class frmNewdatabase
             Try
                 Dim ls_LogPath As String = ""
 
-                ls_LogPath = mdlGProc.ff_GetSettings("APPSETTINGS", "LogPath", Session("gs_SettingPath"))
+                ls_LogPath = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "LogPath", Session("gs_SettingPath"))
                 If String.IsNullOrEmpty(ls_LogPath) Then
                     ls_LogPath = Server.MapPath(".").Substring(0, Server.MapPath(".").IndexOf(":") + 1) + "\BillQuickData\2017\"
                 End If
@@ -1025,7 +1025,7 @@ Public Class frmNewdatabase
                 txtLogPath.Text = ls_LogPath
 
                 Dim ls_LogOption As String = ""
-                ls_LogOption = mdlGProc.ff_GetSettings("APPSETTINGS", "LogEvents", Session("gs_SettingPath"))
+                ls_LogOption = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "LogEvents", Session("gs_SettingPath"))
                 If String.IsNullOrEmpty(ls_LogOption) Then
                     ls_LogOption = "0"
                 End If

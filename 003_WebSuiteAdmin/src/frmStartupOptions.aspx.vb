@@ -278,7 +278,7 @@ Public Class frmStartupOptions
                 End If
 
                 If ls_PWD <> "" Then
-                    ls_PWD = mdlGEncryption.DoDecrypt(ls_PWD)
+                    ls_PWD = mdlEncryption.DoDecrypt(ls_PWD)
                 Else
                     ls_PWD = "admin"
                 End If
@@ -324,22 +324,22 @@ Public Class frmStartupOptions
 
             Dim lsEncrypted As String
 
-            lsEncrypted = mdlGEncryption.DoEncrypt(ls_PWD)
+            lsEncrypted = mdlEncryption.DoEncrypt(ls_PWD)
 
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "Password", lsEncrypted, Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "Password", lsEncrypted, Session("gs_SettingPath"))
 
-            lsEncrypted = mdlGEncryption.DoEncrypt("WS2017E")
+            lsEncrypted = mdlEncryption.DoEncrypt("WS2017E")
 
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "ProdCode", lsEncrypted, Session("gs_SettingPath"))
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "BQAPPMODE", "Exists", Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ProdCode", lsEncrypted, Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "BQAPPMODE", "Exists", Session("gs_SettingPath"))
 
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "DataProvider", "JET", Session("gs_SettingPath"))
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "DBName", lsDBPath, Session("gs_SettingPath"))
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "DBName", lsDBPath, Session("gs_SettingPath"))
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "FileAttachmentPath", lsFileAttchPath, Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DataProvider", "JET", Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", lsDBPath, Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", lsDBPath, Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "FileAttachmentPath", lsFileAttchPath, Session("gs_SettingPath"))
 
             ' Set Display Error Settings to = True
-            Call mdlGProc.ff_WriteSettings("APPSETTINGS", "ShowErrors", "-1", Session("gs_SettingPath"))
+            Call TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ShowErrors", "-1", Session("gs_SettingPath"))
 
             txtMessage.Text = "Sample Opened sucessfully."
         Else
