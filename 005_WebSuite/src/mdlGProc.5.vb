@@ -155,6 +155,7 @@ Partial Public Module mdlGProc
         Dim strSettingPath As String = Current.Server.MapPath("..") + "\Setting\BQWEBIS2017.ini"
 
         Current.Session("gs_SettingPath") = strSettingPath
+        Current.Session("strAdminPage") = "/Admin/frmStartupOptions.aspx?ReturnURL=" & Current.Server.UrlEncode(Current.Request.Url.GetLeftPart(UriPartial.Path)) & "&ReturnPath=" & Current.Server.UrlEncode(Current.Server.MapPath(".."))
 
         Current.Session("ID") = Current.Session.SessionID
 

@@ -1,0 +1,109 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Web
+Imports System.Web.SessionState
+Imports System.Web.UI
+Imports Xunit
+
+' The admin site (003): the company file chosen on its page is what the web suite (005) connects to.
+Public Class AdminTests
+
+    ' frmNewdatabase with the controls its markup declares, clicked as the user does.
+    Private Class NewDatabasePage
+        Inherits WebSuiteAdmin.frmNewdatabase
+        Public Sub New()
+            For Each p In GetType(WebSuiteAdmin.frmNewdatabase).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+                If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(Me, Activator.CreateInstance(p.PropertyType))
+            Next
+        End Sub
+        Public Function Choose(ByVal pDB As String, ByVal pServer As String, ByVal pUser As String, ByVal pPwd As String, ByVal pFolder As String) As String
+            txtDatabaseName.Text = pDB
+            chkSQLDB.Checked = pServer <> ""
+            txtSQLServerName.Text = pServer
+            txtSQLUserID.Text = pUser
+            txtSQLPassword.Text = pPwd
+            txtFileAttachment.Text = pFolder
+            txtLogPath.Text = pFolder
+            Try
+                cmdOK_Click(Nothing, EventArgs.Empty)
+            Catch ex As NotImplementedException ' Mono's OleDb: the suite's connection to the data host ends here
+            End Try
+            Return txtMessage.Text
+        End Function
+    End Class
+
+    ' frmStartupOptions with the controls its markup declares, opened at a link.
+    Private Class StartupPage
+        Inherits WebSuiteAdmin.frmStartupOptions
+        Public Sub New()
+            For Each p In GetType(WebSuiteAdmin.frmStartupOptions).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+                If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(Me, Activator.CreateInstance(p.PropertyType))
+            Next
+            radCompanyFileOptions.Items.Add("0") : radCompanyFileOptions.Items.Add("1") : radCompanyFileOptions.Items.Add("2")
+        End Sub
+        Public Sub Open()
+            Record.Exception(Sub() ProcessRequest(HttpContext.Current)) ' it hands on to frmNewdatabase, which needs the host
+        End Sub
+    End Class
+
+    ' A request with its session, made the current one.
+    Private Shared Function NewContext(ByVal pUrl As String) As HttpContext
+        AppDomain.CurrentDomain.SetData(".appPath", Path.GetTempPath()) ' as the host sets them for a page
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        Dim u As New Uri(pUrl)
+        Dim context As New HttpContext(New HttpRequest(u.Segments.Last, u.GetLeftPart(UriPartial.Path), u.Query.TrimStart("?"c)), New HttpResponse(New StringWriter))
+        SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        HttpContext.Current = context
+        Return context
+    End Function
+
+    <Fact>
+    Public Sub AdminLinkOfTheLogInOpensTheSuitesSettings()
+        Dim login = NewContext("http://127.0.0.1/Web/default.aspx")
+        Try
+            WebSuite.mdlGProc.gf_DoPostLoginWork("u", "p", "h")
+            Dim admin = NewContext("http://127.0.0.1" & login.Session("strAdminPage"))
+            Call New StartupPage().Open()
+            ' A test host maps no folder (MapPath gives ""), so the two paths agree here up to the folder.
+            Assert.Equal(login.Session("gs_SettingPath").Replace("\", "/"), admin.Session("gs_SettingPath").Replace("\", "/").Replace("//", "/"))
+            Assert.Equal("http://127.0.0.1/Web/default.aspx", admin.Session("strRequestReturnURL"))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
+    ' Runs the choice in a session of the admin site; returns the session, as 005's connection code left it.
+    Private Shared Function Choose(ByVal pMode As String, ByRef pMessage As String, ByVal ParamArray pArgs() As String) As HttpSessionState
+        Dim root = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(root, "Setting"))
+        Dim context = NewContext("http://127.0.0.1/Admin/frmNewdatabase.aspx")
+        context.Session("DBMode") = pMode
+        context.Session("gs_SettingPath") = root & "\Setting\BQWEBIS2017.ini"
+        Try
+            pMessage = New NewDatabasePage().Choose(pArgs(0), pArgs(1), pArgs(2), pArgs(3), root)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Return context.Session
+    End Function
+
+    <Fact>
+    Public Sub CompanyFileChosenHereIsTheOneTheWebSuiteConnectsTo()
+        Dim msg As String = ""
+        Dim s = Choose("NEW", msg, "Acme", "srv1", "bq", "p'w;rd-2017")
+        Assert.Equal("Provider=SQLOLEDB;Data Source=srv1;Initial Catalog=Acme;User ID=bq;Password=p'w;rd-2017", s("gs_ConnectString"))
+        Assert.Equal("WS2017E", s("ProdCode"))
+        s = Choose("OPEN", msg, "/data/Acme.mdb", "", "", "")
+        Assert.Equal("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=/data/Acme.mdb;Jet OLEDB:Database Password=admin", s("gs_ConnectString"))
+        Assert.Equal("WS2017E", s("ProdCode"))
+    End Sub
+
+    <Fact>
+    Public Sub OpeningAServerDatabaseWithoutLoginChangesNoSetting()
+        Dim msg As String = ""
+        Dim s = Choose("OPEN", msg, "Acme", "srv1", "bq", "")
+        Assert.Equal("You need to provide SQL Server name, database name, User ID and Password.", msg)
+        Assert.Equal("", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DataProvider", s("gs_SettingPath")))
+    End Sub
+
+End Class
