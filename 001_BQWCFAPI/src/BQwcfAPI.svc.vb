@@ -43,33 +43,33 @@ Public Class BQOService
                     Dim sEmpID As String = String.Empty
                     Dim adID As String = oWebsuiteHostWS.GetAccountDetailID(pUserID, bqconnection.CompanyName, bqconnection.AccountID)
 
-                    Dim getEmpID As BQEStringData
+                    Dim getEmpID As BRINOMEXStringData
                     Dim httpClientGetEmp As HttpClient = New HttpClient()
                     Dim resultEmpID As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmpID?TokenID=" & getValidateUser.TokenString & "&adID=" & adID).Result
-                    getEmpID = JsonConvert.DeserializeObject(Of BQEStringData)(resultEmpID.Content.ReadAsStringAsync().Result)
+                    getEmpID = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(resultEmpID.Content.ReadAsStringAsync().Result)
 
 
                     sEmpID = getEmpID.StringDataValue
                     getValidateUser.EmployeeID = sEmpID
                     Dim isSecurityOn As Boolean
                     Dim isSecurityOnData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetIsSecurityOn?TokenID=" & getValidateUser.TokenString).Result
-                    Dim getIsSecurityOn = JsonConvert.DeserializeObject(Of BQEStringData)(isSecurityOnData.Content.ReadAsStringAsync().Result)
+                    Dim getIsSecurityOn = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(isSecurityOnData.Content.ReadAsStringAsync().Result)
                     isSecurityOn = Convert.ToBoolean(getIsSecurityOn.StringDataValue)
 
                     Dim TimeEntrySecurity As String = Nothing
                     Dim timeEntrySecurityData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeSecurity?TokenID=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID & "&ModuleID=8").Result
-                    Dim getTimeEntrySecurity = JsonConvert.DeserializeObject(Of BQEStringData)(timeEntrySecurityData.Content.ReadAsStringAsync().Result)
+                    Dim getTimeEntrySecurity = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(timeEntrySecurityData.Content.ReadAsStringAsync().Result)
                     TimeEntrySecurity = getTimeEntrySecurity.StringDataValue
 
                     Dim ExpenseLogSecurity As String = Nothing
                     Dim expenseLogSecurityData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeSecurity?TokenID=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID & "&ModuleID=10").Result
-                    Dim getExpenseLogSecurity = JsonConvert.DeserializeObject(Of BQEStringData)(expenseLogSecurityData.Content.ReadAsStringAsync().Result)
+                    Dim getExpenseLogSecurity = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(expenseLogSecurityData.Content.ReadAsStringAsync().Result)
                     ExpenseLogSecurity = getExpenseLogSecurity.StringDataValue
 
                     getValidateUser.TokenString += Convert.ToInt32(isSecurityOn) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(TimeEntrySecurity, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(ExpenseLogSecurity, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                     Dim empAttributes() As String
                     Dim empAttributesData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeAttributes?TokenID=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID).Result
-                    Dim empAttributesValues = JsonConvert.DeserializeObject(Of BQEStringData)(empAttributesData.Content.ReadAsStringAsync().Result)
+                    Dim empAttributesValues = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(empAttributesData.Content.ReadAsStringAsync().Result)
                     empAttributes = empAttributesValues.StringDataValue.Split("|"c)
                     If empAttributes.Length > 0 Then
                         getValidateUser.SubmitTo = CType(empAttributes(0), Integer)
@@ -78,7 +78,7 @@ Public Class BQOService
                     End If
                     Dim resultWebSuitverVersion As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetWebSuiteVersion?TokenID=" & getValidateUser.TokenString).Result
                     If resultWebSuitverVersion.IsSuccessStatusCode Then
-                        Dim websuiteVersionData As BQEStringData = JsonConvert.DeserializeObject(Of BQEStringData)(resultWebSuitverVersion.Content.ReadAsStringAsync().Result)
+                        Dim websuiteVersionData As BRINOMEXStringData = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(resultWebSuitverVersion.Content.ReadAsStringAsync().Result)
                         getValidateUser.ProductVersion = CType(websuiteVersionData.StringDataValue, Integer)
                     End If
 
@@ -150,10 +150,10 @@ Public Class BQOService
                             strUseWinAuth = "0"
                         End If
                         If CBool(strUseWinAuth) Then
-                            getValidateUser.TokenString = HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBServer), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBName), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBUserID), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBPwd), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                            getValidateUser.TokenString = HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBServer), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBName), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBUserID), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBPwd), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                             sqlConnectionStringLOGIN = "Data Source=" & strDBServer & ";Initial Catalog=" & strDBName & ";Integrated Security = SSPI;"
                         Else
-                            getValidateUser.TokenString = HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBServer), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBName), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBUserID), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBQEEncryption.EncryptData(strDBPwd), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                            getValidateUser.TokenString = HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBServer), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBName), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBUserID), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData(strDBPwd), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                             sqlConnectionStringLOGIN = "Data Source=" & strDBServer & ";Initial Catalog=" & strDBName & ";User ID=" & strDBUserID & ";Password=" & strDBPwd & ";"
                         End If
                         Dim cnGlobal As SqlConnection = New SqlConnection(sqlConnectionStringLOGIN)
@@ -185,7 +185,7 @@ Public Class BQOService
                                 getValidateUser.TokenString += Convert.ToInt32(isSecurityOn) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(strTESecurity, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(strELSecurity, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
 
                                 If CBool(strUseWinAuth) Then
-                                    getValidateUser.TokenString += HttpUtility.UrlEncode(clsBQEEncryption.EncryptData("Integrated Security = SSPI"), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+                                    getValidateUser.TokenString += HttpUtility.UrlEncode(clsBRINOMEXEncryption.EncryptData("Integrated Security = SSPI"), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                                 End If
                                 Dim empAttributes() As String = clsGlobalProc.gf_getEmployeeAttributes(pUserID, cnGlobal).Split("|"c)
                                 If empAttributes.Length > 0 Then
@@ -259,8 +259,8 @@ exitCmdLogin:
     End Function
 
 
-    Public Function GetEmpID(pTokenID As String, padID As String) As BQEStringData Implements IBQOService.GetEmpID
-        Dim empID As New BQEStringData
+    Public Function GetEmpID(pTokenID As String, padID As String) As BRINOMEXStringData Implements IBQOService.GetEmpID
+        Dim empID As New BRINOMEXStringData
         Dim sEmpID As String = String.Empty
         Dim strErrMsg As String = String.Empty
         Dim cmd As New SqlClient.SqlCommand
@@ -286,8 +286,8 @@ exitCmdLogin:
         Return empID
     End Function
 
-    Public Function GetIsSecurityOn(pTokenID As String) As BQEStringData Implements IBQOService.GetIsSecurityOn
-        Dim isSecurityOnResult As New BQEStringData
+    Public Function GetIsSecurityOn(pTokenID As String) As BRINOMEXStringData Implements IBQOService.GetIsSecurityOn
+        Dim isSecurityOnResult As New BRINOMEXStringData
 
         Try
             isSecurityOnResult.StringDataValue = "True"
@@ -310,8 +310,8 @@ exitCmdLogin:
         Return isSecurityOnResult
     End Function
 
-    Public Function GetEmployeeSecurity(pTokenID As String, pEmpID As String, pModuleID As String) As BQEStringData Implements IBQOService.GetEmployeeSecurity
-        Dim sEmployeeSecurityResult As New BQEStringData
+    Public Function GetEmployeeSecurity(pTokenID As String, pEmpID As String, pModuleID As String) As BRINOMEXStringData Implements IBQOService.GetEmployeeSecurity
+        Dim sEmployeeSecurityResult As New BRINOMEXStringData
 
         Try
 
@@ -341,8 +341,8 @@ exitCmdLogin:
         Return sEmployeeSecurityResult
     End Function
 
-    Public Function GetEmployeeAttributes(pTokenID As String, pEmpID As String) As BQEStringData Implements IBQOService.GetEmployeeAttributes
-        Dim employeeAttributesResult As New BQEStringData
+    Public Function GetEmployeeAttributes(pTokenID As String, pEmpID As String) As BRINOMEXStringData Implements IBQOService.GetEmployeeAttributes
+        Dim employeeAttributesResult As New BRINOMEXStringData
 
         Try
             employeeAttributesResult.StringDataValue = ""
@@ -361,8 +361,8 @@ exitCmdLogin:
         Return employeeAttributesResult
     End Function
 
-    Public Function GetWebSuiteVersion(pTokenID As String) As BQEStringData Implements IBQOService.GetWebSuiteVersion
-        Dim versionResult As New BQEStringData
+    Public Function GetWebSuiteVersion(pTokenID As String) As BRINOMEXStringData Implements IBQOService.GetWebSuiteVersion
+        Dim versionResult As New BRINOMEXStringData
         Try
             versionResult.StringDataValue = ""
             versionResult.Message = "Failure"
@@ -1175,10 +1175,10 @@ exitCmdLogin:
                 Dim aryToken() As String
                 aryToken = pConnectionTokenID.Split(New String() {"|]"}, StringSplitOptions.None)
 
-                strSQLDataServer = clsBQEEncryption.DecryptData(aryToken(0))
-                strDBInstanceID = clsBQEEncryption.DecryptData(aryToken(1)) ' Will be used as newDBname
-                strSQLUserID = clsBQEEncryption.DecryptData(aryToken(2))
-                strSQLPWD = clsBQEEncryption.DecryptData(aryToken(3))
+                strSQLDataServer = clsBRINOMEXEncryption.DecryptData(aryToken(0))
+                strDBInstanceID = clsBRINOMEXEncryption.DecryptData(aryToken(1)) ' Will be used as newDBname
+                strSQLUserID = clsBRINOMEXEncryption.DecryptData(aryToken(2))
+                strSQLPWD = clsBRINOMEXEncryption.DecryptData(aryToken(3))
 
                 Dim lngstatusCode As Integer
                 Dim strErrorMessage As String = String.Empty
@@ -2110,11 +2110,11 @@ exitCmdLogin:
             If pDecode Then pTokenID = HttpUtility.UrlDecode(pTokenID, System.Text.Encoding.UTF8)
 
             aryToken = pTokenID.Split(New String() {"|]"}, StringSplitOptions.None)
-            strDBServer = clsBQEEncryption.DecryptData(aryToken(0))
-            strDBName = clsBQEEncryption.DecryptData(aryToken(1))
-            strDBUserID = clsBQEEncryption.DecryptData(aryToken(2))
-            strDBPwd = clsBQEEncryption.DecryptData(aryToken(3))
-            If aryToken.Length > 8 Then strDBTrustedWinAuth = clsBQEEncryption.DecryptData(aryToken(7))
+            strDBServer = clsBRINOMEXEncryption.DecryptData(aryToken(0))
+            strDBName = clsBRINOMEXEncryption.DecryptData(aryToken(1))
+            strDBUserID = clsBRINOMEXEncryption.DecryptData(aryToken(2))
+            strDBPwd = clsBRINOMEXEncryption.DecryptData(aryToken(3))
+            If aryToken.Length > 8 Then strDBTrustedWinAuth = clsBRINOMEXEncryption.DecryptData(aryToken(7))
             clsGlobalProc.maxNumberOfRecords = My.MySettings.Default.NumberOfRecords
             If strDBTrustedWinAuth = "" Then
                 constr = "Persist Security Info=True;Data Source=" & strDBServer & ";Initial Catalog=" & strDBName & ";User ID=" & strDBUserID & ";Password=" & strDBPwd & ";"
@@ -2137,7 +2137,7 @@ exitCmdLogin:
         Dim strDBName As String = String.Empty
 
         aryToken = pTokenID.Split(New String() {"|]"}, StringSplitOptions.None)
-        strDBName = clsBQEEncryption.DecryptData(aryToken(1))
+        strDBName = clsBRINOMEXEncryption.DecryptData(aryToken(1))
 
         Return strDBName
     End Function
@@ -2150,10 +2150,10 @@ exitCmdLogin:
             Dim strDBServer As String = String.Empty, strDBName As String = String.Empty, strDBUserID As String = String.Empty, strDBPwd As String = String.Empty, strDBTrustedWinAuth As String = String.Empty
 
             aryToken = pTokenID.Split(New String() {"|]"}, StringSplitOptions.None)
-            strDBServer = clsBQEEncryption.DecryptData(aryToken(0))
-            strDBName = clsBQEEncryption.DecryptData(aryToken(1))
-            strDBUserID = clsBQEEncryption.DecryptData(aryToken(2))
-            strDBPwd = clsBQEEncryption.DecryptData(aryToken(3))
+            strDBServer = clsBRINOMEXEncryption.DecryptData(aryToken(0))
+            strDBName = clsBRINOMEXEncryption.DecryptData(aryToken(1))
+            strDBUserID = clsBRINOMEXEncryption.DecryptData(aryToken(2))
+            strDBPwd = clsBRINOMEXEncryption.DecryptData(aryToken(3))
 
             constr = "Provider=SQLOLEDB;Data Source=" & strDBServer & ";Initial Catalog=" & strDBName & ";User ID=" & strDBUserID & ";Password=" & strDBPwd & ";"
 
@@ -2175,10 +2175,10 @@ exitCmdLogin:
             Dim strDBServer As String = String.Empty, strDBName As String = String.Empty, strDBUserID As String = String.Empty, strDBPwd As String = String.Empty, strDBTrustedWinAuth As String = String.Empty
 
             aryToken = pTokenID.Split(New String() {"|]"}, StringSplitOptions.None)
-            strDBServer = clsBQEEncryption.DecryptData(aryToken(0))
+            strDBServer = clsBRINOMEXEncryption.DecryptData(aryToken(0))
             strDBName = pDatafileID
-            strDBUserID = clsBQEEncryption.DecryptData(aryToken(2))
-            strDBPwd = clsBQEEncryption.DecryptData(aryToken(3))
+            strDBUserID = clsBRINOMEXEncryption.DecryptData(aryToken(2))
+            strDBPwd = clsBRINOMEXEncryption.DecryptData(aryToken(3))
             constr = "Persist Security Info=True;Data Source=" & strDBServer & ";Initial Catalog=" & strDBName & ";User ID=" & strDBUserID & ";Password=" & strDBPwd & ";"
 
         Catch ex As System.Exception

@@ -84,19 +84,19 @@ Public Interface IBQOService
     Function GetExpenseLogCost(ByVal pTokenID As String, ByVal pEmployeeId As String, ByVal pExpId As String, ByVal pEFSId As String) As ExpenseLogCost
     <OperationContract()> _
     <WebGet(UriTemplate:="GetEmpID?tokenid={pTokenID}&adID={padID}", ResponseFormat:=WebMessageFormat.Json)>
-    Function GetEmpID(ByVal pTokenID As String, ByVal padID As String) As BQEStringData
+    Function GetEmpID(ByVal pTokenID As String, ByVal padID As String) As BRINOMEXStringData
     <OperationContract()> _
     <WebGet(UriTemplate:="GetIsSecurityOn?tokenid={pTokenID}", ResponseFormat:=WebMessageFormat.Json)>
-    Function GetIsSecurityOn(ByVal pTokenID As String) As BQEStringData
+    Function GetIsSecurityOn(ByVal pTokenID As String) As BRINOMEXStringData
     <OperationContract()> _
     <WebGet(UriTemplate:="GetEmployeeSecurity?tokenid={pTokenID}&EmpID={pEmpID}&ModuleID={pModuleID}", ResponseFormat:=WebMessageFormat.Json)>
-    Function GetEmployeeSecurity(ByVal pTokenID As String, ByVal pEmpID As String, ByVal pModuleID As String) As BQEStringData
+    Function GetEmployeeSecurity(ByVal pTokenID As String, ByVal pEmpID As String, ByVal pModuleID As String) As BRINOMEXStringData
     <OperationContract()> _
     <WebGet(UriTemplate:="GetEmployeeAttributes?tokenid={pTokenID}&EmpID={pEmpID}", ResponseFormat:=WebMessageFormat.Json)>
-    Function GetEmployeeAttributes(ByVal pTokenID As String, ByVal pEmpID As String) As BQEStringData
+    Function GetEmployeeAttributes(ByVal pTokenID As String, ByVal pEmpID As String) As BRINOMEXStringData
     <OperationContract()>
     <WebGet(UriTemplate:="GetWebSuiteVersion?tokenid={pTokenID}", ResponseFormat:=WebMessageFormat.Json)>
-    Function GetWebSuiteVersion(ByVal pTokenID As String) As BQEStringData
+    Function GetWebSuiteVersion(ByVal pTokenID As String) As BRINOMEXStringData
     <OperationContract()>
     <WebGet(UriTemplate:="CreateNewBQODatafile?tokenid={pTokenID}&CurrentVersion={pstrCurrentVersion}", ResponseFormat:=WebMessageFormat.Json)> _
     Function CreateNewBQODatafile(ByVal pTokenID As String, ByVal pstrCurrentVersion As String) As ReturnStatus

@@ -416,6 +416,11 @@ Public Class clsGlobalProc
         mdlGlobal.gp_LogExceptionHandler(ex, pIgnoreExceptionLog, pLogInfo)
 
     End Sub
+
+    ''' <summary>The error log under the name the service calls: hands on to gp_LogExceptionHandler.</summary>
+    Public Shared Sub LogError(ex As Exception, Optional pIgnoreExceptionLog As Boolean = False, Optional pLogInfo As String = "")
+        mdlGlobal.gp_LogExceptionHandler(ex, pIgnoreExceptionLog, pLogInfo)
+    End Sub
     Public Shared Function CleanString(strTobeCleaned As String) As String
 
         Return gf_CleanString(strTobeCleaned)
