@@ -29,13 +29,34 @@ Public Class ApiServiceTests
         Assert.Equal("Not a valid Token", Service.GetConversionStatus(""))
     End Sub
 
+    ' A token of encrypted parts (each ending in "=") naming a data host that is absent here.
+    Private Shared ReadOnly Token As String = String.Join("|]", {Enc.EncryptData("127.0.0.1,1"), Enc.EncryptData("BQWEBIS;Connect Timeout=2"), Enc.EncryptData("sa"), Enc.EncryptData("pw"), ""})
+
     <Fact>
     Public Sub TokenIsDecodedIntoTheDataHostConnection()
-        ' A made-up token yields no connection string; a token of encrypted parts reaches the data host,
-        ' which is absent here, so the setting falls back to its default.
+        ' A made-up token yields no connection string; a token reaches the data host, and the setting falls back to its default.
         Assert.Contains("initialization string", Assert.Single(Service.GetGlobalSettings("abc", "MISC_DECIMAL_PLACES", "2")).Message)
-        Dim sToken = String.Join("|]", {Enc.EncryptData("127.0.0.1,1"), Enc.EncryptData("BQWEBIS;Connect Timeout=2"), Enc.EncryptData("sa"), Enc.EncryptData("pw"), ""})
-        Assert.Equal("2", Assert.Single(Service.GetGlobalSettings(sToken, "MISC_DECIMAL_PLACES", "2")).Message)
+        Assert.Equal("2", Assert.Single(Service.GetGlobalSettings(Token, "MISC_DECIMAL_PLACES", "2")).Message)
+    End Sub
+
+    <Fact>
+    Public Sub WebSuiteVersionDefaultsWhenTheDatabaseNamesNone()
+        Assert.Equal("17", Service.GetWebSuiteVersion(Token).StringDataValue)
+    End Sub
+
+    <Fact>
+    Public Sub WebHostHandsTheTokenOnWhole()
+        ' As the service calls itself: TokenID, ParamID and DefaultValue where the template says tokenid, paramID, defaultValue.
+        Dim oPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        oPort.Start()
+        Dim sBase = "http://127.0.0.1:" & CType(oPort.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        oPort.Stop()
+        Using oHost As New ServiceModel.ServiceHost(GetType(BQOService), New Uri(sBase))
+            oHost.AddServiceEndpoint(GetType(IBQOService), New ServiceModel.WebHttpBinding(), "").Behaviors.Add(New QueryWebHttpBehavior)
+            oHost.Open()
+            Dim sJson = New Net.WebClient().DownloadString(sBase & "GetGlobalSettings?TokenID=" & Uri.EscapeDataString(Token) & "&ParamID=MISC_DECIMAL_PLACES&DefaultValue=2")
+            Assert.Contains("""Message"":""2""", sJson)
+        End Using
     End Sub
 
 End Class

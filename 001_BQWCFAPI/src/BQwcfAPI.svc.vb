@@ -45,30 +45,30 @@ Public Class BQOService
 
                     Dim getEmpID As BRINOMEXStringData
                     Dim httpClientGetEmp As HttpClient = New HttpClient()
-                    Dim resultEmpID As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmpID?tokenid=" & getValidateUser.TokenString & "&adID=" & adID).Result
+                    Dim resultEmpID As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmpID?TokenID=" & getValidateUser.TokenString & "&adID=" & adID).Result
                     getEmpID = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(resultEmpID.Content.ReadAsStringAsync().Result)
 
 
                     sEmpID = getEmpID.StringDataValue
                     getValidateUser.EmployeeID = sEmpID
                     Dim isSecurityOn As Boolean
-                    Dim isSecurityOnData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetIsSecurityOn?tokenid=" & getValidateUser.TokenString).Result
+                    Dim isSecurityOnData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetIsSecurityOn?TokenID=" & getValidateUser.TokenString).Result
                     Dim getIsSecurityOn = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(isSecurityOnData.Content.ReadAsStringAsync().Result)
                     isSecurityOn = Convert.ToBoolean(getIsSecurityOn.StringDataValue)
 
                     Dim TimeEntrySecurity As String = Nothing
-                    Dim timeEntrySecurityData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeSecurity?tokenid=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID & "&ModuleID=8").Result
+                    Dim timeEntrySecurityData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeSecurity?TokenID=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID & "&ModuleID=8").Result
                     Dim getTimeEntrySecurity = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(timeEntrySecurityData.Content.ReadAsStringAsync().Result)
                     TimeEntrySecurity = getTimeEntrySecurity.StringDataValue
 
                     Dim ExpenseLogSecurity As String = Nothing
-                    Dim expenseLogSecurityData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeSecurity?tokenid=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID & "&ModuleID=10").Result
+                    Dim expenseLogSecurityData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeSecurity?TokenID=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID & "&ModuleID=10").Result
                     Dim getExpenseLogSecurity = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(expenseLogSecurityData.Content.ReadAsStringAsync().Result)
                     ExpenseLogSecurity = getExpenseLogSecurity.StringDataValue
 
                     getValidateUser.TokenString += Convert.ToInt32(isSecurityOn) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(TimeEntrySecurity, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(ExpenseLogSecurity, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
                     Dim empAttributes() As String
-                    Dim empAttributesData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeAttributes?tokenid=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID).Result
+                    Dim empAttributesData As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetEmployeeAttributes?TokenID=" & getValidateUser.TokenString & "&EmpID=" & getValidateUser.EmployeeID).Result
                     Dim empAttributesValues = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(empAttributesData.Content.ReadAsStringAsync().Result)
                     empAttributes = empAttributesValues.StringDataValue.Split("|"c)
                     If empAttributes.Length > 0 Then
@@ -76,21 +76,21 @@ Public Class BQOService
                         getValidateUser.AutoApproveExpense = CType(empAttributes(1), Integer) <> 0
                         getValidateUser.AutoApproveTime = CType(empAttributes(2), Integer) <> 0
                     End If
-                    Dim resultWebSuitverVersion As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetWebSuiteVersion?tokenid=" & getValidateUser.TokenString).Result
+                    Dim resultWebSuitverVersion As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetWebSuiteVersion?TokenID=" & getValidateUser.TokenString).Result
                     If resultWebSuitverVersion.IsSuccessStatusCode Then
                         Dim websuiteVersionData As BRINOMEXStringData = JsonConvert.DeserializeObject(Of BRINOMEXStringData)(resultWebSuitverVersion.Content.ReadAsStringAsync().Result)
                         getValidateUser.ProductVersion = CType(websuiteVersionData.StringDataValue, Integer)
                     End If
 
-                    Dim resultGetAmountDecimalPlaces As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetGlobalSettings?tokenid=" & getValidateUser.TokenString & "&paramID=MISC_DECIMAL_PLACES&defaultValue=" & 2).Result
+                    Dim resultGetAmountDecimalPlaces As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetGlobalSettings?TokenID=" & getValidateUser.TokenString & "&ParamID=MISC_DECIMAL_PLACES&DefaultValue=" & 2).Result
                     Dim listAmountDecimalPlaces As List(Of ReturnStatus) = JsonConvert.DeserializeObject(Of List(Of ReturnStatus))(resultGetAmountDecimalPlaces.Content.ReadAsStringAsync().Result)
                     getValidateUser.DecimalPlacesAmount = CType(listAmountDecimalPlaces.Item(0).Message, Integer)
 
-                    Dim resultGetUnitDecimalPlaces As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetGlobalSettings?tokenid=" & getValidateUser.TokenString & "&paramID=MISC_DECIMAL_PLACES_UNITS&defaultValue=" & 2).Result
+                    Dim resultGetUnitDecimalPlaces As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetGlobalSettings?TokenID=" & getValidateUser.TokenString & "&ParamID=MISC_DECIMAL_PLACES_UNITS&DefaultValue=" & 2).Result
                     Dim listUnitDecimalPlaces As List(Of ReturnStatus) = JsonConvert.DeserializeObject(Of List(Of ReturnStatus))(resultGetUnitDecimalPlaces.Content.ReadAsStringAsync().Result)
                     getValidateUser.DecimalPlacesUnits = CType(listUnitDecimalPlaces.Item(0).Message, Integer)
 
-                    Dim resultGetRateDecimalPlaces As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetGlobalSettings?tokenid=" & getValidateUser.TokenString & "&paramID=MISC_DECIMAL_PLACES_RATE&defaultValue=" & 2).Result
+                    Dim resultGetRateDecimalPlaces As HttpResponseMessage = httpClientGetEmp.GetAsync(bqconnection.CoreAppAPIURL & "/GetGlobalSettings?TokenID=" & getValidateUser.TokenString & "&ParamID=MISC_DECIMAL_PLACES_RATE&DefaultValue=" & 2).Result
                     Dim listRateDecimalPlaces As List(Of ReturnStatus) = JsonConvert.DeserializeObject(Of List(Of ReturnStatus))(resultGetRateDecimalPlaces.Content.ReadAsStringAsync().Result)
                     getValidateUser.DecimalPlacesRate = CType(listRateDecimalPlaces.Item(0).Message, Integer)
 
@@ -2272,7 +2272,7 @@ exitCmdLogin:
         Dim iVersion As Integer = 17
         Dim strVersion As String
         strVersion = clsGlobalProc.ExecuteQueryScalar("SELECT VersionNum FROM Miscellaneous;", cnGlobal)
-        strVersion = strVersion.Substring(0, 2)
+        strVersion = Left(strVersion, 2)
         If String.IsNullOrEmpty(strVersion) Then
             iVersion = 17 'Set the default version number here
         Else
