@@ -15,7 +15,8 @@ stop
 dotnet build Enterprise.sln -nologo -v:q
 mkdir -p "$RUN/tmp"
 # The host's own config: a finalizer that throws (Mono's OleDb does) must not end the server.
-ln -sf /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$RUN/fastcgi-mono-server4.exe"
+# A copy, not a link: Mono reads the config beside the file a link points at.
+cp -fL /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$RUN/fastcgi-mono-server4.exe"
 cat > "$RUN/fastcgi-mono-server4.exe.config" <<XML
 <?xml version="1.0" encoding="utf-8"?>
 <configuration>

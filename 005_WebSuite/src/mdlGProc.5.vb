@@ -150,11 +150,8 @@ Partial Public Module mdlGProc
     Function gf_DoPostLoginWork(ByVal pUserID As String, ByVal pPassword As String, ByVal pUserHostName As String) As String
 
         Dim strMessage As String = ""
-        ' MapPath("..") resolves against the parent of the requesting page's folder, so the
-        ' settings file is found relative to that page.
-        Dim strSettingPath As String = Current.Server.MapPath("..") + "\Setting\BQWEBIS2017.ini"
-
-        Current.Session("gs_SettingPath") = strSettingPath
+        ' The settings file is the application's Setting\BQWEBIS2017.ini, wherever the log-in page is.
+        gp_InitializeSettingsFilePath()
 
         Current.Session("ID") = Current.Session.SessionID
 
