@@ -93,10 +93,10 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
                     lsSQL = "SELECT SecurityTable.* FROM SecurityTable LEFT JOIN Employee ON SecurityTable.EmployeeID = Employee.EmployeeID WHERE Employee.EmpNss='" & lsFrom(2) & "' AND (SecurityTable.ModuleID=0 OR SecurityTable.ModuleID=" & lsFrom(0) & ");"
 
                     'check if it has already a security set use that rather than the data in Session("Security_UpdateValues")
-                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, Session("cnGlobal"))
+                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, CType(Session("cnGlobal"), OleDbConnection))
                     secDaUpdate.Fill(secData, "SecurityUpdate")
                     If secData.Tables("SecurityUpdate").Rows.Count > 0 Then
-                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", Session("cnGlobal"))
+                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", CType(Session("cnGlobal"), OleDbConnection))
                         Dim seccmdb As OleDbCommandBuilder = New OleDbCommandBuilder(seccmd)
                         seccmdb.ConflictOption = ConflictOption.OverwriteChanges
                         secDaUpdate.InsertCommand = seccmdb.GetInsertCommand()
@@ -129,10 +129,10 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
                     Dim secData As New DataSet
                     lsSQL = "SELECT SecurityTable.* FROM SecurityTable LEFT JOIN Employee ON SecurityTable.EmployeeID = Employee.EmployeeID WHERE Employee.EmpNss='" & lsTo(3) & "' AND (SecurityTable.ModuleID=0 OR SecurityTable.ModuleID=" & lsFrom(0) & ");"
                     'check if it has already a security set use that rather than the data in Session("Security_UpdateValues")
-                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, Session("cnGlobal"))
+                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, CType(Session("cnGlobal"), OleDbConnection))
                     secDaUpdate.Fill(secData, "SecurityUpdate")
                     If secData.Tables("SecurityUpdate").Rows.Count > 0 Then
-                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", Session("cnGlobal"))
+                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", CType(Session("cnGlobal"), OleDbConnection))
                         Dim seccmdb As OleDbCommandBuilder = New OleDbCommandBuilder(seccmd)
                         seccmdb.ConflictOption = ConflictOption.OverwriteChanges
                         secDaUpdate.InsertCommand = seccmdb.GetInsertCommand()
@@ -166,13 +166,13 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
                 If Context.Request.Form("yesNo") = "YES" Then
                     Dim lsSQLFetchSecurity As String = "SELECT SecurityTable.* FROM SecurityTable LEFT JOIN Employee ON SecurityTable.EmployeeID = Employee.EmployeeID WHERE Employee.EmpNSS = '" & lsFrom(0) & "'"
                     lsSQLFetchSecurity &= " ;"
-                    Dim secDaUpdate As New OleDbDataAdapter(lsSQLFetchSecurity, Session("cnGlobal"))
+                    Dim secDaUpdate As New OleDbDataAdapter(lsSQLFetchSecurity, CType(Session("cnGlobal"), OleDbConnection))
                     Dim secData As New DataSet
 
                     secDaUpdate.Fill(secData, "SecurityUpdate")
 
                     If secData.Tables("SecurityUpdate").Rows.Count > 0 Then
-                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", Session("cnGlobal"))
+                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", CType(Session("cnGlobal"), OleDbConnection))
                         Dim seccmdb As OleDbCommandBuilder = New OleDbCommandBuilder(seccmd)
                         seccmdb.ConflictOption = ConflictOption.OverwriteChanges
                         secDaUpdate.InsertCommand = seccmdb.GetInsertCommand()
@@ -207,10 +207,10 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
                     Dim secData As New DataSet
                     lsSQL = "SELECT SecurityTable.* FROM SecurityTable LEFT JOIN Employee ON SecurityTable.EmployeeID = Employee.EmployeeID WHERE Employee.EmpNss='" & lsTo(3) & "' AND (SecurityTable.ModuleID=0 OR SecurityTable.ModuleID=" & lsFrom(0) & ");"
                     'check if it has already a security set use that rather than the data in Session("Security_UpdateValues")
-                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, Session("cnGlobal"))
+                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, CType(Session("cnGlobal"), OleDbConnection))
                     secDaUpdate.Fill(secData, "SecurityUpdate")
                     If secData.Tables("SecurityUpdate").Rows.Count > 0 Then
-                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", Session("cnGlobal"))
+                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", CType(Session("cnGlobal"), OleDbConnection))
                         Dim seccmdb As OleDbCommandBuilder = New OleDbCommandBuilder(seccmd)
                         seccmdb.ConflictOption = ConflictOption.OverwriteChanges
                         secDaUpdate.InsertCommand = seccmdb.GetInsertCommand()
@@ -242,13 +242,13 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
                 If Context.Request.Form("yesNo") = "YES" Then
                     Dim lsSQLFetchSecurity As String = "SELECT SecurityTable.* FROM SecurityTable LEFT JOIN Employee ON SecurityTable.EmployeeID = Employee.EmployeeID WHERE Employee.EmpNSS = '" & lsFrom(2) & "' AND (SecurityTable.ModuleID=0 OR SecurityTable.ModuleID=" & lsFrom(0) & ")"
                     lsSQLFetchSecurity &= " ;"
-                    Dim secDaUpdate As New OleDbDataAdapter(lsSQLFetchSecurity, Session("cnGlobal"))
+                    Dim secDaUpdate As New OleDbDataAdapter(lsSQLFetchSecurity, CType(Session("cnGlobal"), OleDbConnection))
                     Dim secData As New DataSet
 
                     secDaUpdate.Fill(secData, "SecurityUpdate")
 
                     If secData.Tables("SecurityUpdate").Rows.Count > 0 Then
-                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", Session("cnGlobal"))
+                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", CType(Session("cnGlobal"), OleDbConnection))
                         Dim seccmdb As OleDbCommandBuilder = New OleDbCommandBuilder(seccmd)
                         seccmdb.ConflictOption = ConflictOption.OverwriteChanges
                         secDaUpdate.InsertCommand = seccmdb.GetInsertCommand()
@@ -272,10 +272,10 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
                     Dim secData As New DataSet
                     lsSQL = "SELECT SecurityTable.* FROM SecurityTable LEFT JOIN Employee ON SecurityTable.EmployeeID = Employee.EmployeeID WHERE Employee.EmployeeID='" & lsTo(3) & "' AND (SecurityTable.ModuleID=0 OR SecurityTable.ModuleID=" & lsFrom(0) & ");"
                     'check if it has already a security set use that rather than the data in Session("Security_UpdateValues")
-                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, Session("cnGlobal"))
+                    Dim secDaUpdate As New OleDbDataAdapter(lsSQL, CType(Session("cnGlobal"), OleDbConnection))
                     secDaUpdate.Fill(secData, "SecurityUpdate")
                     If secData.Tables("SecurityUpdate").Rows.Count > 0 Then
-                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", Session("cnGlobal"))
+                        Dim seccmd As OleDbDataAdapter = New OleDbDataAdapter("SELECT * FROM SecurityTable WHERE 1=2;", CType(Session("cnGlobal"), OleDbConnection))
                         Dim seccmdb As OleDbCommandBuilder = New OleDbCommandBuilder(seccmd)
                         seccmdb.ConflictOption = ConflictOption.OverwriteChanges
                         secDaUpdate.InsertCommand = seccmdb.GetInsertCommand()
@@ -333,7 +333,7 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
 
             Dim ldResult As Double = 0
 
-            Call gp_CheckControlHoursUnits(HttpContext.Current.Session, Request.QueryString("pProjectID").ToString & "", Request.QueryString("pEmployeeID").ToString & "", Request.QueryString("pExpenseID").ToString & "", -1, ldTimePreviouslyUsed, ldTimeUnitsAssigned, lbControlDateHours, Request.QueryString("pELID").ToString & "", lsWeekDate & "")
+            Call gp_ControlHoursUnits(Request.QueryString("pProjectID").ToString & "", Request.QueryString("pEmployeeID").ToString & "", Request.QueryString("pExpenseID").ToString & "", -1, ldTimePreviouslyUsed, ldTimeUnitsAssigned, lbControlDateHours, Request.QueryString("pELID").ToString & "", lsWeekDate & "")
 
             If lbControlDateHours = True AndAlso ldTimeUnitsAssigned > 0 Then
                 lsResult = "For " & HttpUtility.HtmlEncode(Request.QueryString("pProjectID").ToString) & " and " & HttpUtility.HtmlEncode(Request.QueryString("pExpenseID").ToString) & " combination:  Assigned Units = " & ldTimeUnitsAssigned & ",   Used = " & ldTimePreviouslyUsed + ldTimeUnits & ",   Left = " & ldTimeUnitsAssigned - (ldTimePreviouslyUsed + ldTimeUnits)

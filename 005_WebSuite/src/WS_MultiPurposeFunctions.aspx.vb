@@ -411,7 +411,7 @@ Partial Public Class MultiPurposeAJAXFunctions
             ' means the entry is in the past and a negative one means it is in the future.
             ' Example: an entry dated three days ago gives 3, which is refused when DATE_ENT_OLDER
             ' is 2. Today's date goes in as a short date string, so the time of day plays no part.
-            Dim iDiff As Integer = DateDiff(DateInterval.Day, CType(gf_ExecuteQueryScalar(SQLstring, HttpContext.Current.Session("cnGlobal")), Date), Now.ToShortDateString)
+            Dim iDiff As Integer = DateDiff(DateInterval.Day, CType(gf_ExecuteQueryScalar(SQLstring, HttpContext.Current.Session("cnGlobal")), Date), CDate(Now.ToShortDateString))
             Dim DateEntOlder As Integer = CInt(Session("DATE_ENT_OLDER"))
             Dim DateEntGreater As Integer = CInt(Session("DATE_ENT_GREATER"))
             Select Case iDiff

@@ -1,0 +1,1 @@
+<%@ Page Language="C#" Inherits="WebSuite.ServerEngines_empVen" AutoEventWireup="false" %>
