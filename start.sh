@@ -1,10 +1,10 @@
 #!/bin/bash
 # Serves the whole program on 127.0.0.1: one FastCGI server (Mono) with the four web parts and the stand-in host service (stubs/), nginx in front.
 #   bash start.sh        build, then start;   bash start.sh stop   stop it.
-# PORT (default 8080) is nginx's port, FCGI_PORT (default 9000) the FastCGI server's.
+# PORT (default 8080) is nginx's port, FCGI_PORT (default 9000) the FastCGI server's, RUN (default run/) the folder of its pids and logs.
 set -e
 cd "$(dirname "$0")"
-ROOT=$PWD RUN=$PWD/run PORT=${PORT:-8080} FCGI_PORT=${FCGI_PORT:-9000}
+ROOT=$PWD RUN=${RUN:-$PWD/run} PORT=${PORT:-8080} FCGI_PORT=${FCGI_PORT:-9000}
 stop() {
   [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null || true
   [ -f "$RUN/fastcgi.pid" ] && kill "$(cat "$RUN/fastcgi.pid")" 2>/dev/null || true
