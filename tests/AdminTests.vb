@@ -46,17 +46,6 @@ Public Class AdminTests
         End Sub
     End Class
 
-    ' A request with its session, made the current one.
-    Private Shared Function NewContext(ByVal pUrl As String) As HttpContext
-        AppDomain.CurrentDomain.SetData(".appPath", Path.GetTempPath()) ' as the host sets them for a page
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
-        Dim u As New Uri(pUrl)
-        Dim context As New HttpContext(New HttpRequest(u.Segments.Last, u.GetLeftPart(UriPartial.Path), u.Query.TrimStart("?"c)), New HttpResponse(New StringWriter))
-        SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
-        HttpContext.Current = context
-        Return context
-    End Function
-
     <Fact>
     Public Sub AdminLinkOfTheLogInOpensTheSuitesSettings()
         Dim login = NewContext("http://127.0.0.1/Web/default.aspx")
@@ -64,8 +53,7 @@ Public Class AdminTests
             WebSuite.mdlGProc.gf_DoPostLoginWork("u", "p", "h")
             Dim admin = NewContext("http://127.0.0.1" & login.Session("strAdminPage"))
             Call New StartupPage().Open()
-            ' A test host maps no folder (MapPath gives ""), so the two paths agree here up to the folder.
-            Assert.Equal(login.Session("gs_SettingPath").Replace("\", "/"), admin.Session("gs_SettingPath").Replace("\", "/").Replace("//", "/"))
+            Assert.Equal(login.Session("gs_SettingPath").Replace("\", "/").Replace("//", "/"), admin.Session("gs_SettingPath").Replace("\", "/").Replace("//", "/"))
             Assert.Equal("http://127.0.0.1/Web/default.aspx", admin.Session("strRequestReturnURL"))
         Finally
             HttpContext.Current = Nothing

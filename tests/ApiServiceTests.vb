@@ -30,7 +30,7 @@ Public Class ApiServiceTests
     End Sub
 
     ' A token of encrypted parts (each ending in "=") naming a data host that is absent here.
-    Private Shared ReadOnly Token As String = String.Join("|]", {Enc.EncryptData("127.0.0.1,1"), Enc.EncryptData("BQWEBIS;Connect Timeout=2"), Enc.EncryptData("sa"), Enc.EncryptData("pw"), ""})
+    Friend Shared ReadOnly Token As String = String.Join("|]", {Enc.EncryptData("127.0.0.1,1"), Enc.EncryptData("BQWEBIS;Connect Timeout=2"), Enc.EncryptData("sa"), Enc.EncryptData("pw"), ""})
 
     <Fact>
     Public Sub TokenIsDecodedIntoTheDataHostConnection()
@@ -44,19 +44,23 @@ Public Class ApiServiceTests
         Assert.Equal("17", Service.GetWebSuiteVersion(Token).StringDataValue)
     End Sub
 
+End Class
+
+' The service as the running program serves it at /API.
+<Collection("Site")>
+Public Class ApiSiteTests
+
+    Private ReadOnly Site As SiteServer
+
+    Public Sub New(ByVal pSite As SiteServer)
+        Site = pSite
+    End Sub
+
     <Fact>
     Public Sub WebHostHandsTheTokenOnWhole()
         ' As the service calls itself: TokenID, ParamID and DefaultValue where the template says tokenid, paramID, defaultValue.
-        Dim oPort As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        oPort.Start()
-        Dim sBase = "http://127.0.0.1:" & CType(oPort.LocalEndpoint, Net.IPEndPoint).Port & "/"
-        oPort.Stop()
-        Using oHost As New ServiceModel.ServiceHost(GetType(BQOService), New Uri(sBase))
-            oHost.AddServiceEndpoint(GetType(IBQOService), New ServiceModel.WebHttpBinding(), "").Behaviors.Add(New QueryWebHttpBehavior)
-            oHost.Open()
-            Dim sJson = New Net.WebClient().DownloadString(sBase & "GetGlobalSettings?TokenID=" & Uri.EscapeDataString(Token) & "&ParamID=MISC_DECIMAL_PLACES&DefaultValue=2")
-            Assert.Contains("""Message"":""2""", sJson)
-        End Using
+        Dim sJson = Site.Open("API/BQwcfAPI.svc/GetGlobalSettings?TokenID=" & Uri.EscapeDataString(ApiServiceTests.Token) & "&ParamID=MISC_DECIMAL_PLACES&DefaultValue=2")
+        Assert.Contains("""Message"":""2""", sJson)
     End Sub
 
 End Class

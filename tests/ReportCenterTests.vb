@@ -9,20 +9,13 @@ Imports Xunit
 ' reports through the report runtime.
 Public Class ReportCenterTests
 
-    Private Shared Function Context(ByVal pUrl As String, ByVal pQuery As String) As HttpContext
-        Dim lo_Context As New HttpContext(New HttpRequest("Default.aspx", pUrl, pQuery), New HttpResponse(New StringWriter))
-        SessionStateUtility.AddHttpSessionStateToContext(lo_Context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
-        HttpContext.Current = lo_Context
-        Return lo_Context
-    End Function
-
     <Fact>
     Public Sub ConnectorTakesDatabaseAndUserFromTheLinkOf005()
         Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
         Dim ls_Url As String
         Try
             Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
-            With Context("http://127.0.0.1/Home.aspx", "").Session
+            With NewContext("http://127.0.0.1/Home.aspx").Session
                 .Item("gs_DataProvider") = "SQL"
                 .Item("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w=1"
                 .Item("gb_SecurityOn") = False
@@ -36,7 +29,7 @@ Public Class ReportCenterTests
         End Try
         Assert.Contains("/ReportCenter/Default.aspx?LoadApp=ContextReport&", ls_Url)
 
-        Dim lo_Session = Context("http://127.0.0.1/ReportCenter/Default.aspx", ls_Url.Substring(ls_Url.IndexOf("?") + 1)).Session
+        Dim lo_Session = NewContext("http://127.0.0.1/ReportCenter/Default.aspx" & ls_Url.Substring(ls_Url.IndexOf("?"))).Session
         Try
             GetType(ValreLio.wbFrmLogin).Assembly.GetType("ValreLio.mdlReportCenterConnector").GetMethod("gp_ConnectToReportCenter").Invoke(Nothing, Nothing)
         Catch ex As Exception
@@ -57,10 +50,7 @@ Public Class ReportCenterTests
         Dim lo_Report As New ReportDocument
         lo_Report.Load("C:\Reports\Made Up Report.rpt")
         lo_Report.RecordSelectionFormula = "{Client.ClientID} = 'ACME'"
-        ' A request as the server hands it on, with the application's folder.
-        Dim lo_Context As New HttpContext(New Hosting.SimpleWorkerRequest("/ReportCenter", Path.GetTempPath(), "ContextReportLanding.aspx", "", New StringWriter))
-        SessionStateUtility.AddHttpSessionStateToContext(lo_Context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
-        HttpContext.Current = lo_Context
+        Dim lo_Context = NewContext("http://127.0.0.1/ReportCenter/ContextReportLanding.aspx")
         Dim ls_AppPath = lo_Context.Request.PhysicalApplicationPath
         Dim lo_Session = lo_Context.Session
         Try
@@ -80,7 +70,7 @@ Public Class ReportCenterTests
     Public Sub ReportIsMailedByTheRuntimeWhenNoServerIsSet()
         Dim lo_Report As New ReportDocument
         lo_Report.Load("C:\Reports\Invoice.rpt")
-        Context("http://127.0.0.1/ReportCenter/ContextReportLanding.aspx", "")
+        NewContext("http://127.0.0.1/ReportCenter/ContextReportLanding.aspx")
         Try
             Assert.True(ValreLio.mdlReports.gf_SendReportMail_NO_UI(New ArrayList From {lo_Report}, "PDF", {"a@example.com", "", "Invoice 12", "Please find it attached."}))
         Finally

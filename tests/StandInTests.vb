@@ -33,9 +33,6 @@ Public Class StandInTests
 
     <Fact>
     Public Sub AccountLookupAnswersMatchingIdsAsJson()
-        ' A page outside a web host needs the application's paths, as the host sets them.
-        AppDomain.CurrentDomain.SetData(".appPath", Path.GetTempPath())
-        AppDomain.CurrentDomain.SetData(".appVPath", "/")
         Dim ids As New DataTable
         ids.Columns.Add("ID")
         ids.Rows.Add("Acme")
@@ -43,12 +40,11 @@ Public Class StandInTests
         ids.Rows.Add("Ace ""Q""")
         Dim output As New StringWriter
         Dim page As New WebSuite.ServerEngines_ActEngine
-        Dim context As New HttpContext(New HttpRequest("", "http://127.0.0.1/ActEngine.aspx", "ids=Ac&SnName=Accounts"), New HttpResponse(output))
-        SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        Dim context = NewContext("http://127.0.0.1/ActEngine.aspx?ids=Ac&SnName=Accounts", output)
         context.Session("Accounts") = ids
-        HttpContext.Current = context
         Try
             CType(page, IHttpHandler).ProcessRequest(context)
+            context.Response.Flush()
         Finally
             HttpContext.Current = Nothing
         End Try

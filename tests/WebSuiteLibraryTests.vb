@@ -15,11 +15,9 @@ Public Class WebSuiteLibraryTests
 
     <Fact>
     Public Sub TimeEntryGivenTheSessionsConnectionRunsOnItsSqlClientTwin()
-        Dim context As New HttpContext(New HttpRequest("t.aspx", "http://127.0.0.1/t.aspx", ""), New HttpResponse(New StringWriter))
-        SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        Dim context = NewContext("http://127.0.0.1/t.aspx")
         context.Session("cnGlobal") = New Object ' Mono builds no OleDbConnection; any other object stands for it
         context.Session("cnGlobalSQLNative") = New SqlConnection("Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=1")
-        HttpContext.Current = context
         Try
             Assert.Throws(Of SqlException)(Function() New WebSuite.BQWS_TimeEntry.TimeEntry(context.Session("cnGlobal"), WebSuite.BQENUMS.BQWS_DataBaseType.SQL))
         Finally

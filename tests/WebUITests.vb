@@ -110,12 +110,10 @@ Public Class WebUITests
 
     <Fact>
     Public Sub GridColumnsTakeTheSessionsDecimalPlacesByKind()
-        Dim lo_Context As New HttpContext(New HttpRequest("t.aspx", "http://localhost/t.aspx", ""), New HttpResponse(New StringWriter))
-        SessionStateUtility.AddHttpSessionStateToContext(lo_Context, New HttpSessionStateContainer("s", New SessionStateItemCollection, New HttpStaticObjectsCollection, 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        Dim lo_Context = NewContext("http://localhost/t.aspx")
         lo_Context.Session("DecimalPlacesForAmounts") = 3
         lo_Context.Session("DecimalPlacesForUnits") = 1
         Dim lo_Amount As New BoundColumn, lo_Rate As New BoundField, lo_Unit As New BoundColumn
-        HttpContext.Current = lo_Context
         Try
             mdlWebUI.gf_ApplyDecimalFormatterToGridColumn({lo_Amount, lo_Rate, lo_Unit, New TemplateColumn}, {"Amount", "Rate", "Unit", "Amount"}, True)
         Finally
