@@ -8,13 +8,18 @@ Imports Xunit
 ' The admin site (003): the company file chosen on its page is what the web suite (005) connects to.
 Public Class AdminTests
 
+    ' The page's controls, as its markup declares them.
+    Private Shared Sub DeclareControls(ByVal pPage As Page, ByVal pType As Type)
+        For Each p In pType.GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+            If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(pPage, Activator.CreateInstance(p.PropertyType))
+        Next
+    End Sub
+
     ' frmNewdatabase with the controls its markup declares, clicked as the user does.
     Private Class NewDatabasePage
         Inherits WebSuiteAdmin.frmNewdatabase
         Public Sub New()
-            For Each p In GetType(WebSuiteAdmin.frmNewdatabase).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
-                If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(Me, Activator.CreateInstance(p.PropertyType))
-            Next
+            DeclareControls(Me, GetType(WebSuiteAdmin.frmNewdatabase))
         End Sub
         Public Function Choose(ByVal pDB As String, ByVal pServer As String, ByVal pUser As String, ByVal pPwd As String, ByVal pFolder As String) As String
             txtDatabaseName.Text = pDB
@@ -36,9 +41,7 @@ Public Class AdminTests
     Private Class StartupPage
         Inherits WebSuiteAdmin.frmStartupOptions
         Public Sub New()
-            For Each p In GetType(WebSuiteAdmin.frmStartupOptions).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
-                If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(Me, Activator.CreateInstance(p.PropertyType))
-            Next
+            DeclareControls(Me, GetType(WebSuiteAdmin.frmStartupOptions))
             radCompanyFileOptions.Items.Add("0") : radCompanyFileOptions.Items.Add("1") : radCompanyFileOptions.Items.Add("2")
         End Sub
         Public Sub Open()
