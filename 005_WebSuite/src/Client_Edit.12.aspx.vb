@@ -47,7 +47,7 @@ Partial Public Class Client_Edit
                                 ' The box is rewritten to the plain number and then
                                 ' reformatted, so the saved text is always in the Currency
                                 ' format.
-                                txtOther(iCount).Text = Convert.ToString((Double.Parse(txtOther(iCount).Text.Trim, Globalization.NumberStyles.Currency)))
+                                txtOther(iCount).Text = Convert.ToString((Double.Parse(txtOther(iCount).Text.Trim, System.Globalization.NumberStyles.Currency)))
                                 txtOther(iCount).Text = Format(txtOther(iCount).Text.Trim, "Currency")
                             Catch ex As Exception
                                 Page.ClientScript.RegisterClientScriptBlock(GetType(Client_Edit), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Session("Client_CustomLabel") & "','Please enter a valid Currency Value. '); </script>")
@@ -260,7 +260,7 @@ Partial Public Class Client_Edit
         Dim str As String = ""
         str = "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" & Uri.EscapeDataString(ClientID)
 
-        str = str & "&Type=" & RecordType.Client & "'"
+        str = str & "&Type=" & FileAttachmentEntryType.Client & "'"
 
         If ClientID <> "" Then
             ClientScript.RegisterClientScriptBlock(GetType(Client_Edit), "MyWin", (str & ",'FileAttach'," & Session("FileLinkingWindowsOpenParams") & ");Wnd.focus()</script>"))

@@ -16,7 +16,7 @@ Partial Public Class Client_Edit
         ' Must equal the number of custom text boxes assigned below.
         gi_CustomCount = 5
 
-        objCustomUIClient = New BQCustomTelerik.clsCustomFields
+        objCustomUIClient = New clsCustomFields
         With objCustomUIClient
             .CustomTextBoxes = {Me.txtOther1, Me.txtOther2, Me.txtOther3, Me.txtOther4, Me.txtOther5}
         End With

@@ -466,6 +466,11 @@ Partial Public Class Project_ProjectEdit
         fp_Refresh()
     End Sub
 
+    ''' <summary>Tab numbers the tab buttons pass to setTextValue (fp_ControlAttributes).</summary>
+    Private Enum Tab
+        Account = 3
+    End Enum
+
     Private Sub fp_Refresh()
 
         fp_RefreshProjectTotals()

@@ -58,7 +58,7 @@ Partial Public Class Project_ProjectEdit
         If (gf_GetSingleSecuritySetting(SecurityModuleID.ToDoTasks, 1)) Then
             ' Appending "" turns a missing ProjectID into an empty string before
             ' Uri.EscapeDataString, which rejects Nothing.
-            lnkTasks.Attributes.Add("onclick", "JavaScript:var Nwnd= window.open('../ToDo/TasksNew.aspx?EntryType=" & EntryType.Project & "&pLinkedrecordID=" + Uri.EscapeDataString(Session("ProjectID") & "") + "&pCalledFrom=Project','TasksNew','status=0,top=50,left=212,toolbar=0,height=650,scrollbars=0,resizable=0, width=825'); Nwnd.focus();  return false;")
+            lnkTasks.Attributes.Add("onclick", "JavaScript:var Nwnd= window.open('../ToDo/TasksNew.aspx?EntryType=" & enTasksEntryType.Project & "&pLinkedrecordID=" + Uri.EscapeDataString(Session("ProjectID") & "") + "&pCalledFrom=Project','TasksNew','status=0,top=50,left=212,toolbar=0,height=650,scrollbars=0,resizable=0, width=825'); Nwnd.focus();  return false;")
         Else
             lnkTasks.Attributes.Add("onclick", "JavaScript:BRINOMEXShowModalAlert('" & Session("gs_Project_CusLabels_0") & "','You need a higher level of permissions to access this feature.'); return false;")
         End If

@@ -209,7 +209,7 @@ Partial Public Class Project_ProjectEdit
             ' columns. NewRow then gets every field, and the command builder can derive an INSERT
             ' from this single-table select.
             lsSelect = "SELECT Project.* FROM Project WHERE 1 = 2 ;"
-            Dim cboProjects As OleDbDataAdapter = New OleDbDataAdapter(lsSelect, Session("CnGlobal"))
+            Dim cboProjects As OleDbDataAdapter = New OleDbDataAdapter(lsSelect, CType(Session("CnGlobal"), OleDbConnection))
             Dim dtProjects As New DataTable
             ' The builder must be attached to cboProjects before Update runs, because Update takes
             ' its INSERT command from the builder.
@@ -396,7 +396,7 @@ Partial Public Class Project_ProjectEdit
                 If Val(txtPhasePercent.Text) > 0 Then
                     lsSelect = "SELECT Project.ProjectConAmt FROM Project WHERE ProjectID = '" & txtProjPhase.Text.Replace("'", "''") & "'"
                     Dim lsConAmount As Double = gf_ExecuteQueryScalar(lsSelect, HttpContext.Current.Session("cnGlobal"), "Double")
-                    txtContractAmt.Text = Decimal.Round(txtPhasePercent.Text * lsConAmount / 100, Session("DecimalPlacesForAmounts"))
+                    txtContractAmt.Text = Decimal.Round(CDec(txtPhasePercent.Text * lsConAmount / 100), CInt(Session("DecimalPlacesForAmounts")))
 
 
                 End If

@@ -1014,4 +1014,21 @@ Partial Public Class Project_ProjectEdit
         fp_ImplementProjectSecurity()
     End Sub
 
+    ''' <summary>Fills f_dtProject with the project's row, once per request unless FillTable.</summary>
+    Private Sub fp_PopulateProjectDataTable(Optional ByVal FillTable As Boolean = False)
+        If f_dtProject.Rows.Count < 1 Or FillTable Then
+            Using objAdapter As New OleDbDataAdapter("SELECT Project.* FROM Project WHERE ProjectID = ?", CType(Session("cnGlobal"), OleDbConnection))
+                objAdapter.SelectCommand.Parameters.AddWithValue("?", lblID.Text.Trim)
+                objAdapter.Fill(f_dtProject)
+            End Using
+        End If
+    End Sub
+
+    ''' <summary>Copies the displayed account totals into session, as the client page does.</summary>
+    Private Sub fp_CopySessionVariables()
+        For Each objBox As TextBox In {lblNetLaborCost, lblExtraLaborCost, lblTotLbrCostAmt, lblNetLaborBillAmt, lblExtraLaborAmt, lblTotLbrBillAmt, lblNonReimbExpCost, lblReimbExpCost, lblTotExpCostAmt, lblTotalCost, lblTotExpBillAmt, lblTotAmtBillable, lblTotAmtBilled, lblTotAmtPaid, lblRetainerPaid, lblTotalAmtOwed}
+            Session(objBox.ID) = objBox.Text
+        Next
+    End Sub
+
 End Class

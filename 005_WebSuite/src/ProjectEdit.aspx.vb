@@ -31,6 +31,8 @@ Partial Public Class Project_ProjectEdit
     Dim fs_projectLevel As Integer = 1
     Dim fb_HasProjectPhases As Boolean = False
     Dim fb_FromNextPrevious As Boolean = False
+    Dim fs_MaxRecords As Integer
+    Dim AutoProjectID As Boolean
 
     ''' <summary>
     ''' Web Forms assigns each control from the markup to the protected field whose name matches its

@@ -401,4 +401,23 @@ Partial Public Class Project_ProjectEdit
         Return strProjList
     End Function
 
+    ''' <summary>The project takes the tax exemption (NoTax) of the client it is assigned to.</summary>
+    Private Sub fp_UseClientTaxExp()
+        Dim objConn As OleDbConnection = CType(Session("cnGlobal"), OleDbConnection)
+        Dim blnOpened As Boolean = False
+        Using objCmd As New OleDbCommand("SELECT NoTax FROM Client WHERE ClientID = ?", objConn)
+            objCmd.Parameters.AddWithValue("?", txtClientAjax.Text.Trim)
+            If objConn.State = ConnectionState.Closed Then
+                objConn.Open()
+                blnOpened = True
+            End If
+            Try
+                Dim objNoTax As Object = objCmd.ExecuteScalar()
+                If objNoTax IsNot Nothing AndAlso Not IsDBNull(objNoTax) Then chkTaxExempted.Checked = CBool(objNoTax)
+            Finally
+                If blnOpened Then objConn.Close()
+            End Try
+        End Using
+    End Sub
+
 End Class

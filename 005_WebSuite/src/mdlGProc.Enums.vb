@@ -68,6 +68,7 @@ Partial Public Module mdlGProc
         TimeEntry = 2
         ProjectJournal = 3
         Messaging = 4
+        Client = 5
         Invoice = 9
         Payment = 10
         VendorBill = 11
