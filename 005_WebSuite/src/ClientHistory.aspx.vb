@@ -244,17 +244,17 @@ Public Class ClientHistory
             e.Item.Cells(0).Text = "Retainer"
         End If
     End Sub
-    Protected Sub grdClientHistory_SortCommand(source As Object, e As DataGridSortCommandEventArgs)
+    Protected Sub grdClientHistory_SortCommand(source As Object, e As DataGridSortCommandEventArgs) Handles grdClientHistory.SortCommand
 
         sortField = e.SortExpression
         fp_FillHistoryGrid(grdClientHistory.CurrentPageIndex)
 
     End Sub
-    Protected Sub grdClientHistory_PageIndexChanged(source As Object, e As DataGridPageChangedEventArgs)
+    Protected Sub grdClientHistory_PageIndexChanged(source As Object, e As DataGridPageChangedEventArgs) Handles grdClientHistory.PageIndexChanged
         grdClientHistory.CurrentPageIndex = e.NewPageIndex
         fp_FillHistoryGrid(grdClientHistory.CurrentPageIndex)
     End Sub
-    Protected Sub ddRows_SelectedIndexChanged(sender As Object, e As EventArgs)
+    Protected Sub ddRows_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddRows.SelectedIndexChanged
         ' Page 0 is used because the old index can pass the new page count, e.g. page 5 at 10 rows
         ' with 120 records is out of range at 100 rows.
         grdClientHistory.CurrentPageIndex = 0

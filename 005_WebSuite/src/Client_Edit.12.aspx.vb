@@ -68,10 +68,10 @@ Partial Public Class Client_Edit
 #End Region
 
 
-    Private Sub lnkHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkHelp.Click
         Session("ClientMode") = ""
     End Sub
-    Protected Sub lnkSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Protected Sub lnkSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkSave.Click
         fp_SaveRecord()
         fp_HideShowControls()
         txtBufferState.Value = "0"
@@ -116,7 +116,7 @@ Partial Public Class Client_Edit
     ''' PreRender runs after the postback's event handlers, so these attributes reflect the
     ''' final lnkUpdate state for this request.
     ''' </summary>
-    Protected Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
         fp_ControlAttributes()
         fp_ControlAttributesClientGeneral()
         fp_ControlAttributesClientDetails()
@@ -152,7 +152,7 @@ Partial Public Class Client_Edit
 
     End Sub
 
-    Protected Sub chkAutoAdd_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub chkAutoAdd_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkAutoAdd.CheckedChanged
         If chkAutoAdd.Checked Then
             chkAutoAdd.Style.Add("top", "19px")
             pnlAddNewProj.Style.Add("top", "42px")
@@ -231,16 +231,16 @@ Partial Public Class Client_Edit
         fp_PrintAccountTabReport()
     End Sub
 
-    Protected Sub lnkUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Protected Sub lnkUpdate_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkUpdate.Click
         fp_Update()
         fp_HideShowControls()
         txtBufferState.Value = "0"
     End Sub
-    Protected Sub LnkContact_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub LnkContact_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LnkContact.Click
         Response.Redirect("ClientContact.aspx")
     End Sub
 
-    Protected Sub chk_Status_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub chk_Status_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chk_Status.CheckedChanged
         ' fp_CancelCP runs before the setting is written.
         fp_CancelCP()
         If chk_Status.Checked Then
@@ -252,7 +252,7 @@ Partial Public Class Client_Edit
 
     End Sub
 
-    Protected Sub lnkAttachFiles_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkAttachFiles_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkAttachFiles.Click
         fp_AttachFiles()
     End Sub
     Private Sub fp_AttachFiles()
@@ -271,12 +271,12 @@ Partial Public Class Client_Edit
         Session("ReturnURL") = ""
         gp_OpenFilterWindow("Employee", Me.Page, "txtMangr")
     End Sub
-    Protected Sub FilterProject_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub FilterProject_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles FilterProject.Click
         Session("ReturnURL") = ""
         gp_OpenFilterWindow("Project", Me.Page, "txtcProjectID")
     End Sub
 
-    Protected Sub lnkNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Protected Sub lnkNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkNext.Click
         lnkPrevious.Enabled = True
 
         ' The index is raised before the bounds check and rolled back when it passes the end.
@@ -303,7 +303,7 @@ Partial Public Class Client_Edit
         Catch ex As Exception
         End Try
     End Sub
-    Protected Sub lnkPrevious_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrevious_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkPrevious.Click
         lnkNext.Enabled = True
 
         Me.ViewState.Item("rowIndex") = Me.ViewState.Item("rowIndex") - 1
@@ -326,10 +326,10 @@ Partial Public Class Client_Edit
         Catch ex As Exception
         End Try
     End Sub
-    Protected Sub cmdViewTasks_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs)
+    Protected Sub cmdViewTasks_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdViewTasks.Click
         fp_RedirecttoToDo()
     End Sub
-    Protected Sub lnkViewTasks_Click(sender As Object, e As EventArgs)
+    Protected Sub lnkViewTasks_Click(sender As Object, e As EventArgs) Handles lnkViewTasks.Click
         fp_RedirecttoToDo()
     End Sub
     Private Sub fp_RedirecttoToDo()
@@ -341,14 +341,14 @@ Partial Public Class Client_Edit
         End If
     End Sub
 
-    Protected Sub lnkTasks_Click(sender As Object, e As EventArgs)
+    Protected Sub lnkTasks_Click(sender As Object, e As EventArgs) Handles lnkTasks.Click
         cmdTasks_Click(Nothing, Nothing)
     End Sub
     ''' <summary>
     ''' With Create permission nothing happens server-side. Only denial produces a response.
     ''' lnkTasks calls this with Nothing arguments, which are not used.
     ''' </summary>
-    Protected Sub cmdTasks_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs)
+    Protected Sub cmdTasks_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdTasks.Click
         If gf_GetSingleSecuritySetting(SecurityModuleID.ToDoTasks, SecurityModuleFunctionsCheck.Create) = False Then
             Alert.Show("You need a higher level of permissions to access this feature.", "", False, "", Me.Page.Title)
         End If
@@ -383,32 +383,32 @@ Partial Public Class Client_Edit
         End If
         gp_PrintReportWithFilters(sReportPath, sFilter, Nothing, Nothing)
     End Sub
-    Private Sub lnkPrintClientDetailList_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientDetailList_Click(sender As Object, e As EventArgs) Handles lnkPrintClientDetailList.Click
         fp_PrintReport("\Client\Client List(detail).rpt")
     End Sub
-    Private Sub lnkPrintClientList_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientList_Click(sender As Object, e As EventArgs) Handles lnkPrintClientList.Click
         fp_PrintReport("\Client\Client List.rpt")
     End Sub
-    Private Sub lnkPrintClientWorkInHand_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientWorkInHand_Click(sender As Object, e As EventArgs) Handles lnkPrintClientWorkInHand.Click
         fp_PrintReport("\Billing\Work In Hand By Client(dd).rpt")
     End Sub
-    Private Sub lnkPrintClientInvRegister_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientInvRegister_Click(sender As Object, e As EventArgs) Handles lnkPrintClientInvRegister.Click
         fp_PrintReport("\Billing\Invoice Register by Client-Master Project.rpt")
     End Sub
-    Private Sub lnkPrintClientGraphServices_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientGraphServices_Click(sender As Object, e As EventArgs) Handles lnkPrintClientGraphServices.Click
         fp_PrintReport("\Billing\Graph Services By Client.rpt")
     End Sub
-    Private Sub lnkPrintClientTranDetails_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientTranDetails_Click(sender As Object, e As EventArgs) Handles lnkPrintClientTranDetails.Click
         fp_PrintReport("\Client\Client Transaction Details.rpt")
     End Sub
-    Private Sub lnkPrintClientRetainerStatus_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientRetainerStatus_Click(sender As Object, e As EventArgs) Handles lnkPrintClientRetainerStatus.Click
         fp_PrintReport("\Payment\Retainer status by client.rpt")
     End Sub
-    Private Sub lnkPrintClientTESummary_Click(sender As Object, e As EventArgs)
+    Private Sub lnkPrintClientTESummary_Click(sender As Object, e As EventArgs) Handles lnkPrintClientTESummary.Click
         fp_PrintReport("\TimeExpense\Time & Expense Summarized By Client(dd).rpt")
     End Sub
     '-----------------------------------------------------------------------------------------------------------------------------
-    Private Sub chkFilters_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub chkFilters_CheckedChanged(sender As Object, e As EventArgs) Handles chkFilters.CheckedChanged
         ' The filter switch is saved per user as "True" or "False".
         gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "FILTER_SWITCH_CLIENT", chkFilters.Checked.ToString, True, Session("gs_UserID").ToString, False)
     End Sub

@@ -379,7 +379,7 @@ Partial Public Class Client_Edit
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifClientHistory As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifClientHistory As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''ClientTemplates control.

@@ -23,7 +23,7 @@ Partial Public Class Client_Edit
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim lsImageCount As String
         Dim lsTaskCount As String
         ' The operating mode is copied from ViewState into the new session before timeout

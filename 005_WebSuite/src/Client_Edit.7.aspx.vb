@@ -371,7 +371,7 @@ Partial Public Class Client_Edit
     ''' fp_ClickNew must run first. It sets ClientMode to "New", and fp_HideShowControls reads that
     ''' to pick the New-mode buttons.
     ''' </summary>
-    Private Sub lnkNew_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkNew.Click
         fp_ClickNew()
         fp_HideShowControls()
         lnkNew.Enabled = False
@@ -398,7 +398,7 @@ Partial Public Class Client_Edit
         Response.Redirect("Client.aspx" & "?CurrentPageNo=" & ViewState("CurrentPageNo") & "&rowIndex=" & ViewState("RowIndexForSelection") - 1 & "&Status=" & cmbClientStatus.SelectedItem.Text.Trim)
 
     End Sub
-    Private Sub lnkClose_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkClose_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkClose.Click
         fp_NavigateToHome()
     End Sub
     Private Sub fp_DeleteCP()
@@ -459,7 +459,7 @@ Partial Public Class Client_Edit
 
         End Try
     End Sub
-    Private Sub lnkCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkCancel.Click
         ' Cancel reuses the New reset, so the form ends as a blank new record.
         fp_ClickNew()
         LnkContact.Enabled = False

@@ -795,7 +795,7 @@ Partial Public Class Project_ProjectEdit
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents ifProjectHistory As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents ifProjectHistory As Global.System.Web.UI.HtmlControls.HtmlGenericControl
 
     '''<summary>
     '''hdnParentOnly control.

@@ -164,7 +164,7 @@ Partial Class Reminders
     'Returns:	   N/A
     '************************************************************************************************
     Protected Sub gridReminderDetails_DeleteCommand(ByVal source As Object, _
-                                               ByVal e As DataGridCommandEventArgs) Handles gridReminder.DeleteCommand
+                                               ByVal e As DataGridCommandEventArgs)
         Dim lgrid_Reminder As DataGrid
 
         ' A missing session value compares equal to False here, so removal is blocked unless the

@@ -57,6 +57,29 @@ Partial Public Class UserPreference
         ddMessageDuration.DataBind()
     End Sub
 
+    Protected Sub Page_Init(sender As Object, e As System.EventArgs) Handles Me.Init
+        If Session("ID") <> Session.SessionID Then
+            gp_DisplaySessionTimeOutMessage("")
+            Response.Write(gs_SessionExpireMessage)
+            Response.End()
+        End If
+        fp_GetSecurity(Session("gs_UserID") & "")
+    End Sub
+
+    Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
+        fp_ImplementSecurity()
+        If Not IsPostBack Then
+            fp_FillOpacityDropDown()
+            fp_FillDurationDropDown()
+            fp_BindControlsToPage()
+            fp_GetEMailSettings()
+        End If
+    End Sub
+
+    Protected Sub lnkSave_Click(sender As Object, e As EventArgs) Handles lnkSave.Click
+        fp_SaveSettings()
+    End Sub
+
     Protected Sub Page_PreRender(sender As Object, e As System.EventArgs) Handles Me.PreRender
         ' Each tab writes its number, 1 to 5, into txtpnl, so the chosen tab is sent with the
         ' next postback. Return false stops the tab click from posting back.
