@@ -57,7 +57,12 @@
 <asp:DropDownList ID="ddStopTime" runat="server"></asp:DropDownList>
 <asp:DropDownList ID="ddAutoFillSimpleTECount" runat="server"></asp:DropDownList>
 <asp:Label ID="lblDefaultAppointmentView" runat="server" />
-<asp:DropDownList ID="ddCalendarViews" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="ddCalendarViews" runat="server">
+<asp:ListItem Value="">Default</asp:ListItem>
+<asp:ListItem Value="0">Day</asp:ListItem>
+<asp:ListItem Value="1">Week</asp:ListItem>
+<asp:ListItem Value="2">Month</asp:ListItem>
+</asp:DropDownList>
 <asp:Label ID="lblProject" runat="server" />
 <asp:Label ID="lblExpenseEntry0" runat="server" />
 <asp:Label ID="lblExpenseEntry" runat="server" />
@@ -130,7 +135,13 @@
 <asp:Panel ID="pnlSelectTimeZone" runat="server"></asp:Panel>
 <asp:Label ID="lblSelectTimeZone" runat="server" />
 <asp:Label ID="lblTimeZoneDD" runat="server" />
-<asp:DropDownList ID="ddSelTimeZones" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="ddSelTimeZones" runat="server">
+<asp:ListItem>UTC</asp:ListItem>
+<asp:ListItem>Eastern Standard Time</asp:ListItem>
+<asp:ListItem>Central Standard Time</asp:ListItem>
+<asp:ListItem>Mountain Standard Time</asp:ListItem>
+<asp:ListItem>Pacific Standard Time</asp:ListItem>
+</asp:DropDownList>
 <asp:Panel ID="pnlFilterMiddle" runat="server"></asp:Panel>
 <asp:LinkButton ID="lnkClientFilter" runat="server" />
 <asp:LinkButton ID="lnkProjectFilter" runat="server" />
@@ -154,9 +165,21 @@
 <asp:Label ID="lblURL" runat="server" />
 <asp:TextBox ID="txtURL" runat="server" />
 <asp:Label ID="lblEWSVersion" runat="server" />
-<asp:DropDownList ID="ddEWSVersion" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="ddEWSVersion" runat="server">
+<asp:ListItem>Exchange2007_SP1</asp:ListItem>
+<asp:ListItem>Exchange2010</asp:ListItem>
+<asp:ListItem>Exchange2010_SP1</asp:ListItem>
+<asp:ListItem>Exchange2010_SP2</asp:ListItem>
+<asp:ListItem>Exchange2013</asp:ListItem>
+</asp:DropDownList>
 <asp:Label ID="lblTimeZone" runat="server" />
-<asp:DropDownList ID="ddTimeZones" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="ddTimeZones" runat="server">
+<asp:ListItem>UTC</asp:ListItem>
+<asp:ListItem>Eastern Standard Time</asp:ListItem>
+<asp:ListItem>Central Standard Time</asp:ListItem>
+<asp:ListItem>Mountain Standard Time</asp:ListItem>
+<asp:ListItem>Pacific Standard Time</asp:ListItem>
+</asp:DropDownList>
 <asp:Button ID="btnTestConnection" runat="server" />
 <asp:Label ID="lblWarnMsgBeforeSave" runat="server" />
 <asp:Panel ID="pnlMail" runat="server"></asp:Panel>
@@ -172,9 +195,17 @@
 <asp:Label ID="Label51" runat="server" />
 <asp:CheckBox ID="chkUseSMTPServerAuth" runat="server" />
 <asp:Label ID="Label52" runat="server" />
-<asp:DropDownList ID="ddAuthenticate" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="ddAuthenticate" runat="server">
+<asp:ListItem Value="1">Anonymous</asp:ListItem>
+<asp:ListItem Value="2">Basic</asp:ListItem>
+<asp:ListItem Value="3">NTLM</asp:ListItem>
+</asp:DropDownList>
 <asp:Label ID="Label53" runat="server" />
-<asp:DropDownList ID="ddDeliveryMethod" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="ddDeliveryMethod" runat="server">
+<asp:ListItem Value="1">Network</asp:ListItem>
+<asp:ListItem Value="2">Specified pickup directory</asp:ListItem>
+<asp:ListItem Value="3">Pick from IIS</asp:ListItem>
+</asp:DropDownList>
 <asp:Label ID="Label54" runat="server" />
 <asp:TextBox ID="txtUserName" runat="server" />
 <asp:Label ID="Label55" runat="server" />
