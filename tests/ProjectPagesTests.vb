@@ -42,8 +42,8 @@ Public Class ProjectPagesTests
     ' Details grid of one reminder group, with the columns of Reminders/Reminders.aspx.
     Private Shared Function DetailsGrid(ByVal pDetails As DataTable, ByVal pGroup As String) As DataGrid
         Dim grid As New DataGrid With {.AutoGenerateColumns = False}
-        For Each ls_Field In {"ReminderGroup", "Index", "FromName", "Description", "Date"}
-            grid.Columns.Add(New BoundColumn With {.DataField = ls_Field, .HeaderText = ls_Field})
+        For Each ls_Field In {"Description", "Index", "FromName", "Date", "ReminderGroup"}
+            grid.Columns.Add(New BoundColumn With {.DataField = ls_Field, .HeaderText = ls_Field, .Visible = ls_Field.StartsWith("D")})
         Next
         grid.DataSource = pDetails.Select("ReminderGroup = '" & pGroup & "'").CopyToDataTable
         grid.DataBind()

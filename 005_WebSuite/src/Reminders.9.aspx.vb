@@ -18,7 +18,7 @@ Partial Public Class Reminders
             Dim blnDelete As Boolean = True
             Dim strUpdateQuery As String = ""
             Dim strUpdateMessage As String = ""
-            Dim strGroupIndex As String = removeItem.Cells(0).Text
+            Dim strGroupIndex As String = removeItem.Cells(4).Text
             Dim strReminderType As String = removeItem.Cells(2).Text
             Select Case UCase(strReminderType)
                 Case "EMPLOYEE", "VENDOR"

@@ -23,11 +23,12 @@
 <asp:ImageButton ID="ImageP" runat="server" CommandName="Expand" ImageUrl="~/Theme/CustomImages/tplus.gif" /><%# Eval("ReminderGroupDesc") %>
 <asp:DataGrid ID="gridReminderDetails" runat="server" AutoGenerateColumns="false" style="display:none" OnDeleteCommand="gridReminderDetails_DeleteCommand" OnSelectedIndexChanged="gridReminderDetails_SelectedIndexChanged">
 <Columns>
-<asp:BoundColumn DataField="ReminderGroup" HeaderText="ReminderGroup" Visible="false" />
+<asp:BoundColumn DataField="Description" HeaderText="Description" />
 <asp:BoundColumn DataField="Index" HeaderText="Index" Visible="false" />
 <asp:BoundColumn DataField="FromName" HeaderText="FromName" Visible="false" />
-<asp:ButtonColumn DataTextField="Description" HeaderText="Description" CommandName="Select" />
 <asp:BoundColumn DataField="Date" HeaderText="Date" />
+<asp:BoundColumn DataField="ReminderGroup" HeaderText="ReminderGroup" Visible="false" />
+<asp:ButtonColumn Text="Open" CommandName="Select" />
 <asp:ButtonColumn Text="Remove" CommandName="Delete" />
 </Columns>
 </asp:DataGrid>
