@@ -607,7 +607,7 @@ Public Class ARRegister
                     sqlSelect &= " WHERE ManInvDetailID = {guid {" & MIDetailID & "}};"
                 End If
             End If
-            daMIDetails = New OleDb.OleDbDataAdapter(sqlSelect, HttpContext.Current.Session("cnGlobal"))
+            daMIDetails = New OleDb.OleDbDataAdapter(sqlSelect, CType(HttpContext.Current.Session("cnGlobal"), OleDb.OleDbConnection))
             daMIDetails.Fill(dsAR, "MI")
             daMIDetailsCB = New OleDb.OleDbCommandBuilder(daMIDetails)
             daMIDetailsCB.ConflictOption = ConflictOption.OverwriteChanges
@@ -657,7 +657,7 @@ Public Class ARRegister
             End If
 
             ''#get trans record
-            daTrans = New OleDb.OleDbDataAdapter(sqlGetTrans, HttpContext.Current.Session("cnGlobal"))
+            daTrans = New OleDb.OleDbDataAdapter(sqlGetTrans, CType(HttpContext.Current.Session("cnGlobal"), OleDb.OleDbConnection))
             daTrans.Fill(dsAR, "Trans")
             daTransCB = New OleDb.OleDbCommandBuilder(daTrans)
             daTransCB.ConflictOption = ConflictOption.OverwriteChanges

@@ -114,7 +114,7 @@ Partial Public Class AccountReconciliation
     ''' reconciled account and one on pComboAccount. Any exception is swallowed, so a failure after
     ''' the header insert leaves a header without its detail lines.
     ''' </summary>
-    Private Sub fp_MakeAPTablesEntry(ByRef pIsAutoAdjust As Boolean, ByRef pMemo As String, ByRef pAmount As Double, pComboAccount As String, pChargeAmt As Double, pEarnedAmt As Double)
+    Private Sub fp_MakeAPTablesEntry(ByRef pIsAutoAdjust As Boolean, ByRef pMemo As String, ByRef pAmount As Double, pComboAccount As String, Optional pChargeAmt As Double = 0, Optional pEarnedAmt As Double = 0)
         Dim lsSQL As String
         Dim llNextEntryNumber As String
         Dim llAPTransactionID As String

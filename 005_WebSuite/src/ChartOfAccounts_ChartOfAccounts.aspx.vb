@@ -10,7 +10,7 @@ Imports System.Web.UI.HtmlControls
 Imports System.Text
 Imports System.Diagnostics
 
-Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits System.Web.UI.Page
+Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
 
     Dim fds_AccList As New DataSet
     Dim fs_LastUpdated As String = ""
@@ -1078,7 +1078,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits System.Web.UI.Pa
 
                 If m_Deletestatus = 0 Then
                     Page.ClientScript.RegisterClientScriptBlock(GetType(ChartOfAccounts_ChartOfAccounts), "Alert Message", "<script language=Javascript>window.status='Data Deleted Successfully';</script>")
-                    gp_ChangeIDHistoryAddRecord(ChangeIDHistoryTableName.AccountListType, "AccountList", lsAccID.Trim(), lsAccID.Trim, Session("gs_UserID").ToString)
+                    gp_ChangeIDHistoryAddRecord(ChangeIDHistTypeEnum.Lost, "AccountList", lsAccID.Trim(), lsAccID.Trim, Session("gs_UserID").ToString)
 
                 End If
                 'Insert values to Chart of Accounts delete history table
@@ -1267,12 +1267,12 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits System.Web.UI.Pa
 
 
                     'For Debit - debit thisaccountid, Credit openbalequityacoountid
-                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, 20, String.Empty, String.Empty, String.Empty, -1, pAccountNo, String.Empty, String.Empty, , Math.Abs(CDbl(lsAmt)), Nothing, Now, Session("gs_UserID"), cmdTransaction)
-                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, liTransType, String.Empty, String.Empty, String.Empty, 0, String.Empty, lsOpenBalEqtyAcID, String.Empty, , Nothing, Math.Abs(CDbl(lsAmt)), Now, Session("gs_UserID"), cmdTransaction)
+                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, 20, String.Empty, String.Empty, String.Empty, -1, pAccountNo, String.Empty, String.Empty, Nothing, Math.Abs(CDbl(lsAmt)), Nothing, Now, Session("gs_UserID"), cmdTransaction)
+                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, liTransType, String.Empty, String.Empty, String.Empty, 0, String.Empty, lsOpenBalEqtyAcID, String.Empty, Nothing, Nothing, Math.Abs(CDbl(lsAmt)), Now, Session("gs_UserID"), cmdTransaction)
                 Else
                     'For credit - credit thisaccountid, Debit openbalequityacoountid
-                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, 20, String.Empty, String.Empty, String.Empty, -1, String.Empty, pAccountNo, String.Empty, , Nothing, Math.Abs(CDbl(lsAmt)), Now, Session("gs_UserID"), cmdTransaction)
-                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, liTransType, String.Empty, String.Empty, String.Empty, 0, lsOpenBalEqtyAcID, String.Empty, String.Empty, , Math.Abs(CDbl(lsAmt)), Nothing, Now, Session("gs_UserID"), cmdTransaction)
+                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, 20, String.Empty, String.Empty, String.Empty, -1, String.Empty, pAccountNo, String.Empty, Nothing, Nothing, Math.Abs(CDbl(lsAmt)), Now, Session("gs_UserID"), cmdTransaction)
+                    gp_InsertIntoAPTransactionDetail(Guid.NewGuid.ToString, lsAPTransactionID, lsTransDate, liTransType, String.Empty, String.Empty, String.Empty, 0, lsOpenBalEqtyAcID, String.Empty, String.Empty, Nothing, Math.Abs(CDbl(lsAmt)), Nothing, Now, Session("gs_UserID"), cmdTransaction)
 
                 End If
 

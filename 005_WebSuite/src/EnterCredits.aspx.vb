@@ -94,6 +94,10 @@ Public Class EnterCredits
         End If
     End Sub
 
+    ''' <summary>Opens the credit in hdnAPTransactionID for editing.</summary>
+    Private Sub fp_Edit()
+        GetPrevCreditDetails(False, hdnAPTransactionID.Value)
+    End Sub
     Private Sub lnkViewExpensesTab_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkViewExpensesTab.Click
         fp_SetVisibilityCssStyle(divPrevCredits, False)
         fp_SetVisibilityCssStyle(divEnterCredits, True)
@@ -285,7 +289,7 @@ Public Class EnterCredits
             End Select
         End If
 
-        daAPTransaction = New OleDbDataAdapter(Sql, Session("cnGlobal"))
+        daAPTransaction = New OleDbDataAdapter(Sql, CType(Session("cnGlobal"), OleDbConnection))
         OleDbAp = New OleDbCommandBuilder(daAPTransaction)
         OleDbAp.ConflictOption = ConflictOption.OverwriteChanges
         If Not dsAccountPayable.Tables("ApTransaction") Is Nothing Then
@@ -328,7 +332,7 @@ Public Class EnterCredits
         End If
 
 
-        daApTransactionDetail = New OleDbDataAdapter(Sql, Session("cnGlobal"))
+        daApTransactionDetail = New OleDbDataAdapter(Sql, CType(Session("cnGlobal"), OleDbConnection))
         OleDbCrdR = New OleDbCommandBuilder(daApTransactionDetail)
         OleDbCrdR.ConflictOption = ConflictOption.OverwriteChanges
         If Not dsAccountPayable.Tables("ApTransactionDetail") Is Nothing Then
@@ -579,7 +583,7 @@ Public Class EnterCredits
                 Dim APTransaction_Id As String
                 APTransaction_Id = Guid.NewGuid.ToString
                 Try
-                    gp_InsertIntoAPTransactionDetail(APTransaction_Id, APTransactionGuid.ToString, txtDate.Text, aptba.TransactionDetailType.Credit, txtReference.Text, "", "", 0, hdnAccountsPayable.Value, "", "", Nothing, txtCreditAmount.Text, Nothing, Now, Session("gs_UserID"), trans)
+                    gp_InsertIntoAPTransactionDetail(APTransaction_Id, APTransactionGuid.ToString, txtDate.Text, TransactionType.UnPaid, txtReference.Text, "", "", 0, hdnAccountsPayable.Value, "", "", Nothing, txtCreditAmount.Text, Nothing, Now, Session("gs_UserID"), trans)
                     Dim strQuery As String = "Update APTransactionDetails set AccountLineIDType='0', AccountLineID='" & fp_SqlEscape(txtVendorID.Text.Trim()) & "' Where APTransDetailID="
                     If UCase(Session("gs_DataProvider")) = "JET" Then
                         strQuery = strQuery & " {guid {" & APTransaction_Id & "}}"

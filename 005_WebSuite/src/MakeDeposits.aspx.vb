@@ -1408,7 +1408,7 @@ Partial Public Class MakeDeposits
             Call fp_GetPreviousDeposits()
         End If
 
-        Page.ClientScript.RegisterClientScriptBlock(GetType(Reviewer), "RemoveAlerts", "<script language=Javascript> BRINOMEXRemoveAlertModalBox(); </script>")
+        Page.ClientScript.RegisterClientScriptBlock(GetType(MakeDeposits), "RemoveAlerts", "<script language=Javascript> BRINOMEXRemoveAlertModalBox(); </script>")
     End Sub
 
     ''' <summary>

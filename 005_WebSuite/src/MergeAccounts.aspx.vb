@@ -91,7 +91,7 @@ Partial Public Class MergeAccounts
                 w_sSQL = w_sSQL & " WHERE AD1.APTransDetailID<>AD.APTransDetailID AND AD.ThisAccountID='" & Replace(pOldID, "'", "''") & "' AND AD1.ThisAccountID='" & Replace(pNewID, "'", "''") & "';"
                 If gf_ExecuteQueryScalar(w_sSQL, CType(Session("cnGlobal"), OleDbConnection)) <> 0 Then
                     cs = Page.ClientScript
-                    oCB = GetType(ChangeID)
+                    oCB = GetType(MergeAccounts)
                     cs.RegisterClientScriptBlock(oCB, "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" + Page.Title + "','You cannot merge account " & pOldID & " into account " & pNewID & ". Please replace account " & pOldID & " manually where ever it is associated with account " & pNewID & " in a transaction.');$('#alertModelBoxButton').click(function(){ window.close();}); </script>")
                     Return False
                 Else
