@@ -1,0 +1,36 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebSuite.ARRegister" %>
+<html><head runat="server"><title>ARRegister</title></head><body><form id="form1" runat="server">
+<asp:HiddenField ID="currentDateString" runat="server" />
+<asp:HiddenField ID="txtDecPlaces" runat="server" />
+<asp:HiddenField ID="hdnSecondLevel" runat="server" />
+<asp:HiddenField ID="hdnBlankEntryPresent" runat="server" />
+<asp:Panel ID="pnlBottom" runat="server" />
+<asp:Label ID="lblSelectedAccount" runat="server" />
+<asp:LinkButton ID="lnkHelp" runat="server" Text="Help" />
+<asp:LinkButton ID="lnkJournal" runat="server" Text="Journal" />
+<asp:LinkButton ID="lnkRefresh" runat="server" Text="Refresh" />
+<asp:LinkButton ID="lnkAcctRecRegister" runat="server" Text="AcctRecRegister" />
+<asp:LinkButton ID="lnkInvRegister" runat="server" Text="InvRegister" />
+<asp:LinkButton ID="lnkPaymentDetails" runat="server" Text="PaymentDetails" />
+<asp:LinkButton ID="lnkARView" runat="server" Text="ARView" />
+<asp:LinkButton ID="lnkSendToExcel" runat="server" Text="SendToExcel" />
+<asp:Label ID="Label2" runat="server" />
+<asp:DropDownList ID="ddRows" runat="server" AutoPostBack="true" />
+<asp:DropDownList ID="ddPeriod" runat="server" AutoPostBack="true" />
+<asp:TextBox ID="txtFromDate" runat="server" />
+<asp:TextBox ID="txtToDate" runat="server" />
+<asp:DataGrid ID="gridAR" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" ShowFooter="true"><Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSelect" runat="server" /> <asp:TextBox ID="txtDate" runat="server" /> <asp:TextBox ID="txtInvNumber" runat="server" /> <asp:HiddenField ID="hdnOldInvNumber" runat="server" /> <asp:TextBox ID="txtProjectID" runat="server" /> <asp:Image ID="imgListProjectID" runat="server" /> <asp:TextBox ID="txtItemID" runat="server" /> <asp:Image ID="imgListItemID" runat="server" /> <asp:HiddenField ID="hdnManInvItemType" runat="server" /> <asp:TextBox ID="txtItemDescription" runat="server" /> <asp:TextBox ID="txtItemUnits" runat="server" /> <asp:TextBox ID="txtItemRate" runat="server" /> <asp:Label ID="lblInvAmount" runat="server" /> <asp:Label ID="lblAmountPaid" runat="server" /> <asp:Label ID="lblBalance" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddNew" runat="server" CommandName="AddNew" Text="Add" /></FooterTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="ClientID" DataField="ClientID" />
+<asp:BoundColumn HeaderText="ELMarkUp" DataField="ELMarkUp" />
+<asp:BoundColumn HeaderText="EnumEntryType" DataField="EnumEntryType" />
+<asp:BoundColumn HeaderText="ExpFlag" DataField="ExpFlag" />
+<asp:BoundColumn HeaderText="InvoiceDate" DataField="InvoiceDate" />
+<asp:BoundColumn HeaderText="ManInvDetailID" DataField="ManInvDetailID" />
+<asp:BoundColumn HeaderText="PayID" DataField="PayID" />
+<asp:BoundColumn HeaderText="TermID" DataField="TermID" />
+<asp:BoundColumn HeaderText="TransactionID" DataField="TransactionID" />
+</Columns></asp:DataGrid>
+<asp:Label ID="lblBal" runat="server" />
+<asp:Label ID="lblNumBalance" runat="server" />
+</form></body></html>
