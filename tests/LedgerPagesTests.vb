@@ -1,0 +1,128 @@
+Imports System.Globalization
+Imports System.Threading
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports Xunit
+
+' The ledger pages of the main site (005): what they decide without the data host.
+Public Class LedgerPagesTests
+
+    ' A grid with the named bound columns after pFirst, bound to one row of pValues.
+    Private Shared Function Grid(ByVal pFirst As DataControlField, ByVal pColumns As String(), ByVal ParamArray pValues() As Object) As GridView
+        Dim lo_Grid As New GridView With {.AutoGenerateColumns = False}
+        Dim lo_Table As New DataTable
+        If pFirst IsNot Nothing Then lo_Grid.Columns.Add(pFirst)
+        For Each c In pColumns
+            lo_Grid.Columns.Add(New BoundField With {.HeaderText = c, .DataField = c})
+            lo_Table.Columns.Add(c)
+        Next
+        lo_Table.Rows.Add(pValues)
+        lo_Grid.DataSource = lo_Table
+        lo_Grid.DataBind()
+        Return lo_Grid
+    End Function
+
+    Private Class ClearBox
+        Implements ITemplate
+        Public Sub InstantiateIn(ByVal pContainer As Control) Implements ITemplate.InstantiateIn
+            pContainer.Controls.Add(New CheckBox With {.ID = "chkSelected"})
+        End Sub
+    End Class
+
+    ' A credit-type account (a card) that began at 400.00 with a finance charge of 10.00, 100.00 of
+    ' payments cleared, a statement ending at 460.00 and one charge of 150.00 not yet cleared.
+    Private Class ReconciliationPage
+        Inherits WebSuite.AccountReconciliation
+        Public Sub New()
+            gridCredits = Grid(New TemplateField With {.HeaderText = "Clear", .ItemTemplate = New ClearBox}, {"Amount", "ReconID", "LastUpdated", "LastUpdatedBy"}, "150.00", "", "", "")
+            lblBeginningBalanceValue = New Label With {.Text = "400.00"}
+            lblServChg = New Label With {.Text = "10.00"}
+            lblIntEarned = New Label With {.Text = "0.00"}
+            lblCreditsTotal = New Label With {.Text = "$0.00"}
+            lblDebitsTotal = New Label With {.Text = "$100.00"}
+            lblEndingBalance = New Label With {.Text = "460.00"}
+            lblClearedBalance = New Label
+            lblDifference = New Label
+        End Sub
+        Public Function Tick(ByVal pChecked As Boolean) As String
+            Dim lo_Box = CType(gridCredits.Rows(0).FindControl("chkSelected"), CheckBox)
+            lo_Box.Checked = pChecked
+            NewContext("http://127.0.0.1/AccountsPayable/AccountReconciliation.aspx")
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US") ' as web.config sets it
+            Try
+                gridCredits_SelectedIndexChanged(lo_Box, EventArgs.Empty)
+            Finally
+                HttpContext.Current = Nothing
+            End Try
+            Return lblCreditsTotal.Text & " " & lblClearedBalance.Text & " " & lblDifference.Text & " " & lblDifference.ForeColor.Name
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub TickingATransactionClearsItAndTheDifferenceToTheStatementFollows()
+        Dim lo_Page As New ReconciliationPage
+        Assert.Equal("$150.00 $460.00 $0.00 Black", lo_Page.Tick(True))
+        Assert.Equal("$0.00 $310.00 $150.00 Red", lo_Page.Tick(False))
+    End Sub
+
+    ' Posts pQuery back to pPage in a logged-in session allowed the registers; returns where the
+    ' response sends the user.
+    Private Shared Function PostBack(ByVal pPage As Page, ByVal pQuery As String, ByVal ParamArray pControls() As Control) As String
+        Dim lo_Form As New HtmlControls.HtmlForm With {.ID = "form1"}
+        For Each c In pControls
+            lo_Form.Controls.Add(c)
+        Next
+        pPage.Controls.Add(lo_Form)
+        pPage.EnableEventValidation = False
+        Dim lo_Context = NewContext("http://127.0.0.1/AccountsPayable/Registers/Register.aspx?" & pQuery)
+        lo_Context.Session("ID") = lo_Context.Session.SessionID
+        lo_Context.Session("Mode") = "USER"
+        lo_Context.Session("MainSecurity_AccountPayable") = True
+        Try
+            pPage.ProcessRequest(lo_Context)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Return lo_Context.Response.RedirectLocation
+    End Function
+
+    ' The register dialog with an account of type pType chosen (the choice's fields split by
+    ' Chr(254)), its OK clicked.
+    Private Class OtherRegisterPage
+        Inherits WebSuite.OtherRegister
+        Public Function OK(ByVal pType As String) As String
+            hdnSelParams = New HiddenField With {.ID = "hdnSelParams"}
+            hdnOKPressed = New HiddenField With {.ID = "hdnOKPressed"}
+            lnkOKDialog = New LinkButton With {.ID = "lnkOKDialog"}
+            txtDecPlaces = New HiddenField : currentDateString = New HiddenField
+            txtSelectAccount = New TextBox : imgListAccountID = New Image : lnkHelpDialog = New LinkButton
+            Return PostBack(Me, "__EVENTTARGET=lnkOKDialog&__EVENTARGUMENT=&hdnSelParams=" & Uri.EscapeDataString("1010 . Cash | " & pType & Chr(254) & "1010" & Chr(254) & pType),
+                            hdnSelParams, hdnOKPressed, lnkOKDialog) & " " & hdnOKPressed.Value
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub OtherRegisterOpensTheRegisterOfTheChosenAccountsType()
+        Assert.EndsWith("/BankRegister.aspx?acctID=1010 true", New OtherRegisterPage().OK("Bank"))
+        Assert.EndsWith("/AccountJournal.aspx?acctID=1010&acctType=Credit Card true", New OtherRegisterPage().OK("Credit Card"))
+        Assert.Equal(" false", New OtherRegisterPage().OK("Income"))
+    End Sub
+
+    ' The register list with one account of type pType, its row clicked.
+    Private Class UseRegisterPage
+        Inherits WebSuite.UseRegister
+        Public Function Pick(ByVal pType As String) As String
+            gridUseRegister = Grid(New CommandField With {.ShowSelectButton = True}, {"AccountID", "AccountName", "AccountTypeName"}, "1200", "Receivables", pType)
+            gridUseRegister.ID = "gridUseRegister"
+            Return PostBack(Me, "__EVENTTARGET=gridUseRegister&__EVENTARGUMENT=Select%240", gridUseRegister)
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub UseRegisterOpensTheSelectedAccountsRegister()
+        Assert.EndsWith("/AccountReceivableRegister.aspx?acctID=1200", New UseRegisterPage().Pick("Accounts Receivable"))
+        Assert.EndsWith("/AccountPayableRegister.aspx?acctID=1200", New UseRegisterPage().Pick("Accounts Payable"))
+    End Sub
+
+End Class
