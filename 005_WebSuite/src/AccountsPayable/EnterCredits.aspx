@@ -34,20 +34,20 @@
 <asp:Label ID="lblCreditAmount" runat="server" />
 <asp:TextBox ID="txtCreditAmount" runat="server" />
 <asp:GridView ID="gridAccounts" runat="server" AutoGenerateColumns="false" AllowSorting="true" ShowFooter="true"><Columns>
-<asp:TemplateField HeaderText="Account"><ItemTemplate><asp:TextBox ID="txtAccountID" runat="server" /> <asp:HiddenField ID="hdnAccountID" runat="server" /> <asp:Image ID="imgListAccountID" runat="server" /> <asp:HiddenField ID="hdnOperationMode" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddNewAccount" runat="server" CommandName="AddNewAccount" Text="Add" /></FooterTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" /> <asp:Label ID="lblgrdAmount" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblgrdTActAmount" runat="server" /> <asp:Label ID="lblgrdTAmount" runat="server" /></FooterTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Project ID"><ItemTemplate><asp:TextBox ID="txtProjectID" runat="server" /> <asp:Image ID="imgListProjectID" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Account"><ItemTemplate><asp:TextBox ID="txtAccountID" runat="server" /> <asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" Value='<%# Eval("CreditAccountID") %>' /><asp:HiddenField ID="hdnOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddNewAccount" runat="server" CommandName="AddNewAccount" Text="Add" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" Text='<%# Eval("CreditAmount") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblgrdTActAmount" runat="server" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" Text='<%# Eval("TransactionMemo") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Project ID"><ItemTemplate><asp:TextBox ID="txtProjectID" runat="server" Text='<%# Eval("PayeeID") %>' /><asp:Image ID="imgListProjectID" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteRow" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("APTransDetailID") %>' Text="Delete" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField HeaderText="APTransDetailID" DataField="APTransDetailID" />
 </Columns></asp:GridView>
 <div id="divPrevCredits" runat="server"></div>
-<asp:GridView ID="grdPrevCredits" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
+<asp:GridView ID="grdPrevCredits" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" ShowFooter="true"><Columns>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkEditRow" runat="server" CommandName="EditRow" CommandArgument='<%# Eval("APTransactionID") %>' Text="Edit" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField HeaderText="TransactionDate" DataField="TransactionDate" />
 <asp:BoundField HeaderText="Ref" DataField="Ref" />
 <asp:BoundField HeaderText="PayeeID" DataField="PayeeID" />
-<asp:BoundField HeaderText="TransactionAmount" DataField="TransactionAmount" />
+<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:Label ID="lblgrdAmount" runat="server" Text='<%# Eval("TransactionAmount") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblgrdTAmount" runat="server" /></FooterTemplate></asp:TemplateField>
 </Columns></asp:GridView>
 <asp:HiddenField ID="hdnCurrentTab" runat="server" />
 <asp:HiddenField ID="hdnAccountsPayable" runat="server" />

@@ -21,12 +21,12 @@
 <asp:Label ID="lbRemainingDisplay" runat="server" />
 <asp:Label ID="lbRemainingValue" runat="server" />
 <asp:GridView ID="gridJournalEntry" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" ShowFooter="true"><Columns>
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:TextBox ID="txtFromAccount" runat="server" /> <asp:HiddenField ID="hdnAccountID" runat="server" /> <asp:HiddenField ID="hdnAccountType" runat="server" /> <asp:Image ID="imgListFromAccount" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddGJRow" runat="server" CommandArgument="AddGJRow" Text="AddGJRow" /></FooterTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Debit"><ItemTemplate><asp:TextBox ID="txtDebit" runat="server" /> <asp:TextBox ID="txtDebitAmount" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Credit"><ItemTemplate><asp:TextBox ID="txtCredit" runat="server" /> <asp:TextBox ID="txtCreditAmount" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtPayMemo" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Name"><ItemTemplate><asp:TextBox ID="txtName" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Class"><ItemTemplate><asp:TextBox ID="txtClass" runat="server" /> <asp:HiddenField ID="hdnClassID" runat="server" /> <asp:Image ID="lstClass" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Account"><ItemTemplate><asp:TextBox ID="txtFromAccount" runat="server" Text='<%# Eval("Account") %>' /><asp:HiddenField ID="hdnAccountID" runat="server" Value='<%# Eval("ThisAccountID") %>' /><asp:HiddenField ID="hdnAccountType" runat="server" Value='<%# Eval("AccountType") %>' /><asp:Image ID="imgListFromAccount" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddGJRow" runat="server" CommandArgument="AddGJRow" Text="AddGJRow" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Debit"><ItemTemplate><asp:TextBox ID="txtDebit" runat="server" /><asp:TextBox ID="txtDebitAmount" runat="server" Text='<%# Eval("DebitAmount") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Credit"><ItemTemplate><asp:TextBox ID="txtCredit" runat="server" /><asp:TextBox ID="txtCreditAmount" runat="server" Text='<%# Eval("CreditAmount") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtPayMemo" runat="server" Text='<%# Eval("TransactionMemo") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Name"><ItemTemplate><asp:TextBox ID="txtName" runat="server" Text='<%# Eval("PayeeID") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Class"><ItemTemplate><asp:TextBox ID="txtClass" runat="server" /> <asp:Image ID="lstClass" runat="server" /><asp:HiddenField ID="hdnClassID" runat="server" Value='<%# Eval("ClassID") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="imgDeleteButton" runat="server" CommandArgument="DeleteRow" Text="Delete" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField HeaderText="APTransDetailID" DataField="APTransDetailID" />
 <asp:BoundField HeaderText="APTransactionID" DataField="APTransactionID" />
@@ -50,7 +50,7 @@
 <asp:TextBox ID="txtTo" runat="server" AutoPostBack="true" />
 <asp:GridView ID="gridPreviousEntry" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
 <asp:TemplateField HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Date"><ItemTemplate><asp:LinkButton ID="lnkTransactionDate" runat="server" CommandArgument="SelectRow" Text='<%# Eval("TransactionDate") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Date"><ItemTemplate><asp:LinkButton ID="lnkTransactionDate" runat="server" CommandArgument="SelectRow" Text='<%# Eval("TransactionDate", "{0:d}") %>' /></ItemTemplate></asp:TemplateField>
 <asp:BoundField HeaderText="Entry No" DataField="Entry No" />
 <asp:BoundField HeaderText="APTransactionID" DataField="APTransactionID" />
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="imgDeleteButton" runat="server" CommandArgument="DeleteRow" Text="Delete" /></ItemTemplate></asp:TemplateField>

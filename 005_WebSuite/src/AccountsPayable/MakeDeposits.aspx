@@ -32,14 +32,21 @@
 <asp:Label ID="lblDepositTotal" runat="server" />
 <asp:GridView ID="gridUnDepositedPayments" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true" ShowFooter="true"><Columns>
 <asp:TemplateField HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkNew" runat="server" CommandArgument="AddDepositRow" Text="Add" /></FooterTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Received From"><ItemTemplate><asp:TextBox ID="txtDepositorID" runat="server" /> <asp:HiddenField ID="hdnDepositorType" runat="server" /> <asp:Image ID="imgDepositorType" runat="server" /> <asp:Image ID="imgListDepositorID" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="From Account"><ItemTemplate><asp:TextBox ID="txtFromAccount" runat="server" /> <asp:HiddenField ID="hdnFromAccount" runat="server" /> <asp:Image ID="imgListFromAccount" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Received From"><ItemTemplate><asp:TextBox ID="txtDepositorID" runat="server" Text='<%# Eval("DepositorID") %>' /><asp:HiddenField ID="hdnDepositorType" runat="server" Value='<%# Eval("DepositorType") %>' /><asp:Image ID="imgDepositorType" runat="server" /> <asp:Image ID="imgListDepositorID" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="From Account"><ItemTemplate><asp:TextBox ID="txtFromAccount" runat="server" Text='<%# Eval("FromAccount") %>' /><asp:HiddenField ID="hdnFromAccount" runat="server" /> <asp:Image ID="imgListFromAccount" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtPayMemo" runat="server" Text='<%# Eval("PayMemo") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Pay Ref"><ItemTemplate><asp:TextBox ID="txtPayRef" runat="server" Text='<%# Eval("Pay Ref") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Pay Method"><ItemTemplate><asp:DropDownList ID="ddPayMethod" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:TextBox ID="txtPayAmt" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="imgDeleteButton" runat="server" CommandArgument="DeleteRow" Text="Delete" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField HeaderText="APTransDetailID" DataField="APTransDetailID" />
-<asp:BoundField HeaderText="DepositDetailTransactionID" DataField="DepositDetailTransactionID" />
+<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:TextBox ID="txtPayAmt" runat="server" Text='<%# Eval("PayAmt") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField HeaderText="PayID" DataField="PayID" />
 <asp:BoundField HeaderText="DepositTransactionID" DataField="DepositTransactionID" />
+<asp:BoundField HeaderText="DepositDetailTransactionID" DataField="DepositDetailTransactionID" />
+<asp:BoundField HeaderText="APTransDetailID" DataField="APTransDetailID" />
+<asp:BoundField HeaderText="Pay Method" DataField="Pay Method" />
+<asp:BoundField HeaderText="DepositorType" DataField="DepositorType" />
+<asp:BoundField HeaderText="PayDate" DataField="PayDate" />
+<asp:BoundField HeaderText="SEL" DataField="SEL" />
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="imgDeleteButton" runat="server" CommandArgument="DeleteRow" Text="Delete" /></ItemTemplate></asp:TemplateField>
 </Columns></asp:GridView>
 <div id="divPreviousDeposits" runat="server"></div>
 <asp:GridView ID="gridPreviousDeposits" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
