@@ -94,9 +94,10 @@ Public Class EnterCredits
         End If
     End Sub
 
-    ''' <summary>Opens the credit in hdnAPTransactionID for editing.</summary>
+    ''' <summary>Opens the credit in hdnAPTransactionID for editing, on the credit's tab.</summary>
     Private Sub fp_Edit()
         GetPrevCreditDetails(False, hdnAPTransactionID.Value)
+        lnkViewExpensesTab_Click(Nothing, EventArgs.Empty)
     End Sub
     Private Sub lnkViewExpensesTab_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkViewExpensesTab.Click
         fp_SetVisibilityCssStyle(divPrevCredits, False)
