@@ -55,23 +55,31 @@
 <asp:Panel ID="pnlMarkTransactions" runat="server" />
 <asp:Label ID="lblCreditGrid" runat="server" />
 <asp:GridView ID="gridCredits" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
-<asp:TemplateField HeaderText="Clear"><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" AutoPostBack="true" OnCheckedChanged="chkSelectHeaderCredits_CheckedChanged" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" AutoPostBack="true" OnCheckedChanged="gridCredits_SelectedIndexChanged" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Clear"><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" AutoPostBack="true" OnCheckedChanged="chkSelectHeaderCredits_CheckedChanged" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" Checked='<%# Convert.ToBoolean(Eval("Clear")) %>' AutoPostBack="true" OnCheckedChanged="gridCredits_SelectedIndexChanged" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField HeaderText="Date" DataField="Date" />
+<asp:BoundField HeaderText="Ref" DataField="Ref" />
+<asp:BoundField HeaderText="Payee" DataField="Payee" />
 <asp:BoundField HeaderText="Type" DataField="Type" />
 <asp:BoundField HeaderText="Amount" DataField="Amount" />
 <asp:BoundField HeaderText="ReconID" DataField="ReconID" />
 <asp:BoundField HeaderText="IsCleared" DataField="IsCleared" />
 <asp:BoundField HeaderText="IsIndeterminate" DataField="IsIndeterminate" />
+<asp:BoundField HeaderText="APTransDetailID" DataField="APTransDetailID" />
 <asp:BoundField HeaderText="LastUpdated" DataField="LastUpdated" />
 <asp:BoundField HeaderText="LastUpdatedBy" DataField="LastUpdatedBy" />
 </Columns></asp:GridView>
 <asp:Label ID="lblDebitGrid" runat="server" />
 <asp:GridView ID="gridDebits" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
-<asp:TemplateField HeaderText="Clear"><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" AutoPostBack="true" OnCheckedChanged="chkSelectHeaderDebits_CheckedChanged" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" AutoPostBack="true" OnCheckedChanged="gridDebits_SelectedIndexChanged" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Clear"><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" AutoPostBack="true" OnCheckedChanged="chkSelectHeaderDebits_CheckedChanged" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" Checked='<%# Convert.ToBoolean(Eval("Clear")) %>' AutoPostBack="true" OnCheckedChanged="gridDebits_SelectedIndexChanged" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField HeaderText="Date" DataField="Date" />
+<asp:BoundField HeaderText="Ref" DataField="Ref" />
+<asp:BoundField HeaderText="Payee" DataField="Payee" />
 <asp:BoundField HeaderText="Type" DataField="Type" />
 <asp:BoundField HeaderText="Amount" DataField="Amount" />
 <asp:BoundField HeaderText="ReconID" DataField="ReconID" />
 <asp:BoundField HeaderText="IsCleared" DataField="IsCleared" />
 <asp:BoundField HeaderText="IsIndeterminate" DataField="IsIndeterminate" />
+<asp:BoundField HeaderText="APTransDetailID" DataField="APTransDetailID" />
 <asp:BoundField HeaderText="LastUpdated" DataField="LastUpdated" />
 <asp:BoundField HeaderText="LastUpdatedBy" DataField="LastUpdatedBy" />
 </Columns></asp:GridView>

@@ -53,6 +53,8 @@
 <asp:TemplateField HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkSelect" runat="server" CommandArgument="SelectDepositRow" Text="Select" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField HeaderText="TransactionDate" DataField="TransactionDate" />
+<asp:BoundField HeaderText="DepositAccountID" DataField="DepositAccountID" />
+<asp:BoundField HeaderText="Reference Number" DataField="Reference Number" />
 <asp:BoundField HeaderText="AccountID" DataField="AccountID" />
 <asp:BoundField HeaderText="CardNumber" DataField="CardNumber" />
 <asp:BoundField HeaderText="APTransactionID" DataField="APTransactionID" />
