@@ -174,7 +174,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
     ''' Rates come from the first matching fee-schedule detail when the project has an active
     ''' expense schedule, otherwise from the expense itself.
     ''' </summary>
-    Private Function GetAjaxExpenseRatesAndClassification(ByVal context As System.Web.HttpContext, ByVal pProjectID As String, ByVal pEmployeeID As String, _
+    Friend Shared Function GetAjaxExpenseRatesAndClassification(ByVal context As System.Web.HttpContext, ByVal pProjectID As String, ByVal pEmployeeID As String, _
                                             ByVal pExpenseID As String, ByRef pEFSAmount As Double, ByRef pCostRate As Double, ByRef pMarkUp As Double, _
                                             ByRef pTax1 As Double, ByRef pTax2 As Double, ByRef pTax3 As Double, ByRef pReimbursable As Integer, ByRef pClassification As String, _
                                             ByRef pPurchaseTaxRate As Double) As Boolean

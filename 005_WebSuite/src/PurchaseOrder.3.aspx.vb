@@ -99,7 +99,7 @@ Partial Class PurchaseOrder_PurchaseOrder
 
         ' The condition 1=2 returns no rows, so Fill gives an empty table with the column
         ' schema, and the command builder derives the INSERT from this SELECT.
-        iAdapter = New OleDbDataAdapter("select * from PurchaseOrderDetail where 1=2", Session("cnGlobal"))
+        iAdapter = New OleDbDataAdapter("select * from PurchaseOrderDetail where 1=2", CType(Session("cnGlobal"), OleDbConnection))
         iBuilder = New OleDbCommandBuilder(iAdapter)
         iAdapter.Fill(iTable)
 
@@ -246,12 +246,12 @@ Partial Class PurchaseOrder_PurchaseOrder
             Dim strRC As String = ""
 
             Dim decExpenseRate As Double = 0
-            ' These starting values are what gets passed into gp_GetCorrectTimeRates.
+            ' These starting values are what gets passed into gp_GetCorrectRates.
             Dim decExpMarkupInternal As Double = -9999
             Dim decExpMarkupExternal As Double = -9999
             Dim decExpMarkupPermanent As Double = -9999
 
-            Call gp_GetCorrectTimeRates(strVendorID, strItemID, strProjectID, blnCheckInOutRates,
+            Call gp_GetCorrectRates(strVendorID, strItemID, strProjectID, blnCheckInOutRates,
                                         decTimeRate, decTimePayRate, mStrIsBillable, strTimeBillCat,
                                         strLabCat, strRC, decExpenseRate, decExpMarkupInternal,
                                         decExpMarkupExternal, decExpMarkupPermanent)

@@ -299,7 +299,7 @@ Partial Class PurchaseOrder_PurchaseOrder
 
 
             Me.ViewState.Item("PONumberDeletd") = PONumberDeletd
-            gf_GetLinkFilesCount(BQFileLinkObjTypeEnum.PurchaseOrder, PONumberDeletd, iLinkedFiles)
+            gf_GetLinkFilesCount(FileAttachmentEntryType.Purchase_Order, PONumberDeletd, iLinkedFiles)
             If iLinkedFiles > 0 Then
 
 
@@ -312,7 +312,7 @@ Partial Class PurchaseOrder_PurchaseOrder
 
                 WriteToEventLogFile(Session("gs_UserID").ToString, "Purchase Order", "Delete", If(LnkBtnViewPO.Text = "Create New PO", TxtBxAjxListPON.Text, TxtPONOAjx.Text))
 
-                gf_DeleteFromWorkFlow(PONumberDeletd, True, Nothing, BQWorkFlowTypeEnum.PurchaseOrder)
+                gf_DeleteFromWorkFlow(PONumberDeletd, True, Nothing, gEnumEntryType.PurchaseOrder)
             Catch ex As Exception
             End Try
             If Not ff_GetPreviousPONOs() = True Then

@@ -29,13 +29,13 @@ Partial Public Class frmVendorBills
                 Select Case UCase(Session("gs_DataProvider"))
                     Case "JET"
                         s_SqlStmt = "UPDATE ExpenseLog SET "
-                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
+                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Strings.Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
                         ' Jet compares ELID as quoted text, while other providers get an unquoted
                         ' braced GUID literal.
                         s_SqlStmt = s_SqlStmt & " WHERE ELID ='{" & dt.Rows(RowCount)("gID").ToString & "}';"
                     Case Else
                         s_SqlStmt = "UPDATE ExpenseLog SET "
-                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
+                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Strings.Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
                         s_SqlStmt = s_SqlStmt & " WHERE ELID ={" & dt.Rows(RowCount)("gID").ToString & "};"
                 End Select
                 Try
@@ -47,12 +47,12 @@ Partial Public Class frmVendorBills
                 Select Case UCase(Session("gs_DataProvider"))
                     Case "JET"
                         s_SqlStmt = "UPDATE TimeEntry SET "
-                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
+                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Strings.Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
                         s_SqlStmt = s_SqlStmt & " WHERE TEID ='{" & dt.Rows(RowCount)("gID").ToString & "}';"
 
                     Case Else
                         s_SqlStmt = "UPDATE TimeEntry SET "
-                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
+                        s_SqlStmt = s_SqlStmt & "VendorBillID = '{" & gf_ExecuteQueryScalar("SELECT VendorBillID FROM VendorBill WHERE BillNumber='" & Strings.Replace(txtBillNo.Text, "'", "''") & "';", Session("cnGlobal")) & "}' "
                         s_SqlStmt = s_SqlStmt & " WHERE TEID ={" & dt.Rows(RowCount)("gID").ToString & "};"
                 End Select
                 Try
@@ -76,11 +76,11 @@ Partial Public Class frmVendorBills
         Dim reader As IDataReader = Nothing
 
         Try
-            VarQuery = "SELECT ACRateSwitch FROM project WHERE ProjectID='" & Replace(txtProj.Text.Trim, "'", "''") & "'"
+            VarQuery = "SELECT ACRateSwitch FROM project WHERE ProjectID='" & Strings.Replace(txtProj.Text.Trim, "'", "''") & "'"
             result = gf_ExecuteQueryScalar(VarQuery, Session("cnGlobal"))
             ' An empty result means no matching project, so the employee rates are used.
             If result <> "" AndAlso CBool(result) Then
-                VarQuery = "SELECT AC_CostRate, AC_BillRate FROM Activity WHERE ActivityID='" & Replace(ActivityId, "'", "''") & "'"
+                VarQuery = "SELECT AC_CostRate, AC_BillRate FROM Activity WHERE ActivityID='" & Strings.Replace(ActivityId, "'", "''") & "'"
                 reader = gf_ExecuteReader(VarQuery, Session("cnGlobal"))
                 If reader.Read Then
                     If pIsBillRate Then
@@ -91,7 +91,7 @@ Partial Public Class frmVendorBills
                 End If
                 gp_CloseReader(reader)
             Else
-                VarQuery = "SELECT EmpCostRate, EmpBillRate FROM Employee WHERE IsSub=-1 AND EmployeeID='" & Replace(txtVendorID.Text.Trim, "'", "''") & "'"
+                VarQuery = "SELECT EmpCostRate, EmpBillRate FROM Employee WHERE IsSub=-1 AND EmployeeID='" & Strings.Replace(txtVendorID.Text.Trim, "'", "''") & "'"
                 reader = gf_ExecuteReader(VarQuery, Session("cnGlobal"))
                 If reader.Read Then
                     If pIsBillRate Then
@@ -133,7 +133,7 @@ Partial Public Class frmVendorBills
             ElseIf chkdServiceOrExp.Checked = False Then
                 chkXtra.Enabled = True
                 Dim sqlstmt As String
-                sqlstmt = "SELECT ExpPartofContract FROM PROJECT WHERE PROJECTID= '" & Replace(txtProj.Text, "'", "''") & "'"
+                sqlstmt = "SELECT ExpPartofContract FROM PROJECT WHERE PROJECTID= '" & Strings.Replace(txtProj.Text, "'", "''") & "'"
                 ' An expense that is part of the contract is never marked extra. Otherwise the
                 ' extra flag follows the expense's billability.
                 If gf_ExecuteQueryScalar(sqlstmt, Session("CnGlobal")) = "-1" Then
@@ -165,7 +165,7 @@ Partial Public Class frmVendorBills
         ViewState("ClassFromProject") = False
         ' An inactive project class is shown in a read-only text box instead of being selected in
         ' the list. ClassFromProject becomes True only when the class is found.
-        Dim ProjectClassID As String = gf_ExecuteQueryScalar("SELECT ClassID FROM Project WHERE ProjectID='" & Replace(txtProj.Text, "'", "''") & "';", Session("CnGlobal"))
+        Dim ProjectClassID As String = gf_ExecuteQueryScalar("SELECT ClassID FROM Project WHERE ProjectID='" & Strings.Replace(txtProj.Text, "'", "''") & "';", Session("CnGlobal"))
         If ProjectClassID <> "" Then
             If gf_IsClassFound(ProjectClassID) Then
                 If gf_IsClassInActive(ProjectClassID) Then
@@ -210,7 +210,7 @@ Partial Public Class frmVendorBills
                 txtMarkUp.ReadOnly = True
                 ' Time entries use time rates, with markup fixed at 0 and locked. Expenses below
                 ' take the direct markup and leave it editable.
-                gp_GetCorrectTimeRates(txtVendorID.Text.Trim, gf_CleanString(txtActivity.Text.Trim), sTempProj, pbBillableStatus,
+                gp_GetCorrectRates(txtVendorID.Text.Trim, gf_CleanString(txtActivity.Text.Trim), sTempProj, pbBillableStatus,
                                      pCost, pRate, "", s_Classification, "", "", 0, -9999, -9999, -9999)
                 txtrate.Text = pRate
                 txtMarkUp.Text = 0
@@ -381,7 +381,7 @@ Partial Public Class frmVendorBills
     Protected Sub lnkAttachFiles_Click(sender As Object, e As EventArgs) Handles lnkAttachFiles.Click
         Dim sFileLinkingFilter As String = Me.ViewState("VendorBillGuidID_AsString").ToString
         Dim sScript As String = "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" & sFileLinkingFilter
-        sScript = sScript & "&Type=" & AttachFiles.AttachFileTypes.VendorBill & "'"
+        sScript = sScript & "&Type=" & FileAttachmentEntryType.VendorBill & "'"
         ' The attach window opens only when the bill has an ID string. Otherwise no script is
         ' registered.
         If sFileLinkingFilter <> "" Then 'set name for user here

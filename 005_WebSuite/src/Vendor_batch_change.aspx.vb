@@ -362,7 +362,7 @@ Public Class VendorBatchChange
             daQueryData.UpdateCommand = bldr.GetUpdateCommand
             daQueryData.Update(dt)
             TimeLockRegLic.ff_WriteSettings("GENERAL", "G_DTEMPLOYEE", Now.ToUniversalTime, System.Web.HttpContext.Current.Session("gs_SettingPath"))
-            Me.Page.ClientScript.RegisterClientScriptBlock(GetType(EmployeeBatchChange), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Changes applied successfully','MID'); </script>")
+            Me.Page.ClientScript.RegisterClientScriptBlock(GetType(VendorBatchChange), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Changes applied successfully','MID'); </script>")
             If gridEmployee.Visible = True Then
                 gridEmployee.Visible = False
             End If

@@ -115,7 +115,7 @@ Partial Public Class frmVendorBills
 
             End If
 
-            lcmd_SelectCmd = New OleDbDataAdapter(ls_Sql, Session("cnGlobal"))
+            lcmd_SelectCmd = New OleDbDataAdapter(ls_Sql, CType(Session("cnGlobal"), OleDbConnection))
             ldt_AppFrom = New DataTable
             lcmdCommandBuilder = New OleDbCommandBuilder(lcmd_SelectCmd)
 
@@ -167,7 +167,7 @@ Partial Public Class frmVendorBills
                         ls_Sql = ls_Sql & "TEMemoExists ='0',"
                     End If
 
-                    gp_GetCorrectTimeRates(txtVendorID.Text.Trim(), mdlGProc.gf_CleanString(txtActivity.Text.Trim()), txtProj.Text.Trim(), False, ldblCurrentBRate, ldblCurrentCRate, ls_AcctNo, lstr_Class, "", "", 0, ldec_BTaxRate1, ldec_BTaxRate2, ldec_BTaxRate3)
+                    gp_GetCorrectRates(txtVendorID.Text.Trim(), mdlGProc.gf_CleanString(txtActivity.Text.Trim()), txtProj.Text.Trim(), False, ldblCurrentBRate, ldblCurrentCRate, ls_AcctNo, lstr_Class, "", "", 0, ldec_BTaxRate1, ldec_BTaxRate2, ldec_BTaxRate3)
                     If Not ldt_AppFrom Is Nothing Then
                         If ldt_AppFrom.Rows.Count > 0 Then
                             If ldt_AppFrom.Rows(0).Item("TEBillRate") Is DBNull.Value OrElse ldt_AppFrom.Rows(0).Item("TEBillRate") & "" = "0" Then
@@ -316,7 +316,7 @@ Partial Public Class frmVendorBills
                         ls_Sql = ls_Sql & "TEMemoExists ='0',"
                     End If
 
-                    gp_GetCorrectTimeRates(txtVendorID.Text.Trim(), mdlGProc.gf_CleanString(txtActivity.Text.Trim()), txtProj.Text.Trim(), False, ldblCurrentBRate, ldblCurrentCRate, ls_AcctNo, lstr_Class, "", "", 0, ldec_BTaxRate1, ldec_BTaxRate2, ldec_BTaxRate3)
+                    gp_GetCorrectRates(txtVendorID.Text.Trim(), mdlGProc.gf_CleanString(txtActivity.Text.Trim()), txtProj.Text.Trim(), False, ldblCurrentBRate, ldblCurrentCRate, ls_AcctNo, lstr_Class, "", "", 0, ldec_BTaxRate1, ldec_BTaxRate2, ldec_BTaxRate3)
 
                     If Not ldt_AppFrom Is Nothing Then
                         If ldt_AppFrom.Rows.Count > 0 Then
@@ -437,7 +437,7 @@ Partial Public Class frmVendorBills
                 lrowGnRow.Item("TEBillRate") = txtrate.Text.Trim()
                 lrowGnRow.Item("TECostRate") = txtrate.Text.Trim()
 
-                gp_GetCorrectTimeRates(txtVendorID.Text.Trim(), mdlGProc.gf_CleanString(txtActivity.Text.Trim()), txtProj.Text.Trim(), False, ldblCurrentBRate, ldblCurrentCRate, ls_AcctNo, lstr_Class, "", "", 0, ldec_BTaxRate1, ldec_BTaxRate2, ldec_BTaxRate3)
+                gp_GetCorrectRates(txtVendorID.Text.Trim(), mdlGProc.gf_CleanString(txtActivity.Text.Trim()), txtProj.Text.Trim(), False, ldblCurrentBRate, ldblCurrentCRate, ls_AcctNo, lstr_Class, "", "", 0, ldec_BTaxRate1, ldec_BTaxRate2, ldec_BTaxRate3)
                 If ff_IsProjectTaxExempted(txtProj.Text) Then
                     lrowGnRow.Item("TETax1") = 0
                     lrowGnRow.Item("TETax2") = 0

@@ -142,13 +142,13 @@ Public Class Vendor_frmVendorHistory
                 ' All detail lines and all receipts are loaded once and then filtered in memory
                 ' per order by POID.
                 POQry = "SELECT PODetailID, POID, Units, Rate, (Units * Rate) AS Amount FROM PurchaseOrderDetail"
-                Dim da As New OleDb.OleDbDataAdapter(POQry, Session("cnGlobal"))
+                Dim da As New OleDb.OleDbDataAdapter(POQry, CType(Session("cnGlobal"), OleDb.OleDbConnection))
                 da.Fill(ds, "PurchaseOrderDetail")
                 POQry = "SELECT PODetailID "
                 ' Receipts are summed per detail line, so each lookup below returns at most one
                 ' row.
                 POQry += ", SUM(UnitsReceived) AS UnitsReceived FROM PurchaseOrderReceived GROUP BY PODetailID"
-                Dim da2 As New OleDb.OleDbDataAdapter(POQry, Session("cnGlobal"))
+                Dim da2 As New OleDb.OleDbDataAdapter(POQry, CType(Session("cnGlobal"), OleDb.OleDbConnection))
                 da2.Fill(ds, "PurchaseOrderReceived")
                 For Each dr As DataRow In PO.Rows
                     Dim drDetails As DataRow

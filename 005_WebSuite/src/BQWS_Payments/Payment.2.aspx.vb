@@ -302,7 +302,7 @@ Partial Public Class Payment
         Dim lint_FileCount As Integer = 0
         Try
             If Me.ViewState("PayID") IsNot Nothing Then
-                ls_FileCount = gf_GetLinkFilesCount(BQENUMS.BQWS_FileType.Payment, Me.ViewState("PayID").ToString(), lint_FileCount)
+                ls_FileCount = gf_GetLinkFilesCount(FileAttachmentEntryType.Payment, Me.ViewState("PayID").ToString(), lint_FileCount)
                 lnkAttachFiles.ToolTip = ls_FileCount
             End If
         Catch ex As Exception

@@ -350,12 +350,12 @@ Partial Public Class Payment
             ls_SQL = "UPDATE LinkedFiles "
             ls_SQL = ls_SQL & "SET LinkedRecordID = '" & Replace(pNewLinkRecID, "'", "''") & "' "
             ls_SQL = ls_SQL & "WHERE (LinkedRecordID = '" & Replace(OldlinkedRecID, "'", "''") & "') "
-            ls_SQL = ls_SQL & "AND (EntryType = " & BQENUMS.BQWS_EntryType.AR_Payments & ");"
+            ls_SQL = ls_SQL & "AND (EntryType = " & FileAttachmentEntryType.Payment & ");"
         Else
             ls_SQL = "UPDATE LinkedFiles "
             ls_SQL = ls_SQL & "SET LinkedRecordID = '" & Replace(pNewLinkRecID, "'", "''") & "' "
             ls_SQL = ls_SQL & "WHERE (LinkedRecordID = '{}UnSavedPaymentAttachments{}') "
-            ls_SQL = ls_SQL & "AND (EntryType = " & BQENUMS.BQWS_EntryType.AR_Payments & ");"
+            ls_SQL = ls_SQL & "AND (EntryType = " & FileAttachmentEntryType.Payment & ");"
         End If
 
         gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), ls_SQL)

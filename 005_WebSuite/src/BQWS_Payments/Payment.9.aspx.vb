@@ -208,7 +208,7 @@ Partial Public Class Payment
         If ls_report <> "" Then
             Try
                 rptPath = Session("ReportsPath") & "\" & ls_report
-                mdlReports.gp_PrintReportNET("PV", rptPath, ls_reportSelectioFormula, copies, pfList, pvList, "", False, "", False, CType(Nothing, ArrayList), "", False, False, "", Nothing, "", "", "")
+                mdlReports.gp_PrintReportNET("PV", rptPath, ls_reportSelectioFormula, copies, pfList, pvList, "", False, "", False, Nothing, "", False, False, "", Nothing, "", "", "")
 
             Catch rptEx As Exception
                 gp_LogExceptionHandler(rptEx, False, "")
