@@ -46,7 +46,7 @@ Partial Public Class Payment
         End If
 
     End Sub
-    Private Sub grdApplyPayments_Init(sender As Object, e As EventArgs)
+    Private Sub grdApplyPayments_Init(sender As Object, e As EventArgs) Handles grdApplyPayments.Init
 
         Dim dgBoundColumn As BoundColumn
         dgBoundColumn = mdlWebUI.GetColumnByHeaderText(grdApplyPayments, "Net Bill")
@@ -69,13 +69,13 @@ Partial Public Class Payment
         End If
     End Sub
 
-    Private Sub grdApplyPayments_ItemCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+    Private Sub grdApplyPayments_ItemCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs) Handles grdApplyPayments.ItemCommand
         If e.CommandName = "View_Details" Then
             fp_GetDetails(e)
         End If
     End Sub
 
-    Private Sub grdApplyPayments_PageIndexChanged(ByVal source As Object, ByVal e As DataGridPageChangedEventArgs)
+    Private Sub grdApplyPayments_PageIndexChanged(ByVal source As Object, ByVal e As DataGridPageChangedEventArgs) Handles grdApplyPayments.PageIndexChanged
         ' The page index is set before rebinding so the new page's rows are bound, and any
         ' selection is then cleared.
         grdApplyPayments.CurrentPageIndex = e.NewPageIndex
@@ -83,7 +83,7 @@ Partial Public Class Payment
         grdApplyPayments.SelectedIndex = -1
     End Sub
 
-    Private Sub grdApplyPayments_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs)
+    Private Sub grdApplyPayments_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles grdApplyPayments.ItemDataBound
 
         ' Any statement that throws below is skipped and the next one runs, so a row with a
         ' missing control or a non-numeric cell still binds.
@@ -137,7 +137,7 @@ Partial Public Class Payment
 
     End Sub
 
-    Private Sub grdApplyPayments_PreRender(sender As Object, e As EventArgs)
+    Private Sub grdApplyPayments_PreRender(sender As Object, e As EventArgs) Handles grdApplyPayments.PreRender
         InitializeLayoutGridInvoices()
         If Not Page.IsPostBack Then
             ' On first load the invoice list is refreshed unless the page was reached from the

@@ -344,7 +344,7 @@ Partial Public Class Payment
         InitializeLayoutGridInvoices()
     End Sub
 
-    Protected Sub txtInv_ClientID_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub txtInv_ClientID_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtInv_ClientID.TextChanged
         grdApplyPayments.Visible = True
         If ddViewBy.SelectedIndex = 2 Then
             Obj_BL_Payment.EmployeeID = Session("gs_UserID").ToUpper

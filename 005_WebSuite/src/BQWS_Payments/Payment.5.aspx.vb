@@ -69,7 +69,7 @@ Namespace BQWS_Payments
 
         End Sub
 
-        Protected Sub txtProjectID_TextChanged(ByVal sender As Object, ByVal e As EventArgs)
+        Protected Sub txtProjectID_TextChanged(ByVal sender As Object, ByVal e As EventArgs) Handles txtProjectID.TextChanged
             grdApplyPayments.Visible = True
 
             fp_LoadGridBySelection(False)

@@ -178,7 +178,7 @@ Partial Public Class Payment
 
     End Sub
 
-    Protected Sub ChkShowVoidPayments_CheckedChanged(sender As Object, e As System.EventArgs)
+    Protected Sub ChkShowVoidPayments_CheckedChanged(sender As Object, e As System.EventArgs) Handles ChkShowVoidPayments.CheckedChanged
 
         ' Indexes 0, 2 and 3 reload through the client/invoice/reference box handler, and index 1
         ' through the project handler.
@@ -409,7 +409,7 @@ Partial Public Class Payment
         End Try
     End Sub
 
-    Private Sub lnkSaveBC_Click(sender As Object, e As EventArgs)
+    Private Sub lnkSaveBC_Click(sender As Object, e As EventArgs) Handles lnkSaveBC.Click
 
         fp_SaveBouncedChecks()
         ' Hides the dialog again after the save has run.

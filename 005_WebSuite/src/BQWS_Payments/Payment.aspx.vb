@@ -71,6 +71,13 @@ Partial Public Class Payment
 
     Private designerPlaceholderDeclaration As System.Object
 
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+    End Sub
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Init
+        InitializeComponent()
+    End Sub
+
 #End Region
 
     Public Sub New()
