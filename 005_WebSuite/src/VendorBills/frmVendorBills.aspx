@@ -1,0 +1,224 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebSuite.frmVendorBills" %>
+<html><head runat="server"><title></title></head><body>
+<form id="form1" runat="server">
+<asp:LinkButton ID="lnkSubmit" runat="server" />
+<asp:LinkButton ID="lnkDelete" runat="server" />
+<asp:LinkButton ID="lnkAttachFiles" runat="server" />
+<asp:LinkButton ID="lnkWorkFlow" runat="server" />
+<asp:LinkButton ID="lnkTD" runat="server" />
+<asp:LinkButton ID="lnkMemorize" runat="server" />
+<asp:CheckBox ID="chkFilters" runat="server" AutoPostBack="true" />
+<asp:Label ID="lblRows" runat="server" />
+<asp:DropDownList ID="ddRows" runat="server" AutoPostBack="true"></asp:DropDownList>
+<asp:LinkButton ID="lnkPrintVendorBills" runat="server" />
+<asp:LinkButton ID="lnkPrintUnPaidVendorBills" runat="server" />
+<asp:LinkButton ID="lnkPrintVendorBalDetail" runat="server" />
+<asp:LinkButton ID="lnkPrintVendorBalSummary" runat="server" />
+<asp:Panel ID="VendorBillsTabs" runat="server" />
+<asp:LinkButton ID="lnkViewGeneralTab" runat="server" />
+<asp:LinkButton ID="lnkEPreviousBillsTab" runat="server" />
+<asp:Panel ID="Panel1" runat="server" />
+<asp:TextBox ID="txtVendorID" runat="server" />
+<asp:Image ID="imgListVendorID" runat="server" />
+<asp:Label ID="lblReference" runat="server" />
+<asp:TextBox ID="txtReference" runat="server" />
+<asp:Label ID="lblVBTerm" runat="server" />
+<asp:DropDownList ID="ddVBTerm" runat="server" AutoPostBack="true"></asp:DropDownList>
+<asp:Label ID="lblAcctPayable" runat="server" />
+<asp:DropDownList ID="ddAcctPayable" runat="server"></asp:DropDownList>
+<asp:Label ID="lblVendorID" runat="server" />
+<asp:Label ID="lblDate" runat="server" />
+<asp:TextBox ID="txtDate" runat="server" />
+<asp:Label ID="lblMemo" runat="server" />
+<asp:Label ID="lblBillNo" runat="server" />
+<asp:TextBox ID="txtBillNo" runat="server" />
+<asp:Label ID="lblDueDate" runat="server" />
+<asp:TextBox ID="txtDueDate" runat="server" />
+<asp:LinkButton ID="FilterEmpVen" runat="server" />
+<asp:Image ID="imgBillNo" runat="server" />
+<asp:TextBox ID="txtMemo" runat="server" />
+<asp:LinkButton ID="LnkBtnViewVB" runat="server" />
+<asp:Image ID="imgSubmitVB" runat="server" />
+<asp:CheckBox ID="chkChangeBillNo" runat="server" AutoPostBack="true" />
+<asp:TextBox ID="txtChangeBillNo" runat="server" />
+<asp:Label ID="lblTotalVBAmount" runat="server" />
+<asp:Label ID="lblBalanceDisplay" runat="server" />
+<asp:Label ID="lblBalanceValue" runat="server" />
+<asp:Panel ID="Panel3" runat="server" />
+<asp:Label ID="lblTextDesc" runat="server" />
+<asp:Button ID="cmdPnlOk" runat="server" />
+<asp:Button ID="Button1" runat="server" />
+<asp:Panel ID="pnlVBItemDetails" runat="server" />
+<asp:Label ID="LblDetails" runat="server" />
+<div id="hrDetails" runat="server"></div>
+<asp:TextBox ID="txtrate" runat="server" />
+<asp:TextBox ID="txtUnits" runat="server" />
+<asp:Label ID="lblItem" runat="server" />
+<asp:Label ID="lblRate" runat="server" />
+<asp:Label ID="lblUnits" runat="server" />
+<asp:Label ID="Lblproject" runat="server" />
+<asp:TextBox ID="txtProj" runat="server" />
+<asp:Image ID="imgListPro" runat="server" />
+<asp:TextBox ID="txtActivity" runat="server" />
+<asp:Image ID="ImgListActivity" runat="server" />
+<asp:TextBox ID="txtAmount" runat="server" />
+<asp:Label ID="lblAmount" runat="server" />
+<asp:TextBox ID="TxtDescription" runat="server" />
+<asp:Label ID="lblDescription" runat="server" />
+<asp:TextBox ID="txtNewMemo" runat="server" />
+<asp:Label ID="Label1" runat="server" />
+<asp:LinkButton ID="lnkAttachmentItems" runat="server" />
+<asp:LinkButton ID="FilterAct" runat="server" />
+<asp:LinkButton ID="FilterExp" runat="server" />
+<asp:CheckBox ID="chkdServiceOrExp" runat="server" />
+<asp:CheckBox ID="chkXtra" runat="server" />
+<asp:LinkButton ID="FilterProject" runat="server" />
+<asp:CheckBox ID="chkBillable" runat="server" />
+<asp:TextBox ID="txtClassification" runat="server" />
+<asp:TextBox ID="txtMarkUp" runat="server" />
+<asp:Label ID="lblMarkUp" runat="server" />
+<asp:Label ID="lblPurchaseTax" runat="server" />
+<asp:TextBox ID="txtPurchaseTax" runat="server" />
+<asp:DropDownList ID="ddClassList" runat="server"></asp:DropDownList>
+<asp:TextBox ID="txtInactiveClass" runat="server" />
+<asp:RadioButton ID="RadExpenseOnly" runat="server" />
+<asp:RadioButton ID="RadServicesOnly" runat="server" />
+<asp:RadioButton ID="RadBoth" runat="server" />
+<asp:Panel ID="pnlVBTabs" runat="server" />
+<div id="divGrid" runat="server"></div>
+<asp:DataGrid ID="gridVendorBillsItems" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:LinkButton ID="btnDel2" runat="server" /><asp:CheckBox ID="chkService" runat="server" /><asp:LinkButton ID="imgAttachments" runat="server" /><asp:CheckBox ID="chkXtrag" runat="server" /><asp:ImageButton ID="btnDel" runat="server" OnClick="btnDel_Click" /><asp:CheckBox ID="chkBillable" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="dDate" DataField="dDate" />
+<asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" />
+<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
+<asp:BoundColumn HeaderText="ProjectName" DataField="ProjectName" />
+<asp:BoundColumn HeaderText="ItemID" DataField="ItemID" />
+<asp:BoundColumn HeaderText="ApprovalStatus" DataField="ApprovalStatus" />
+<asp:BoundColumn HeaderText="Units" DataField="Units" />
+<asp:BoundColumn HeaderText="Cost" DataField="Cost" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" />
+<asp:BoundColumn HeaderText="MarkUp" DataField="MarkUp" />
+<asp:BoundColumn HeaderText="TransactionID" DataField="TransactionID" />
+<asp:BoundColumn HeaderText="bMemo" DataField="bMemo" />
+<asp:BoundColumn HeaderText="Classification" DataField="Classification" />
+<asp:BoundColumn HeaderText="gID" DataField="gID" />
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
+<asp:BoundColumn HeaderText="PurchaseTaxRate" DataField="PurchaseTaxRate" />
+<asp:BoundColumn HeaderText="ClassID" DataField="ClassID" />
+</Columns>
+</asp:DataGrid>
+<div id="divVBAccount" runat="server"></div>
+<asp:GridView ID="gridVBAccounts" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" /><asp:TextBox ID="txtAccountID" runat="server" /><asp:HiddenField ID="hdnRowAccountID" runat="server" /><asp:TextBox ID="txtMemo" runat="server" /><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:TextBox ID="txtACCTInactiveClass" runat="server" /><asp:HiddenField ID="hdnAcctInactiveClass" runat="server" /><asp:Label ID="lblgrdTActAmount" runat="server" /><asp:Label ID="lblClassName" runat="server" /><asp:Image ID="imgListAccountID" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField HeaderText="" DataField="" />
+<asp:BoundField HeaderText="" DataField="" />
+<asp:BoundField HeaderText="" DataField="" />
+<asp:BoundField HeaderText="" DataField="" />
+<asp:BoundField HeaderText="" DataField="" />
+<asp:BoundField HeaderText="" DataField="" />
+</Columns>
+</asp:GridView>
+<asp:LinkButton ID="lnkAccountNew" runat="server" />
+<asp:Panel ID="pnlGridPreviousVBs" runat="server" />
+<asp:DataGrid ID="gridPreviousVBs" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /><asp:LinkButton ID="LnkBillNumber" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="VendorID" DataField="VendorID" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+</Columns>
+</asp:DataGrid>
+<asp:Panel ID="pnlPODetails" runat="server" />
+<asp:Panel ID="Panel4" runat="server" />
+<asp:Label ID="lblTitle" runat="server" />
+<asp:Panel ID="Panel5" runat="server" />
+<asp:CheckBox ID="chkShowItemLevelDetails" runat="server" AutoPostBack="true" />
+<asp:LinkButton ID="lnkPORecvHelp" runat="server" />
+<asp:LinkButton ID="lnkPORecvPrint" runat="server" />
+<asp:ImageButton ID="cmdPORecvPrint" runat="server" />
+<asp:LinkButton ID="lnkPORecvClose" runat="server" />
+<asp:LinkButton ID="lnkOk" runat="server" />
+<asp:HiddenField ID="HiddenFieldUnReceivedPOs" runat="server" />
+<asp:DataGrid ID="gridPORecv" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:CheckBox ID="chkSelAll" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+</Columns>
+</asp:DataGrid>
+<asp:DataGrid ID="gridPORecvItemDetails" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:CheckBox ID="chkSelAll" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="" DataField="" />
+</Columns>
+</asp:DataGrid>
+<asp:Panel ID="pnlfrmTE" runat="server" />
+<asp:Panel ID="pnlfrmTETitle" runat="server" />
+<asp:Label ID="Label3" runat="server" />
+<asp:Panel ID="pnlfrmTEToolBar" runat="server" />
+<div id="Label5" runat="server"></div>
+<asp:CheckBox ID="chkBilledTE" runat="server" />
+<asp:CheckBox ID="chkUnbilledTE" runat="server" />
+<asp:CheckBox ID="chkApprovedUnbilledTE" runat="server" />
+<asp:LinkButton ID="lnkHelpTE" runat="server" />
+<asp:LinkButton ID="lnkPrintTE" runat="server" />
+<asp:LinkButton ID="lnkOkTE" runat="server" />
+<asp:LinkButton ID="lnkRefresh" runat="server" />
+<asp:LinkButton ID="lnkCloseTE" runat="server" />
+<asp:Label ID="Label2" runat="server" />
+<asp:DropDownList ID="ddRowsTE" runat="server" AutoPostBack="true"></asp:DropDownList>
+<asp:HiddenField ID="HiddenFieldUnbilledTE" runat="server" />
+<asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="false">
+<Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:CheckBox ID="chkSelAll" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
+<asp:BoundColumn HeaderText="gID" DataField="gID" />
+</Columns>
+</asp:DataGrid>
+<asp:Panel ID="PnlUnbilledTes" runat="server" />
+<asp:Label ID="LblMsgUnbilledTendEl" runat="server" />
+<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" />
+<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" />
+<asp:Panel ID="PanelAlert" runat="server" />
+<asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
+<asp:Label ID="lblAlertTextDesc" runat="server" />
+<asp:Button ID="cmdAlertOk" runat="server" />
+<asp:Button ID="cmdAlertCancel" runat="server" />
+<asp:LinkButton ID="lnkSaveYes" runat="server" />
+<asp:LinkButton ID="lnkSaveNo" runat="server" />
+<asp:HiddenField ID="HiddenField1" runat="server" />
+<asp:HiddenField ID="HiddenField2" runat="server" />
+<asp:HiddenField ID="hdnCancel" runat="server" />
+<asp:HiddenField ID="hdnCancel2" runat="server" />
+<asp:HiddenField ID="currentDateString" runat="server" />
+<asp:HiddenField ID="hdnCurrentTab" runat="server" />
+<asp:HiddenField ID="hdnInnerTabSel" runat="server" />
+<asp:HiddenField ID="hdnProdFlavor" runat="server" />
+<asp:HiddenField ID="hdnAcctDisplayType" runat="server" />
+<asp:HiddenField ID="hdnIsPaymentAplied" runat="server" />
+<asp:LinkButton ID="lnklistProjJournal" runat="server" />
+<asp:LinkButton ID="lnkPrint" runat="server" />
+<asp:LinkButton ID="lnkUpdateVB" runat="server" />
+<asp:LinkButton ID="lnkSave" runat="server" />
+<asp:LinkButton ID="lnkCancel" runat="server" />
+<asp:LinkButton ID="lnkClose" runat="server" />
+<asp:LinkButton ID="lnkNew" runat="server" />
+<asp:LinkButton ID="lnkHelp" runat="server" />
+<asp:LinkButton ID="lnkJournalReport" runat="server" />
+<asp:LinkButton ID="lnkViewjournal" runat="server" />
+</form></body></html>
