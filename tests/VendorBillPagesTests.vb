@@ -1,0 +1,83 @@
+Imports System.Data
+Imports System.Reflection
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports Xunit
+
+' The vendor bill and payment pages (005, issue 12): rules that need no database.
+Public Class VendorBillPagesTests
+
+    Private Shared Function Run(ByVal pType As Type, ByVal pPage As Object, ByVal pName As String, ByVal ParamArray pArgs() As Object) As Object
+        Return pType.GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic).First(Function(m) m.Name = pName AndAlso m.GetParameters().Length = pArgs.Length).Invoke(pPage, pArgs)
+    End Function
+
+    ' A grid cell holding the control a template column of the markup holds.
+    Private Class Holds
+        Implements ITemplate
+        Private ReadOnly fs_ID As String
+        Public Sub New(ByVal pID As String)
+            fs_ID = pID
+        End Sub
+        Public Sub InstantiateIn(ByVal container As Control) Implements ITemplate.InstantiateIn
+            container.Controls.Add(New Image With {.ID = fs_ID})
+        End Sub
+    End Class
+
+    Private Class VendorBillPage
+        Inherits WebSuite.frmVendorBills
+        Public Function Items(ByVal ParamArray pStatus() As Object) As DataGridItemCollection
+            Dim dt As New DataTable
+            dt.Columns.Add("ApprovalStatus")
+            For Each s In pStatus
+                dt.Rows.Add(s)
+            Next
+            Dim grid As New DataGrid With {.AutoGenerateColumns = False, .DataSource = dt}
+            grid.Columns.Add(New TemplateColumn With {.ItemTemplate = New Holds("imgSubmit")})
+            grid.DataBind()
+            ' the grid's own column handlers are left out: this grid holds the image column alone
+            GetType(WebSuite.frmVendorBills).GetField("_gridVendorBillsItems", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Me, grid)
+            Run(GetType(WebSuite.frmVendorBills), Me, "fp_BindSubmitImages", dt)
+            Return grid.Items
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub BillItemsShowTheirApprovalStatusAndHideItWhenNotSubmitted()
+        Dim items = New VendorBillPage().Items("2", "4", "0", DBNull.Value)
+        Dim img = Function(i As Integer) CType(items(i).FindControl("imgSubmit"), Image)
+        Assert.Equal("../Theme/CustomImages/2.png", img(0).ImageUrl)
+        Assert.Equal("Approved Line Item", img(0).ToolTip)
+        Assert.Equal("Rejected Line Item", img(1).ToolTip)
+        Assert.False(img(2).Visible)
+        Assert.False(img(3).Visible)
+    End Sub
+
+    Private Class PaymentPage
+        Inherits WebSuite.BQWS_Payments.Payment
+        Public Function Headers() As String()
+            grdApplyPayments = New DataGrid
+            For i = 0 To 11
+                grdApplyPayments.Columns.Add(New BoundColumn)
+            Next
+            Run(GetType(WebSuite.BQWS_Payments.Payment), Me, "InitializeLayoutGridInvoices")
+            Return (From c As DataGridColumn In grdApplyPayments.Columns Select c.HeaderText).ToArray()
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub InvoicesToApplyTakeTheCustomLabelsWithNetBillAsDefault()
+        Dim context = WebContext.NewContext("http://127.0.0.1/Payments/Payment.aspx")
+        Try
+            context.Session("gs_Project_CusLabels_0") = "Job"
+            Dim h = New PaymentPage().Headers()
+            Assert.Equal("Job ID", h(3))
+            Assert.Equal("Net Bill", h(7))
+            context.Session("NetBill_CustomLabel") = "Total"
+            Assert.Equal("Total", New PaymentPage().Headers()(7))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
+End Class
