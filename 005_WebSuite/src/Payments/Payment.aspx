@@ -19,21 +19,22 @@
 <asp:Label ID="lblRows" runat="server" />
 <asp:DropDownList ID="ddRows" runat="server" AutoPostBack="true"></asp:DropDownList>
 <div id="divPreviousPayment" runat="server"></div>
-<asp:DataGrid ID="gridPreviousPayments" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="gridPreviousPayments" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="Invoice" DataField="Invoice" />
+<asp:ButtonColumn CommandName="Select" Text="Select" />
+<asp:BoundColumn HeaderText="Invoice" DataField="TransactionInvNum" />
 <asp:BoundColumn HeaderText="Pay ID" DataField="PayID" />
+<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" />
+<asp:BoundColumn HeaderText="Date" DataField="PayDate" />
+<asp:BoundColumn HeaderText="Amount" DataField="PayAmt" />
+<asp:BoundColumn HeaderText="Applied" DataField="TransactionPayAmtApplied" />
+<asp:BoundColumn HeaderText="PaymentID" DataField="PaymentID" />
+<asp:BoundColumn HeaderText="PayRef" DataField="PayRef" />
 <asp:BoundColumn HeaderText="PayMethod" DataField="PayMethod" />
-<asp:BoundColumn HeaderText="Date" DataField="Date" />
-<asp:BoundColumn HeaderText="Amount" DataField="Amount" />
-<asp:BoundColumn HeaderText="Applied" DataField="Applied" />
-<asp:BoundColumn HeaderText="ClientID" DataField="ClientID" />
+<asp:BoundColumn HeaderText="PayMemo" DataField="PayMemo" />
+<asp:BoundColumn HeaderText="PayRetainer" DataField="PayRetainer" />
+<asp:BoundColumn HeaderText="IsVoid" DataField="IsVoid" />
 <asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
-<asp:BoundColumn HeaderText="TransactionPayAmtApplied" DataField="TransactionPayAmtApplied" />
-<asp:BoundColumn HeaderText="PayID" DataField="PayID" />
-<asp:BoundColumn HeaderText="TransactionInvNum" DataField="TransactionInvNum" />
-<asp:BoundColumn HeaderText="" DataField="" />
 </Columns>
 </asp:DataGrid>
 <asp:Image ID="ImageProgressBars" runat="server" />
@@ -79,23 +80,26 @@
 <asp:ListBox ID="lstbxmemo" runat="server"></asp:ListBox>
 <div id="DivgridHeaderid" runat="server"></div>
 <div id="Divgrid" runat="server"></div>
-<asp:DataGrid ID="grdApplyPayments" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="grdApplyPayments" runat="server" AutoGenerateColumns="false" AllowPaging="true">
 <Columns>
-<asp:TemplateColumn HeaderText="Apply"><ItemTemplate><asp:CheckBox ID="chkSelInv" runat="server" /><asp:TextBox ID="txtAmntApp" runat="server" /><asp:ImageButton ID="imgDetails" runat="server" /><asp:LinkButton ID="lstProjJournal" runat="server" /><asp:HiddenField ID="hdnIsNegativeInvoice" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Amount Applied" DataField="AmountApplied" />
-<asp:BoundColumn HeaderText="LateFee Applied" DataField="LateFeeApplied" />
+<asp:TemplateColumn HeaderText="Apply"><ItemTemplate><asp:CheckBox ID="chkSelInv" runat="server" /><asp:ImageButton ID="imgDetails" runat="server" CommandName="View_Details" /><asp:LinkButton ID="lstProjJournal" runat="server" /><asp:HiddenField ID="hdnIsNegativeInvoice" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Amount Applied"><ItemTemplate> <asp:TextBox ID="txtAmntApp" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="LateFee Applied" DataField="" />
+<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
+<asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" />
+<asp:BoundColumn HeaderText="Invoice No" DataField="InvNum" />
+<asp:BoundColumn HeaderText="Invoice Date" DataField="InvDate" />
 <asp:BoundColumn HeaderText="Net Bill" DataField="NetBill" />
-<asp:BoundColumn HeaderText="NetBill" DataField="NetBill" />
-<asp:BoundColumn HeaderText="Invoice No" DataField="InvoiceNo" />
-<asp:BoundColumn HeaderText="Invoice Date" DataField="InvoiceDate" />
-<asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="Paid" DataField="Paid" />
-<asp:BoundColumn HeaderText="Balance" DataField="Balance" />
-<asp:BoundColumn HeaderText="Late Fee" DataField="LateFee" />
+<asp:BoundColumn HeaderText="Balance" DataField="Bal" />
+<asp:BoundColumn HeaderText="Late Fee" DataField="" />
 <asp:BoundColumn HeaderText="Foreign" DataField="Foreign" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="Multiplier" DataField="Multiplier" />
+<asp:BoundColumn HeaderText="RetainageAmount" DataField="RetainageAmount" />
+<asp:BoundColumn HeaderText="IsLateFeeInvoice" DataField="IsLateFeeInvoice" />
+<asp:BoundColumn HeaderText="ARAccountID" DataField="ARAccountID" />
+<asp:BoundColumn HeaderText="PreviousApplied" DataField="" />
+<asp:BoundColumn HeaderText="AmountApplied" DataField="" />
 </Columns>
 </asp:DataGrid>
 <asp:TextBox ID="lblJsRtn" runat="server" />

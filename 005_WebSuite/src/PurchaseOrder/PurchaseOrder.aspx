@@ -66,7 +66,7 @@
 <asp:Label ID="lblTotAmt" runat="server" />
 <asp:Label ID="LblDetails" runat="server" />
 <div id="hrDetails" runat="server"></div>
-<asp:DataGrid ID="gridPreviousPO" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="gridPreviousPO" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn HeaderText="CreatedOn" DataField="CreatedOn" />
@@ -104,22 +104,22 @@
 <asp:TextBox ID="txtProjectIDajxForPoDet" runat="server" />
 <asp:TextBox ID="txtItemIDajxForPoDet" runat="server" />
 <asp:Image ID="ImgListItemForPoDet" runat="server" />
-<asp:DataGrid ID="GridPODetail" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="GridPODetail" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowCustomPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="imgDeleteButton" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="imgSelect" runat="server" CommandName="Select" CommandArgument="SelectRow" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="PODetailID" DataField="PODetailID" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" />
+<asp:BoundColumn HeaderText="Memo" DataField="PODMemo" />
+<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
+<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" />
+<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" />
+<asp:BoundColumn HeaderText="Units" DataField="Units" />
+<asp:BoundColumn HeaderText="Rate" DataField="Rate" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" />
+<asp:BoundColumn HeaderText="Line" DataField="LineNumber" />
+<asp:BoundColumn HeaderText="S/E" DataField="ItemType" />
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="imgDeleteButton" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="pnlGridPreviousPOs" runat="server" />

@@ -15,8 +15,11 @@
 <asp:Panel ID="PanEmp" runat="server" />
 <asp:DataGrid ID="gridEmployee" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:TemplateColumn><ItemTemplate> <asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="ID" DataField="EmployeeID" />
+<asp:BoundColumn HeaderText="Last Name" DataField="EmpLName" />
+<asp:BoundColumn HeaderText="First Name" DataField="EmpFName" />
+<asp:BoundColumn HeaderText="Title" DataField="EmpTitle" />
 </Columns>
 </asp:DataGrid>
 <asp:RadioButton ID="optEmpGrp" runat="server" AutoPostBack="true" />

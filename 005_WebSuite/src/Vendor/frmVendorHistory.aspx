@@ -8,7 +8,7 @@
 <asp:Label ID="lblTotAmtPO" runat="server" />
 <asp:LinkButton ID="lnkClose" runat="server" />
 <asp:ImageButton ID="cmdClose" runat="server" />
-<asp:DataGrid ID="grdPO" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="grdPO" runat="server" AutoGenerateColumns="false" AllowSorting="true">
 <Columns>
 <asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="" DataField="" />
@@ -21,7 +21,7 @@
 </asp:DataGrid>
 <asp:Label ID="lblVendorHistory" runat="server" />
 <asp:Label ID="lblTotAmt" runat="server" />
-<asp:DataGrid ID="grdVendorHistory" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="grdVendorHistory" runat="server" AutoGenerateColumns="false" AllowSorting="true">
 <Columns>
 <asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="Status" DataField="Status" />
@@ -35,7 +35,7 @@
 <asp:Label ID="lblCredits" runat="server" />
 <asp:Label ID="lblTotAmtCredits" runat="server" />
 <asp:HiddenField ID="hdnTotalCreditAmount" runat="server" />
-<asp:DataGrid ID="gridVendorCredit" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="gridVendorCredit" runat="server" AutoGenerateColumns="false" AllowSorting="true">
 <Columns>
 <asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="" DataField="" />

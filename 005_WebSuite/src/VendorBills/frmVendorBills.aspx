@@ -86,31 +86,38 @@
 <asp:RadioButton ID="RadBoth" runat="server" />
 <asp:Panel ID="pnlVBTabs" runat="server" />
 <div id="divGrid" runat="server"></div>
-<asp:DataGrid ID="gridVendorBillsItems" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="gridVendorBillsItems" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:LinkButton ID="btnDel2" runat="server" /><asp:CheckBox ID="chkService" runat="server" /><asp:LinkButton ID="imgAttachments" runat="server" /><asp:CheckBox ID="chkXtrag" runat="server" /><asp:ImageButton ID="btnDel" runat="server" OnClick="btnDel_Click" /><asp:CheckBox ID="chkBillable" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="dDate" DataField="dDate" />
-<asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" />
-<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
-<asp:BoundColumn HeaderText="ProjectName" DataField="ProjectName" />
-<asp:BoundColumn HeaderText="ItemID" DataField="ItemID" />
-<asp:BoundColumn HeaderText="ApprovalStatus" DataField="ApprovalStatus" />
+<asp:TemplateColumn HeaderText="Type"><ItemTemplate><asp:ImageButton ID="imgSelect" runat="server" CommandName="Select" CommandArgument="SelectRow" /><asp:Image ID="imgSubmit" runat="server" /><asp:LinkButton ID="imgAttachments" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><ItemTemplate> <asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Date" DataField="dDate" />
+<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
+<asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" />
+<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" />
 <asp:BoundColumn HeaderText="Units" DataField="Units" />
 <asp:BoundColumn HeaderText="Cost" DataField="Cost" />
+<asp:BoundColumn HeaderText="Mark Up" DataField="MarkUp" />
 <asp:BoundColumn HeaderText="Amount" DataField="Amount" />
-<asp:BoundColumn HeaderText="Description" DataField="Description" />
-<asp:BoundColumn HeaderText="MarkUp" DataField="MarkUp" />
+<asp:BoundColumn HeaderText="gID" DataField="gID" />
+<asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" />
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="btnDel" runat="server" CommandName="Select" CommandArgument="DeleteRow" OnClick="btnDel_Click" /><asp:LinkButton ID="btnDel2" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="S/E"><ItemTemplate><asp:CheckBox ID="chkService" runat="server" Checked='<%# !(Eval("IsService") is System.DBNull) && System.Convert.ToInt32(Eval("IsService")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Xtra"><ItemTemplate><asp:CheckBox ID="chkXtrag" runat="server" Checked='<%# !(Eval("Xtra") is System.DBNull) && System.Convert.ToInt32(Eval("Xtra")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# !(Eval("Billable") is System.DBNull) && System.Convert.ToInt32(Eval("Billable")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Type" DataField="Type" />
+<asp:BoundColumn HeaderText="Status" DataField="ApprovalStatus" />
 <asp:BoundColumn HeaderText="TransactionID" DataField="TransactionID" />
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
 <asp:BoundColumn HeaderText="bMemo" DataField="bMemo" />
 <asp:BoundColumn HeaderText="Classification" DataField="Classification" />
-<asp:BoundColumn HeaderText="gID" DataField="gID" />
-<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
 <asp:BoundColumn HeaderText="PurchaseTaxRate" DataField="PurchaseTaxRate" />
 <asp:BoundColumn HeaderText="ClassID" DataField="ClassID" />
+<asp:BoundColumn HeaderText="EmployeeID" DataField="EmployeeID" />
 </Columns>
 </asp:DataGrid>
 <div id="divVBAccount" runat="server"></div>
-<asp:GridView ID="gridVBAccounts" runat="server" AutoGenerateColumns="false">
+<asp:GridView ID="gridVBAccounts" runat="server" AutoGenerateColumns="false" AllowSorting="true">
 <Columns>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" /><asp:TextBox ID="txtAccountID" runat="server" /><asp:HiddenField ID="hdnRowAccountID" runat="server" /><asp:TextBox ID="txtMemo" runat="server" /><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:TextBox ID="txtACCTInactiveClass" runat="server" /><asp:HiddenField ID="hdnAcctInactiveClass" runat="server" /><asp:Label ID="lblgrdTActAmount" runat="server" /><asp:Label ID="lblClassName" runat="server" /><asp:Image ID="imgListAccountID" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField HeaderText="" DataField="" />
@@ -123,21 +130,22 @@
 </asp:GridView>
 <asp:LinkButton ID="lnkAccountNew" runat="server" />
 <asp:Panel ID="pnlGridPreviousVBs" runat="server" />
-<asp:DataGrid ID="gridPreviousVBs" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="gridPreviousVBs" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /><asp:LinkButton ID="LnkBillNumber" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Linked" DataField="Linked" />
+<asp:TemplateColumn HeaderText="Bill Number"><ItemTemplate><asp:LinkButton ID="LnkBillNumber" runat="server" CommandName="Select" Text='<%# Eval("BillNumber") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Bill Date" DataField="BillDate" />
 <asp:BoundColumn HeaderText="VendorID" DataField="VendorID" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="Amount" DataField="VBAmount" />
+<asp:BoundColumn HeaderText="Paid" DataField="PaidAmount" />
+<asp:BoundColumn HeaderText="Due Date" DataField="BillDueDate" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" />
+<asp:BoundColumn HeaderText="Reference" DataField="BillRef" />
+<asp:BoundColumn HeaderText="Payment Date" DataField="PaymentDate" />
+<asp:BoundColumn HeaderText="Vendor Name" DataField="" />
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="pnlPODetails" runat="server" />
@@ -153,7 +161,7 @@
 <asp:HiddenField ID="HiddenFieldUnReceivedPOs" runat="server" />
 <asp:DataGrid ID="gridPORecv" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:CheckBox ID="chkSelAll" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="" DataField="" />
@@ -161,7 +169,7 @@
 </asp:DataGrid>
 <asp:DataGrid ID="gridPORecvItemDetails" runat="server" AutoGenerateColumns="false">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:CheckBox ID="chkSelAll" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="" DataField="" />
 <asp:BoundColumn HeaderText="" DataField="" />
@@ -183,9 +191,9 @@
 <asp:Label ID="Label2" runat="server" />
 <asp:DropDownList ID="ddRowsTE" runat="server" AutoPostBack="true"></asp:DropDownList>
 <asp:HiddenField ID="HiddenFieldUnbilledTE" runat="server" />
-<asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="false">
+<asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:CheckBox ID="chkSelAll" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
 <asp:BoundColumn HeaderText="gID" DataField="gID" />
 </Columns>
