@@ -178,7 +178,7 @@ Partial Public Class Payment
 
     End Sub
 
-    Protected Sub ChkShowVoidPayments_CheckedChanged(sender As Object, e As System.EventArgs)
+    Protected Sub ChkShowVoidPayments_CheckedChanged(sender As Object, e As System.EventArgs) Handles ChkShowVoidPayments.CheckedChanged
 
         ' Indexes 0, 2 and 3 reload through the client/invoice/reference box handler, and index 1
         ' through the project handler.
@@ -208,7 +208,7 @@ Partial Public Class Payment
         If ls_report <> "" Then
             Try
                 rptPath = Session("ReportsPath") & "\" & ls_report
-                mdlReports.gp_PrintReportNET("PV", rptPath, ls_reportSelectioFormula, copies, pfList, pvList, "", False, "", False, CType(Nothing, ArrayList), "", False, False, "", Nothing, "", "", "")
+                mdlReports.gp_PrintReportNET("PV", rptPath, ls_reportSelectioFormula, copies, pfList, pvList, "", False, "", False, Nothing, "", False, False, "", Nothing, "", "", "")
 
             Catch rptEx As Exception
                 gp_LogExceptionHandler(rptEx, False, "")
@@ -409,7 +409,7 @@ Partial Public Class Payment
         End Try
     End Sub
 
-    Private Sub lnkSaveBC_Click(sender As Object, e As EventArgs)
+    Private Sub lnkSaveBC_Click(sender As Object, e As EventArgs) Handles lnkSaveBC.Click
 
         fp_SaveBouncedChecks()
         ' Hides the dialog again after the save has run.
