@@ -11,7 +11,7 @@ Imports System.Web.Services
 Imports System.Web.Script.Services
 Imports System.Web.Script.Serialization
 Imports BQBusinessClassLibrary.WebSuite
-Partial Class b
+Partial Public Class APWriteChecks
     Inherits BasePage
 
 #Region "Page Objects"
@@ -22,17 +22,6 @@ Partial Class b
     Protected WithEvents gridItems As System.Web.UI.WebControls.GridView
     Protected WithEvents txtItemExpAcct As System.Web.UI.WebControls.TextBox
     Protected WithEvents imgItemExpenseAccountID As System.Web.UI.WebControls.Image
-    Protected WithEvents spnVoidDailog As System.Web.UI.HtmlControls.HtmlGenericControl
-    Protected WithEvents ddRows As System.Web.UI.WebControls.DropDownList
-    Protected WithEvents hdnPayeeId As HiddenField
-    Protected WithEvents currentDateString As HiddenField
-    Protected WithEvents hdnMode As HiddenField
-    Protected WithEvents hdnPayeeType As HiddenField
-    Protected WithEvents hdnVoidUnVoid As HiddenField
-    Protected WithEvents hdnFromPayVb As HiddenField
-    Protected WithEvents hdnAllowDiscountsCredits_PayVB As HiddenField
-    Protected WithEvents hdnTabOrder As HiddenField
-    Protected WithEvents txtDecPlaces As HiddenField
 #End Region
 
 #Region "Page Methods"
@@ -266,7 +255,7 @@ Partial Class b
                     ' this call leaves it. The script itself only runs once the client document is
                     ' ready.
                     GetCheckNoFromAPID()
-                    Page.ClientScript.RegisterClientScriptBlock(GetType(b), "Get Checks", "$(function() { getPreviousCheckDetails('nxtPrv','" + hdnPrevCheckNo.Value + "');}) ", True)
+                    Page.ClientScript.RegisterClientScriptBlock(GetType(APWriteChecks), "Get Checks", "$(function() { getPreviousCheckDetails('nxtPrv','" + hdnPrevCheckNo.Value + "');}) ", True)
                 End If
                 Exit Sub
 
@@ -364,7 +353,7 @@ Partial Class b
             AddNewAccountRow(False)
             '---- GET THE Next Check number here
             Dim varCheckNo As String
-            Dim objAPChecks As New APWriteChecks
+            Dim objAPChecks As New mdlAP.APWriteChecks
             objAPChecks.GetCheckNumber(varCheckNo, True, False, hdnPayAcctID.Value)
             Me.txtCheckNo.Text = varCheckNo
 

@@ -2,7 +2,7 @@ Option Strict On
 Option Explicit On
 
 
-Partial Public Class APCheckCommon
+Partial Public Class APWriteChecks
     Inherits BasePage
     
     '''<summary>

@@ -7,34 +7,7 @@ Imports System.Web.Services
 Partial Public Class APWriteChecks
     Inherits BasePage
 
-    Private ldt_Discount As DataTable
-    Private dt_DeleteAccount As DataTable
-    Private dt_DeleteItems As DataTable
 
-    Protected WithEvents pnlBottom As Global.System.Web.UI.WebControls.Panel
-    Protected WithEvents txtBankAccount As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents gridAccountss As Global.System.Web.UI.WebControls.GridView
-    Protected WithEvents gridItems As Global.System.Web.UI.WebControls.GridView
-    Protected WithEvents gridPaidBills As Global.System.Web.UI.WebControls.GridView
-    Protected WithEvents ddClassAcct As Global.System.Web.UI.WebControls.DropDownList
-    Protected WithEvents txtItemID As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents ddItemClass As Global.System.Web.UI.WebControls.DropDownList
-    Protected WithEvents lblDiscount As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents PnlUnbilledTes As Global.System.Web.UI.WebControls.Panel
-    Protected WithEvents pnlfrmTE As Global.System.Web.UI.WebControls.Panel
-    Protected WithEvents ddRows As Global.System.Web.UI.WebControls.DropDownList
-    Protected WithEvents grdFrmTE As Global.System.Web.UI.WebControls.DataGrid
-    Protected WithEvents hdnPayeeId As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnItemType As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnVendorBillID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDiscountAmt As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDiscountAcct As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPrevBankAccount As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAcctDisplayType As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPayAcctID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnCancel As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnCancel2 As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnRemTotal As Global.System.Web.UI.WebControls.HiddenField
 
     ''' <summary>
     ''' Records the posted discount for the bill in hdnVendorBillID in the ViewState discount table,

@@ -25,7 +25,7 @@ Public Class AssignCheckNo
             Ds = New DataTable
             sSQL = " SELECT CheckNumber AS [Check Number],CheckDate AS [Check Date],PayeeFullName AS [Payee],Amount,CheckID,CreditAccountID,CheckDetails.APTransactionID "
             sSQL &= "FROM CheckDetails INNER JOIN APTransactionDetails APD ON CheckDetails.APTransactionID=APD.APTransactionID "
-            sSQL &= "WHERE APD.TransactionType=" & enumTransactionType.Check & " AND CheckID IN (" & Session("AssignCheckNo_CheckIDs") & ");"
+            sSQL &= "WHERE APD.TransactionType=" & mdlAP.TransactionType.Check & " AND CheckID IN (" & Session("AssignCheckNo_CheckIDs") & ");"
             Ds = gf_GetDataTable2(CType(Session("cnGlobal"), OleDb.OleDbConnection), sSQL, True)
             lblPaymentAcct.Text = Session("PaymentAccount")
             Session("PaymentAccount") = Nothing

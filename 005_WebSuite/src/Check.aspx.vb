@@ -1,19 +1,12 @@
 Imports System.Data.OleDb
 
-Partial Public Class WriteCheckPage
+Partial Public Class APWriteChecks
     Inherits BasePage 'System.Web.UI.Page
     Private da_APTransactionTable As OleDbDataAdapter
 
     Protected WithEvents lnkVoid As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents lnkSave As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents txtBankAccount As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtPreviousChecks As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents chkToPrint As Global.System.Web.UI.WebControls.CheckBox
     Protected WithEvents chkMemorizeOnSave As Global.System.Web.UI.WebControls.CheckBox
-    Protected WithEvents txtCheckNo As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtPaymentDate As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtPayee As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtAmount As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents lblAmountInWords As Global.System.Web.UI.WebControls.Label
     Protected WithEvents lblAPCompany As Global.System.Web.UI.WebControls.Label
     Protected WithEvents lblAPPayeeName As Global.System.Web.UI.WebControls.Label
@@ -24,66 +17,15 @@ Partial Public Class WriteCheckPage
     Protected WithEvents lblZip As Global.System.Web.UI.WebControls.Label
     Protected WithEvents lblCountry As Global.System.Web.UI.WebControls.Label
     Protected WithEvents txtMainMemo As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents WriteChecks As Global.System.Web.UI.WebControls.Panel
-    Protected WithEvents divAccountsGridContainer As Global.System.Web.UI.HtmlControls.HtmlGenericControl
-    Protected WithEvents gridAccountss As Global.System.Web.UI.WebControls.GridView
     Protected WithEvents lnkAccountNew As Global.System.Web.UI.WebControls.LinkButton
     Protected WithEvents divItems As Global.System.Web.UI.HtmlControls.HtmlGenericControl
-    Protected WithEvents gridItems As Global.System.Web.UI.WebControls.GridView
     Protected WithEvents lnkItemNew As Global.System.Web.UI.WebControls.LinkButton
     Protected WithEvents divGridPaidBills As Global.System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents gridPaidBills As Global.System.Web.UI.WebControls.GridView
-    Protected WithEvents txtAccountID As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtAcctAmount As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents ddClassAcct As Global.System.Web.UI.WebControls.DropDownList
     Protected WithEvents txtAccountMemo As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtItemID As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtItemDescription As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtItemProject As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtItemQuantity As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtItemCost As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtItemAmount As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtItemExpAcct As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents ddItemClass As Global.System.Web.UI.WebControls.DropDownList
     Protected WithEvents chkItemBillable As Global.System.Web.UI.WebControls.CheckBox
-    Protected WithEvents hdnPayeeId As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnCheckId As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnMode As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAPTransID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPayeeType As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAccountMode As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnItemMode As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnItemType As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAcctSelectedAPTransDetailID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPrevTransactionAmount As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPrevAccountAmt As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDeleteTEEntries As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnVoidUnVoid As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDelAmount As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnFromPayVb As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAddress As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnIsSystem As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnVendorBillID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnIsPreviousCheck As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAPCompany As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAPPayeeName As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnStreet1 As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnStreet2 As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnCity As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnState As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnZip As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnCountry As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnTabOrder As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPreviousCheckDate As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAccountsOnly As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAcctDisplayType As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPayAcctID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnReImbursable As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPayeeCheck As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnFromTxtPayee As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnIsLinkedToCreditUsed As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnIsMainAccountActive As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPayID As Global.System.Web.UI.WebControls.HiddenField
 
     ''' <summary>
     ''' Loads APTransactionTable into the "TransactionTable" table of ds_APTransactionTable,
@@ -126,7 +68,7 @@ Partial Public Class WriteCheckPage
                 End If
             End If
 
-            da_APTransactionTable = New OleDbDataAdapter(ls_SQLString, Session("CnGlobal"))
+            da_APTransactionTable = New OleDbDataAdapter(ls_SQLString, CType(Session("CnGlobal"), OleDbConnection))
 
             ' The builder generates the insert, update and delete commands from this SELECT.
             ' For that, the query must stay on a single table that has a primary key.
@@ -234,7 +176,7 @@ Partial Public Class WriteCheckPage
         If gf_IsAccountInactive(hdnPayAcctID.Value) Then
             hdnIsMainAccountActive.Value = False
         End If
-        APWriteCheck = New APWriteChecks
+        APWriteCheck = New mdlAP.APWriteChecks
         ' The next check number depends on the bank account, so this has to run after
         ' hdnPayAcctID is final.
         Call APWriteCheck.GetCheckNumber(ls_CheckNumber, True, False, hdnPayAcctID.Value)

@@ -3,25 +3,17 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web
 
-Partial Public Class b
+Partial Public Class APWriteChecks
     Inherits BasePage
 
 #Region "User Defined Variables"
 
-    Dim dt_ReImbursable As DataTable
     Dim fs_ExcludeArrayList As ArrayList
 
 #End Region
 
     Protected WithEvents txtAmount As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents divAccountsGridContainer As Global.System.Web.UI.HtmlControls.HtmlGenericControl
-    Protected WithEvents PnlUnbilledTes As Global.System.Web.UI.WebControls.Panel
-    Protected WithEvents LblMsgUnbilledTendEl As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents pnlfrmTE As Global.System.Web.UI.WebControls.Panel
-    Protected WithEvents chkBilledTE As Global.System.Web.UI.WebControls.CheckBox
-    Protected WithEvents chkUnbilledTE As Global.System.Web.UI.WebControls.CheckBox
-    Protected WithEvents chkApprovedUnbilledTE As Global.System.Web.UI.WebControls.CheckBox
-    Protected WithEvents hdnVendorBillID As Global.System.Web.UI.WebControls.HiddenField
 
 
 #Region "Enter Expense Screen Events"

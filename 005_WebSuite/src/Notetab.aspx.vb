@@ -9,7 +9,7 @@ Imports System.Math
 Imports System.Security.Permissions
 Imports System.Runtime.InteropServices
 
-Partial Public Class b
+Partial Public Class APWriteChecks
     Inherits BasePage
 
     Protected WithEvents pnlBottom As Global.System.Web.UI.WebControls.Panel
@@ -19,12 +19,6 @@ Partial Public Class b
     Protected WithEvents txtCheckNo As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents gridAccountss As Global.System.Web.UI.WebControls.GridView
     Protected WithEvents ddClassAcct As Global.System.Web.UI.WebControls.DropDownList
-    Protected WithEvents grdFrmTE As Global.System.Web.UI.WebControls.DataGrid
-    Protected WithEvents pnlCheckCredit As Global.System.Web.UI.WebControls.Panel
-    Protected WithEvents lblCCreditDescription As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents hdnCheckId As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAPTransID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPrevCheckNo As Global.System.Web.UI.WebControls.HiddenField
     Protected WithEvents hdnPrevBankAccount As Global.System.Web.UI.WebControls.HiddenField
     Protected WithEvents hdnPayAcctID As Global.System.Web.UI.WebControls.HiddenField
     Protected WithEvents hdnAPARIDS As Global.System.Web.UI.WebControls.HiddenField
@@ -59,7 +53,7 @@ Partial Public Class b
         ' JavaScriptStringEncode keeps the ID from breaking out of the quoted script argument. The
         ' key is shared with the Previous handler, so only one block with this key is emitted per
         ' response.
-        Page.ClientScript.RegisterClientScriptBlock(GetType(b), "Get Checks", "$(function() { getPreviousCheckDetails('nxtPrv','" & HttpUtility.JavaScriptStringEncode(hdnPrevCheckNo.Value) & "');}) ", True)
+        Page.ClientScript.RegisterClientScriptBlock(GetType(APWriteChecks), "Get Checks", "$(function() { getPreviousCheckDetails('nxtPrv','" & HttpUtility.JavaScriptStringEncode(hdnPrevCheckNo.Value) & "');}) ", True)
     End Sub
     Private Sub lnkPrevious_Click(ByVal sender As Object, ByVal e As System.EventArgs)
         If Session("CheckNos") IsNot Nothing Then
@@ -83,7 +77,7 @@ Partial Public Class b
             End If
         End If
         txtPreviousChecks.Focus()
-        Page.ClientScript.RegisterClientScriptBlock(GetType(b), "Get Checks", "$(function() { getPreviousCheckDetails('nxtPrv','" & HttpUtility.JavaScriptStringEncode(hdnPrevCheckNo.Value) & "');}) ", True)
+        Page.ClientScript.RegisterClientScriptBlock(GetType(APWriteChecks), "Get Checks", "$(function() { getPreviousCheckDetails('nxtPrv','" & HttpUtility.JavaScriptStringEncode(hdnPrevCheckNo.Value) & "');}) ", True)
     End Sub
 
     Private Sub ddRows_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ddRows.SelectedIndexChanged

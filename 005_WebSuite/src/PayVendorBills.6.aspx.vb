@@ -548,37 +548,37 @@ Partial Public Class PayVendorBills
                 ldt_Emp = New DataTable
                 ldt_Emp = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), strEmployeeID, True)
                 If Not ldt_Emp.Rows(0)(0).ToString Is DBNull.Value Then
-                    strQuery = strQuery & "'" & gf_CleanString2(ldt_Emp.Rows(0)(0).ToString) & "',"
+                    strQuery = strQuery & "'" & gf_CleanString(ldt_Emp.Rows(0)(0).ToString) & "',"
                 Else
                     strQuery += "'',"
                 End If
                 If Not ldt_Emp.Rows(0)(1).ToString Is DBNull.Value Then
-                    strQuery = strQuery & "'" & gf_CleanString2(ldt_Emp.Rows(0)(1).ToString) & "',"
+                    strQuery = strQuery & "'" & gf_CleanString(ldt_Emp.Rows(0)(1).ToString) & "',"
                 Else
                     strQuery += "'',"
                 End If
                 If Not ldt_Emp.Rows(0)(2).ToString Is DBNull.Value Then
-                    strQuery = strQuery & "'" & gf_CleanString2(ldt_Emp.Rows(0)(2).ToString) & "',"
+                    strQuery = strQuery & "'" & gf_CleanString(ldt_Emp.Rows(0)(2).ToString) & "',"
                 Else
                     strQuery += "'',"
                 End If
                 If Not ldt_Emp.Rows(0)(3).ToString Is DBNull.Value Then
-                    strQuery = strQuery & "'" & gf_CleanString2(ldt_Emp.Rows(0)(3).ToString) & "',"
+                    strQuery = strQuery & "'" & gf_CleanString(ldt_Emp.Rows(0)(3).ToString) & "',"
                 Else
                     strQuery += "'',"
                 End If
                 If Not ldt_Emp.Rows(0)(4).ToString Is DBNull.Value Then
-                    strQuery = strQuery & "'" & gf_CleanString2(ldt_Emp.Rows(0)(4).ToString) & "',"
+                    strQuery = strQuery & "'" & gf_CleanString(ldt_Emp.Rows(0)(4).ToString) & "',"
                 Else
                     strQuery += "'',"
                 End If
                 If Not ldt_Emp.Rows(0)(5).ToString Is DBNull.Value Then
-                    strQuery = strQuery & "'" & gf_CleanString2(ldt_Emp.Rows(0)(5).ToString) & "',"
+                    strQuery = strQuery & "'" & gf_CleanString(ldt_Emp.Rows(0)(5).ToString) & "',"
                 Else
                     strQuery += "'',"
                 End If
                 If Not ldt_Emp.Rows(0)(6).ToString Is DBNull.Value Then
-                    strQuery = strQuery & "'" & gf_CleanString2(ldt_Emp.Rows(0)(6).ToString) & "',"
+                    strQuery = strQuery & "'" & gf_CleanString(ldt_Emp.Rows(0)(6).ToString) & "',"
                 Else
                     strQuery += "'',"
                 End If

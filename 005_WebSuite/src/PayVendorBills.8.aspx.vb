@@ -389,7 +389,7 @@ Partial Public Class PayVendorBills
             ' Only the exact string "True" takes the credit path; any other value deletes the
             ' whole payment.
             If Not hdnIsCreditUsed.Value = "True" Then
-                Dim apWriteCheck As New APWriteChecks
+                Dim apWriteCheck As New mdlAP.APWriteChecks
                 ' CBool on an empty hidden field throws. The Catch then logs it, nothing is
                 ' deleted and the page is not refreshed.
                 apWriteCheck.DeleteWriteCheckDetails(hdnAPTransactionID.Value, True, True, CBool(hdnIsSystemPrevPay.Value), CBool(hdnIsCreditCardPayment.Value))

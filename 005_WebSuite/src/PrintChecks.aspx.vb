@@ -576,7 +576,7 @@ Public Class PrintChecks
         Me.ViewState("CheckDetails") = Nothing
         Me.ViewState("CheckScreenCheckID") = Nothing
         Me.ViewState("IsFromCheckScreen") = Nothing
-        Page.ClientScript.RegisterClientScriptBlock(GetType(InvoiceChange), "MyWin", "<script language=Javascript>window.close();</script>")
+        Page.ClientScript.RegisterClientScriptBlock(GetType(PrintChecks), "MyWin", "<script language=Javascript>window.close();</script>")
     End Sub
     Private Sub lnkAlignment_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkAlignment.Click
 

@@ -1,4 +1,4 @@
-Partial Public Class b
+Partial Public Class APWriteChecks
     Inherits BasePage
     ''' <summary>
     ''' Shared, so one sort direction is held for every user and request of this page, not per
@@ -9,10 +9,6 @@ Partial Public Class b
     Protected WithEvents txtItemID As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtItemProject As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents ddItemClass As Global.System.Web.UI.WebControls.DropDownList
-    Protected WithEvents hdnIsSystem As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDiscountAmt As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDiscountAcct As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnApplyDiscount As Global.System.Web.UI.WebControls.HiddenField
     Protected WithEvents hdnReImbursable As Global.System.Web.UI.WebControls.HiddenField
 
     Private Sub gridItems_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs)

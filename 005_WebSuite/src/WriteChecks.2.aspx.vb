@@ -4,46 +4,26 @@ Imports System.Web.UI
 Imports System.Web
 
 
-Partial Public Class WriteChecks
+Partial Public Class APWriteChecks
     Inherits BasePage
 
     ' creating objects for data adapter,dataset
     Dim da_TransactionDetails As OleDbDataAdapter
-    Friend ds_TransactionDetails As DataSet
 
     Protected WithEvents lnkHelp As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents lnkPrint As Global.System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkDelete As Global.System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkNew As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents lnkSave As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents txtBankAccount As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents imgListBankAccount As Global.System.Web.UI.WebControls.Image
-    Protected WithEvents txtPreviousChecks As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtPayee As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents imgPayee As Global.System.Web.UI.WebControls.Image
     Protected WithEvents lblCurrency As Global.System.Web.UI.WebControls.Label
     Protected WithEvents lnkAddress As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents gridAccountss As Global.System.Web.UI.WebControls.GridView
-    Protected WithEvents gridItems As Global.System.Web.UI.WebControls.GridView
     Protected WithEvents txtAccountID As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtAcctAmount As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents ddClassAcct As Global.System.Web.UI.WebControls.DropDownList
-    Protected WithEvents txtItemID As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents imgItemItemID As Global.System.Web.UI.WebControls.Image
-    Protected WithEvents txtItemProject As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents imgItemProjectID As Global.System.Web.UI.WebControls.Image
     Protected WithEvents txtItemQuantity As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtItemCost As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents txtItemExpAcct As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents lnkHelpDisCredit As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents lnkHelpTE As Global.System.Web.UI.WebControls.LinkButton
-    Protected WithEvents hdnCheckId As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnMode As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnFromPayVb As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnIsSystem As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAccountsOnly As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPayAcctID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnHeaderText As Global.System.Web.UI.WebControls.HiddenField
 
 #Region "pageLoad"
     ''' <summary>
@@ -257,7 +237,7 @@ Partial Public Class WriteChecks
 
 
 
-            da_TransactionDetails = New OleDb.OleDbDataAdapter(ls_SelectCommand, Session("cnGlobal"))
+            da_TransactionDetails = New OleDb.OleDbDataAdapter(ls_SelectCommand, CType(Session("cnGlobal"), OleDbConnection))
             Dim acCB_APTransactionDetails As OleDb.OleDbCommandBuilder
             acCB_APTransactionDetails = New OleDb.OleDbCommandBuilder(da_TransactionDetails)
             acCB_APTransactionDetails.ConflictOption = ConflictOption.OverwriteChanges

@@ -5,7 +5,7 @@ Imports System.Web
 Imports System.Web.UI.WebControls
 Imports Microsoft.VisualBasic
 
-Partial Public Class b
+Partial Public Class APWriteChecks
     Inherits BasePage
 
 #Region "Save Function"
@@ -23,12 +23,12 @@ Partial Public Class b
 
 
         If (hdnPayeeType.Value = "Employee") Then
-            hdnPayeeType.Value = mdlAP.EntityType.Employee
+            hdnPayeeType.Value = mdlAP.PayeeType.EMPLOYEE
         ElseIf (hdnPayeeType.Value = "Vendor") Then
-            hdnPayeeType.Value = mdlAP.EntityType.Vendor
+            hdnPayeeType.Value = mdlAP.PayeeType.VENDOR
             lo_ToPrint = -1
         ElseIf (hdnPayeeType.Value = "Client") Then
-            hdnPayeeType.Value = mdlAP.EntityType.Client
+            hdnPayeeType.Value = mdlAP.PayeeType.CLIENT
         Else
             hdnPayeeType.Value = "-1"
         End If
@@ -62,7 +62,7 @@ Partial Public Class b
                         gp_InsertReimbursableVB(fs_ExcludeArrayList, False, True)
                     End If
 
-                    lo_Transaction = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
+                    lo_Transaction = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
                                                                                                          lblStreet1.Text, lblStreet2.Text, lblCity.Text, lblState.Text, lblZip.Text,
                                                                                                          lblCountry.Text, CShort(chkToPrint.Checked))
 
@@ -121,7 +121,7 @@ Partial Public Class b
 
 
                 Else ' BELOW CODE OF WRITE CHECK SAVE FOR PayVB
-                    lo_Transaction = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
+                    lo_Transaction = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
                                                                                                     lblStreet1.Text, lblStreet2.Text, lblCity.Text, lblState.Text, lblZip.Text,
                                                                                                                                         lblCountry.Text, CShort(chkToPrint.Checked))
 
@@ -164,7 +164,7 @@ Partial Public Class b
                     txtCheckNo.Text = "To Print"
                 End If
                 If hdnMode.Value = "New" Then
-                    lo_Transaction = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
+                    lo_Transaction = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
                                                                                             lblStreet1.Text, lblStreet2.Text, lblCity.Text, lblState.Text, lblZip.Text,
                                                                                                                              lblCountry.Text, CShort(chkToPrint.Checked))
                     lo_Transaction.APTransactionFieldsForWriteCheck(CType(0, mdlAP.TransactionType), hdnPayAcctID.Value, lb_IsNewEntry, hdnPayeeId.Value, hdnPayeeType.Value, txtMainMemo.Text)
@@ -246,10 +246,10 @@ Partial Public Class b
 
 
                     WriteToEventLogFile(Session("gs_UserID").ToString, "Write Checks", "New", "Check No :" & txtCheckNo.Text)
-                    Page.ClientScript.RegisterClientScriptBlock(GetType(b), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
+                    Page.ClientScript.RegisterClientScriptBlock(GetType(APWriteChecks), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
                 Else
 
-                    lo_Transaction = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
+                    lo_Transaction = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text, lblAPCompany.Text,
                                                                                             lblStreet1.Text, lblStreet2.Text, lblCity.Text, lblState.Text, lblZip.Text,
                                                                                             lblCountry.Text, CShort(chkToPrint.Checked))
 
@@ -364,7 +364,7 @@ Partial Public Class b
                     lo_APTranDtl.UpdateAPTransactionDetailsForCheckNo(hdnAPTransID.Value, txtCheckNo.Text, txtPaymentDate.Text)
                     lo_Transaction.UpdateCheckDetailsIntoAPTransactionDetails(hdnAPTransID.Value, hdnPayeeType.Value, hdnPayeeId.Value, 0, "", ls_PayAcctID, "", gf_ConvertNumToUSDecimal(txtAmount.Text), "", 0, True)
                     WriteToEventLogFile(Session("gs_UserID").ToString, "Write Checks", "Modify", "Check No :" & txtCheckNo.Text)
-                    Page.ClientScript.RegisterClientScriptBlock(GetType(b), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data updated successfully','MID'); </script>")
+                    Page.ClientScript.RegisterClientScriptBlock(GetType(APWriteChecks), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data updated successfully','MID'); </script>")
                 End If
                 lo_Transaction.UpdateBankJournalNo(ls_PayAcctID, txtCheckNo.Text)
             End If

@@ -1,19 +1,12 @@
 Imports System.Data.OleDb
 Imports System.Web.UI.WebControls
 
-Partial Public Class WriteChecks
+Partial Public Class APWriteChecks
     Inherits BasePage
 
     Private da_APItemTable As OleDbDataAdapter
-    Private ds_APItemTable As DataSet
     Private fbIsVoid As Boolean
 
-    Protected WithEvents txtCheckNo As TextBox
-    Protected WithEvents WriteChecks As Panel
-    Protected WithEvents hdnAPTransID As HiddenField
-    Protected WithEvents hdnDeleteTEEntries As HiddenField
-    Protected WithEvents hdnNoOfRows As HiddenField
-    Protected WithEvents hdnRemGrid As HiddenField
 
     Private Sub fp_APReimbTable(Optional ByVal APTransDetailID As String = "", Optional pCheckAmt As Decimal = 0)
         Try
@@ -250,7 +243,7 @@ Partial Public Class WriteChecks
     End Sub
     Private Sub lnkDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
-            Dim WriteChecksVB As APWriteChecks = New APWriteChecks
+            Dim WriteChecksVB As mdlAP.APWriteChecks = New mdlAP.APWriteChecks
             Dim ii As Integer
             Dim lbDeleteTE As Boolean
             If hdnDeleteTEEntries.Value = "TRUE" Then

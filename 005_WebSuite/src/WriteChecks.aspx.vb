@@ -8,7 +8,7 @@ Imports System.Drawing.Color
 Imports BQTimeLock2017Netx64
 #End Region
 
-Partial Public Class WriteCheckPage
+Partial Public Class APWriteChecks
     Inherits BasePage
 
     ''' <summary>
@@ -78,21 +78,15 @@ Partial Public Class WriteCheckPage
     ''' stops firing.
     ''' </summary>
     Protected WithEvents form1 As System.Web.UI.HtmlControls.HtmlForm
-    Protected WithEvents pnlBottom As System.Web.UI.WebControls.Panel
-    Protected WithEvents lnkHelp As System.Web.UI.WebControls.LinkButton
-    Protected WithEvents lnkPrint As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkJournal As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkDiscount As System.Web.UI.WebControls.LinkButton
-    Protected WithEvents lnkDelete As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkMemorize As System.Web.UI.WebControls.LinkButton
-    Protected WithEvents lnkNew As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkReturn As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkCancel As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkPrevious As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkNext As System.Web.UI.WebControls.LinkButton
     Protected WithEvents pnlSelector As System.Web.UI.WebControls.Panel
     Protected WithEvents lblBankAccount As System.Web.UI.WebControls.Label
-    Protected WithEvents imgListBankAccount As System.Web.UI.WebControls.Image
     Protected WithEvents lblEndingBalance As System.Web.UI.WebControls.Label
     Protected WithEvents txtEndingBalance As System.Web.UI.WebControls.TextBox
     Protected WithEvents lblPreviousChecks As System.Web.UI.WebControls.Label
@@ -102,18 +96,11 @@ Partial Public Class WriteCheckPage
     Protected WithEvents lblChkNo As System.Web.UI.WebControls.Label
     Protected WithEvents lblDate As System.Web.UI.WebControls.Label
     Protected WithEvents lblPayee As System.Web.UI.WebControls.Label
-    Protected WithEvents imgPayee As System.Web.UI.WebControls.Image
     Protected WithEvents imgAddNewPayee As System.Web.UI.WebControls.Image
-    Protected WithEvents lblCurrency As System.Web.UI.WebControls.Label
-    Protected WithEvents lnkAddress As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lblMainMemo As System.Web.UI.WebControls.Label
     Protected WithEvents imgAccountAccountID As System.Web.UI.WebControls.Image
-    Protected WithEvents imgItemItemID As System.Web.UI.WebControls.Image
-    Protected WithEvents imgItemProjectID As System.Web.UI.WebControls.Image
-    Protected WithEvents imgItemExpenseAccountID As System.Web.UI.WebControls.Image
     Protected WithEvents chkDeleteTEEntries As System.Web.UI.WebControls.CheckBox
     Protected WithEvents pnlBottom2 As System.Web.UI.WebControls.Panel
-    Protected WithEvents lnkHelpDisCredit As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkDOK As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkDClose As System.Web.UI.WebControls.LinkButton
     Protected WithEvents lblVendor As System.Web.UI.WebControls.Label

@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 Imports System.Web
 Imports System.Web.UI.WebControls
 
-Partial Public Class frmAPCheckDeposit
+Partial Public Class APWriteChecks
     Inherits BasePage
 
     Private Sub fp_APPayVendorBillMode(Optional ByVal IsReimbusreVB As String = "0", Optional ByVal IsWriteChecks As Boolean = False)
@@ -154,7 +154,7 @@ Partial Public Class frmAPCheckDeposit
                      "APTransactionDetails.DebitAmount AS [Pay Amount],APTransactionDetails.VendorBillID AS VendorBillID,APTransactionDetails.ApTransactionID AS ApTransactionID " &
                      " FROM (VendorBill INNER JOIN " &
                      " (     SELECT SUM(APTD.DebitAmount) as BillAmount,APTD.VendorBillID from ( VendorBill VB Inner JOIN APTransactionDetails APTD on VB.VendorBillID = APTD.VendorBillID ) " &
-                     " WHERE APTD.TransactionType = " & BillEntryTypes.Bill & " OR APTD.TransactionType = " & BillEntryTypes.JournalEntrry &
+                     " WHERE APTD.TransactionType = " & mdlAP.TransactionType.Bill & " OR APTD.TransactionType = " & mdlAP.TransactionType.JRNL_PARENT_ENTRY &
                      "   GROUP by APTD.VendorBillID " &
                      " ) TimeExpense   ON VendorBill.VendorBillID = TimeExpense.VendorBillID " &
                      " ) INNER JOIN APTransactionDetails ON VendorBill.VendorBillID = APTransactionDetails.VendorBillID"
@@ -180,8 +180,8 @@ Partial Public Class frmAPCheckDeposit
             ' Added untyped so the currency-formatted text below can be stored in it.
             dt_Bills.Columns.Add("Amount Due")
             For i = 0 To dt_Bills.Rows.Count - 1
-                ls_Sql = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE ( TransactionType=" & BillEntryTypes.GeneralPayment &
-                            " OR TransactionType=" & BillEntryTypes.JVDiscount & ")" &
+                ls_Sql = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE ( TransactionType=" & mdlAP.TransactionType.BillPay &
+                            " OR TransactionType=" & mdlAP.TransactionType.Discount & ")" &
                             " AND VendorBillID="
                 If UCase(Session("gs_DataProvider")) = "JET" Then
                     ls_Sql = ls_Sql & "{guid {" & dt_Bills.Rows(i)("VendorBillID").ToString & "}} AND APTransactionID<>{guid {" & APTransactionID & "}};"
@@ -192,8 +192,8 @@ Partial Public Class frmAPCheckDeposit
                 ' the one being reloaded.
                 ls_AppliedCredit = gf_ExecuteQueryScalar(ls_Sql, CType(Session("cnGlobal"), OleDbConnection))
 
-                ls_Sql = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE ( TransactionType=" & BillEntryTypes.GeneralPayment &
-                            " OR TransactionType=" & BillEntryTypes.JVDiscount & ")" &
+                ls_Sql = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE ( TransactionType=" & mdlAP.TransactionType.BillPay &
+                            " OR TransactionType=" & mdlAP.TransactionType.Discount & ")" &
                             " AND VendorBillID="
                 If UCase(Session("gs_DataProvider")) = "JET" Then
                     ls_Sql = ls_Sql & "{guid {" & dt_Bills.Rows(i)("VendorBillID").ToString & "}};"
@@ -239,7 +239,7 @@ Partial Public Class frmAPCheckDeposit
             Next i
             If dt_Bills.Rows.Count > 0 Then
                 ' Discount rows count toward the paid sums above but are not listed as paid bills.
-                dt_Bills = dt_Bills.Select("Type <>" & BillEntryTypes.JVDiscount).CopyToDataTable
+                dt_Bills = dt_Bills.Select("Type <>" & mdlAP.TransactionType.Discount).CopyToDataTable
             End If
             gridPaidBills.DataSource = dt_Bills
             gridPaidBills.DataBind()

@@ -9,7 +9,7 @@ Imports System.Data.OleDb
 Imports BQAccounting2017
 Imports BQJavaScriptGlobalLib
 
-Partial Public Class _AApWriteChecks
+Partial Public Class APWriteChecks
     Inherits BasePage
 
 #Region " After Try catch global codes... "
@@ -215,8 +215,8 @@ Partial Public Class _AApWriteChecks
     Private Sub lnkVoid_Click(ByVal sender As Object, ByVal e As System.EventArgs)
 
         Try
-            Dim lobj_APWriteChecks As New APWriteChecks
-            Dim lobj_APWriteChecks1 As APWriteChecks
+            Dim lobj_APWriteChecks As New mdlAP.APWriteChecks
+            Dim lobj_APWriteChecks1 As mdlAP.APWriteChecks
             Dim ldelete As Integer
 
             ldelete = If(hdnDeleteTEEntries.Value = "TRUE", 1, 0)
@@ -233,7 +233,7 @@ Partial Public Class _AApWriteChecks
                     End If
                 End If
                 '-----Delete the Check from Transaction Table in (Memorized / Reccuring Stream)
-                lobj_APWriteChecks1 = New APWriteChecks(hdnCheckId.Value)
+                lobj_APWriteChecks1 = New mdlAP.APWriteChecks(hdnCheckId.Value)
                 lobj_APWriteChecks1.DeleteMemorizedCheck()
 
                 fp_DeleteVendorCheckCredit(hdnAPTransID.Value)
