@@ -1,0 +1,88 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebSuite.PayVendorBills" %>
+<html><head runat="server"><title>PayVendorBills</title></head><body><form id="form1" runat="server">
+<asp:HiddenField ID="currentDateString" runat="server" />
+<asp:HiddenField ID="hdnVendorBillID" runat="server" />
+<asp:HiddenField ID="hdnSelBillNoVBID" runat="server" />
+<asp:HiddenField ID="hdnVendorID" runat="server" />
+<asp:HiddenField ID="hdnAPAccountID" runat="server" />
+<asp:HiddenField ID="hdnDiscountAmt" runat="server" />
+<asp:HiddenField ID="hdnDiscountAcct" runat="server" />
+<asp:HiddenField ID="hdnApplyCredit" runat="server" />
+<asp:HiddenField ID="hdnAPTransactionID" runat="server" />
+<asp:HiddenField ID="hdnAmountToUse" runat="server" />
+<asp:HiddenField ID="hdnTabSelected" runat="server" />
+<asp:HiddenField ID="hdnIsSystem" runat="server" />
+<asp:HiddenField ID="hdnIsSystemPrevPay" runat="server" />
+<asp:HiddenField ID="hdnModalTrue" runat="server" />
+<asp:HiddenField ID="txtDecPlaces" runat="server" />
+<asp:HiddenField ID="hdnLaunchCreditDialog" runat="server" />
+<asp:HiddenField ID="hdnSelectedCreditAPTransIDs" runat="server" />
+<asp:HiddenField ID="hdnIsTabDiscCredit" runat="server" />
+<asp:HiddenField ID="hdnCreditApplied" runat="server" />
+<asp:HiddenField ID="hdnPayAcctID" runat="server" />
+<asp:HiddenField ID="hdnAcctDisplayType" runat="server" />
+<asp:HiddenField ID="hdnIsCreditCardPayment" runat="server" />
+<asp:HiddenField ID="hdnFromPayment" runat="server" />
+<asp:HiddenField ID="hdnIsCreditUsed" runat="server" />
+<asp:Panel ID="pnlBottom" runat="server" />
+<asp:LinkButton ID="lnkHelp" runat="server" />
+<asp:LinkButton ID="lnkPrint" runat="server" />
+<asp:LinkButton ID="lnkDelete" runat="server" />
+<asp:LinkButton ID="lnkSave" runat="server" />
+<asp:LinkButton ID="lnkRefresh" runat="server" />
+<asp:LinkButton ID="lnkPrintVendorBills" runat="server" />
+<asp:LinkButton ID="lnkPrintEmpReimburseExp" runat="server" />
+<asp:LinkButton ID="lnkPrintPaidVendorBils" runat="server" />
+<asp:LinkButton ID="lnkPrintEmployeePaidExpenses" runat="server" />
+<asp:LinkButton ID="lnkViewBill" runat="server" />
+<asp:LinkButton ID="lnkDiscount" runat="server" />
+<asp:LinkButton ID="lnkCredit" runat="server" />
+<asp:Label ID="Label2" runat="server" />
+<asp:DropDownList ID="ddRows" runat="server" AutoPostBack="True" />
+<asp:RadioButton ID="rdDueOnBefore" runat="server" />
+<asp:TextBox ID="txtDueOnBefore" runat="server" />
+<asp:TextBox ID="txtFromPayeeID" runat="server" />
+<asp:Image ID="imgListFromPayeeID" runat="server" />
+<asp:TextBox ID="txtToPayeeID" runat="server" />
+<asp:Image ID="imgListToPayeeID" runat="server" />
+<asp:RadioButton ID="rdBillNo" runat="server" />
+<asp:TextBox ID="txtBillNo" runat="server" />
+<asp:Image ID="imgListBillNo" runat="server" />
+<asp:RadioButton ID="rdShowAllBills" runat="server" />
+<asp:DropDownList ID="ddPaymentMethod" runat="server" />
+<asp:RadioButton ID="rdPayMethodToBePrint" runat="server" />
+<asp:RadioButton ID="rdAssignChkNo" runat="server" />
+<asp:TextBox ID="txtPaymentAcct" runat="server" />
+<asp:Image ID="imgPayAcct" runat="server" />
+<asp:Label ID="lblEndingBal" runat="server" />
+<asp:TextBox ID="txtPaymentDate" runat="server" />
+<asp:DataGrid ID="gridPayBills" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
+<asp:TemplateColumn><ItemTemplate><asp:Label ID="lblCredits" runat="server" /><asp:Label ID="lblAmountDue" runat="server" /><asp:TextBox ID="txtPayAmtGrid" runat="server" /><asp:LinkButton ID="imgAttachments" runat="server" /><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /><asp:CheckBox ID="chkSelectAllPayBills" runat="server" /><asp:Label ID="lblTotalDiscount" runat="server" /><asp:Label ID="lblTotalCredits" runat="server" /><asp:Label ID="lblTotalAmountDue" runat="server" /><asp:Label ID="lblTotalPayAmtGrid" runat="server" /><asp:CheckBox ID="chkSelectPayBill" runat="server" /><asp:TextBox ID="txtMemo" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="VendorBillID" HeaderText="VendorBillID" />
+<asp:BoundColumn DataField="Vendor ID" HeaderText="Vendor ID" />
+<asp:BoundColumn DataField="CreditAvailable" HeaderText="CreditAvailable" />
+</Columns></asp:DataGrid>
+<asp:DataGrid ID="gridPreviousPayments" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
+<asp:TemplateColumn><ItemTemplate><asp:Label ID="lblPreAmount" runat="server" /><asp:ImageButton ID="imgType" runat="server" /><asp:Label ID="lblTotalPreAmount" runat="server" /><asp:CheckBox ID="chkSelectPreviousPayment" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="APTransactionID" HeaderText="APTransactionID" />
+<asp:BoundColumn DataField="CheckID" HeaderText="CheckID" />
+</Columns></asp:DataGrid>
+<asp:Panel ID="pnlBottom2" runat="server" />
+<asp:LinkButton ID="lnkHelpDisCredit" runat="server" />
+<asp:LinkButton ID="lnkOK" runat="server" />
+<asp:LinkButton ID="lnkClose" runat="server" />
+<asp:Label ID="lblVendor" runat="server" />
+<asp:Label ID="lblBillNo" runat="server" />
+<asp:Label ID="lblAmtDue" runat="server" />
+<asp:Label ID="lblDate" runat="server" />
+<asp:Label ID="lblDiscount" runat="server" />
+<asp:Label ID="lblOriginalAmt" runat="server" />
+<asp:Label ID="lblAmtToPay" runat="server" />
+<asp:TextBox ID="txtDiscountAmt" runat="server" />
+<asp:DropDownList ID="ddDiscountAcct" runat="server" />
+<asp:GridView ID="gridCredit" runat="server" AutoGenerateColumns="False"><Columns>
+<asp:TemplateField><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /><asp:TextBox ID="txtApplyCredit" runat="server" /></ItemTemplate></asp:TemplateField>
+</Columns></asp:GridView>
+<asp:LinkButton ID="lnkDeleteYes" runat="server" />
+<asp:LinkButton ID="lnkDeleteNo" runat="server" />
+</form></body></html>

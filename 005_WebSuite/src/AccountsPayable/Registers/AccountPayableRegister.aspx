@@ -1,0 +1,46 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebSuite.APRegister" %>
+<html><head runat="server" id="Head1"><title>APRegister</title></head><body><form id="form1" runat="server">
+<asp:HiddenField ID="currentDateString" runat="server" />
+<asp:HiddenField ID="txtDecPlaces" runat="server" />
+<asp:HiddenField ID="hdnAcctDisplayType" runat="server" />
+<asp:HiddenField ID="hdnDeleteLintItemIDs" runat="server" />
+<asp:HiddenField ID="hdnDeleteWholeTrans" runat="server" />
+<asp:HiddenField ID="hdnSecondLevel" runat="server" />
+<asp:HiddenField ID="hdnNoSplitDialog" runat="server" />
+<asp:HiddenField ID="hdnSelectNewAddRow" runat="server" />
+<asp:HiddenField ID="hdnBlankEntryPresent" runat="server" />
+<asp:Panel ID="pnlBottom" runat="server" />
+<asp:Label ID="lblSelectedAccount" runat="server" />
+<asp:LinkButton ID="lnkHelp" runat="server" />
+<asp:LinkButton ID="lnkJournal" runat="server" />
+<asp:LinkButton ID="lnkRecord" runat="server" />
+<asp:LinkButton ID="lnkRefresh" runat="server" />
+<asp:LinkButton ID="lnkAcctPayableRegister" runat="server" />
+<asp:LinkButton ID="lnkAcctPayableSplits" runat="server" />
+<asp:LinkButton ID="lnkAPAgingDetail" runat="server" />
+<asp:LinkButton ID="lnkAPAgingSummary" runat="server" />
+<asp:LinkButton ID="lnkPaidVB" runat="server" />
+<asp:LinkButton ID="lnkSplit" runat="server" />
+<asp:LinkButton ID="lnkMemorize" runat="server" />
+<asp:LinkButton ID="lnkSendToExcel" runat="server" />
+<asp:Label ID="Label2" runat="server" />
+<asp:DropDownList ID="ddRows" runat="server" AutoPostBack="True" />
+<asp:DropDownList ID="ddPeriod" runat="server" AutoPostBack="True" />
+<asp:TextBox ID="txtFromDate" runat="server" />
+<asp:TextBox ID="txtToDate" runat="server" />
+<asp:DataGrid ID="gridAP" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
+<asp:TemplateColumn><ItemTemplate><asp:TextBox ID="txtVendorID" runat="server" /><asp:TextBox ID="txtAccountID" runat="server" /><asp:Image ID="imgListVendorID" runat="server" /><asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" /><asp:Label ID="lblBilled" runat="server" /><asp:TextBox ID="txtPaid" runat="server" /><asp:Label ID="lblBalance" runat="server" /><asp:CheckBox ID="chkSelect" runat="server" /><asp:DataGrid ID="gridSplitAccount" runat="server" AllowSorting="True" OnSortCommand="gridSplitAccount_SortCommand" /><asp:DataGrid ID="gridSplitItems" runat="server" AllowSorting="True" OnSortCommand="gridSplitItems_SortCommand" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="Type" HeaderText="Type" />
+<asp:BoundColumn DataField="ID" HeaderText="ID" />
+<asp:BoundColumn DataField="VendorBillID" HeaderText="VendorBillID" />
+<asp:BoundColumn DataField="BillMemo" HeaderText="BillMemo" />
+<asp:BoundColumn DataField="TransactionType" HeaderText="TransactionType" />
+</Columns></asp:DataGrid>
+<asp:Label ID="lblBal" runat="server" />
+<asp:Label ID="lblNumBalance" runat="server" />
+<asp:LinkButton ID="lnkDeleteYes" runat="server" />
+<asp:LinkButton ID="lnkDeleteLineItemYes" runat="server" />
+<asp:LinkButton ID="lnkDeleteNo" runat="server" />
+<asp:LinkButton ID="lnkYesGoParent" runat="server" />
+<asp:LinkButton ID="lnkNoGoParent" runat="server" />
+</form></body></html>
