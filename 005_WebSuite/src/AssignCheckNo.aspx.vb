@@ -63,18 +63,18 @@ Public Class AssignCheckNo
                 sSQL = "UPDATE CheckDetails "
                 If rdManAssignChkNum.Checked AndAlso sCheckNo <> "" Then
                     sSQL &= "SET CheckNumber='" & sCheckNoSql & "',"
-                    gp_GetSaveCheckNumber(sCheckNo, False, True, sCheckDate)
+                    gp_GetSaveCheckNumber(sCheckNo, False, True, gridCheck.Rows(i).Cells(6).Text)
                 ElseIf rdAutoAssignChkNo.Checked Then
-                    gp_GetSaveCheckNumber(NewCheckNo, True, True, sCheckDate)
+                    gp_GetSaveCheckNumber(NewCheckNo, True, True, gridCheck.Rows(i).Cells(6).Text)
                     sSQL &= "SET CheckNumber='" & NewCheckNo & "',"
                 Else
                     sSQL &= "SET CheckNumber='',"
                 End If
                 sSQL &= "CheckDate="
                 If UCase(Session("gs_DataProvider")) = "SQL" Then
-                    sSQL &= "'" & MakeUSDATE(sPayee, False) & "' "
+                    sSQL &= "'" & MakeUSDATE(sCheckDate, False) & "' "
                 Else
-                    sSQL &= "#" & MakeUSDATE(sPayee, False) & "# "
+                    sSQL &= "#" & MakeUSDATE(sCheckDate, False) & "# "
                 End If
                 If UCase(Session("gs_DataProvider")) <> "SQL" Then
                     sSQL &= " WHERE CheckID={guid {" & sCheckID & "}}"
