@@ -90,7 +90,7 @@ Partial Public Class APWriteChecks
     ''' run in that order, and each one ends the response, so nothing below runs for a refused
     ''' request.
     ''' </summary>
-    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         'Check for session expire message
         If Not (Session("ID") = Session.SessionID) Then

@@ -18,7 +18,7 @@ Partial Public Class APWriteChecks
 
 #Region "Enter Expense Screen Events"
 
-    Private Sub txtPayee_TextChanged(sender As Object, e As EventArgs)
+    Private Sub txtPayee_TextChanged(sender As Object, e As EventArgs) Handles txtPayee.TextChanged
         fp_AssignAddress()
         AddNewAccountRow(False)
         If hdnRemGrid.Value <> "True" Then

@@ -28,7 +28,7 @@ Partial Public Class APWriteChecks
     ''' 0, which needs at least one row. The current ID must be in the table, since Row(0) is read
     ''' without a check.
     ''' </summary>
-    Private Sub lnkNext_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkNext_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkNext.Click
         If Session("CheckNos") IsNot Nothing Then
             Dim dt_CheckNos As DataTable = DirectCast(Session("CheckNos"), DataTable)
             If hdnCheckId.Value = "" Then
@@ -55,7 +55,7 @@ Partial Public Class APWriteChecks
         ' response.
         Page.ClientScript.RegisterClientScriptBlock(GetType(APWriteChecks), "Get Checks", "$(function() { getPreviousCheckDetails('nxtPrv','" & HttpUtility.JavaScriptStringEncode(hdnPrevCheckNo.Value) & "');}) ", True)
     End Sub
-    Private Sub lnkPrevious_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkPrevious_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrevious.Click
         If Session("CheckNos") IsNot Nothing Then
             Dim dt_CheckNos As DataTable = DirectCast(Session("CheckNos"), DataTable)
             If hdnCheckId.Value = "" Then

@@ -11,7 +11,7 @@ Partial Public Class APWriteChecks
     Protected WithEvents ddItemClass As Global.System.Web.UI.WebControls.DropDownList
     Protected WithEvents hdnReImbursable As Global.System.Web.UI.WebControls.HiddenField
 
-    Private Sub gridItems_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs)
+    Private Sub gridItems_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles gridItems.RowDataBound
         Try
             Dim lblItemClassName As Label
             Dim ddItemClass As DropDownList
@@ -132,7 +132,7 @@ Partial Public Class APWriteChecks
         pGrid.DataBind()
     End Sub
 
-    Private Sub lnkSave_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkSave.Click
         fp_Save()
         lnkNew_Click(Nothing, Nothing)
         ' Runs after the form reset, so these discount values override whatever that reset set.

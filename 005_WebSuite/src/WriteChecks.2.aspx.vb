@@ -32,7 +32,7 @@ Partial Public Class APWriteChecks
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks>Function modified to update currency symbol on page reload for JIRA issue TWIN-401 on 12/07/2010.</remarks>
-    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
 
         'call functions to set Security
         fp_SetSecurity()
@@ -333,7 +333,7 @@ Partial Public Class APWriteChecks
     ''' <param name="sender"></param>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub gridAccountss_RowCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs)
+    Private Sub gridAccountss_RowCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles gridAccountss.RowCommand
         Dim objWCheck As New mdlAP.APWriteChecks
         hdnAccountsOnly.Value = "True"
         If e.CommandName = "DeleteRow" Then
@@ -346,7 +346,7 @@ Partial Public Class APWriteChecks
         End If
     End Sub
 
-    Private Sub gridAccountss_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs)
+    Private Sub gridAccountss_RowDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewRowEventArgs) Handles gridAccountss.RowDataBound
 
         If (e.Row.RowType = DataControlRowType.DataRow) Then
             Dim lc_ClassNameLabel As Label = CType(e.Row.FindControl("lblClassName"), Label)
@@ -393,7 +393,7 @@ Partial Public Class APWriteChecks
 #End Region
 
 
-    Private Sub gridItems_RowCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs)
+    Private Sub gridItems_RowCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles gridItems.RowCommand
         Dim objWCheck As New mdlAP.APWriteChecks
         hdnAccountsOnly.Value = "False"
         If e.CommandName = "DeleteRow" Then

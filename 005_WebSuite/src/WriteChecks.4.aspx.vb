@@ -236,12 +236,12 @@ Partial Public Class APWriteChecks
             gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
-    Private Sub lnkNew_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkNew_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkNew.Click
         fp_New()
         fp_APTransactionDetails(True, "")
         fp_APItemTable(True, "")
     End Sub
-    Private Sub lnkDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkDelete.Click
         Try
             Dim WriteChecksVB As mdlAP.APWriteChecks = New mdlAP.APWriteChecks
             Dim ii As Integer

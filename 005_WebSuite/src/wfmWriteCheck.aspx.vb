@@ -212,7 +212,7 @@ Partial Public Class APWriteChecks
         fp_SetVisibilityCssStyle(divItems, True)
 
     End Sub
-    Private Sub lnkVoid_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkVoid_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkVoid.Click
 
         Try
             Dim lobj_APWriteChecks As New mdlAP.APWriteChecks
@@ -340,7 +340,7 @@ Partial Public Class APWriteChecks
         End If
     End Sub
     Private Sub gridAccountss_Sorting(ByVal sender As Object, _
-    ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs)
+    ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs) Handles gridAccountss.Sorting
         fp_toggle = Not fp_toggle
         hdnAccountsOnly.Value = "True"
         If ViewState("fdt_AccountsSource") IsNot Nothing Then
@@ -350,7 +350,7 @@ Partial Public Class APWriteChecks
 
     End Sub
     Private Sub gridItems_Sorting(ByVal sender As Object, _
-        ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs)
+        ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs) Handles gridItems.Sorting
         fp_toggle = Not fp_toggle
         Dim ldt_Temp As DataTable
         If hdnIsSystem.Value = "" Then
@@ -381,7 +381,7 @@ Partial Public Class APWriteChecks
         lblZip.Text = hdnZip.Value
         lblCountry.Text = hdnCountry.Value
     End Sub
-    Private Sub lnkJournal_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkJournal_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkJournal.Click
 
 
         If hdnIsSystem.Value <> "" Then
