@@ -27,6 +27,13 @@
 <asp:HiddenField ID="HiddenFieldUnbilledTE" runat="server" />
 <asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
 <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="chkSels" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="dDate" HeaderText="Date" />
+<asp:BoundColumn DataField="ProjectID" HeaderText="Project ID" />
+<asp:BoundColumn DataField="ItemID" HeaderText="Item" />
+<asp:BoundColumn DataField="Description" HeaderText="Description" />
+<asp:BoundColumn DataField="Units" HeaderText="Units" />
+<asp:BoundColumn DataField="Cost" HeaderText="Cost" />
+<asp:BoundColumn DataField="gID" HeaderText="gID" />
 </Columns></asp:DataGrid>
 <asp:Panel ID="PanelAlert" runat="server" />
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
@@ -95,7 +102,19 @@
 <asp:TextBox ID="txtPayee" runat="server" AutoPostBack="True" />
 <asp:Panel ID="WriteChecks" runat="server" />
 <asp:GridView ID="gridItems" runat="server" AutoGenerateColumns="False" AllowSorting="True"><Columns>
-<asp:TemplateField><ItemTemplate><asp:Label ID="lblItemClassName" runat="server" /><asp:Image ID="imgListItemID" runat="server" /><asp:TextBox ID="txtExpenseAccountID" runat="server" /><asp:Image ID="imgListExpenseAccountID" runat="server" /><asp:TextBox ID="txtProjectID" runat="server" /><asp:Image ID="imgListProjectID" runat="server" /><asp:HiddenField ID="hdnExpenseAccountID" runat="server" /><asp:TextBox ID="txtQuantity" runat="server" /><asp:TextBox ID="txtCost" runat="server" /><asp:HiddenField ID="hdnItemOperationMode" runat="server" /><asp:LinkButton ID="lnkNewItem" runat="server" /><asp:TextBox ID="txtDescription" runat="server" /><asp:CheckBox ID="chkBillable" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Item"><ItemTemplate><asp:TextBox ID="txtItemID" runat="server" Text='<%# Eval("ItemID") %>' /><asp:Image ID="imgListItemID" runat="server" /><asp:HiddenField ID="hdnItemType" runat="server" Value='<%# Eval("ItemType") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Description"><ItemTemplate><asp:TextBox ID="txtDescription" runat="server" Text='<%# Eval("ItemDescription") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Project"><ItemTemplate><asp:TextBox ID="txtProjectID" runat="server" Text='<%# Eval("ProjectID") %>' /><asp:Image ID="imgListProjectID" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Qty"><ItemTemplate><asp:TextBox ID="txtQuantity" runat="server" Text='<%# Eval("ItemQuantity") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Cost"><ItemTemplate><asp:TextBox ID="txtCost" runat="server" Text='<%# Eval("ItemCost") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ItemAmount" HeaderText="Amount" />
+<asp:TemplateField HeaderText="Expense Account"><ItemTemplate><asp:TextBox ID="txtExpenseAccountID" runat="server" Text='<%# Eval("Account") %>' /><asp:Image ID="imgListExpenseAccountID" runat="server" /><asp:HiddenField ID="hdnExpenseAccountID" runat="server" Value='<%# Eval("Account") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddItemClass" runat="server" /><asp:Label ID="lblItemClassName" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ItemRecordID" HeaderText="ItemRecordID" />
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:HiddenField ID="hdnItemOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="CLassID" HeaderText="ClassID" />
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteItem" runat="server" CommandName="DeleteRow" Text="Delete" /><asp:LinkButton ID="lnkNewItem" runat="server" CommandName="AddNewItem" Text="Add" /></ItemTemplate></asp:TemplateField>
 </Columns></asp:GridView>
 <asp:TextBox ID="txtItemExpAcct" runat="server" />
 <asp:Image ID="imgItemExpenseAccountID" runat="server" />
@@ -132,7 +151,18 @@
 <asp:CheckBox ID="chkToPrint" runat="server" />
 <asp:TextBox ID="txtCheckNo" runat="server" />
 <asp:GridView ID="gridAccountss" runat="server" AutoGenerateColumns="False" AllowSorting="True"><Columns>
-<asp:TemplateField><ItemTemplate><asp:HiddenField ID="hdnOperationMode" runat="server" /><asp:TextBox ID="txtName" runat="server" /><asp:Label ID="lblClassName" runat="server" /><asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" /><asp:TextBox ID="txtMemo" runat="server" /><asp:TextBox ID="txtAccountAmount" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Account"><ItemTemplate><asp:TextBox ID="txtAccountID" runat="server" Text='<%# Eval("DebitAccountID") %>' /><asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" Text='<%# Eval("DebitAmount") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" Text='<%# Eval("TransactionMemo") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Line"><ItemTemplate><asp:TextBox ID="txtName" runat="server" Text='<%# Eval("AccountLineID") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:Label ID="lblClassName" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="APTransDetailID" HeaderText="APTransDetailID" />
+<asp:BoundField DataField="CLassID" HeaderText="ClassID" />
+<asp:TemplateField HeaderText="Class Name"><ItemTemplate></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteAccount" runat="server" CommandName="DeleteRow" Text="Delete" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkAddAccount" runat="server" CommandName="AddNewAccount" Text="Add" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:HiddenField ID="hdnOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="AccountLineID" HeaderText="AccountLineID" />
 </Columns></asp:GridView>
 <asp:DropDownList ID="ddClassAcct" runat="server" />
 <asp:HiddenField ID="hdnPrevBankAccount" runat="server" />
@@ -199,9 +229,14 @@
 <asp:LinkButton ID="lnkItemNew" runat="server" />
 <div id="divGridPaidBills" runat="server"></div>
 <asp:GridView ID="gridPaidBills" runat="server" AutoGenerateColumns="False"><Columns>
-<asp:TemplateField><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" /><asp:CheckBox ID="chkSelPaidBill" runat="server" /><asp:HiddenField ID="hdnPrevAmountDue" runat="server" /><asp:HiddenField ID="hdnAmountDueUpdated" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="VendorBillID" HeaderText="VendorBillID" />
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSelPaidBill" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="Bill Number" HeaderText="Bill Number" />
+<asp:BoundField DataField="Due Date" HeaderText="Due Date" />
+<asp:BoundField DataField="Vendor" HeaderText="Vendor" />
+<asp:BoundField DataField="Bill Amount" HeaderText="Bill Amount" />
 <asp:BoundField DataField="Amount Due" HeaderText="Amount Due" />
+<asp:TemplateField HeaderText="Pay Amount"><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" Text='<%# Eval("Pay Amount") %>' /><asp:HiddenField ID="hdnPrevAmountDue" runat="server" /><asp:HiddenField ID="hdnAmountDueUpdated" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="VendorBillID" HeaderText="VendorBillID" />
 </Columns></asp:GridView>
 <asp:TextBox ID="txtAccountMemo" runat="server" />
 <asp:TextBox ID="txtItemDescription" runat="server" />
