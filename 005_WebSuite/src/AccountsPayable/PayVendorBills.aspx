@@ -56,16 +56,36 @@
 <asp:Image ID="imgPayAcct" runat="server" />
 <asp:Label ID="lblEndingBal" runat="server" />
 <asp:TextBox ID="txtPaymentDate" runat="server" />
-<asp:DataGrid ID="gridPayBills" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
-<asp:TemplateColumn><ItemTemplate><asp:Label ID="lblCredits" runat="server" /><asp:Label ID="lblAmountDue" runat="server" /><asp:TextBox ID="txtPayAmtGrid" runat="server" /><asp:LinkButton ID="imgAttachments" runat="server" /><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /><asp:CheckBox ID="chkSelectAllPayBills" runat="server" /><asp:Label ID="lblTotalDiscount" runat="server" /><asp:Label ID="lblTotalCredits" runat="server" /><asp:Label ID="lblTotalAmountDue" runat="server" /><asp:Label ID="lblTotalPayAmtGrid" runat="server" /><asp:CheckBox ID="chkSelectPayBill" runat="server" /><asp:TextBox ID="txtMemo" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="VendorBillID" HeaderText="VendorBillID" />
+<asp:DataGrid ID="gridPayBills" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True" ShowFooter="True"><Columns>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectAllPayBills" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelectPayBill" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="Bill Number" HeaderText="Bill Number" />
+<asp:BoundColumn DataField="Due Date" HeaderText="Due Date" />
 <asp:BoundColumn DataField="Vendor ID" HeaderText="Vendor ID" />
+<asp:BoundColumn DataField="Ref" HeaderText="Ref" />
+<asp:BoundColumn DataField="Aged Days" HeaderText="Aged Days" />
+<asp:TemplateColumn HeaderText="Amount Due"><ItemTemplate><asp:Label ID="lblAmountDue" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalAmountDue" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Discount"><ItemTemplate></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalDiscount" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Credits"><ItemTemplate><asp:Label ID="lblCredits" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalCredits" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Pay Amount"><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalPayAmtGrid" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="imgAttachments" runat="server" /><asp:Image ID="imgSubmit" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="CreditAvailable" HeaderText="CreditAvailable" />
+<asp:BoundColumn DataField="VendorBillID" HeaderText="VendorBillID" />
 </Columns></asp:DataGrid>
-<asp:DataGrid ID="gridPreviousPayments" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
-<asp:TemplateColumn><ItemTemplate><asp:Label ID="lblPreAmount" runat="server" /><asp:ImageButton ID="imgType" runat="server" /><asp:Label ID="lblTotalPreAmount" runat="server" /><asp:CheckBox ID="chkSelectPreviousPayment" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="APTransactionID" HeaderText="APTransactionID" />
+<asp:DataGrid ID="gridPreviousPayments" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True" ShowFooter="True"><Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSelectPreviousPayment" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Type"><ItemTemplate><asp:ImageButton ID="imgType" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="Check Date" HeaderText="Check Date" />
+<asp:BoundColumn DataField="Check Number" HeaderText="Check Number" />
+<asp:BoundColumn DataField="Payee" HeaderText="Payee" />
+<asp:TemplateColumn HeaderText="Amount"><ItemTemplate><asp:Label ID="lblPreAmount" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalPreAmount" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="Memo" HeaderText="Memo" />
+<asp:BoundColumn DataField="BillNumber" HeaderText="Bill Number" />
+<asp:BoundColumn DataField="BillDueDate" HeaderText="Due Date" />
+<asp:BoundColumn DataField="Cash Account" HeaderText="Cash Account" />
 <asp:BoundColumn DataField="CheckID" HeaderText="CheckID" />
+<asp:BoundColumn DataField="VendorBillID" HeaderText="VendorBillID" />
+<asp:BoundColumn DataField="APTransactionID" HeaderText="APTransactionID" />
 </Columns></asp:DataGrid>
 <asp:Panel ID="pnlBottom2" runat="server" />
 <asp:LinkButton ID="lnkHelpDisCredit" runat="server" />
