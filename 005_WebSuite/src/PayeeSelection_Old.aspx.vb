@@ -82,14 +82,6 @@ Partial Public Class APWriteChecks
 
 
 
-    ''' <summary>
-    ''' This is an HtmlGenericControl rather than a Label, so its text is set through InnerText or
-    ''' InnerHtml.
-    ''' </summary>
-    ''' <summary>
-    ''' This is a DataGrid, not a GridView. Its item events and column handling follow the DataGrid
-    ''' API.
-    ''' </summary>
 
 #End Region
 
@@ -99,9 +91,6 @@ Partial Public Class APWriteChecks
 
 
 
-    ''' <summary>
-    ''' This is a HiddenField, not a TextBox, so its content is read through Value rather than Text.
-    ''' </summary>
 
 
 
@@ -158,9 +147,6 @@ Partial Public Class APWriteChecks
     ''' </summary>
     Dim ldt_Discount As DataTable
 
-    ''' <summary>
-    ''' The list is Nothing until it is constructed, so calling Add or Contains first throws.
-    ''' </summary>
 
 #End Region
 
