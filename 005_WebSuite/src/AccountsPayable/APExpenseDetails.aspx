@@ -5,8 +5,12 @@
 <asp:LinkButton ID="lnkHelp" runat="server" />
 <asp:LinkButton ID="lnkOK" runat="server" />
 <asp:LinkButton ID="lnkCancel" runat="server" />
-<asp:GridView ID="grdExpenseDetails" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
-<asp:TemplateField><ItemTemplate><asp:Label ID="lblUnits" runat="server" /><asp:Label ID="lblCostAmount" runat="server" /><asp:Label ID="lblELChgAmt" runat="server" /><asp:Label ID="lblTotalUnit" runat="server" /><asp:Label ID="lblTotalCostAmount" runat="server" /><asp:Label ID="lblTotalELChgAmt" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:GridView ID="grdExpenseDetails" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True" ShowFooter="True"><Columns>
+<asp:TemplateField HeaderText="Exclude"><ItemTemplate><asp:CheckBox ID="chkExclude" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Units"><ItemTemplate><asp:Label ID="lblUnits" runat="server" Text='<%# Eval("ELUnits") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalUnit" runat="server" /></FooterTemplate></asp:TemplateField>
+<asp:BoundField DataField="ELCost" HeaderText="Cost" />
+<asp:TemplateField HeaderText="Cost Amount"><ItemTemplate><asp:Label ID="lblCostAmount" runat="server" Text='<%# Eval("CostAmount") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalCostAmount" runat="server" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:Label ID="lblELChgAmt" runat="server" Text='<%# Eval("ELChgAmt") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalELChgAmt" runat="server" /></FooterTemplate></asp:TemplateField>
 <asp:BoundField DataField="ELID" HeaderText="ELID" />
 </Columns></asp:GridView>
 </form></body></html>
