@@ -1,19 +1,12 @@
 Imports System.Data.OleDb
 Imports System.Web.UI.WebControls
 
-Partial Public Class WriteChecks
+Partial Public Class APWriteChecks
     Inherits BasePage
 
     Private da_APItemTable As OleDbDataAdapter
-    Private ds_APItemTable As DataSet
     Private fbIsVoid As Boolean
 
-    Protected WithEvents txtCheckNo As TextBox
-    Protected WithEvents WriteChecks As Panel
-    Protected WithEvents hdnAPTransID As HiddenField
-    Protected WithEvents hdnDeleteTEEntries As HiddenField
-    Protected WithEvents hdnNoOfRows As HiddenField
-    Protected WithEvents hdnRemGrid As HiddenField
 
     Private Sub fp_APReimbTable(Optional ByVal APTransDetailID As String = "", Optional pCheckAmt As Decimal = 0)
         Try
@@ -243,14 +236,14 @@ Partial Public Class WriteChecks
             gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
-    Private Sub lnkNew_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkNew_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkNew.Click
         fp_New()
         fp_APTransactionDetails(True, "")
         fp_APItemTable(True, "")
     End Sub
-    Private Sub lnkDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkDelete.Click
         Try
-            Dim WriteChecksVB As APWriteChecks = New APWriteChecks
+            Dim WriteChecksVB As mdlAP.APWriteChecks = New mdlAP.APWriteChecks
             Dim ii As Integer
             Dim lbDeleteTE As Boolean
             If hdnDeleteTEEntries.Value = "TRUE" Then

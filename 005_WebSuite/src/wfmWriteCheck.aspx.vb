@@ -9,7 +9,7 @@ Imports System.Data.OleDb
 Imports BQAccounting2017
 Imports BQJavaScriptGlobalLib
 
-Partial Public Class _AApWriteChecks
+Partial Public Class APWriteChecks
     Inherits BasePage
 
 #Region " After Try catch global codes... "
@@ -212,11 +212,11 @@ Partial Public Class _AApWriteChecks
         fp_SetVisibilityCssStyle(divItems, True)
 
     End Sub
-    Private Sub lnkVoid_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkVoid_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkVoid.Click
 
         Try
-            Dim lobj_APWriteChecks As New APWriteChecks
-            Dim lobj_APWriteChecks1 As APWriteChecks
+            Dim lobj_APWriteChecks As New mdlAP.APWriteChecks
+            Dim lobj_APWriteChecks1 As mdlAP.APWriteChecks
             Dim ldelete As Integer
 
             ldelete = If(hdnDeleteTEEntries.Value = "TRUE", 1, 0)
@@ -233,7 +233,7 @@ Partial Public Class _AApWriteChecks
                     End If
                 End If
                 '-----Delete the Check from Transaction Table in (Memorized / Reccuring Stream)
-                lobj_APWriteChecks1 = New APWriteChecks(hdnCheckId.Value)
+                lobj_APWriteChecks1 = New mdlAP.APWriteChecks(hdnCheckId.Value)
                 lobj_APWriteChecks1.DeleteMemorizedCheck()
 
                 fp_DeleteVendorCheckCredit(hdnAPTransID.Value)
@@ -340,7 +340,7 @@ Partial Public Class _AApWriteChecks
         End If
     End Sub
     Private Sub gridAccountss_Sorting(ByVal sender As Object, _
-    ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs)
+    ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs) Handles gridAccountss.Sorting
         fp_toggle = Not fp_toggle
         hdnAccountsOnly.Value = "True"
         If ViewState("fdt_AccountsSource") IsNot Nothing Then
@@ -350,7 +350,7 @@ Partial Public Class _AApWriteChecks
 
     End Sub
     Private Sub gridItems_Sorting(ByVal sender As Object, _
-        ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs)
+        ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs) Handles gridItems.Sorting
         fp_toggle = Not fp_toggle
         Dim ldt_Temp As DataTable
         If hdnIsSystem.Value = "" Then
@@ -381,7 +381,7 @@ Partial Public Class _AApWriteChecks
         lblZip.Text = hdnZip.Value
         lblCountry.Text = hdnCountry.Value
     End Sub
-    Private Sub lnkJournal_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkJournal_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkJournal.Click
 
 
         If hdnIsSystem.Value <> "" Then
