@@ -13,7 +13,7 @@ Partial Public Class EL1
 
 
 
-    Protected Sub Page_PreRender(sender As Object, e As System.EventArgs)
+    Protected Sub Page_PreRender(sender As Object, e As System.EventArgs) Handles Me.PreRender
 
 
         Dim lsEmpID1 As String, lsEmpID2 As String

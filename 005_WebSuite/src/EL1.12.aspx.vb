@@ -174,7 +174,7 @@ Partial Class EL1
                                 ' The value is parsed with currency style in the current culture,
                                 ' then written back as currency. Under a US culture "$1,234.50"
                                 ' parses to 1234.5.
-                                txtOther(i).Text = Convert.ToString(Double.Parse(txtOther(i).Text.Trim, Globalization.NumberStyles.Currency))
+                                txtOther(i).Text = Convert.ToString(Double.Parse(txtOther(i).Text.Trim, System.Globalization.NumberStyles.Currency))
                                 txtOther(i).Text = Format(txtOther(i).Text.Trim, "Currency")
                             Catch ex As Exception
                                 Me.Page.ClientScript.RegisterClientScriptBlock(GetType(EL1), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Page.Title & "','Please enter a valid Currency Value for Custom Field.'); </script>")

@@ -29,8 +29,8 @@ Partial Public Class EL1
                 ' Whatever date is selected, get the weeks period based on the first day of week set
                 ' on the config screen.
                 FromDate2 = pDate
-                If Weekday(FromDate2, FirstDayOfWeek.Sunday) <> CInt(Session("FirstDayOfWeek")) Then
-                    _fromDayOfWeek = Weekday(FromDate2, FirstDayOfWeek.Sunday)
+                If Weekday(FromDate2, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) <> CInt(Session("FirstDayOfWeek")) Then
+                    _fromDayOfWeek = Weekday(FromDate2, Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                     ' Weekday with Sunday first gives 1 to 7, so the session value uses the same
                     ' numbering. For a Wednesday (4) with Monday (2) as first day, the offset is
                     ' -2, which moves back to Monday. With Friday (6), it is +2, which lands on
@@ -53,8 +53,8 @@ Partial Public Class EL1
                 ' * Whatever date is selected, get the 2 week period based on the first day of BI week set
                 ' * on the config screen.
                 FromDate2 = pDate
-                If Weekday(FromDate2, FirstDayOfWeek.Sunday) <> CInt(Session("FirstDayOfBiWeek")) Then
-                    _fromDayOfWeek = Weekday(FromDate2, FirstDayOfWeek.Sunday)
+                If Weekday(FromDate2, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) <> CInt(Session("FirstDayOfBiWeek")) Then
+                    _fromDayOfWeek = Weekday(FromDate2, Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                     _fromDayOfWeek = -1 * (_fromDayOfWeek - CInt(Session("FirstDayOfBiWeek")))
 
                     ' * adjust the date based on the First Day of Week
@@ -75,7 +75,7 @@ Partial Public Class EL1
                 Dim intX As Short
                 ' Day of month minus one. For day 17 that gives 16, which steps back to day 1.
                 ' Adding a month and taking off a day then gives the last day of that month.
-                intX = Val(CStr(DatePart(DateInterval.Day, CDate(FromDate2), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))) - 1
+                intX = Val(CStr(DatePart(DateInterval.Day, CDate(FromDate2), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1))) - 1
                 FromDate2 = DateAdd(DateInterval.Day, -1 * intX, CDate(FromDate2))
                 ToDate2 = DateAdd(DateInterval.Month, 1, CDate(FromDate2))
                 ToDate2 = DateAdd(DateInterval.Day, -1, CDate(ToDate2))
@@ -84,8 +84,8 @@ Partial Public Class EL1
                 ' * Whatever date is selected, get the 2 month period based on the first day of week set
                 ' * on the config screen.
                 FromDate2 = pDate
-                If Weekday(FromDate2, FirstDayOfWeek.Sunday) <> CInt(Session("FirstDayOfWeek")) Then
-                    _fromDayOfWeek = Weekday(FromDate2, FirstDayOfWeek.Sunday)
+                If Weekday(FromDate2, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) <> CInt(Session("FirstDayOfWeek")) Then
+                    _fromDayOfWeek = Weekday(FromDate2, Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                     _fromDayOfWeek = -1 * (_fromDayOfWeek - CInt(Session("FirstDayOfWeek")))
                     ' * adjust the date based on the First Day of Week
                     FromDate2 = DateAdd(DateInterval.Day, _fromDayOfWeek, CDate(FromDate2))
@@ -107,8 +107,8 @@ Partial Public Class EL1
                 Dim ShortDDMMYFmt As String = "dd" & DTS & "MM" & DTS & "yyyy"
                 Dim ShortDMMYFmt As String = "d" & DTS & "M" & DTS & "yyyy"
                 ' If the date has the format Day/Month/Year then
-                If Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern = ShortDMYFmt Or
-                Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern = ShortDDMMYFmt Or Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern = ShortDMMYFmt Then
+                If System.Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern = ShortDMYFmt Or
+                System.Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern = ShortDDMMYFmt Or System.Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern = ShortDMMYFmt Then
                     If pDate.Day < 16 Then
                         FromDate2 = "1" & DTS & pDate.Month & DTS & Year(FromDate2)
                         ToDate2 = "15" & DTS & pDate.Month & DTS & Year(FromDate2)
@@ -146,7 +146,7 @@ Partial Public Class EL1
                 FromDate2 = FormatDateTime(FromDate2, DateFormat.ShortDate)
                 ' Twelve months on, less one day, gives the last day of the fiscal year.
                 ToDate2 = DateAdd(DateInterval.Month, 12, dat)
-                ToDate2 = DateAdd(DateInterval.Day, -1, ToDate2)
+                ToDate2 = DateAdd(DateInterval.Day, -1, CDate(ToDate2))
 
             Case "THIS FISCAL QUARTER"
                 Dim dat As DateTime = HttpContext.Current.Session("gs_CoFYBeginDate")

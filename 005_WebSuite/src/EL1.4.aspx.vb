@@ -238,17 +238,17 @@ Partial Public Class EL1
 
             strbillbAmt = gf_ExecuteQueryScalar(lstr_SumWhere & lstr_SQL, Session.Item("cnGlobal"))
             If strbillbAmt = "0" Or strbillbAmt = "" Then
-                lblTotalBillableAmt.Text = FormatCurrency("0", Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                lblTotalBillableAmt.Text = FormatCurrency("0", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
             Else
-                lblTotalBillableAmt.Text = FormatCurrency(strbillbAmt, Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                lblTotalBillableAmt.Text = FormatCurrency(strbillbAmt, System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
             End If
 
             lstr_SQL = "AND (ELBillable = 0);"
             strbillbAmt = gf_ExecuteQueryScalar(lstr_SumWhere & lstr_SQL, Session.Item("cnGlobal"))
             If strbillbAmt = "0" Or strbillbAmt = "" Then
-                lblTotalNonBillableAmt.Text = FormatCurrency("0", Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                lblTotalNonBillableAmt.Text = FormatCurrency("0", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
             Else
-                lblTotalNonBillableAmt.Text = FormatCurrency(strbillbAmt, Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                lblTotalNonBillableAmt.Text = FormatCurrency(strbillbAmt, System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
             End If
 
             If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
@@ -258,9 +258,9 @@ Partial Public Class EL1
             End If
             strtotAmt = gf_ExecuteQueryScalar(lstr_SumWhere, Session.Item("cnGlobal"))
             If strtotAmt = "0" Or strtotAmt = "" Then
-                lblTotalCostAmt.Text = FormatCurrency("0", Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                lblTotalCostAmt.Text = FormatCurrency("0", System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
             Else
-                lblTotalCostAmt.Text = FormatCurrency(strtotAmt, Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                lblTotalCostAmt.Text = FormatCurrency(strtotAmt, System.Globalization.CultureInfo.CurrentCulture.NumberFormat.CurrencyDecimalDigits, TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
             End If
 
             Dim strtotlHrs As String = ""

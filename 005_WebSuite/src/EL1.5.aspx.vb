@@ -67,12 +67,12 @@ Partial Public Class EL1
             Dim sSql As String = " SELECT Ref as CheckNumber,ExpenseLog.ApTransactionID,ExpenseLog.VendorBillID,ExpenseLog.ELID FROM APTransactionTable INNER Join ExpenseLog on APTransactionTable.APTransactionID = ExpenseLog.ApTransactionID "
             ' Both halves of the UNION must list their columns in the same order: check number,
             ' ApTransactionID, VendorBillID, ELID.
-            sSql = sSql & " WHERE TransactionType = " & TransactionTypeEnum.payment & " UNION "
+            sSql = sSql & " WHERE TransactionType = " & TransactionType.Payment & " UNION "
             sSql = sSql & " SELECT  CheckNumber,ExpenseLog.ApTransactionID,ExpenseLog.VendorBillID,ExpenseLog.ELID FROM ((( ExpenseLog "
             sSql = sSql & " INNER JOIN APTransactionDetails on ExpenseLog.VendorBillID = APTransactionDetails.VendorBillID )"
             sSql = sSql & " INNER JOIN APTransactionTable on APTransactionDetails.ApTransactionID = APTransactionTable.APTransactionID ) "
             sSql = sSql & " INNER JOIN CheckDetails on APTransactionTable.CheckID = CheckDetails.CheckID ) "
-            sSql = sSql & " where APTransactionDetails.TransactionType = " & TransactionTypeEnum.Invoice
+            sSql = sSql & " where APTransactionDetails.TransactionType = " & TransactionType.Invoice
             sSql = sSql & " GROUP By CheckNumber,ExpenseLog.EmployeeID,	ExpenseLog.ApTransactionID,	ExpenseLog.VendorBillID,ExpenseLog.ELID  "
             Session("dtCheckNumbers") = gf_GetDataTable2(Session("cnGlobal"), sSql, True)
         Catch Ex As Exception

@@ -319,7 +319,7 @@ Partial Public Class EL1
         ld_UnitsEntered = Convert.ToDouble(ld_UnitsSQL)
         ld_UnitsRegAssignedSQL = 0
 
-        gp_CheckControlHoursUnits(Session, ls_Project, ls_Employee, ls_ExpenseTemp, -1, ld_UnitsRegAssigned, ld_UnitsRegAssignedSQL, lb_CheckWarnMsgUnits, ls_ELID, ls_EntryDate)
+        gp_ControlHoursUnits(ls_Project, ls_Employee, ls_ExpenseTemp, -1, ld_UnitsRegAssigned, ld_UnitsRegAssignedSQL, lb_CheckWarnMsgUnits, ls_ELID, ls_EntryDate)
 
         If lb_CheckWarnMsgUnits = True Then
             If ld_UnitsRegAssignedSQL > 0 Then

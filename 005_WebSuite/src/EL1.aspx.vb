@@ -113,7 +113,91 @@ Partial Public Class EL1
     Protected WithEvents txtELMemo As System.Web.UI.WebControls.TextBox
     Protected WithEvents chkShowELMemoOnInvoice As System.Web.UI.WebControls.CheckBox
     Protected WithEvents chkShowELMemoOnJournal As System.Web.UI.WebControls.CheckBox
+    Protected WithEvents hdnFromHome As System.Web.UI.WebControls.HiddenField
+    Protected WithEvents hdnELMoreSectionState As System.Web.UI.WebControls.HiddenField
 
 #End Region
+
+    Private objCustomUIExpenseLog As clsCustomFields
+
+    Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Init
+        objCustomUIExpenseLog = New clsCustomFields
+        With objCustomUIExpenseLog
+            .CustomTextBoxes = New TextBox() {TxtCstm1, TxtCstm2, TxtCstm3, TxtCstm4, TxtCstm5, TxtCstm6}
+            .CustomModuleID = "Expense Log"
+            .IsPagePostBack = Page.IsPostBack
+        End With
+    End Sub
+
+    ''' <summary>
+    ''' Security, settings and custom labels on the first load (in the time card's order), then the
+    ''' user's last view and its list; a postback from the search box runs the search.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        gp_HandleSessionTimeout(ViewState)
+        If Not Page.IsPostBack Then
+            Session("ReturnURL") = "TimeExpense/EL1.aspx"
+            Session("ViewMode") = "View"
+            gp_FillNumofGridRowsDropdown(ddRows)
+            gp_FillDateRangeOptionsTimeExp(cmbPeriod)
+            gp_FillTimeExpenseMoreFiltersOptions(ddApplyFilters, "EL")
+            fp_GetExpenseLogUserSecurity(Session("gs_UserID"))
+            fp_GetOtherSettings()
+            fp_GetCustomLabelAndTypes_CustomFields()
+        End If
+        obj_GetDataTable = New AJAXEngine.GetDataTables(Session("cnGlobal"), If(Session("gs_DataProvider") & "" = "JET", BQENUMS.BQWS_DataBaseType.MSAccess, BQENUMS.BQWS_DataBaseType.SQL))
+        obj_GetDataTable.ProjectManagerSecurity = CBool(Session("gi_ELAllow_RUD_ProjMgrOnly"))
+        If Not Page.IsPostBack Then
+            fp_GetLastUserInfo()
+            fillCheckNumbers()
+            fp_Refresh(0)
+        ElseIf Request.Form(postEventSourceID) = "cmdSearch_Click" Then
+            cmdSearch_Click(Nothing, Nothing)
+        End If
+    End Sub
+
+    Private Sub gridEL_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles gridEL.Init
+        gf_ApplyDecimalFormatterToGridColumn(New Object() {gridEL.Columns(7), gridEL.Columns(8), gridEL.Columns(9), gridEL.Columns(10), gridEL.Columns(15)}, New Object() {"Unit", "Rate", "Amount", "Amount", "Amount"}, False)
+    End Sub
+
+    ''' <summary>Select-all in the header; per row the delete confirmation and right, and no edit or delete of a billed entry without the right to edit billed entries.</summary>
+    Private Sub gridEL_ItemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs) Handles gridEL.ItemDataBound
+        Select Case e.Item.ItemType
+            Case ListItemType.Header
+                Dim lo_Header As CheckBox = e.Item.FindControl("chkSelectHeader")
+                If lo_Header IsNot Nothing Then lo_Header.Attributes.Add("onclick", "javascript:selectAllChk('" & lo_Header.ClientID & "','chkSelected','gridEL',3)")
+            Case ListItemType.Item, ListItemType.AlternatingItem, ListItemType.SelectedItem
+                Dim lo_Delete As LinkButton = e.Item.FindControl("imgDeleteButton")
+                lo_Delete.Attributes.Add("onclick", "javascript: return gfConfirm('" & CType(e.Item.FindControl("chkSelected"), CheckBox).ClientID & "');")
+                lo_Delete.Enabled = CBool(Session("giELAllowDelete"))
+                If CType(e.Item.FindControl("hdnTransactionID"), HiddenField).Value <> "" AndAlso Session("gi_ELAllowBilledEdit") = False Then
+                    CType(e.Item.FindControl("imgEdit"), LinkButton).Attributes.Add("onclick", "Javascipt:showMessageOnBilledEntries('edit');return false;")
+                    lo_Delete.Attributes("onclick") = "Javascipt:showMessageOnBilledEntries('delete');return false;"
+                End If
+        End Select
+    End Sub
+
+    Private Sub gridEL_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles gridEL.SelectedIndexChanged
+        GetExpenseEntryDetails("")
+    End Sub
+
+    Private Sub gridEL_DeleteCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs) Handles gridEL.DeleteCommand
+        CType(e.Item.FindControl("chkSelected"), CheckBox).Checked = True
+        fp_DeleteEL()
+    End Sub
+
+    Private Sub lnkReturn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkReturn.Click
+        fp_HideEditPanel(True)
+        fp_Refresh(gridEL.CurrentPageIndex)
+    End Sub
+
+    ''' <summary>The classification picker opens the list of classifications.</summary>
+    Private Sub fp_PopulateClassification()
+        lstClassification.Attributes.Add("onclick", "javascript:SwapListMatch(this);GetFullList('frm=el&txtBx=31&ReqObj=0&reqtextbxName=txtClassification&flts=false','divFullList','txtClassification');")
+    End Sub
+
+    Private Sub fp_ControlAttributes()
+        lnkHelp.Attributes.Add("href", "javascript:DisplayHelp('/Expense_Log_List.htm','false')")
+    End Sub
 
 End Class

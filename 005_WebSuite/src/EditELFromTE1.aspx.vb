@@ -525,7 +525,7 @@ Partial Public Class EL1
             ls_Amounts(6) = ldt_Temp.Rows(0)("ELXtra")
             ls_Amounts(7) = ldt_Temp.Rows(0)("ELBillable")
 
-            Session("ELOriginalTotalAmount") = ff_ContractAmountSpentByCurrentEntry(Session("ExpPartofContract"), ls_Amounts)
+            Session("ELOriginalTotalAmount") = ff_ContractAmountSpentByCurrentEntry(Session("ExpPartofContract"), ls_Amounts, True)
 
 
         Catch ex As Exception
