@@ -153,14 +153,137 @@ Public Class EmployeeProjectData
             End If
         End Set
     End Property
-    Public ReadOnly Property IsExpense() As Boolean
+    Public Property IsExpense() As Boolean
         Get
             ' Stored as 0 or -1, and any non-zero value reads as True.
             Return (_IsExpense <> 0)
         End Get
+        Set(ByVal Value As Boolean)
+            _IsExpense = If(Value, -1, 0)
+        End Set
     End Property
 
 #End Region
+
+#End Region
+
+#Region " Allocation "
+
+    ' The allocation screen's columns of the row (column name, value): written with the row on insert
+    ' and on an allocation update; CheckSecurityAccessToAllEmp's filter narrows the rows read.
+    Private _Allocation As New Dictionary(Of String, Object)
+    Private _Filter As String = ""
+    Public Property IsExpGroup As Boolean
+    Public Property SortString As String = ""
+
+    Public Sub CheckSecurityAccessToAllEmp(ByVal pFilter As String)
+        _Filter = pFilter
+    End Sub
+
+    Private Function Alloc(ByVal pColumn As String) As String
+        Return If(_Allocation.ContainsKey(pColumn), _Allocation(pColumn).ToString, "")
+    End Function
+
+    Private Sub SetAlloc(ByVal pColumn As String, ByVal pValue As Object)
+        _Allocation(pColumn) = If(pValue.ToString = "", DBNull.Value, pValue)
+    End Sub
+
+    Private Sub WriteAllocation(ByVal pRow As DataRow)
+        For Each kv As KeyValuePair(Of String, Object) In _Allocation
+            pRow(kv.Key) = kv.Value
+        Next
+    End Sub
+
+    Public Property StartDate() As String
+        Get
+            Return Alloc("StartDate")
+        End Get
+        Set(ByVal Value As String)
+            SetAlloc("StartDate", Value)
+        End Set
+    End Property
+    Public Property EndDate() As String
+        Get
+            Return Alloc("EndDate")
+        End Get
+        Set(ByVal Value As String)
+            SetAlloc("EndDate", Value)
+        End Set
+    End Property
+    Public Property PredecessorTask() As String
+        Get
+            Return Alloc("PredecessorTask")
+        End Get
+        Set(ByVal Value As String)
+            SetAlloc("PredecessorTask", Value)
+        End Set
+    End Property
+    Public Property ItemDescription() As String
+        Get
+            Return Alloc("Description")
+        End Get
+        Set(ByVal Value As String)
+            SetAlloc("Description", Value)
+        End Set
+    End Property
+    Public Property AllocateMemo() As String
+        Get
+            Return Alloc("TextMemo")
+        End Get
+        Set(ByVal Value As String)
+            SetAlloc("TextMemo", Value)
+        End Set
+    End Property
+    Public Property CreatedOn() As String
+        Get
+            Return Alloc("CreatedOn")
+        End Get
+        Set(ByVal Value As String)
+            SetAlloc("CreatedOn", Value)
+        End Set
+    End Property
+    Public Property Priority() As Integer
+        Get
+            Return Val(Alloc("Priority"))
+        End Get
+        Set(ByVal Value As Integer)
+            SetAlloc("Priority", Value)
+        End Set
+    End Property
+    Public Property Delay() As Integer
+        Get
+            Return Val(Alloc("Delay"))
+        End Get
+        Set(ByVal Value As Integer)
+            SetAlloc("Delay", Value)
+        End Set
+    End Property
+    Public Property PercentComplete() As Integer
+        Get
+            Return Val(Alloc("PercentComplete"))
+        End Get
+        Set(ByVal Value As Integer)
+            SetAlloc("PercentComplete", Value)
+        End Set
+    End Property
+    ''' <summary>An employee group (stored -1) instead of one employee.</summary>
+    Public Property IsEmpGroup() As Boolean
+        Get
+            Return Val(Alloc("IsEmployeeGroup")) <> 0
+        End Get
+        Set(ByVal Value As Boolean)
+            SetAlloc("IsEmployeeGroup", CShort(If(Value, -1, 0)))
+        End Set
+    End Property
+    ''' <summary>An activity or expense group (stored -1) instead of one item.</summary>
+    Public Property IsGroup() As Boolean
+        Get
+            Return Val(Alloc("IsItemGroup")) <> 0
+        End Get
+        Set(ByVal Value As Boolean)
+            SetAlloc("IsItemGroup", CShort(If(Value, -1, 0)))
+        End Set
+    End Property
 
 #End Region
 
@@ -190,7 +313,7 @@ Public Class EmployeeProjectData
 
     Private Function _getEmployeeProjectData() As DataTable
 
-        Me._GetEmployeeProjectDataQuery = "SELECT * FROM EmployeeProjectData WHERE EmployeeProjectData.PROJECTID=@ProjectID;"
+        Me._GetEmployeeProjectDataQuery = If(_Filter.StartsWith("WHERE"), "SELECT * FROM EmployeeProjectData " & _Filter, "SELECT * FROM EmployeeProjectData WHERE EmployeeProjectData.PROJECTID=@ProjectID" & If(_Filter = "", ";", " " & _Filter))
 
         Me._da_EmployeeProjectData = New SqlDataAdapter(Me._GetEmployeeProjectDataQuery, _Connection)
         Me._da_EmployeeProjectData.SelectCommand.Parameters.AddWithValue("@ProjectID", Me._ProjectID)
@@ -275,6 +398,7 @@ Public Class EmployeeProjectData
                     dr_EmployeeProjectData("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
                     dr_EmployeeProjectData("Units") = _AUnits
                     dr_EmployeeProjectData("ID") = _ActivityID
+                    WriteAllocation(dr_EmployeeProjectData) : _LineID = dr_EmployeeProjectData("LineID")
                     _dt_EmployeeProjectData.Rows.Add(dr_EmployeeProjectData)
                     ' Update sends every pending change in the table, not only this row.
                     _da_EmployeeProjectData.Update(_dt_EmployeeProjectData)
@@ -295,6 +419,7 @@ Public Class EmployeeProjectData
                     dr_EmployeeProjectData("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
                     dr_EmployeeProjectData("Units") = _EUnits
                     dr_EmployeeProjectData("ID") = _ExpenseID
+                    WriteAllocation(dr_EmployeeProjectData) : _LineID = dr_EmployeeProjectData("LineID")
                     _dt_EmployeeProjectData.Rows.Add(dr_EmployeeProjectData)
                     _da_EmployeeProjectData.Update(_dt_EmployeeProjectData)
                     StrAct = "3"
@@ -350,7 +475,7 @@ Public Class EmployeeProjectData
         End Try
     End Function
 
-    Public Function UpdateRecord() As Boolean
+    Public Function UpdateRecord(Optional ByVal pAllocation As Boolean = False) As Boolean
         Dim Ins As Boolean = False
         Dim StrAct As String = String.Empty
         If _ProjectID.Equals(String.Empty) Or _EmployeeID.Equals(String.Empty) Then
@@ -395,6 +520,7 @@ Public Class EmployeeProjectData
                     Ins = True
                 End If
             End If
+            If pAllocation Then WriteAllocation(dr(0))
             dr(0)("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
             dr(0).EndEdit()
         End If

@@ -352,7 +352,7 @@ Partial Public Class Project_AllocateHrsUnits
 
             ' The report path is relative to the session's reports folder.
             ls_ReportPath = Session("ReportsPath") & "\" & ls_ReportPath
-            BQReports.mdlReports.gp_PrintReportNET("PV", ls_ReportPath, ls_SelFormula, li_TotalSearchItems, ls_FldNames, ls_FieldValues, "", True, "", False, Nothing, "", False, False, "", Nothing, "", "", "")
+            mdlReports.gp_PrintReportNET("PV", ls_ReportPath, ls_SelFormula, li_TotalSearchItems, ls_FldNames, ls_FieldValues, "", True, "", False, Nothing, "", False, False, "", Nothing, "", "", "")
             ' The calendar is refilled only when the print call does not throw.
             fp_fillCalView()
         Catch ex As Exception
