@@ -33,7 +33,7 @@
 <asp:LinkButton ID="LnkEmpProjFilters" runat="server" Text="EmpProjFilters" />
 <asp:Label ID="lblViewBy" runat="server" />
 <asp:Label ID="lblEmpProj" runat="server" />
-<asp:DropDownList ID="cmbViewBy" runat="server" AutoPostBack="True" />
+<asp:DropDownList ID="cmbViewBy" runat="server" AutoPostBack="True"><asp:ListItem>Employee</asp:ListItem><asp:ListItem>Project</asp:ListItem><asp:ListItem>Vendor</asp:ListItem></asp:DropDownList>
 <asp:TextBox ID="txtEmpProj" runat="server" AutoPostBack="True" />
 <asp:Image ID="lstcmbEmp1" runat="server" />
 <asp:Label ID="lblPeriod" runat="server" />

@@ -1,0 +1,98 @@
+Imports System.Reflection
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports Xunit
+
+' The expense log (TimeExpense/EL1.aspx) and the allocations page (AllocateHrsUnits/AllocateHrsUnits.aspx),
+' with the controls their markup declares, run in a logged-in session whose data host is away.
+Public Class ExpensePagesTests
+
+    Private Shared Sub DeclareControls(ByVal pPage As Page, ByVal pType As Type)
+        For Each p In pType.GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+            If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(pPage, Activator.CreateInstance(p.PropertyType))
+        Next
+    End Sub
+
+    Private Shared Function LoggedIn(ByVal pUrl As String) As HttpContext
+        Dim context = NewContext(pUrl)
+        context.Session("ID") = context.Session.SessionID
+        context.Session("gs_UserID") = "SUPERVISOR"
+        context.Session("gs_DataProvider") = "SQL"
+        context.Session("gs_Employee_CusLabels_0") = "Staff"
+        context.Session("gs_Project_CusLabels_0") = "Job"
+        context.Session("UserLocaleTodayDate") = Today.ToShortDateString
+        Return context
+    End Function
+
+    Private Class ExpenseLogPage
+        Inherits WebSuite.EL1
+        Public Sub New()
+            DeclareControls(Me, GetType(WebSuite.EL1))
+            cmbViewBy.Items.Add("Employee") : cmbViewBy.Items.Add("Project") : cmbViewBy.Items.Add("Vendor")
+            For i = 0 To 25 ' the markup's columns; 15 is the foreign amount
+                gridEL.Columns.Add(New BoundColumn With {.DataField = If(i = 15, "ForeignAmount", "C" & i)})
+            Next
+        End Sub
+        Public ReadOnly Property Grid As DataGrid
+            Get
+                Return gridEL
+            End Get
+        End Property
+        Public ReadOnly Property EmployeeLabel As String
+            Get
+                Return lblEmpProj.Text
+            End Get
+        End Property
+        Public ReadOnly Property RowsOffered As Integer
+            Get
+                Return ddRows.Items.Count
+            End Get
+        End Property
+    End Class
+
+    <Fact>
+    Public Sub ExpenseLogOpensWithTheUsersSecuritySettingsAndLabels()
+        Dim context = LoggedIn("http://127.0.0.1/TimeExpense/EL1.aspx")
+        Try
+            Dim page As New ExpenseLogPage
+            CType(page, IHttpHandler).ProcessRequest(context)
+            Assert.True(context.Session("giELAllowUpdate"))
+            Assert.Equal("ORDER BY ELDate ", context.Session("EL_OrderByEL"))
+            Assert.Equal("TimeExpense/EL1.aspx", context.Session("ReturnURL"))
+            Assert.Equal("Job ID", page.Grid.Columns(4).HeaderText)
+            Assert.Equal("Staff:", page.EmployeeLabel)
+            Assert.True(page.RowsOffered > 0)
+            Assert.False(page.Grid.Visible) ' no employee chosen yet: the message instead of the list
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
+    Private Class AllocationPage
+        Inherits WebSuite.AllocateHrsUnits.Project_AllocateHrsUnits
+        Public Sub New()
+            DeclareControls(Me, GetType(WebSuite.AllocateHrsUnits.Project_AllocateHrsUnits))
+            ddPriority.Items.Add("") : ddPriority.Items.Add("100")
+        End Sub
+        ' An allocation chosen in the list, in update mode, then New clicked.
+        Public Function NewAfterChoosing() As Object()
+            txtActivity.Text = "Design" : txtStartDate.Text = "1/5/2026" : txtDelay.Text = "2" : txtAllocateMemo.Text = "memo"
+            lineid.Value = Guid.NewGuid.ToString : ddPriority.SelectedIndex = 1
+            lnkSave.Visible = False : lnkUpdate.Visible = True : lnkUpdate.Enabled = True : lnkDelete.Enabled = True
+            lnkNew_Click(Nothing, EventArgs.Empty)
+            Return {txtActivity.Text & txtStartDate.Text & txtDelay.Text & txtAllocateMemo.Text & lineid.Value, ddPriority.SelectedIndex, lnkSave.Visible AndAlso lnkSave.Enabled, lnkUpdate.Visible, lnkDelete.Enabled}
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub NewAllocationClearsTheChosenOneAndOffersSave()
+        LoggedIn("http://127.0.0.1/AllocateHrsUnits/AllocateHrsUnits.aspx")
+        Try
+            Assert.Equal(New Object() {"", 0, True, False, False}, New AllocationPage().NewAfterChoosing())
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
+End Class
