@@ -15,7 +15,7 @@
 <asp:TextBox ID="txtEmployee" runat="server" AutoPostBack="True" />
 <div id="DivCalendarView" runat="server"></div>
 <asp:DropDownList ID="ddViewByCalView" runat="server" AutoPostBack="True" />
-<asp:DropDownList ID="ddInterval" runat="server" AutoPostBack="True" />
+<asp:DropDownList ID="ddInterval" runat="server" AutoPostBack="True"><asp:ListItem>Week</asp:ListItem><asp:ListItem>Month</asp:ListItem></asp:DropDownList>
 <asp:TextBox ID="txtPeriodIncluding" runat="server" />
 <asp:DropDownList ID="ddMode" runat="server" AutoPostBack="True" />
 <asp:HiddenField ID="hdnEmployee" runat="server" />

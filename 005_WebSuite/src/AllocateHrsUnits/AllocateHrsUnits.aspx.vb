@@ -187,7 +187,7 @@ Partial Public Class Project_AllocateHrsUnits
             e.Item.Cells(colEmpControlDataGrid("ID")).ToolTip = Session("Activity_CustomLabel") & "/" & Session("EC_CustomLabel") & " for which you are defining units"
             e.Item.Cells(colEmpControlDataGrid("Units")).ToolTip = "The number of hours/units you expect the " & Session("gs_Employee_CusLabels_0") & " to spend on the selected " & _
                                                                     Session("Activity_CustomLabel") & "/" & Session("EC_CustomLabel")
-            e.Item.Cells(colEmpControlDataGrid(Session("EC_CustomLabel"))).ToolTip = "Whether an " & Session("EC_CustomLabel")
+            e.Item.Cells(colEmpControlDataGrid(" " & Session("EC_CustomLabel"))).ToolTip = "Whether an " & Session("EC_CustomLabel")
             e.Item.Cells(colEmpControlDataGrid("Group")).ToolTip = "Displays if the allocation is specified to an " & Session("gs_Employee_CusLabels_0") & " or " & Session("VNDRCustonLabel") & " group"
         End If
         If (e.Item.ItemType <> ListItemType.Header) AndAlso (e.Item.ItemType <> ListItemType.Footer) Then

@@ -184,9 +184,9 @@
 <asp:Label ID="lblVB" runat="server" />
 <asp:Image ID="imgVB" runat="server" />
 </asp:Panel>
-<asp:HiddenField ID="hdnFromHome" runat="server" />
+<asp:HiddenField ID="hdnFromHome" runat="server" Value="Clear" />
 <asp:HiddenField ID="hdnELMoreSectionState" runat="server" />
-<asp:HiddenField ID="hdnTrackManuallyCustomChange" runat="server" />
+<asp:HiddenField ID="hdnTrackManuallyCustomChange" runat="server" Value="C1-No|C2-No|C3-No|C4-No|C5-No|C6-No" />
 <asp:HiddenField ID="hdn_gi_ELShowCostAmount" runat="server" />
 <asp:HiddenField ID="txtDecPlaces" runat="server" />
 <asp:HiddenField ID="txtBufferState" runat="server" />
