@@ -40,7 +40,7 @@ Partial Public Class Reviewer
             End If
 
             grdReviewer.CurrentPageIndex = e.NewPageIndex
-            BindGrid(grdReviewer, f_DT)
+            gp_BindGrid(grdReviewer, f_DT)
             gp_BindSubmitImages(f_DT, grdReviewer, True)
 
             fp_BindTypeImages()
@@ -104,7 +104,7 @@ Partial Public Class Reviewer
 
             ViewState("Reviewer_LastSortField") = e.SortExpression.ToString
 
-            BindGrid(grdReviewer, f_DT)
+            gp_BindGrid(grdReviewer, f_DT)
             gp_BindSubmitImages(f_DT, grdReviewer, True)
 
             fp_BindTypeImages()
@@ -219,24 +219,130 @@ Partial Public Class Reviewer
     End Function
 
 #Region "Approve Events..."
-    Protected Sub lnkApprove_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkApprove_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkApprove.Click
 
         fp_ApproveTEEL()
 
     End Sub
-    Private Sub lnkUnApprove_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkUnApprove_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkUnApprove.Click
 
         fp_UnApproveTEEL()
 
     End Sub
-    Protected Sub lnkRefresh_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkRefresh_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkRefresh.Click
         grdReviewer.CurrentPageIndex = 0
 
-        fp_Refresh()
+        fp_PopulateTEReviewerGrid(0, True)
         fp_SaveDisplaySettings()
     End Sub
-    Protected Sub lnkSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkSubmit.Click
         fp_SubmitAll()
+    End Sub
+
+    ''' <summary>
+    ''' The page starts from the user's time and expense rights, the saved rows per page, the
+    ''' views named with the custom labels and the user's last selection, then lists the entries.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        If Session("ID") <> Session.SessionID Then
+            gp_DisplaySessionTimeOutMessage("")
+            Response.Write(gs_SessionExpireMessage)
+            Response.End()
+        End If
+        fs_MaxRecords = Val(Session("MaximumRecords") & "")
+        If Page.IsPostBack Then Exit Sub
+        fp_GetTimeCardUserSecurity(Session("gs_UserID"))
+        fp_GetExpenseLogUserSecurity(Session("gs_UserID"))
+        gp_FillNumofGridRowsDropdown(ddRows)
+        fp_GetReviewerSettings()
+        fp_SetCustomLabelsViewBy()
+        fp_GetLastUserInfo()
+        fp_FillFromToCombos()
+        fp_setListAttributes()
+        fp_PopulateTEReviewerGrid(0, True)
+    End Sub
+
+    ''' <summary>
+    ''' Names the views with the company's custom labels, as the list code compares the item text
+    ''' with them; views 3, 4, 6 and 10 pick from cmbFrom and cmbTo.
+    ''' </summary>
+    Private Sub fp_SetCustomLabelsViewBy()
+        Dim E As String = Session("gs_Employee_CusLabels_0"), V As String = Session("VNDRCustonLabel")
+        Dim P As String = Session("gs_Project_CusLabels_0"), C As String = Session("Client_CustomLabel")
+        Dim ls_Views() As String = {"All " & E & "s and " & V & "s", E & "s Only", V & "s Only", E & " Groups", V & " Groups", P & "s", P & " Groups", C & "s", C & " Groups", "Approved By", "Class"}
+        Dim li_Selected As Integer = Math.Max(cmbViewBy.SelectedIndex, 0)
+        cmbViewBy.Items.Clear()
+        For Each ls_View As String In ls_Views
+            cmbViewBy.Items.Add(ls_View)
+        Next
+        cmbViewBy.SelectedIndex = li_Selected
+    End Sub
+
+    ' The attachment column (25) shows while a row of the page has linked files; the rows get
+    ' their icons as they bind.
+    Private Sub fp_Bind_LinkFileImage()
+        grdReviewer.Columns(25).Visible = f_DT IsNot Nothing AndAlso f_DT.Select("HasLinkedFiles = -1").Length > 0
+    End Sub
+
+    ' A period works out its dates from today; All leaves them empty, which the query reads as
+    ' every date, and Custom keeps the dates typed.
+    Private Sub cmbPeriod_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbPeriod.SelectedIndexChanged
+        If cmbPeriod.SelectedIndex = 0 Then
+            txtDateFrom.Text = ""
+        ElseIf cmbPeriod.SelectedItem.Text <> "Custom" Then
+            Dim ld_From As Date = Today, ld_To As Date = Today
+            gp_selStaticDate(cmbPeriod.SelectedItem.Text, ld_From, ld_To)
+            txtDateFrom.Text = ld_From.ToShortDateString
+            txtDateTo.Text = ld_To.ToShortDateString
+        End If
+        fp_PopulateTEReviewerGrid(0, True)
+        fp_SaveDisplaySettings()
+    End Sub
+
+    ' The From/To pick lists follow the filters.
+    Private Sub chkFilters_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles chkFilters.CheckedChanged
+        fp_FillFromToCombos()
+        fp_setListAttributes()
+        fp_PopulateTEReviewerGrid(0, True)
+    End Sub
+
+    Private Sub lnkShowFilters_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkShowFilters.Click
+        PanelMoreFilters.Visible = Not PanelMoreFilters.Visible
+    End Sub
+
+    ' Each header cell tells its column's name.
+    Private Sub grdReviewer_ItemCreated(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles grdReviewer.ItemCreated
+        If e.Item.ItemType = ListItemType.Header Then
+            For li As Integer = 0 To Math.Min(e.Item.Cells.Count, grdReviewer.Columns.Count) - 1
+                e.Item.Cells(li).ToolTip = grdReviewer.Columns(li).HeaderText
+            Next
+        End If
+    End Sub
+
+    ' A row's memo link opens its memo (column Memo22) for editing; lnkSaveMemo writes it back.
+    Private Sub grdReviewer_ItemCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles grdReviewer.ItemCommand
+        If e.CommandName <> "Memo" Then Exit Sub
+        hdnTEELID.Value = e.Item.Cells(GetDataGridBoundColumnIndexByName(grdReviewer, "ID")).Text
+        hdnType.Value = CType(e.Item.FindControl("LBLType"), Label).Text
+        txtMemo.Text = HttpUtility.HtmlDecode(e.Item.Cells(GetDataGridBoundColumnIndexByName(grdReviewer, "Memo22")).Text).Replace(Chr(160), "").Trim
+        pnlMemo.Visible = True
+    End Sub
+
+    Private Sub lnkSaveMemo_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkSaveMemo.Click
+        Try
+            Dim ls_SQL As String = If(hdnType.Value = "Time", "UPDATE TimeEntry SET TEMemo = ?, TEMemoExists = ? WHERE TEID = ?", "UPDATE ExpenseLog SET ELMemo = ?, ELMemoFlag = ? WHERE ELID = ?")
+            Using cmd As New OleDbCommand(ls_SQL, CType(Session("cnGlobal"), OleDbConnection))
+                cmd.Parameters.AddWithValue("Memo", txtMemo.Text.Trim)
+                cmd.Parameters.AddWithValue("Flag", If(txtMemo.Text.Trim = "", 0, -1))
+                cmd.Parameters.AddWithValue("ID", New Guid(hdnTEELID.Value))
+                If cmd.Connection.State <> ConnectionState.Open Then cmd.Connection.Open()
+                cmd.ExecuteNonQuery()
+            End Using
+            pnlMemo.Visible = False
+            fp_PopulateTEReviewerGrid(grdReviewer.CurrentPageIndex, False)
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+        End Try
     End Sub
 #End Region
 

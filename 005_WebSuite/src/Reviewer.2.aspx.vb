@@ -14,6 +14,10 @@ Partial Public Class Reviewer
 
     Protected WithEvents lnkHelp As Global.System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkPrint As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkApprove As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkUnApprove As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkRefresh As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkSubmit As Global.System.Web.UI.WebControls.LinkButton
 
 #Region "    Functions "
 
@@ -277,7 +281,7 @@ Partial Public Class Reviewer
     ''' PreRender runs after the event handlers on every request, so the client script hooks are
     ''' added whichever event fired.
     ''' </summary>
-    Protected Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub Page_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.PreRender
         fp_SetControlAttributes()
     End Sub
 

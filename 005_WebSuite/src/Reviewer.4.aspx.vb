@@ -297,7 +297,7 @@ Partial Public Class Reviewer
 			End If
 			' The page index is set after binding. The image and total helpers run after it
 			' because they read the bound rows and footer.
-			BindGrid(grdReviewer, f_DT)
+			gp_BindGrid(grdReviewer, f_DT)
 			If PageNumber = 0 Then
 				grdReviewer.CurrentPageIndex = 0
 			Else

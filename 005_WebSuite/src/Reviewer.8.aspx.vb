@@ -34,7 +34,7 @@ Partial Public Class Reviewer
                     lstrID = SelectedItem.Cells(GetDataGridBoundColumnIndexByName(grdReviewer, "ID")).Text
                     EntryDates = ""
                     'Restrict entering record that is before or over certain number of days which was set in Security Settings.
-                    DateWorked1 = DateDiff(DateInterval.Day, SelectedItem.Cells(1).Text, Now.ToShortDateString)
+                    DateWorked1 = DateDiff(DateInterval.Day, CDate(SelectedItem.Cells(1).Text), CDate(Now.ToShortDateString))
                     ' Both date checks read the same DATE_ENT_OLDER and DATE_ENT_GREATER session
                     ' limits. Only the row type and the adjust flag decide which check runs.
                     If Session("giELAllowAdjustDate") = False And SelectedItem.Cells(15).Controls(3).Text <> "Expense" Then

@@ -11,6 +11,7 @@ Imports System.Math
 
 Partial Class Reviewer
     Inherits BasePage
+    Dim TotHrsTE, TotUnitsEL, totHrs, totCostRate, totBillRate, totCHargeAmnt, totCostAmnt, totwud, totTEElAmount As Double
 #Region "   Grid Starting Events (Item Bound,DataBinding...) "
 
 
@@ -19,7 +20,7 @@ Partial Class Reviewer
     ''' permissions, formatting and running totals, and the footer shows those totals. The footer
     ''' binds after every data row, so the totals are complete only by then.
     ''' </summary>
-    Protected Sub grdReviewer_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs)
+    Protected Sub grdReviewer_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles grdReviewer.ItemDataBound
 
         Dim ChkApprove As CheckBox
         Select Case e.Item.ItemType
@@ -76,7 +77,7 @@ Partial Class Reviewer
                     ' Counts days from the work date to today, with the time of day dropped. It is
                     ' positive for past dates and negative for future ones. For example, an entry
                     ' 3 days old gives 3, and tomorrow gives -1.
-                    Dim DayDiff As Integer = DateDiff(DateInterval.Day, CDate(e.Item.Cells(1).Text), CDate(Now.ToShortDateString), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+                    Dim DayDiff As Integer = DateDiff(DateInterval.Day, CDate(e.Item.Cells(1).Text), CDate(Now.ToShortDateString), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                     If (Session("giTEAdjustDateBeyondSystemSettings") = False) Then
                         Dim DateTEPast As Integer = Session("DATE_ENT_OLDER")
                         Dim DateTEFuture As Integer = Session("DATE_ENT_GREATER")
@@ -136,7 +137,7 @@ Partial Class Reviewer
                     Dim WorkDateError As String = ""
                     ' Same day count as for time rows. The limits below come from the same two
                     ' session values.
-                    Dim DayDiff As Integer = DateDiff(DateInterval.Day, CDate(e.Item.Cells(1).Text), CDate(Now.ToShortDateString), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+                    Dim DayDiff As Integer = DateDiff(DateInterval.Day, CDate(e.Item.Cells(1).Text), CDate(Now.ToShortDateString), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
                     If (Session("giELAllowAdjustDate") = False) Then
                         Dim DateELPast As Integer = Session("DATE_ENT_OLDER")
                         Dim DateELFuture As Integer = Session("DATE_ENT_GREATER")

@@ -14,16 +14,6 @@ Imports System.Web.UI.WebControls
 
 Partial Public Class Reviewer
     Inherits BasePage
-    Private blnFilter As Boolean
-    Protected WithEvents chkFilters As System.Web.UI.WebControls.CheckBox
-    Protected WithEvents cmbViewBy As System.Web.UI.WebControls.DropDownList
-    Protected WithEvents txtFrom As System.Web.UI.WebControls.TextBox
-    Protected WithEvents imgListFrom As System.Web.UI.WebControls.Image
-    Protected WithEvents cmbFrom As System.Web.UI.WebControls.DropDownList
-    Protected WithEvents txtTo As System.Web.UI.WebControls.TextBox
-    Protected WithEvents imgListTo As System.Web.UI.WebControls.Image
-    Protected WithEvents cmbTo As System.Web.UI.WebControls.DropDownList
-    Protected WithEvents cmbPeriod As System.Web.UI.WebControls.DropDownList
 
 #Region "Event Handling"
 

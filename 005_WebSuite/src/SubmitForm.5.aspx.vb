@@ -296,9 +296,9 @@ Partial Public Class SubmitForm
     Protected Sub chk_ShowVendors_CheckedChanged(sender As Object, e As System.EventArgs) Handles chk_ShowVendors.CheckedChanged
 
         If chk_ShowVendors.Checked Then
-            cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"), UCase(Session("gs_UserID")), Session("MaximumRecords"), UCase(Session("gs_DataProvider")), CType(Session("cnGlobal"), OleDb.OleDbConnection), Session("TCSV_CurrentProjectID"), Session("TCSV_CurrentEmployeeID"), True)
+            cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"), UCase(Session("gs_UserID")), Session("MaximumRecords"), UCase(Session("gs_DataProvider")), CType(Session("cnGlobal"), OleDb.OleDbConnection), Session("TCSV_CurrentProjectID"), Session("TCSV_CurrentEmployeeID"), True)
         Else
-            cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"), UCase(Session("gs_UserID")), Session("MaximumRecords"), UCase(Session("gs_DataProvider")), CType(Session("cnGlobal"), OleDb.OleDbConnection), Session("TCSV_CurrentProjectID"), Session("TCSV_CurrentEmployeeID"), False)
+            cmbEmp.DataSource = ff_Build_ddTables("Employee", Session("SubmitFilterOn"), UCase(Session("gs_UserID")), Session("MaximumRecords"), UCase(Session("gs_DataProvider")), CType(Session("cnGlobal"), OleDb.OleDbConnection), Session("TCSV_CurrentProjectID"), Session("TCSV_CurrentEmployeeID"), False)
         End If
 
         cmbEmp.DataValueField = "ID"

@@ -275,17 +275,6 @@ Partial Public Class SubmitForm
         End Try
     End Sub
 
-    Private Function fp_SqlText(ByVal pValue As String) As String
-        If pValue Is Nothing Then Return ""
-        Return pValue.Replace("'", "''")
-    End Function
-
-    Private Function fp_SqlGuid(ByVal pValue As String) As String
-        Dim lgID As Guid
-        If Guid.TryParse(pValue, lgID) Then Return pValue
-        Return Guid.Empty.ToString()
-    End Function
-
     Private Sub fp_handleSumbitPanelWorkFlow()
 
         'Warning!!! Be very careful when trying to alter the workflow radio selection logic

@@ -98,7 +98,7 @@ Partial Public Class TC1_AJAX
     Private Function ff_ExceededToStopLimitPasteTE(ByVal obj As BQWS_TimeEntry.TimeEntry) As Boolean
         Dim ll_res As Boolean = False
         ' A True result stops the paste and shows the message returned by the entry.
-        If obj.LockAtContractAmount(0, True) Then
+        If obj.LockAtContractAmount() Then
             Alert.Show(obj.ReturnMessage, "", False, "", Page.Title)
             ll_res = True
         Else
@@ -297,7 +297,7 @@ Partial Public Class TC1_AJAX
                         ha = TimeEntry.aHours
                         If TimeEntry.UpdateTimeEntry(ha, True) Then
                             ' Workflow and notification happen only after the update succeeds.
-                            gf_WriteToWorkFlow(TimeEntry.TEID, BQCheck.TIME_APPROVED, BQWorkFlowStatus.approved, _
+                            gf_WriteToWorkFlow(TimeEntry.TEID, enTables.TimeEntries, enWorkFlowAction.Approve, _
                                                 Session("gs_userID").ToString.Trim, TimeEntry.EmployeeID, "", "Billing and Payroll", Nothing, Nothing, "", -1)
                             ls_recipient = Nothing
                             ' Without an employee ID there is nobody to notify.

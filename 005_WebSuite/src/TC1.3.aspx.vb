@@ -426,7 +426,7 @@ Partial Public Class TC1_AJAX
                                         ln_ControlCheckHours = CDbl(lrow_Pasterow.Item("aHours"))
                                         ln_ControlSoFar = 0
 
-                                        gp_CheckControlHoursUnits(System.Web.HttpContext.Current.Session, lrow_Pasterow.Item("ProjectID").ToString & "", lrow_Pasterow.Item("EmployeeID").ToString & "", lrow_Pasterow.Item("ActivityID").ToString & "", 0, ln_ControlHours, ln_ControlSoFar, lb_WithinControlHours, lrow_Pasterow.Item("TEID").ToString & "", lrow_Pasterow.Item("TEDate").ToString & "")
+                                        gp_ControlHoursUnits(lrow_Pasterow.Item("ProjectID").ToString & "", lrow_Pasterow.Item("EmployeeID").ToString & "", lrow_Pasterow.Item("ActivityID").ToString & "", 0, ln_ControlHours, ln_ControlSoFar, lb_WithinControlHours, lrow_Pasterow.Item("TEID").ToString & "", lrow_Pasterow.Item("TEDate").ToString & "")
                                         If lb_WithinControlHours AndAlso ln_ControlSoFar > 0 Then
                                             ' As the message reads, ln_ControlSoFar is the
                                             ' assigned total and ln_ControlHours the hours already
@@ -738,7 +738,7 @@ Partial Public Class TC1_AJAX
                         ln_ControlCheckHours = CDbl(lrow_Pasterow.Item("aHours"))
                         ln_ControlSoFar = 0
 
-                        gp_CheckControlHoursUnits(System.Web.HttpContext.Current.Session, lrow_Pasterow.Item("ProjectID").ToString & "", lrow_Pasterow.Item("EmployeeID").ToString & "", lrow_Pasterow.Item("ActivityID").ToString & "", 0, ln_ControlHours, ln_ControlSoFar, lb_WithinControlHours, lrow_Pasterow.Item("TEID").ToString & "", lrow_Pasterow.Item("TEDate").ToString & "")
+                        gp_ControlHoursUnits(lrow_Pasterow.Item("ProjectID").ToString & "", lrow_Pasterow.Item("EmployeeID").ToString & "", lrow_Pasterow.Item("ActivityID").ToString & "", 0, ln_ControlHours, ln_ControlSoFar, lb_WithinControlHours, lrow_Pasterow.Item("TEID").ToString & "", lrow_Pasterow.Item("TEDate").ToString & "")
                         If lb_WithinControlHours AndAlso ln_ControlSoFar > 0 Then
                             If ln_ControlSoFar - (ln_ControlHours + ln_ControlCheckHours) < 0 Then
                                 ls_StopAtControlHours = gf_ExecuteQueryScalar("SELECT StopatCtrlHrs FROM Project WHERE ProjectID = '" & Replace(lrow_Pasterow.Item("ProjectID").ToString, "'", "''") & "';", CType(Session("CnGlobal"), OleDb.OleDbConnection))

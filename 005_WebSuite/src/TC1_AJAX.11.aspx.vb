@@ -8,6 +8,11 @@ Partial Public Class TC1_AJAX
     Dim fdt_Proj As DataTable
     Dim fdt_Activity As DataTable
     Dim fdt_Vendor As DataTable
+    Dim fdt_Emp_Ven As DataTable
+    Private fb_EvaluateTEBillableOnly As Boolean
+    Private fb_ApplyToBHoursOnly As Boolean
+    Private fbGridFillInProgress As Boolean
+    Private fbAllowNegativeEntry As Boolean
     Dim IGNORE_OTRatesFor_COMP_VAC_SICK_HOL As Boolean
 
 #Region "Private Procedures & Functions"

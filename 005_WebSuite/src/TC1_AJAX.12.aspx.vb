@@ -364,8 +364,8 @@ Partial Class TC1_AJAX
             Session("UseProjectCtrl") = mdlTimeExpense.gf_IsProjectControlON(txtEmpProj.Text.Trim, Session("cnGlobal"))
         End If
 
-        Session("FirstDayOfWeek") = mdlGProc.gf_ConvertWeekDayToNumber(mdlGProc.gf_GetSettings(Session("cnGlobal"), "WEEK_WEEKBEGINDAY", Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DayNames(0), False, "", False))
-        Session("FirstDayOfBiWeek") = mdlGProc.gf_ConvertBiWeekDayToNumber(mdlGProc.gf_GetSettings(Session("cnGlobal"), "BIWEEKLY_BIWEEKLYSTARTDAY", Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DayNames(0), False, "", False))
+        Session("FirstDayOfWeek") = mdlGProc.gf_ConvertWeekDayToNumber(mdlGProc.gf_GetSettings(Session("cnGlobal"), "WEEK_WEEKBEGINDAY", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DayNames(0), False, "", False))
+        Session("FirstDayOfBiWeek") = mdlGProc.gf_ConvertBiWeekDayToNumber(mdlGProc.gf_GetSettings(Session("cnGlobal"), "BIWEEKLY_BIWEEKLYSTARTDAY", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DayNames(0), False, "", False))
         Session("MinTimeIncrement") = mdlGProc.gf_GetSettings(Session("cnGlobal"), "FRMTIMECARD_TIMEINCR", "0.25", False, "", False)
         Session("MinTimeIncrement") = mdlGProc.gf_ConvertUSNumToGlobalDecimal(Session("MinTimeIncrement")) 'Country Support
         Session("SSTimeIncr") = mdlGProc.gf_GetSettings(Session("cnGlobal"), "FRMTIMECARD_SSTIMEINCR", "15", False, "", False)

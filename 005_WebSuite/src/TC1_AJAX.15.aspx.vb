@@ -119,11 +119,11 @@ Partial Public Class TC1_AJAX
         End Try
     End Sub
 
-    Protected Sub lnkNext_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Sub lnkNext_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lnkNext.Click
         fp_MoveNext()
     End Sub
 
-    Protected Sub lnkPrevious_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Sub lnkPrevious_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lnkPrevious.Click
         fp_MovePrevious()
     End Sub
 
@@ -265,31 +265,31 @@ Partial Public Class TC1_AJAX
         Me.Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('" & "Data updated successfully" + "','MID'); </script>")
     End Sub
 
-    Protected Sub lnkPrintSV1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV1.Click
         fp_PrintReport("TimeExpense\Weekview Timecard.rpt")
     End Sub
-    Protected Sub lnkPrintSV3_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV3_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV3.Click
         fp_PrintReport("Employee\Employee Time Card(bi-weekly).rpt")
     End Sub
-    Protected Sub lnkPrintSV4_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV4_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV4.Click
         fp_PrintReport("Employee\Employee Time Card(daily).rpt")
     End Sub
-    Protected Sub lnkPrintSV5_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV5_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV5.Click
         fp_PrintReport("Employee\Employee Time Records with Start and Stop Time.rpt")
     End Sub
-    Protected Sub lnkPrintSV6_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV6_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV6.Click
         fp_PrintReport("TimeExpense\Time Verification.rpt")
     End Sub
-    Protected Sub lnkPrintSV7_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV7_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV7.Click
         fp_PrintReport("TimeExpense\Time Verification(with memo).rpt")
     End Sub
-    Protected Sub lnkPrintSV8_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV8_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV8.Click
         fp_PrintReport("Project\project time records.rpt")
     End Sub
-    Protected Sub lnkPrintSV9_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV9_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV9.Click
         fp_PrintReport("Project\Project Time Records(by emp-activity).rpt")
     End Sub
-    Protected Sub lnkPrintSV10_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkPrintSV10_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkPrintSV10.Click
         fp_PrintReport("Project\Project Control Hours Comparison.rpt")
     End Sub
     ''' <summary>
@@ -373,7 +373,7 @@ Partial Public Class TC1_AJAX
         Session("gs_TC1FocusID") = "DoNotFocus"
     End Sub
 
-    Private Sub gridTE_PreRender(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub gridTE_PreRender(ByVal sender As Object, ByVal e As System.EventArgs) Handles gridTE.PreRender
         gp_SpanDataGridFooter(gridTE)
     End Sub
 
@@ -446,7 +446,7 @@ Partial Public Class TC1_AJAX
         Return ls_SelectedID
     End Function
 
-    Protected Sub LnkPaste_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Sub LnkPaste_Click(ByVal sender As Object, ByVal e As EventArgs) Handles LnkPaste.Click
         Try
             ' Pasting needs visible rows and the add-new permission.
             If gridTE.Items.Count = 0 Or gridTE.Visible = False Or Session("giTEAllowAddNew") = False Then

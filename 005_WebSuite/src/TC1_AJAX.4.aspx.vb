@@ -374,7 +374,7 @@ Partial Public Class TC1_AJAX
 
         ' Activity
         If Not gf_IsActivityExists(txtActivity.Text.Trim()) Then
-            Page.ClientScript.RegisterClientScriptBlock(GetType(EL1), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" + Page.Title + "','The Activity you entered does not exist.'); </script>")
+            Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" + Page.Title + "','The Activity you entered does not exist.'); </script>")
             txtActivity.Text = ""
             Exit Function
         End If

@@ -69,6 +69,98 @@ Partial Public Class TC1_AJAX
         End If
 
     End Sub
+
+    ' The grid's own delete button deletes its row the way the Delete link deletes the checked rows.
+    Private Sub gridTE_DeleteCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs) Handles gridTE.DeleteCommand
+        CType(e.Item.FindControl("chkSelected"), CheckBox).Checked = True
+        fp_DeleteTE()
+    End Sub
+
+    Private Sub gridTE_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles gridTE.SelectedIndexChanged
+        FillTimeEntryDetails("")
+    End Sub
+
+    Private Sub gridTE_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs) Handles gridTE.PageIndexChanged
+        gridTE.SelectedIndex = -1
+        fp_Refresh(e.NewPageIndex)
+    End Sub
+
+    ' fp_Refresh builds the list query again with TCSV_OrderBy.
+    Private Sub gridTE_SortCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridSortCommandEventArgs) Handles gridTE.SortCommand
+        Session("TCSV_OrderBy") = "ORDER BY " & e.SortExpression & " "
+        fp_Refresh(0)
+    End Sub
+
+    ''' <summary>
+    ''' The first and second boxes change meaning with the view (employee, project or vendor
+    ''' first), so both are emptied and the grid loads again for the new view.
+    ''' </summary>
+    Private Sub cmbViewBy_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbViewBy.SelectedIndexChanged
+        txtEmpProj.Text = ""
+        txtEmpProj2.Text = ""
+        fp_SaveDisplaySettings()
+        fp_CallRefresh()
+    End Sub
+
+    Private Sub lnkSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkSubmit.Click
+        fp_SubmitAll()
+    End Sub
+
+    ' The filter links go to the filter pages, which come back through ReturnURL; the view decides
+    ' which page each box's link opens.
+    Private Sub LnkEmpProjFilters_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles LnkEmpProjFilters.Click
+        fp_GoToFilter(If(cmbViewBy.SelectedIndex = 1, "ProjectBI", "Employee"))
+    End Sub
+
+    Private Sub lnkEmpProj2Filters_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkEmpProj2Filters.Click
+        fp_GoToFilter(If(cmbViewBy.SelectedIndex = 1, "Employee", "ProjectBI"))
+    End Sub
+
+    Private Sub lnkActivityFilters_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkActivityFilters.Click
+        fp_GoToFilter("Activity")
+    End Sub
+
+    Private Sub fp_GoToFilter(ByVal pFilter As String)
+        Session("ReturnURL") = "TimeExpense/TC1_AJAX.aspx"
+        fp_SaveDisplaySettings()
+        Response.Redirect("../Filters/FilterPage" & pFilter & ".aspx")
+    End Sub
+
+    ''' <summary>
+    ''' Limits the list to the user's own entries when the user may not see others' time, adding
+    ''' the entries of staff whose EmpManager is this user when the manager right is set (on the
+    ''' dashboard's submitted list, ShowOnlyEmployee stands for the user). Missing rights show all.
+    ''' </summary>
+    Private Sub fp_BuildEmpMgrFilterString()
+        Dim ls_User As String = Replace(CStr(Session("gs_UserID")), "'", "''")
+        If Session("giTERUDNUrTEs") Is Nothing OrElse Session("giTERUDNUrTEs") = True Then
+            Session("gs_EmpFilter") = ""
+        ElseIf Session("gi_TEAllow_RUD_EmpMNGR") = True Then
+            Dim ls_Own As String = ls_User
+            If Session("ShowSubmitted") = True AndAlso Session("ShowOnlyEmployee") <> "" Then ls_Own = Replace(CStr(Session("ShowOnlyEmployee")), "'", "''")
+            Session("gs_EmpFilter") = " AND ((TimeEntry.EmployeeID='" & ls_Own & "') OR (TimeEntry.EmployeeID IN ( SELECT EmployeeID FROM Employee WHERE Employee.EmpManager='" & ls_User & "')) )"
+        Else
+            Session("gs_EmpFilter") = " AND (TimeEntry.EmployeeID='" & ls_User & "') "
+        End If
+    End Sub
+
+    ' The classification picker lists the classifications (list 31 of ListHandler).
+    Private Sub fp_ControlAttributes()
+        lstClassification.Attributes.Add("onclick", "javascript:SwapListMatch(this);GetFullList('frm=tc1&txtBx=31&ReqObj=0&reqtextbxName=txtClassification&flts=" & chkFilters.Checked & "','divFullList','txtClassification');")
+    End Sub
+
+    ''' <summary>
+    ''' An empty classification takes the activity's for this employee and project, else the
+    ''' employee's or project's, as a change of employee or project gives it.
+    ''' </summary>
+    Private Sub fp_PopulateClassification()
+        Dim lb_ProjFirst As Boolean = cmbViewBy.SelectedIndex = 1
+        Dim ls_EmpID As String = If(lb_ProjFirst, txtEmpProj2.Text, txtEmpProj.Text).Trim
+        Dim ls_ProjID As String = If(lb_ProjFirst, txtEmpProj.Text, txtEmpProj2.Text).Trim
+        If txtClassification.Text.Trim <> "" Or ls_ProjID = "" Then Exit Sub
+        txtClassification.Text = gf_CheckSFSClassification(ls_ProjID, txtActivity.Text.Trim, ls_EmpID)
+        If txtClassification.Text = "" Then txtClassification.Text = gf_GetClassification("", ls_ProjID, ls_EmpID)
+    End Sub
     Private Sub fp_GetCurrentIDs()
         ' The previous IDs are saved before the current ones are overwritten from the text boxes.
         Session("TCSV_LastProjectID") = Session("TCSV_CurrentProjectID")

@@ -308,8 +308,8 @@ Partial Public Class TC1_AJAX
             If gf_GetSettings(Session("cnGlobal"), "FRMTIMECARD_START_STOP_B_HOURS_ONLY", "-1", False, "", False) Then
                 Dim TimeHoursDiff = CDbl(txtTEHours.Text)
                 If TimeHoursDiff > 0 Then
-                    If gc_TimeEntry.StartTime.HasValue Then
-                        gc_TimeEntry.StopTime = gc_TimeEntry.StartTime.Value.AddHours(TimeHoursDiff)
+                    If gc_TimeEntry.StartTime <> Nothing Then
+                        gc_TimeEntry.StopTime = gc_TimeEntry.StartTime.AddHours(TimeHoursDiff)
                     End If
                 End If
             End If

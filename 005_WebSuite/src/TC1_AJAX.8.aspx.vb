@@ -263,8 +263,8 @@ Partial Public Class TC1_AJAX
                 If gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "FRMTIMECARD_START_STOP_B_HOURS_ONLY", "-1", False, "", False) Then
                     Dim lnThours As Double = CDbl(txtTEHours.Text)
                     If lnThours > 0 Then
-                        If ltimeentry.StartTime IsNot Nothing Then
-                            ltimeentry.StopTime = ltimeentry.StartTime.Value.AddHours(lnThours)
+                        If ltimeentry.StartTime <> Nothing Then
+                            ltimeentry.StopTime = ltimeentry.StartTime.AddHours(lnThours)
                         End If
                     End If
                 End If

@@ -101,10 +101,10 @@ Partial Public Class TC1_AJAX
         Dim sdate As String
         li = Nothing
         sdate = ""
-        If TE.StartTime.HasValue Then
+        If TE.StartTime <> Nothing Then
             ' The invariant "h:mm tt" format turns 9:05 into "9:05 AM", which must equal a
             ' dropdown value exactly. With no match, the selection is left unchanged.
-            sdate = TE.StartTime.Value.ToString("h:mm tt", DateTimeFormatInfo.InvariantInfo)
+            sdate = TE.StartTime.ToString("h:mm tt", DateTimeFormatInfo.InvariantInfo)
             li = Me.ddStartTime.Items.FindByValue(sdate)
             If Not li Is Nothing Then
                 ' ListItem.ToString returns the item text, so this depends on each item's text
@@ -113,8 +113,8 @@ Partial Public Class TC1_AJAX
             End If
         End If
 
-        If TE.StopTime.HasValue Then
-            sdate = TE.StopTime.Value.ToString("h:mm tt", DateTimeFormatInfo.InvariantInfo)
+        If TE.StopTime <> Nothing Then
+            sdate = TE.StopTime.ToString("h:mm tt", DateTimeFormatInfo.InvariantInfo)
             li = Me.ddStartTime.Items.FindByValue(sdate)
             If Not li Is Nothing Then
                 ddStopTime.SelectedValue = li.ToString

@@ -100,7 +100,7 @@ Partial Public Class TC1_AJAX
                     Else
                         ' Approved or rejected entries are skipped outright when editing submitted
                         ' entries is not allowed; Continue For moves on to the next row.
-                        If lclsTE.ApprovalStatus = enumTimeExpApprovalStatus.Approved OrElse lclsTE.ApprovalStatus = enumTimeExpApprovalStatus.Rejected Then
+                        If lclsTE.ApprovalStatus = BQWS_TimeEntry.TimeEntryApprovalStatus.Approved OrElse lclsTE.ApprovalStatus = BQWS_TimeEntry.TimeEntryApprovalStatus.NotApproved Then
 
                             If Session("giAllowEditSubmittedTE") = False Then
                                 llCheckStatus = True
@@ -117,7 +117,7 @@ Partial Public Class TC1_AJAX
                             ' Order is delete, then remove from workflow, then record the ID
                             ' history with the same old and new ID.
                             lclsTE.DeleteTimeEntry(txtTEID.Text)
-                            gf_DeleteFromWorkFlow(txtTEID.Text, True, Nothing, enumWorkFlow.TimeAndExpense)
+                            gf_DeleteFromWorkFlow(txtTEID.Text, True, Nothing, enTables.TimeEntries)
                             'Change ID History.
                             gp_ChangeIDHistoryAddRecord(1, "TimeEntry", txtTEID.Text.Trim(), txtTEID.Text.Trim(), Session("gs_UserID"))
                         End If

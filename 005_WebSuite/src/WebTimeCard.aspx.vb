@@ -82,7 +82,7 @@ Partial Public Class TC1_AJAX
 
             ' Positive means the entry date is in the past and negative means in the future. An
             ' entry dated three days ago gives 3.
-            iTimeDiff = DateDiff(DateInterval.Day, CDate(gridTE.Items(iIndex).Cells(3).Text), CDate(Now.ToShortDateString), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
+            iTimeDiff = DateDiff(DateInterval.Day, CDate(gridTE.Items(iIndex).Cells(3).Text), CDate(Now.ToShortDateString), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1)
 
             ' Check adjustdate limit
             If Session("giTEAdjustDateBeyondSystemSettings") = False Then

@@ -86,7 +86,7 @@ Partial Public Class SubmitForm
 
                 ' Each source passes its own current project and employee ids: TCSV_ for
                 ' timesheets, EL_ for expense logs and ELST_ for simple expense entry.
-                cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                     UCase(Session("gs_UserID")),
                     Session("MaximumRecords"),
                     UCase(Session("gs_DataProvider")),
@@ -108,7 +108,7 @@ Partial Public Class SubmitForm
                 ' Only the expense-log branch sets _ReqPage to 1. Every other source uses 0.
                 _ReqPage = 1
 
-                cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                     UCase(Session("gs_UserID")),
                     Session("MaximumRecords"),
                     UCase(Session("gs_DataProvider")),
@@ -169,7 +169,7 @@ Partial Public Class SubmitForm
 
                 _ReqPage = 0
 
-                cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                     UCase(Session("gs_UserID")),
                     Session("MaximumRecords"),
                     UCase(Session("gs_DataProvider")),
@@ -193,7 +193,7 @@ Partial Public Class SubmitForm
 
                 _ReqPage = 0
 
-                cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                     UCase(Session("gs_UserID")),
                     Session("MaximumRecords"),
                     UCase(Session("gs_DataProvider")),
@@ -218,7 +218,7 @@ Partial Public Class SubmitForm
 
                     _ReqPage = 0
 
-                    cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                    cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                 UCase(Session("gs_UserID")),
                 Session("MaximumRecords"),
                 UCase(Session("gs_DataProvider")),
@@ -232,7 +232,7 @@ Partial Public Class SubmitForm
                     rbApprove.Enabled = True
                     rbReject.Enabled = True
                     _ReqPage = 0
-                    cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                    cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                             UCase(Session("gs_UserID")),
                             Session("MaximumRecords"),
                             UCase(Session("gs_DataProvider")),
@@ -253,7 +253,7 @@ Partial Public Class SubmitForm
                     End If
                     _ReqPage = 0
 
-                    cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                    cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                 UCase(Session("gs_UserID")),
                 Session("MaximumRecords"),
                 UCase(Session("gs_DataProvider")),
@@ -271,7 +271,7 @@ Partial Public Class SubmitForm
                     End If
                     _ReqPage = 0
 
-                    cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                    cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                 UCase(Session("gs_UserID")),
                 Session("MaximumRecords"),
                 UCase(Session("gs_DataProvider")),
@@ -294,7 +294,7 @@ Partial Public Class SubmitForm
 
                     _ReqPage = 0
 
-                    cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"),
+                    cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"),
                                                             UCase(Session("gs_UserID")),
                                                             Session("MaximumRecords"),
                                                             UCase(Session("gs_DataProvider")),
@@ -308,7 +308,7 @@ Partial Public Class SubmitForm
                 ' rights checks used above.
                 fp_handleSumbitPanelWorkFlow()
                 _ReqPage = 0
-                cmbEmp.DataSource = ff_Build_ddTables(Session("SubmitFilterOn"), UCase(Session("gs_UserID")), Session("MaximumRecords"), UCase(Session("gs_DataProvider")), CType(Session("cnGlobal"), OleDb.OleDbConnection), Session("TCSV_CurrentProjectID"), Session("TCSV_CurrentEmployeeID"), True)
+                cmbEmp.DataSource = ff_Build_ddTables("EmpVen", Session("SubmitFilterOn"), UCase(Session("gs_UserID")), Session("MaximumRecords"), UCase(Session("gs_DataProvider")), CType(Session("cnGlobal"), OleDb.OleDbConnection), Session("TCSV_CurrentProjectID"), Session("TCSV_CurrentEmployeeID"), True)
             End If
 
             ' Value and text both come from the ID column, so the selected value is the shown
@@ -409,6 +409,12 @@ Partial Public Class SubmitForm
 
     End Sub
 
-
+    ' The person list serves "submit to" alone: a click on a routing or action choice switches it
+    ' on or off in the browser at once, as chk_ShowVendors_CheckedChanged does on the server.
+    Private Sub addattributes()
+        For Each lrb As RadioButton In New RadioButton() {rbClientmanager, rbProjManager, rbEmpManager, rbSubmitTo, rbApprove, rbReject, rbUnSubmit}
+            lrb.Attributes.Add("onclick", "javascript:document.getElementById('" & cmbEmp.ClientID & "').disabled=" & IIf(lrb Is rbSubmitTo, "false", "true") & ";")
+        Next
+    End Sub
 
 End Class

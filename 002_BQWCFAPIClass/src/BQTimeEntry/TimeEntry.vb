@@ -21,6 +21,8 @@ Public Class TimeEntry
     Private _TEMemo As String = String.Empty        'Brief Description of the Entry
     Private _Classification As String = String.Empty
     Private _TransactionID As String = String.Empty
+    ''' <summary>Set by the time card page, whose open tax boxes carry 1234567890.</summary>
+    Public UpdateTaxes As Boolean
     Private _TECostRate As Double = 0.0             'CostRate
     Private _TEXtraWork As Integer = 0
     Private _ExtraHours As Double = 0.0         'ExtraHours for LockAtContractAmount Rule
@@ -577,6 +579,12 @@ Public Class TimeEntry
             Return _ErrorMessage
         End Get
     End Property
+    ''' <summary>The journal transaction a billed entry belongs to (empty while unbilled), as GetTimeEntryDetails loads it.</summary>
+    Public ReadOnly Property TransactionID() As String
+        Get
+            Return _TransactionID
+        End Get
+    End Property
     Public ReadOnly Property ReturnMessage() As String
         Get
             Return _ReturnMessage
@@ -640,7 +648,7 @@ Public Class TimeEntry
     ''' Returns True when the entry must be refused, with the reason in _ReturnMessage. False lets
     ''' the entry through, but it may have switched a billable entry to non-billable.
     ''' </summary>
-    Private Function LockAtContractAmount() As Boolean
+    Public Function LockAtContractAmount() As Boolean
         Dim ldbl_ProjCalcLaborBillAmt As Double
         Dim ldbl_ProjCalcNonReimbAmt As Double
         Dim ldbl_ProjContractAmt As Double
@@ -1806,6 +1814,12 @@ exitline:
         _StartTime = TEStartTime
         _StopTime = TEStopTime
 
+        ' With UpdateTaxes, a tax the page left open (1234567890) is taken from the activity too.
+        If UpdateTaxes Then
+            If _TETax1 = 1234567890 Then _TETax1 = 0
+            If _TETax2 = 1234567890 Then _TETax2 = 0
+            If _TETax3 = 1234567890 Then _TETax3 = 0
+        End If
         ' Only a zero tax is taken from the activity. A nonzero tax set by the caller stays.
         If (_TETax1 = 0 AndAlso (_ActivityTable.Rows(0)("Tax1_Rate").ToString() <> "" Or _ActivityTable.Rows(0)("Tax1_Rate").ToString() <> "0")) Then
             _TETax1 = _ActivityTable.Rows(0)("Tax1_Rate")
@@ -2221,6 +2235,7 @@ exitline:
         Else
             lv_DataRow = lv_DataTable.Rows(0)
             _EmployeeID = lv_DataRow.Item("EmployeeID") & ""
+            _TransactionID = lv_DataRow.Item("TransactionID") & ""
             _ProjectID = lv_DataRow.Item("ProjectID") & ""
             _ActivityID = lv_DataRow.Item("ActivityID") & ""
 
