@@ -95,7 +95,7 @@ Partial Public Class AccountJournal
             hdnAcctDisplayType.Value = mdlGProc.gf_GetSettings(Context.Session("cnGlobal"), "DISPLAY_ACCOUNTBYNAME", "-1", True, Context.Session("gs_UserID").ToUpper(), False)
 
             ' Fields are reset on every request, so the debit flag is kept in ViewState.
-            fIsDebitAccount = IIf(gf_IsCreditOrDebitAccount(, , ViewState("AccountID_AJ")).ToUpper = "DEBIT", True, False)
+            fIsDebitAccount = IIf(gf_IsCreditOrDebitAccount("", False, ViewState("AccountID_AJ")).ToUpper = "DEBIT", True, False)
             ViewState("fIsDebitAccount") = fIsDebitAccount
 
             lblSelectedAccount.Text = gf_SetTitleAccount(ViewState("AccountID_AJ"))
@@ -249,14 +249,14 @@ Partial Public Class AccountJournal
             DataTables = New WebSuite.AJAXEngine.GetDataTables(Context.Session("cnGlobal"), BQENUMS.BQWS_DataBaseType.SQL)
         End If
 
-        Session("AJPayeeIDAjax") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVenClient, Status:=BQENUMS.BQWS_Status.Active, CallingPage:=BQENUMS.BQWS_CallingPage.None, FilterCriteria:="", Top:=999, OrderByIDName:=False), System.Data.DataTable)
+        Session("AJPayeeIDAjax") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVenClient, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:="", pViewBy:=999, pShowActivityGroup:=False), System.Data.DataTable)
         If ForProject = "Project" Then
             DataTables.FiltersONOFF = True
             DataTables.ProjectFieldNames = "ProjectID + ' |. ' + ProjectName"
-            Session("AJSplitProjectTableAJAX") = DataTables.GetDataTable(BQENUMS.BQWS_TableName.Projects, Status:=BQENUMS.BQWS_Status.Active, CallingPage:=BQENUMS.BQWS_CallingPage.None, FilterCriteria:="", Top:=999, OrderByIDName:=True)
+            Session("AJSplitProjectTableAJAX") = DataTables.GetDataTable(BQENUMS.BQWS_TableName.Projects, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:="", pViewBy:=999, pShowActivityGroup:=True)
         End If
         If ForProject = "Vendor" Then
-            Session("AJSplitVendorTableAJAX") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVen, Status:=BQENUMS.BQWS_Status.Active, CallingPage:=BQENUMS.BQWS_CallingPage.None, FilterCriteria:="", Top:=999, OrderByIDName:=False), System.Data.DataTable)
+            Session("AJSplitVendorTableAJAX") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVen, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:="", pViewBy:=999, pShowActivityGroup:=False), System.Data.DataTable)
         End If
 
         Try

@@ -242,12 +242,12 @@ Partial Public Class BankRegister
 
             ViewState("fdRunningBalance") = fdRunningBalance
 
-            daAPTransaction = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, Session("cnGlobal"))
+            daAPTransaction = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection))
             dsAP = New System.Data.DataSet
             daAPTransaction.Fill(dsAP, "APTransaction")
             'Create the Update Schema
             strSelQuery = "SELECT * FROM APTransactionTable WHERE 1=2;"
-            daAPTransaction_Update = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, Session("cnGlobal"))
+            daAPTransaction_Update = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection))
             daAPTransaction_Update.Fill(dsAP, "APTransaction_1")
 
             Dim daAPTransaction_Update_Builder As New System.Data.OleDb.OleDbCommandBuilder(daAPTransaction_Update)
@@ -286,11 +286,11 @@ Partial Public Class BankRegister
                 strSelQuery += "ORDER BY MAX(AD1.TransactionDate), MAX(AD1.CreatedOn);"
             End If
 
-            daAPTransactionDetails = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, Session("cnGlobal"))
+            daAPTransactionDetails = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection))
 
             daAPTransactionDetails.Fill(dsAP, "APTransactionDetails")
             strSelQuery = "SELECT * FROM APTransactionDetails WHERE 1=2;"
-            daAPTransactionDetails_Update = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, Session("cnGlobal"))
+            daAPTransactionDetails_Update = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection))
             daAPTransactionDetails_Update.Fill(dsAP, "APTransactionDetails_1")
 
             Dim daAPTransactionDetails_Update_Builder As New System.Data.OleDb.OleDbCommandBuilder(daAPTransactionDetails_Update)
@@ -300,7 +300,7 @@ Partial Public Class BankRegister
             daAPTransactionDetails_Update_Builder.ConflictOption = ConflictOption.OverwriteChanges
 
             strSelQuery = "SELECT CheckDetails.* FROM CheckDetails WHERE 1=2; "
-            daAPCheckDetails = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, Session("cnGlobal"))
+            daAPCheckDetails = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection))
             Dim daAPCheckDetails_Update_Builder As New System.Data.OleDb.OleDbCommandBuilder(daAPCheckDetails)
             daAPCheckDetails.InsertCommand = daAPCheckDetails_Update_Builder.GetInsertCommand
             daAPCheckDetails.UpdateCommand = daAPCheckDetails_Update_Builder.GetUpdateCommand
@@ -309,7 +309,7 @@ Partial Public Class BankRegister
             daAPCheckDetails.Fill(dsAP, "CheckDetails")
 
             strSelQuery = "SELECT Deposit.* FROM Deposit WHERE 1=2; "
-            daAPDeposit = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, Session("cnGlobal"))
+            daAPDeposit = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection))
             Dim daAPDeposit_Update_Builder As New System.Data.OleDb.OleDbCommandBuilder(daAPDeposit)
             daAPDeposit.InsertCommand = daAPDeposit_Update_Builder.GetInsertCommand
             daAPDeposit.UpdateCommand = daAPDeposit_Update_Builder.GetUpdateCommand
@@ -318,7 +318,7 @@ Partial Public Class BankRegister
             daAPDeposit.Fill(dsAP, "Deposit")
 
             strSelQuery = "SELECT DepositDetails.* FROM DepositDetails WHERE 1=2; "
-            daAPDepositDetails = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, Session("cnGlobal"))
+            daAPDepositDetails = New System.Data.OleDb.OleDbDataAdapter(strSelQuery, CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection))
             Dim daAPDepositDetails_Update_Builder As New System.Data.OleDb.OleDbCommandBuilder(daAPDepositDetails)
             daAPDepositDetails.InsertCommand = daAPDepositDetails_Update_Builder.GetInsertCommand
             daAPDepositDetails.UpdateCommand = daAPDepositDetails_Update_Builder.GetUpdateCommand

@@ -208,13 +208,13 @@ Partial Public Class CreditCard
             End If
         End If
     End Sub
-    Private Sub lnkNew_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkNew_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkNew.Click
 
         fp_New()
 
     End Sub
 
-    Private Sub lnkJournal_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkJournal_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkJournal.Click
 
         Dim strParamName(0) As String
         Dim strParamValue(0) As String

@@ -29,12 +29,12 @@ Partial Public Class CreditCard
         Dim sPaymentType As Short = 0
 
         If hdnPayeeType.Value = "Employee" Then
-            hdnPayeeType.Value = TransactionPayee.EMPLOYEE
+            hdnPayeeType.Value = PayeeType.EMPLOYEE
         ElseIf hdnPayeeType.Value = "Vendor" Then
-            hdnPayeeType.Value = TransactionPayee.VENDOR
+            hdnPayeeType.Value = PayeeType.VENDOR
             sPaymentType = -1
         ElseIf hdnPayeeType.Value = "Client" Then
-            hdnPayeeType.Value = TransactionPayee.CLIENT
+            hdnPayeeType.Value = PayeeType.CLIENT
         Else
             hdnPayeeType.Value = "-1"
         End If
@@ -110,8 +110,8 @@ Partial Public Class CreditCard
                         End If
 
                         If drAcc.Item("DebitAmount") <> 0 Then
-                            l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strAccountId, l_strPayAcctId, _
-                                        drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, , False, _
+                            l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strAccountId, l_strPayAcctId, _
+                                        drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, 0, False, _
                                         True)
                             If drAcc.Item("AccountLineID").ToString <> "" Then
                                 fp_PutAccountLineDetails(l_strAccountId, drAcc.Item("AccountLineID"), False, strCheckDetailsID, False)
@@ -132,8 +132,8 @@ Partial Public Class CreditCard
                             Dim strTotal As String
                             strTotal = Decimal.Round((drCheckDetails.Item("ItemCost") * drCheckDetails.Item("ItemQuantity")), CType(HttpContext.Current.Session("DecimalPlacesForAmounts"), Integer), System.MidpointRounding.AwayFromZero)
                             If drCheckDetails.Item("ItemAmount") <> 0 Then
-                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strAccountId, l_strPayAcctId, _
-                                            , gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, False, False)
+                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strAccountId, l_strPayAcctId, _
+                                            "", gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, False, False)
 
                                 If drCheckDetails.Item("ItemType").ToString = "Activity" Then
                                     l_Check.InsertTimeEntryForItem(hdnPayeeId.Value, drCheckDetails.Item("ProjectID").ToString, drCheckDetails.Item("ItemID").ToString, drCheckDetails.Item("ItemQuantity").ToString,
@@ -147,7 +147,7 @@ Partial Public Class CreditCard
                             End If
                         Next
                     End If
-                    l_Check.InsertCheckDetailsIntoAPTransactionDetails(TransactionType.JRNL_PARENT_ENTRY, hdnPayeeType.Value, hdnPayeeId.Value, , , l_strPayAcctId, , gf_ConvertNumToUSDecimal(txtAmount.Text), , False, True, False)
+                    l_Check.InsertCheckDetailsIntoAPTransactionDetails(TransactionType.JRNL_PARENT_ENTRY, hdnPayeeType.Value, hdnPayeeId.Value, 0, "", l_strPayAcctId, "", gf_ConvertNumToUSDecimal(txtAmount.Text), "", False, True, False)
 
                     WriteToEventLogFile(Session("gs_UserID").ToString(), "Credit Card", "New", "Ref No. :" & txtCheckNo.Text)
                     Page.ClientScript.RegisterClientScriptBlock(GetType(CreditCard), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
@@ -166,8 +166,8 @@ Partial Public Class CreditCard
                             End If
 
                             If drAcc.Item("DebitAmount") <> 0 And drAcc.Item("Mode") = "Add" Then
-                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strAccountId, l_strPayAcctId,
-                                    drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, ,
+                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strAccountId, l_strPayAcctId,
+                                    drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, 0,
                                     False, True, False)
                                 If drAcc.Item("AccountLineID").ToString <> "" Then
                                     fp_PutAccountLineDetails(l_strAccountId, drAcc.Item("AccountLineID"), False, hdnAPTransID.Value, False)
@@ -175,8 +175,8 @@ Partial Public Class CreditCard
 
                             ElseIf drAcc.Item("DebitAmount") <> 0 And drAcc.Item("Mode") = "Edit" Then
 
-                                l_Check.UpdateAccountIntoAPTransactionDetails(drAcc.Item("APTransDetailID").ToString, hdnPayeeType.Value, hdnPayeeId.Value, , l_strAccountId, l_strPayAcctId, _
-                                                                            drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, , _
+                                l_Check.UpdateAccountIntoAPTransactionDetails(drAcc.Item("APTransDetailID").ToString, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strAccountId, l_strPayAcctId, _
+                                                                            drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, 0, _
                                                                             , rdPurchase.SelectedValue)
 
                                 If drAcc.Item("AccountLineID").ToString <> "" Then
@@ -209,8 +209,8 @@ Partial Public Class CreditCard
                             Dim strTotal As String
                             strTotal = Decimal.Round((drCheckDetails.Item("ItemCost") * drCheckDetails.Item("ItemQuantity")), CType(HttpContext.Current.Session("DecimalPlacesForAmounts"), Integer), System.MidpointRounding.AwayFromZero)
                             If drCheckDetails.Item("Mode") = "Add" And drCheckDetails.Item("ItemAmount") <> 0 Then
-                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strAccountId, l_strPayAcctId, _
-                                            , gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, False, False)
+                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strAccountId, l_strPayAcctId, _
+                                            "", gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, False, False)
 
                                 If drCheckDetails.Item("ItemType").ToString = "Activity" Then
                                     l_Check.InsertTimeEntryForItem(hdnPayeeId.Value, drCheckDetails.Item("ProjectID").ToString, drCheckDetails.Item("ItemID").ToString, drCheckDetails.Item("ItemQuantity").ToString,
@@ -224,8 +224,8 @@ Partial Public Class CreditCard
                             End If
 
                             If drCheckDetails.Item("Mode") = "Edit" And drCheckDetails.Item("ItemAmount") <> 0 Then
-                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strAccountId, l_strPayAcctId, _
-                                            , gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, False, False)
+                                l_Check.InsertCheckDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strAccountId, l_strPayAcctId, _
+                                            "", gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, False, False)
 
                                 If drCheckDetails.Item("ItemType").ToString = "Activity" Then
                                     l_Check.UpdateTimeEntryForItem(drCheckDetails.Item("ItemRecordID").ToString, hdnPayeeId.Value, drCheckDetails.Item("ProjectID").ToString, drCheckDetails.Item("ItemID").ToString, drCheckDetails.Item("ItemQuantity").ToString,
@@ -244,8 +244,8 @@ Partial Public Class CreditCard
                     l_Check.UpdateCheckDetails(Guid.NewGuid().ToString)
                     Dim APTrans2 As New APTransactionDetails
                     APTrans2.UpdateAPTransactionDetailsForCheckNo(hdnAPTransID.Value, txtCheckNo.Text.Replace("'", "''"), txtPaymentDate.Text)
-                    l_Check.UpdateCheckDetailsIntoAPTransactionDetails(hdnAPTransID.Value, hdnPayeeType.Value, hdnPayeeId.Value, , , l_strPayAcctId, , gf_ConvertNumToUSDecimal(txtAmount.Text), ,
-                                                                        , True)
+                    l_Check.UpdateCheckDetailsIntoAPTransactionDetails(hdnAPTransID.Value, hdnPayeeType.Value, hdnPayeeId.Value, 0, "", l_strPayAcctId, "", gf_ConvertNumToUSDecimal(txtAmount.Text), "",
+                                                                        0, True)
                     WriteToEventLogFile(Session("gs_UserID").ToString(), "Credit Card", "Modify", "Ref No. :" & txtCheckNo.Text)
                     Page.ClientScript.RegisterClientScriptBlock(GetType(CreditCard), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data updated successfully','MID'); </script>")
                 End If
@@ -264,8 +264,8 @@ Partial Public Class CreditCard
                         End If
 
                         If drAcc.Item("DebitAmount") <> 0 Then
-                            l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strPayAcctId, l_strAccountId, _
-                                        drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, , _
+                            l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strPayAcctId, l_strAccountId, _
+                                        drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, 0, _
                                         True, True)
                             If drAcc.Item("AccountLineID").ToString <> "" Then
                                 fp_PutAccountLineDetails(l_strAccountId, drAcc.Item("AccountLineID").ToString, False, strCheckDetailsID, False)
@@ -286,8 +286,8 @@ Partial Public Class CreditCard
                             Dim strTotal As String
                             strTotal = Decimal.Round((drCheckDetails.Item("ItemCost") * drCheckDetails.Item("ItemQuantity")), CType(HttpContext.Current.Session("DecimalPlacesForAmounts"), Integer), System.MidpointRounding.AwayFromZero)
                             If drCheckDetails.Item("ItemAmount") <> 0 Then
-                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strPayAcctId, l_strAccountId, _
-                                            , gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, True, False)
+                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strPayAcctId, l_strAccountId, _
+                                            "", gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, True, False)
 
                                 If drCheckDetails.Item("ItemType").ToString = "Activity" Then
                                     l_Check.InsertTimeEntryForItem(hdnPayeeId.Value, drCheckDetails.Item("ProjectID").ToString, drCheckDetails.Item("ItemID").ToString, drCheckDetails.Item("ItemQuantity").ToString,
@@ -301,8 +301,8 @@ Partial Public Class CreditCard
                             End If
                         Next
                     End If
-                    l_Check.InsertChargeDetailsIntoAPTransactionDetails(TransactionType.JRNL_PARENT_ENTRY, hdnPayeeType.Value, hdnPayeeId.Value, , l_strPayAcctId, , , _
-                                                                        txtAmount.Text, , , False)
+                    l_Check.InsertChargeDetailsIntoAPTransactionDetails(TransactionType.JRNL_PARENT_ENTRY, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strPayAcctId, "", "", _
+                                                                        txtAmount.Text, "", 0, False)
 
                     WriteToEventLogFile(Session("gs_UserID").ToString(), "Credit Card", "New", "Ref No. :" & txtCheckNo.Text)
                     Page.ClientScript.RegisterClientScriptBlock(GetType(CreditCard), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
@@ -321,8 +321,8 @@ Partial Public Class CreditCard
                             End If
 
                             If drAcc.Item("DebitAmount") <> 0 And drAcc.Item("Mode") = "Add" Then
-                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strPayAcctId, l_strAccountId,
-                                    drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, ,
+                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strPayAcctId, l_strAccountId,
+                                    drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, 0,
                                     True, True, False)
                                 If drAcc.Item("AccountLineID").ToString <> "" Then
                                     fp_PutAccountLineDetails(l_strAccountId, drAcc.Item("AccountLineID").ToString, False, hdnAPTransID.Value, False)
@@ -330,8 +330,8 @@ Partial Public Class CreditCard
 
                             ElseIf drAcc.Item("DebitAmount") <> 0 And drAcc.Item("Mode") = "Edit" Then
 
-                                l_Check.UpdateChargeAccountIntoAPTransactionDetails(drAcc.Item("APTransDetailID").ToString, hdnPayeeType.Value, hdnPayeeId.Value, , l_strPayAcctId, l_strAccountId, _
-                                                                            drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, , _
+                                l_Check.UpdateChargeAccountIntoAPTransactionDetails(drAcc.Item("APTransDetailID").ToString, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strPayAcctId, l_strAccountId, _
+                                                                            drAcc.Item("TransactionMemo").ToString.Replace("'", "''"), gf_ConvertNumToUSDecimal(drAcc.Item("DebitAmount").ToString), drAcc.Item("CLassID").ToString, 0, _
                                                                             False, rdPurchase.SelectedValue)
 
                                 If drAcc.Item("AccountLineID").ToString <> "" Then
@@ -364,8 +364,8 @@ Partial Public Class CreditCard
                             Dim strTotal As String
                             strTotal = Decimal.Round((drCheckDetails.Item("ItemCost") * drCheckDetails.Item("ItemQuantity")), CType(HttpContext.Current.Session("DecimalPlacesForAmounts"), Integer), System.MidpointRounding.AwayFromZero)
                             If drCheckDetails.Item("Mode") = "Add" And drCheckDetails.Item("ItemAmount") <> 0 Then
-                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strPayAcctId, l_strAccountId, _
-                                            , gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, True, False)
+                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strPayAcctId, l_strAccountId, _
+                                            "", gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, True, False)
 
                                 If drCheckDetails.Item("ItemType").ToString = "Activity" Then
                                     l_Check.InsertTimeEntryForItem(hdnPayeeId.Value, drCheckDetails.Item("ProjectID").ToString, drCheckDetails.Item("ItemID").ToString, drCheckDetails.Item("ItemQuantity").ToString,
@@ -380,8 +380,8 @@ Partial Public Class CreditCard
                             End If
 
                             If drCheckDetails.Item("Mode") = "Edit" And drCheckDetails.Item("ItemAmount") <> 0 Then
-                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, , l_strPayAcctId, l_strAccountId, _
-                                            , gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, True, False)
+                                l_Check.InsertChargeDetailsIntoAPTransactionDetails(rdPurchase.SelectedValue, hdnPayeeType.Value, hdnPayeeId.Value, 0, l_strPayAcctId, l_strAccountId, _
+                                            "", gf_ConvertNumToUSDecimal(strTotal), drCheckDetails.Item("CLassID").ToString, True, True, False)
 
                                 If drCheckDetails.Item("ItemType").ToString = "Activity" Then
                                     l_Check.UpdateTimeEntryForItem(drCheckDetails.Item("ItemRecordID").ToString, hdnPayeeId.Value, drCheckDetails.Item("ProjectID").ToString, drCheckDetails.Item("ItemID").ToString, drCheckDetails.Item("ItemQuantity").ToString,

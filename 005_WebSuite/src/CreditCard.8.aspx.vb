@@ -256,7 +256,7 @@ Partial Public Class CreditCard
         Session("CreditCards") = fdt_CreditCards
     End Sub
 
-    Private Sub lnkNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkNext.Click
         If Session("CreditCards") IsNot Nothing Then
             Dim fdt_CreditCards As DataTable
             fdt_CreditCards = DirectCast(Session("CreditCards"), DataTable)
@@ -280,7 +280,7 @@ Partial Public Class CreditCard
         End If
     End Sub
 
-    Private Sub lnkPrevious_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkPrevious_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkPrevious.Click
         If Session("CreditCards") IsNot Nothing Then
             Dim fdt_CreditCards As DataTable
             fdt_CreditCards = DirectCast(Session("CreditCards"), DataTable)

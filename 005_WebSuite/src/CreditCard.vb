@@ -276,7 +276,7 @@ Partial Public Class CreditCard
         End Try
     End Sub
 
-    Private Sub lnkDelete_Click(sender As Object, e As System.EventArgs)
+    Private Sub lnkDelete_Click(sender As Object, e As System.EventArgs) Handles lnkDelete.Click
         Try
             Dim objApWriteChecks As New mdlAP.APWriteChecks
             ' Register entries are deleted only when the hidden field is exactly "TRUE".

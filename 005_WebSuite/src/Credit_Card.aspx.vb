@@ -8,7 +8,7 @@ Partial Public Class CreditCard
     Inherits BasePage
 #Region "Form Events"
 
-    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         ' A session whose stored ID no longer matches the current session ID is treated as
         ' expired. Response.End stops the request, so nothing below runs.
         If Session("ID") <> Session.SessionID Then
@@ -117,7 +117,7 @@ Partial Public Class CreditCard
         GetAllCreditCardTransactions()
     End Sub
 
-    Private Sub Page_PreRender(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Page_PreRender(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.PreRender
         ' Security is reapplied on every render, so the mode changes made during Page_Load are
         ' covered.
         fp_SetSecurity()

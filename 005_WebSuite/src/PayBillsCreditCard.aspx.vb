@@ -416,17 +416,6 @@ Partial Public Class CreditCard
         Next
     End Sub
 
-    Private Function fp_SqlGuid(ByVal as_Value As String) As String
-        Dim lg_Guid As Guid
-        ' TryParse accepts the value with or without braces, and ToString gives the form without
-        ' braces, so callers add braces themselves. A value that is not a GUID returns an empty
-        ' string.
-        If Guid.TryParse(as_Value, lg_Guid) Then
-            Return lg_Guid.ToString()
-        End If
-        Return ""
-    End Function
-
 #End Region
 #End Region
 

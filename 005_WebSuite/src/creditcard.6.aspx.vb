@@ -7,7 +7,7 @@ Partial Public Class CreditCard
     Inherits BasePage
 
 #Region " Web Form Designer Generated Code "
-    Private Sub lnkSave_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkSave.Click
         fp_ReConcile()
     End Sub
     ''' <summary>
