@@ -407,7 +407,7 @@ Partial Public Class Budget
 #End Region
 
 #Region "Events..."
-    Private Sub lnkClose_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkClose_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkClose.Click
 
         ' Close first dismisses an open edit panel. It only leaves the page when the panel is not
         ' shown.

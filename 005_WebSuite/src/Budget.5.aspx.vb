@@ -513,7 +513,7 @@ Partial Public Class Budget
     ''' <summary>
     ''' add the functionality according to the invoice generate button
     ''' </summary>
-    Private Sub lnkDelete_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lnkDelete_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lnkDelete.Click
         ' The delete runs before the reload, so the refreshed list no longer shows the removed
         ' lines.
         Me.fp_DeleteActivityExpense()

@@ -96,7 +96,7 @@ Partial Public Class Budget
 
     End Sub
 
-    Private Sub lnkDeleteBudget_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkDeleteBudget_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkDeleteBudget.Click
         If Not ddBudgetId.SelectedIndex = -1 Then
             fp_DeleteBudget()
         End If
@@ -148,7 +148,7 @@ Partial Public Class Budget
             ' updating project table with null where it is same as the budget id 
             intQryResult = gf_ExecuteQuery(Session("cnGlobal"), "Update Project set BudgetID=NULL WHERE BudgetID='" & ID.Replace("'", "''") & "'")
 
-            gf_GetLinkFilesCount(BQLinkTo.Budget, ViewState("budgIdSelItem"), fileCount)
+            gf_GetLinkFilesCount(FileAttachmentEntryType.Budget, ViewState("budgIdSelItem"), fileCount)
             If fileCount > 0 Then
                 Confirm("There are one or more files linked." & "\n" & "The links to the file(s) will be removed. ", "hid_f", Session("Budget_CustomLabel"), "Ok", "Cancel", "false")
             End If
@@ -159,7 +159,7 @@ Partial Public Class Budget
 
     End Sub
 
-    Private Sub lnkCreateEst_Click(sender As Object, e As EventArgs)
+    Private Sub lnkCreateEst_Click(sender As Object, e As EventArgs) Handles lnkCreateEst.Click
         If ddBudgetId.SelectedValue <> "" Then
             Page.ClientScript.RegisterClientScriptBlock(GetType(Budget), "Alert Message", "<script language=Javascript> var Nwnd=window.open('../Budget/ConvertBudgettoEstimate.aspx?Budgetid=" + System.Uri.EscapeDataString(ddBudgetId.SelectedValue) + "','CreateNewEstimateFromBudget','status=0,top=300,left=250,toolbar=0,height=230,scrollbars=0,resizable=0, width=400');Nwnd.focus();</script>")
         Else
@@ -181,7 +181,7 @@ Partial Public Class Budget
         End If
     End Sub
 
-    Private Sub lnkPrintBud_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkPrintBud_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkPrintBud.Click
         '... Get the report name
         Dim lsReportName As String = Session("ReportsPath") & "\Budget" & "\" & "Budget Details.rpt"
 

@@ -59,7 +59,6 @@ Partial Public Class Budget
 
                         iCount = 0
                         Dim existEID, existEgid, existXGID, existCost, existAmount, existMarkup, existOthLbl, otherval, ExistValEmp, ExistValEgid As String
-                        Dim ListBean As BudgetList
 
                         While iCount < iTotalRecords
                             ' The Item indexes follow the column order of the SELECT above.
@@ -248,7 +247,7 @@ Partial Public Class Budget
 
     End Sub
 
-    Protected Sub Page_PreRender(sender As Object, e As System.EventArgs)
+    Protected Sub Page_PreRender(sender As Object, e As System.EventArgs) Handles Me.PreRender
         Dim lds_Estimate As DataSet
         Dim lda_Estimate As OleDbDataAdapter
         Dim flag As Integer
@@ -518,12 +517,12 @@ Partial Public Class Budget
         fp_SelectBudgetDetails()
     End Sub
 
-    Protected Sub lnkCancel0_Click(sender As Object, e As EventArgs)
+    Protected Sub lnkCancel0_Click(sender As Object, e As EventArgs) Handles lnkCancel0.Click
         gp_HandleCollapsible_Panel(lnkCancel0, Panel8, "(+) Memo", "(-) Memo")
 
     End Sub
 
-    Protected Sub lnkShowCustomFields_Click(sender As Object, e As EventArgs)
+    Protected Sub lnkShowCustomFields_Click(sender As Object, e As EventArgs) Handles lnkShowCustomFields.Click
         gp_HandleCollapsible_Panel(lnkShowCustomFields, PanelCustomFields22, "(+) Custom Fields", "(-) Custom Fields")
     End Sub
 

@@ -23,7 +23,7 @@ Partial Public Class Budget
 #Region "Page processing"
 
 
-    Protected Sub lnkAttachFiles_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Protected Sub lnkAttachFiles_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkAttachFiles.Click
         Dim strID As String
         Dim strOpenLink As String
 

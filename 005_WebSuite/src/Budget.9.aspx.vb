@@ -261,7 +261,7 @@ Partial Public Class Budget
 
 #Region " Buttons "
 
-    Private Sub lnkSubmit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkSubmit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkSubmit.Click
         If Session("AllowSubmit_Budget") = False Then
             Alert.Show("You do not have permission to submit the budget for approval.", "", False, "", Me.Page.Title)
             Exit Sub
@@ -292,7 +292,7 @@ Partial Public Class Budget
 
 #End Region
 
-    Private Sub lnkAddActivityCumulative_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lnkAddActivityCumulative_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lnkAddActivityCumulative.Click
         If Session("AllowUpdate_Budget") = True Then
             lblCProjectID.Visible = True
             ddCProjectID.Visible = True
@@ -306,7 +306,7 @@ Partial Public Class Budget
 
     End Sub
 
-    Private Sub lnkAddExpenseCumulative_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub lnkAddExpenseCumulative_Click(ByVal sender As Object, ByVal e As EventArgs) Handles lnkAddExpenseCumulative.Click
         If Session("AllowUpdate_Budget") = True Then
             lblCProjectID.Visible = True
             ddCProjectID.Visible = True

@@ -60,7 +60,7 @@ Partial Public Class Budget
 
 #Region "Events"
     'Close the budget page 
-    Private Sub lnkExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub lnkExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkExit.Click
         If ((Not Request.QueryString("frmprj") Is Nothing) AndAlso Request.QueryString("frmprj") = "projectadd") Then
             Me.Page.ClientScript.RegisterClientScriptBlock(GetType(Budget), "MyWin", "<script language=Javascript>window.close(); try{window.opener.RefreshOpener()}catch(e){window.close();};</script>")
         Else
@@ -104,7 +104,7 @@ Partial Public Class Budget
         End If
     End Sub
 
-    Protected Sub BtnOkPnlMsgOnbilled_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Sub BtnOkPnlMsgOnbilled_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnOkPnlMsgOnbilled.Click
         Me.pnlContractMessage.Visible = False
         Me.pnlBottom.Enabled = False
         fd_BudgetAmount = CDbl(ViewState("fd_BudgetAmount"))
@@ -140,7 +140,7 @@ Partial Public Class Budget
         Response.End()
     End Sub
 
-    Protected Sub BtnCancelPnlMsgOnbilled_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Protected Sub BtnCancelPnlMsgOnbilled_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnCancelPnlMsgOnbilled.Click
         Me.pnlBottom.Enabled = True
         Me.pnlContractMessage.Visible = False
         Response.Write("<script>window.close();</script>")

@@ -670,4 +670,18 @@ Partial Public Class Budget
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents imgCustom2 As Global.System.Web.UI.WebControls.Image
+
+    Protected WithEvents lnkInvoice As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkAssign As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkDeleteBudget As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkDelete As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkPrintBud As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkAttachFiles As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkSubmit As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkExit As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents lnkCancel0 As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents Panel8 As Global.System.Web.UI.WebControls.Panel
+    Protected WithEvents lnkShowCustomFields As Global.System.Web.UI.WebControls.LinkButton
+    Protected WithEvents BtnOkPnlMsgOnbilled As Global.System.Web.UI.WebControls.Button
+    Protected WithEvents BtnCancelPnlMsgOnbilled As Global.System.Web.UI.WebControls.Button
 End Class
