@@ -249,14 +249,14 @@ Partial Public Class AccountJournal
             DataTables = New WebSuite.AJAXEngine.GetDataTables(Context.Session("cnGlobal"), BQENUMS.BQWS_DataBaseType.SQL)
         End If
 
-        Session("AJPayeeIDAjax") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVenClient, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:="", pViewBy:=999, pShowActivityGroup:=False), System.Data.DataTable)
+        Session("AJPayeeIDAjax") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVenClient, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:=""), System.Data.DataTable)
         If ForProject = "Project" Then
             DataTables.FiltersONOFF = True
             DataTables.ProjectFieldNames = "ProjectID + ' |. ' + ProjectName"
-            Session("AJSplitProjectTableAJAX") = DataTables.GetDataTable(BQENUMS.BQWS_TableName.Projects, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:="", pViewBy:=999, pShowActivityGroup:=True)
+            Session("AJSplitProjectTableAJAX") = DataTables.GetDataTable(BQENUMS.BQWS_TableName.Projects, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:="")
         End If
         If ForProject = "Vendor" Then
-            Session("AJSplitVendorTableAJAX") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVen, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:="", pViewBy:=999, pShowActivityGroup:=False), System.Data.DataTable)
+            Session("AJSplitVendorTableAJAX") = CType(DataTables.GetDataTable(BQENUMS.BQWS_TableName.EmpVen, Status:=BQENUMS.BQWS_Status.Active, pCallingPage:=BQENUMS.BQWS_CallingPage.None, pArgument:=""), System.Data.DataTable)
         End If
 
         Try
