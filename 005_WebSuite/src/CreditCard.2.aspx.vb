@@ -387,7 +387,7 @@ Partial Public Class CreditCard
     End Sub
 
     Private Sub gridAccountss_RowCommand(sender As Object, e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles gridAccountss.RowCommand
-        Dim OBJ_apTransFactory As mdlAP.APWriteChecks = New APWriteChecks()
+        Dim OBJ_apTransFactory As mdlAP.APWriteChecks = New mdlAP.APWriteChecks()
 
         ' Set before the action so the postback records which grid was used.
         hdnAccountsOnly.Value = "True"
@@ -457,7 +457,7 @@ Partial Public Class CreditCard
         End If
     End Sub
     Private Sub gridItems_RowCommand(sender As Object, e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles gridItems.RowCommand
-        Dim OBJ_apTransFactory As mdlAP.APWriteChecks = New APWriteChecks()
+        Dim OBJ_apTransFactory As mdlAP.APWriteChecks = New mdlAP.APWriteChecks()
         ' Set before the action so the postback records that the item grid was used.
         hdnAccountsOnly.Value = "False"
 

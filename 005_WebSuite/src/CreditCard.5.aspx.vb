@@ -15,13 +15,13 @@ Partial Public Class CreditCard
 #Region "UserDefined Functions"
     Private Sub fp_Save()
         Dim l_APTransaction As APTransaction
-        Dim l_Check As APWriteChecks
+        Dim l_Check As mdlAP.APWriteChecks
         Dim l_APTransactionDetails As APTransactionDetails
         Dim l_blnFromReadyToPayBills As Boolean = False
         Dim l_strPayAcctId As String
         Dim l_strAccountId As String = ""
         l_strPayAcctId = hdnPayAcctID.Value
-        l_Check = New APWriteChecks()
+        l_Check = New mdlAP.APWriteChecks()
         l_APTransaction = Nothing
         l_APTransactionDetails = Nothing
         Dim strDate As String = String.Empty
@@ -101,7 +101,7 @@ Partial Public Class CreditCard
                     Dim l_guid As Guid
                     l_guid = Guid.NewGuid()
                     strCheckDetailsID = l_guid.ToString()
-                    l_Check = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
+                    l_Check = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
                     l_Check.APTransactionFieldsForWriteCheck(strCheckDetailsID, hdnPayAcctID.Value, l_blnFromReadyToPayBills, hdnPayeeId.Value, hdnPayeeType.Value, txtMainMemo.Text, rdPurchase.SelectedValue)
                     l_Check.InsertApTransactionOnly()
                     For Each drAcc As DataRow In tbAccountsSource.Rows
@@ -152,7 +152,7 @@ Partial Public Class CreditCard
                     WriteToEventLogFile(Session("gs_UserID").ToString(), "Credit Card", "New", "Ref No. :" & txtCheckNo.Text)
                     Page.ClientScript.RegisterClientScriptBlock(GetType(CreditCard), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
                 Else
-                    l_Check = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
+                    l_Check = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
                     l_Check.APTransactionFieldsForWriteCheck(hdnAPTransID.Value, hdnPayAcctID.Value, l_blnFromReadyToPayBills, hdnPayeeId.Value, hdnPayeeType.Value, txtMainMemo.Text, TransactionType.BILL)
                     If ViewState("fdt_DeletedAccounts") IsNot Nothing Then
                         dt_DeleteAccount = ViewState("fdt_DeletedAccounts")
@@ -255,7 +255,7 @@ Partial Public Class CreditCard
                     Dim l_guid As Guid
                     l_guid = Guid.NewGuid()
                     strCheckDetailsID = l_guid.ToString()
-                    l_Check = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
+                    l_Check = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
                     l_Check.APTransactionFieldsForWriteCheck(strCheckDetailsID, hdnPayAcctID.Value, l_blnFromReadyToPayBills, hdnPayeeId.Value, hdnPayeeType.Value, txtMainMemo.Text, rdPurchase.SelectedValue)
                     l_Check.InsertApTransactionOnly()
                     For Each drAcc As DataRow In tbAccountsSource.Rows
@@ -307,7 +307,7 @@ Partial Public Class CreditCard
                     WriteToEventLogFile(Session("gs_UserID").ToString(), "Credit Card", "New", "Ref No. :" & txtCheckNo.Text)
                     Page.ClientScript.RegisterClientScriptBlock(GetType(CreditCard), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
                 Else
-                    l_Check = New APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
+                    l_Check = New mdlAP.APWriteChecks(txtCheckNo.Text, txtPaymentDate.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), txtPayee.Text)
                     l_Check.APTransactionFieldsForWriteCheck(hdnAPTransID.Value, hdnPayAcctID.Value, l_blnFromReadyToPayBills, hdnPayeeId.Value, hdnPayeeType.Value, txtMainMemo.Text, TransactionType.BILL)
                     If ViewState("fdt_DeletedAccounts") IsNot Nothing Then
                         dt_DeleteAccount = ViewState("fdt_DeletedAccounts")
