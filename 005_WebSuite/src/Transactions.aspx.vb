@@ -1,27 +1,8 @@
 Imports System.Data.OleDb
 
-Partial Public Class Transactions
+Partial Public Class APWriteChecks
     Inherits BasePage
 
-    Protected WithEvents gridPaidBills As Global.System.Web.UI.WebControls.GridView
-    Protected WithEvents lblVendor As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents lblBillNo As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents lblAmtDue As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents lblDDate As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents lblDiscount As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents lblOriginalAmt As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents lblAmtToPay As Global.System.Web.UI.WebControls.Label
-    Protected WithEvents txtDiscountAmt As Global.System.Web.UI.WebControls.TextBox
-    Protected WithEvents ddDiscountAcct As Global.System.Web.UI.WebControls.DropDownList
-    Protected WithEvents hdnCheckId As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnAPTransID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDiscountVendorBillID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDiscountTransactionDetailID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnOpenDiscountDialog As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnDiscountAPTransactionID As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnPrevDiscountAmt As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnIsAmountDueUpdated As Global.System.Web.UI.WebControls.HiddenField
-    Protected WithEvents hdnIsDiscountAmountUpdated As Global.System.Web.UI.WebControls.HiddenField
 
 #Region "User-Thru Functions"
 
@@ -397,7 +378,7 @@ Partial Public Class Transactions
     ''' The discount selection is cleared after the update, so the next row command starts from
     ''' empty hidden fields.
     ''' </summary>
-    Private Sub lnkDOK_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub lnkDOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkDOK.Click
         fp_UpateDiscountTransaction("", "")
         hdnDiscountVendorBillID.Value = ""
         hdnIsDiscountAmountUpdated.Value = "False"

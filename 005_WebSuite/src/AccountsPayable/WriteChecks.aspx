@@ -228,7 +228,7 @@
 <div id="divItems" runat="server"></div>
 <asp:LinkButton ID="lnkItemNew" runat="server" />
 <div id="divGridPaidBills" runat="server"></div>
-<asp:GridView ID="gridPaidBills" runat="server" AutoGenerateColumns="False"><Columns>
+<asp:GridView ID="gridPaidBills" runat="server" AutoGenerateColumns="False" AllowSorting="true"><Columns>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSelPaidBill" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="Bill Number" HeaderText="Bill Number" />
 <asp:BoundField DataField="Due Date" HeaderText="Due Date" />
@@ -236,7 +236,10 @@
 <asp:BoundField DataField="Bill Amount" HeaderText="Bill Amount" />
 <asp:BoundField DataField="Amount Due" HeaderText="Amount Due" />
 <asp:TemplateField HeaderText="Pay Amount"><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" Text='<%# Eval("Pay Amount") %>' /><asp:HiddenField ID="hdnPrevAmountDue" runat="server" /><asp:HiddenField ID="hdnAmountDueUpdated" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Discount"><ItemTemplate><asp:ImageButton ID="imgDiscount" runat="server" CommandArgument="SelectDiscountRow" /><asp:HiddenField ID="hdnPrevDiscountAmt" runat="server" /><asp:HiddenField ID="hdnIsAmountDueUpdated" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="VendorBillID" HeaderText="VendorBillID" />
+<asp:BoundField DataField="ApTransactionID" HeaderText="ApTransactionID" />
+<asp:BoundField DataField="BillDate" HeaderText="BillDate" />
 </Columns></asp:GridView>
 <asp:TextBox ID="txtAccountMemo" runat="server" />
 <asp:TextBox ID="txtItemDescription" runat="server" />
