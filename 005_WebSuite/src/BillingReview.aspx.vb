@@ -224,24 +224,24 @@ Partial Public Class br
                  
             Else
                 If IsDBNull(gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(i).FindControl("txtAmtNextDue"), TextBox).Text)) = False Then
-                    ldb_AmtDue = Double.Parse(gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(i).FindControl("txtAmtNextDue"), TextBox).Text), Globalization.NumberStyles.Currency)
+                    ldb_AmtDue = Double.Parse(gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(i).FindControl("txtAmtNextDue"), TextBox).Text), System.Globalization.NumberStyles.Currency)
                 Else
                     ldb_AmtDue = 0
                 End If
                 If Session("fs_RetAvail" & i) Is Nothing = False AndAlso IsDBNull(Session("fs_RetAvail" & i)) = False Then
-                    ldb_RetainerAvail = Double.Parse(Session("fs_RetAvail" & i), Globalization.NumberStyles.Currency)
+                    ldb_RetainerAvail = Double.Parse(Session("fs_RetAvail" & i), System.Globalization.NumberStyles.Currency)
                 Else
                     ldb_RetainerAvail = 0
                 End If
                 If gridBR.Rows(i).Cells(gp_GetCellIndex(gridBR, "ParentProjectRetAvail")).Text Is Nothing = False AndAlso IsDBNull(gridBR.Rows(i).Cells(gp_GetCellIndex(gridBR, "ParentProjectRetAvail")).Text) = False Then
-                    ldb_ParentWBSRetain = Double.Parse(gridBR.Rows(i).Cells(gp_GetCellIndex(gridBR, "ParentProjectRetAvail")).Text, Globalization.NumberStyles.Currency)
+                    ldb_ParentWBSRetain = Double.Parse(gridBR.Rows(i).Cells(gp_GetCellIndex(gridBR, "ParentProjectRetAvail")).Text, System.Globalization.NumberStyles.Currency)
                 Else
                     ldb_ParentWBSRetain = 0
                 End If
                 
 
                 If Session("fs_ClientRetAvail" & i) Is Nothing = False AndAlso IsDBNull(Session("fs_ClientRetAvail" & i)) = False Then
-                    ldb_ClientRetAvail = Double.Parse(Session("fs_ClientRetAvail" & i), Globalization.NumberStyles.Currency)
+                    ldb_ClientRetAvail = Double.Parse(Session("fs_ClientRetAvail" & i), System.Globalization.NumberStyles.Currency)
                 Else
                     ldb_ClientRetAvail = 0
                 End If

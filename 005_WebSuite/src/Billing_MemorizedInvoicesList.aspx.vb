@@ -1564,7 +1564,7 @@ closing_options:
             drVB.Item("BillNumber") = Me.ff_getVBNum()
             strVBNumber = CStr(drVB.Item("BillNumber"))
             drVB.Item("BillDate") = Date.Now
-            drVB.Item("BillDueDate") = DateAdd(DateInterval.Day, DateDiff(DateInterval.Day, CDate(ds.Tables("VendorBill").Rows(0).Item("BillDate")), CDate(ds.Tables("VendorBill").Rows(0).Item("BillDueDate")), FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1), Date.Now)
+            drVB.Item("BillDueDate") = DateAdd(DateInterval.Day, DateDiff(DateInterval.Day, CDate(ds.Tables("VendorBill").Rows(0).Item("BillDate")), CDate(ds.Tables("VendorBill").Rows(0).Item("BillDueDate")), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1), Date.Now)
             drVB.Item("QBLinkID") = System.DBNull.Value
             drVB.Item("SBALinkID") = System.DBNull.Value
             drVB.Item("PTLinkID") = System.DBNull.Value

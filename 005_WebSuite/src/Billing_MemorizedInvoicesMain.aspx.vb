@@ -125,28 +125,28 @@ Partial Class Billing_MemorizedInvoicesMain
             Select Case ddFrequency.SelectedValue.ToUpper
                 Case "WEEKLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Day, StartDate, tempDate, FirstDayOfWeek.Sunday) / 7
+                    repeatVal = DateDiff(DateInterval.Day, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) / 7
                 Case "BIWEEKLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Day, StartDate, tempDate, FirstDayOfWeek.Sunday) / 14
+                    repeatVal = DateDiff(DateInterval.Day, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) / 14
                 Case "SEMIMONTHLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Day, StartDate, tempDate, FirstDayOfWeek.Sunday) / 15
+                    repeatVal = DateDiff(DateInterval.Day, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) / 15
                 Case "MONTHLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, FirstDayOfWeek.Sunday)
+                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                 Case "BIMONTHLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, FirstDayOfWeek.Sunday) / 2
+                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) / 2
                 Case "QUARTERLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, FirstDayOfWeek.Sunday) / 3
+                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) / 3
                 Case "SEMI-ANNUALLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, FirstDayOfWeek.Sunday) / 6
+                    repeatVal = DateDiff(DateInterval.Month, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday) / 6
                 Case "ANNUALLY"
                     Dim tempDate As Date = StartDate.AddDays(CInt(repeatVal))
-                    repeatVal = DateDiff(DateInterval.Year, StartDate, tempDate, FirstDayOfWeek.Sunday)
+                    repeatVal = DateDiff(DateInterval.Year, StartDate, tempDate, Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
             End Select
             txtRepeat.Text = repeatVal
         End If
@@ -526,21 +526,21 @@ Partial Class Billing_MemorizedInvoicesMain
                         Dim StartDate As Date = gf_ConvertDateToString(strStartOrigDate, CType(txtStartDate.Text, Date).Month, CType(txtStartDate.Text, Date).Year)
                         Select Case ddFrequency.SelectedValue.ToUpper
                             Case "WEEKLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(7 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(7 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "BIWEEKLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(14 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(14 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "SEMIMONTHLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(15 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(15 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "MONTHLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "BIMONTHLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(2 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(2 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "QUARTERLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(3 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(3 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "SEMI-ANNUALLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(6 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(6 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "ANNUALLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddYears(1 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddYears(1 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                         End Select
                         strSQLString &= "RecurValue = " & recurvalue & ", "
                     End If
@@ -691,21 +691,21 @@ Partial Class Billing_MemorizedInvoicesMain
                         Dim StartDate As Date = gf_ConvertDateToString(strStartOrigDate, CType(txtStartDate.Text, Date).Month, CType(txtStartDate.Text, Date).Year)
                         Select Case ddFrequency.SelectedValue.ToUpper
                             Case "WEEKLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(7 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(7 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "BIWEEKLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(14 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(14 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "SEMIMONTHLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(15 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddDays(15 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "MONTHLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "BIMONTHLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(2 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(2 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "QUARTERLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(3 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(3 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "SEMI-ANNUALLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(6 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddMonths(6 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                             Case "ANNUALLY"
-                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddYears(1 * CInt(recurvalue)), FirstDayOfWeek.Sunday)
+                                recurvalue = DateDiff(DateInterval.Day, StartDate, StartDate.AddYears(1 * CInt(recurvalue)), Microsoft.VisualBasic.FirstDayOfWeek.Sunday)
                         End Select
                         strSQLValues &= recurvalue & ", "
                     End If

@@ -180,6 +180,16 @@ Partial Public Class GlobalSettings
 
     End Sub
 
+    Protected Sub cmdApplyAccountSummary_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdApplyAccountSummary.Click
+        gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), "UPDATE PROJECT SET ShowACTSummary = " & If(chkShowAccountSummary.Checked, "-1;", "0;"))
+        Me.Page.ClientScript.RegisterClientScriptBlock(GetType(GlobalSettings), "Alert Message", "<script language=Javascript>gf_DisplayUpdateAddMessage('Setting applied successfully.','MID') </script>")
+    End Sub
+
+    Protected Sub cmdGST_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdGST.Click
+        gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), "UPDATE PROJECT SET ShowGST = " & If(chkShowGST.Checked, "-1;", "0;"))
+        Me.Page.ClientScript.RegisterClientScriptBlock(GetType(GlobalSettings), "Alert Message", "<script language=Javascript>gf_DisplayUpdateAddMessage('Setting applied successfully.','MID') </script>")
+    End Sub
+
     Protected Sub cmdTnEentryEval_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdTnEentryEval.Click
 
         Dim strmysql As String = ""

@@ -104,7 +104,9 @@ Partial Public Class GlobalSettings
         txtExpenseTP.Attributes.Add("onblur", "javascript:hideListbox('lstMatch','txtExpenseTP');")
         imgExpenseTP.Attributes.Add("onclick", "javascript:GetFullList('txtBx=BankAccountAP&ExcludeZeroAccountType=False&ShowActiveAccounts=True&ExcludeUndepositedFundAccount=False&FromSettings=true&BankAccountId=&AccountTypeID=13&isCreditCard=false', 'divFullList', 'txtExpenseTP', false,'hdnExpenseTP',0,false,true);  ")
 
+    End Sub
 
+    Private Sub fp_fillPTOProjectAjax()
         ' Uses Proj_Engine with the short GetItemsGeneral call, so no hidden field receives an id
         ' for the PTO project.
         txtPTOProj.Attributes.Add("onkeyup", "javascript:if(this.value.indexOf('[')>=0)this.value='';GetItemsGeneral(this,event,'../TimeExpense/Script/Proj_Engine.aspx?','PTOProjList',false);")

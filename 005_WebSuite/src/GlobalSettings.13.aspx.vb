@@ -49,10 +49,10 @@ Partial Public Class GlobalSettings
                     ' JavaScript string in the alert early.
                     Dim sOldIDJs As String = HttpUtility.JavaScriptStringEncode(pOldID)
                     Dim sNewIDJs As String = HttpUtility.JavaScriptStringEncode(pNewID)
-                    ' The block is keyed by type ChangeID and "Alert Message". ASP.NET ignores a
+                    ' The block is keyed by type GlobalSettings and "Alert Message". ASP.NET ignores a
                     ' second block registered with the same type and key on the same request, so
                     ' only one alert is shown per request.
-                    Me.Page.ClientScript.RegisterClientScriptBlock(GetType(ChangeID), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Me.Page.Title & "','You cannot merge account " & sOldIDJs & " into account " & sNewIDJs & ". Please replace account " & sOldIDJs & " manually where ever it is associated with account " & sNewIDJs & " in a transaction.'); </script>")
+                    Me.Page.ClientScript.RegisterClientScriptBlock(GetType(GlobalSettings), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Me.Page.Title & "','You cannot merge account " & sOldIDJs & " into account " & sNewIDJs & ". Please replace account " & sOldIDJs & " manually where ever it is associated with account " & sNewIDJs & " in a transaction.'); </script>")
                     Return False
                 End If
                 ' The IDs are copied only when pNewID is given and the clash check has passed.
@@ -519,6 +519,34 @@ Partial Public Class GlobalSettings
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' The merge accounts page's query update, for the account ID change above: in each saved
+    ''' report query whose Q3 to Q6 field is pField, pOldID becomes pNewID in the From list (whole
+    ''' items only, Chr(254) or, for legacy queries, comma separated) and in the To value. An error
+    ''' ends it; the slots already saved stay saved.
+    ''' </summary>
+    Private Sub fs_UpdateQueryTable(ByVal pField As String, ByVal pOldID As String, ByVal pNewID As String)
+        Try
+            For iSlot As Integer = 3 To 6
+                Dim q As String = "Q" & iSlot
+                Using da As New OleDbDataAdapter("SELECT QueryID, " & q & "From AS qFrom, " & q & "To AS qTo, IsLegacy FROM Query WHERE " & q & "Field LIKE ?", CType(Session("cnGlobal"), OleDbConnection))
+                    da.SelectCommand.Parameters.AddWithValue("@Field", "%." & pField & "}")
+                    Dim cb As New OleDbCommandBuilder(da)
+                    Dim dt As New DataTable
+                    da.Fill(dt)
+                    For Each dr As DataRow In dt.Rows
+                        Dim sSep As String = If(dr("IsLegacy") & "" = "0", Chr(254), ",")
+                        Dim sFrom As String = (dr("qFrom") & sSep).Replace("^" & pOldID & sSep, "^" & pNewID & sSep).Replace(sSep & pOldID & sSep, sSep & pNewID & sSep)
+                        dr("qFrom") = sFrom.Substring(0, sFrom.Length - 1)
+                        dr("qTo") = (dr("qTo") & "").Replace(pOldID, pNewID)
+                    Next
+                    da.Update(dt)
+                End Using
+            Next
+        Catch ex As Exception
+        End Try
+    End Sub
 
 
 #End Region

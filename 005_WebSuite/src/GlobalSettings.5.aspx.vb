@@ -164,4 +164,24 @@ Partial Public Class GlobalSettings
         End If
     End Sub
 
+    ''' <summary>
+    ''' Fills a message box's list with the fields that the report centre's e-mail replaces in that
+    ''' message: an invoice's, a purchase order's, a statement's or payment's, else a general report's;
+    ''' each list ends with the fields every e-mail takes.
+    ''' </summary>
+    Private Sub fp_FillFieldsCombo(ByVal pDropDown As DropDownList, ByVal pInvoice As Boolean, ByVal pPurchaseOrder As Boolean, ByVal pStatement As Boolean)
+        Dim sFields As String = ""
+        If pInvoice Then
+            sFields = "PROJECTID|PROJECTNAME|PARENTPROJECTID|PARENTPROJECTNAME|PROJECTMANAGER|PROJECTMANAGERID|CLIENTID|CLIENTNAME|CLIENTCOMPANY|CLIENTMANAGER|CLIENTMANAGERID|INVOICE_NUMBER|INVOICE_DATE|INVOICE_AMOUNT|"
+        ElseIf pPurchaseOrder Then
+            sFields = "PROJECTID|PROJECTNAME|PROJECTMANAGER|CLIENTID|CLIENTNAME|CLIENTCOMPANY|PO_NUMBER|"
+        ElseIf pStatement Then
+            sFields = "CLIENTID|CLIENTNAME|CLIENTCOMPANY|CLIENTMANAGER|CLIENTMANAGERID|"
+        End If
+        pDropDown.Items.Clear()
+        For Each sField As String In (sFields & "TODAY_DATE|CURRENT_TIME|LOGGED_USER_NAME|COMPANY_NAME").Split("|"c)
+            pDropDown.Items.Add("{" & sField & "}")
+        Next
+    End Sub
+
 End Class

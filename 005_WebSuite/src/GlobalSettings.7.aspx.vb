@@ -105,7 +105,7 @@ Partial Public Class GlobalSettings
             ' Reads one character at every even offset, so each flag must be a single character
             ' between single separators. Offsets 0, 2 and 4 of "0|1|1" give the read, update and
             ' delete flags.
-            For lnCtr = iCount To Len(Trim(strTemp)) - 1 Step 2
+            For lnCtr = iCount To Len(Strings.Trim(strTemp)) - 1 Step 2
                 ' The first Try presets the slot to granted. If the second Try fails to read or
                 ' convert the character, the slot keeps "1". Entries past index 4 fall outside the
                 ' array, and both Catch blocks ignore them.

@@ -233,6 +233,7 @@ Partial Public Class GlobalSettings
     Protected WithEvents cmdApplyAccountSummary As Global.System.Web.UI.WebControls.ImageButton
     Protected WithEvents chkShowGST As Global.System.Web.UI.WebControls.CheckBox
     Protected WithEvents cmdGST As Global.System.Web.UI.WebControls.ImageButton
+    Protected WithEvents cmdClose As Global.System.Web.UI.WebControls.ImageButton
     Protected WithEvents chkShowRetainerSummary As Global.System.Web.UI.WebControls.CheckBox
     Protected WithEvents chkEmailInvoiceOnPaymentReceive As Global.System.Web.UI.WebControls.CheckBox
     Protected WithEvents chkPreprintStatement As Global.System.Web.UI.WebControls.CheckBox

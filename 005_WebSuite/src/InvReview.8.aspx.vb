@@ -84,6 +84,31 @@ Partial Public Class InvReview
 
     End Sub
     ''' <summary>
+    ''' This user's Invoice Review rights, as Billing Review reads its own: without the module the
+    ''' request ends with the permission message; each right is one bit of the module's security
+    ''' string (all granted while security is off). Known bits: 0 use (mdlGProc.8), 3 print, 5 all
+    ''' employees' invoices; the others follow in the order the page's rights are listed here.
+    ''' </summary>
+    Private Sub fp_GetIRSecurity(ByVal UID As String)
+        If Session("MainSecurity_IR") = False OrElse Not gf_GetSingleSecuritySetting(SecurityModuleID.InvoiceReview, 0) Then
+            Me.MaintainScrollPositionOnPostBack = False
+            Response.Write(gs_SecurityPermissionMessage)
+            Response.End()
+        End If
+        Dim i As Short = 0
+        For Each sRight As String In ("AllowRead|AllowUpdate|AllowToPostInvoices|AllowtoPrintPrevInvs|AllowEmailInvoices|AllowRUDAllEmpData|AllowApprove|AllowEditMemo|AllowChangeInvNum|AllowChangeInvoiceDate|" &
+                                      "AllowtoReverseInvs||AllowCreateLateFeeInvoices|AllowEditingofApprovedInvoice|AllowToReverseDraftedInv|AllowToReversePostedInv|AllowEditNetBillAmountOnLateFee").Split("|"c)
+            If sRight <> "" Then
+                If sRight.StartsWith("AllowToReverse") OrElse sRight.EndsWith("LateFee") Then
+                    ViewState(sRight & "_IR") = gf_GetSingleSecuritySetting(SecurityModuleID.InvoiceReview, i)
+                Else
+                    Session(sRight & "_IR") = gf_GetSingleSecuritySetting(SecurityModuleID.InvoiceReview, i)
+                End If
+            End If
+            i += 1
+        Next
+    End Sub
+    ''' <summary>
     ''' Defaults are set first, so a missing row, a null caption or a failed query leaves the
     ''' default label in place.
     ''' </summary>

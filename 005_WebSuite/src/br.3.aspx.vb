@@ -100,7 +100,7 @@ Partial Class br
                 dssrc.Tables("PTE").Clear()
             End If
 
-            CDA = New OleDb.OleDbDataAdapter(SQL, Session("cnGlobal"))
+            CDA = New OleDb.OleDbDataAdapter(SQL, CType(Session("cnGlobal"), OleDb.OleDbConnection))
             CDA.Fill(dssrc, "PTE")
             Try
                 Dim strUnApprovedTE As String = ""

@@ -113,7 +113,7 @@ Partial Public Class br
             ' it.
             If TempAmtNextDue > 0 Then
 
-                Dim decLastUnitPrice As Decimal = Decimal.Parse(fs_ServiceAmt(i), Globalization.NumberStyles.Currency)
+                Dim decLastUnitPrice As Decimal = Decimal.Parse(fs_ServiceAmt(i), System.Globalization.NumberStyles.Currency)
 
                 Dim decTempMainServiceTaxable As Decimal
                 Dim decTempMainServiceTaxableAmt As Decimal
@@ -289,10 +289,10 @@ Partial Public Class br
                     If ViewState("skipWUDXtraTE") = True Then
                         '2011.07.19 retainer shall be removed to have fs_WUD value into calculation VB
                         'If has extraAmount then - remove the extra amount and get the WUD
-                        If Decimal.Parse(fs_ActualServiceAmt(i) - fs_ExtraAmount(i), Globalization.NumberStyles.Currency) > 0 Then
+                        If Decimal.Parse(fs_ActualServiceAmt(i) - fs_ExtraAmount(i), System.Globalization.NumberStyles.Currency) > 0 Then
                             ' With the flag set, the extra amount is removed from both sides
                             ' before taking the ratio.
-                            fs_WUD(i) = Convert.ToDouble((Decimal.Parse(fs_ServiceAmt(i) - fs_ExtraAmount(i), Globalization.NumberStyles.Currency)) / Decimal.Parse(fs_ActualServiceAmt(i) - fs_ExtraAmount(i), Globalization.NumberStyles.Currency)).ToString
+                            fs_WUD(i) = Convert.ToDouble((Decimal.Parse(fs_ServiceAmt(i) - fs_ExtraAmount(i), System.Globalization.NumberStyles.Currency)) / Decimal.Parse(fs_ActualServiceAmt(i) - fs_ExtraAmount(i), System.Globalization.NumberStyles.Currency)).ToString
                         Else
                             ' A zero or negative actual amount gives a factor of 1, meaning no
                             ' write-up or write-down.
@@ -302,10 +302,10 @@ Partial Public Class br
                     Else
                         'For everyother scenario 
                         'WUD = LineAmt per bill / ActualServiceAmt
-                        If Decimal.Parse(fs_ActualServiceAmt(i), Globalization.NumberStyles.Currency) > 0 Then
+                        If Decimal.Parse(fs_ActualServiceAmt(i), System.Globalization.NumberStyles.Currency) > 0 Then
                             ' E.g. a new service amount of 1100 against 1000 actual gives a WUD of
                             ' 1.1.
-                            fs_WUD(i) = Convert.ToDouble((Decimal.Parse(fs_ServiceAmt(i), Globalization.NumberStyles.Currency)) / Decimal.Parse(fs_ActualServiceAmt(i), Globalization.NumberStyles.Currency)).ToString
+                            fs_WUD(i) = Convert.ToDouble((Decimal.Parse(fs_ServiceAmt(i), System.Globalization.NumberStyles.Currency)) / Decimal.Parse(fs_ActualServiceAmt(i), System.Globalization.NumberStyles.Currency)).ToString
                         Else
                             fs_WUD(i) = "1"
                         End If
@@ -520,7 +520,7 @@ Partial Public Class br
                     If dblConAmtNoCurrency > 0 Then
                         ' E.g. 2500 entered against a 10000 contract gives 25 percent, kept to 10
                         ' decimals.
-                        fs_PercentCompleteValueWithoutRounding(i) = FormatNumber(CDbl(mdlGProc.gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(i).FindControl("txtPercentComplete"), TextBox).Text.Replace(Globalization.RegionInfo.CurrentRegion.CurrencySymbol, ""))) / dblConAmtNoCurrency * 100, 10)
+                        fs_PercentCompleteValueWithoutRounding(i) = FormatNumber(CDbl(mdlGProc.gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(i).FindControl("txtPercentComplete"), TextBox).Text.Replace(System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol, ""))) / dblConAmtNoCurrency * 100, 10)
                     Else
                         fs_PercentCompleteValueWithoutRounding(i) = CStr(0) 'set it to 0
                     End If

@@ -1,0 +1,114 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebSuite.InvReview" %>
+<html>
+<head runat="server"><title></title></head>
+<body>
+<form id="form1" runat="server">
+<asp:LinkButton ID="lnkClientManager" runat="server" />
+<asp:LinkButton ID="lnkProjectManager" runat="server" />
+<asp:LinkButton ID="lnkSWPreview" runat="server" />
+<asp:CheckBox ID="chkSWP" runat="server" />
+<asp:LinkButton ID="lnkOther" runat="server" />
+<asp:LinkButton ID="lnkAttachFiles" runat="server" />
+<asp:LinkButton ID="lnkSelectExisting" runat="server" />
+<asp:LinkButton ID="lnkExportPDF" runat="server" />
+<asp:LinkButton ID="lnkExportExcel" runat="server" />
+<asp:LinkButton ID="lnkExportWord" runat="server" />
+<asp:Label ID="lblCompany" runat="server" />
+<asp:Panel ID="pnlMain" runat="server" />
+<asp:Panel ID="Panel3" runat="server" />
+<asp:Button ID="lnkCalLateFee" runat="server" />
+<asp:Label ID="lblLateFeeUpTo" runat="server" />
+<asp:TextBox ID="txtLateFeeDate" runat="server" />
+<asp:CheckBox ID="chkLateFee" runat="server" />
+<asp:CheckBox ID="chkUseBalance" runat="server" />
+<asp:Label ID="lblViewBy" runat="server" />
+<asp:CheckBox ID="chkInv" runat="server" />
+<asp:TextBox ID="txtInvNo" runat="server" />
+<asp:Image ID="lstInvo" runat="server" />
+<asp:ListBox ID="lbInvNo" runat="server" />
+<asp:Label ID="Label1" runat="server" />
+<asp:CheckBox ID="chkProj" runat="server" />
+<asp:TextBox ID="txtProj" runat="server" />
+<asp:Image ID="lstproj" runat="server" />
+<asp:ListBox ID="lbProject" runat="server" />
+<asp:Label ID="Label2" runat="server" />
+<asp:CheckBox ID="chkClient" runat="server" />
+<asp:TextBox ID="txtClient" runat="server" />
+<asp:Image ID="lstclient" runat="server" />
+<asp:ListBox ID="lbClient" runat="server" />
+<asp:Panel ID="pnlStatus" runat="server" />
+<asp:CheckBox ID="chkISO" runat="server" />
+<asp:CheckBox ID="chkISC" runat="server" />
+<asp:CheckBox ID="chkPrinted" runat="server" />
+<asp:CheckBox ID="chkUnprinted" runat="server" />
+<asp:CheckBox ID="chkDraftInv" runat="server" AutoPostBack="true" />
+<asp:CheckBox ID="chkShowLateFeeInv" runat="server" />
+<asp:CheckBox ID="chkShowVoidInvoices" runat="server" />
+<asp:CheckBox ID="chkVoidInvoicesOnly" runat="server" />
+<asp:Panel ID="pnlMore" runat="server" />
+<asp:Label ID="Label3" runat="server" />
+<asp:TextBox ID="txtPM" runat="server" />
+<asp:Image ID="lstemp" runat="server" />
+<asp:CheckBox ID="chkPG" runat="server" />
+<asp:Label ID="Label4" runat="server" />
+<asp:TextBox ID="txtPG" runat="server" />
+<asp:CheckBox ID="chkCG" runat="server" />
+<asp:Label ID="Label5" runat="server" />
+<asp:TextBox ID="txtCG" runat="server" />
+<asp:Label ID="Label7" runat="server" />
+<asp:Label ID="Label6" runat="server" />
+<asp:TextBox ID="txtDateFrom" runat="server" />
+<asp:CheckBox ID="chkDated" runat="server" />
+<asp:TextBox ID="txtDateTo" runat="server" />
+<asp:CheckBox ID="chkPM" runat="server" />
+<asp:LinkButton ID="lnkPMFilters" runat="server" />
+<asp:ListBox ID="lbPM" runat="server" />
+<asp:ListBox ID="lbPG" runat="server" />
+<asp:ListBox ID="lbCG" runat="server" />
+<div id="DivgridHeaderid" runat="server"></div>
+<div id="Divgrid" runat="server"></div>
+<asp:DataGrid ID="gridIR" runat="server" AutoGenerateColumns="false"><Columns><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /></Columns></asp:DataGrid>
+<asp:HiddenField ID="currentDateString" runat="server" />
+<asp:HiddenField ID="Hdn_viewbyfilter" runat="server" />
+<asp:HiddenField ID="Hdn_postback" runat="server" />
+<asp:HiddenField ID="Hdn_Morefilters" runat="server" />
+<asp:HiddenField ID="Hdn_CheckTemplateChange" runat="server" />
+<asp:HiddenField ID="Hdn_PreviousInvTemplate" runat="server" />
+<asp:HiddenField ID="Hdn_ConvertToPdfFlag" runat="server" />
+<asp:HiddenField ID="hdnMultipleSelected" runat="server" />
+<asp:HiddenField ID="hdnAttachMultiple" runat="server" />
+<asp:HiddenField ID="hdnSelectedProjects" runat="server" />
+<asp:HiddenField ID="hdnSelectedInvoices" runat="server" />
+<asp:HiddenField ID="hdnSelectedCG" runat="server" />
+<asp:HiddenField ID="hdnSelectedClient" runat="server" />
+<asp:HiddenField ID="hdnSelectedPM" runat="server" />
+<asp:HiddenField ID="hdnSelectedPG" runat="server" />
+<asp:HiddenField ID="hdnAccordionNodeState" runat="server" />
+<asp:HiddenField ID="hdnEmailSendTo" runat="server" />
+<asp:Panel ID="pnlBottom" runat="server" />
+<asp:LinkButton ID="lnkHelp" runat="server" />
+<asp:LinkButton ID="lnkUpdateInvNo" runat="server" />
+<asp:LinkButton ID="lnkPrint" runat="server" />
+<asp:LinkButton ID="lnkPDF" runat="server" />
+<asp:LinkButton ID="lnkRefresh" runat="server" />
+<asp:LinkButton ID="lnkMemo" runat="server" />
+<asp:LinkButton ID="lnkMarkPrinted" runat="server" />
+<asp:LinkButton ID="lnkProcessAndPreview" runat="server" />
+<asp:LinkButton ID="LnkBtnChangeInvoice" runat="server" />
+<asp:LinkButton ID="lnkClear" runat="server" />
+<asp:LinkButton ID="LinkInvoiceDetails" runat="server" />
+<asp:LinkButton ID="lnkWorkFlow" runat="server" />
+<asp:LinkButton ID="lnkProjFilter" runat="server" />
+<asp:LinkButton ID="lnkClientFilters" runat="server" />
+<asp:Label ID="Label8" runat="server" />
+<asp:DropDownList ID="ddRows" runat="server" AutoPostBack="true" />
+<asp:CheckBox ID="chkFilters" runat="server" AutoPostBack="true" />
+<asp:LinkButton ID="lnkSubmit" runat="server" />
+<asp:LinkButton ID="lnkApprove" runat="server" />
+<asp:LinkButton ID="lnkReverse" runat="server" />
+<asp:LinkButton ID="lnkVoid" runat="server" />
+<asp:LinkButton ID="lnkMemorize" runat="server" />
+<asp:LinkButton ID="lnkClient" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,68 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="WebSuite.Billing_MemorizedInvoicesMain" %>
+<html>
+<head runat="server"><title></title></head>
+<body>
+<form id="form1" runat="server">
+<asp:Panel ID="pnlBottom" runat="server" />
+<asp:LinkButton ID="lnkHelp" runat="server" />
+<asp:LinkButton ID="lnkInvoice" runat="server" />
+<a id="lnkOptions" runat="server"></a>
+<asp:LinkButton ID="lnkSave" runat="server" />
+<asp:LinkButton ID="lnkUpdate" runat="server" />
+<asp:LinkButton ID="lnkRefresh" runat="server" />
+<asp:LinkButton ID="lnkClose" runat="server" />
+<asp:LinkButton ID="lnkEditClose" runat="server" />
+<asp:LinkButton ID="lnkManualInvoice" runat="server" />
+<asp:LinkButton ID="lnkInvoiceReview" runat="server" />
+<asp:LinkButton ID="lnkRetainerHistory" runat="server" />
+<asp:Panel ID="pnlMain" runat="server" />
+<asp:DataGrid ID="gridMI" runat="server" AutoGenerateColumns="false"><Columns><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /></Columns></asp:DataGrid>
+<asp:Panel ID="pnlEditPanel" runat="server" />
+<asp:Label ID="lblInvoice" runat="server" />
+<asp:Label ID="lblInvoice0" runat="server" />
+<asp:Label ID="lblInvoice1" runat="server" />
+<asp:Label ID="lblSchedule" runat="server" />
+<asp:Label ID="lblchgAmt" runat="server" />
+<asp:TextBox ID="txtAmount" runat="server" />
+<asp:TextBox ID="txtInvoice" runat="server" />
+<asp:TextBox ID="txtDescription" runat="server" />
+<asp:TextBox ID="txtName" runat="server" />
+<asp:Label ID="lblInvoice4" runat="server" />
+<asp:Label ID="lblInvoice3" runat="server" />
+<asp:DropDownList ID="ddFrequency" runat="server" />
+<asp:RadioButton ID="optNeverExpires" runat="server" />
+<asp:RadioButton ID="optRepeat" runat="server" />
+<asp:RadioButton ID="optEndDate" runat="server" />
+<asp:Label ID="lblNotifySettings" runat="server" />
+<asp:RadioButton ID="optProcessedBy" runat="server" />
+<asp:RadioButton ID="optAutomaticallyProcess" runat="server" />
+<asp:TextBox ID="txtProcessedByEmp" runat="server" AutoPostBack="true" />
+<asp:Image ID="lstEmp1" runat="server" />
+<asp:TextBox ID="txtInformToEmp" runat="server" AutoPostBack="true" />
+<asp:Image ID="lstEmp2" runat="server" />
+<asp:TextBox ID="txtRepeat" runat="server" />
+<asp:Label ID="lblTimes" runat="server" />
+<asp:TextBox ID="txtStartDate" runat="server" />
+<asp:TextBox ID="txtEndDate" runat="server" />
+<asp:Panel ID="pnlNotifySettings" runat="server" />
+<asp:Label ID="lblOtherSettings" runat="server" />
+<asp:RadioButton ID="optNextInvoiceNo" runat="server" />
+<asp:RadioButton ID="optCustomInvoiceNo" runat="server" />
+<asp:CheckBox ID="chkUseMemo" runat="server" />
+<asp:CheckBox ID="chkReleaseTime" runat="server" />
+<asp:CheckBox ID="chkReleaseExpenses" runat="server" />
+<asp:Label ID="lblPrefix" runat="server" />
+<asp:Label ID="lblSuffix" runat="server" />
+<asp:Label ID="lblLastInvoiceNumber" runat="server" />
+<asp:TextBox ID="txtPrefix" runat="server" />
+<asp:TextBox ID="txtLastInvoiceNo" runat="server" />
+<asp:TextBox ID="txtSuffix" runat="server" />
+<asp:CheckBox ID="chkProcessAsDraft" runat="server" />
+<asp:Label ID="lblMemo" runat="server" />
+<div id="dvTimeStamp" runat="server"></div>
+<asp:TextBox ID="txtMemo" runat="server" />
+<asp:CheckBox ID="chkInactive" runat="server" />
+<asp:HiddenField ID="currentDateString" runat="server" />
+</form>
+</body>
+</html>
