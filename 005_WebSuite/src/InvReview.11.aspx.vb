@@ -182,6 +182,33 @@ Partial Public Class InvReview
         End If
 
     End Sub
+    Private Sub chkShowLateFeeInv_CheckedChanged(sender As Object, e As EventArgs) Handles chkShowLateFeeInv.CheckedChanged
+        fp_RetrieveInvoices(False)
+    End Sub
+    Private Sub lnkApprove_Click(sender As Object, e As EventArgs) Handles lnkApprove.Click
+        fp_Approve()
+    End Sub
+    Private Sub lnkSubmit_Click(sender As Object, e As EventArgs) Handles lnkSubmit.Click
+        fp_Submit()
+    End Sub
+    ''' <summary>The details window opens from the link's href once an invoice is selected; before that the click posts back here.</summary>
+    Private Sub LinkInvoiceDetails_Click(sender As Object, e As EventArgs) Handles LinkInvoiceDetails.Click
+        Alert.Show("Please select atleast one invoice record.", "", False, "", Page.Title)
+    End Sub
+    ''' <summary>The memo is one of the invoice changes: opens the change window, as LnkBtnChangeInvoice does.</summary>
+    Private Sub lnkMemo_Click(sender As Object, e As EventArgs) Handles lnkMemo.Click
+        ClientScript.RegisterStartupScript(GetType(InvReview), "InvoiceChange", "<script language=Javascript>var Nwnd= window.open('InvoiceChange.aspx','InvoiceChange','status=0,top=200,left=50,toolbar=0,width=710,height=400,scrollbars=0,resizable=0');Nwnd.focus();</script>")
+    End Sub
+    ''' <summary>Schedules the selected manual invoice on the memorized invoices page, which returns here.</summary>
+    Private Sub lnkMemorize_Click(sender As Object, e As EventArgs) Handles lnkMemorize.Click
+        Response.Redirect("MemorizedInvoicesMain.aspx?CalledFrom=IR&TransactionID=" & Uri.EscapeDataString(Session("IR_TransID") & "") & "&TransactionInvNum=" & Uri.EscapeDataString(Session("IR_InvNum") & ""))
+    End Sub
+    ''' <summary>The selected invoice's attached files (to add one or pick an existing one), as the other entry pages open them.</summary>
+    Private Sub lnkAttachFiles_Click(sender As Object, e As EventArgs) Handles lnkAttachFiles.Click, lnkSelectExisting.Click
+        If Session("IR_TransID") & "" = "" Then Exit Sub
+        ClientScript.RegisterClientScriptBlock(GetType(InvReview), "MyWin", "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" & Uri.EscapeDataString(Session("IR_TransID").ToString) &
+                                               "&Type=" & FileAttachmentEntryType.Invoice & "','FileAttach'," & Session("FileLinkingWindowsOpenParams") & ");Wnd.focus()</script>")
+    End Sub
     Private Sub lnkUpdateInvNo_Click(sender As Object, e As EventArgs) Handles lnkUpdateInvNo.Click
         fp_UpdateInvNo()
     End Sub

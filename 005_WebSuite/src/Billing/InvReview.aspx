@@ -42,7 +42,7 @@
 <asp:CheckBox ID="chkPrinted" runat="server" />
 <asp:CheckBox ID="chkUnprinted" runat="server" />
 <asp:CheckBox ID="chkDraftInv" runat="server" AutoPostBack="true" />
-<asp:CheckBox ID="chkShowLateFeeInv" runat="server" />
+<asp:CheckBox ID="chkShowLateFeeInv" runat="server" AutoPostBack="true" />
 <asp:CheckBox ID="chkShowVoidInvoices" runat="server" />
 <asp:CheckBox ID="chkVoidInvoicesOnly" runat="server" />
 <asp:Panel ID="pnlMore" runat="server" />
