@@ -280,6 +280,16 @@ Partial Public Class br
     ''' Panels are restored first, then the current mode decides which entries are written back
     ''' before its close handler runs.
     ''' </summary>
+    ''' <summary>After the time details close: the review is built again from the entries as saved.</summary>
+    Private Sub fp_AfterTimeDetailsClose()
+        cmdBegin_Click(Session("MessageDisplayed"))
+    End Sub
+
+    ''' <summary>After the expense details close: the review is built again from the entries as saved.</summary>
+    Private Sub fp_AfterExpenseDetailsClose()
+        cmdBegin_Click(Session("MessageDisplayed"))
+    End Sub
+
     Private Sub fp_CloseTED()
         txtBufferState.Value = "0"
         pnlTEDToolbar.Style("display") = "none"

@@ -9,6 +9,48 @@ Partial Public Class br
     Inherits BasePage
 
 
+    ''' <summary>
+    ''' Start of every request: the session check, then the form's settings (the tax ceilings are page
+    ''' values, needed by each request that processes); on first load the review's own ID, rights,
+    ''' the user's last filters and the lock check. The dates follow the period on every load. Called
+    ''' from a memorized invoice (pCalledFromMI), the project named by ID is billed up to the
+    ''' scheduled date, as a draft when ProcessAsDraft asks.
+    ''' </summary>
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        gp_HandleSessionTimeout(ViewState)
+        If Session("ID") <> Session.SessionID Then
+            MaintainScrollPositionOnPostBack = False
+            gp_DisplaySessionTimeOutMessage("")
+            Response.Write(gs_SessionExpireMessage)
+            Response.End()
+        End If
+        gp_AddGlobalClientVar(Page)
+        subInitiliazeForm()
+        If Not IsPostBack Then
+            If Session("BR_SessionGUID") Is Nothing Then Session("BR_SessionGUID") = Guid.NewGuid()
+            gp_FillNumofGridRowsDropdown(ddRows)
+            fp_GetBRSecurity(Session("gs_UserID"))
+            fp_GetLastUserInfo()
+            fp_IsBRLocked()
+            fp_FillFromToAjaxText()
+        End If
+        If Request.QueryString("pCalledFromMI") IsNot Nothing AndAlso Not IsPostBack Then
+            cmbViewBy.SelectedIndex = 1
+            txtIDFrom.Text = Request.QueryString("ID")
+            txtIDTo.Text = txtIDFrom.Text
+            cmbPeriod.SelectedValue = "Custom"
+            fp_SetDateForAutoBilling()
+        Else
+            fp_FillDateTextBox()
+        End If
+        fp_SetDateTextBoxVisibility()
+        If Request.QueryString("pCalledFromMI") IsNot Nothing AndAlso Not IsPostBack Then
+            cmdBegin_Click(True)
+            fb_DraftInvoice = (Request.QueryString("ProcessAsDraft") & "" <> "0")
+            fp_ProcessInvoices()
+        End If
+    End Sub
+
     Private Sub subInitiliazeForm()
 
         Try

@@ -687,4 +687,115 @@ ProcessBills_Error:
         fcnLocal1.Dispose()
 
     End Sub
+
+    ''' <summary>
+    ''' The per-row arrays that processing reads, filled again from the review grid (a page is
+    ''' built anew for each request): the reverse of fp_AddData, each row's columns by name and the
+    ''' amounts, group and date as entered in its boxes; a ticked row bills ("-1"). What the grid
+    ''' does not show stays empty, as processing expects.
+    ''' </summary>
+    Private Sub fp_ReFillArrays()
+        Dim n As Integer = gridBR.Rows.Count - 1
+        ReDim fs_ProjID(n), fs_Description(n), fs_ConType(n), fs_ConAmt(n), fs_PONum(n), fs_DueDate(n), fs_ClientRetAvail(n), fs_ParentProjectRetAvail(n)
+        ReDim fs_RootProject(n), fs_AmtBilled(n), fs_AmtPaid(n), fs_AmtOwed(n), fs_Hrs(n), fs_AmtBillable(n), fs_RetainageAmt(n), fs_retainageTillDate(n)
+        ReDim fs_MaxRetainageAmt(n), fs_fixedFee(n), fs_Joint(n), fs_ClientID(n), fs_ParentProject(n), fs_PhaseDescription(n), fs_ProjectStatus(n), fs_ProjMgr(n)
+        ReDim fs_Row(n), fs_ClassID(n), fs_ARAccountID(n), fs_IncomeAccountID(n), fs_BillSched(n), fs_Memo(n), fs_Memo2(n), fs_RetPaid(n)
+        ReDim fs_RetApply(n), fs_RetAvail(n), fs_ExtraAmount(n), fs_ExtraAmountBilledToDate(n), fs_ExtraTaxAmtBilledToDate(n), fs_ExtraExpAmountBilledToDate(n), fs_ExtraExpTaxAmtBilledToDate(n), fs_ServiceAmt(n)
+        ReDim fs_ExpAmt(n), fs_ServiceTaxAmt(n), fs_ExpTaxAmt(n), fs_CliConID(n), fs_MainServiceTaxAmt(n), fs_MainExpenseTaxAmt(n), fs_MainServiceTax(n), fs_MainExpenseTax(n)
+        ReDim fs_TotalLabour(n), fs_TotalExpense(n), fs_ServiceAmtBilledtoDate(n), fs_fixedFeeToDate(n), fs_ServiceTaxAmtBilledtoDate(n), fs_MSTBilledToDate(n), fs_METBilledToDate(n), fs_ExpTaxAmtBilledToDate(n)
+        ReDim fs_ExpAmtBilledtoDate(n), fs_WUD(n), fs_ExtraTaxAmount(n), fs_ExtraExpAmount(n), fs_ExtraExpTaxAmount(n), fs_TermID(n), fs_CurID(n), fs_AmtNextDue(n)
+        ReDim fs_Discount(n), fs_Retainer(n), fs_PercentComplete(n), fs_Exp(n), fs_Grp(n), fs_InvDate(n), fs_Bill(n), fs_PPRetApplied(n)
+        ReDim fs_ClientRetApplied(n), fs_USEDWUD(n), fs_InvNum(n), fs_ExpMarkup(n), fs_VenServiceAmt(n), fs_VenServiceTaxAmt(n), fs_VenExpAmt(n), fs_VenExpTaxAmt(n)
+        ReDim fs_SkipCustomInvoiceUpdate(n), fs_RetainagePayAmtToDate(n), fs_ExpensesPartOfContract(n), fs_BSDCounter(n), fs_ProjJointFlag(n)
+        fi_Rows = n + 1
+        For i As Integer = 0 To n
+            Dim r As GridViewRow = gridBR.Rows(i)
+            Dim lf = Function(pColumn As String) gf_CleanedHTMLDecode(mdlWebUI.gp_GetCellText(r, pColumn))
+            fs_ProjID(i) = lf("ProjectID")
+            fs_Description(i) = lf("Description")
+            fs_ConType(i) = lf("ContractType")
+            fs_ConAmt(i) = lf("ContractAmount")
+            fs_PONum(i) = lf("ProjectPONum")
+            fs_DueDate(i) = lf("DueDate")
+            fs_ClientRetAvail(i) = lf("ClientRetAvail")
+            fs_ParentProjectRetAvail(i) = lf("ParentProjectRetAvail")
+            fs_RootProject(i) = lf("RootProjectID")
+            fs_AmtBilled(i) = lf("AmtBilled")
+            fs_AmtPaid(i) = lf("AmtPaid")
+            fs_AmtOwed(i) = lf("AmtOwed")
+            fs_Hrs(i) = lf("Hrs")
+            fs_AmtBillable(i) = lf("AmtBillable")
+            fs_RetainageAmt(i) = lf("RetainageAmt")
+            fs_retainageTillDate(i) = lf("RetainageTillDate")
+            fs_MaxRetainageAmt(i) = lf("MaxRetainageAmt")
+            fs_fixedFee(i) = lf("FixedFeeAmt")
+            fs_Joint(i) = lf("Joint")
+            fs_ClientID(i) = lf("ClientID")
+            fs_ParentProject(i) = lf("ParentProject")
+            fs_PhaseDescription(i) = lf("PhaseDescription")
+            fs_ProjectStatus(i) = lf("ProjectStatus")
+            fs_ProjMgr(i) = lf("ProjMgr")
+            fs_Row(i) = lf("Row")
+            fs_ClassID(i) = lf("ClassID")
+            fs_ARAccountID(i) = lf("ARAccountID")
+            fs_IncomeAccountID(i) = lf("IncomeAccountID")
+            fs_BillSched(i) = lf("BillSched")
+            fs_Memo(i) = lf("Memo")
+            fs_Memo2(i) = lf("Memo2")
+            fs_RetPaid(i) = lf("RetPaid")
+            fs_RetApply(i) = lf("RetApply")
+            fs_RetAvail(i) = lf("RetAvail")
+            fs_ExtraAmount(i) = lf("ExtraAmount")
+            fs_ExtraAmountBilledToDate(i) = lf("ExtraAmountBilledToDate")
+            fs_ExtraTaxAmtBilledToDate(i) = lf("ExtraTaxAmtBilledToDate")
+            fs_ExtraExpAmountBilledToDate(i) = lf("ExtraExpAmountBilledToDate")
+            fs_ExtraExpTaxAmtBilledToDate(i) = lf("ExtraExpTaxAmtBilledToDate")
+            fs_ServiceAmt(i) = lf("ServiceAmt")
+            fs_ExpAmt(i) = lf("ExpAmt")
+            fs_ServiceTaxAmt(i) = lf("ServiceTaxAmt")
+            fs_ExpTaxAmt(i) = lf("ExpTaxAmt")
+            fs_CliConID(i) = lf("CliConID")
+            fs_MainServiceTaxAmt(i) = lf("MainServiceTaxAmt")
+            fs_MainExpenseTaxAmt(i) = lf("MainExpenseTaxAmt")
+            fs_MainServiceTax(i) = lf("MST")
+            fs_MainExpenseTax(i) = lf("MET")
+            fs_TotalLabour(i) = lf("TotalLabour")
+            fs_TotalExpense(i) = lf("TotalExpense")
+            fs_ServiceAmtBilledtoDate(i) = lf("ServiceAmtBilledtoDate")
+            fs_fixedFeeToDate(i) = lf("FixedFeeAmtBilledtoDate")
+            fs_ServiceTaxAmtBilledtoDate(i) = lf("ServiceTaxAmtBilledtoDate")
+            fs_MSTBilledToDate(i) = lf("MSTBilledToDate")
+            fs_METBilledToDate(i) = lf("METBilledToDate")
+            fs_ExpTaxAmtBilledToDate(i) = lf("ExpTaxAmtBilledToDate")
+            fs_ExpAmtBilledtoDate(i) = lf("ExpAmtBilledtoDate")
+            fs_WUD(i) = lf("WUD")
+            fs_ExtraTaxAmount(i) = lf("ExtraTaxAmount")
+            fs_ExtraExpAmount(i) = lf("ExtraExpAmount")
+            fs_ExtraExpTaxAmount(i) = lf("ExtraExpTaxAmount")
+            fs_TermID(i) = lf("TermID")
+            fs_CurID(i) = lf("CurrencyID")
+            fs_AmtNextDue(i) = gf_ConvertUSNumToGlobalDecimal(CType(r.FindControl("txtAmtNextDue"), TextBox).Text)
+            fs_Discount(i) = gf_ConvertUSNumToGlobalDecimal(CType(r.FindControl("txtDiscount"), TextBox).Text)
+            fs_Retainer(i) = gf_ConvertUSNumToGlobalDecimal(CType(r.FindControl("txtRetainer"), TextBox).Text)
+            fs_PercentComplete(i) = gf_ConvertUSNumToGlobalDecimal(CType(r.FindControl("txtPercentComplete"), TextBox).Text)
+            fs_Exp(i) = gf_ConvertUSNumToGlobalDecimal(CType(r.FindControl("txtExpenses"), TextBox).Text)
+            fs_Grp(i) = CType(r.FindControl("txtGrp"), TextBox).Text
+            fs_InvDate(i) = CType(r.FindControl("txtInvDate"), TextBox).Text
+            fs_Bill(i) = If(CType(r.FindControl("chkBill"), CheckBox).Checked, "-1", "0")
+            fs_PPRetApplied(i) = "0"
+            fs_ClientRetApplied(i) = "0"
+            fs_USEDWUD(i) = CType(r.FindControl("UsedWUD"), HiddenField).Value
+            If lf("BSDCounter") <> "" Then fs_BSDCounter(i) = New Guid(lf("BSDCounter"))
+            fs_ProjJointFlag(i) = (lf("ProjJointFlag") = "True")
+        Next
+        If ViewState("PercentCompleteArrayWithoutRounding") IsNot Nothing AndAlso ViewState("PercentCompleteArrayWithoutRounding").Length = n + 1 Then fs_PercentComplete = ViewState("PercentCompleteArrayWithoutRounding")
+    End Sub
+
+    ''' <summary>The invoice rows are saved through this adapter: TransactionTable's columns, its commands built from them.</summary>
+    Private Sub fp_InitializeDataAdapter()
+        f_daTransaction = New OleDb.OleDbDataAdapter("SELECT * FROM TransactionTable WHERE 1=2;", CType(Session("cnGlobal"), OleDb.OleDbConnection))
+        Dim cb As New OleDb.OleDbCommandBuilder(f_daTransaction)
+        f_dsTransaction = New DataSet
+        f_daTransaction.FillSchema(f_dsTransaction, SchemaType.Source, "Transaction")
+    End Sub
 End Class
