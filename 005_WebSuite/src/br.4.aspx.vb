@@ -768,7 +768,6 @@ ProcessBills_Error:
             fs_METBilledToDate(i) = lf("METBilledToDate")
             fs_ExpTaxAmtBilledToDate(i) = lf("ExpTaxAmtBilledToDate")
             fs_ExpAmtBilledtoDate(i) = lf("ExpAmtBilledtoDate")
-            fs_WUD(i) = lf("WUD")
             fs_ExtraTaxAmount(i) = lf("ExtraTaxAmount")
             fs_ExtraExpAmount(i) = lf("ExtraExpAmount")
             fs_ExtraExpTaxAmount(i) = lf("ExtraExpTaxAmount")
@@ -785,6 +784,7 @@ ProcessBills_Error:
             fs_PPRetApplied(i) = "0"
             fs_ClientRetApplied(i) = "0"
             fs_USEDWUD(i) = CType(r.FindControl("UsedWUD"), HiddenField).Value
+            fs_WUD(i) = CType(r.FindControl("hdnWUDGrid"), HiddenField).Value
             If lf("BSDCounter") <> "" Then fs_BSDCounter(i) = New Guid(lf("BSDCounter"))
             fs_ProjJointFlag(i) = (lf("ProjJointFlag") = "True")
         Next
