@@ -67,7 +67,40 @@
 <asp:ListBox ID="lbCG" runat="server" />
 <div id="DivgridHeaderid" runat="server"></div>
 <div id="Divgrid" runat="server"></div>
-<asp:DataGrid ID="gridIR" runat="server" AutoGenerateColumns="false"><Columns><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /></Columns></asp:DataGrid>
+<asp:DataGrid ID="gridIR" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="lstProjJournal" runat="server" Text="Journal" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /><asp:TextBox ID="txtEditNetAmnt" runat="server" /><asp:TextBox ID="txtProjectPONumber" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Inv#"><ItemTemplate><asp:TextBox ID="txtInvoiceNo" runat="server" Text='<%# Eval("Inv#") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Date"><ItemTemplate><asp:TextBox ID="txtInvoiceDate" runat="server" Text='<%# Eval("Date") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="Project ID" HeaderText="Project ID" />
+<asp:BoundColumn DataField="Project Name" HeaderText="Project Name" />
+<asp:BoundColumn DataField="Net Amount" HeaderText="Net Amount" />
+<asp:BoundColumn DataField="Paid" HeaderText="Paid" />
+<asp:BoundColumn DataField="Balance" HeaderText="Balance" />
+<asp:BoundColumn DataField="Late Fee" HeaderText="Late Fee" />
+<asp:BoundColumn DataField="Client ID" HeaderText="Client ID" />
+<asp:BoundColumn DataField="Amount" HeaderText="Amount" />
+<asp:BoundColumn DataField="MST" HeaderText="MST" />
+<asp:BoundColumn DataField="MET" HeaderText="MET" />
+<asp:BoundColumn DataField="Total Tax" HeaderText="Total Tax" />
+<asp:BoundColumn DataField="Due Date" HeaderText="Due Date" />
+<asp:BoundColumn DataField="OverDue" HeaderText="OverDue" />
+<asp:TemplateColumn HeaderText="Void"><ItemTemplate><asp:CheckBox ID="chkIsVoid" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="Memo" HeaderText="Memo" />
+<asp:BoundColumn DataField="ProjectManager" HeaderText="ProjectManager" />
+<asp:BoundColumn DataField="RetainagePaid" HeaderText="RetainagePaid" />
+<asp:BoundColumn DataField="Retainage" HeaderText="Retainage" />
+<asp:BoundColumn DataField="FixedFee" HeaderText="FixedFee" />
+<asp:BoundColumn DataField="SubmittedBy" HeaderText="SubmittedBy" />
+<asp:BoundColumn DataField="ApprovedBy" HeaderText="ApprovedBy" />
+<asp:BoundColumn DataField="ApprovalStatus" HeaderText="ApprovalStatus" />
+<asp:TemplateColumn HeaderText="Template"><ItemTemplate><asp:TextBox ID="txtInvoiceTemplate" runat="server" Text='<%# Eval("InvFile") %>' /><asp:ImageButton ID="cmdBrowseInvTemplate" runat="server" /><asp:TextBox ID="txtARAccountName" runat="server" /><asp:TextBox ID="txtClassName" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="Row" HeaderText="Row" />
+<asp:BoundColumn DataField="LastPrintedOn" HeaderText="LastPrintedOn" />
+<asp:BoundColumn DataField="LastEmailedOn" HeaderText="LastEmailedOn" />
+<asp:BoundColumn DataField="ReferenceNum" HeaderText="ReferenceNum" />
+<asp:BoundColumn DataField="RFNumber" HeaderText="RFNumber" />
+</Columns></asp:DataGrid>
 <asp:HiddenField ID="currentDateString" runat="server" />
 <asp:HiddenField ID="Hdn_viewbyfilter" runat="server" />
 <asp:HiddenField ID="Hdn_postback" runat="server" />
