@@ -16,7 +16,34 @@
 <asp:LinkButton ID="lnkInvoiceReview" runat="server" />
 <asp:LinkButton ID="lnkRetainerHistory" runat="server" />
 <asp:Panel ID="pnlMain" runat="server" />
-<asp:DataGrid ID="gridMI" runat="server" AutoGenerateColumns="false"><Columns><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /><asp:BoundColumn /></Columns></asp:DataGrid>
+<asp:DataGrid ID="gridMI" runat="server" AutoGenerateColumns="false"><Columns>
+<asp:BoundColumn DataField="RecurringID" HeaderText="RecurringID" />
+<asp:BoundColumn DataField="InvoiceNumber" HeaderText="Invoice" />
+<asp:BoundColumn DataField="ProjID" HeaderText="ID" />
+<asp:BoundColumn DataField="ClientID" HeaderText="ClientID" />
+<asp:BoundColumn DataField="RecurringName" HeaderText="Name" />
+<asp:BoundColumn DataField="Frequency" HeaderText="Frequency" />
+<asp:BoundColumn DataField="StartDate" HeaderText="StartDate" />
+<asp:BoundColumn DataField="TransactionID" HeaderText="TransactionID" />
+<asp:BoundColumn DataField="ProcessCounter" HeaderText="ProcessCounter" />
+<asp:BoundColumn DataField="Description" HeaderText="Description" />
+<asp:BoundColumn DataField="RecurOption" HeaderText="RecurOption" />
+<asp:BoundColumn DataField="RecurValue" HeaderText="RecurValue" />
+<asp:BoundColumn DataField="EmployeeID" HeaderText="EmployeeID" />
+<asp:BoundColumn DataField="TransactionOption" HeaderText="TransactionOption" />
+<asp:BoundColumn DataField="NextInvNo" HeaderText="NextInvNo" />
+<asp:BoundColumn DataField="RecMemo" HeaderText="RecMemo" />
+<asp:BoundColumn DataField="CreatedBy" HeaderText="CreatedBy" />
+<asp:TemplateColumn HeaderText="Inactive"><ItemTemplate><asp:CheckBox ID="chkGridInactive" runat="server" Checked='<%# Eval("isInActive").ToString() == "-1" || Eval("isInActive").ToString() == "True" %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgType" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="BQTableID" HeaderText="BQTableID" />
+<asp:BoundColumn DataField="UseMemoOnInvoice" HeaderText="UseMemoOnInvoice" />
+<asp:BoundColumn DataField="InvBillAmt" HeaderText="Amount" />
+<asp:BoundColumn DataField="AlertType" HeaderText="AlertType" />
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="imgEdit" runat="server" CommandName="Select" Text="Edit" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="imgDeleteButton" runat="server" CommandName="Delete" Text="Delete" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="ProcessAsDraft" HeaderText="ProcessAsDraft" />
+</Columns></asp:DataGrid>
 <asp:Panel ID="pnlEditPanel" runat="server" />
 <asp:Label ID="lblInvoice" runat="server" />
 <asp:Label ID="lblInvoice0" runat="server" />
