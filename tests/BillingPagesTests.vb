@@ -25,7 +25,11 @@ Public Class BillingPagesTests
     End Function
 
     Private Shared Sub Run(ByVal pPage As Object, ByVal pName As String)
-        pPage.GetType().GetMethod(pName, Hidden).Invoke(pPage, Nothing)
+        Dim t As Type = pPage.GetType()
+        Do Until t.GetMethod(pName, Hidden) IsNot Nothing
+            t = t.BaseType
+        Loop
+        t.GetMethod(pName, Hidden).Invoke(pPage, Nothing)
     End Sub
 
     Private Class Box
@@ -79,6 +83,30 @@ Public Class BillingPagesTests
         Assert.Equal("1000", Member(page, "fs_ConAmt")(1))
         Assert.Equal("250", Member(page, "fs_AmtNextDue")(1))
         HttpContext.Current = Nothing
+    End Sub
+
+    Private Class ReviewDates
+        Inherits WebSuite.br
+        Public Function Dates(ByVal pPeriod As String, ByVal pFrom As Date, ByVal pTo As Date) As String
+            cmbPeriod = New DropDownList
+            cmbPeriod.Items.Add(pPeriod)
+            txtDateFrom = New TextBox With {.Text = pFrom.ToShortDateString()}
+            txtDateTo = New TextBox With {.Text = pTo.ToShortDateString()}
+            Run(Me, "fp_FillDateTextBox")
+            Return txtDateFrom.Text & "-" & txtDateTo.Text
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ReviewDatesFollowThePeriodAndCustomKeepsTheTypedOnes()
+        Dim page = Served(New ReviewDates, "http://127.0.0.1/Billing/br.aspx")
+        Dim first As Date = New Date(Today.Year, Today.Month, 1).AddMonths(-1)
+        Try
+            Assert.Equal(first.ToShortDateString() & "-" & first.AddMonths(1).AddDays(-1).ToShortDateString(), page.Dates("Last Month", #1/5/2020#, #1/5/2020#))
+            Assert.Equal(#3/2/2021#.ToShortDateString() & "-" & #4/30/2021#.ToShortDateString(), page.Dates("Custom", #3/2/2021#, #4/30/2021#))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
     End Sub
 
     Private Class InvoiceReviewPage

@@ -29,6 +29,11 @@ Partial Public Class br
         If Not IsPostBack Then
             If Session("BR_SessionGUID") Is Nothing Then Session("BR_SessionGUID") = Guid.NewGuid()
             gp_FillNumofGridRowsDropdown(ddRows)
+            ' The view-by texts are the ones fp_GenerateBills compares, in the order fp_FillFromToAjaxText reads.
+            Dim sClient As String = Session("Client_CustomLabel") & "", sProject As String = Session("gs_Project_CusLabels_0") & ""
+            For Each sView As String In {sClient, sProject, sProject & " Manager", sClient & " Group", sProject & " Group", sProject & " Manager Group", sClient & " Manager", "Contract Type"}
+                cmbViewBy.Items.Add(sView)
+            Next
             fp_GetBRSecurity(Session("gs_UserID"))
             fp_GetLastUserInfo()
             fp_IsBRLocked()

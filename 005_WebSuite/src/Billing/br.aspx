@@ -21,7 +21,7 @@
 <asp:LinkButton ID="lnkProcess" runat="server" />
 <asp:Panel ID="selectionPanel" runat="server" />
 <asp:Label ID="lblViewBy" runat="server" />
-<asp:DropDownList ID="cmbViewBy" runat="server" AutoPostBack="true"><asp:ListItem>Client</asp:ListItem><asp:ListItem>Project</asp:ListItem><asp:ListItem>Project Manager</asp:ListItem><asp:ListItem>Client Group</asp:ListItem><asp:ListItem>Project Group</asp:ListItem><asp:ListItem>Project Manager Group</asp:ListItem><asp:ListItem>Client Manager</asp:ListItem><asp:ListItem>Contract Type</asp:ListItem></asp:DropDownList>
+<asp:DropDownList ID="cmbViewBy" runat="server" AutoPostBack="true" />
 <asp:Label ID="lblItemFrom" runat="server" />
 <asp:TextBox ID="txtIDFrom" runat="server" />
 <asp:Image ID="lnkListIDFrom" runat="server" />
