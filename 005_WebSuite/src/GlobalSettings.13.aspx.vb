@@ -520,32 +520,9 @@ Partial Public Class GlobalSettings
         End Try
     End Function
 
-    ''' <summary>
-    ''' The merge accounts page's query update, for the account ID change above: in each saved
-    ''' report query whose Q3 to Q6 field is pField, pOldID becomes pNewID in the From list (whole
-    ''' items only, Chr(254) or, for legacy queries, comma separated) and in the To value. An error
-    ''' ends it; the slots already saved stay saved.
-    ''' </summary>
+    ''' <summary>The saved report queries follow the account ID change, as the merge accounts page updates them.</summary>
     Private Sub fs_UpdateQueryTable(ByVal pField As String, ByVal pOldID As String, ByVal pNewID As String)
-        Try
-            For iSlot As Integer = 3 To 6
-                Dim q As String = "Q" & iSlot
-                Using da As New OleDbDataAdapter("SELECT QueryID, " & q & "From AS qFrom, " & q & "To AS qTo, IsLegacy FROM Query WHERE " & q & "Field LIKE ?", CType(Session("cnGlobal"), OleDbConnection))
-                    da.SelectCommand.Parameters.AddWithValue("@Field", "%." & pField & "}")
-                    Dim cb As New OleDbCommandBuilder(da)
-                    Dim dt As New DataTable
-                    da.Fill(dt)
-                    For Each dr As DataRow In dt.Rows
-                        Dim sSep As String = If(dr("IsLegacy") & "" = "0", Chr(254), ",")
-                        Dim sFrom As String = (dr("qFrom") & sSep).Replace("^" & pOldID & sSep, "^" & pNewID & sSep).Replace(sSep & pOldID & sSep, sSep & pNewID & sSep)
-                        dr("qFrom") = sFrom.Substring(0, sFrom.Length - 1)
-                        dr("qTo") = (dr("qTo") & "").Replace(pOldID, pNewID)
-                    Next
-                    da.Update(dt)
-                End Using
-            Next
-        Catch ex As Exception
-        End Try
+        Call New MergeAccounts().fs_UpdateQueryTable(pField, pOldID, pNewID)
     End Sub
 
 
