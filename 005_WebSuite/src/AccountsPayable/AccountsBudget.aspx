@@ -27,7 +27,7 @@
 <asp:Label ID="lblProfitVal" runat="server" />
 <div id="divAccountGrid" runat="server"></div>
 <asp:GridView ID="gridBudAccounts" runat="server" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true"><Columns>
-<asp:TemplateField HeaderText="Account" SortExpression="AccountID"><ItemTemplate><asp:ImageButton ID="ImageParent" runat="server" /><asp:TextBox ID="txtAccountID" runat="server" Text='<%# Eval("AccountID") %>' /><asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" Value='<%# Eval("AccountID") %>' /><asp:HiddenField ID="hdnIsNewEntry" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Account" SortExpression="AccountID"><ItemTemplate><asp:ImageButton ID="ImageParent" runat="server" /><asp:TextBox ID="txtAccountID" runat="server" Text='<%# Eval("AccountID") %>' /><asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" Value='<%# Eval("AccountID") %>' /><asp:HiddenField ID="hdnAccountType" runat="server" /><asp:HiddenField ID="hdnIsNewEntry" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="AccountTypeName" HeaderText="AccountTypeName" SortExpression="AccountTypeName" />
 <asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddClassAcct" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" /></ItemTemplate></asp:TemplateField>

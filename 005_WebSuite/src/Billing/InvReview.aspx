@@ -69,7 +69,7 @@
 <div id="Divgrid" runat="server"></div>
 <asp:DataGrid ID="gridIR" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="lstProjJournal" runat="server" Text="Journal" /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /><asp:TextBox ID="txtEditNetAmnt" runat="server" /><asp:TextBox ID="txtProjectPONumber" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /><asp:TextBox ID="txtEditNetAmnt" runat="server" /><asp:TextBox ID="txtProjectPONumber" runat="server" /><asp:TextBox ID="txtOther1" runat="server" Text='<%# Eval("Other1") %>' /><asp:TextBox ID="txtOther2" runat="server" Text='<%# Eval("Other2") %>' /><asp:TextBox ID="txtOther3" runat="server" Text='<%# Eval("Other3") %>' /><asp:TextBox ID="txtOther4" runat="server" Text='<%# Eval("Other4") %>' /><asp:TextBox ID="txtOther5" runat="server" Text='<%# Eval("Other5") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Inv#"><ItemTemplate><asp:TextBox ID="txtInvoiceNo" runat="server" Text='<%# Eval("Inv#") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Date"><ItemTemplate><asp:TextBox ID="txtInvoiceDate" runat="server" Text='<%# Eval("Date") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Project ID" HeaderText="Project ID" />
@@ -96,8 +96,8 @@
 <asp:BoundColumn DataField="ApprovalStatus" HeaderText="ApprovalStatus" />
 <asp:TemplateColumn HeaderText="Template"><ItemTemplate><asp:TextBox ID="txtInvoiceTemplate" runat="server" Text='<%# Eval("InvFile") %>' /><asp:ImageButton ID="cmdBrowseInvTemplate" runat="server" /><asp:TextBox ID="txtARAccountName" runat="server" /><asp:TextBox ID="txtClassName" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Row" HeaderText="Row" />
-<asp:BoundColumn DataField="LastPrintedOn" HeaderText="LastPrintedOn" />
-<asp:BoundColumn DataField="LastEmailedOn" HeaderText="LastEmailedOn" />
+<asp:TemplateColumn HeaderText="LastPrintedOn"><ItemTemplate><asp:TextBox ID="txtPrintedOn" runat="server" Text='<%# Eval("LastPrintedOn") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="LastEmailedOn"><ItemTemplate><asp:TextBox ID="txtEmailedOn" runat="server" Text='<%# Eval("LastEmailedOn") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="ReferenceNum" HeaderText="ReferenceNum" />
 <asp:BoundColumn DataField="RFNumber" HeaderText="RFNumber" />
 </Columns></asp:DataGrid>

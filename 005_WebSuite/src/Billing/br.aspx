@@ -111,7 +111,7 @@
 <asp:BoundField DataField="ProjectID" HeaderText="ProjectID" />
 <asp:BoundField DataField="Description" HeaderText="Description" />
 <asp:BoundField DataField="AmtBilled" HeaderText="AmtBilled" />
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkProjJournal" runat="server" Text="Journal" /> <asp:LinkButton ID="LnkMemo" runat="server" Text="Memo" /> <asp:LinkButton ID="lnkWUD" runat="server" Text="WUD" OnClick="lnkWUD_Click" /> <asp:LinkButton ID="lnkTimeDetails" runat="server" Text="Time" OnClick="fp_GridBRShowTimeDetails" /> <asp:LinkButton ID="lnkExpenseDetails" runat="server" Text="Expenses" OnClick="fp_GridBRShowExpenseDetails" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkProjJournal" runat="server" Text="Journal" /> <asp:LinkButton ID="LnkMemo" runat="server" Text="Memo" /> <asp:LinkButton ID="lnkWUD" runat="server" Text="WUD" OnClick="lnkWUD_Click" /> <asp:LinkButton ID="lnkTimeDetails" runat="server" Text="Time" OnClick="fp_GridBRShowTimeDetails" /> <asp:LinkButton ID="lnkExpenseDetails" runat="server" Text="Expenses" OnClick="fp_GridBRShowExpenseDetails" /> <asp:DropDownList ID="ddClassID_BR" runat="server" /> <asp:DropDownList ID="ddARAccountID_BR" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ContractType" HeaderText="ContractType" />
 <asp:BoundField DataField="DueDate" HeaderText="DueDate" />
 <asp:TemplateField HeaderText="Net Bill"><ItemTemplate><asp:TextBox ID="txtAmtNextDue" runat="server" Text='<%# Eval("AmtNextDue") %>' AutoPostBack="true" OnTextChanged="txtAmtNextDue_TextChanged" /></ItemTemplate></asp:TemplateField>

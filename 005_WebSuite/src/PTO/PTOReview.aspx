@@ -45,7 +45,7 @@
 <textarea id="txtAreaPTOApproval" runat="server"></textarea>
 <asp:DataGrid ID="gridPTOReview" runat="server" AutoGenerateColumns="false" AllowSorting="true" ShowFooter="true" AllowPaging="true" AllowCustomPaging="true"><Columns>
 <asp:BoundColumn DataField="PTOID" HeaderText="PTOID" SortExpression="PTOID" />
-<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate> <asp:CheckBox ID="chkSelect" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate> <asp:CheckBox ID="chkSelect" runat="server" AutoPostBack="true" OnCheckedChanged="chkSelect_Clicked" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="DateRequested" HeaderText="Requested" SortExpression="DateRequested" />
 <asp:BoundColumn DataField="EmployeeID" HeaderText="Employee Name" SortExpression="EmployeeID" />
 <asp:BoundColumn DataField="EmployeeID" HeaderText="Employee" SortExpression="EmployeeID" />
