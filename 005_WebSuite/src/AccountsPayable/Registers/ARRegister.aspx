@@ -30,7 +30,7 @@
 <asp:TemplateColumn HeaderText="Rate"><ItemTemplate><asp:TextBox ID="txtItemRate" runat="server" Text='<%# Eval("ItemRate") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Invoiced"><ItemTemplate><asp:Label ID="lblInvAmount" runat="server" Text='<%# Eval("TransactionInvBillAmt") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalInvAmount" runat="server" /></FooterTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Paid"><ItemTemplate><asp:Label ID="lblAmountPaid" runat="server" Text='<%# Eval("TransactionPayAmtApplied") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalAmountPaid" runat="server" /></FooterTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Balance"><ItemTemplate><asp:Label ID="lblBalance" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddNew" runat="server" CommandName="AddNew" Text="Add" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Balance"><ItemTemplate><asp:Label ID="lblBalance" runat="server" /><asp:LinkButton ID="lnkSave" runat="server" CommandName="Select" Text="Save" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddNew" runat="server" CommandName="AddNew" Text="Add" /></FooterTemplate></asp:TemplateColumn>
 <asp:BoundColumn HeaderText="ClientID" DataField="ClientID" />
 <asp:BoundColumn HeaderText="ELMarkUp" DataField="ELMarkUp" />
 <asp:BoundColumn HeaderText="EnumEntryType" DataField="EnumEntryType" />

@@ -53,8 +53,8 @@
 <asp:TemplateColumn HeaderText="Splits"><ItemTemplate>
 <asp:DataGrid ID="gridSplitAccount" runat="server" AutoGenerateColumns="false" AllowSorting="true" OnSortCommand="gridSplitAccount_SortCommand"><Columns>
 <asp:TemplateColumn HeaderText="Account"><ItemTemplate><asp:TextBox ID="txtSplitAccountID" runat="server" /><asp:Image ID="imgListSplitAccountID" runat="server" /><asp:HiddenField ID="hdnSplitAccountID" runat="server" /><asp:HiddenField ID="hdnAccountType" runat="server" /><asp:HiddenField ID="hdnCreditAccountID" runat="server" /><asp:HiddenField ID="hdnDebitAccountID" runat="server" /><asp:HiddenField ID="hdnfGNJRNLNEGADJ" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Payee"><ItemTemplate><asp:TextBox ID="txtSplitPayeeID" runat="server" /><asp:Image ID="imgListSplitPayeeID" runat="server" /><asp:HiddenField ID="hdnPayeeType" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Project"><ItemTemplate><asp:TextBox ID="txtSplitProjectID" runat="server" /><asp:Image ID="imgListSplitProjectID" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Vendor ID"><ItemTemplate><asp:TextBox ID="txtSplitPayeeID" runat="server" /><asp:Image ID="imgListSplitPayeeID" runat="server" /><asp:HiddenField ID="hdnPayeeType" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Project ID"><ItemTemplate><asp:TextBox ID="txtSplitProjectID" runat="server" /><asp:Image ID="imgListSplitProjectID" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtSplitMemo" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Amount"><ItemTemplate><asp:TextBox ID="txtAmount" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddSplitClassID" runat="server" /><asp:HiddenField ID="hdnSplitClassID" runat="server" /></ItemTemplate></asp:TemplateColumn>
