@@ -281,7 +281,7 @@ Partial Public Class Reviewer
     ' The attachment column (25) shows while a row of the page has linked files; the rows get
     ' their icons as they bind.
     Private Sub fp_Bind_LinkFileImage()
-        grdReviewer.Columns(25).Visible = f_DT IsNot Nothing AndAlso f_DT.Select("HasLinkedFiles = -1").Length > 0
+        grdReviewer.Columns(25).Visible = f_DT IsNot Nothing AndAlso f_DT.Select("Convert(HasLinkedFiles, 'System.String') = '-1'").Length > 0
     End Sub
 
     ' A period works out its dates from today; All leaves them empty, which the query reads as

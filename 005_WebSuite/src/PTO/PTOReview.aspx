@@ -57,6 +57,7 @@
 <asp:BoundColumn DataField="AdminMemo" HeaderText="Admin Memo" SortExpression="AdminMemo" />
 <asp:TemplateColumn HeaderText="Status"><ItemTemplate><asp:Image ID="imgStatusButton" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="ApprovalStatus" HeaderText="Approval Status" SortExpression="ApprovalStatus" />
+<asp:BoundColumn DataField="ApprovalStatus" Visible="False" />
 <asp:BoundColumn DataField="ApprovedBy" HeaderText="Approver" SortExpression="ApprovedBy" />
 </Columns></asp:DataGrid>
 <asp:HiddenField ID="HiddenMessage" runat="server" />

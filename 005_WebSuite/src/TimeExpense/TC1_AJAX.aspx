@@ -2,8 +2,8 @@
 <html><head runat="server"><title>Time Card</title></head><body><form id="Form1" runat="server">
 <asp:CheckBox ID="chkFilters" runat="server" AutoPostBack="true" />
 <asp:DataGrid ID="gridTE" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowCustomPaging="true" AllowSorting="true" ShowFooter="true"><Columns>
-<asp:TemplateColumn><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /><asp:HiddenField ID="hdnTransactionID" runat="server" Value='<%# Eval("TransactionID") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="imgEdit" runat="server" CommandName="Select" Text="Edit" /> <asp:LinkButton ID="imgDeleteButton" runat="server" CommandName="Delete" Text="Delete" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="imgEdit" runat="server" CommandName="Select" Text="Edit" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate> <asp:CheckBox ID="chkSelected" runat="server" /><asp:HiddenField ID="hdnTransactionID" runat="server" Value='<%# Eval("TransactionID") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="TEID" HeaderText="TEID" SortExpression="TimeEntry.TEID" />
 <asp:BoundColumn DataField="TEDate" HeaderText="Date" SortExpression="TimeEntry.TEDate" />
 <asp:BoundColumn DataField="EmployeeID" HeaderText="Employee" SortExpression="TimeEntry.EmployeeID" />
@@ -22,6 +22,7 @@
 <asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="TransactionInvNum" HeaderText="Invoice" SortExpression="TimeEntry.TransactionInvNum" />
 <asp:BoundColumn DataField="CreatedOn" HeaderText="Created On" SortExpression="TimeEntry.CreatedOn" />
+<asp:TemplateColumn><ItemTemplate><asp:LinkButton ID="imgDeleteButton" runat="server" CommandName="Delete" Text="Delete" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="TEOT" HeaderText="OT" SortExpression="TimeEntry.TEOT" />
 </Columns></asp:DataGrid>
 <asp:DropDownList ID="cmbViewBy" runat="server" AutoPostBack="true"><asp:ListItem>Employee</asp:ListItem><asp:ListItem>Project</asp:ListItem><asp:ListItem>Vendor</asp:ListItem></asp:DropDownList>

@@ -20,23 +20,23 @@
 <asp:BoundColumn DataField="ELDate" HeaderText="Date" SortExpression="ELDate" />
 <asp:BoundColumn DataField="ID" HeaderText="ID" SortExpression="ID" />
 <asp:BoundColumn DataField="ExpID" HeaderText="Expense" SortExpression="ExpID" />
+<asp:BoundColumn DataField="ELDescription" HeaderText="Description" SortExpression="ELDescription" />
 <asp:BoundColumn DataField="ELUnits" HeaderText="Units" SortExpression="ELUnits" />
 <asp:BoundColumn DataField="ELCostForeign" HeaderText="Cost" SortExpression="ELCostForeign" />
-<asp:BoundColumn DataField="ELDescription" HeaderText="Description" SortExpression="ELDescription" />
 <asp:BoundColumn DataField="ELChgAmt" HeaderText="Amount" SortExpression="ELChgAmt" />
 <asp:BoundColumn DataField="ELBillable" HeaderText="Billable" SortExpression="ELBillable" />
 <asp:BoundColumn DataField="ELPosted" HeaderText="Approved" SortExpression="ELPosted" />
 <asp:BoundColumn DataField="ELBilled" HeaderText="Billed" SortExpression="ELBilled" />
-<asp:BoundColumn DataField="TransactionInvNum" HeaderText="Invoice" SortExpression="TransactionInvNum" />
-<asp:BoundColumn DataField="ELReimbAmt" HeaderText="Reimbursable" SortExpression="ELReimbAmt" />
-<asp:BoundColumn DataField="ELMarkUp" HeaderText="Markup" SortExpression="ELMarkUp" />
+<asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="CreatedOn" HeaderText="Created On" SortExpression="CreatedOn" />
+<asp:BoundColumn DataField="TransactionInvNum" HeaderText="Invoice" SortExpression="TransactionInvNum" />
 <asp:BoundColumn DataField="ForeignAmount" HeaderText="Foreign Amount" SortExpression="ForeignAmount" />
 <asp:BoundColumn DataField="CostAmt" HeaderText="Cost Amount" SortExpression="CostAmt" />
-<asp:BoundColumn DataField="Classification" HeaderText="Classification" SortExpression="Classification" />
-<asp:BoundColumn DataField="ELID" HeaderText="ELID" SortExpression="ELID" />
-<asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Check"><ItemTemplate><asp:Label ID="lblCheckNumber" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="ELReimbAmt" HeaderText="Reimbursable" SortExpression="ELReimbAmt" />
+<asp:BoundColumn DataField="ELID" HeaderText="ELID" SortExpression="ELID" />
+<asp:BoundColumn DataField="ELMarkUp" HeaderText="Markup" SortExpression="ELMarkUp" />
+<asp:BoundColumn DataField="Classification" HeaderText="Classification" SortExpression="Classification" />
 <asp:TemplateColumn HeaderText="Files"><ItemTemplate><asp:LinkButton ID="imgAttachments" runat="server" /></ItemTemplate></asp:TemplateColumn>
 </Columns></asp:DataGrid>
 <asp:Label ID="lblReportTitle" runat="server" />

@@ -31,15 +31,14 @@
 <asp:BoundColumn DataField="ActivityID" HeaderText="Activity" SortExpression="ActivityID" />
 <asp:BoundColumn DataField="TEDescription" HeaderText="Description" SortExpression="TEDescription" />
 <asp:BoundColumn DataField="aHours" HeaderText="Hours" SortExpression="aHours" />
-<asp:BoundColumn DataField="TEOT" HeaderText="OT" SortExpression="TEOT" />
 <asp:BoundColumn DataField="TEHours" HeaderText="B Hours" SortExpression="TEHours" />
-<asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="ApprovalStatus" HeaderText="Status" SortExpression="ApprovalStatus" />
-<asp:BoundColumn DataField="CreatedOn" HeaderText="Created On" SortExpression="CreatedOn" />
-<asp:BoundColumn DataField="TEOther1" HeaderText="Other" SortExpression="TEOther1" />
 <asp:BoundColumn DataField="TEBill" HeaderText="Billable" SortExpression="TEBill" />
 <asp:BoundColumn DataField="TEPosted" HeaderText="Approved" SortExpression="TEPosted" />
 <asp:BoundColumn DataField="TEMemoExists" HeaderText="Memo" SortExpression="TEMemoExists" />
+<asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="CreatedOn" HeaderText="Created On" SortExpression="CreatedOn" />
+<asp:BoundColumn DataField="ApprovalStatus" HeaderText="Status" SortExpression="ApprovalStatus" />
+<asp:BoundColumn DataField="TEOT" HeaderText="OT" SortExpression="TEOT" />
 </Columns></asp:DataGrid>
 <asp:Label ID="lblBHours" runat="server" />
 <asp:Label ID="Label6" runat="server" />
