@@ -131,6 +131,23 @@ Public Class BillingPagesTests
         End Try
     End Sub
 
+    ' Rights as the reminders read them: bit 11 lets the review list every project; basic editions always do.
+    <Fact>
+    Public Sub InvoiceReviewOfABasicEditionListsEveryProject()
+        Dim page = Served(New WebSuite.InvReview, "http://127.0.0.1/Billing/InvReview.aspx")
+        Dim context = HttpContext.Current
+        Try
+            context.Session("MainSecurity_IR") = True
+            context.Session("gb_SecurityOn") = True
+            context.Session("gs_UserID") = "EMP1"
+            context.Session("gs_ProdFlavor") = "BAS"
+            page.GetType().GetMethod("fp_GetIRSecurity", Hidden).Invoke(page, {"EMP1"})
+            Assert.Equal(True, context.Session("giIR_SkipEmployeeControl"))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
     Private Class SettingsPage
         Inherits WebSuite.GlobalSettings
         Public Function Close() As Boolean

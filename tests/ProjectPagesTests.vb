@@ -21,7 +21,7 @@ Public Class ProjectPagesTests
         Inherits WebSuite.ClientHistory
         Public Function Grid() As DataGrid
             grdClientHistory = New DataGrid With {.AutoGenerateColumns = False}
-            For Each ls_Field In {"TranType", "TranDate", "Invoice", "Amount", "ProjectID"}
+            For Each ls_Field In {"TranType", "Invoice", "TranDate", "ProjectID", "Amount"}
                 grdClientHistory.Columns.Add(New BoundColumn With {.DataField = ls_Field, .HeaderText = ls_Field})
             Next
             Return grdClientHistory
@@ -95,8 +95,8 @@ Public Class ProjectPagesTests
             {".   Retainer Applied", "1/2/2026", "0", "50", "{CLIENT RETAINER}"}, {" Invoice", "1/1/2026", "1001", "100", "P1"})
         grid.DataBind()
         Dim cells = Function(i As Integer) grid.Items(i).Cells.Cast(Of TableCell).Select(Function(c) c.Text).ToArray
-        Assert.Equal({"Retainer", "1/2/2026", "", "50", "Retainer (C)"}, cells(0))
-        Assert.Equal({" Invoice", "1/1/2026", "1001", "100", "P1"}, cells(1))
+        Assert.Equal({"Retainer", "", "1/2/2026", "Retainer (C)", "50"}, cells(0))
+        Assert.Equal({" Invoice", "1001", "1/1/2026", "P1", "100"}, cells(1))
     End Sub
 
 End Class

@@ -87,7 +87,8 @@ Partial Public Class InvReview
     ''' This user's Invoice Review rights, as Billing Review reads its own: without the module the
     ''' request ends with the permission message; each right is one bit of the module's security
     ''' string (all granted while security is off). Known bits: 0 use (mdlGProc.8), 3 print, 5 all
-    ''' employees' invoices; the others follow in the order the page's rights are listed here.
+    ''' employees' invoices, 11 all projects (EmployeeControl skipped, as the reminders read it);
+    ''' the others follow in the order the page's rights are listed here.
     ''' </summary>
     Private Sub fp_GetIRSecurity(ByVal UID As String)
         If Session("MainSecurity_IR") = False OrElse Not gf_GetSingleSecuritySetting(SecurityModuleID.InvoiceReview, 0) Then
@@ -107,6 +108,7 @@ Partial Public Class InvReview
             End If
             i += 1
         Next
+        Session("giIR_SkipEmployeeControl") = Session("gs_ProdFlavor") = "BAS" OrElse Session("gs_ProdFlavor") = "LITE" OrElse gf_GetSingleSecuritySetting(SecurityModuleID.InvoiceReview, 11)
     End Sub
     ''' <summary>
     ''' Defaults are set first, so a missing row, a null caption or a failed query leaves the

@@ -441,8 +441,8 @@
 <asp:Label ID="Label63" runat="server" />
 <asp:TextBox ID="txtInterestRate" runat="server" />
 <asp:TextBox ID="txtIntrestDays" runat="server" />
-<asp:RadioButton ID="rdbApplyBlank" runat="server" />
-<asp:RadioButton ID="rdbApplyNonBlankRates" runat="server" />
+<asp:RadioButton ID="rdbApplyBlank" runat="server" GroupName="ApplyRates" />
+<asp:RadioButton ID="rdbApplyNonBlankRates" runat="server" GroupName="ApplyRates" />
 <asp:ImageButton ID="cmdApplyRates" runat="server" />
 <asp:CheckBox ID="chkShowBillingThruOnInv" runat="server" />
 <asp:CheckBox ID="chkEmailRetainerReceipt" runat="server" />

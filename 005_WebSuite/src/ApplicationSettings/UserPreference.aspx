@@ -101,9 +101,9 @@
 <asp:CheckBox ID="chkSendWSMessages" runat="server" />
 <asp:CheckBox ID="chkShowProjectAssignTab" runat="server" />
 <asp:Label ID="lblEmail" runat="server" />
-<asp:RadioButton ID="rInvoices" runat="server" AutoPostBack="true" />
-<asp:RadioButton ID="rStatements" runat="server" AutoPostBack="true" />
-<asp:RadioButton ID="rReports" runat="server" AutoPostBack="true" />
+<asp:RadioButton ID="rInvoices" runat="server" GroupName="EmailBody" AutoPostBack="true" />
+<asp:RadioButton ID="rStatements" runat="server" GroupName="EmailBody" AutoPostBack="true" />
+<asp:RadioButton ID="rReports" runat="server" GroupName="EmailBody" AutoPostBack="true" />
 <asp:TextBox ID="txtEmailBdyReports" runat="server" />
 <asp:TextBox ID="txtEmailBdyStatements" runat="server" />
 <asp:TextBox ID="txtEmailBdyInvoices" runat="server" />

@@ -69,12 +69,12 @@
 <div id="Divgrid" runat="server"></div>
 <asp:DataGrid ID="gridIR" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="lstProjJournal" runat="server" Text="Journal" /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /><asp:TextBox ID="txtEditNetAmnt" runat="server" /><asp:TextBox ID="txtProjectPONumber" runat="server" /><asp:TextBox ID="txtOther1" runat="server" Text='<%# Eval("Other1") %>' /><asp:TextBox ID="txtOther2" runat="server" Text='<%# Eval("Other2") %>' /><asp:TextBox ID="txtOther3" runat="server" Text='<%# Eval("Other3") %>' /><asp:TextBox ID="txtOther4" runat="server" Text='<%# Eval("Other4") %>' /><asp:TextBox ID="txtOther5" runat="server" Text='<%# Eval("Other5") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Inv#"><ItemTemplate><asp:TextBox ID="txtInvoiceNo" runat="server" Text='<%# Eval("Inv#") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Date"><ItemTemplate><asp:TextBox ID="txtInvoiceDate" runat="server" Text='<%# Eval("Date") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Project ID" HeaderText="Project ID" />
 <asp:BoundColumn DataField="Project Name" HeaderText="Project Name" />
-<asp:BoundColumn DataField="Net Amount" HeaderText="Net Amount" />
+<asp:TemplateColumn HeaderText="Net Amount"><ItemTemplate><asp:TextBox ID="txtEditNetAmnt" runat="server" Text='<%# Eval("Net Amount") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Paid" HeaderText="Paid" />
 <asp:BoundColumn DataField="Balance" HeaderText="Balance" />
 <asp:BoundColumn DataField="Late Fee" HeaderText="Late Fee" />
@@ -85,7 +85,7 @@
 <asp:BoundColumn DataField="Total Tax" HeaderText="Total Tax" />
 <asp:BoundColumn DataField="Due Date" HeaderText="Due Date" />
 <asp:BoundColumn DataField="OverDue" HeaderText="OverDue" />
-<asp:TemplateColumn HeaderText="Void"><ItemTemplate><asp:CheckBox ID="chkIsVoid" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Void"><ItemTemplate><asp:CheckBox ID="chkIsVoid" runat="server" Checked='<%# Eval("IsVoid").ToString() == "True" %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Memo" HeaderText="Memo" />
 <asp:BoundColumn DataField="ProjectManager" HeaderText="ProjectManager" />
 <asp:BoundColumn DataField="RetainagePaid" HeaderText="RetainagePaid" />
@@ -94,12 +94,25 @@
 <asp:BoundColumn DataField="SubmittedBy" HeaderText="SubmittedBy" />
 <asp:BoundColumn DataField="ApprovedBy" HeaderText="ApprovedBy" />
 <asp:BoundColumn DataField="ApprovalStatus" HeaderText="ApprovalStatus" />
-<asp:TemplateColumn HeaderText="Template"><ItemTemplate><asp:TextBox ID="txtInvoiceTemplate" runat="server" Text='<%# Eval("InvFile") %>' /><asp:ImageButton ID="cmdBrowseInvTemplate" runat="server" /><asp:TextBox ID="txtARAccountName" runat="server" /><asp:TextBox ID="txtClassName" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Template"><ItemTemplate><asp:TextBox ID="txtInvoiceTemplate" runat="server" Text='<%# Eval("InvFile") %>' /><asp:ImageButton ID="cmdBrowseInvTemplate" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Row" HeaderText="Row" />
 <asp:TemplateColumn HeaderText="LastPrintedOn"><ItemTemplate><asp:TextBox ID="txtPrintedOn" runat="server" Text='<%# Eval("LastPrintedOn") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="LastEmailedOn"><ItemTemplate><asp:TextBox ID="txtEmailedOn" runat="server" Text='<%# Eval("LastEmailedOn") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="ReferenceNum" HeaderText="ReferenceNum" />
 <asp:BoundColumn DataField="RFNumber" HeaderText="RFNumber" />
+<asp:BoundColumn DataField="TransactionJointInv" Visible="false" />
+<asp:BoundColumn DataField="IsManualInv" Visible="false" />
+<asp:TemplateColumn HeaderText="Project PO"><ItemTemplate><asp:TextBox ID="txtProjectPONumber" runat="server" Text='<%# Eval("ProjectPO") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Custom 1"><ItemTemplate><asp:TextBox ID="txtOther1" runat="server" Text='<%# Eval("Other1") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Custom 2"><ItemTemplate><asp:TextBox ID="txtOther2" runat="server" Text='<%# Eval("Other2") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Custom 3"><ItemTemplate><asp:TextBox ID="txtOther3" runat="server" Text='<%# Eval("Other3") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Custom 4"><ItemTemplate><asp:TextBox ID="txtOther4" runat="server" Text='<%# Eval("Other4") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Custom 5"><ItemTemplate><asp:TextBox ID="txtOther5" runat="server" Text='<%# Eval("Other5") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="CustomInvoiceNumber" Visible="false" />
+<asp:TemplateColumn HeaderText="Class"><ItemTemplate><asp:TextBox ID="txtClassName" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="AR Account"><ItemTemplate><asp:TextBox ID="txtARAccountName" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="ClassID" Visible="false" />
+<asp:BoundColumn DataField="ARAccountID" Visible="false" />
 </Columns></asp:DataGrid>
 <asp:HiddenField ID="currentDateString" runat="server" />
 <asp:HiddenField ID="Hdn_viewbyfilter" runat="server" />

@@ -57,12 +57,12 @@
 <asp:Label ID="lblInvoice4" runat="server" />
 <asp:Label ID="lblInvoice3" runat="server" />
 <asp:DropDownList ID="ddFrequency" runat="server" />
-<asp:RadioButton ID="optNeverExpires" runat="server" />
-<asp:RadioButton ID="optRepeat" runat="server" />
-<asp:RadioButton ID="optEndDate" runat="server" />
+<asp:RadioButton ID="optNeverExpires" runat="server" GroupName="Expires" />
+<asp:RadioButton ID="optRepeat" runat="server" GroupName="Expires" />
+<asp:RadioButton ID="optEndDate" runat="server" GroupName="Expires" />
 <asp:Label ID="lblNotifySettings" runat="server" />
-<asp:RadioButton ID="optProcessedBy" runat="server" />
-<asp:RadioButton ID="optAutomaticallyProcess" runat="server" />
+<asp:RadioButton ID="optProcessedBy" runat="server" GroupName="Process" />
+<asp:RadioButton ID="optAutomaticallyProcess" runat="server" GroupName="Process" />
 <asp:TextBox ID="txtProcessedByEmp" runat="server" AutoPostBack="true" />
 <asp:Image ID="lstEmp1" runat="server" />
 <asp:TextBox ID="txtInformToEmp" runat="server" AutoPostBack="true" />
@@ -73,8 +73,8 @@
 <asp:TextBox ID="txtEndDate" runat="server" />
 <asp:Panel ID="pnlNotifySettings" runat="server" />
 <asp:Label ID="lblOtherSettings" runat="server" />
-<asp:RadioButton ID="optNextInvoiceNo" runat="server" />
-<asp:RadioButton ID="optCustomInvoiceNo" runat="server" />
+<asp:RadioButton ID="optNextInvoiceNo" runat="server" GroupName="InvoiceNo" />
+<asp:RadioButton ID="optCustomInvoiceNo" runat="server" GroupName="InvoiceNo" />
 <asp:CheckBox ID="chkUseMemo" runat="server" />
 <asp:CheckBox ID="chkReleaseTime" runat="server" />
 <asp:CheckBox ID="chkReleaseExpenses" runat="server" />

@@ -16,10 +16,12 @@
 <asp:DataGrid ID="grdClientHistory" runat="server" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true">
 <Columns>
 <asp:BoundColumn DataField="TranType" HeaderText="TranType" SortExpression="TranType" />
-<asp:BoundColumn DataField="TranDate" HeaderText="TranDate" SortExpression="TranDate" />
 <asp:BoundColumn DataField="Invoice" HeaderText="Invoice" SortExpression="Invoice" />
-<asp:BoundColumn DataField="Amount" HeaderText="Amount" SortExpression="Amount" />
+<asp:BoundColumn DataField="TranDate" HeaderText="TranDate" SortExpression="TranDate" />
 <asp:BoundColumn DataField="ProjectID" HeaderText="ProjectID" SortExpression="ProjectID" />
+<asp:BoundColumn DataField="Amount" HeaderText="Amount" SortExpression="Amount" />
+<asp:BoundColumn DataField="TranID" Visible="false" />
+<asp:ButtonColumn CommandName="Select" Text="View" />
 </Columns>
 </asp:DataGrid>
 </form>
