@@ -68,38 +68,38 @@
 <div id="DivgridHeaderid" runat="server"></div>
 <div id="Divgrid" runat="server"></div>
 <asp:DataGrid ID="gridIR" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="lstProjJournal" runat="server" Text="Journal" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="lstProjJournal" runat="server" CommandName="Select" Text="Journal" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Inv#"><ItemTemplate><asp:TextBox ID="txtInvoiceNo" runat="server" Text='<%# Eval("Inv#") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Date"><ItemTemplate><asp:TextBox ID="txtInvoiceDate" runat="server" Text='<%# Eval("Date") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="Project ID" HeaderText="Project ID" />
-<asp:BoundColumn DataField="Project Name" HeaderText="Project Name" />
+<asp:BoundColumn DataField="Project ID" HeaderText="Project ID" SortExpression="[Project ID]" />
+<asp:BoundColumn DataField="Project Name" HeaderText="Project Name" SortExpression="[Project Name]" />
 <asp:TemplateColumn HeaderText="Net Amount"><ItemTemplate><asp:TextBox ID="txtEditNetAmnt" runat="server" Text='<%# Eval("Net Amount") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="Paid" HeaderText="Paid" />
-<asp:BoundColumn DataField="Balance" HeaderText="Balance" />
-<asp:BoundColumn DataField="Late Fee" HeaderText="Late Fee" />
-<asp:BoundColumn DataField="Client ID" HeaderText="Client ID" />
-<asp:BoundColumn DataField="Amount" HeaderText="Amount" />
-<asp:BoundColumn DataField="MST" HeaderText="MST" />
-<asp:BoundColumn DataField="MET" HeaderText="MET" />
-<asp:BoundColumn DataField="Total Tax" HeaderText="Total Tax" />
-<asp:BoundColumn DataField="Due Date" HeaderText="Due Date" />
-<asp:BoundColumn DataField="OverDue" HeaderText="OverDue" />
+<asp:BoundColumn DataField="Paid" HeaderText="Paid" SortExpression="[Paid]" />
+<asp:BoundColumn DataField="Balance" HeaderText="Balance" SortExpression="[Balance]" />
+<asp:BoundColumn DataField="Late Fee" HeaderText="Late Fee" SortExpression="[Late Fee]" />
+<asp:BoundColumn DataField="Client ID" HeaderText="Client ID" SortExpression="[Client ID]" />
+<asp:BoundColumn DataField="Amount" HeaderText="Amount" SortExpression="[Amount]" />
+<asp:BoundColumn DataField="MST" HeaderText="MST" SortExpression="[MST]" />
+<asp:BoundColumn DataField="MET" HeaderText="MET" SortExpression="[MET]" />
+<asp:BoundColumn DataField="Total Tax" HeaderText="Total Tax" SortExpression="[Total Tax]" />
+<asp:BoundColumn DataField="Due Date" HeaderText="Due Date" SortExpression="[Due Date]" />
+<asp:BoundColumn DataField="OverDue" HeaderText="OverDue" SortExpression="[OverDue]" />
 <asp:TemplateColumn HeaderText="Void"><ItemTemplate><asp:CheckBox ID="chkIsVoid" runat="server" Checked='<%# Eval("IsVoid").ToString() == "True" %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="Memo" HeaderText="Memo" />
-<asp:BoundColumn DataField="ProjectManager" HeaderText="ProjectManager" />
-<asp:BoundColumn DataField="RetainagePaid" HeaderText="RetainagePaid" />
-<asp:BoundColumn DataField="Retainage" HeaderText="Retainage" />
-<asp:BoundColumn DataField="FixedFee" HeaderText="FixedFee" />
-<asp:BoundColumn DataField="SubmittedBy" HeaderText="SubmittedBy" />
-<asp:BoundColumn DataField="ApprovedBy" HeaderText="ApprovedBy" />
-<asp:BoundColumn DataField="ApprovalStatus" HeaderText="ApprovalStatus" />
+<asp:BoundColumn DataField="Memo" HeaderText="Memo" SortExpression="[Memo]" />
+<asp:BoundColumn DataField="ProjectManager" HeaderText="ProjectManager" SortExpression="[ProjectManager]" />
+<asp:BoundColumn DataField="RetainagePaid" HeaderText="RetainagePaid" SortExpression="[RetainagePaid]" />
+<asp:BoundColumn DataField="Retainage" HeaderText="Retainage" SortExpression="[Retainage]" />
+<asp:BoundColumn DataField="FixedFee" HeaderText="FixedFee" SortExpression="[FixedFee]" />
+<asp:BoundColumn DataField="SubmittedBy" HeaderText="SubmittedBy" SortExpression="[SubmittedBy]" />
+<asp:BoundColumn DataField="ApprovedBy" HeaderText="ApprovedBy" SortExpression="[ApprovedBy]" />
+<asp:BoundColumn DataField="ApprovalStatus" HeaderText="ApprovalStatus" SortExpression="[ApprovalStatus]" />
 <asp:TemplateColumn HeaderText="Template"><ItemTemplate><asp:TextBox ID="txtInvoiceTemplate" runat="server" Text='<%# Eval("InvFile") %>' /><asp:ImageButton ID="cmdBrowseInvTemplate" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="Row" HeaderText="Row" />
+<asp:BoundColumn DataField="Row" HeaderText="Row" SortExpression="[Row]" />
 <asp:TemplateColumn HeaderText="LastPrintedOn"><ItemTemplate><asp:TextBox ID="txtPrintedOn" runat="server" Text='<%# Eval("LastPrintedOn") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="LastEmailedOn"><ItemTemplate><asp:TextBox ID="txtEmailedOn" runat="server" Text='<%# Eval("LastEmailedOn") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="ReferenceNum" HeaderText="ReferenceNum" />
-<asp:BoundColumn DataField="RFNumber" HeaderText="RFNumber" />
+<asp:BoundColumn DataField="ReferenceNum" HeaderText="ReferenceNum" SortExpression="[ReferenceNum]" />
+<asp:BoundColumn DataField="RFNumber" HeaderText="RFNumber" SortExpression="[RFNumber]" />
 <asp:BoundColumn DataField="TransactionJointInv" Visible="false" />
 <asp:BoundColumn DataField="IsManualInv" Visible="false" />
 <asp:TemplateColumn HeaderText="Project PO"><ItemTemplate><asp:TextBox ID="txtProjectPONumber" runat="server" Text='<%# Eval("ProjectPO") %>' /></ItemTemplate></asp:TemplateColumn>

@@ -48,18 +48,18 @@
 <asp:HiddenField ID="currentMode" runat="server" />
 <asp:HiddenField ID="PageTitleMode" runat="server" />
 <asp:GridView ID="gridTEDetails" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
-<asp:BoundField DataField="TEID" HeaderText="TEID" />
-<asp:BoundField DataField="TEDate" HeaderText="TEDate" />
-<asp:BoundField DataField="ProjectID" HeaderText="ProjectID" />
-<asp:BoundField DataField="Description" HeaderText="Description" />
-<asp:BoundField DataField="EmployeeID" HeaderText="EmployeeID" />
-<asp:BoundField DataField="ActivityID" HeaderText="ActivityID" />
+<asp:BoundField DataField="TEID" HeaderText="TEID" SortExpression="TEID" />
+<asp:BoundField DataField="TEDate" HeaderText="TEDate" SortExpression="TEDate" />
+<asp:BoundField DataField="ProjectID" HeaderText="ProjectID" SortExpression="ProjectID" />
+<asp:BoundField DataField="Description" HeaderText="Description" SortExpression="Description" />
+<asp:BoundField DataField="EmployeeID" HeaderText="EmployeeID" SortExpression="EmployeeID" />
+<asp:BoundField DataField="ActivityID" HeaderText="ActivityID" SortExpression="ActivityID" />
 <asp:TemplateField HeaderText="Exclude"><ItemTemplate><asp:CheckBox ID="chkExclude" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Billed"><ItemTemplate><asp:CheckBox ID="chkMarkBilled" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="B-Hrs"><ItemTemplate><asp:TextBox ID="txtTEHours" runat="server" Text='<%# Eval("TEHours") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Cost Rate"><ItemTemplate><asp:TextBox ID="txtCostRate" runat="server" Text='<%# Eval("TECostRate") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Bill Rate"><ItemTemplate><asp:TextBox ID="txtBillRate" runat="server" Text='<%# Eval("TEBillRate") %>' /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="Amount" HeaderText="Amount" />
+<asp:BoundField DataField="Amount" HeaderText="Amount" SortExpression="Amount" />
 <asp:TemplateField HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# Eval("Billable").ToString() == "-1" || Eval("Billable").ToString() == "True" %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Xtra"><ItemTemplate><asp:CheckBox ID="chkExtra" runat="server" Checked='<%# Eval("Xtra").ToString() == "-1" || Eval("Xtra").ToString() == "True" %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:LinkButton ID="LnkMemo" runat="server" Text="Memo" /></ItemTemplate></asp:TemplateField>
