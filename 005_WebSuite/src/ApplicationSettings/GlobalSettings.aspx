@@ -279,13 +279,13 @@
 <asp:Image ID="cmdBrowseRecurrHourly" runat="server" />
 <asp:Panel ID="pnlOptions" runat="server" />
 <asp:Label ID="Label9" runat="server" />
-<asp:DropDownList ID="ddDecNo" runat="server" />
-<asp:DropDownList ID="ddDecNoUnits" runat="server" />
-<asp:DropDownList ID="ddDecNoRate" runat="server" />
+<asp:DropDownList ID="ddDecNo" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
+<asp:DropDownList ID="ddDecNoUnits" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
+<asp:DropDownList ID="ddDecNoRate" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
 <asp:DropDownList ID="ddCulture" runat="server" />
 <asp:Label ID="Label44" runat="server" />
 <asp:DropDownList ID="ddDaysofWeek" runat="server" />
-<asp:DropDownList ID="ddFirstDayOfBiWeeklyPeriod" runat="server" />
+<asp:DropDownList ID="ddFirstDayOfBiWeeklyPeriod" runat="server"><asp:ListItem Value="SUNDAY">Sunday</asp:ListItem><asp:ListItem Value="MONDAY">Monday</asp:ListItem><asp:ListItem Value="TUESDAY">Tuesday</asp:ListItem><asp:ListItem Value="WEDNESDAY">Wednesday</asp:ListItem><asp:ListItem Value="THURSDAY">Thursday</asp:ListItem><asp:ListItem Value="FRIDAY">Friday</asp:ListItem><asp:ListItem Value="SATURDAY">Saturday</asp:ListItem></asp:DropDownList>
 <asp:Label ID="Label13" runat="server" />
 <asp:TextBox ID="txtYearFirstDay" runat="server" />
 <asp:Label ID="Label14" runat="server" />
@@ -386,9 +386,9 @@
 <asp:HiddenField ID="hdnExpenseTP" runat="server" />
 <asp:HiddenField ID="hdnDefaultExpenseTP" runat="server" />
 <asp:Label ID="lblVoucherStyle" runat="server" />
-<asp:RadioButtonList ID="radVoucherStyle" runat="server" />
+<asp:RadioButtonList ID="radVoucherStyle" runat="server"><asp:ListItem Value="VOUCHER">Voucher</asp:ListItem><asp:ListItem Value="VOUCHERDETAILS">Voucher with details</asp:ListItem></asp:RadioButtonList>
 <asp:Label ID="lblReportBasis" runat="server" />
-<asp:RadioButtonList ID="radReportBasis" runat="server" />
+<asp:RadioButtonList ID="radReportBasis" runat="server"><asp:ListItem Value="ACCRUAL">Accrual</asp:ListItem><asp:ListItem Value="CASH">Cash</asp:ListItem></asp:RadioButtonList>
 <asp:Panel ID="pnlMisc" runat="server" />
 <asp:Label ID="lblBillingInvoice" runat="server" />
 <asp:CheckBox ID="ichkAutoCompleteProject" runat="server" />
@@ -426,7 +426,7 @@
 <asp:Label ID="Label76" runat="server" />
 <asp:TextBox ID="txtCurrencyExRatesURL" runat="server" />
 <asp:Label ID="Label66" runat="server" />
-<asp:DropDownList ID="ddCalculationMethod" runat="server" />
+<asp:DropDownList ID="ddCalculationMethod" runat="server"><asp:ListItem>137 Method</asp:ListItem><asp:ListItem>RF Creditor Reference</asp:ListItem></asp:DropDownList>
 <asp:Label ID="Label67" runat="server" />
 <asp:CheckBox ID="chkShowReferenceNoOnInvoices" runat="server" />
 <asp:CheckBox ID="chkRevWrtUpWrtDwnWenInvRev" runat="server" />
@@ -524,7 +524,7 @@
 <asp:Label ID="lblEWSURL" runat="server" />
 <asp:TextBox ID="txtEWSURL" runat="server" />
 <asp:Label ID="lblEWSVersion" runat="server" />
-<asp:DropDownList ID="ddEWSVersion" runat="server" />
+<asp:DropDownList ID="ddEWSVersion" runat="server"><asp:ListItem>Exchange2007_SP1</asp:ListItem><asp:ListItem>Exchange2010</asp:ListItem><asp:ListItem>Exchange2010_SP1</asp:ListItem><asp:ListItem>Exchange2010_SP2</asp:ListItem><asp:ListItem>Exchange2013</asp:ListItem></asp:DropDownList>
 <asp:Label ID="lblDomainName" runat="server" />
 <asp:TextBox ID="txtDomainName" runat="server" />
 <asp:Label ID="lblEWSHeading2" runat="server" />

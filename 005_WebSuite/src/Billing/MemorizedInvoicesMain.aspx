@@ -56,7 +56,7 @@
 <asp:TextBox ID="txtName" runat="server" />
 <asp:Label ID="lblInvoice4" runat="server" />
 <asp:Label ID="lblInvoice3" runat="server" />
-<asp:DropDownList ID="ddFrequency" runat="server" />
+<asp:DropDownList ID="ddFrequency" runat="server"><asp:ListItem>Daily</asp:ListItem><asp:ListItem>Weekly</asp:ListItem><asp:ListItem>BiWeekly</asp:ListItem><asp:ListItem>SemiMonthly</asp:ListItem><asp:ListItem>Monthly</asp:ListItem><asp:ListItem>BiMonthly</asp:ListItem><asp:ListItem>Quarterly</asp:ListItem><asp:ListItem>Semi-Annually</asp:ListItem><asp:ListItem>Annually</asp:ListItem></asp:DropDownList>
 <asp:RadioButton ID="optNeverExpires" runat="server" GroupName="Expires" />
 <asp:RadioButton ID="optRepeat" runat="server" GroupName="Expires" />
 <asp:RadioButton ID="optEndDate" runat="server" GroupName="Expires" />

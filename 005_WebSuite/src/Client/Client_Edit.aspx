@@ -248,7 +248,7 @@
 <asp:Label ID="Label6" runat="server" />
 <asp:TextBox ID="txtClientSince" runat="server" />
 <asp:Label ID="Label16" runat="server" />
-<asp:DropDownList ID="cmbClientStatus" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="cmbClientStatus" runat="server"><asp:ListItem>Active</asp:ListItem><asp:ListItem>InActive</asp:ListItem></asp:DropDownList>
 <asp:Label ID="Label94" runat="server" />
 <asp:TextBox ID="txtClientDefaultGroup" runat="server" />
 <asp:Image ID="imgLstDefaultGroup" runat="server" />
