@@ -4,7 +4,7 @@
 <body>
 <form id="form1" runat="server">
 <asp:Label ID="lblWorkingDays" runat="server" />
-<asp:CheckBoxList ID="chkDaysOfWeek" runat="server" />
+<asp:CheckBoxList ID="chkDaysOfWeek" runat="server"><asp:ListItem>Sunday</asp:ListItem><asp:ListItem>Monday</asp:ListItem><asp:ListItem>Tuesday</asp:ListItem><asp:ListItem>Wednesday</asp:ListItem><asp:ListItem>Thursday</asp:ListItem><asp:ListItem>Friday</asp:ListItem><asp:ListItem>Saturday</asp:ListItem></asp:CheckBoxList>
 <asp:Label ID="Label88" runat="server" />
 <asp:Label ID="lblMaxRecords" runat="server" />
 <asp:TextBox ID="itxtMaxRecords" runat="server" />
