@@ -78,6 +78,7 @@
 <asp:HiddenField ID="PanelToShow" runat="server" />
 <asp:HiddenField ID="currentDateString" runat="server" />
 <asp:HiddenField ID="Hidden1" runat="server" />
+<input type="hidden" id="Hidden2" name="Hidden2" />
 <asp:HiddenField ID="hdnCurrentTab" runat="server" />
 <asp:HiddenField ID="hdnPrevClientTemplateValues" runat="server" />
 <asp:HiddenField ID="hdnUpdateProjectTemplate" runat="server" />
