@@ -48,6 +48,7 @@
 <asp:ListItem>Class</asp:ListItem>
 </asp:CheckBoxList>
 <asp:HiddenField ID="hdnAccordionNodeState" runat="server" />
+<input type="hidden" id="hdnOldClient" /><input type="hidden" id="hdnSetFocus" />
 </form>
 </body>
 </html>
