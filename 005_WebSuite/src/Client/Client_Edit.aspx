@@ -78,6 +78,7 @@
 <asp:HiddenField ID="PanelToShow" runat="server" />
 <asp:HiddenField ID="currentDateString" runat="server" />
 <asp:HiddenField ID="Hidden1" runat="server" />
+<input type="hidden" id="Hidden2" name="Hidden2" />
 <asp:HiddenField ID="hdnCurrentTab" runat="server" />
 <asp:HiddenField ID="hdnPrevClientTemplateValues" runat="server" />
 <asp:HiddenField ID="hdnUpdateProjectTemplate" runat="server" />
@@ -248,7 +249,7 @@
 <asp:Label ID="Label6" runat="server" />
 <asp:TextBox ID="txtClientSince" runat="server" />
 <asp:Label ID="Label16" runat="server" />
-<asp:DropDownList ID="cmbClientStatus" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="cmbClientStatus" runat="server"><asp:ListItem>Active</asp:ListItem><asp:ListItem>InActive</asp:ListItem></asp:DropDownList>
 <asp:Label ID="Label94" runat="server" />
 <asp:TextBox ID="txtClientDefaultGroup" runat="server" />
 <asp:Image ID="imgLstDefaultGroup" runat="server" />
