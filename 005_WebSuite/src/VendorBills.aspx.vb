@@ -460,10 +460,10 @@ Partial Class frmVendorBills
 
         Dim strSQLEventLog As String
         Dim lstrCnt As String
-        ' This counts every AP transaction on this bill other than payments, debit entries and
-        ' bill payments. Any such row blocks the save.
-        strSQLEventLog = "SELECT COUNT(*) FROM APTransactionDetails WHERE TransactionType<>" & TransactionType.Payment & _
-            "  AND TransactionType<>" & TransactionType.DebitEntry & "  AND   TransactionType<>" & TransactionType.BillPayment & _
+        ' This counts every AP transaction on this bill other than the bill's own rows (as the
+        ' delete's check does). Any such row blocks the save.
+        strSQLEventLog = "SELECT COUNT(*) FROM APTransactionDetails WHERE TransactionType<>" & enumTransactionType.VBPaymentAmount & _
+            "  AND TransactionType<>" & enumTransactionType.ERDebitOrCreditVB & "  AND   TransactionType<>" & enumTransactionType.APCreditsClaimed & _
             "  AND VendorBillID = "
 
         ' SQL compares a quoted, braced GUID; other providers use the {guid {...}} escape.

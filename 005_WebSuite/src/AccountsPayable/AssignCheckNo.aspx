@@ -8,8 +8,8 @@
 <asp:LinkButton ID="lnkOK" runat="server" />
 <asp:LinkButton ID="lnkCancel" runat="server" />
 <div id="divMainContainer" runat="server"></div>
-<asp:RadioButton ID="rdAutoAssignChkNo" runat="server" />
-<asp:RadioButton ID="rdManAssignChkNum" runat="server" />
+<asp:RadioButton ID="rdAutoAssignChkNo" runat="server" GroupName="AssignChkNo" />
+<asp:RadioButton ID="rdManAssignChkNum" runat="server" GroupName="AssignChkNo" />
 <asp:Label ID="lblPaymentAcct" runat="server" />
 <asp:GridView ID="gridCheck" runat="server" AutoGenerateColumns="False"><Columns>
 <asp:BoundField DataField="CheckID" HeaderText="CheckID" />

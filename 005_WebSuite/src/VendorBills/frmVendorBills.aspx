@@ -28,7 +28,7 @@
 <asp:DropDownList ID="ddAcctPayable" runat="server"></asp:DropDownList>
 <asp:Label ID="lblVendorID" runat="server" />
 <asp:Label ID="lblDate" runat="server" />
-<asp:TextBox ID="txtDate" runat="server" />
+<asp:TextBox ID="txtDate" runat="server" AutoPostBack="true" />
 <asp:Label ID="lblMemo" runat="server" />
 <asp:Label ID="lblBillNo" runat="server" />
 <asp:TextBox ID="txtBillNo" runat="server" />
@@ -117,23 +117,23 @@
 </Columns>
 </asp:DataGrid>
 <div id="divVBAccount" runat="server"></div>
-<asp:GridView ID="gridVBAccounts" runat="server" AutoGenerateColumns="false" AllowSorting="true">
+<asp:GridView ID="gridVBAccounts" runat="server" AutoGenerateColumns="false" AllowSorting="true" ShowFooter="true">
 <Columns>
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" /><asp:TextBox ID="txtAccountID" runat="server" /><asp:HiddenField ID="hdnRowAccountID" runat="server" /><asp:TextBox ID="txtMemo" runat="server" /><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:TextBox ID="txtACCTInactiveClass" runat="server" /><asp:HiddenField ID="hdnAcctInactiveClass" runat="server" /><asp:Label ID="lblgrdTActAmount" runat="server" /><asp:Label ID="lblClassName" runat="server" /><asp:Image ID="imgListAccountID" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
+<asp:TemplateField HeaderText="Account" SortExpression="AccountID"><ItemTemplate><asp:TextBox ID="txtAccountID" runat="server" Text='<%# Eval("AccountID") %>' /><asp:HiddenField ID="hdnRowAccountID" runat="server" Value='<%# Eval("AccountID") %>' /><asp:Image ID="imgListAccountID" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddNewAccount" runat="server" CommandName="AddNewAccount" Text="Add" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Memo" SortExpression="TransactionMemo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" Text='<%# Eval("TransactionMemo") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Amount" SortExpression="Amount"><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" Text='<%# Eval("Amount") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblgrdTActAmount" runat="server" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:TextBox ID="txtACCTInactiveClass" runat="server" /><asp:HiddenField ID="hdnAcctInactiveClass" runat="server" /><asp:Label ID="lblClassName" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><asp:LinkButton ID="lnkDeleteRow" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("VendorBillDetailID") %>' Text="Delete" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField HeaderText="VendorBillDetailID" DataField="VendorBillDetailID" />
+<asp:BoundField HeaderText="ClassID" DataField="ClassID" />
 </Columns>
 </asp:GridView>
 <asp:LinkButton ID="lnkAccountNew" runat="server" />
 <asp:Panel ID="pnlGridPreviousVBs" runat="server" />
 <asp:DataGrid ID="gridPreviousVBs" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Linked" DataField="Linked" />
+<asp:TemplateColumn HeaderText="Status"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
 <asp:TemplateColumn HeaderText="Bill Number"><ItemTemplate><asp:LinkButton ID="LnkBillNumber" runat="server" CommandName="Select" Text='<%# Eval("BillNumber") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn HeaderText="Bill Date" DataField="BillDate" />
 <asp:BoundColumn HeaderText="VendorID" DataField="VendorID" />
@@ -144,8 +144,8 @@
 <asp:BoundColumn HeaderText="POID" DataField="POID" />
 <asp:BoundColumn HeaderText="Reference" DataField="BillRef" />
 <asp:BoundColumn HeaderText="Payment Date" DataField="PaymentDate" />
-<asp:BoundColumn HeaderText="Vendor Name" DataField="" />
-<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
+<asp:TemplateColumn HeaderText="" />
+<asp:BoundColumn HeaderText="Linked" DataField="Linked" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="pnlPODetails" runat="server" />
@@ -162,17 +162,17 @@
 <asp:DataGrid ID="gridPORecv" runat="server" AutoGenerateColumns="false">
 <Columns>
 <asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" />
+<asp:BoundColumn HeaderText="PO Date" DataField="PODate" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" />
 </Columns>
 </asp:DataGrid>
 <asp:DataGrid ID="gridPORecvItemDetails" runat="server" AutoGenerateColumns="false">
 <Columns>
 <asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" />
+<asp:BoundColumn HeaderText="PO Date" DataField="PODate" />
+<asp:BoundColumn HeaderText="POReceiveID" DataField="POReceiveID" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="pnlfrmTE" runat="server" />
