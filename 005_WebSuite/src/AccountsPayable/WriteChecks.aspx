@@ -114,7 +114,7 @@
 <asp:BoundField DataField="ItemRecordID" HeaderText="ItemRecordID" />
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:HiddenField ID="hdnItemOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="CLassID" HeaderText="ClassID" />
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteItem" runat="server" CommandName="DeleteRow" Text="Delete" /><asp:LinkButton ID="lnkNewItem" runat="server" CommandName="AddNewItem" Text="Add" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteItem" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("ItemRecordID") %>' Text="Delete" /><asp:LinkButton ID="lnkNewItem" runat="server" CommandName="AddNewItem" Text="Add" /></ItemTemplate></asp:TemplateField>
 </Columns></asp:GridView>
 <asp:TextBox ID="txtItemExpAcct" runat="server" />
 <asp:Image ID="imgItemExpenseAccountID" runat="server" />
@@ -159,7 +159,7 @@
 <asp:BoundField DataField="APTransDetailID" HeaderText="APTransDetailID" />
 <asp:BoundField DataField="CLassID" HeaderText="ClassID" />
 <asp:TemplateField HeaderText="Class Name"><ItemTemplate></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteAccount" runat="server" CommandName="DeleteRow" Text="Delete" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteAccount" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("APTransDetailID") %>' Text="Delete" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkAddAccount" runat="server" CommandName="AddNewAccount" Text="Add" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:HiddenField ID="hdnOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="AccountLineID" HeaderText="AccountLineID" />

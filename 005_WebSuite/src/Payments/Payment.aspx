@@ -84,7 +84,7 @@
 <Columns>
 <asp:TemplateColumn HeaderText="Apply"><ItemTemplate><asp:CheckBox ID="chkSelInv" runat="server" /><asp:ImageButton ID="imgDetails" runat="server" CommandName="View_Details" /><asp:LinkButton ID="lstProjJournal" runat="server" /><asp:HiddenField ID="hdnIsNegativeInvoice" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Amount Applied"><ItemTemplate> <asp:TextBox ID="txtAmntApp" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="LateFee Applied" DataField="" />
+<asp:TemplateColumn HeaderText="LateFee Applied" />
 <asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
 <asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" />
 <asp:BoundColumn HeaderText="Invoice No" DataField="InvNum" />
@@ -92,14 +92,14 @@
 <asp:BoundColumn HeaderText="Net Bill" DataField="NetBill" />
 <asp:BoundColumn HeaderText="Paid" DataField="Paid" />
 <asp:BoundColumn HeaderText="Balance" DataField="Bal" />
-<asp:BoundColumn HeaderText="Late Fee" DataField="" />
+<asp:TemplateColumn HeaderText="Late Fee" />
 <asp:BoundColumn HeaderText="Foreign" DataField="Foreign" />
 <asp:BoundColumn HeaderText="Multiplier" DataField="Multiplier" />
 <asp:BoundColumn HeaderText="RetainageAmount" DataField="RetainageAmount" />
 <asp:BoundColumn HeaderText="IsLateFeeInvoice" DataField="IsLateFeeInvoice" />
 <asp:BoundColumn HeaderText="ARAccountID" DataField="ARAccountID" />
-<asp:BoundColumn HeaderText="PreviousApplied" DataField="" />
-<asp:BoundColumn HeaderText="AmountApplied" DataField="" />
+<asp:BoundColumn HeaderText="cInvRetainerAmtApplied" DataField="cInvRetainerAmtApplied" />
+<asp:BoundColumn HeaderText="cTransactionInvDiscount" DataField="cTransactionInvDiscount" />
 </Columns>
 </asp:DataGrid>
 <asp:TextBox ID="lblJsRtn" runat="server" />

@@ -68,9 +68,13 @@
 <div id="hrDetails" runat="server"></div>
 <asp:DataGrid ID="gridPreviousPO" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="CreatedOn" DataField="CreatedOn" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" SortExpression="PONumber" />
+<asp:BoundColumn HeaderText="Amount" DataField="POAmount" SortExpression="POAmount" />
+<asp:BoundColumn HeaderText="Date" DataField="PODate" SortExpression="PODate" />
+<asp:BoundColumn HeaderText="Vendor ID" DataField="VendorID" SortExpression="VendorID" />
+<asp:TemplateColumn HeaderText="Status"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="CreatedOn" DataField="CreatedOn" SortExpression="CreatedOn" />
 </Columns>
 </asp:DataGrid>
 <asp:HiddenField ID="hdnCurrentTab" runat="server" />

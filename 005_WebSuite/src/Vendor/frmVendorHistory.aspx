@@ -10,26 +10,26 @@
 <asp:ImageButton ID="cmdClose" runat="server" />
 <asp:DataGrid ID="grdPO" runat="server" AutoGenerateColumns="false" AllowSorting="true">
 <Columns>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" SortExpression="PONumber" />
+<asp:BoundColumn HeaderText="Date" DataField="PODate" SortExpression="PODate" />
+<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" SortExpression="ClientID" />
+<asp:BoundColumn HeaderText="Status" DataField="Status" SortExpression="Status" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" SortExpression="Amount" />
+<asp:BoundColumn HeaderText="IsInActive" DataField="IsInActive" SortExpression="IsInActive" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" SortExpression="POID" />
 </Columns>
 </asp:DataGrid>
 <asp:Label ID="lblVendorHistory" runat="server" />
 <asp:Label ID="lblTotAmt" runat="server" />
 <asp:DataGrid ID="grdVendorHistory" runat="server" AutoGenerateColumns="false" AllowSorting="true">
 <Columns>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="Status" DataField="Status" />
-<asp:BoundColumn HeaderText="APTransactionID" DataField="APTransactionID" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="Bill Number" DataField="BillNumber" SortExpression="BillNumber" />
+<asp:BoundColumn HeaderText="Date" DataField="BillDate" SortExpression="BillDate" />
+<asp:BoundColumn HeaderText="Due Date" DataField="BillDueDate" SortExpression="BillDueDate" />
+<asp:BoundColumn HeaderText="Status" DataField="Status" SortExpression="Status" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" SortExpression="Amount" />
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" SortExpression="VendorBillID" />
+<asp:BoundColumn HeaderText="APTransactionID" DataField="APTransactionID" SortExpression="APTransactionID" />
 </Columns>
 </asp:DataGrid>
 <asp:Label ID="lblCredits" runat="server" />
@@ -37,13 +37,13 @@
 <asp:HiddenField ID="hdnTotalCreditAmount" runat="server" />
 <asp:DataGrid ID="gridVendorCredit" runat="server" AutoGenerateColumns="false" AllowSorting="true">
 <Columns>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="Ref" DataField="Ref" SortExpression="Ref" />
+<asp:BoundColumn HeaderText="Date" DataField="Date" SortExpression="Date" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" SortExpression="Amount" />
+<asp:BoundColumn HeaderText="Used" DataField="Used" SortExpression="Used" />
+<asp:BoundColumn HeaderText="Status" DataField="Status" SortExpression="Status" />
+<asp:BoundColumn HeaderText="APID" DataField="APID" SortExpression="APID" />
+<asp:BoundColumn HeaderText="TransactionType" DataField="TransactionType" SortExpression="TransactionType" />
 </Columns>
 </asp:DataGrid>
 <asp:HiddenField ID="hdnAccordionNodeState" runat="server" />
