@@ -80,4 +80,62 @@ Public Class VendorBillPagesTests
         End Try
     End Sub
 
+    ' The bill's account lines, in the accounts grid's columns (cell 5 the line's id, cell 6 its class).
+    Private Class AccountRow
+        Implements ITemplate
+        Public Sub InstantiateIn(ByVal container As Control) Implements ITemplate.InstantiateIn
+            For Each id In {"txtAccountID", "txtMemo", "txtAccountAmount", "txtACCTInactiveClass"}
+                container.Controls.Add(New TextBox With {.ID = id})
+            Next
+            container.Controls.Add(New HiddenField With {.ID = "hdnRowAccountID"})
+            container.Controls.Add(New HiddenField With {.ID = "hdnAcctInactiveClass"})
+            container.Controls.Add(New DropDownList With {.ID = "ddClassAcct"})
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub BillAccountLinesKeepTheirIDsAndANewLineIsAdded()
+        Dim context = WebContext.NewContext("http://127.0.0.1/VendorBills/frmVendorBills.aspx")
+        Try
+            WebSuite.mdlGProc.gs_decChar = "."
+            Dim page As New WebSuite.frmVendorBills
+            Dim t = GetType(WebSuite.frmVendorBills), f = BindingFlags.Instance Or BindingFlags.NonPublic
+            Dim grid As New GridView With {.AutoGenerateColumns = False}
+            grid.Columns.Add(New TemplateField With {.ItemTemplate = New AccountRow})
+            For i = 1 To 4
+                grid.Columns.Add(New TemplateField)
+            Next
+            grid.Columns.Add(New BoundField With {.DataField = "VendorBillDetailID"})
+            grid.Columns.Add(New BoundField With {.DataField = "ClassID"})
+            t.GetField("_gridVBAccounts", f).SetValue(page, grid)
+            t.GetField("_hdnInnerTabSel", f).SetValue(page, New HiddenField)
+            t.GetField("_divVBAccount", f).SetValue(page, New HtmlControls.HtmlGenericControl)
+            Dim lines As New DataTable
+            lines.Columns.Add("VendorBillDetailID", GetType(Guid)) : lines.Columns.Add("Amount", GetType(Double))
+            For Each c In {"AccountID", "TransactionMemo", "ClassID", "CreatedBy", "LastupdatedBy", "CreatedOn", "Lastupdated", "QBLinkID", "MYOBLinkID", "PTLinkID"}
+                lines.Columns.Add(c)
+            Next
+            Dim id = Guid.NewGuid
+            lines.Rows.Add(id)
+            grid.DataSource = lines
+            grid.DataBind()
+            CType(grid.Rows(0).FindControl("txtAccountID"), TextBox).Text = "6000"
+            CType(grid.Rows(0).FindControl("hdnRowAccountID"), HiddenField).Value = "6000"
+            CType(grid.Rows(0).FindControl("txtAccountAmount"), TextBox).Text = "12.50"
+            Dim state = CType(GetType(Control).GetProperty("ViewState", f).GetValue(page), StateBag)
+            state("fdt_AccountsSource") = lines
+
+            Run(t, page, "AddNewAccountRow", True, False)
+
+            Assert.Equal(2, lines.Rows.Count)
+            Assert.Equal(id, lines.Rows(0)("VendorBillDetailID"))
+            Assert.Equal("6000", lines.Rows(0)("AccountID"))
+            Assert.Equal(12.5, lines.Rows(0)("Amount"))
+            Assert.NotEqual(id, lines.Rows(1)("VendorBillDetailID"))
+            Assert.Equal(2, grid.Rows.Count)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
 End Class
