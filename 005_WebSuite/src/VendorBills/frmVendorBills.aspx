@@ -101,7 +101,7 @@
 <asp:BoundColumn HeaderText="Amount" DataField="Amount" />
 <asp:BoundColumn HeaderText="gID" DataField="gID" />
 <asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" />
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="btnDel" runat="server" CommandName="Select" CommandArgument="DeleteRow" OnClick="btnDel_Click" /><asp:LinkButton ID="btnDel2" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="btnDel" runat="server" Enabled="false" OnClick="btnDel_Click" /><asp:LinkButton ID="btnDel2" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="S/E"><ItemTemplate><asp:CheckBox ID="chkService" runat="server" Checked='<%# !(Eval("IsService") is System.DBNull) && System.Convert.ToInt32(Eval("IsService")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Xtra"><ItemTemplate><asp:CheckBox ID="chkXtrag" runat="server" Checked='<%# !(Eval("Xtra") is System.DBNull) && System.Convert.ToInt32(Eval("Xtra")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# !(Eval("Billable") is System.DBNull) && System.Convert.ToInt32(Eval("Billable")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
