@@ -27,13 +27,13 @@
 <asp:HiddenField ID="HiddenFieldUnbilledTE" runat="server" />
 <asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
 <asp:TemplateColumn><ItemTemplate><asp:CheckBox ID="chkSels" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn DataField="dDate" HeaderText="Date" />
-<asp:BoundColumn DataField="ProjectID" HeaderText="Project ID" />
-<asp:BoundColumn DataField="ItemID" HeaderText="Item" />
-<asp:BoundColumn DataField="Description" HeaderText="Description" />
-<asp:BoundColumn DataField="Units" HeaderText="Units" />
-<asp:BoundColumn DataField="Cost" HeaderText="Cost" />
-<asp:BoundColumn DataField="gID" HeaderText="gID" />
+<asp:BoundColumn DataField="dDate" HeaderText="Date" SortExpression="dDate" />
+<asp:BoundColumn DataField="ProjectID" HeaderText="Project ID" SortExpression="ProjectID" />
+<asp:BoundColumn DataField="ItemID" HeaderText="Item" SortExpression="ItemID" />
+<asp:BoundColumn DataField="Description" HeaderText="Description" SortExpression="Description" />
+<asp:BoundColumn DataField="Units" HeaderText="Units" SortExpression="Units" />
+<asp:BoundColumn DataField="Cost" HeaderText="Cost" SortExpression="Cost" />
+<asp:BoundColumn DataField="gID" HeaderText="gID" SortExpression="gID" />
 </Columns></asp:DataGrid>
 <asp:Panel ID="PanelAlert" runat="server" />
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
@@ -102,19 +102,19 @@
 <asp:TextBox ID="txtPayee" runat="server" AutoPostBack="True" />
 <asp:Panel ID="WriteChecks" runat="server" />
 <asp:GridView ID="gridItems" runat="server" AutoGenerateColumns="False" AllowSorting="True"><Columns>
-<asp:TemplateField HeaderText="Item"><ItemTemplate><asp:TextBox ID="txtItemID" runat="server" Text='<%# Eval("ItemID") %>' /><asp:Image ID="imgListItemID" runat="server" /><asp:HiddenField ID="hdnItemType" runat="server" Value='<%# Eval("ItemType") %>' /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Description"><ItemTemplate><asp:TextBox ID="txtDescription" runat="server" Text='<%# Eval("ItemDescription") %>' /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Project"><ItemTemplate><asp:TextBox ID="txtProjectID" runat="server" Text='<%# Eval("ProjectID") %>' /><asp:Image ID="imgListProjectID" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Qty"><ItemTemplate><asp:TextBox ID="txtQuantity" runat="server" Text='<%# Eval("ItemQuantity") %>' /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Cost"><ItemTemplate><asp:TextBox ID="txtCost" runat="server" Text='<%# Eval("ItemCost") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Item" SortExpression="ItemID"><ItemTemplate><asp:TextBox ID="txtItemID" runat="server" Text='<%# Eval("ItemID") %>' /><asp:Image ID="imgListItemID" runat="server" /><asp:HiddenField ID="hdnItemType" runat="server" Value='<%# Eval("ItemType") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Description" SortExpression="ItemDescription"><ItemTemplate><asp:TextBox ID="txtDescription" runat="server" Text='<%# Eval("ItemDescription") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Project" SortExpression="ProjectID"><ItemTemplate><asp:TextBox ID="txtProjectID" runat="server" Text='<%# Eval("ProjectID") %>' /><asp:Image ID="imgListProjectID" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Qty" SortExpression="ItemQuantity"><ItemTemplate><asp:TextBox ID="txtQuantity" runat="server" Text='<%# Eval("ItemQuantity") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Cost" SortExpression="ItemCost"><ItemTemplate><asp:TextBox ID="txtCost" runat="server" Text='<%# Eval("ItemCost") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="ItemAmount" HeaderText="Amount" />
-<asp:TemplateField HeaderText="Expense Account"><ItemTemplate><asp:TextBox ID="txtExpenseAccountID" runat="server" Text='<%# Eval("Account") %>' /><asp:Image ID="imgListExpenseAccountID" runat="server" /><asp:HiddenField ID="hdnExpenseAccountID" runat="server" Value='<%# Eval("Account") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ItemAmount" HeaderText="Amount" SortExpression="ItemAmount" />
+<asp:TemplateField HeaderText="Expense Account" SortExpression="Account"><ItemTemplate><asp:TextBox ID="txtExpenseAccountID" runat="server" Text='<%# Eval("Account") %>' /><asp:Image ID="imgListExpenseAccountID" runat="server" /><asp:HiddenField ID="hdnExpenseAccountID" runat="server" Value='<%# Eval("Account") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddItemClass" runat="server" /><asp:Label ID="lblItemClassName" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="ItemRecordID" HeaderText="ItemRecordID" />
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:HiddenField ID="hdnItemOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="CLassID" HeaderText="ClassID" />
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteItem" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("ItemRecordID") %>' Text="Delete" /><asp:LinkButton ID="lnkNewItem" runat="server" CommandName="AddNewItem" Text="Add" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="ItemRecordID" HeaderText="ItemRecordID" SortExpression="ItemRecordID" />
+<asp:TemplateField HeaderText="" SortExpression="Mode"><ItemTemplate><asp:HiddenField ID="hdnItemOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="CLassID" HeaderText="ClassID" SortExpression="CLassID" />
+<asp:TemplateField HeaderText="" SortExpression="ItemRecordID"><ItemTemplate><asp:LinkButton ID="lnkDeleteItem" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("ItemRecordID") %>' Text="Delete" /><asp:LinkButton ID="lnkNewItem" runat="server" CommandName="AddNewItem" Text="Add" /></ItemTemplate></asp:TemplateField>
 </Columns></asp:GridView>
 <asp:TextBox ID="txtItemExpAcct" runat="server" />
 <asp:Image ID="imgItemExpenseAccountID" runat="server" />
@@ -151,18 +151,18 @@
 <asp:CheckBox ID="chkToPrint" runat="server" />
 <asp:TextBox ID="txtCheckNo" runat="server" />
 <asp:GridView ID="gridAccountss" runat="server" AutoGenerateColumns="False" AllowSorting="True"><Columns>
-<asp:TemplateField HeaderText="Account"><ItemTemplate><asp:TextBox ID="txtAccountID" runat="server" Text='<%# Eval("DebitAccountID") %>' /><asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Amount"><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" Text='<%# Eval("DebitAmount") %>' /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" Text='<%# Eval("TransactionMemo") %>' /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Line"><ItemTemplate><asp:TextBox ID="txtName" runat="server" Text='<%# Eval("AccountLineID") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Account" SortExpression="DebitAccountID"><ItemTemplate><asp:TextBox ID="txtAccountID" runat="server" Text='<%# Eval("DebitAccountID") %>' /><asp:Image ID="imgListAccountID" runat="server" /><asp:HiddenField ID="hdnAccountID" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Amount" SortExpression="DebitAmount"><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" Text='<%# Eval("DebitAmount") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Memo" SortExpression="TransactionMemo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" Text='<%# Eval("TransactionMemo") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Line" SortExpression="AccountLineID"><ItemTemplate><asp:TextBox ID="txtName" runat="server" Text='<%# Eval("AccountLineID") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:Label ID="lblClassName" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="APTransDetailID" HeaderText="APTransDetailID" />
-<asp:BoundField DataField="CLassID" HeaderText="ClassID" />
+<asp:BoundField DataField="APTransDetailID" HeaderText="APTransDetailID" SortExpression="APTransDetailID" />
+<asp:BoundField DataField="CLassID" HeaderText="ClassID" SortExpression="CLassID" />
 <asp:TemplateField HeaderText="Class Name"><ItemTemplate></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkDeleteAccount" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("APTransDetailID") %>' Text="Delete" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="" SortExpression="APTransDetailID"><ItemTemplate><asp:LinkButton ID="lnkDeleteAccount" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("APTransDetailID") %>' Text="Delete" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkAddAccount" runat="server" CommandName="AddNewAccount" Text="Add" /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:HiddenField ID="hdnOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="AccountLineID" HeaderText="AccountLineID" />
+<asp:TemplateField HeaderText="" SortExpression="Mode"><ItemTemplate><asp:HiddenField ID="hdnOperationMode" runat="server" Value='<%# Eval("Mode") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="AccountLineID" HeaderText="AccountLineID" SortExpression="AccountLineID" />
 </Columns></asp:GridView>
 <asp:DropDownList ID="ddClassAcct" runat="server" />
 <asp:HiddenField ID="hdnPrevBankAccount" runat="server" />
@@ -230,16 +230,16 @@
 <div id="divGridPaidBills" runat="server"></div>
 <asp:GridView ID="gridPaidBills" runat="server" AutoGenerateColumns="False" AllowSorting="true"><Columns>
 <asp:TemplateField HeaderText=""><ItemTemplate><asp:CheckBox ID="chkSelPaidBill" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="Bill Number" HeaderText="Bill Number" />
-<asp:BoundField DataField="Due Date" HeaderText="Due Date" />
-<asp:BoundField DataField="Vendor" HeaderText="Vendor" />
-<asp:BoundField DataField="Bill Amount" HeaderText="Bill Amount" />
-<asp:BoundField DataField="Amount Due" HeaderText="Amount Due" />
-<asp:TemplateField HeaderText="Pay Amount"><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" Text='<%# Eval("Pay Amount") %>' /><asp:HiddenField ID="hdnPrevAmountDue" runat="server" /><asp:HiddenField ID="hdnAmountDueUpdated" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="Bill Number" HeaderText="Bill Number" SortExpression="Bill Number" />
+<asp:BoundField DataField="Due Date" HeaderText="Due Date" SortExpression="Due Date" />
+<asp:BoundField DataField="Vendor" HeaderText="Vendor" SortExpression="Vendor" />
+<asp:BoundField DataField="Bill Amount" HeaderText="Bill Amount" SortExpression="Bill Amount" />
+<asp:BoundField DataField="Amount Due" HeaderText="Amount Due" SortExpression="Amount Due" />
+<asp:TemplateField HeaderText="Pay Amount" SortExpression="Pay Amount"><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" Text='<%# Eval("Pay Amount") %>' /><asp:HiddenField ID="hdnPrevAmountDue" runat="server" /><asp:HiddenField ID="hdnAmountDueUpdated" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Discount"><ItemTemplate><asp:ImageButton ID="imgDiscount" runat="server" CommandArgument="SelectDiscountRow" /><asp:HiddenField ID="hdnPrevDiscountAmt" runat="server" /><asp:HiddenField ID="hdnIsAmountDueUpdated" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField DataField="VendorBillID" HeaderText="VendorBillID" />
-<asp:BoundField DataField="ApTransactionID" HeaderText="ApTransactionID" />
-<asp:BoundField DataField="BillDate" HeaderText="BillDate" />
+<asp:BoundField DataField="VendorBillID" HeaderText="VendorBillID" SortExpression="VendorBillID" />
+<asp:BoundField DataField="ApTransactionID" HeaderText="ApTransactionID" SortExpression="ApTransactionID" />
+<asp:BoundField DataField="BillDate" HeaderText="BillDate" SortExpression="BillDate" />
 </Columns></asp:GridView>
 <asp:TextBox ID="txtAccountMemo" runat="server" />
 <asp:TextBox ID="txtItemDescription" runat="server" />

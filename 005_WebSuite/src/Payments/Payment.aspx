@@ -22,19 +22,19 @@
 <asp:DataGrid ID="gridPreviousPayments" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
 <asp:ButtonColumn CommandName="Select" Text="Select" />
-<asp:BoundColumn HeaderText="Invoice" DataField="TransactionInvNum" />
-<asp:BoundColumn HeaderText="Pay ID" DataField="PayID" />
-<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" />
-<asp:BoundColumn HeaderText="Date" DataField="PayDate" />
-<asp:BoundColumn HeaderText="Amount" DataField="PayAmt" />
-<asp:BoundColumn HeaderText="Applied" DataField="TransactionPayAmtApplied" />
-<asp:BoundColumn HeaderText="PaymentID" DataField="PaymentID" />
-<asp:BoundColumn HeaderText="PayRef" DataField="PayRef" />
-<asp:BoundColumn HeaderText="PayMethod" DataField="PayMethod" />
-<asp:BoundColumn HeaderText="PayMemo" DataField="PayMemo" />
-<asp:BoundColumn HeaderText="PayRetainer" DataField="PayRetainer" />
-<asp:BoundColumn HeaderText="IsVoid" DataField="IsVoid" />
-<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
+<asp:BoundColumn HeaderText="Invoice" DataField="TransactionInvNum" SortExpression="TransactionInvNum" />
+<asp:BoundColumn HeaderText="Pay ID" DataField="PayID" SortExpression="PayID" />
+<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" SortExpression="ClientID" />
+<asp:BoundColumn HeaderText="Date" DataField="PayDate" SortExpression="PayDate" />
+<asp:BoundColumn HeaderText="Amount" DataField="PayAmt" SortExpression="PayAmt" />
+<asp:BoundColumn HeaderText="Applied" DataField="TransactionPayAmtApplied" SortExpression="TransactionPayAmtApplied" />
+<asp:BoundColumn HeaderText="PaymentID" DataField="PaymentID" SortExpression="PaymentID" />
+<asp:BoundColumn HeaderText="PayRef" DataField="PayRef" SortExpression="PayRef" />
+<asp:BoundColumn HeaderText="PayMethod" DataField="PayMethod" SortExpression="PayMethod" />
+<asp:BoundColumn HeaderText="PayMemo" DataField="PayMemo" SortExpression="PayMemo" />
+<asp:BoundColumn HeaderText="PayRetainer" DataField="PayRetainer" SortExpression="PayRetainer" />
+<asp:BoundColumn HeaderText="IsVoid" DataField="IsVoid" SortExpression="IsVoid" />
+<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" SortExpression="ProjectID" />
 </Columns>
 </asp:DataGrid>
 <asp:Image ID="ImageProgressBars" runat="server" />

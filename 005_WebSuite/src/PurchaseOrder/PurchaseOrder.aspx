@@ -111,18 +111,18 @@
 <asp:DataGrid ID="GridPODetail" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowCustomPaging="true" AllowSorting="true">
 <Columns>
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="imgSelect" runat="server" CommandName="Select" CommandArgument="SelectRow" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="PODetailID" DataField="PODetailID" />
-<asp:BoundColumn HeaderText="POID" DataField="POID" />
-<asp:BoundColumn HeaderText="Memo" DataField="PODMemo" />
-<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
-<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" />
-<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" />
-<asp:BoundColumn HeaderText="Description" DataField="Description" />
-<asp:BoundColumn HeaderText="Units" DataField="Units" />
-<asp:BoundColumn HeaderText="Rate" DataField="Rate" />
-<asp:BoundColumn HeaderText="Amount" DataField="Amount" />
-<asp:BoundColumn HeaderText="Line" DataField="LineNumber" />
-<asp:BoundColumn HeaderText="S/E" DataField="ItemType" />
+<asp:BoundColumn HeaderText="PODetailID" DataField="PODetailID" SortExpression="PODetailID" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" SortExpression="POID" />
+<asp:BoundColumn HeaderText="Memo" DataField="PODMemo" SortExpression="PODMemo" />
+<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" SortExpression="ProjectID" />
+<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" SortExpression="ClientID" />
+<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" SortExpression="ItemID" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" SortExpression="Description" />
+<asp:BoundColumn HeaderText="Units" DataField="Units" SortExpression="Units" />
+<asp:BoundColumn HeaderText="Rate" DataField="Rate" SortExpression="Rate" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" SortExpression="Amount" />
+<asp:BoundColumn HeaderText="Line" DataField="LineNumber" SortExpression="LineNumber" />
+<asp:BoundColumn HeaderText="S/E" DataField="ItemType" SortExpression="ItemType" />
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="imgDeleteButton" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
 </Columns>
 </asp:DataGrid>

@@ -90,30 +90,30 @@
 <Columns>
 <asp:TemplateColumn HeaderText="Type"><ItemTemplate><asp:ImageButton ID="imgSelect" runat="server" CommandName="Select" CommandArgument="SelectRow" /><asp:Image ID="imgSubmit" runat="server" /><asp:LinkButton ID="imgAttachments" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText=""><ItemTemplate> <asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Date" DataField="dDate" />
-<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
-<asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" />
-<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" />
-<asp:BoundColumn HeaderText="Description" DataField="Description" />
-<asp:BoundColumn HeaderText="Units" DataField="Units" />
-<asp:BoundColumn HeaderText="Cost" DataField="Cost" />
-<asp:BoundColumn HeaderText="Mark Up" DataField="MarkUp" />
-<asp:BoundColumn HeaderText="Amount" DataField="Amount" />
-<asp:BoundColumn HeaderText="gID" DataField="gID" />
-<asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" />
+<asp:BoundColumn HeaderText="Date" DataField="dDate" SortExpression="dDate" />
+<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" SortExpression="ProjectID" />
+<asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" SortExpression="ProjectName" />
+<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" SortExpression="ItemID" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" SortExpression="Description" />
+<asp:BoundColumn HeaderText="Units" DataField="Units" SortExpression="Units" />
+<asp:BoundColumn HeaderText="Cost" DataField="Cost" SortExpression="Cost" />
+<asp:BoundColumn HeaderText="Mark Up" DataField="MarkUp" SortExpression="MarkUp" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" SortExpression="Amount" />
+<asp:BoundColumn HeaderText="gID" DataField="gID" SortExpression="gID" />
+<asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" SortExpression="BillStatus" />
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="btnDel" runat="server" Enabled="false" OnClick="btnDel_Click" /><asp:LinkButton ID="btnDel2" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="S/E"><ItemTemplate><asp:CheckBox ID="chkService" runat="server" Checked='<%# !(Eval("IsService") is System.DBNull) && System.Convert.ToInt32(Eval("IsService")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Xtra"><ItemTemplate><asp:CheckBox ID="chkXtrag" runat="server" Checked='<%# !(Eval("Xtra") is System.DBNull) && System.Convert.ToInt32(Eval("Xtra")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# !(Eval("Billable") is System.DBNull) && System.Convert.ToInt32(Eval("Billable")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Type" DataField="Type" />
-<asp:BoundColumn HeaderText="Status" DataField="ApprovalStatus" />
-<asp:BoundColumn HeaderText="TransactionID" DataField="TransactionID" />
-<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
-<asp:BoundColumn HeaderText="bMemo" DataField="bMemo" />
-<asp:BoundColumn HeaderText="Classification" DataField="Classification" />
-<asp:BoundColumn HeaderText="PurchaseTaxRate" DataField="PurchaseTaxRate" />
-<asp:BoundColumn HeaderText="ClassID" DataField="ClassID" />
-<asp:BoundColumn HeaderText="EmployeeID" DataField="EmployeeID" />
+<asp:TemplateColumn HeaderText="S/E" SortExpression="IsService"><ItemTemplate><asp:CheckBox ID="chkService" runat="server" Checked='<%# !(Eval("IsService") is System.DBNull) && System.Convert.ToInt32(Eval("IsService")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Xtra" SortExpression="Xtra"><ItemTemplate><asp:CheckBox ID="chkXtrag" runat="server" Checked='<%# !(Eval("Xtra") is System.DBNull) && System.Convert.ToInt32(Eval("Xtra")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Billable" SortExpression="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# !(Eval("Billable") is System.DBNull) && System.Convert.ToInt32(Eval("Billable")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Type" DataField="Type" SortExpression="Type" />
+<asp:BoundColumn HeaderText="Status" DataField="ApprovalStatus" SortExpression="ApprovalStatus" />
+<asp:BoundColumn HeaderText="TransactionID" DataField="TransactionID" SortExpression="TransactionID" />
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" SortExpression="VendorBillID" />
+<asp:BoundColumn HeaderText="bMemo" DataField="bMemo" SortExpression="bMemo" />
+<asp:BoundColumn HeaderText="Classification" DataField="Classification" SortExpression="Classification" />
+<asp:BoundColumn HeaderText="PurchaseTaxRate" DataField="PurchaseTaxRate" SortExpression="PurchaseTaxRate" />
+<asp:BoundColumn HeaderText="ClassID" DataField="ClassID" SortExpression="ClassID" />
+<asp:BoundColumn HeaderText="EmployeeID" DataField="EmployeeID" SortExpression="EmployeeID" />
 </Columns>
 </asp:DataGrid>
 <div id="divVBAccount" runat="server"></div>
@@ -132,20 +132,20 @@
 <asp:Panel ID="pnlGridPreviousVBs" runat="server" />
 <asp:DataGrid ID="gridPreviousVBs" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText="Status"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
-<asp:TemplateColumn HeaderText="Bill Number"><ItemTemplate><asp:LinkButton ID="LnkBillNumber" runat="server" CommandName="Select" Text='<%# Eval("BillNumber") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Bill Date" DataField="BillDate" />
-<asp:BoundColumn HeaderText="VendorID" DataField="VendorID" />
-<asp:BoundColumn HeaderText="Amount" DataField="VBAmount" />
-<asp:BoundColumn HeaderText="Paid" DataField="PaidAmount" />
-<asp:BoundColumn HeaderText="Due Date" DataField="BillDueDate" />
-<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" />
-<asp:BoundColumn HeaderText="POID" DataField="POID" />
-<asp:BoundColumn HeaderText="Reference" DataField="BillRef" />
-<asp:BoundColumn HeaderText="Payment Date" DataField="PaymentDate" />
+<asp:TemplateColumn HeaderText="Status" SortExpression="ApprovalStatus"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" SortExpression="VendorBillID" />
+<asp:TemplateColumn HeaderText="Bill Number" SortExpression="BillNumber"><ItemTemplate><asp:LinkButton ID="LnkBillNumber" runat="server" CommandName="Select" Text='<%# Eval("BillNumber") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Bill Date" DataField="BillDate" SortExpression="BillDate" />
+<asp:BoundColumn HeaderText="VendorID" DataField="VendorID" SortExpression="VendorID" />
+<asp:BoundColumn HeaderText="Amount" DataField="VBAmount" SortExpression="VBAmount" />
+<asp:BoundColumn HeaderText="Paid" DataField="PaidAmount" SortExpression="PaidAmount" />
+<asp:BoundColumn HeaderText="Due Date" DataField="BillDueDate" SortExpression="BillDueDate" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" SortExpression="PONumber" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" SortExpression="POID" />
+<asp:BoundColumn HeaderText="Reference" DataField="BillRef" SortExpression="BillRef" />
+<asp:BoundColumn HeaderText="Payment Date" DataField="PaymentDate" SortExpression="PaymentDate" />
 <asp:TemplateColumn HeaderText="" />
-<asp:BoundColumn HeaderText="Linked" DataField="Linked" />
+<asp:BoundColumn HeaderText="Linked" DataField="Linked" SortExpression="Linked" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="pnlPODetails" runat="server" />
@@ -194,8 +194,8 @@
 <asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
 <asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
-<asp:BoundColumn HeaderText="gID" DataField="gID" />
+<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" SortExpression="ProjectID" />
+<asp:BoundColumn HeaderText="gID" DataField="gID" SortExpression="gID" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="PnlUnbilledTes" runat="server" />
