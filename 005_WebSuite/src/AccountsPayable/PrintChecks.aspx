@@ -18,7 +18,10 @@
 <asp:DropDownList ID="ddCheckStyle" runat="server" />
 <div id="divChecksToPrint" runat="server"></div>
 <asp:GridView ID="gridChecks" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True"><Columns>
-<asp:TemplateField><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" AutoPostBack="True" OnCheckedChanged="chkSelectHeader_CheckedChanged" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" AutoPostBack="True" OnCheckedChanged="chkSelected_CheckedChanged" /><asp:TextBox ID="txtCheckNum" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><HeaderTemplate><asp:CheckBox ID="chkSelectHeader" runat="server" AutoPostBack="True" OnCheckedChanged="chkSelectHeader_CheckedChanged" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" AutoPostBack="True" OnCheckedChanged="chkSelected_CheckedChanged" Checked='<%# System.Convert.ToInt32(Eval("SEL")) == 1 %>' /><asp:TextBox ID="txtCheckNum" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="CheckDate" HeaderText="Date" SortExpression="CheckDate" />
+<asp:BoundField DataField="PayeeFullName" HeaderText="Payee" SortExpression="PayeeFullName" />
+<asp:BoundField DataField="Amount" HeaderText="Amount" SortExpression="Amount" />
 </Columns></asp:GridView>
 <asp:TextBox ID="txtCheckNumberPrompt" runat="server" />
 <asp:LinkButton ID="lnkSaveYes" runat="server" />
