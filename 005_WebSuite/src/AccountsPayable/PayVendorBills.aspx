@@ -57,17 +57,17 @@
 <asp:Label ID="lblEndingBal" runat="server" />
 <asp:TextBox ID="txtPaymentDate" runat="server" />
 <asp:DataGrid ID="gridPayBills" runat="server" AutoGenerateColumns="False" AllowSorting="True" AllowPaging="True" ShowFooter="True"><Columns>
-<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectAllPayBills" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelectPayBill" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelectAllPayBills" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSelectPayBill" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Bill Number" HeaderText="Bill Number" SortExpression="Bill Number" />
 <asp:BoundColumn DataField="Due Date" HeaderText="Due Date" SortExpression="Due Date" />
 <asp:BoundColumn DataField="Vendor ID" HeaderText="Vendor ID" SortExpression="Vendor ID" />
 <asp:BoundColumn DataField="Ref" HeaderText="Ref" SortExpression="Ref" />
 <asp:BoundColumn DataField="Aged Days" HeaderText="Aged Days" SortExpression="Aged Days" />
-<asp:TemplateColumn HeaderText="Amount Due"><ItemTemplate><asp:Label ID="lblAmountDue" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalAmountDue" runat="server" /></FooterTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Discount"><ItemTemplate></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalDiscount" runat="server" /></FooterTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Credits"><ItemTemplate><asp:Label ID="lblCredits" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalCredits" runat="server" /></FooterTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Pay Amount"><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalPayAmtGrid" runat="server" /></FooterTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Amount Due"><ItemTemplate><asp:Label ID="lblAmountDue" runat="server" Text='<%# Eval("Amount Due") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalAmountDue" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Discount"><ItemTemplate><asp:Label ID="lblDiscount" runat="server" Text='<%# Eval("Discount") %>' /><asp:LinkButton ID="lnkDiscount" runat="server" CommandName="Select" CommandArgument="SelectDiscountRow" Text="..." /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalDiscount" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Credits"><ItemTemplate><asp:Label ID="lblCredits" runat="server" Text='<%# Eval("Credits") %>' /><asp:LinkButton ID="lnkCredits" runat="server" CommandName="Select" CommandArgument="SelectCreditRow" Text="..." /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalCredits" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Pay Amount"><ItemTemplate><asp:TextBox ID="txtPayAmtGrid" runat="server" Text='<%# Eval("Pay Amount") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalPayAmtGrid" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Memo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" Text='<%# Eval("Memo") %>' /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:LinkButton ID="imgAttachments" runat="server" /><asp:Image ID="imgSubmit" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="CreditAvailable" HeaderText="CreditAvailable" SortExpression="CreditAvailable" />
 <asp:BoundColumn DataField="VendorBillID" HeaderText="VendorBillID" SortExpression="VendorBillID" />
@@ -78,7 +78,7 @@
 <asp:BoundColumn DataField="Check Date" HeaderText="Check Date" SortExpression="Check Date" />
 <asp:BoundColumn DataField="Check Number" HeaderText="Check Number" SortExpression="Check Number" />
 <asp:BoundColumn DataField="Payee" HeaderText="Payee" SortExpression="Payee" />
-<asp:TemplateColumn HeaderText="Amount"><ItemTemplate><asp:Label ID="lblPreAmount" runat="server" /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalPreAmount" runat="server" /></FooterTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Amount" SortExpression="Amount"><ItemTemplate><asp:Label ID="lblPreAmount" runat="server" Text='<%# Eval("Amount") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblTotalPreAmount" runat="server" /></FooterTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Memo" HeaderText="Memo" SortExpression="Memo" />
 <asp:BoundColumn DataField="BillNumber" HeaderText="Bill Number" SortExpression="BillNumber" />
 <asp:BoundColumn DataField="BillDueDate" HeaderText="Due Date" SortExpression="BillDueDate" />
