@@ -356,7 +356,7 @@ Partial Public Class APWriteChecks
             Dim lc_AccountHiddenField As HiddenField = CType(e.Row.FindControl("hdnAccountID"), HiddenField)
 
             Dim ls_ClassName As String
-            ls_ClassName = e.Row.Cells(7).Text.Replace("&nbsp;", "")
+            ls_ClassName = e.Row.Cells(6).Text.Replace("&nbsp;", "")
 
             lc_AccountTextBox.Attributes.Add("onkeyup", "javascript:if(this.value.indexOf('[')>=0)this.value='';GetItemsGeneral(this,event,'../TimeExpense/Script/EmpVen_Engine.aspx?','BankAccounts','false','','" & lc_AccountTextBox.ClientID & "','" & CType(e.Row.FindControl("hdnAccountID"), HiddenField).ClientID & "','0',true,'',true);") 'BankAccounts
             lc_AccountTextBox.Attributes.Add("autocomplete", "off")

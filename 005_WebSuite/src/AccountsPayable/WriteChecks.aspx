@@ -107,7 +107,7 @@
 <asp:TemplateField HeaderText="Project" SortExpression="ProjectID"><ItemTemplate><asp:TextBox ID="txtProjectID" runat="server" Text='<%# Eval("ProjectID") %>' /><asp:Image ID="imgListProjectID" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Qty" SortExpression="ItemQuantity"><ItemTemplate><asp:TextBox ID="txtQuantity" runat="server" Text='<%# Eval("ItemQuantity") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Cost" SortExpression="ItemCost"><ItemTemplate><asp:TextBox ID="txtCost" runat="server" Text='<%# Eval("ItemCost") %>' /></ItemTemplate></asp:TemplateField>
-<asp:TemplateField HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Billable" SortExpression="ItemBillable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# !(Eval("ItemBillable") is System.DBNull) && System.Convert.ToInt32(Eval("ItemBillable")) != 0 %>' /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ItemAmount" HeaderText="Amount" SortExpression="ItemAmount" />
 <asp:TemplateField HeaderText="Expense Account" SortExpression="Account"><ItemTemplate><asp:TextBox ID="txtExpenseAccountID" runat="server" Text='<%# Eval("Account") %>' /><asp:Image ID="imgListExpenseAccountID" runat="server" /><asp:HiddenField ID="hdnExpenseAccountID" runat="server" Value='<%# Eval("Account") %>' /></ItemTemplate></asp:TemplateField>
 <asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddItemClass" runat="server" /><asp:Label ID="lblItemClassName" runat="server" /></ItemTemplate></asp:TemplateField>
