@@ -101,7 +101,11 @@
 <asp:TextBox ID="txtDiscountAmt" runat="server" />
 <asp:DropDownList ID="ddDiscountAcct" runat="server" />
 <asp:GridView ID="gridCredit" runat="server" AutoGenerateColumns="False"><Columns>
-<asp:TemplateField><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" /><asp:TextBox ID="txtApplyCredit" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><asp:CheckBox ID="chkSelected" runat="server" Checked='<%# !(Eval("SEL") is System.DBNull) && System.Convert.ToInt32(Eval("SEL")) == 1 %>' /><asp:TextBox ID="txtApplyCredit" runat="server" Text='<%# Eval("AmounttoUse") %>' /></ItemTemplate></asp:TemplateField>
+<asp:BoundField DataField="TransactionDate" HeaderText="Date" />
+<asp:BoundField DataField="Ref" HeaderText="Ref" />
+<asp:BoundField DataField="Amount" HeaderText="Amount" />
+<asp:BoundField DataField="CreditBalance" HeaderText="Balance" />
 </Columns></asp:GridView>
 <asp:LinkButton ID="lnkDeleteYes" runat="server" />
 <asp:LinkButton ID="lnkDeleteNo" runat="server" />

@@ -193,7 +193,12 @@
 <asp:HiddenField ID="HiddenFieldUnbilledTE" runat="server" />
 <asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" Value='<%# Eval("Type") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Date" DataField="dDate" SortExpression="dDate" />
+<asp:BoundColumn HeaderText="Item" DataField="ItemID" SortExpression="ItemID" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" SortExpression="Description" />
+<asp:BoundColumn HeaderText="Units" DataField="Units" SortExpression="Units" />
+<asp:BoundColumn HeaderText="Cost" DataField="Cost" SortExpression="Cost" />
 <asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" SortExpression="ProjectID" />
 <asp:BoundColumn HeaderText="gID" DataField="gID" SortExpression="gID" />
 </Columns>
