@@ -22,19 +22,19 @@
 <asp:DataGrid ID="gridPreviousPayments" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
 <asp:ButtonColumn CommandName="Select" Text="Select" />
-<asp:BoundColumn HeaderText="Invoice" DataField="TransactionInvNum" />
-<asp:BoundColumn HeaderText="Pay ID" DataField="PayID" />
-<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" />
-<asp:BoundColumn HeaderText="Date" DataField="PayDate" />
-<asp:BoundColumn HeaderText="Amount" DataField="PayAmt" />
-<asp:BoundColumn HeaderText="Applied" DataField="TransactionPayAmtApplied" />
-<asp:BoundColumn HeaderText="PaymentID" DataField="PaymentID" />
-<asp:BoundColumn HeaderText="PayRef" DataField="PayRef" />
-<asp:BoundColumn HeaderText="PayMethod" DataField="PayMethod" />
-<asp:BoundColumn HeaderText="PayMemo" DataField="PayMemo" />
-<asp:BoundColumn HeaderText="PayRetainer" DataField="PayRetainer" />
-<asp:BoundColumn HeaderText="IsVoid" DataField="IsVoid" />
-<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
+<asp:BoundColumn HeaderText="Invoice" DataField="TransactionInvNum" SortExpression="TransactionInvNum" />
+<asp:BoundColumn HeaderText="Pay ID" DataField="PayID" SortExpression="PayID" />
+<asp:BoundColumn HeaderText="Client ID" DataField="ClientID" SortExpression="ClientID" />
+<asp:BoundColumn HeaderText="Date" DataField="PayDate" SortExpression="PayDate" />
+<asp:BoundColumn HeaderText="Amount" DataField="PayAmt" SortExpression="PayAmt" />
+<asp:BoundColumn HeaderText="Applied" DataField="TransactionPayAmtApplied" SortExpression="TransactionPayAmtApplied" />
+<asp:BoundColumn HeaderText="PaymentID" DataField="PaymentID" SortExpression="PaymentID" />
+<asp:BoundColumn HeaderText="PayRef" DataField="PayRef" SortExpression="PayRef" />
+<asp:BoundColumn HeaderText="PayMethod" DataField="PayMethod" SortExpression="PayMethod" />
+<asp:BoundColumn HeaderText="PayMemo" DataField="PayMemo" SortExpression="PayMemo" />
+<asp:BoundColumn HeaderText="PayRetainer" DataField="PayRetainer" SortExpression="PayRetainer" />
+<asp:BoundColumn HeaderText="IsVoid" DataField="IsVoid" SortExpression="IsVoid" />
+<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" SortExpression="ProjectID" />
 </Columns>
 </asp:DataGrid>
 <asp:Image ID="ImageProgressBars" runat="server" />
@@ -84,7 +84,7 @@
 <Columns>
 <asp:TemplateColumn HeaderText="Apply"><ItemTemplate><asp:CheckBox ID="chkSelInv" runat="server" /><asp:ImageButton ID="imgDetails" runat="server" CommandName="View_Details" /><asp:LinkButton ID="lstProjJournal" runat="server" /><asp:HiddenField ID="hdnIsNegativeInvoice" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Amount Applied"><ItemTemplate> <asp:TextBox ID="txtAmntApp" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="LateFee Applied" DataField="" />
+<asp:TemplateColumn HeaderText="LateFee Applied" />
 <asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
 <asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" />
 <asp:BoundColumn HeaderText="Invoice No" DataField="InvNum" />
@@ -92,14 +92,14 @@
 <asp:BoundColumn HeaderText="Net Bill" DataField="NetBill" />
 <asp:BoundColumn HeaderText="Paid" DataField="Paid" />
 <asp:BoundColumn HeaderText="Balance" DataField="Bal" />
-<asp:BoundColumn HeaderText="Late Fee" DataField="" />
+<asp:TemplateColumn HeaderText="Late Fee" />
 <asp:BoundColumn HeaderText="Foreign" DataField="Foreign" />
 <asp:BoundColumn HeaderText="Multiplier" DataField="Multiplier" />
 <asp:BoundColumn HeaderText="RetainageAmount" DataField="RetainageAmount" />
 <asp:BoundColumn HeaderText="IsLateFeeInvoice" DataField="IsLateFeeInvoice" />
 <asp:BoundColumn HeaderText="ARAccountID" DataField="ARAccountID" />
-<asp:BoundColumn HeaderText="PreviousApplied" DataField="" />
-<asp:BoundColumn HeaderText="AmountApplied" DataField="" />
+<asp:BoundColumn HeaderText="cInvRetainerAmtApplied" DataField="cInvRetainerAmtApplied" />
+<asp:BoundColumn HeaderText="cTransactionInvDiscount" DataField="cTransactionInvDiscount" />
 </Columns>
 </asp:DataGrid>
 <asp:TextBox ID="lblJsRtn" runat="server" />

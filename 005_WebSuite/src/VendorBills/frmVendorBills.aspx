@@ -28,7 +28,7 @@
 <asp:DropDownList ID="ddAcctPayable" runat="server"></asp:DropDownList>
 <asp:Label ID="lblVendorID" runat="server" />
 <asp:Label ID="lblDate" runat="server" />
-<asp:TextBox ID="txtDate" runat="server" />
+<asp:TextBox ID="txtDate" runat="server" AutoPostBack="true" />
 <asp:Label ID="lblMemo" runat="server" />
 <asp:Label ID="lblBillNo" runat="server" />
 <asp:TextBox ID="txtBillNo" runat="server" />
@@ -90,62 +90,62 @@
 <Columns>
 <asp:TemplateColumn HeaderText="Type"><ItemTemplate><asp:ImageButton ID="imgSelect" runat="server" CommandName="Select" CommandArgument="SelectRow" /><asp:Image ID="imgSubmit" runat="server" /><asp:LinkButton ID="imgAttachments" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText=""><ItemTemplate> <asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Date" DataField="dDate" />
-<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" />
-<asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" />
-<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" />
-<asp:BoundColumn HeaderText="Description" DataField="Description" />
-<asp:BoundColumn HeaderText="Units" DataField="Units" />
-<asp:BoundColumn HeaderText="Cost" DataField="Cost" />
-<asp:BoundColumn HeaderText="Mark Up" DataField="MarkUp" />
-<asp:BoundColumn HeaderText="Amount" DataField="Amount" />
-<asp:BoundColumn HeaderText="gID" DataField="gID" />
-<asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" />
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="btnDel" runat="server" CommandName="Select" CommandArgument="DeleteRow" OnClick="btnDel_Click" /><asp:LinkButton ID="btnDel2" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="S/E"><ItemTemplate><asp:CheckBox ID="chkService" runat="server" Checked='<%# !(Eval("IsService") is System.DBNull) && System.Convert.ToInt32(Eval("IsService")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Xtra"><ItemTemplate><asp:CheckBox ID="chkXtrag" runat="server" Checked='<%# !(Eval("Xtra") is System.DBNull) && System.Convert.ToInt32(Eval("Xtra")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# !(Eval("Billable") is System.DBNull) && System.Convert.ToInt32(Eval("Billable")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Type" DataField="Type" />
-<asp:BoundColumn HeaderText="Status" DataField="ApprovalStatus" />
-<asp:BoundColumn HeaderText="TransactionID" DataField="TransactionID" />
-<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
-<asp:BoundColumn HeaderText="bMemo" DataField="bMemo" />
-<asp:BoundColumn HeaderText="Classification" DataField="Classification" />
-<asp:BoundColumn HeaderText="PurchaseTaxRate" DataField="PurchaseTaxRate" />
-<asp:BoundColumn HeaderText="ClassID" DataField="ClassID" />
-<asp:BoundColumn HeaderText="EmployeeID" DataField="EmployeeID" />
+<asp:BoundColumn HeaderText="Date" DataField="dDate" SortExpression="dDate" />
+<asp:BoundColumn HeaderText="Project ID" DataField="ProjectID" SortExpression="ProjectID" />
+<asp:BoundColumn HeaderText="Project Name" DataField="ProjectName" SortExpression="ProjectName" />
+<asp:BoundColumn HeaderText="Item ID" DataField="ItemID" SortExpression="ItemID" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" SortExpression="Description" />
+<asp:BoundColumn HeaderText="Units" DataField="Units" SortExpression="Units" />
+<asp:BoundColumn HeaderText="Cost" DataField="Cost" SortExpression="Cost" />
+<asp:BoundColumn HeaderText="Mark Up" DataField="MarkUp" SortExpression="MarkUp" />
+<asp:BoundColumn HeaderText="Amount" DataField="Amount" SortExpression="Amount" />
+<asp:BoundColumn HeaderText="gID" DataField="gID" SortExpression="gID" />
+<asp:BoundColumn HeaderText="BillStatus" DataField="BillStatus" SortExpression="BillStatus" />
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="btnDel" runat="server" Enabled="false" OnClick="btnDel_Click" /><asp:LinkButton ID="btnDel2" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="S/E" SortExpression="IsService"><ItemTemplate><asp:CheckBox ID="chkService" runat="server" Checked='<%# !(Eval("IsService") is System.DBNull) && System.Convert.ToInt32(Eval("IsService")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Xtra" SortExpression="Xtra"><ItemTemplate><asp:CheckBox ID="chkXtrag" runat="server" Checked='<%# !(Eval("Xtra") is System.DBNull) && System.Convert.ToInt32(Eval("Xtra")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Billable" SortExpression="Billable"><ItemTemplate><asp:CheckBox ID="chkBillable" runat="server" Checked='<%# !(Eval("Billable") is System.DBNull) && System.Convert.ToInt32(Eval("Billable")) != 0 %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Type" DataField="Type" SortExpression="Type" />
+<asp:BoundColumn HeaderText="Status" DataField="ApprovalStatus" SortExpression="ApprovalStatus" />
+<asp:BoundColumn HeaderText="TransactionID" DataField="TransactionID" SortExpression="TransactionID" />
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" SortExpression="VendorBillID" />
+<asp:BoundColumn HeaderText="bMemo" DataField="bMemo" SortExpression="bMemo" />
+<asp:BoundColumn HeaderText="Classification" DataField="Classification" SortExpression="Classification" />
+<asp:BoundColumn HeaderText="PurchaseTaxRate" DataField="PurchaseTaxRate" SortExpression="PurchaseTaxRate" />
+<asp:BoundColumn HeaderText="ClassID" DataField="ClassID" SortExpression="ClassID" />
+<asp:BoundColumn HeaderText="EmployeeID" DataField="EmployeeID" SortExpression="EmployeeID" />
 </Columns>
 </asp:DataGrid>
 <div id="divVBAccount" runat="server"></div>
-<asp:GridView ID="gridVBAccounts" runat="server" AutoGenerateColumns="false" AllowSorting="true">
+<asp:GridView ID="gridVBAccounts" runat="server" AutoGenerateColumns="false" AllowSorting="true" ShowFooter="true">
 <Columns>
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" /><asp:TextBox ID="txtAccountID" runat="server" /><asp:HiddenField ID="hdnRowAccountID" runat="server" /><asp:TextBox ID="txtMemo" runat="server" /><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:TextBox ID="txtACCTInactiveClass" runat="server" /><asp:HiddenField ID="hdnAcctInactiveClass" runat="server" /><asp:Label ID="lblgrdTActAmount" runat="server" /><asp:Label ID="lblClassName" runat="server" /><asp:Image ID="imgListAccountID" runat="server" /></ItemTemplate></asp:TemplateField>
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
-<asp:BoundField HeaderText="" DataField="" />
+<asp:TemplateField HeaderText="Account" SortExpression="AccountID"><ItemTemplate><asp:TextBox ID="txtAccountID" runat="server" Text='<%# Eval("AccountID") %>' /><asp:HiddenField ID="hdnRowAccountID" runat="server" Value='<%# Eval("AccountID") %>' /><asp:Image ID="imgListAccountID" runat="server" /></ItemTemplate><FooterTemplate><asp:LinkButton ID="lnkAddNewAccount" runat="server" CommandName="AddNewAccount" Text="Add" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Memo" SortExpression="TransactionMemo"><ItemTemplate><asp:TextBox ID="txtMemo" runat="server" Text='<%# Eval("TransactionMemo") %>' /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Amount" SortExpression="Amount"><ItemTemplate><asp:TextBox ID="txtAccountAmount" runat="server" Text='<%# Eval("Amount") %>' /></ItemTemplate><FooterTemplate><asp:Label ID="lblgrdTActAmount" runat="server" /></FooterTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText="Class"><ItemTemplate><asp:DropDownList ID="ddClassAcct" runat="server" /><asp:TextBox ID="txtACCTInactiveClass" runat="server" /><asp:HiddenField ID="hdnAcctInactiveClass" runat="server" /><asp:Label ID="lblClassName" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField><ItemTemplate><asp:LinkButton ID="lnkDeleteRow" runat="server" CommandName="DeleteRow" CommandArgument='<%# Eval("VendorBillDetailID") %>' Text="Delete" /></ItemTemplate></asp:TemplateField>
+<asp:BoundField HeaderText="VendorBillDetailID" DataField="VendorBillDetailID" />
+<asp:BoundField HeaderText="ClassID" DataField="ClassID" />
 </Columns>
 </asp:GridView>
 <asp:LinkButton ID="lnkAccountNew" runat="server" />
 <asp:Panel ID="pnlGridPreviousVBs" runat="server" />
 <asp:DataGrid ID="gridPreviousVBs" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Linked" DataField="Linked" />
-<asp:TemplateColumn HeaderText="Bill Number"><ItemTemplate><asp:LinkButton ID="LnkBillNumber" runat="server" CommandName="Select" Text='<%# Eval("BillNumber") %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="Bill Date" DataField="BillDate" />
-<asp:BoundColumn HeaderText="VendorID" DataField="VendorID" />
-<asp:BoundColumn HeaderText="Amount" DataField="VBAmount" />
-<asp:BoundColumn HeaderText="Paid" DataField="PaidAmount" />
-<asp:BoundColumn HeaderText="Due Date" DataField="BillDueDate" />
-<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" />
-<asp:BoundColumn HeaderText="POID" DataField="POID" />
-<asp:BoundColumn HeaderText="Reference" DataField="BillRef" />
-<asp:BoundColumn HeaderText="Payment Date" DataField="PaymentDate" />
-<asp:BoundColumn HeaderText="Vendor Name" DataField="" />
-<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" />
+<asp:TemplateColumn HeaderText="Status" SortExpression="ApprovalStatus"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /><asp:HiddenField ID="HdnApprovalSatusValue" runat="server" Value='<%# Eval("ApprovalStatus") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="VendorBillID" DataField="VendorBillID" SortExpression="VendorBillID" />
+<asp:TemplateColumn HeaderText="Bill Number" SortExpression="BillNumber"><ItemTemplate><asp:LinkButton ID="LnkBillNumber" runat="server" CommandName="Select" Text='<%# Eval("BillNumber") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Bill Date" DataField="BillDate" SortExpression="BillDate" />
+<asp:BoundColumn HeaderText="VendorID" DataField="VendorID" SortExpression="VendorID" />
+<asp:BoundColumn HeaderText="Amount" DataField="VBAmount" SortExpression="VBAmount" />
+<asp:BoundColumn HeaderText="Paid" DataField="PaidAmount" SortExpression="PaidAmount" />
+<asp:BoundColumn HeaderText="Due Date" DataField="BillDueDate" SortExpression="BillDueDate" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" SortExpression="PONumber" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" SortExpression="POID" />
+<asp:BoundColumn HeaderText="Reference" DataField="BillRef" SortExpression="BillRef" />
+<asp:BoundColumn HeaderText="Payment Date" DataField="PaymentDate" SortExpression="PaymentDate" />
+<asp:TemplateColumn HeaderText="" />
+<asp:BoundColumn HeaderText="Linked" DataField="Linked" SortExpression="Linked" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="pnlPODetails" runat="server" />
@@ -162,17 +162,17 @@
 <asp:DataGrid ID="gridPORecv" runat="server" AutoGenerateColumns="false">
 <Columns>
 <asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" />
+<asp:BoundColumn HeaderText="PO Date" DataField="PODate" />
+<asp:BoundColumn HeaderText="POID" DataField="POID" />
 </Columns>
 </asp:DataGrid>
 <asp:DataGrid ID="gridPORecvItemDetails" runat="server" AutoGenerateColumns="false">
 <Columns>
 <asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
-<asp:BoundColumn HeaderText="" DataField="" />
+<asp:BoundColumn HeaderText="PO Number" DataField="PONumber" />
+<asp:BoundColumn HeaderText="PO Date" DataField="PODate" />
+<asp:BoundColumn HeaderText="POReceiveID" DataField="POReceiveID" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="pnlfrmTE" runat="server" />
@@ -193,9 +193,14 @@
 <asp:HiddenField ID="HiddenFieldUnbilledTE" runat="server" />
 <asp:DataGrid ID="grdFrmTE" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true">
 <Columns>
-<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" /></ItemTemplate></asp:TemplateColumn>
-<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" />
-<asp:BoundColumn HeaderText="gID" DataField="gID" />
+<asp:TemplateColumn HeaderText=""><HeaderTemplate><asp:CheckBox ID="chkSelAll" runat="server" /></HeaderTemplate><ItemTemplate><asp:CheckBox ID="chkSel" runat="server" /><asp:Image ID="imgType" runat="server" /><asp:HiddenField ID="hdnType" runat="server" Value='<%# Eval("Type") %>' /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn HeaderText="Date" DataField="dDate" SortExpression="dDate" />
+<asp:BoundColumn HeaderText="Item" DataField="ItemID" SortExpression="ItemID" />
+<asp:BoundColumn HeaderText="Description" DataField="Description" SortExpression="Description" />
+<asp:BoundColumn HeaderText="Units" DataField="Units" SortExpression="Units" />
+<asp:BoundColumn HeaderText="Cost" DataField="Cost" SortExpression="Cost" />
+<asp:BoundColumn HeaderText="ProjectID" DataField="ProjectID" SortExpression="ProjectID" />
+<asp:BoundColumn HeaderText="gID" DataField="gID" SortExpression="gID" />
 </Columns>
 </asp:DataGrid>
 <asp:Panel ID="PnlUnbilledTes" runat="server" />
