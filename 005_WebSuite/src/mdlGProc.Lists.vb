@@ -212,43 +212,7 @@ Partial Public Module mdlGProc
                 End If
 
             Case "DepositorsAP"
-                ' Active clients, employees and vendors, each row labelled with its kind.
-                Dim s As HttpSessionState = HttpContext.Current.Session
-                If jet Then
-                    lsSQL = "SELECT ClientID  , ClientID & ' |. ' & " _
-                                 & "IIF( IIF(  IsNULL(ClientCompany),IIF( ISNULL( ClientFName),'',ClientFName) + ' ' + " _
-                                 & "IIF( ISNULL( ClientLName),'',ClientLName)  , ClientCompany)=' ',ClientID , " _
-                                 & "IIF(  IsNULL(ClientCompany),IIF( ISNULL( ClientFName),'',ClientFName) + ' ' + " _
-                                 & "IIF( ISNULL( ClientLName),'',ClientLName)  , ClientCompany)) & ' |. ' &  '" & s("Client_CustomLabel") & "' AS ID " _
-                                 & " FROM Client WHERE Status = 'Active'"
-                    lsSQL &= " UNION ALL "
-                    lsSQL += "SELECT EmployeeID ,EmployeeID & ' |. ' & " _
-                                 & "IIF( IIF(  IsNULL(EmpCompany),IIF( ISNULL( EmpFName),'',EmpFName) + ' ' + " _
-                                 & "IIF( ISNULL( EmpLName),'',EmpLName)  , EmpCompany)=' ',EmployeeID , " _
-                                 & "IIF(  IsNULL(EmpCompany),IIF( ISNULL( EmpFName),'',EmpFName) + ' ' + " _
-                                 & "IIF( ISNULL( EmpLName),'',EmpLName)  , EmpCompany)) & ' |. ' &  '" & s("gs_Employee_CusLabels_0") & "'  " _
-                                 & " AS ID  FROM Employee WHERE isSUB = 0 AND Status = 'Active'"
-                    lsSQL &= " UNION ALL "
-                    lsSQL += "SELECT EmployeeID  ,EmployeeID & ' |. ' & " _
-                                 & "IIF( IIF(  IsNULL(EmpCompany),IIF( ISNULL( EmpFName),'',EmpFName) + ' ' + " _
-                                 & "IIF( ISNULL( EmpLName),'',EmpLName)  , EmpCompany)=' ',EmployeeID , " _
-                                 & "IIF(  IsNULL(EmpCompany),IIF( ISNULL( EmpFName),'',EmpFName) + ' ' + " _
-                                 & "IIF( ISNULL( EmpLName),'',EmpLName)  , EmpCompany))  & ' |. ' &  '" & s("VNDRCustonLabel") & "' " _
-                                 & " AS ID   FROM Employee WHERE isSUB <> 0 AND Status = 'Active'"
-                Else
-                    lsSQL = "SELECT ClientID  , ClientID + ' |. ' + CASE WHEN " _
-                        & "ISNull(ClientCompany,ISNull(ClientFName,'') + ' ' + ISNull(ClientLName,''))=' ' THEN ClientID" _
-                        & " ELSE ISNull(ClientCompany,ISNull(ClientFName,'') + ' ' + ISNull(ClientLName,'')) END + ' |. ' +  '" & s("Client_CustomLabel") & "' AS ID FROM Client WHERE Status = 'Active'"
-                    lsSQL &= " UNION ALL "
-                    lsSQL += "SELECT EmployeeID ,EmployeeID + ' |. ' + CASE WHEN " _
-                        & "ISNull(EmpCompany,ISNull(EMPFName,'') + ' ' + ISNull(EMPLName,''))=' ' THEN EMPloyeeID ELSE " _
-                        & "ISNull(EmpCompany,ISNull(EMPFName,'') + ' ' + ISNull(EMPLName,'')) END + ' |. ' +  '" & s("gs_Employee_CusLabels_0") & "' AS ID FROM Employee WHERE isSUB = 0 AND Status = 'Active'"
-                    lsSQL &= " UNION ALL "
-                    lsSQL += "SELECT EmployeeID , EmployeeID + ' |. ' + CASE WHEN " _
-                        & "ISNull(EmpCompany,ISNull(EMPFName,'') + ' ' + ISNull(EMPLName,''))=' ' THEN EMPloyeeID ELSE " _
-                        & "ISNull(EmpCompany,ISNull(EMPFName,'') + ' ' + ISNull(EMPLName,'')) END + ' |. ' +  '" & s("VNDRCustonLabel") & "' AS ID FROM Employee WHERE isSUB <> 0 AND Status = 'Active'"
-                End If
-                lsSQL &= ";"
+                lsSQL = AJAXEngine.GetDataTables.DepositorsSQL(jet)
 
             Case Else
                 Return Nothing

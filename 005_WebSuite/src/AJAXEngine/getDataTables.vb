@@ -1350,7 +1350,14 @@ Public Class GetDataTables
     End Function
 
     Private Function GetDepositors(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
-        If _DataBaseType = BQWS_DataBaseType.MSAccess Then
+        _ssql = DepositorsSQL(_DataBaseType = BQWS_DataBaseType.MSAccess)
+        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+    End Function
+
+    ''' <summary>Active clients, employees and vendors, each row labelled with its kind (pJet: the Access form).</summary>
+    Friend Shared Function DepositorsSQL(ByVal pJet As Boolean) As String
+        Dim _ssql As String
+        If pJet Then
             _ssql = "SELECT ClientID  , ClientID & ' |. ' & " _
                                  & "IIF( IIF(  IsNULL(ClientCompany),IIF( ISNULL( ClientFName),'',ClientFName) + ' ' + " _
                                  & "IIF( ISNULL( ClientLName),'',ClientLName)  , ClientCompany)=' ',ClientID , " _
@@ -1387,7 +1394,7 @@ Public Class GetDataTables
             _ssql = _ssql & ";"
         End If
 
-        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+        Return _ssql
     End Function
 
     Private Function GetReconciliationAccounts(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
