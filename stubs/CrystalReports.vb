@@ -3,9 +3,7 @@
 ' are kept as they are set, and an export writes a text file naming the report, its selection, the
 ' formulas and the parameters asked for. The report client document (ReportAppServer) holds no
 ' objects, so the code that edits a template's objects finds none.
-Imports System.Collections.Generic
 Imports System.IO
-Imports System.Linq
 
 Namespace CrystalDecisions.Shared
     Public Enum ExportFormatType

@@ -3,9 +3,7 @@
 ' (DBConnect) and GetConnection answer a connection whose Message refuses, GetAccountDetailID answers
 ' empty, CreateNewAccount creates nothing, GetVersion answers its version. It answers in the
 ' namespace and element names of the request (SOAP 1.1, document/literal, wrapped).
-Imports System.Linq
 Imports System.Web
-Imports System.Xml.Linq
 
 Public Class HostService
     Implements IHttpHandler

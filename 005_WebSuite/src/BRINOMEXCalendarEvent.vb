@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Web
 
 ''' <summary>
 ''' The calendar server (Exchange Web Services) that calendar events go to: the company's

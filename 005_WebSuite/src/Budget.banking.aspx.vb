@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports System.Web.UI.WebControls
 
 ''' <summary>
 ''' The budget page's start-up and the fill and show/hide steps its handlers call: the budget,

@@ -559,9 +559,9 @@ Partial Public Class EL1
                     objExp = Nothing
                     ' JET maps to the Access database type; any other provider value maps to SQL.
                     If Session("gs_DataProvider").ToString.ToUpper = "JET" Then
-                        objExp = New WebSuite.BQExpenseLog.ExpenseEntry(Session("cnGlobal"), BQExpenseLog.DataBaseType.MSAccess)
+                        objExp = New WebSuite.BQExpenseLog.ExpenseEntry(Session("cnGlobal"), DataBaseType.MSAccess)
                     Else
-                        objExp = New WebSuite.BQExpenseLog.ExpenseEntry(Session("cnGlobal"), BQExpenseLog.DataBaseType.SQL)
+                        objExp = New WebSuite.BQExpenseLog.ExpenseEntry(Session("cnGlobal"), DataBaseType.SQL)
                     End If
                     objExp.ELID = lstrChecked(liIndex)
                     liIndex = liIndex + 1

@@ -85,7 +85,7 @@ Partial Public Class MultiPurposeAJAXFunctions
             result = "false"
 
             If (type = "Expense") Then
-                obj = New BQExpenseLog.ExpenseEntry(Session("cnGlobal"), BQExpenseLog.DataBaseType.SQL)
+                obj = New BQExpenseLog.ExpenseEntry(Session("cnGlobal"), DataBaseType.SQL)
                 If (obj.GetExpenseEntryDetails(teid) = True) Then
                     ' The project table is filled only when the entry left it empty, and always
                     ' before LockAtContractAmount is read.

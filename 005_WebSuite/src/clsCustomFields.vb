@@ -1,7 +1,4 @@
 Imports System.Data.OleDb
-Imports System.Web
-Imports System.Web.UI
-Imports System.Web.UI.WebControls
 
 ''' <summary>
 ''' The user-defined fields Other1 to Other6 of a screen: their captions and types come from the

@@ -1,4 +1,3 @@
-Imports System.Text
 
 ''' <summary>
 ''' The quick search of the list screens: the text the user types is looked for in the key and name

@@ -24,7 +24,7 @@ Partial Public Module mdlAP
                                           ByVal ClassID As String)
 
             Try
-                Dim DataProvider As BQExpenseLog.DataBaseType = If(UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET", BQExpenseLog.DataBaseType.MSAccess, BQExpenseLog.DataBaseType.SQL)
+                Dim DataProvider As DataBaseType = If(UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET", DataBaseType.MSAccess, DataBaseType.SQL)
                 Dim clsTimeEntry As New BQWS_TimeEntry.TimeEntry(HttpContext.Current.Session("cnGlobal"), DataProvider)
                 clsTimeEntry.EmployeeID = EmployeeID
                 clsTimeEntry.EmployeeTable = gf_GetDataTable2(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), "Select * FROM Employee WHERE EmployeeID='" & Replace(EmployeeID, "'", "''") & "'", True)
@@ -87,7 +87,7 @@ Partial Public Module mdlAP
 
             Try
 
-                Dim DataProvider As BQExpenseLog.DataBaseType = If(UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET", BQExpenseLog.DataBaseType.MSAccess, BQExpenseLog.DataBaseType.SQL)
+                Dim DataProvider As DataBaseType = If(UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET", DataBaseType.MSAccess, DataBaseType.SQL)
                 Dim clsExpenseEntry As New BQExpenseLog.ExpenseEntry(HttpContext.Current.Session("cnGlobal"), DataProvider)
 
                 clsExpenseEntry.EmployeeID = EmployeeID

@@ -32,12 +32,12 @@ Partial Public Module mdlAP
         Public Sub InsertTimeEntryForItem(EmployeeID As String, ProjectID As String, ActivityID As String, TEHours As String, TEDescription As String, TEDate As String,
                                           TEBill As Int16, TEBillRate As String, isSub As Int16, ExpenseAccountID As String, ClassID As String)
             Try
-                Dim DataProviderType As BQExpenseLog.DataBaseType
+                Dim DataProviderType As DataBaseType
                 ' Only "JET" selects Access. Any other provider value is treated as SQL Server.
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
-                    DataProviderType = BQExpenseLog.DataBaseType.MSAccess
+                    DataProviderType = DataBaseType.MSAccess
                 Else
-                    DataProviderType = BQExpenseLog.DataBaseType.SQL
+                    DataProviderType = DataBaseType.SQL
                 End If
                 Dim clsTimeEntry As New BQWS_TimeEntry.TimeEntry(HttpContext.Current.Session("cnGlobal"), DataProviderType)
                 'Updating all the TE necessary Fields

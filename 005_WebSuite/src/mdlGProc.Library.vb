@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports System.Web
 Imports WebSuite.BQENUMS
 
 ''' <summary>mdlGProc's members that hand on to 002's library (BQWCFAPIClass), in the forms the pages call.</summary>

@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports System.Web
 
 ' The module form of ff_Build_ddTables that ListHandler calls for its pick lists. Each list's
 ' query is the one the pages (Reviewer's page copy, CreditCard) and AJAXEngine.GetDataTables

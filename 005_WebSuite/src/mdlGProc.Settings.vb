@@ -1,6 +1,5 @@
 Imports System.Data.OleDb
 Imports System.Globalization
-Imports System.Web
 
 ' Members of mdlGProc that the modules and pages call and that no file held: the settings table
 ' (BQSTable, ParamName/ParamValue), the security table, date forms for SQL, the decimal formats

@@ -1,6 +1,4 @@
 Imports System.Data.OleDb
-Imports System.Web
-Imports System.Web.UI.WebControls
 
 ''' <summary>
 ''' Time and expense entry rules shared by the time card, expense log and billing review screens:

@@ -1,5 +1,3 @@
-Option Explicit On
-
 ''' <summary>
 ''' Helpers the pages share for grids, lists, masks and client script.
 ''' </summary>

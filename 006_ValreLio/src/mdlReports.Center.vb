@@ -1,4 +1,3 @@
-Imports System.Web
 
 ' Members of the report centre that its files use and that no file held: the last report error,
 ' the cost-security bits of the report centre module, the session's settings when the centre is

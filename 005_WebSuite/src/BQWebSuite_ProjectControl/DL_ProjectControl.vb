@@ -1,5 +1,4 @@
 Imports System.Data.OleDb
-Imports System.Web
 Imports WebSuite.BQENUMS
 
 Namespace BQWebSuite_ProjectControl
