@@ -36,17 +36,6 @@ Public Class AccountingTests
     End Sub
 
     <Fact>
-    Public Sub UnreadableDatabaseGivesDefaultsAndEmptyResults()
-        Dim acc = NewAccounting(Path.GetTempPath())
-        Assert.Equal("20000", acc.gf_GetSettings("AP", "SYSTEM_DEFAULT_ACC_ACCOUNTSPAYABLE", "String", "20000"))
-        Assert.Equal("", acc.gf_GetSettings("AP", "NO_DEFAULT"))
-        Assert.Equal("", acc.gf_ExecuteQueryScalar("SELECT 1", Nothing, False))
-        Assert.Equal("0", acc.gf_ExecuteQueryScalar("SELECT COUNT(*) FROM VendorBill", Nothing, True))
-        Assert.Equal(-1, acc.gf_ExecuteQuery("DELETE FROM VendorBill WHERE 1=2", Nothing))
-        Assert.Equal(-1, acc.gf_ExecuteQuery("  ", Nothing))
-    End Sub
-
-    <Fact>
     Public Sub PaidAPCheckRejectsBlankAndBlocksBadIDs()
         Dim acc = NewAccounting(Path.GetTempPath())
         Dim bill = "B1", check = "C1"

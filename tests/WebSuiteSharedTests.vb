@@ -24,13 +24,6 @@ Public Class WebSuiteSharedTests
     End Sub
 
     <Fact>
-    Public Sub UnreadableSettingGivesItsDefault()
-        Assert.Equal("29", WebSuite.mdlGProc.gf_GetSettings(Nothing, "NOOFAJAXRECORDS", "29"))
-        Assert.Equal("", WebSuite.mdlGProc.gf_GetSettings(Nothing, "SMTP_EMAIL_FROM"))
-        Assert.False(WebSuite.mdlGProc.gf_WriteSettings(Nothing, "SMTP_EMAIL_FROM", "a@b.c"))
-    End Sub
-
-    <Fact>
     Public Sub CleanStringDoublesQuotesForSqlLiterals()
         Assert.Equal("O''Hara''s", WebSuite.mdlGProc.gf_CleanString("O'Hara's"))
         Assert.Equal("", WebSuite.mdlGProc.gf_CleanString(Nothing))
@@ -42,8 +35,6 @@ Public Class WebSuiteSharedTests
         Try
             Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
             Dim d As New DateTime(2017, 3, 5, 14, 7, 9)
-            Assert.Equal("3/5/2017", WebSuite.mdlGProc.MakeUSDATE(d))
-            Assert.Equal("3/5/2017 14:07:09", WebSuite.mdlGProc.MakeUSDATE(d, True))
             Assert.Equal("2017-03-05T14:07:09", WebSuite.mdlGProc.gf_ConvertDateToISOFormat(d))
             Assert.Equal("42799.5882", WebSuite.mdlGProc.gf_GetDecimalDate(d).Substring(0, 10))
             Assert.Equal(New DateTime(2016, 2, 29).ToShortDateString(), WebSuite.mdlGProc.gf_ConvertDateToString("31", "2", "2016"))

@@ -90,9 +90,10 @@ Public Class WebUITests
         Dim lo_Period As New DropDownList
         mdlWebUI.gp_FillDateRangeOptionsReviewer(lo_Period)
         Assert.Equal("All", lo_Period.Items(0).Value)
-        lo_Period.SelectedValue = "Custom"
-        mdlWebUI.gp_FillNumofGridRowsDropdown(lo_Period)
-        lo_Period.SelectedValue = "50"
+        Assert.NotNull(lo_Period.Items.FindByValue("Custom"))
+        Dim lo_Rows As New DropDownList
+        mdlWebUI.gp_FillNumofGridRowsDropdown(lo_Rows)
+        Assert.NotNull(lo_Rows.Items.FindByValue("50"))
     End Sub
 
     <Fact>
