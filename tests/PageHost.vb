@@ -92,6 +92,17 @@ Public Module PageHost
     ' The session the test's requests share, as the log-in leaves it.
     Public Session As New SessionStateItemCollection
 
+    ' The session as the log-in (gf_DoPostLoginWork) leaves it for a user with security off; the data host does not answer.
+    Public Sub LogIn()
+        Session.Clear()
+        Session("ID") = "s"
+        Session("gs_UserID") = "ADMIN"
+        Session("gb_SecurityOn") = False
+        Session("gs_DataProvider") = "SQL"
+        Session("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=1"
+        Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(Session("gs_ConnectStringSQLNative"))
+    End Sub
+
     Public Class Response
         Public Page As Page
         Public Output As String
