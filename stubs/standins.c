@@ -1,7 +1,8 @@
 /* Stand-in for the Windows DLLs that the program calls with Declare; built by StandIns.vbproj into
    libstandins.so and mapped by <dllmap> in WebSuite.dll.config and BQWCFAPIClass.dll.config.
    - kernel32: GetPrivateProfileStringA / WritePrivateProfileStringA read and write real INI files
-     (sections and keys found without regard to case, '\' in a path taken as '/').
+     (sections and keys found without regard to case or to the blanks around their names, '\' in a
+     path taken as '/').
    - the product's licence DLL (BQTimeLock2017x64): every check refuses (0 would mean passed).
    - the product's connection and new-database DLLs: every call fails (0 would mean success). */
 #include <stdio.h>
@@ -38,6 +39,14 @@ static char *trim(char *s)
     return s;
 }
 
+/* A copy of the name without the blanks around it, which Windows ignores; NULL stays NULL. */
+static char *bare(const char *s)
+{
+    char *c = s ? strdup(s) : NULL, *t;
+    if (c) { t = trim(c); memmove(c, t, strlen(t) + 1); }
+    return c;
+}
+
 /* Takes the next line off *text. Returns 1 for "[section]" (*name), 2 for "key=value" (*name,
    *value), 0 for anything else; *line keeps the line as it stands. */
 static int next_line(char **text, char **line, char **copy, char **name, char **value)
@@ -62,10 +71,12 @@ static int next_line(char **text, char **line, char **copy, char **name, char **
 int GetPrivateProfileStringA(const char *app, const char *key, const char *def, char *buf, int size, const char *file)
 {
     char *path, *text = load(file, &path), *t = text, *line, *copy = NULL, *name, *value = NULL, *list = NULL, *v;
+    char *a = bare(app), *k = bare(key);
     int in = 0, n = 0, len = 0, kind;
     size_t cap = 0;
     FILE *m;
-    if (!buf || size <= 0) { free(text); free(path); return 0; }
+    app = a; key = k;
+    if (!buf || size <= 0) { free(text); free(path); free(a); free(k); return 0; }
     m = (!app || !key) ? open_memstream(&list, &cap) : NULL;
     while (t && *t) {
         kind = next_line(&t, &line, &copy, &name, &value);
@@ -95,7 +106,7 @@ found:
     memcpy(buf, v, n);
     buf[n] = 0;
 done:
-    free(list); free(copy); free(text); free(path);
+    free(list); free(copy); free(text); free(path); free(a); free(k);
     return n;
 }
 
@@ -104,9 +115,11 @@ done:
 int WritePrivateProfileStringA(const char *app, const char *key, const char *val, const char *file)
 {
     char *path, *text = load(file, &path), *t = text, *line, *copy = NULL, *name, *value, *out = NULL;
+    char *a = bare(app), *k = bare(key);
     int in = 0, seen = 0, done = !key || !val, kind, ok = 0;
     size_t cap = 0;
     FILE *m, *f;
+    app = a; key = k;
     if (!app) goto end;
     m = open_memstream(&out, &cap);
     while (t && *t) {
@@ -130,7 +143,7 @@ int WritePrivateProfileStringA(const char *app, const char *key, const char *val
     }
     free(out);
 end:
-    free(copy); free(text); free(path);
+    free(copy); free(text); free(path); free(a); free(k);
     return ok;
 }
 

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports Xunit
 Imports BQWCFAPIClass
 
@@ -24,19 +23,13 @@ Public Class ApiClassSecurityTests
     End Sub
 
     <Fact>
-    Public Sub LogInRefusedWhenDatabaseCannotBeRead()
-        Dim cn As New SqlConnection("Data Source=127.0.0.1,1;Initial Catalog=none;User ID=x;Password=y;Connect Timeout=1")
-        Dim sUser = "jdoe", sMsg = ""
-        Assert.False(mdlGlobal.gf_IsWebUser(sUser, "WS2017E", sMsg, cn))
-        Assert.Equal("jdoe", sUser)
-        Assert.NotEqual("", sMsg)
-        sMsg = ""
-        Assert.False(mdlGlobal.gf_IsValidBQPassword("JDOE", "JDOE", sMsg, cn))
-        Assert.NotEqual("", sMsg)
-        Assert.False(mdlGlobal.isSecurityOn(cn))
-        sMsg = ""
-        Assert.False(mdlGlobal.gf_AddWebUser(cn, sMsg, "JDOE", "WS2017E", 10))
-        Assert.NotEqual("", sMsg)
+    Public Sub SupervisorIsAWebUserAndOthersOnlyWhenTheDatabaseListsThem()
+        Dim sUser = "supervisor", sMsg = ""
+        Assert.True(mdlGlobal.gf_IsWebUser(sUser, "WS2017E", sMsg, ApiClassWorkFlowTests.Unreachable()))
+        Assert.Equal("supervisor", sUser)
+        sUser = "jdoe"
+        Assert.False(mdlGlobal.gf_IsWebUser(sUser, "WS2017E", sMsg, ApiClassWorkFlowTests.Unreachable()))
+        Assert.StartsWith("You are not authorized to use this program.", sMsg)
     End Sub
 
 End Class

@@ -1,14 +1,9 @@
-Imports System.Data.SqlClient
 Imports Xunit
 Imports BQWCFAPIClass.BQTimeEntry
 
 ' The service library's time entry rules: the overtime split and the choice of bill and cost rates,
 ' with no hours logged before (the database, a closed port on this machine, can't be reached).
 Public Class ApiClassTimeEntryTests
-
-    Private Shared Function Unreachable() As SqlConnection
-        Return New SqlConnection("Data Source=127.0.0.1,1;Connect Timeout=1;User ID=u;Password=p")
-    End Function
 
     Private Shared Function OneRow(ByVal ParamArray pairs() As Object) As DataTable
         Dim dt As New DataTable
@@ -25,7 +20,7 @@ Public Class ApiClassTimeEntryTests
 
     <Fact>
     Public Sub HoursPastTheDayLimitAreOvertimeUnlessTheActivityIsLeave()
-        Dim calc As New CalculateCompTimeOverTime(Unreachable(), DataBaseType.SQL)
+        Dim calc As New CalculateCompTimeOverTime(ApiClassWorkFlowTests.Unreachable(), DataBaseType.SQL)
         calc.EmployeeDataTable = OneRow("EmployeeID", "E1", "StandardDayHours", 8.0, "StandardHours", 0.0, "CompTimeHours", 0.0, "AutoOTCheck", True, "CompTimeFreq", 1)
         calc.TimeEntryDate = #3/7/2017#
         calc.aHours = 10
@@ -34,7 +29,7 @@ Public Class ApiClassTimeEntryTests
         Assert.Equal(8.0, calc.aHours)
         Assert.Equal(2.0, calc.ExtraHours)
 
-        Dim leave As New CalculateCompTimeOverTime(Unreachable(), DataBaseType.SQL)
+        Dim leave As New CalculateCompTimeOverTime(ApiClassWorkFlowTests.Unreachable(), DataBaseType.SQL)
         leave.EmployeeDataTable = OneRow("EmployeeID", "E1", "StandardDayHours", 8.0, "StandardHours", 0.0, "CompTimeHours", 0.0, "AutoOTCheck", True, "CompTimeFreq", 1)
         leave.IGNORE_OTRatesFor_COMP_VAC_SICK_HOL = True
         leave.ActivityCode = "GEN:VAC"
@@ -52,20 +47,20 @@ Public Class ApiClassTimeEntryTests
         Dim employee As DataTable = OneRow("EmployeeID", "E1", "EmpBillRate", 100.0, "EmpCostRate", 40.0, "EmpOTBillRate", 130.0, "EmpOTCostRate", 60.0, "OverHeadFactor", 1.25)
         Dim bill As Double, cost As Double
 
-        Dim rates As New RatesForTimeEntry(Unreachable()) With {.ProjectTable = project, .EmployeeTable = employee,
+        Dim rates As New RatesForTimeEntry(ApiClassWorkFlowTests.Unreachable()) With {.ProjectTable = project, .EmployeeTable = employee,
             .ActivityTable = OneRow("ActivityID", "A1", "AC_BillRate", 0.0, "AC_CostRate", 0.0, "OTBR", 150.0)}
         rates.GetRates(bill, cost)
         Assert.Equal(100.0, bill)
         Assert.Equal(50.0, cost)
 
-        Dim overtime As New RatesForTimeEntry(Unreachable()) With {.ProjectTable = project, .EmployeeTable = employee, .IsOverTime = True,
+        Dim overtime As New RatesForTimeEntry(ApiClassWorkFlowTests.Unreachable()) With {.ProjectTable = project, .EmployeeTable = employee, .IsOverTime = True,
             .ActivityTable = OneRow("ActivityID", "A1", "AC_BillRate", 0.0, "AC_CostRate", 0.0, "OTBR", 150.0)}
         overtime.GetRates(bill, cost)
         Assert.Equal(150.0, bill)
         Assert.Equal(75.0, cost)
 
         project.Rows(0)("ACRateSwitch") = 0
-        Dim employeeOnly As New RatesForTimeEntry(Unreachable()) With {.ProjectTable = project, .EmployeeTable = employee,
+        Dim employeeOnly As New RatesForTimeEntry(ApiClassWorkFlowTests.Unreachable()) With {.ProjectTable = project, .EmployeeTable = employee,
             .ActivityTable = OneRow("ActivityID", "A1", "AC_BillRate", 90.0, "AC_CostRate", 30.0, "OTBR", 150.0)}
         employeeOnly.GetRates(bill, cost)
         Assert.Equal(100.0, bill)
@@ -80,6 +75,7 @@ Public Class ApiClassTimeEntryTests
             Assert.Equal("12.5", BQWCFAPIClass.mdlGlobal.gf_AppendSQLInsertString("12.5", "Number"))
             Assert.Equal("NULL", BQWCFAPIClass.mdlGlobal.gf_AppendSQLInsertString("", "guid"))
             Assert.Equal("Memo = 'O''Neil'", BQWCFAPIClass.mdlGlobal.gf_AppendSQLUpdateString("Memo", "O'Neil"))
+            Assert.Matches("^lastUpdated = '\d{1,2}/\d{1,2}/\d{4} \d\d:\d\d:\d\d'$", BQWCFAPIClass.clsGlobalProc.AppendSQLUpdateString("lastUpdated", CStr(Now), "Date"))
             Assert.Equal("3/7/2017 14:05:09", BQWCFAPIClass.mdlGlobal.MakeUSDATE(#3/7/2017 2:05:09 PM#, True))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = saved

@@ -40,8 +40,10 @@ Public Class ApiServiceTests
     End Sub
 
     <Fact>
-    Public Sub WebSuiteVersionDefaultsWhenTheDatabaseNamesNone()
-        Assert.Equal("17", Service.GetWebSuiteVersion(Token).StringDataValue)
+    Public Sub WebSuiteVersionIsReadFromTheTokensDatabase()
+        Dim v As BRINOMEXStringData = Nothing
+        Assert.Contains("SELECT VersionNum FROM Miscellaneous;", ApiClassWorkFlowTests.SqlSent(Sub() v = Service.GetWebSuiteVersion(Token)))
+        Assert.Equal("17", v.StringDataValue)
     End Sub
 
 End Class
@@ -61,6 +63,21 @@ Public Class ApiSiteTests
         ' As the service calls itself: TokenID, ParamID and DefaultValue where the template says tokenid, paramID, defaultValue.
         Dim sJson = Site.Open("API/BQwcfAPI.svc/GetGlobalSettings?TokenID=" & Uri.EscapeDataString(ApiServiceTests.Token) & "&ParamID=MISC_DECIMAL_PLACES&DefaultValue=2")
         Assert.Contains("""Message"":""2""", sJson)
+    End Sub
+
+    <Fact>
+    Public Sub UploadLandsInTheFolderTheSettingsName()
+        ' Without a base URL the sender's host is taken, and the folder is FileAttachmentPath of the service's settings.
+        Dim sName As String = "u" & Guid.NewGuid().ToString("N") & ".jpg"
+        Dim sFolder As String = Path.Combine(Site.Root, "001_BQWCFAPI", "src", "Uploads")
+        Try
+            Site.Open("API/BQwcfAPI.svc/UploadFile?tokenid=" & Uri.EscapeDataString(ApiServiceTests.Token) & "&empid=JD&fileName=" & sName &
+                      "&linkedRecordID=" & Guid.NewGuid().ToString() & "&entryType=2&baseurl=", "jpg")
+            Assert.True(File.Exists(Path.Combine(sFolder, sName)))
+        Finally
+            File.Delete(Path.Combine(sFolder, sName))
+            If Directory.Exists(sFolder) AndAlso Not Directory.EnumerateFileSystemEntries(sFolder).Any() Then Directory.Delete(sFolder)
+        End Try
     End Sub
 
 End Class

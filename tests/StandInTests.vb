@@ -14,14 +14,15 @@ Public Class StandInTests
         Dim ini = root & "\Setting\BQWEBIS2017.ini"
         Assert.NotEqual(0, CInt(WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", "Old", ini)))
         WebSuite.TimeLockRegLic.ff_WriteSettings("GENERAL", "LogEvents", "-1", ini)
-        WebSuite.TimeLockRegLic.ff_WriteSettings("appsettings", "dbname", "Co 1", ini)
+        WebSuite.TimeLockRegLic.ff_WriteSettings("appsettings ", " dbname", "Co 1", ini)
         WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ReportsPath", New String("r"c, 300), ini)
-        Assert.Equal("Co 1", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName", ini))
+        Assert.Equal("Co 1", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName ", ini))
         Assert.Equal("-1", WebSuite.TimeLockRegLic.ff_GetSettings("GENERAL", "LogEvents", ini))
         Assert.Equal(254, WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "ReportsPath", ini).Length)
         Assert.Equal("", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "UID", ini))
         Assert.Equal("", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName", root & "\None\BQWEBIS2017.ini"))
         Assert.Equal(0, CInt(WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", "x", root & "\None\BQWEBIS2017.ini")))
+        Directory.Delete(root, True)
     End Sub
 
     <Fact>

@@ -83,7 +83,7 @@ Public Class clsConvertDB
     Public Shared Sub Update_Miscellaneous(ByVal cnNew As SqlConnection, ByVal pVersionYear As String)
         Using cmd As New SqlCommand("UPDATE Miscellaneous SET VersionNum = @VersionNum;", cnNew)
             cmd.Parameters.AddWithValue("@VersionNum", clsGlobalProc.getWSVersionNum(pVersionYear))
-            lp_Run(cmd)
+            lf_Run(cmd)
         End Using
     End Sub
 
@@ -95,15 +95,17 @@ Public Class clsConvertDB
             Using cmd As New SqlCommand("UPDATE Employee SET EmpSSN = @EmpSSN WHERE EmployeeID = @EmployeeID;", cnNew)
                 cmd.Parameters.AddWithValue("@EmpSSN", mdlEncryption.DoEncryptSafeMode(dr("EmpSSN") & ""))
                 cmd.Parameters.AddWithValue("@EmployeeID", dr("EmployeeID"))
-                lp_Run(cmd)
+                lf_Run(cmd)
             End Using
         Next
     End Sub
 
     ''' <summary>Renames database pOldName to pNewName on the server of cnServer; False when it fails.</summary>
     Public Shared Function RenameDataFile(ByVal pOldName As String, ByVal pNewName As String, ByVal cnServer As SqlConnection) As Boolean
-        Return mdlGlobal.gf_ExecuteQuery("ALTER DATABASE " & lf_Name(pOldName) & " SET SINGLE_USER WITH ROLLBACK IMMEDIATE; ALTER DATABASE " & lf_Name(pOldName) &
-                                         " MODIFY NAME = " & lf_Name(pNewName) & "; ALTER DATABASE " & lf_Name(pNewName) & " SET MULTI_USER;", cnServer) <> -1
+        Using cmd As New SqlCommand("ALTER DATABASE " & lf_Name(pOldName) & " SET SINGLE_USER WITH ROLLBACK IMMEDIATE; ALTER DATABASE " & lf_Name(pOldName) &
+                                    " MODIFY NAME = " & lf_Name(pNewName) & "; ALTER DATABASE " & lf_Name(pNewName) & " SET MULTI_USER;", cnServer)
+            Return lf_Run(cmd)
+        End Using
     End Function
 
     Private Shared Function lf_Name(ByVal pName As String) As String
@@ -119,18 +121,20 @@ Public Class clsConvertDB
         End Using
     End Sub
 
-    ''' <summary>Runs cmd on its connection, opened for it when closed; a failure is logged.</summary>
-    Private Shared Sub lp_Run(ByVal cmd As SqlCommand)
+    ''' <summary>Runs cmd on its connection, opened for it when closed; False when it fails (logged).</summary>
+    Private Shared Function lf_Run(ByVal cmd As SqlCommand) As Boolean
         Dim bOpened As Boolean = cmd.Connection.State = ConnectionState.Closed
         Try
             If bOpened Then cmd.Connection.Open()
             cmd.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
             mdlGlobal.gp_LogExceptionHandler(ex, False, cmd.CommandText)
+            Return False
         Finally
             If bOpened Then cmd.Connection.Close()
         End Try
-    End Sub
+    End Function
 
     Private Shared Sub lp_Log(ByVal pLogPath As String, ByVal pLine As String)
         Try

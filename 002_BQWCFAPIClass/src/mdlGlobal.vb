@@ -57,13 +57,14 @@ Partial Public Module mdlGlobal
         End Try
     End Function
 
-    ''' <summary>First column of the first row as text; "" for no row, NULL or an error.</summary>
+    ''' <summary>First column of the first row as text ("" for NULL); Nothing for no row, "" for an error.</summary>
     Public Function gf_ExecuteQueryScalar(ByVal pString As String, ByVal pCN As SqlConnection, Optional ByVal pCloseConnection As Boolean = True) As String
         Dim bOpened As Boolean = False
         Try
             bOpened = lf_Open(pCN)
             Using cmd As New SqlCommand(pString, pCN)
-                Return cmd.ExecuteScalar() & ""
+                Dim oResult As Object = cmd.ExecuteScalar()
+                Return If(oResult Is Nothing, Nothing, oResult & "")
             End Using
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, pString)
@@ -177,7 +178,7 @@ Partial Public Module mdlGlobal
 
     ''' <summary>
     ''' A value for an SQL Server VALUES list: NULL when empty, a quoted braced GUID, a number with
-    ''' "." (the client's "." form), or quoted text.
+    ''' "." (the client's "." form), a "date2" (local time) as UTC, or quoted text.
     ''' </summary>
     Public Function gf_AppendSQLInsertString(ByVal pValue As String, Optional ByVal pDataType As String = "String") As String
         If pValue & "" = "" Then Return "NULL"
@@ -186,13 +187,19 @@ Partial Public Module mdlGlobal
                 Return "'{" & gf_CleanString(pValue) & "}'"
             Case "number"
                 Return CDec(ConvertUSNumToGlobalDecimal(pValue)).ToString(CultureInfo.InvariantCulture)
+            Case "date2"
+                Return "'" & gf_CleanString(TimeZone.CurrentTimeZone.ToUniversalTime(CDate(pValue))) & "'"
             Case Else
                 Return "'" & gf_CleanString(pValue) & "'"
         End Select
     End Function
 
-    ''' <summary>"Field = value" for an UPDATE SET list, the value as gf_AppendSQLInsertString writes it.</summary>
+    ''' <summary>
+    ''' "Field = value" for an UPDATE SET list, the value as gf_AppendSQLInsertString writes it; a
+    ''' LastUpdated "date" is always the current UTC time, month/day/year.
+    ''' </summary>
     Public Function gf_AppendSQLUpdateString(ByVal pFieldName As String, ByVal pValue As String, Optional ByVal pDataType As String = "String") As String
+        If pDataType.ToLower = "date" AndAlso pFieldName.ToLower = "lastupdated" Then pValue = MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now()), True)
         Return pFieldName & " = " & gf_AppendSQLInsertString(pValue, pDataType)
     End Function
 

@@ -675,7 +675,7 @@ Public Class ExpenseEntry
                     ' A non-empty result means the entry's VendorBillID matches a VendorBill whose
                     ' IsSystem is not -1. An entry with no matching VendorBill row gives no
                     ' result.
-                    If Not gf_ExecuteQueryScalar("SELECT ExpenseLog.VendorBillID From ExpenseLog LEFT JOIN VendorBill VB ON ExpenseLog.VendorBillID=VB.VendorBillID WHERE VB.IsSystem<>-1 AND ELID='{" & fp_SqlText(_ELID) & "}'", _Connection, True).ToString = "" Then
+                    If Not gf_ExecuteQueryScalar("SELECT ExpenseLog.VendorBillID From ExpenseLog LEFT JOIN VendorBill VB ON ExpenseLog.VendorBillID=VB.VendorBillID WHERE VB.IsSystem<>-1 AND ELID='{" & fp_SqlText(_ELID) & "}'", _Connection, True) = "" Then
                         _ReturnMessage = "Expense entry cannot be deleted as it is linked to  Vendor Bill"
                         Exit Sub
                     End If
