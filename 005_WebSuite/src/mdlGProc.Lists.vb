@@ -1,8 +1,9 @@
 Imports System.Data.OleDb
 
 ' The module form of ff_Build_ddTables that ListHandler calls for its pick lists. Each list's
-' query is the one the pages (Reviewer's page copy, CreditCard) and AJAXEngine.GetDataTables
-' already use for the same list.
+' query is the one the pages (Reviewer's page copy, the AP, purchase order, project and billing
+' pages) and AJAXEngine.GetDataTables already use for the same list; the few lists no page builds
+' are written from the tables their pages read.
 Partial Public Module mdlGProc
 
     ''' <summary>
@@ -10,7 +11,9 @@ Partial Public Module mdlGProc
     ''' ListHandler reruns for later pages and sorts. With FiltersOn the user's saved filter list
     ''' for that table (EMP_FILTERS, PROJ_FILTERS ...) limits the rows. A name with no list here
     ''' returns Nothing without touching the connection or the session. pProjectID, pEmployeeID
-    ''' and pOption complete the callers' form; no list here depends on them.
+    ''' and pOption complete the callers' form; no list here depends on them. A few lists take the
+    ''' option ListHandler's request carries for them (isAccountsPayable, VendorID, WC,
+    ''' pReferenceField).
     ''' </summary>
     Public Function ff_Build_ddTables(ByVal pTableName As String, ByVal FiltersOn As Boolean,
                                       ByVal pUserID As String, ByVal MaxRecords As Integer,
@@ -22,6 +25,9 @@ Partial Public Module mdlGProc
         Dim lsOrder As String = ""
         Dim lsFilterKey As String = ""
         Dim lsFilterField As String = ""
+        Dim lsFilterWord As String = "AND "
+        Dim s As HttpSessionState = HttpContext.Current.Session
+        Dim rq As HttpRequest = HttpContext.Current.Request
 
         Select Case pTableName
 
@@ -43,33 +49,60 @@ Partial Public Module mdlGProc
                 lsFilterKey = "EMP_FILTERS" : lsFilterField = "EmployeeID"
                 lsOrder = "ORDER BY EmployeeID;"
 
-            Case "Employee and Groups", "Employee Vendor Group", "EmpVenClient"
-                ' Employees (and vendors) with the employee groups or the clients after a UNION.
-                If pTableName = "EmpVenClient" Then
+            Case "Employee and Groups", "Employee Vendor Group", "EmpVenClient", "Vendor and Groups", "TimeEntryEmployeeVendor"
+                ' Employees (and vendors) with the employee groups or the clients after a UNION;
+                ' vendors with the vendor groups. The time card's employee/vendor list is the
+                ' engine's EV list (the employee/vendor part alone) with the saved employee filter.
+                lsOrder = " ORDER BY ID ASC; "
+                If pTableName = "EmpVenClient" OrElse pTableName = "TimeEntryEmployeeVendor" Then
                     If jet Then
                         lsSQL = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active'))"
-                        lsSQL &= " UNION ALL SELECT  Client.ClientID & "" |. ""  & ClientLName & "" |. ""   & ClientFName & "" |. ""  & ClientCompany & "" |. ""  & EmployeeID  as ID  FROM Client"
+                        If pTableName = "EmpVenClient" Then lsSQL &= " UNION ALL SELECT  Client.ClientID & "" |. ""  & ClientLName & "" |. ""   & ClientFName & "" |. ""  & ClientCompany & "" |. ""  & EmployeeID  as ID  FROM Client"
                     Else
                         lsSQL = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' + (CASE WHEN Employee.IsSub='-1' then 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active'))"
-                        lsSQL &= " UNION ALL SELECT Client.ClientID + ' |. ' + coalesce(ClientLName,'') + ' |. ' + coalesce(ClientFName,'') + ' |. ' +  coalesce(ClientCompany,'') + ' |. ' + coalesce(EmployeeID,'') as ID FROM Client"
+                        If pTableName = "EmpVenClient" Then lsSQL &= " UNION ALL SELECT Client.ClientID + ' |. ' + coalesce(ClientLName,'') + ' |. ' + coalesce(ClientFName,'') + ' |. ' +  coalesce(ClientCompany,'') + ' |. ' + coalesce(EmployeeID,'') as ID FROM Client"
+                    End If
+                    If pTableName = "TimeEntryEmployeeVendor" Then
+                        lsFilterKey = "EMP_FILTERS" : lsFilterField = "EmployeeID" : lsFilterWord = " AND "
+                        lsOrder = " ORDER BY Employee.EmployeeID ASC;"
                     End If
                 Else
+                    Dim lsKind As String = If(pTableName = "Vendor and Groups", "VEN", "EMP")
                     If jet Then
-                        lsSQL = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + 'EMP' as ID FROM Employee "
+                        lsSQL = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + '" & lsKind & "' as ID FROM Employee "
                     Else
-                        lsSQL = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' + 'EMP'  as ID FROM Employee"
+                        lsSQL = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' + '" & lsKind & "'  as ID FROM Employee"
                     End If
                     If pTableName = "Employee and Groups" Then
                         lsSQL &= " WHERE (((Employee.Status)='Active' Or (Employee.Status) Is Null)) AND Employee.IsSub = 0 "
+                    ElseIf pTableName = "Vendor and Groups" Then
+                        lsSQL &= " WHERE (((Employee.Status)='Active' Or (Employee.Status) Is Null)) AND Employee.IsSub <> 0 "
                     Else
                         lsSQL &= " WHERE (((Employee.Status)='Active' OR (Employee.Status) Is Null)) "
                     End If
                     lsSQL &= " UNION ALL  SELECT EGID + ' |. ' + 'Group' as ID  FROM EmployeeGroup WHERE  IsInActive=0 "
                     If pTableName = "Employee and Groups" Then lsSQL &= "AND IsVendorGroup=0 "
+                    If pTableName = "Vendor and Groups" Then lsSQL &= "AND IsVendorGroup<>0 "
                 End If
-                lsOrder = " ORDER BY ID ASC; "
 
-            Case "Project", "PARENTPROJECT"
+            Case "Assigned Employee"
+                ' Reviewer's AllAssignedEmpAndVen: users flagged BQUser and employees with a web user record.
+                lsSQL = " Select  Employee.EmployeeID AS ID, Employee.EmpLName,  Employee.EmpFName,  Employee.EmpMI FROM Employee " &
+                         " where  Employee.BQUser=-1 " &
+                        " UNION (SELECT DISTINCT Employee.EmployeeID AS ID,  Employee.EmpLName, Employee.EmpFName, Employee.EmpMI  FROM Employee" &
+                        " RIGHT JOIN WebUsers ON Employee.EmployeeID  = WebUsers.EmployeeID)" &
+                         "ORDER BY EmployeeID;"
+
+            Case "WebUsers"
+                ' Written from the log-in's web user check: employees that have a WebUsers record.
+                If jet Then
+                    lsSQL = "SELECT EmployeeID + ' |. ' + IIF(ISNULL(EmpLName),'',EmpLName) + ' |. ' + IIF(ISNULL(EmpFName),'',EmpFName) AS ID, EmpLName, EmpFName FROM Employee "
+                Else
+                    lsSQL = "SELECT EmployeeID + ' |. ' + ISNULL(EmpLName,'') + ' |. ' + ISNULL(EmpFName,'') AS ID, EmpLName, EmpFName FROM Employee "
+                End If
+                lsSQL &= "WHERE EmployeeID IN (SELECT EmployeeID FROM WebUsers) ORDER BY EmployeeID;"
+
+            Case "Project", "PARENTPROJECT", "Billing Schedule Project"
                 If jet Then
                     lsSQL = "SELECT ProjectID + ' |. ' + IIF(ISNULL(ProjectName),'',ProjectName) + ' |. ' + IIF(ISNULL(ClientID),'',ClientID)  as ID, ProjectName,ClientID, EmployeeID FROM Project "
                 Else
@@ -78,6 +111,143 @@ Partial Public Module mdlGProc
                 lsSQL &= "WHERE ((ProjectStatus = 'Active' OR ProjectStatus='Main')) "
                 lsFilterKey = "PROJ_FILTERS" : lsFilterField = "Project.ProjectID"
                 lsOrder = "ORDER BY ProjectID;"
+
+            Case "ControlProjects"
+                ' The engine's GetControlProject with the allocations page's field names, on its
+                ' default path (no employee or project control): active projects.
+                lsSQL = "SELECT ProjectID + ' |. ' + ProjectName AS ID, ProjectName AS NAME FROM PROJECT   WHERE (ProjectStatus = 'Active') "
+                lsFilterKey = "PROJ_FILTERS" : lsFilterField = "Project.ProjectID"
+                lsOrder = " ORDER BY Project.ProjectID ASC "
+
+            Case "GetProjectsWithAllocation"
+                ' MultiPurposeAJAXFunctions' GetProjectsWithAllocation: projects with allocation rows.
+                If jet Then
+                    lsSQL = "SELECT allocProj.ProjectID & ' |. ' & Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
+                Else
+                    lsSQL = "SELECT allocProj.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
+                End If
+
+            Case "Client and Groups", "Project and Groups"
+                ' Written in the form of the employee lists with groups: each client or project as
+                ' in its own list, each group as "GroupID |. Group".
+                If pTableName = "Client and Groups" Then
+                    lsSQL = If(jet, "SELECT Client.ClientID + ' |. ' + IIF(ISNULL(ClientCompany),'',ClientCompany) AS ID FROM Client ", "SELECT Client.ClientID + ' |. ' + ISNULL(ClientCompany,'') AS ID FROM Client ") &
+                        " WHERE status <> 'Inactive'  UNION ALL SELECT CGID + ' |. ' + 'Group' AS ID FROM ClientGroup "
+                Else
+                    lsSQL = If(jet, "SELECT ProjectID + ' |. ' + IIF(ISNULL(ProjectName),'',ProjectName) + ' |. ' + IIF(ISNULL(ClientID),'',ClientID) AS ID FROM Project ", "SELECT ProjectID + ' |. ' + ISNULL(ProjectName,'') + ' |. ' + ISNULL(ClientID,'') AS ID FROM Project ") &
+                        "WHERE ((ProjectStatus = 'Active' OR ProjectStatus='Main'))  UNION ALL SELECT PGID + ' |. ' + 'Group' AS ID FROM ProjectGroup WHERE isInactive<>-1 "
+                End If
+                lsOrder = " ORDER BY ID ASC; "
+
+            Case "Client Contact"
+                ' The purchase order's ship-to contacts (warehouse), with the saved client filter.
+                If jet Then
+                    lsSQL = "SELECT  CliConID + ' |. ' + IIF(ISNULL(CliConCompany),'',CliConCompany) AS ID"
+                Else
+                    lsSQL = "SELECT  CliConID + ' |. ' + ISNULL(CliConCompany,'') as ID "
+                End If
+                lsSQL &= " FROM ClientContact "
+                lsFilterKey = "CLIENT_FILTERS" : lsFilterField = "ClientContact.ClientID" : lsFilterWord = "WHERE "
+
+            Case "SFS", "EFS", "Budget", "Estimate"
+                ' The project page's fee schedule, expense fee schedule, budget and estimate lists.
+                Dim lsKey As String = If(pTableName = "SFS", "FSID", If(pTableName = "EFS", "FSExpID", "BudgetID"))
+                Dim lsName As String = If(lsKey = "BudgetID", "BudgetGroupDesc", "FSName")
+                lsSQL = "SELECT " & lsKey & ", " & lsKey & If(jet, " & "" |. ""  & " & lsName, " + ' |. ' + coalesce(" & lsName & ",'')") & " AS ID FROM " &
+                    If(pTableName = "SFS", "FeeSchedule", If(pTableName = "EFS", "FeeScheduleExp", "Budget")) & " WHERE " &
+                    If(pTableName = "Budget", "IsEstimate = 0 AND ", If(pTableName = "Estimate", "IsEstimate = -1 AND ", "")) &
+                    "(status IS NULL OR status = 'Active') ORDER BY " & lsKey & ";"
+
+            Case "Classifications"
+                ' Written from the time and expense pages' classification: the classifications the
+                ' service and expense fee schedules and the project controls give.
+                lsSQL = "SELECT Classification AS ID FROM FeeScheduleDetail WHERE Classification IS NOT NULL AND Classification <> '' " &
+                    "UNION SELECT Classification FROM FeeScheduleDetailExp WHERE Classification IS NOT NULL AND Classification <> '' " &
+                    "UNION SELECT Classification FROM ProjectControl WHERE Classification IS NOT NULL AND Classification <> '' ORDER BY ID;"
+
+            Case "SecurityProfiles"
+                ' Written from the security pages: the profile templates (EmpSecurityTemplate.SettingName).
+                lsSQL = "SELECT DISTINCT SettingName AS ID FROM EmpSecurityTemplate ORDER BY SettingName;"
+
+            Case "INVNUM", "REFNUM", "PROJECTINVOICES"
+                ' The invoice review's final invoice numbers; the payment page's reference numbers
+                ' (the reference field it sends, RFNumber or ReferenceNum) and each project's
+                ' invoices written in the same form.
+                If pTableName = "INVNUM" Then
+                    lsSQL = " SELECT Distinct(TransactionInvNum) AS ID From TransactionTable WHERE TransactionInvNum <> '0'  AND ((IsDraft = 0) Or (IsDraft Is Null)) ORDER BY TransactionInvNum;"
+                ElseIf pTableName = "REFNUM" Then
+                    Dim lsField As String = If(UCase(rq.Params("pReferenceField") & "") = "RFNUMBER", "RFNumber", "ReferenceNum")
+                    lsSQL = " SELECT Distinct(" & lsField & ") AS ID From TransactionTable WHERE " & lsField & " IS NOT NULL AND ((IsDraft = 0) Or (IsDraft Is Null)) ORDER BY " & lsField & ";"
+                Else
+                    lsSQL = "SELECT TransactionInvNum" & If(jet, " & ' |. ' & ", " + ' |. ' + ") & "ProjectID AS ID FROM TransactionTable WHERE TransactionInvNum <> '0' AND ((IsDraft = 0) Or (IsDraft Is Null)) "
+                    lsFilterKey = "PROJ_FILTERS" : lsFilterField = "ProjectID"
+                    lsOrder = "GROUP BY TransactionInvNum, ProjectID ORDER BY TransactionInvNum;"
+                End If
+
+            Case "PONumbersWithID", "PONumbers", "VBNumbers", "BillNoAP"
+                ' The purchase order page's PO list (POID |. number | vendor) and PO numbers written
+                ' in the form of the vendor bill page's bill numbers; the pay bills page's bill
+                ' number list (number |. vendor). ORDER BY is written in capitals, as ListHandler's
+                ' re-sort looks for it.
+                If pTableName = "PONumbersWithID" Then
+                    If jet Then
+                        lsSQL = "SELECT POID, POID & "" |. "" & PONumber & "" | "" & VendorID  as ID FROM PurchaseOrder ORDER BY PONumber "
+                    Else
+                        lsSQL = "SELECT POID, CAST(POID AS NVARCHAR(36)) + ' |. ' + PONumber + ' | ' + VendorID  as ID FROM PurchaseOrder ORDER BY PONumber "
+                    End If
+                ElseIf pTableName = "PONumbers" Then
+                    lsSQL = "SELECT PONumber as ID FROM PurchaseOrder  ORDER BY PONumber;"
+                ElseIf pTableName = "VBNumbers" Then
+                    lsSQL = "SELECT BillNumber as ID FROM VendorBill  ORDER BY BillNumber;"
+                Else
+                    lsSQL = If(jet, "SELECT  BillNumber & ' |. ' &  VendorID    AS ID", "SELECT  BillNumber + ' |. ' +  VendorID    AS ID") & " FROM VendorBill ORDER BY BillNumber;"
+                End If
+
+            Case "Items", "APTEItems", "POActExp"
+                ' The engine's GetItems on its default path: active activities and expenses
+                ' ("ID |. description |. 1/0 |. rate |. taxes |. markup |. B/NB |. kind") with
+                ' the saved activity and expense filters. Items (the allocations page) also lists
+                ' the groups; the check, credit card, receivables and purchase order item boxes
+                ' take the list without them, as their pages' own lists do.
+                Dim lsAct, lsAG, lsExp, lsXG As String
+                If jet Then
+                    lsAct = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
+                        & " '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
+                        & " &  Tax3_Rate  &  ' |. ' & ' |. ' & case when ActivityBillable ='-1' then 'B' else 'NB' end & ' |. '  & " _
+                        & "'Activity' AS ID "
+                    lsAG = " UNION SELECT AGID,AGID  & ' |. '  & 'Service'  & ' |. '  &" _
+                        & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & 'ActivityGroup' as ID  "
+                    lsExp = "SELECT ExpID,ExpID & ' |. ' & ExpDescription & ' |. ' & " _
+                        & " '0' & ' |. ' & ExpCost & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
+                        & " &  Tax3_Rate &  ' |. ' &  ExpMarkup  & ' |. ' & case when ExpBillable ='-1' then 'B' else 'NB' end & ' |. ' & " _
+                        & " 'Expense' AS ID "
+                    lsXG = " UNION SELECT XGID,XGID  & ' |. '  & 'Expense'  & ' |. '  &" _
+                        & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' &  ' |. ' &  ' |. ' & 'ExpenseGroup' as ID  "
+                Else
+                    lsAct = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + " _
+                        & " '1' + ' |. ' + CAST(AC_BillRate AS nvarchar) + ' |. ' + CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
+                        & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar)  +  ' |. ' + " _
+                        & "' |. ' + case when ActivityBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
+                        & "'Activity' AS ID "
+                    lsAG = " UNION SELECT AGID,AGID  + ' |. '  + 'Service' + ' |. '  +" _
+                        & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + 'ActivityGroup' as ID  "
+                    lsExp = "SELECT ExpID,ExpID + ' |. ' + ExpDescription + ' |. ' + " _
+                        & " '0' + ' |. ' + CAST(ExpCost AS nvarchar) + ' |. ' +  CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
+                        & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar) +  ' |. ' + " _
+                        & " CAST(ExpMarkup AS nvarchar) + ' |. '  + case when ExpBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
+                        & " 'Expense' AS ID "
+                    lsXG = " UNION SELECT XGID,XGID  + ' |. '  + 'Expense'  + ' |. '  +" _
+                        & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' +  ' |. ' + ' |. ' + ' |. ' + 'ExpenseGroup' as ID  "
+                End If
+                Dim lsAF As String = If(FiltersOn, lf_SavedFilter(CN, "ACTIVITY_FILTERS", pUserID), "")
+                Dim lsEF As String = If(FiltersOn, lf_SavedFilter(CN, "EXPENSE_FILTERS", pUserID), "")
+                lsSQL = lsAct & " FROM Activity WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+                If lsAF <> "" Then lsSQL &= " AND (ActivityID IN(" & lsAF & ")) "
+                If pTableName = "Items" Then lsSQL &= lsAG & " FROM ActivityGroup WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+                lsSQL &= " UNION " & lsExp & " FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+                If lsEF <> "" Then lsSQL &= " AND (ExpID IN(" & lsEF & ")) "
+                If pTableName = "Items" Then lsSQL &= lsXG & " FROM ExpenseGroup WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+                lsOrder = " ORDER BY ID ASC ;"
 
             Case "Client"
                 If jet Then
@@ -125,39 +295,41 @@ Partial Public Module mdlGProc
                     lsSQL = "SELECT XGID + ' |. ' + ISNULL(XGName,'') AS ID FROM ExpenseGroup WHERE IsInActive<>-1 ORDER BY XGID;"
                 End If
 
-            Case "Activity", "Activity and Groups"
+            Case "Activity", "Activity and Groups", "TimeEntryActivity", "ControlActivity"
+                ' The time card's activity list (the engine's GetActivities) and its control list
+                ' (GetControlActivities) build the plain list on their default path.
                 If jet Then
                     lsSQL = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
                               & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity WHERE IsInActive<>-1 "
-                    If pTableName <> "Activity" Then lsSQL &= "UNION Select AGID ,  AGID & ' |. ' & AGDesc & ' |. ' & 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
+                    If pTableName = "Activity and Groups" Then lsSQL &= "UNION Select AGID ,  AGID & ' |. ' & AGDesc & ' |. ' & 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
                 Else
                     lsSQL = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
                               & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity WHERE IsInActive<>-1 "
-                    If pTableName <> "Activity" Then lsSQL &= "UNION Select AGID ,  AGID  + ' |. ' + AGDesc + ' |. ' + 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
+                    If pTableName = "Activity and Groups" Then lsSQL &= "UNION Select AGID ,  AGID  + ' |. ' + AGDesc + ' |. ' + 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
                 End If
-                If pTableName = "Activity" Then
+                If pTableName <> "Activity and Groups" Then
                     lsFilterKey = "ACTIVITY_FILTERS" : lsFilterField = "ActivityID"
-                    lsOrder = " ORDER BY Activity.ActivityID ASC "
+                    lsOrder = If(pTableName = "ControlActivity", " ORDER BY ID ASC ", " ORDER BY Activity.ActivityID ASC ")
                 Else
                     lsOrder = " ORDER BY ID ASC "
                 End If
 
-            Case "Expense", "Expense and Groups"
+            Case "Expense", "Expense and Groups", "ControlExpenses"
                 If jet Then
                     lsSQL = "SELECT [Expense].[ExpID], [Expense].[ExpID]&' |. '&[Expense].[ExpDescription] &' |. ' & " _
                             & "(IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  " _
                             & "[ExpMarkUp] & ' |. ' & " _
                             & "(IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID FROM Expense WHERE ([Expense].[IsInActive] = 0 Or [Expense].[IsInActive] Is Null) "
-                    If pTableName <> "Expense" Then lsSQL &= "UNION SELECT XGID ,  XGID & ' |. ' & XGName  & ' |. ' & 'IsGroup' AS ID FROM ExpenseGroup WHERE IsInActive<> -1  "
+                    If pTableName = "Expense and Groups" Then lsSQL &= "UNION SELECT XGID ,  XGID & ' |. ' & XGName  & ' |. ' & 'IsGroup' AS ID FROM ExpenseGroup WHERE IsInActive<> -1  "
                 Else
                     lsSQL = "SELECT Expense.ExpID,Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END) " _
                          & " + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + " _
                          & "(CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID FROM Expense WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) "
-                    If pTableName <> "Expense" Then lsSQL &= "UNION SELECT DISTINCT ExpenseGroupDetail.XGID as ExpID,(ExpenseGroupDetail.XGID) + ' |. ' + 'Expenses' + ' |. ' + 'IsGroup' AS ID FROM ExpenseGroupDetail  "
+                    If pTableName = "Expense and Groups" Then lsSQL &= "UNION SELECT DISTINCT ExpenseGroupDetail.XGID as ExpID,(ExpenseGroupDetail.XGID) + ' |. ' + 'Expenses' + ' |. ' + 'IsGroup' AS ID FROM ExpenseGroupDetail  "
                 End If
-                If pTableName = "Expense" Then
+                If pTableName <> "Expense and Groups" Then
                     lsFilterKey = "EXPENSE_FILTERS" : lsFilterField = "ExpID"
-                    lsOrder = " ORDER BY [Expense].[ExpID] ASC ;"
+                    lsOrder = If(pTableName = "ControlExpenses", " ORDER BY ID ASC ;", " ORDER BY [Expense].[ExpID] ASC ;")
                 Else
                     lsOrder = " ORDER BY ID ASC ;"
                 End If
@@ -180,8 +352,8 @@ Partial Public Module mdlGProc
                     "UNION SELECT CliConID  AS ID, ISNull(CliConFName,'') + ' ' + ISNull(CliConLName,'')   AS  Name ,'Contact Name' AS [ContactType],CliConID AS PayeeID FROM ClientContact WHERE    ISNull(CliConFName,'') + ' ' + ISNull(CliConLName,'') <>' ' " &
                     "UNION SELECT CliConID AS ID,CliConID  AS  Name ,'Contact ID' AS [ContactType], CliConID AS PayeeID FROM ClientContact WHERE   (CliConCompany IS NULL  OR CliConCompany='') AND ISNull(CliConFName,'') + ' ' + ISNull(CliConLName,'') =' ' "
 
-            Case "TEELIncomeExpenseAccountID", "BankAccountAP", "WriteCheckBankAccountAP", "ReconciliationAccountsAP"
-                Dim s As HttpSessionState = HttpContext.Current.Session
+            Case "TEELIncomeExpenseAccountID", "BankAccountAP", "WriteCheckBankAccountAP", "ReconciliationAccountsAP", "AccountList"
+                ' AccountList is the engine's account list (GetAccounts), as WriteCheckBankAccountAP.
                 Dim c As String = If(jet AndAlso pTableName <> "ReconciliationAccountsAP", " & ", " + ")
                 If pTableName = "TEELIncomeExpenseAccountID" Then
                     lsSQL = "SELECT AccountID" & c & "' . '" & c & "AccountName" & c & "' . '" & c & "AccountTypeName AS ID, AccountID, AccountTypeName As [Account Type] "
@@ -193,7 +365,7 @@ Partial Public Module mdlGProc
                         If(pTableName = "BankAccountAP", "AccountTypeName", "AccountName") & " As [Account Type] FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID"
                     If pTableName = "BankAccountAP" Then
                         lsSQL += " WHERE (AccountList.AccountTypeID=2 OR AccountList.AccountTypeID=12 ) AND IsInActive=0 AND AccountID <> '" & s("cUnDepositedFundAccount") & "'" & " AND AccountID <> '" & "12010" & "' "
-                    ElseIf pTableName = "WriteCheckBankAccountAP" Then
+                    ElseIf pTableName = "WriteCheckBankAccountAP" OrElse pTableName = "AccountList" Then
                         lsSQL &= " WHERE AccountList.AccountTypeID <> 10  "
                         lsSQL &= " AND  AccountList.AccountTypeID <> 0"
                         If s("CurrentSelectedAccount") IsNot Nothing AndAlso s("CurrentSelectedAccount") <> "" Then
@@ -213,19 +385,93 @@ Partial Public Module mdlGProc
             Case "DepositorsAP"
                 lsSQL = AJAXEngine.GetDataTables.DepositorsSQL(jet)
 
+            Case "DepositAccountAP"
+                ' The make deposits page's deposit-to accounts (mdlAP's GetPaymentAccounts for a bank).
+                If jet Then
+                    lsSQL = " SELECT AccountID & ' . ' & AccountName & ' | ' & 'Bank'  AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
+                Else
+                    lsSQL = " SELECT AccountID + ' . ' + AccountName + ' | ' + 'Bank' AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
+                End If
+                lsSQL &= "WHERE AccountList.AccountTypeID IN (2) AND IsInActive=0 ;"
+
+            Case "BankAccountTransferFunds"
+                ' The transfer funds page's account list.
+                lsSQL = "SELECT  AccountID + ' . ' + AccountName + ' | ' +  AccountTypeName AS ID" _
+                    & " FROM AccountList INNER JOIN AccountTypeList ON AccountTypeList.AccountTypeID= AccountList.AccountTypeID " _
+                    & " WHERE AccountList.AccountTypeID IN (7,13,5,2,12,9,11,4) AND IsInActive=0"
+
+            Case "BankAccountEnterCredits"
+                ' The enter credits page's accounts: its accounts payable accounts for the AP box
+                ' (isAccountsPayable=true), else its other accounts (no undeposited funds or AR).
+                lsSQL = "SELECT AccountID + ' . ' + AccountName + ' | ' + AccountTypeName AS ID FROM AccountList " &
+                    "INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID  WHERE IsInActive=0 AND  AccountList.AccountTypeID<>10"
+                If UCase(rq.QueryString("isAccountsPayable") & "") = "TRUE" Then
+                    lsSQL &= " AND AccountTypeList.AccountTypeName = 'Accounts Payable'"
+                Else
+                    If s("cUnDepositedFundAccount") & "" <> "" Then lsSQL &= " AND AccountID <> '" & Replace(s("cUnDepositedFundAccount"), "'", "''") & "'"
+                    If cARAccount & "" <> "" Then lsSQL &= " AND AccountID <> '" & Replace(cARAccount, "'", "''") & "'"
+                    lsSQL &= " AND AccountTypeList.AccountTypeName <> 'Accounts Payable'"
+                End If
+                lsSQL &= " ORDER BY " & gf_SetAccountOrderBy(False) & ";"
+
+            Case "ProjectsEnterCredits"
+                ' The enter credits page's projects for the vendor it sends (VendorID): those whose
+                ' control lists the vendor or that control no one, and those with control off.
+                Dim lsVendor As String = Replace(rq.QueryString("VendorID") & "", "'", "''")
+                lsSQL = "Select ID FROM (SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project " &
+                    " LEFT JOIN ProjectControl ON Project.ProjectID = ProjectControl.ProjectID  WHERE (ProjectStatus = 'Active') AND ProjectControlOff = 0 " &
+                    " AND (ProjectControl.ProjectID IS NOT NULL) AND (ProjectControl.ControlType=1) " &
+                    " AND (ProjectControl.ControlID='" & lsVendor & "')  UNION ALL  SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID " &
+                    " FROM Project  LEFT JOIN (SELECT ProjectControl.ProjectID FROM ProjectControl  WHERE ControlType=1) dProjectControl ON Project.ProjectID = dProjectControl.ProjectID " &
+                    " WHERE (ProjectStatus = 'Active') AND  (((dProjectControl.ProjectID) Is  Null)) AND ProjectControlOff = 0 ) as myProj  " &
+                    " UNION ALL SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID  FROM Project WHERE (ProjectStatus = 'Active') AND ProjectControlOff = -1  ORDER BY ID"
+
+            Case "PreviousChecksAP"
+                ' The write checks page's previous checks from the paying account it sends (WC).
+                lsSQL = "SELECT CheckDetails.APTransactionID " _
+                    & ",CheckDetails.CheckID,CheckNumber + ' |. ' + CONVERT(VARCHAR, CheckDate, 120) + ' |. ' + CAST(CheckDetails.Amount AS varchar) + ' |. ' + CheckDetails.PayeeFullName AS ID" _
+                    & ",APTransactionTable.TransactionType" _
+                    & ",CheckDate,CheckDetails.PayeeFullName,"
+                lsSQL = lsSQL + "CheckDetails.Amount,PrintStatus,APTransactionTable.PayeeID," + "'Previous Checks'".Replace("Check", s("CMainCheck")) + " AS Displaytext,IsVoid" + " FROM CheckDetails "
+                lsSQL += "INNER JOIN (APTransactionTable INNER JOIN APTransactionDetails "
+                lsSQL += "ON APTransactionTable.APTransactionID=APTransactionDetails.APTransactionID) "
+                lsSQL = lsSQL + "ON CheckDetails.APTransactionID= APTransactionTable.APTransactionID" + " WHERE APTransactionDetails.CreditAccountID='" + Replace(rq.QueryString("WC") & "", "'", "''") + "' "
+                lsSQL = lsSQL + "AND APTransactionDetails.TransactionType=" & CStr(20) & ";"
+
+            Case "PreviousCCAP"
+                ' The credit card page's previous entries (charges, credits and unpaid card bills).
+                Dim lsRegion As String = Globalization.RegionInfo.CurrentRegion.DisplayName.ToString().ToUpper()
+                lsSQL = "SELECT Cast(APTransactionID AS nvarchar(50)) as ID,Ref,PayeeID,"
+                lsSQL = lsSQL & "Case When PayeeType=" & 0 & " Then 'Vendor' else Case When PayeeType=" & 1 & " then 'Employee' else 'Client' End End AS PayeeType,"
+                If lsRegion = "UNITED STATES" Then
+                    lsSQL = lsSQL & " CONVERT(nvarchar(15), TransactionDate , 101) AS [TransactionDate]"
+                ElseIf lsRegion = "FINLAND" Then
+                    lsSQL = lsSQL & " CONVERT(nvarchar(15), TransactionDate , 104) AS [TransactionDate]"
+                ElseIf lsRegion = "AUSTRALIA" Then
+                    lsSQL = lsSQL & " CONVERT(nvarchar(15), TransactionDate , 103) AS [TransactionDate]"
+                End If
+                lsSQL = lsSQL + (" ,ROUND(CAST(TransactionAmount AS DECIMAL(32," & s("DecimalPlacesForAmounts") & "))," & s("DecimalPlacesForAmounts") & ") AS Amount ")
+                lsSQL = lsSQL + ",Case When TransactionType=" & 9 & " Then 'Charge' else Case When TransactionType=" & 10 & " then 'Credit' else '' End End As TransactionType "
+                lsSQL = lsSQL & "FROM APTransactionTable   WHERE TransactionType=" & 9 & " OR TransactionType=" & 10 & " OR (TransactionType=" & -4 & " AND CheckID IS NULL) ;"
+
             Case Else
                 Return Nothing
         End Select
 
         If FiltersOn AndAlso lsFilterKey <> "" Then
-            ' The saved setting holds SQL literals such as 'E01','E02'; one trailing comma is cut.
-            Dim lsFilter As String = gf_GetSettings(CN, lsFilterKey, "", True, pUserID, False)
-            If lsFilter.EndsWith(",") Then lsFilter = lsFilter.Substring(0, lsFilter.Length - 1)
-            If lsFilter <> "" Then lsSQL &= "AND (" & lsFilterField & " IN(" & lsFilter & ")) "
+            Dim lsFilter As String = lf_SavedFilter(CN, lsFilterKey, pUserID)
+            If lsFilter <> "" Then lsSQL &= lsFilterWord & "(" & lsFilterField & " IN(" & lsFilter & ")) "
         End If
         lsSQL &= lsOrder
         HttpContext.Current.Session("lstsSQL") = lsSQL
         Return gf_GetDataTable(CN, lsSQL, 0, 10, MaxRecords, True)
+    End Function
+
+    ''' <summary>The user's saved filter list pKey (SQL literals such as 'E01','E02'), one trailing comma cut.</summary>
+    Private Function lf_SavedFilter(ByVal CN As OleDbConnection, ByVal pKey As String, ByVal pUserID As String) As String
+        Dim lsFilter As String = gf_GetSettings(CN, pKey, "", True, pUserID, False)
+        If lsFilter.EndsWith(",") Then lsFilter = lsFilter.Substring(0, lsFilter.Length - 1)
+        Return lsFilter
     End Function
 
 End Module
