@@ -163,4 +163,48 @@ Public Class CheckPagesTests
         Assert.Same(entries, Run(page, "fp_ExcludeParentEntries", entries))
     End Sub
 
+    ' Write checks opened for a new check or from the check list (fp_Edit empties hdnFromPayVb) gets
+    ' ready to draw with the payee's list button; opened from pay bills, without it.
+    <Fact>
+    Public Sub WriteChecksNotOpenedFromPayBillsOffersThePayeeList()
+        InSite("005_WebSuite", AddressOf WriteChecksPayeeList)
+    End Sub
+    Private Shared Sub WriteChecksPayeeList()
+        PageHost.LogIn()
+        PageHost.Session("CurrencySymbol") = "$"
+        For Each ls_From In {"", "True"}
+            Dim lo_Page = PageHost.Built("AccountsPayable/WriteChecks.aspx")
+            CType(lo_Page.FindControl("hdnFromPayVb"), HiddenField).Value = ls_From
+            GetType(Control).GetMethod("OnPreRender", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {EventArgs.Empty})
+            Assert.Equal(ls_From <> "True", CType(lo_Page.FindControl("imgPayee"), WebControl).Attributes("onclick") IsNot Nothing)
+        Next
+    End Sub
+
+    ' Expense details tick the entries the session already excludes, so an OK that changes nothing keeps them.
+    <Fact>
+    Public Sub APExpenseDetailsKeepTheEarlierExclusions()
+        InSite("005_WebSuite", AddressOf EarlierExclusions)
+    End Sub
+    Private Shared Sub EarlierExclusions()
+        PageHost.LogIn()
+        PageHost.Session("ExcludedELs") = New ArrayList From {"E2"}
+        Dim lo_Page = PageHost.Built("AccountsPayable/APExpenseDetails.aspx")
+        ' The bill's entries as fp_GetRembExpense reads them (Exclude 0), marked from the session and bound.
+        Dim lo_Entries As New DataTable
+        lo_Entries.Columns.Add("Exclude", GetType(Integer)) : lo_Entries.Columns.Add("ELID")
+        For Each ls_Column In {"ELUnits", "ELCost", "CostAmount", "ELChgAmt"}
+            lo_Entries.Columns.Add(ls_Column, GetType(Decimal))
+        Next
+        lo_Entries.Rows.Add(0, "E1", 1, 5, 5, 5) : lo_Entries.Rows.Add(0, "E2", 2, 5, 10, 10)
+        GetType(WebSuite.APExpenseDetails).GetField("f_dtExplog", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(lo_Page, lo_Entries)
+        Run(lo_Page, "fp_CheckExcludedELIds")
+        Dim lo_Grid = CType(lo_Page.FindControl("grdExpenseDetails"), GridView)
+        lo_Grid.DataSource = lo_Entries
+        lo_Grid.DataBind()
+        Assert.Equal({False, True}, lo_Grid.Rows.Cast(Of GridViewRow).Select(Function(r) CType(r.FindControl("chkExclude"), CheckBox).Checked))
+        Dim lo_OK = lo_Page.FindControl("lnkOK") ' clicked with nothing changed
+        lo_OK.GetType().GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_OK, {EventArgs.Empty})
+        Assert.Equal(New Object() {"E2"}, CType(PageHost.Session("ExcludedELs"), ArrayList).ToArray())
+    End Sub
+
 End Class

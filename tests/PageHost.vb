@@ -122,15 +122,31 @@ Public Module PageHost
         Return Nothing
     End Function
 
-    ' Requests page pUrl ("Billing/br.aspx?x=1") of the site, built from its .aspx, with the test's session and form pForm.
-    Public Function Open(ByVal pUrl As String, Optional ByVal pForm As NameValueCollection = Nothing) As Response
+    ' The current request for page pUrl with the test's session and form pForm, and the page built from its .aspx.
+    Private Function Request(ByVal pUrl As String, ByVal pForm As NameValueCollection, ByVal pOutput As TextWriter) As Page
         Dim ls_Path = pUrl.Split("?"c)(0), ls_Query = If(pUrl.Contains("?"), pUrl.Substring(pUrl.IndexOf("?"c) + 1), "")
-        Dim lo_Output As New StringWriter
-        Dim lo_Context As New HttpContext(New WorkerRequest(ls_Path, ls_Query, lo_Output, pForm))
+        Dim lo_Context As New HttpContext(New WorkerRequest(ls_Path, ls_Query, pOutput, pForm))
         SessionStateUtility.AddHttpSessionStateToContext(lo_Context, New HttpSessionStateContainer("s", Session, New HttpStaticObjectsCollection, 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         lo_Context.ApplicationInstance = New HttpApplication
         HttpContext.Current = lo_Context
-        Dim lo_Page = CType(BuildManager.CreateInstanceFromVirtualPath("/" & ls_Path, GetType(Page)), Page)
+        Return CType(BuildManager.CreateInstanceFromVirtualPath("/" & ls_Path, GetType(Page)), Page)
+    End Function
+
+    ' Page pUrl built from its .aspx, its controls made and initialised as the markup declares them, serving
+    ' a request with the test's session; its Load (which fills its lists from the data host) is not run.
+    Public Function Built(ByVal pUrl As String) As Page
+        Dim lo_Page = Request(pUrl, Nothing, New StringWriter)
+        GetType(Page).GetMethod("SetContext", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {HttpContext.Current})
+        lo_Page.GetType().GetMethod("FrameworkInitialize", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, Nothing)
+        GetType(Control).GetMethod("InitRecursive", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {Nothing})
+        Return lo_Page
+    End Function
+
+    ' Requests page pUrl ("Billing/br.aspx?x=1") of the site, built from its .aspx, with the test's session and form pForm.
+    Public Function Open(ByVal pUrl As String, Optional ByVal pForm As NameValueCollection = Nothing) As Response
+        Dim lo_Output As New StringWriter
+        Dim lo_Page = Request(pUrl, pForm, lo_Output)
+        Dim lo_Context = HttpContext.Current
         Try
             lo_Page.ProcessRequest(lo_Context)
         Catch ex As ThreadAbortException ' Response.Redirect / End

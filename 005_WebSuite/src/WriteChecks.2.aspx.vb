@@ -61,7 +61,7 @@ Partial Public Class APWriteChecks
         txtPayee.Attributes.Add("onkeyup", "javascript:if(this.value.indexOf('[')>=0)this.value='';GetItemsGeneral(this,event,'../TimeExpense/Script/EmpVen_Engine.aspx?','WriteCheckPayee',false,'','txtPayee');")
         txtPayee.Attributes.Add("autocomplete", "off")
         txtPayee.Attributes.Add("onblur", "javascript:hideListbox('lstMatch','txtPayee');")
-        If hdnFromPayVb.Value = True Then
+        If hdnFromPayVb.Value = "True" Then
             imgPayee.Attributes.Remove("onclick")
         Else
             imgPayee.Attributes.Add("onclick", "javascript:SwapListMatch(this);GetFullList('frm=tc1&txtBx=PayeeOrderAP&ReqObj=0&reqtextbxName=txtPayee&flts=false','divFullList','txtPayee','true');")

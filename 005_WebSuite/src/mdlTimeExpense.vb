@@ -26,10 +26,14 @@ Public Module mdlTimeExpense
         End Try
     End Function
 
-    ''' <summary>Number of control items of one type the project has, as text; "" when it cannot be read.</summary>
+    ''' <summary>The project's control items of one type, their IDs joined with ","; "" when it has none or they cannot be read.</summary>
     Public Function gf_GetProjectCtrlItems(ByVal pControlType As Integer, ByVal pProjectID As String, ByVal pConn As OleDbConnection) As String
         Try
-            Return lf_Scalar(pConn, "SELECT COUNT(*) FROM ProjectControl WHERE ProjectID = ? AND ControlType = ?;", pProjectID & "", pControlType) & ""
+            Using da As New OleDbDataAdapter(lf_Command(pConn, "SELECT ControlID FROM ProjectControl WHERE ProjectID = ? AND ControlType = ?;", pProjectID & "", pControlType))
+                Dim dt As New DataTable
+                da.Fill(dt)
+                Return String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) r(0) & ""))
+            End Using
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
             Return ""

@@ -224,6 +224,7 @@
 <asp:HiddenField ID="hdnProdFlavor" runat="server" />
 <asp:HiddenField ID="hdnAcctDisplayType" runat="server" />
 <asp:HiddenField ID="hdnIsPaymentAplied" runat="server" />
+<asp:Panel ID="pnlBottom" runat="server">
 <asp:LinkButton ID="lnklistProjJournal" runat="server" />
 <asp:LinkButton ID="lnkPrint" runat="server" />
 <asp:LinkButton ID="lnkUpdateVB" runat="server" />
@@ -234,4 +235,5 @@
 <asp:LinkButton ID="lnkHelp" runat="server" />
 <asp:LinkButton ID="lnkJournalReport" runat="server" />
 <asp:LinkButton ID="lnkViewjournal" runat="server" />
+</asp:Panel>
 </form></body></html>
