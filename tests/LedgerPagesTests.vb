@@ -123,6 +123,24 @@ Public Class LedgerPagesTests
     Public Sub UseRegisterOpensTheSelectedAccountsRegister()
         Assert.EndsWith("/AccountReceivableRegister.aspx?acctID=1200", New UseRegisterPage().Pick("Accounts Receivable"))
         Assert.EndsWith("/AccountPayableRegister.aspx?acctID=1200", New UseRegisterPage().Pick("Accounts Payable"))
+        ' The AR register answers beside the register list: a request there builds ARRegister from its markup.
+        InSite("005_WebSuite", AddressOf OpenARRegister)
+    End Sub
+    Private Shared Sub OpenARRegister()
+        Assert.True(GetType(WebSuite.ARRegister).IsAssignableFrom(Compilation.BuildManager.GetCompiledType("/AccountsPayable/Registers/AccountReceivableRegister.aspx")))
+    End Sub
+
+    ' The budget page sets its rights from the user's security on its first load (security off: all
+    ' granted), so its Submit goes on to the submit form.
+    <Fact>
+    Public Sub BudgetSubmitsWithTheRightToSubmit()
+        InSite("005_WebSuite", AddressOf BudgetSubmit)
+    End Sub
+    Private Shared Sub BudgetSubmit()
+        PageHost.LogIn()
+        PageHost.Session("NumberFormat") = "0.00"
+        Dim r = PageHost.PostBack(Open("Budget/Budget.aspx"), "lnkSubmit")
+        Assert.Contains("SubmitForm.aspx?budgetID=", r.RedirectLocation)
     End Sub
 
 End Class

@@ -1,3 +1,4 @@
+Imports System.Collections.Specialized
 Imports System.Data
 Imports System.Web
 Imports System.Web.UI.WebControls
@@ -82,7 +83,11 @@ Public Class ProjectPagesTests
     Public Sub ReminderStaysWithoutTheRightToRemove()
         Dim context = NewReminders(False)
         Dim grid = DetailsGrid(CType(context.Session("f_dtReminderDetails"), DataTable), "Invoice")
-        Call New RemindersPage().Remove(grid, grid.Items(0))
+        Dim page As New RemindersPage
+        context.Handler = page
+        page.Remove(grid, grid.Items(0))
+        ' The user is told why (Alert.Show under the key "alert"), and nothing is removed.
+        Assert.True(page.ClientScript.IsStartupScriptRegistered(GetType(WebSuite.BQJavaScriptGlobalLib), "Alertalert"))
         Assert.Null(context.Session("RemovedRemainderDetails"))
         Assert.Null(context.Session("RemovedReminder"))
     End Sub
@@ -97,6 +102,90 @@ Public Class ProjectPagesTests
         Dim cells = Function(i As Integer) grid.Items(i).Cells.Cast(Of TableCell).Select(Function(c) c.Text).ToArray
         Assert.Equal({"Retainer", "", "1/2/2026", "Retainer (C)", "50"}, cells(0))
         Assert.Equal({" Invoice", "1001", "1/1/2026", "P1", "100"}, cells(1))
+    End Sub
+
+    ' The session as the log-in leaves it, with these pages' rights and the row limit as the settings give it.
+    Private Shared Sub LogIn()
+        PageHost.LogIn()
+        PageHost.Session("MainSecurity_PROJECT") = True
+        PageHost.Session("MainSecurity_SYS_SETTINGS") = True
+        PageHost.Session("MainSecurity_USER_SETTINGS") = True
+        PageHost.Session("MaximumRecords") = "10000"
+    End Sub
+
+    ' The focus field keeps its markup value until the browser posts one. The first load reads the data
+    ' host (account lists) before drawing, so the page is drawn from a post-back that posts no field.
+    <Fact>
+    Public Sub ProjectEditDrawsWithTheFocusFieldsStartingValue()
+        InSite("005_WebSuite", AddressOf ProjectEditFirstRender)
+    End Sub
+    Private Shared Sub ProjectEditFirstRender()
+        LogIn()
+        Dim r = Open("Project/ProjectEdit.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
+        Assert.Contains("id=""hdnSetFocus""", r.Output)
+    End Sub
+
+    ' A save before any tab is chosen stores the rows per page chosen and says so (a body choice is
+    ' posted because Mono refuses a post-back whose radio group has none chosen).
+    <Fact>
+    Public Sub UserPreferencesSaveTheChosenRowsAndSaySo()
+        InSite("005_WebSuite", AddressOf UserPreferencesSave)
+    End Sub
+    Private Shared Sub UserPreferencesSave()
+        LogIn()
+        Dim r = Open("ApplicationSettings/UserPreference.aspx")
+        r = PostBack(r, "lnkSave", New NameValueCollection From {{"ddAutoFillSimpleTECount", "25"}, {"EmailBody", "rInvoices"}})
+        Assert.Equal("25", PageHost.Session("AUTOFILL_SIMPLE_ROWCOUNT"))
+        Assert.Contains("Data Saved Successfully.", r.Output)
+    End Sub
+
+    ' A save keeps the site's culture in web.config. The load reads the data host before it selects the
+    ' culture, so the page is drawn from a post-back; the year's dates stand for what the load fills in,
+    ' and a rates choice is posted because Mono refuses a post-back whose radio group has none chosen.
+    <Fact>
+    Public Sub GlobalSettingsSaveKeepsTheCulture()
+        InSite("005_WebSuite", AddressOf GlobalSettingsCulture)
+    End Sub
+    Private Shared Sub GlobalSettingsCulture()
+        LogIn()
+        PageHost.Session("AllowUpdate_Setting") = True
+        Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim ls_Config = HttpRuntime.AppDomainAppPath & "web.config", ls_Was = IO.File.ReadAllText(ls_Config)
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US") ' as web.config sets it
+            Dim r = Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
+            Try
+                PageHost.PostBack(r, "lnkSave", New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"txtYearFirstDay", "1/1/2026"}, {"txtYearLastDay", "12/31/2026"}})
+            Catch ex As HttpUnhandledException When ex.InnerException.StackTrace.Contains("GlobalSettings.fp_BindControlsToPage")
+                ' After the save the settings are read back from the data host.
+            End Try
+            Assert.Equal(ls_Was, IO.File.ReadAllText(ls_Config))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
+            If IO.File.ReadAllText(ls_Config) <> ls_Was Then IO.File.WriteAllText(ls_Config, ls_Was)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ClientHistoryShowsEachPagesRows()
+        InSite("005_WebSuite", AddressOf ClientHistoryPages)
+    End Sub
+    Private Shared Sub ClientHistoryPages()
+        LogIn()
+        Dim r = Open("Client/ClientHistory.aspx")
+        Dim grid = r.Control(Of DataGrid)("grdClientHistory")
+        Dim rows = Function(pFrom As Integer, pCount As Integer) Table("TranType,TranDate,Invoice,Amount,ProjectID,TranID",
+            Enumerable.Range(pFrom, pCount).Select(Function(i) {" Invoice", "1/1/2026", CStr(1000 + i), "10", "P1", CStr(i)}).ToArray)
+        ' As fp_FillHistoryGrid binds: 25 rows in all; the first render has all of them, a later page only its own.
+        grid.PageSize = 10
+        grid.VirtualItemCount = 25
+        grid.DataSource = rows(0, 25)
+        grid.DataBind()
+        Assert.Equal({"1000", "1009"}, {grid.Items(0).Cells(1).Text, grid.Items(grid.Items.Count - 1).Cells(1).Text})
+        grid.CurrentPageIndex = 2
+        grid.DataSource = rows(20, 5)
+        grid.DataBind()
+        Assert.Equal({"1020", "1024"}, {grid.Items(0).Cells(1).Text, grid.Items(grid.Items.Count - 1).Cells(1).Text})
     End Sub
 
 End Class

@@ -25,7 +25,7 @@
 <asp:Label ID="lblPaymentRMessage" runat="server" />
 <asp:TextBox ID="txtPaymentRMessage" runat="server" />
 <asp:DropDownList ID="ddlPaymentAvailableFields" runat="server"></asp:DropDownList>
-<asp:HiddenField ID="txtpnl" runat="server" />
+<asp:HiddenField ID="txtpnl" runat="server" Value="1" />
 <asp:HiddenField ID="hdnCurrentTab" runat="server" />
 <asp:Panel ID="pnlBottom" runat="server"></asp:Panel>
 <asp:LinkButton ID="lnkHelp" runat="server" />
@@ -55,7 +55,7 @@
 <asp:DropDownList ID="ddStartTime" runat="server"></asp:DropDownList>
 <asp:CheckBox ID="chkDefaultStopTime" runat="server" />
 <asp:DropDownList ID="ddStopTime" runat="server"></asp:DropDownList>
-<asp:DropDownList ID="ddAutoFillSimpleTECount" runat="server"></asp:DropDownList>
+<asp:DropDownList ID="ddAutoFillSimpleTECount" runat="server"><asp:ListItem>5</asp:ListItem><asp:ListItem>10</asp:ListItem><asp:ListItem>15</asp:ListItem><asp:ListItem>20</asp:ListItem><asp:ListItem>25</asp:ListItem><asp:ListItem>30</asp:ListItem></asp:DropDownList>
 <asp:Label ID="lblDefaultAppointmentView" runat="server" />
 <asp:DropDownList ID="ddCalendarViews" runat="server">
 <asp:ListItem Value="">Default</asp:ListItem>

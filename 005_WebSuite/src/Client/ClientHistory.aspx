@@ -13,7 +13,7 @@
 <asp:LinkButton ID="lnkClose" runat="server" />
 <asp:Label ID="lblRows" runat="server" />
 <asp:DropDownList ID="ddRows" runat="server" AutoPostBack="true"></asp:DropDownList>
-<asp:DataGrid ID="grdClientHistory" runat="server" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true">
+<asp:DataGrid ID="grdClientHistory" runat="server" AutoGenerateColumns="false" AllowSorting="true" AllowPaging="true" AllowCustomPaging="true">
 <Columns>
 <asp:BoundColumn DataField="TranType" HeaderText="TranType" SortExpression="TranType" />
 <asp:BoundColumn DataField="Invoice" HeaderText="Invoice" SortExpression="Invoice" />

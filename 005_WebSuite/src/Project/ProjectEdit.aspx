@@ -387,7 +387,7 @@
 <asp:HiddenField ID="hiddenconfirmRetainerInvoice" runat="server" />
 <asp:TextBox ID="txtRulesPanelFlag" runat="server" />
 <asp:HiddenField ID="hdnOldClient" runat="server" />
-<asp:HiddenField ID="hdnSetFocus" runat="server" />
+<asp:HiddenField ID="hdnSetFocus" runat="server" Value="1" />
 <asp:HiddenField ID="hdnPrjPhasesStatusChange" runat="server" />
 <asp:HiddenField ID="hdnContractAmountChanged" runat="server" />
 <asp:HiddenField ID="hdnPrjPhasesCustomInvoicenoChange" runat="server" />
