@@ -1,57 +1,39 @@
 ' Stand-in for the Crystal Reports runtime (CrystalDecisions.*) that the report centre (006) calls: only
 ' the members it calls. Nothing is rendered: Load keeps the template's path, formulas and parameters
 ' are kept as they are set, and an export writes a text file naming the report, its selection, the
-' formulas and the parameters asked for. The report client document (ReportAppServer) holds no
-' objects, so the code that edits a template's objects finds none.
+' formulas and the parameters asked for; a mail export writes that file, headed by the mail's
+' recipients, subject and message, as <report name>.mail.txt in the temp folder. The report client
+' document (ReportAppServer) holds no objects, so the code that edits a template's objects finds none.
 Imports System.IO
 
 Namespace CrystalDecisions.Shared
     Public Enum ExportFormatType
-        NoFormat = 0
-        CrystalReport = 1
         RichText = 2
         WordForWindows = 3
         Excel = 4
         PortableDocFormat = 5
-        HTML32 = 6
-        HTML40 = 7
-        ExcelRecord = 8
-        EditableRTF = 9
-        Text = 10
         CharacterSeparatedValues = 11
-        TabSeperatedText = 12
         Xml = 15
     End Enum
 
     Public Enum ExportDestinationType
-        NoDestination = 0
         DiskFile = 1
-        ExchangeFolder = 2
         MicrosoftMail = 3
     End Enum
 
     Public Enum ReportObjectKind
         FieldObject = 1
-        TextObject = 2
-        LineObject = 3
-        BoxObject = 4
         SubreportObject = 5
-        PictureObject = 8
     End Enum
 
     Public Enum LineStyle
         NoLine = 0
-        SingleLine = 1
-        DoubleLine = 2
-        DashLine = 3
-        DotLine = 4
     End Enum
 
     Public Class ExportOptions
         Public Property ExportFormatType As ExportFormatType
         Public Property ExportDestinationType As ExportDestinationType
         Public Property ExportDestinationOptions As Object
-        Public Property ExportFormatOptions As Object
 
         Public Property DestinationOptions As Object
             Get
@@ -59,15 +41,6 @@ Namespace CrystalDecisions.Shared
             End Get
             Set(value As Object)
                 ExportDestinationOptions = value
-            End Set
-        End Property
-
-        Public Property FormatOptions As Object
-            Get
-                Return ExportFormatOptions
-            End Get
-            Set(value As Object)
-                ExportFormatOptions = value
             End Set
         End Property
 
@@ -109,14 +82,9 @@ Namespace CrystalDecisions.Shared
         Public Property MailCCList As String
         Public Property MailSubject As String
         Public Property MailMessage As String
-        Public Property UserName As String
-        Public Property Password As String
     End Class
 
     Public Class PdfRtfWordFormatOptions
-        Public Property FirstPageNumber As Integer
-        Public Property LastPageNumber As Integer
-        Public Property UsePageRange As Boolean
     End Class
 
     Public Class PdfFormatOptions
@@ -137,7 +105,6 @@ Namespace CrystalDecisions.Shared
 
     Public Class ConnectionInfo
         Public Property ServerName As String
-        Public Property DatabaseName As String
         Public Property UserID As String
         Public Property Password As String
         Public Property IntegratedSecurity As Boolean
@@ -217,11 +184,13 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Export(ExportOptions)
         End Sub
 
-        ''' <summary>Writes the request (report, selection, formulas, parameters) to the destination file.</summary>
+        ''' <summary>Writes the request (report, selection, formulas, parameters) to the destination file, or with the mail's header to the temp folder.</summary>
         Public Sub Export(options As CrystalDecisions.Shared.ExportOptions)
             Dim disk = TryCast(options.ExportDestinationOptions, CrystalDecisions.Shared.DiskFileDestinationOptions)
-            If disk Is Nothing Then Return
+            Dim mail = TryCast(options.ExportDestinationOptions, CrystalDecisions.Shared.MicrosoftMailDestinationOptions)
+            If disk Is Nothing AndAlso mail Is Nothing Then Return
             Dim text As New Text.StringBuilder
+            If mail IsNot Nothing Then text.AppendLine("To: " & mail.MailToList).AppendLine("Cc: " & mail.MailCCList).AppendLine("Subject: " & mail.MailSubject).AppendLine(mail.MailMessage)
             text.AppendLine("Report: " & FileName).AppendLine("Format: " & options.ExportFormatType.ToString())
             text.AppendLine("Record selection: " & DataDefinition.RecordSelectionFormula).AppendLine("Group selection: " & DataDefinition.GroupSelectionFormula)
             For Each f In DataDefinition.FormulaFields
@@ -230,7 +199,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
             For Each p In DataDefinition.ParameterFields
                 text.AppendLine("Parameter " & p.Name & " = " & String.Join(", ", p.CurrentValues.Select(Function(v) CStr(v.Value))))
             Next
-            File.WriteAllText(disk.DiskFileName, text.ToString())
+            File.WriteAllText(If(disk IsNot Nothing, disk.DiskFileName, Path.Combine(Path.GetTempPath(), Name & ".mail.txt")), text.ToString())
         End Sub
 
         Public Sub Close()
@@ -358,20 +327,12 @@ End Namespace
 
 Namespace CrystalDecisions.Shared
     Public Enum AreaSectionKind
-        ReportHeader = 1
-        PageHeader = 2
-        GroupHeader = 3
         Detail = 4
-        GroupFooter = 5
-        PageFooter = 7
-        ReportFooter = 8
     End Enum
 
+    ''' <summary>The callers name no join type (they convert numbers to it); an enum needs one member.</summary>
     Public Enum LinkJoinType
         Equal
-        LeftOuter
-        RightOuter
-        OuterJoin
     End Enum
 
 End Namespace
@@ -474,8 +435,6 @@ Namespace CrystalDecisions.ReportAppServer.DataDefModel
     Public Enum CrTableJoinTypeEnum
         crTableJoinTypeEqualJoin
         crTableJoinTypeLeftOuterJoin
-        crTableJoinTypeRightOuterJoin
-        crTableJoinTypeOuterJoin
     End Enum
 
     Public Enum CrFieldDisplayNameTypeEnum
@@ -489,7 +448,6 @@ Namespace CrystalDecisions.ReportAppServer.DataDefModel
 
     Public Enum CrFormulaSyntaxEnum
         crFormulaSyntaxCrystal
-        crFormulaSyntaxBasic
     End Enum
 
     Public Enum CrFieldValueTypeEnum
@@ -502,12 +460,10 @@ Namespace CrystalDecisions.ReportAppServer.DataDefModel
 
     Public Enum CrParameterFieldTypeEnum
         crParameterFieldTypeReportParameter
-        crParameterFieldTypeStoreProcedureParameter
     End Enum
 
     Public Enum CrParameterValueRangeKindEnum
         crParameterValueRangeKindDiscrete
-        crParameterValueRangeKindRange
     End Enum
 
     Public Class DataDefinition
@@ -646,7 +602,6 @@ Namespace CrystalDecisions.ReportAppServer.ReportDefModel
     End Enum
 
     Public Enum CrParagraphElementKindEnum
-        crParagraphElementKindText
         crParagraphElementKindField
     End Enum
 

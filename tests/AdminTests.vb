@@ -1,3 +1,4 @@
+Imports System.Collections.Specialized
 Imports System.IO
 Imports System.Reflection
 Imports System.Web
@@ -7,6 +8,14 @@ Imports Xunit
 
 ' The admin site (003): the company file chosen on its page is what the web suite (005) connects to.
 Public Class AdminTests
+    Implements IDisposable
+
+    ' The folder of a test's settings (its Setting\BQWEBIS2017.ini), removed after the test.
+    Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(Root) Then Directory.Delete(Root, True)
+    End Sub
 
     ' The page's controls, as its markup declares them.
     Private Shared Sub DeclareControls(ByVal pPage As Page, ByVal pType As Type)
@@ -64,14 +73,13 @@ Public Class AdminTests
     End Sub
 
     ' Runs the choice in a session of the admin site; returns the session, as 005's connection code left it.
-    Private Shared Function Choose(ByVal pMode As String, ByRef pMessage As String, ByVal ParamArray pArgs() As String) As HttpSessionState
-        Dim root = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Path.Combine(root, "Setting"))
+    Private Function Choose(ByVal pMode As String, ByRef pMessage As String, ByVal ParamArray pArgs() As String) As HttpSessionState
+        Directory.CreateDirectory(Path.Combine(Root, "Setting"))
         Dim context = NewContext("http://127.0.0.1/Admin/frmNewdatabase.aspx")
         context.Session("DBMode") = pMode
-        context.Session("gs_SettingPath") = root & "\Setting\BQWEBIS2017.ini"
+        context.Session("gs_SettingPath") = Root & "\Setting\BQWEBIS2017.ini"
         Try
-            pMessage = New NewDatabasePage().Choose(pArgs(0), pArgs(1), pArgs(2), pArgs(3), root)
+            pMessage = New NewDatabasePage().Choose(pArgs(0), pArgs(1), pArgs(2), pArgs(3), Root)
         Finally
             HttpContext.Current = Nothing
         End Try
@@ -96,5 +104,31 @@ Public Class AdminTests
         Assert.Equal("You need to provide SQL Server name, database name, User ID and Password.", msg)
         Assert.Equal("", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DataProvider", s("gs_SettingPath")))
     End Sub
+
+    ' Opened from the log-in's admin link, a company file whose reports and invoices folders don't
+    ' exist gets the Reports and Invoices folders of the main site (ReturnPath), whose settings the
+    ' admin writes, and the rest of the settings.
+    <Fact>
+    Public Sub MissingReportsAndInvoicesFoldersAreTheSuitesOwn()
+        Directory.CreateDirectory(Path.Combine(Root, "Setting"))
+        InSite("003_WebSuiteAdmin", AddressOf New OpenFromTheSuite With {.Suite = Root}.Run)
+        Dim ini = Root & "\Setting\BQWEBIS2017.ini"
+        Assert.Equal(Root & "/Reports", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "ReportsPath", ini).Replace("\", "/"))
+        Assert.Equal(Root & "/Invoices", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "InvoicesPath", ini).Replace("\", "/"))
+        Assert.Equal(Root, WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "FileAttachmentPath", ini))
+        Assert.Equal(Root, WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "LogPath", ini))
+    End Sub
+    <Serializable>
+    Private Class OpenFromTheSuite
+        Public Suite As String
+        Public Sub Run()
+            PageHost.Session.Clear()
+            Open("frmStartupOptions.aspx?ReturnURL=" & HttpUtility.UrlEncode("http://127.0.0.1/default.aspx") & "&ReturnPath=" & HttpUtility.UrlEncode(Suite))
+            Dim r = Open("frmNewdatabase.aspx?Mode=Open&DataProviderType=JET")
+            ' The suite's connection to the chosen file ends at Mono's OleDb (the data host).
+            Record.Exception(Function() PostBack(r, "", New NameValueCollection From {{"txtDatabaseName", "/data/Acme.mdb"}, {"txtReportsLocation", Suite & "/None"},
+                {"txtInvoicesLocation", Suite & "/None"}, {"txtFileAttachment", Suite}, {"txtLogPath", Suite}, {"cmdOK", "OK"}}))
+        End Sub
+    End Class
 
 End Class

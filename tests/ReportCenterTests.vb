@@ -1,8 +1,8 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Web.SessionState
 Imports CrystalDecisions.CrystalReports.Engine
-Imports CrystalDecisions.Shared
 Imports Xunit
 
 ' The report centre (006) takes its session from the link 005 builds, and exports and mails
@@ -45,6 +45,52 @@ Public Class ReportCenterTests
         Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w=1", lo_Session("gs_ConnectString"))
     End Sub
 
+    ' A report link that 005 builds reaches the report centre's landing page with every value as it
+    ' was sent: the selection, formula values, e-mail and invoice number go encrypted (base64, whose
+    ' "+" a query string parser takes for a space), and the page exports the report with them.
+    <Fact>
+    Public Sub ReportLinkOf005ArrivesAsItWasSent()
+        Dim lo_Link As New LandingLink
+        ' A report opened from the dashboard: 005 keeps its link in the session.
+        NewContext("http://127.0.0.1/Home.aspx").Session("FromHome") = True
+        Try
+            WebSuite.mdlReports.gp_PrintReportNET("PDFEXPORT", "C:\Reports\Made Up Report.rpt", "{Client.ClientID} = 'ACME'", 1, {"Title"}, {"Q3 fees"}, "a@example.com", True, InvNum:="INV-7")
+            lo_Link.Url = HttpContext.Current.Session("redirectURL")
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Dim ls_Sent = BQWCFAPIClass.mdlEncryption.DoDecryptSafeMode(Uri.UnescapeDataString(Regex.Match(lo_Link.Url, "ReportCenterReportInfo=([^&]*)").Groups(1).Value))
+        Assert.Matches("SelectionFormula=[^&]*\+.*FormulaValue=[^&]*\+.*EmailString=[^&]*\+", ls_Sent)
+        InSite("006_ValreLio", AddressOf lo_Link.Open)
+    End Sub
+    <Serializable>
+    Private Class LandingLink
+        Public Url As String
+        Public Sub Open()
+            Dim ls_Reports = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(Path.Combine(ls_Reports, "Clients"))
+            File.WriteAllText(Path.Combine(ls_Reports, "Clients", "Made Up Report.rpt"), "")
+            PageHost.Session.Clear()
+            PageHost.Session("ReportsPath") = ls_Reports
+            PageHost.Session("gs_DataProvider") = "JET"
+            PageHost.Session("gs_UserID") = "SUPERVISOR"
+            PageHost.Session("gb_SecurityOn") = False
+            Try
+                Dim r = PageHost.Open("ContextReportLanding.aspx" & Url.Substring(Url.IndexOf("?")))
+                Dim ls_File = Path.Combine(r.Context.Request.PhysicalApplicationPath, "ReportExports", PageHost.Session("FilenameWithoutExtension") & ".pdf")
+                Dim ls_Text = File.ReadAllText(ls_File)
+                Assert.Contains("Record selection: {Client.ClientID} = 'ACME'", ls_Text)
+                Assert.Contains("Formula Title = Q3 fees", ls_Text)
+                Assert.Equal("INV-7", PageHost.Session("IR_TransNum"))
+            Finally
+                Directory.Delete(ls_Reports, True)
+                For Each f In Directory.GetFiles(Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports"), "Made Up Report_*.pdf") ' the page exports twice
+                    File.Delete(f)
+                Next
+            End Try
+        End Sub
+    End Class
+
     <Fact>
     Public Sub ReportExportsToAFileNamedInTheSession()
         Dim lo_Report As New ReportDocument
@@ -62,6 +108,7 @@ Public Class ReportCenterTests
         Assert.StartsWith("Made Up Report_", lo_Session("FilenameWithoutExtension"))
         Dim ls_Text = File.ReadAllText(ls_File)
         File.Delete(ls_File)
+        If Directory.GetFileSystemEntries(Path.GetDirectoryName(ls_File)).Length = 0 Then Directory.Delete(Path.GetDirectoryName(ls_File))
         Assert.Contains("Format: Excel", ls_Text)
         Assert.Contains("Record selection: {Client.ClientID} = 'ACME'", ls_Text)
     End Sub
@@ -76,10 +123,14 @@ Public Class ReportCenterTests
         Finally
             HttpContext.Current = Nothing
         End Try
-        Dim lo_Mail = Assert.IsType(Of MicrosoftMailDestinationOptions)(lo_Report.ExportOptions.DestinationOptions)
-        Assert.Equal("a@example.com", lo_Mail.MailToList)
-        Assert.Equal("Invoice 12", lo_Mail.MailSubject)
-        Assert.Equal(ExportFormatType.PortableDocFormat, lo_Report.ExportOptions.ExportFormatType)
+        ' What the runtime sends: the report's text file headed by the mail.
+        Dim ls_Mail = Path.Combine(Path.GetTempPath(), "Invoice.mail.txt")
+        Dim ls_Text = File.ReadAllText(ls_Mail)
+        File.Delete(ls_Mail)
+        Assert.Contains("To: a@example.com", ls_Text)
+        Assert.Contains("Subject: Invoice 12", ls_Text)
+        Assert.Contains("Report: C:\Reports\Invoice.rpt", ls_Text)
+        Assert.Contains("Format: PortableDocFormat", ls_Text)
     End Sub
 
 End Class

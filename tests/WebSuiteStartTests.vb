@@ -1,3 +1,4 @@
+Imports System.Collections.Specialized
 Imports System.Net
 Imports System.Text.RegularExpressions
 Imports Xunit
@@ -13,7 +14,8 @@ Public Class WebSuiteStartTests
     End Sub
 
     ' The shipped settings name the SQL server but no company file yet (its product code comes
-    ' when the admin opens one), so the log-in ends at the connection's own configuration message.
+    ' when the admin opens one), so the log-in ends at the connection's own configuration message,
+    ' and the handlers don't take the refused session for a signed-in one.
     <Fact>
     Public Sub LogInBeforeACompanyFileIsOpenedShowsTheConfigurationMessage()
         Dim cookies As New CookieContainer
@@ -25,12 +27,32 @@ Public Class WebSuiteStartTests
         Dim answer = Site.Open("default.aspx", post & "txtUserID=nobody&txtPassword=x&btnLogIn=Log+in", cookies)
         Assert.Contains("is not properly configured, please click on go to Company File Options Link", answer)
         Assert.DoesNotContain("Exception", answer)
+        Assert.Contains("Your login session has expired", Site.Open("ListHandler.ashx?ids=a", Nothing, cookies))
     End Sub
 
     <Fact>
     Public Sub HandlersRefuseASessionThatNeverLoggedIn()
         Assert.Contains("Your login session has expired", Site.Open("ListHandler.ashx?ids=a"))
         Assert.Equal("", Site.Open("MultiPurposeAJAXFunctions.aspx?operation=GETMESSAGEDATA"))
+    End Sub
+
+End Class
+
+' The rights refusal that every screen writes comes with the session-wide values the log-in sets.
+Public Class WebSuiteRightsTests
+
+    <Fact>
+    Public Sub ScreenWithoutItsRightSaysSo()
+        InSite("005_WebSuite", AddressOf RightRefused)
+    End Sub
+    Private Shared Sub RightRefused()
+        PageHost.Session.Clear()
+        Dim r = Open("default.aspx")
+        PostBack(r, "", New NameValueCollection From {{"txtUserID", "nobody"}, {"txtPassword", "x"}, {"btnLogIn", "Log in"}})
+        ' A signed-in user without the right to the chart of accounts.
+        PageHost.Session("ID") = r.Context.Session.SessionID
+        PageHost.Session("MainSecurity_CHARTOFACCOUNTS") = False
+        Assert.Contains("You do not have permission to use this screen.", Open("ChartofAccounts/ChartofAccounts.aspx").Output)
     End Sub
 
 End Class

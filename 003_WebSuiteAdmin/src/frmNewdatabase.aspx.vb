@@ -229,7 +229,7 @@ Public Class frmNewdatabase
                 If System.IO.Directory.Exists(txtReportsLocation.Text.Trim) Then
                     TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ReportsPath", txtReportsLocation.Text.Trim, Session("gs_SettingPath"))
                 Else
-                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ReportsPath", Server.MapPath("..\Reports"), Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "ReportsPath", If(Session("strRequestReturnPath") & "" <> "", Session("strRequestReturnPath"), Server.MapPath(".")) & "\Reports", Session("gs_SettingPath"))
                 End If
             End If
 
@@ -237,7 +237,7 @@ Public Class frmNewdatabase
                 If IO.Directory.Exists(txtInvoicesLocation.Text.Trim) Then
                     TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "InvoicesPath", txtInvoicesLocation.Text.Trim, Session("gs_SettingPath"))
                 Else
-                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "InvoicesPath", Server.MapPath("..\Invoices"), Session("gs_SettingPath"))
+                    TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "InvoicesPath", If(Session("strRequestReturnPath") & "" <> "", Session("strRequestReturnPath"), Server.MapPath(".")) & "\Invoices", Session("gs_SettingPath"))
                 End If
             End If
 

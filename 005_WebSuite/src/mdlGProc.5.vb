@@ -154,7 +154,8 @@ Partial Public Module mdlGProc
         gp_InitializeSettingsFilePath()
         Current.Session("strAdminPage") = "/Admin/frmStartupOptions.aspx?ReturnURL=" & Current.Server.UrlEncode(Current.Request.Url.GetLeftPart(UriPartial.Path)) & "&ReturnPath=" & Current.Server.UrlEncode(Current.Server.MapPath(Current.Request.ApplicationPath))
 
-        Current.Session("ID") = Current.Session.SessionID
+        ' The handlers' session check (Session("ID")) passes only once the log-in succeeds, below.
+        Current.Session.Remove("ID")
 
         ' Reset early, so a failed licence, user or password check leaves security off. It is only
         ' set for real in gp_SetSecuritySessionVariables.
@@ -264,6 +265,7 @@ Partial Public Module mdlGProc
                     ' Or is not short-circuited, so the logon is always logged. Evaluation mode
                     ' lets sign-in go on even when logging fails.
                     If gf_UserLog(Current.Session("gs_UserID"), "LOGON") = True Or Current.Session("InEvalMode") = True Then
+                        Current.Session("ID") = Current.Session.SessionID
                         Try
                             ' Event-log failures are swallowed so that they cannot block a
                             ' sign-in.
@@ -273,8 +275,7 @@ Partial Public Module mdlGProc
                         End Try
                     Else
 
-                        ' Clearing the user ID and password undoes the sign-in. This is the only
-                        ' path that returns a message.
+                        ' Clearing the user ID and password undoes the sign-in.
                         strMessage = Current.Session("gsMessage")
                         Current.Session("gs_UserID") = ""
                         Current.Session("gs_UserPassword") = ""
@@ -286,8 +287,9 @@ Partial Public Module mdlGProc
 
         End If
 
-        ' An empty string comes back both on success and when the licence, user or password check
-        ' fails.
+        ' An empty string comes back on success; a refused licence, user or password returns the
+        ' check's own message.
+        If Current.Session("ID") Is Nothing And strMessage = "" Then strMessage = Trim(strSerialNo & " " & strCaption)
         Return strMessage
 
     End Function

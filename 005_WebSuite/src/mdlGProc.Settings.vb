@@ -182,8 +182,9 @@ Partial Public Module mdlGProc
         End Try
     End Sub
 
-    ''' <summary>Separators of the current culture, used by gf_ConvertNumToUSDecimal, and its session values.</summary>
+    ''' <summary>Separators of the current culture, used by gf_ConvertNumToUSDecimal, and its session values; the rights refusal that the screens write.</summary>
     Public Sub gp_InitializeGlobilization()
+        gs_SecurityPermissionMessage = gs_SecurityPermissionMessageRoot
         Dim nf As NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
         gs_decChar = nf.NumberDecimalSeparator
         gs_decGroupSep = nf.NumberGroupSeparator

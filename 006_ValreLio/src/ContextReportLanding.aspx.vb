@@ -101,7 +101,7 @@ Public Class ContextReportLanding
 
                 Dim pNameValueCollection As NameValueCollection
 
-                pNameValueCollection = HttpUtility.ParseQueryString(strQueryString)
+                pNameValueCollection = HttpUtility.ParseQueryString(strQueryString.Replace("%", "%25").Replace("+", "%2B"))
                 ' CBool accepts "True" or "False". Any other text throws and goes to the Catch.
                 EmailNoPreview = CBool(If(pNameValueCollection.GetValues("pEmailNoPreview") IsNot Nothing, pNameValueCollection.GetValues("pEmailNoPreview")(0), False))
 
