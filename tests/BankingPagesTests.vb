@@ -1,9 +1,14 @@
+Imports System.Collections.Specialized
+Imports System.Data
+Imports System.IO
 Imports System.Reflection
 Imports System.Web
 Imports System.Web.UI
+Imports System.Web.UI.WebControls
 Imports Xunit
 
-' The banking pages of the web suite (005): budgets and credit card entries.
+' The banking pages of the web suite (005): budgets, credit card entries, the registers' entry types
+' and vendor credits.
 Public Class BankingPagesTests
 
     ' A page with the controls its markup declares.
@@ -56,6 +61,263 @@ Public Class BankingPagesTests
         Dim g = Guid.NewGuid()
         Assert.Equal(g.ToString(), Run(page, "fp_SqlGuid", "{" & g.ToString().ToUpper() & "}"))
         Assert.Equal(Guid.Empty.ToString(), Run(page, "fp_SqlGuid", "&nbsp;"))
+    End Sub
+
+    ' The data host as the suite reaches it with gs_DataProvider SQL (SQL Server's protocol, here on
+    ' 127.0.0.1): it takes the log-in, keeps each statement sent to it and answers with no rows.
+    Private NotInheritable Class DataHost
+        Implements IDisposable
+        Private ReadOnly Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Private ReadOnly Statements As New List(Of String)
+        Private ReadOnly Answers As New Dictionary(Of String, String())
+        Private Shared ReadOnly Done As Byte() = {&HFD, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0}
+
+        Public Sub New()
+            Listener.Start()
+            Dim lo_Thread As New Threading.Thread(AddressOf Accept) With {.IsBackground = True}
+            lo_Thread.Start()
+        End Sub
+
+        Public ReadOnly Property ConnectString As String
+            Get
+                Return "Data Source=127.0.0.1," & CType(Listener.LocalEndpoint, Net.IPEndPoint).Port & ";User ID=u;Password=p;Pooling=false;Connect Timeout=5"
+            End Get
+        End Property
+
+        ' A statement containing pText is answered with rows of one text column: its name and the
+        ' rows' values.
+        Public Sub Answer(ByVal pText As String, ByVal ParamArray pColumnAndValues() As String)
+            SyncLock Answers
+                Answers(pText) = pColumnAndValues
+            End SyncLock
+        End Sub
+
+        ' The statements received so far, one a line, and forgets them.
+        Public Function Received() As String
+            SyncLock Statements
+                Dim ls_All = String.Join(vbLf, Statements)
+                Statements.Clear()
+                Return ls_All
+            End SyncLock
+        End Function
+
+        Private Sub Accept()
+            Try
+                Do
+                    Dim lo_Client = Listener.AcceptTcpClient()
+                    Dim lo_Thread As New Threading.Thread(Sub() Serve(lo_Client)) With {.IsBackground = True}
+                    lo_Thread.Start()
+                Loop
+            Catch ex As Exception ' stopped
+            End Try
+        End Sub
+
+        Private Shared Function ReadAll(ByVal pStream As Stream, ByVal pCount As Integer) As Byte()
+            Dim lo_Bytes(pCount - 1) As Byte, li_Read = 0
+            While li_Read < pCount
+                Dim li_Got = pStream.Read(lo_Bytes, li_Read, pCount - li_Read)
+                If li_Got <= 0 Then Return Nothing
+                li_Read += li_Got
+            End While
+            Return lo_Bytes
+        End Function
+
+        ' A message of the protocol: its packets' type and joined contents.
+        Private Shared Function Message(ByVal pStream As Stream, ByRef pType As Byte) As Byte()
+            Dim lo_All As New MemoryStream
+            Do
+                Dim lo_Head = ReadAll(pStream, 8)
+                If lo_Head Is Nothing Then Return Nothing
+                pType = lo_Head(0)
+                Dim lo_Body = ReadAll(pStream, (CInt(lo_Head(2)) << 8 Or lo_Head(3)) - 8)
+                If lo_Body Is Nothing Then Return Nothing
+                lo_All.Write(lo_Body, 0, lo_Body.Length)
+                If (lo_Head(1) And 1) <> 0 Then Return lo_All.ToArray()
+            Loop
+        End Function
+
+        Private Shared Sub Reply(ByVal pStream As Stream, ByVal pBody As Byte())
+            Dim lo_Head As Byte() = {4, 1, CByte((pBody.Length + 8) >> 8), CByte((pBody.Length + 8) And &HFF), 0, 0, 1, 0}
+            pStream.Write(lo_Head, 0, 8)
+            pStream.Write(pBody, 0, pBody.Length)
+            pStream.Flush()
+        End Sub
+
+        ' A result of one nvarchar column pColumn with a row for each of pValues.
+        Private Shared Function Rows(ByVal pColumn As String, ByVal pValues As IEnumerable(Of String)) As Byte()
+            Dim lo_Reply As New List(Of Byte) From {&H81, 1, 0, 0, 0, 0, 0, 1, 0, &HE7, &H40, 1, 9, 4, &HD0, 0, &H34, CByte(pColumn.Length)}
+            lo_Reply.AddRange(Text.Encoding.Unicode.GetBytes(pColumn))
+            For Each ls_Value In pValues
+                Dim lo_Value = Text.Encoding.Unicode.GetBytes(ls_Value)
+                lo_Reply.AddRange({&HD1, CByte(lo_Value.Length And &HFF), CByte(lo_Value.Length >> 8)})
+                lo_Reply.AddRange(lo_Value)
+            Next
+            lo_Reply.AddRange({&HFD, &H10, 0, &HC1, 0, CByte(pValues.Count), 0, 0, 0, 0, 0, 0, 0})
+            Return lo_Reply.ToArray()
+        End Function
+
+        Private Sub Serve(ByVal pClient As Net.Sockets.TcpClient)
+            Try
+                Using pClient
+                    Dim lo_Stream = pClient.GetStream(), lb_Type As Byte
+                    If Message(lo_Stream, lb_Type) Is Nothing Then Return ' pre-login: version, no encryption
+                    Reply(lo_Stream, {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 14, 0, 0, 0, 0, 0, 2})
+                    If Message(lo_Stream, lb_Type) Is Nothing Then Return ' log-in: acknowledged
+                    Dim lo_Name = Text.Encoding.Unicode.GetBytes("host")
+                    Dim lo_Ack As New List(Of Byte) From {&HAD, CByte(10 + lo_Name.Length), 0, 1, &H74, 0, 0, 4, CByte(lo_Name.Length \ 2)}
+                    lo_Ack.AddRange(lo_Name)
+                    lo_Ack.AddRange({14, 0, 0, 0})
+                    lo_Ack.AddRange(Done)
+                    Reply(lo_Stream, lo_Ack.ToArray())
+                    Do
+                        Dim lo_Message = Message(lo_Stream, lb_Type)
+                        If lo_Message Is Nothing Then Return
+                        Dim lo_Rows As String() = Nothing
+                        If lb_Type = 1 Then ' a batch: its headers, then the statement
+                            Dim li_Headers = BitConverter.ToInt32(lo_Message, 0)
+                            Dim ls_Statement = Text.Encoding.Unicode.GetString(lo_Message, li_Headers, lo_Message.Length - li_Headers)
+                            SyncLock Statements
+                                Statements.Add(ls_Statement)
+                            End SyncLock
+                            SyncLock Answers
+                                lo_Rows = Answers.Where(Function(a) ls_Statement.Contains(a.Key)).Select(Function(a) a.Value).FirstOrDefault()
+                            End SyncLock
+                        End If
+                        Reply(lo_Stream, If(lo_Rows Is Nothing, Done, Rows(lo_Rows(0), lo_Rows.Skip(1))))
+                    Loop
+                End Using
+            Catch ex As Exception ' the client went away
+            End Try
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Listener.Stop()
+        End Sub
+    End Class
+
+    ' The session the log-in leaves for a user with security off, joined to pHost.
+    Private Shared Sub LogIn(ByVal pHost As DataHost)
+        PageHost.Session.Clear()
+        PageHost.Session("ID") = "s"
+        PageHost.Session("gs_UserID") = "ADMIN"
+        PageHost.Session("gb_SecurityOn") = False
+        PageHost.Session("gs_ProdFlavorFullName") = "Enterprise"
+        PageHost.Session("MainSecurity_AccountJournal") = True
+        PageHost.Session("MainSecurity_CreditCard") = True
+        PageHost.Session("MainSecurity_EnterCredits") = True
+        PageHost.Session("AllowRead_CreditCard") = True ' the rights the credit card page's first load sets
+        PageHost.Session("AllowAddNew_CreditCard") = True
+        PageHost.Session("AllowUpdate_CreditCard") = True
+        PageHost.Session("AllowDelete_CreditCard") = True
+        PageHost.Session("gs_ClosingDate") = ""
+        PageHost.Session("DecimalPlacesForAmounts") = 2
+        PageHost.Session("gs_DataProvider") = "SQL"
+        PageHost.Session("gs_ConnectStringSQLNative") = pHost.ConnectString
+        PageHost.Session("cnGlobalSQLNative") = New Data.SqlClient.SqlConnection()
+    End Sub
+
+    ' A page built from its markup and posted back once (a first load reads lists the data host
+    ' doesn't hold); then the number settings the log-in makes in its request.
+    Private Shared Function OpenPosted(ByVal pUrl As String) As Response
+        Dim r = Open(pUrl, New NameValueCollection From {{"__EVENTTARGET", ""}})
+        WebSuite.mdlGProc.gp_InitializeGlobilization()
+        Return r
+    End Function
+
+    ' The registers write an entry's type by name, "_" as spaces, into the Type cell and read it
+    ' back to open, record or delete the entry (the account journal's rows here): each code reads
+    ' back to itself.
+    <Fact>
+    Public Sub EveryTransactionTypeTheRegistersShowReadsBackToItself()
+        InSite("005_WebSuite", AddressOf RegisterTypes)
+    End Sub
+    Private Shared Sub RegisterTypes()
+        Using host As New DataHost
+            LogIn(host)
+            Dim r = OpenPosted("AccountsPayable/Registers/AccountJournal.aspx")
+            Dim grid = r.Control(Of DataGrid)("gridAcctJournal")
+            Dim read = GetType(WebSuite.AccountJournal).GetField("lo_TransactionType", BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+            For Each code As WebSuite.mdlAP.TransactionType In [Enum].GetValues(GetType(WebSuite.mdlAP.TransactionType))
+                Dim rows As New DataTable
+                For Each ls_Column In {"Type", "Transaction Memo", "TransactionAmount", "APTransactionID", "CheckID", "IS_CONSOLIDATED_ENTRY", "IsSavedTransaction", "IsVoid", "ParentAccountID", "PartTransaction"}
+                    rows.Columns.Add(ls_Column)
+                Next
+                rows.Rows.Add(CInt(code), "", "1", Guid.NewGuid().ToString(), "", "0", "1", "0", "", "0")
+                read.SetValue(r.Page, [Enum].ToObject(GetType(WebSuite.mdlAP.TransactionType), -99))
+                grid.DataSource = rows
+                grid.DataBind()
+                Assert.Equal(code, read.GetValue(r.Page))
+            Next
+        End Using
+    End Sub
+
+    ' New, Next, Previous and the render that follows every request use the bank account box, the
+    ' previous entries box, their hidden fields and the check panel of the markup.
+    <Fact>
+    Public Sub CreditCardNewNextPreviousAndRenderRunOnItsMarkup()
+        InSite("005_WebSuite", AddressOf CreditCardButtons)
+    End Sub
+    Private Shared Sub CreditCardButtons()
+        Using host As New DataHost
+            LogIn(host)
+            Dim a = Guid.NewGuid().ToString(), b = Guid.NewGuid().ToString()
+            host.Answer("FROM APTransactionTable   WHERE TransactionType=", "ID", a, b) ' the entries Next and Previous step through
+            Dim accounts As New DataTable
+            accounts.Columns.Add("ID")
+            accounts.Rows.Add("2100 . Visa | Credit Card")
+            PageHost.Session("AccountsPayable_EC") = accounts ' as the first load lists them
+            Dim r = PostBack(OpenPosted("AccountsPayable/CreditCard.aspx"), "lnkNew")
+            Assert.Equal("2100 . Visa", r.Control(Of TextBox)("txtBankAccount").Text)
+            Assert.Equal("2100", r.Control(Of HiddenField)("hdnPayAcctID").Value.Trim())
+            Assert.Contains("'txtBankAccount','hdnPayAcctID'", r.Control(Of TextBox)("txtBankAccount").Attributes("onkeyup"))
+            r = PostBack(PostBack(r, "lnkNext"), "lnkNext")
+            Assert.Equal(b, r.Control(Of HiddenField)("hdnAPTransID").Value)
+            r = PostBack(r, "lnkPrevious")
+            Assert.Equal(a, r.Control(Of HiddenField)("hdnAPTransID").Value)
+            Assert.Equal("Previous Entries", r.Control(Of TextBox)("txtPreviousChecks").Text)
+        End Using
+    End Sub
+
+    ' Each kind of entry the page offers is saved with a code that its list of entries (Next and
+    ' Previous, read on every request) reads.
+    <Fact>
+    Public Sub CreditCardEntriesOfEachKindAreSavedWithACodeItsListReads()
+        InSite("005_WebSuite", AddressOf CreditCardKinds)
+    End Sub
+    Private Shared Sub CreditCardKinds()
+        Using host As New DataHost
+            LogIn(host)
+            Dim r = OpenPosted("AccountsPayable/CreditCard.aspx")
+            Dim kinds = r.Control(Of RadioButtonList)("rdPurchase").Items.Cast(Of ListItem).Select(Function(i) i.Value).ToArray
+            Assert.NotEmpty(kinds)
+            For Each kind In kinds
+                host.Received()
+                PostBack(r, "lnkSave", New NameValueCollection From {{"rdPurchase", kind}, {"hdnMode", "New"}, {"hdnPayAcctID", "2100"},
+                    {"hdnPayeeId", "V1"}, {"hdnPayeeType", "Vendor"}, {"txtPaymentDate", "1/2/2026"}, {"txtAmount", "10"}})
+                Dim sent = host.Received()
+                Assert.Matches("Insert into  APTransactionTable [^\n]* Values \( '\{[0-9a-f-]+\}'," & kind & ",", sent)
+                Assert.Matches("FROM APTransactionTable +WHERE [^\n]*TransactionType=" & kind & " ", sent)
+            Next
+        End Using
+    End Sub
+
+    ' A vendor credit saved again updates its AP line by the parent line's code (20): the line by
+    ' which the AP account's register shows the credit, and which its edit leaves out of the
+    ' credit's account lines. (A new credit's save opens an OleDb connection first, which Mono lacks.)
+    <Fact>
+    Public Sub VendorCreditSavedAgainUpdatesItsAPLineAsTheParentLine()
+        InSite("005_WebSuite", AddressOf VendorCreditSave)
+    End Sub
+    Private Shared Sub VendorCreditSave()
+        Using host As New DataHost
+            LogIn(host)
+            Dim r = OpenPosted("AccountsPayable/EnterCredits.aspx")
+            Dim credit = Guid.NewGuid().ToString()
+            host.Received()
+            PostBack(r, "lnkSave", New NameValueCollection From {{"hdnMode", "Edit"}, {"hdnAPTransactionID", credit},
+                {"txtReference", "C1"}, {"txtDate", "1/2/2026"}, {"txtCreditAmount", "25"}, {"hdnAccountsPayable", "2000"}})
+            Assert.Matches("Update APTransactionDetails set DebitAmount=25, DebitAccountID='2000',[^\n]* Where ApTransactionID= '\{" & credit & "\}'  AND TransactionType = 20;", host.Received())
+        End Using
     End Sub
 
 End Class

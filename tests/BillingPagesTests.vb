@@ -1,11 +1,13 @@
+Imports System.Collections.Specialized
 Imports System.Reflection
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports Xunit
 
-' The billing pages (issue 10): processing bills what the review grid shows as the user left it;
-' the invoice review and settings buttons reach the work their handlers start.
+' The billing pages (issues 10, 24), built from their own markup where it matters: the review builds, its row
+' links find their row, processing bills the ticked rows with what the build gave them; the memorized invoice
+' grids keep their counters where the code reads them; the invoice review and settings buttons reach their work.
 Public Class BillingPagesTests
 
     Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
@@ -30,59 +32,6 @@ Public Class BillingPagesTests
             t = t.BaseType
         Loop
         t.GetMethod(pName, Hidden).Invoke(pPage, Nothing)
-    End Sub
-
-    Private Class Box
-        Implements ITemplate
-        Private ReadOnly Make As Func(Of Control)
-        Public Sub New(ByVal pMake As Func(Of Control))
-            Make = pMake
-        End Sub
-        Public Sub InstantiateIn(ByVal container As Control) Implements ITemplate.InstantiateIn
-            container.Controls.Add(Make())
-        End Sub
-    End Class
-
-    ' The review grid over the page's own review table (its columns, the boxes the user types in).
-    Private Shared Function ReviewGrid(ByVal pPage As WebSuite.br) As GridView
-        GetType(WebSuite.br).GetField("_gridBR", Hidden).SetValue(pPage, New GridView)
-        Run(pPage, "fp_CreateDataStructure")
-        Dim dt As DataTable = Member(pPage, "f_dtBillingReview")
-        Dim grid As New GridView With {.AutoGenerateColumns = False}
-        For Each c As DataColumn In dt.Columns
-            grid.Columns.Add(New BoundField With {.DataField = c.ColumnName, .HeaderText = c.ColumnName})
-        Next
-        grid.Columns.Add(New TemplateField With {.ItemTemplate = New Box(Function() New CheckBox With {.ID = "chkBill"})})
-        grid.Columns.Add(New TemplateField With {.ItemTemplate = New Box(Function() New HiddenField With {.ID = "UsedWUD", .Value = "0"})})
-        grid.Columns.Add(New TemplateField With {.ItemTemplate = New Box(Function() New HiddenField With {.ID = "hdnWUDGrid"})})
-        For Each sBox In {"txtAmtNextDue", "txtDiscount", "txtRetainer", "txtPercentComplete", "txtExpenses", "txtGrp", "txtInvDate"}
-            Dim sID As String = sBox
-            grid.Columns.Add(New TemplateField With {.ItemTemplate = New Box(Function() New TextBox With {.ID = sID, .Text = "0"})})
-        Next
-        dt.Rows.Add(dt.NewRow())
-        dt.Rows.Add(dt.NewRow())
-        dt.Rows(0)("ProjectID") = "P-1"
-        dt.Rows(1)("ProjectID") = "R&D"
-        dt.Rows(1)("ContractAmount") = 1000
-        grid.DataSource = dt
-        grid.DataBind()
-        Return grid
-    End Function
-
-    <Fact>
-    Public Sub ProcessingBillsTheTickedRowsWithTheAmountsAsEntered()
-        Dim page = Served(New WebSuite.br, "http://127.0.0.1/Billing/br.aspx")
-        Dim grid = ReviewGrid(page)
-        CType(grid.Rows(1).FindControl("chkBill"), CheckBox).Checked = True
-        CType(grid.Rows(1).FindControl("txtAmtNextDue"), TextBox).Text = "250"
-        GetType(WebSuite.br).GetField("_gridBR", Hidden).SetValue(page, grid)
-        Run(page, "fp_ReFillArrays")
-        Assert.Equal(2S, Member(page, "fi_Rows"))
-        Assert.Equal({"0", "-1"}, Member(page, "fs_Bill"))
-        Assert.Equal({"P-1", "R&D"}, Member(page, "fs_ProjID"))
-        Assert.Equal("1000", Member(page, "fs_ConAmt")(1))
-        Assert.Equal("250", Member(page, "fs_AmtNextDue")(1))
-        HttpContext.Current = Nothing
     End Sub
 
     Private Class ReviewDates
@@ -148,22 +97,196 @@ Public Class BillingPagesTests
         End Try
     End Sub
 
-    Private Class SettingsPage
-        Inherits WebSuite.GlobalSettings
-        Public Function Close() As Boolean
-            cmdClose = New ImageButton
-            cmdClose.GetType().GetMethod("OnClick", Hidden, Nothing, {GetType(ImageClickEventArgs)}, Nothing).Invoke(cmdClose, {New ImageClickEventArgs(0, 0)})
-            Return ClientScript.IsClientScriptBlockRegistered(GetType(WebSuite.GlobalSettings), "Alert Message")
-        End Function
-    End Class
+    ' The session as the log-in leaves it (PageHost.LogIn), with the labels, amount places and rights these pages read.
+    Private Shared Sub LogIn()
+        PageHost.LogIn()
+        PageHost.Session("gs_Project_CusLabels_0") = "Project"
+        PageHost.Session("Client_CustomLabel") = "Client"
+        PageHost.Session("DecimalPlacesForAmounts") = 2
+        PageHost.Session("MainSecurity_IR") = True
+        PageHost.Session("MainSecurity_MemorizedInvoice") = True
+        PageHost.Session("MainSecurity_SYS_SETTINGS") = True
+    End Sub
+
+    ' A control's event as its post-back raises it (on a page that has already rendered).
+    Private Shared Sub Raise(ByVal pControl As Control, ByVal pEvent As String, Optional ByVal pArgs As EventArgs = Nothing)
+        pControl.GetType().GetMethod(pEvent, Hidden).Invoke(pControl, {If(pArgs, EventArgs.Empty)})
+    End Sub
 
     <Fact>
     Public Sub SettingsCloseButtonLogsOut()
+        InSite("005_WebSuite", AddressOf SettingsClose)
+    End Sub
+    Private Shared Sub SettingsClose()
+        LogIn()
+        ' Drawn from a post-back, as the load reads the data host first; a rates choice is posted, as Mono
+        ' refuses a post-back whose radio group has none chosen.
+        Dim r = Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
+        Assert.Contains("LogoutNavigator(false)", PostBack(r, "", New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"cmdClose.x", "1"}, {"cmdClose.y", "1"}}).Output)
+    End Sub
+
+    ' Refresh with only the last ID typed: the build gets past its percent-complete check and fills the first ID.
+    <Fact>
+    Public Sub ReviewRefreshGoesOnToBuildTheBills()
+        InSite("005_WebSuite", AddressOf ReviewRefresh)
+    End Sub
+    Private Shared Sub ReviewRefresh()
+        LogIn()
+        Dim r = PostBack(Open("Billing/br.aspx"), "cmbViewBy", New NameValueCollection From {{"cmbViewBy", "Project"}})
+        r = PostBack(r, "lnkRefresh", New NameValueCollection From {{"txtIDTo", "P-1"}})
+        Assert.Equal("P-1", r.Control(Of TextBox)("txtIDFrom").Text)
+    End Sub
+
+    ' The review page from its markup with two projects as the build leaves them (the data host does not answer
+    ' here): the build's per-row values set, its rows bound to the grid. Amounts show in the site's culture.
+    Private Shared Function Reviewed() As PageHost.Response
+        LogIn()
+        Dim r = Open("Billing/br.aspx")
+        Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
+        WebSuite.mdlGProc.gp_InitializeGlobilization()
+        For Each kv In New Dictionary(Of String, String()) From {{"fs_WUD", {"1", "0.8"}}, {"fs_ExpMarkup", {"1", "1.1"}},
+                {"fs_VenServiceAmt", {"0", "12"}}, {"fs_VenServiceTaxAmt", {"0", "1.2"}}, {"fs_VenExpAmt", {"0", "3"}}, {"fs_VenExpTaxAmt", {"0", "0.3"}},
+                {"fs_ExpensesPartOfContract", {"0", "1"}}, {"fs_RetainagePayAmtToDate", {"0", "40"}}}
+            GetType(WebSuite.br).GetField(kv.Key, Hidden).SetValue(r.Page, kv.Value)
+        Next
+        ' The class and receivables lists the rows offer, as the page keeps them.
+        Dim lo_State = CType(GetType(Control).GetProperty("ViewState", Hidden).GetValue(r.Page), StateBag)
+        Dim lo_Classes As New DataTable, lo_Accounts As New DataTable
+        lo_Classes.Columns.Add("ClassID") : lo_Classes.Columns.Add("ClassName")
+        lo_Accounts.Columns.Add("AccountID") : lo_Accounts.Columns.Add("AccountName")
+        lo_State("ClassIDTable") = lo_Classes
+        lo_State("AccountsReceivable") = lo_Accounts
+        Dim dt As DataTable = Member(r.Page, "f_dtBillingReview")
+        For Each ls_Project In {"P-1", "P-2"}
+            Dim dr = dt.NewRow()
+            For Each c As DataColumn In dt.Columns
+                If c.Expression = "" Then dr(c) = If(c.DataType Is GetType(Date), CObj(Today), If(c.DataType Is GetType(Boolean), CObj(False), CObj(0)))
+            Next
+            dr("ProjectID") = ls_Project
+            dr("BSDCounter") = Guid.NewGuid().ToString()
+            dr("AmtNextDue") = 100
+            dt.Rows.Add(dr)
+        Next
+        Dim grid = r.Control(Of GridView)("gridBR")
+        grid.DataSource = dt
+        grid.DataBind()
+        Return r
+    End Function
+
+    ' The time and expense links and a Net Bill change act on the row they are in.
+    <Fact>
+    Public Sub ReviewRowLinksAndNetBillFindTheirRow()
+        InSite("005_WebSuite", AddressOf ReviewRowLinks)
+    End Sub
+    Private Shared Sub ReviewRowLinks()
+        Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
-            Assert.True(Served(New SettingsPage, "http://127.0.0.1/ApplicationSettings/GlobalSettings.aspx").Close())
+            Dim r = Reviewed()
+            Dim grid = r.Control(Of GridView)("gridBR")
+            Raise(grid.Rows(1).FindControl("gridTimeDetails"), "OnClick")
+            Assert.Equal("1", r.Control(Of HiddenField)("CurrentRowIndex").Value)
+            Raise(grid.Rows(0).FindControl("gridExpenseDetails"), "OnClick")
+            Assert.Equal("0", r.Control(Of HiddenField)("CurrentRowIndex").Value)
+            CType(grid.Rows(1).FindControl("txtAmtNextDue"), TextBox).Text = "90"
+            Raise(grid.Rows(1).FindControl("txtAmtNextDue"), "OnTextChanged")
+            Assert.Equal("$90.00", grid.Rows(1).Cells(WebSuite.mdlWebUI.GetIndexByHeaderText(grid, "OriginalNetBill")).Text)
         Finally
-            HttpContext.Current = Nothing
+            Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
         End Try
     End Sub
 
+    ' Processing reads back, for a ticked row, the amounts as entered and what the build gave the row.
+    <Fact>
+    Public Sub ProcessingTakesTheTickedRowsAsBuiltAndEntered()
+        InSite("005_WebSuite", AddressOf ProcessingRows)
+    End Sub
+    Private Shared Sub ProcessingRows()
+        Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Dim r = Reviewed()
+            Dim grid = r.Control(Of GridView)("gridBR")
+            CType(grid.Rows(1).FindControl("chkBill"), CheckBox).Checked = True
+            CType(grid.Rows(1).FindControl("txtAmtNextDue"), TextBox).Text = "250"
+            Run(r.Page, "fp_ReFillArrays")
+            Assert.Equal({"0", "-1"}, Member(r.Page, "fs_Bill"))
+            Assert.Equal({"P-2", "250", "0.8", "1.1", "12", "1.2", "3", "0.3", "1", "40"},
+                {"fs_ProjID", "fs_AmtNextDue", "fs_WUD", "fs_ExpMarkup", "fs_VenServiceAmt", "fs_VenServiceTaxAmt", "fs_VenExpAmt", "fs_VenExpTaxAmt",
+                 "fs_ExpensesPartOfContract", "fs_RetainagePayAmtToDate"}.Select(Function(a) CStr(Member(r.Page, a)(1))))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
+        End Try
+    End Sub
+
+    ' A memorized schedule's grid as its page binds it from RecurringSchedules (one row of each named column).
+    Private Shared Function Schedules(ByVal ParamArray pRow() As String) As DataTable
+        Dim dt As New DataTable
+        For k = 0 To pRow.Length - 1 Step 2
+            dt.Columns.Add(pRow(k))
+        Next
+        dt.Rows.Add(Enumerable.Range(0, pRow.Length \ 2).Select(Function(k) CObj(pRow(2 * k + 1))).ToArray)
+        Return dt
+    End Function
+
+    ' Unticking Inactive on an inactive schedule and updating it saves it (the process counter is read).
+    <Fact>
+    Public Sub ReactivatingAMemorizedScheduleSavesIt()
+        InSite("005_WebSuite", AddressOf Reactivating)
+    End Sub
+    Private Shared Sub Reactivating()
+        LogIn()
+        Dim r = Open("Billing/MemorizedInvoicesMain.aspx")
+        Dim grid = r.Control(Of DataGrid)("gridMI")
+        grid.DataSource = Schedules("RecurringID", Guid.NewGuid().ToString(), "InvoiceNumber", "INV 7", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",
+            "Frequency", "Monthly", "StartDate", "1/1/2026", "TransactionID", Guid.NewGuid().ToString(), "ProcessCounter", "5", "Description", "d", "RecurOption", "1",
+            "RecurValue", "0", "EmployeeID", "ADMIN", "TransactionOption", "1", "NextInvNo", ChrW(254) & "7" & ChrW(254), "RecMemo", "", "CreatedBy", "ADMIN",
+            "isInActive", "True", "BQTableID", "0", "UseMemoOnInvoice", "False", "InvBillAmt", "100", "AlertType", "1", "ProcessAsDraft", "False")
+        grid.DataBind()
+        Raise(grid.Items(0).FindControl("imgEdit"), "OnCommand", New CommandEventArgs("Select", ""))
+        r.Control(Of CheckBox)("chkInactive").Checked = False
+        Raise(r.Control(Of LinkButton)("lnkUpdate"), "OnClick")
+        Dim lo_Html As New IO.StringWriter
+        r.Page.RenderControl(New HtmlTextWriter(lo_Html))
+        Assert.Contains("Invoice updated successfully!", lo_Html.ToString())
+    End Sub
+
+    ' Processing a due schedule writes back the frequency counter, which it reads from cell 16.
+    <Fact>
+    Public Sub MemorizedListWritesBackTheFrequencyCounter()
+        InSite("005_WebSuite", AddressOf ListCounter)
+    End Sub
+    Private Shared Sub ListCounter()
+        LogIn()
+        Dim grid = Open("Billing/MemorizedInvoicesList.aspx").Control(Of DataGrid)("gridMI")
+        grid.DataSource = Schedules("RecurringID", Guid.NewGuid().ToString(), "InvoiceNumber", "INV 7", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",
+            "Frequency", "Monthly", "Description", "d", "ScheduledDate", "1/31/2026", "ProcessAsDraft", "False", "BQTableID", "0", "AlertType", "1",
+            "TransactionOption", "1", "NextInvNo", "", "RecMemo", "", "UseMemoOnInvoice", "False", "ProcessCounter", "30", "StartDate", "1/1/2026",
+            "FrequencyCounter", "31", "TransactionID", Guid.NewGuid().ToString())
+        grid.DataBind()
+        Assert.Equal("31", grid.Items(0).Cells(16).Text)
+    End Sub
+
+    ' The chosen invoice's attachments are opened under its number, as invoices file them.
+    <Fact>
+    Public Sub InvoiceAttachmentsOpenUnderTheInvoiceNumber()
+        InSite("005_WebSuite", AddressOf InvoiceAttachments)
+    End Sub
+    Private Shared Sub InvoiceAttachments()
+        LogIn()
+        Dim r = Open("Billing/InvReview.aspx")
+        PageHost.Session("IR_TransID") = "{A1}"
+        PageHost.Session("IR_InvNum") = "INV 7"
+        Assert.Contains("FileAttach.aspx?ID=INV%207&Type=9'", PostBack(r, "lnkAttachFiles").Output)
+    End Sub
+
+    ' Memorize with no invoice chosen stays on the review instead of opening an empty schedule.
+    <Fact>
+    Public Sub MemorizingWithNoInvoiceChosenStaysOnTheReview()
+        InSite("005_WebSuite", AddressOf MemorizeNone)
+    End Sub
+    Private Shared Sub MemorizeNone()
+        LogIn()
+        Assert.Null(PostBack(Open("Billing/InvReview.aspx"), "lnkMemorize").RedirectLocation)
+    End Sub
+
 End Class
+

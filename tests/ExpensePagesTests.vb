@@ -95,4 +95,20 @@ Public Class ExpensePagesTests
         End Try
     End Sub
 
+    ' The allocations' "active projects only" (fp_FillDataTable) asks the project lists for active and pending projects.
+    <Fact>
+    Public Sub ActiveProjectsOnlyListsPendingProjectsToo()
+        Dim context = LoggedIn("http://127.0.0.1/AllocateHrsUnits/AllocateHrsUnits.aspx")
+        context.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection() ' the data host away
+        Try
+            Dim lo_Lists As New WebSuite.AJAXEngine.GetDataTables(Nothing, WebSuite.BQENUMS.BQWS_DataBaseType.SQL)
+            lo_Lists.ProjectFieldNames = "ProjectID + ' |. ' + ProjectName"
+            lo_Lists.GetDataTable(WebSuite.BQENUMS.BQWS_TableName.Projects, WebSuite.BQENUMS.BQWS_Status.ActiveAndPending, WebSuite.BQENUMS.BQWS_CallingPage.None, "", 999, True)
+            Dim ls_SQL = CStr(GetType(WebSuite.AJAXEngine.GetDataTables).GetField("_ssql", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(lo_Lists))
+            Assert.Contains("(ProjectStatus = 'Active' OR ProjectStatus = 'Pending')", ls_SQL)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
 End Class

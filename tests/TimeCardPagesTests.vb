@@ -1,6 +1,9 @@
+Imports System.Collections.Specialized
+Imports System.Data
 Imports System.Reflection
 Imports System.Threading
 Imports System.Web
+Imports System.Web.SessionState
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports Xunit
@@ -63,15 +66,119 @@ Public Class TimeCardPagesTests
         Assert.Equal("/Filters/FilterPageEmployee.aspx", Click(lo_Page, "lnkEmpProj2Filters"))
     End Sub
 
+    ' The session as the log-in leaves it for a supervisor (the data host away), in the site's application.
+    Private Shared Sub LogIn()
+        PageHost.Session.Clear()
+        PageHost.Session("ID") = "s" ' the session's ID
+        PageHost.Session("gs_UserID") = "SUPERVISOR"
+        PageHost.Session("gs_DataProvider") = "SQL"
+        PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection()
+        PageHost.Session("MainSecurity_TC") = True
+        PageHost.Session("MainSecurity_PTO") = True
+        PageHost.Session("gs_Employee_CusLabels_0") = "Employee"
+        PageHost.Session("gs_Project_CusLabels_0") = "Project"
+        PageHost.Session("VNDRCustonLabel") = "Vendor"
+        PageHost.Session("UserLocaleTodayDate") = Today.ToShortDateString
+    End Sub
+
     <Fact>
-    Public Sub AnotherViewEmptiesBothBoxes()
-        NewContext("http://127.0.0.1/TimeExpense/TC1_AJAX.aspx")
-        Dim lo_Page = TimeCard()
-        Ctl(Of TextBox)(lo_Page, "txtEmpProj").Text = "E1"
-        Ctl(Of TextBox)(lo_Page, "txtEmpProj2").Text = "P1"
-        Choose(lo_Page, "cmbViewBy", "Project")
-        Assert.Equal("", Ctl(Of TextBox)(lo_Page, "txtEmpProj").Text)
-        Assert.Equal("", Ctl(Of TextBox)(lo_Page, "txtEmpProj2").Text)
+    Public Sub PTOReviewPeriodGivesTheDatesOfItsList()
+        InSite("005_WebSuite", AddressOf PTOReviewPeriod)
+    End Sub
+    Private Shared Sub PTOReviewPeriod()
+        LogIn()
+        Dim r = PostBack(Open("PTO/PTOReview.aspx"), "ddPTOPeriod", New NameValueCollection From {{"ddPTOPeriod", "This Month"}})
+        Dim ld_First As New Date(Today.Year, Today.Month, 1)
+        Assert.Equal(ld_First.ToShortDateString, r.Control(Of TextBox)("txtDateFrom").Text)
+        Assert.Equal(ld_First.AddMonths(1).AddDays(-1).ToShortDateString, r.Control(Of TextBox)("txtDateTo").Text)
+    End Sub
+
+    <Fact>
+    Public Sub TimeGridsShowEachEntrysApprovalStatus()
+        InSite("005_WebSuite", AddressOf StatusIcons)
+    End Sub
+    Private Shared Sub StatusIcons()
+        LogIn()
+        For Each ls_Page In {"TimeExpense/TC1_AJAX.aspx gridTE", "TimeExpense/Reviewer.aspx grdReviewer", "TimeExpense/wbfrmPrintTC.aspx gridTEPrint"}
+            Dim lo_Grid = Open(ls_Page.Split(" "c)(0)).Control(Of DataGrid)(ls_Page.Split(" "c)(1))
+            Dim lo_Rows As New DataTable ' the columns the grid binds, the entries submitted, approved and rejected
+            For Each ls_Field In lo_Grid.Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"ApprovalStatus", "TransactionID", "Units", "CRate", "BRate", "ChgAmount", "CostAmount", "TEELAmount", "TYPE", "MU", "HasLinkedFiles"}).Distinct()
+                lo_Rows.Columns.Add(ls_Field)
+            Next
+            For Each ls_Status In {"1", "2", "4"}
+                Dim lo_Row = lo_Rows.NewRow() : lo_Row("ApprovalStatus") = ls_Status : lo_Rows.Rows.Add(lo_Row)
+            Next
+            lo_Grid.DataSource = lo_Rows
+            lo_Grid.DataBind()
+            WebSuite.mdlGProc.gp_BindSubmitImages(lo_Rows, lo_Grid, False)
+            Assert.Equal({"Submitted", "Approved", "Rejected"}, lo_Grid.Items.Cast(Of DataGridItem).Select(Function(i) CType(i.FindControl("imgSubmit"), Image).ToolTip))
+            Assert.Equal("~/Theme/CustomImages/2.png", CType(lo_Grid.Items(1).FindControl("imgSubmit"), Image).ImageUrl)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub AnotherViewEmptiesBothBoxesAndListsItsEntries()
+        InSite("005_WebSuite", AddressOf AnotherView)
+    End Sub
+    Private Shared Sub AnotherView()
+        LogIn()
+        Dim r = Open("TimeExpense/TC1_AJAX.aspx")
+        PageHost.Session("TCSV_sSQL") = Nothing
+        Try ' an ID typed in (the list not asked for it yet), then the vendor view chosen
+            PostBack(r, "cmbViewBy", New NameValueCollection From {{"txtEmpProj", "E1"}, {"hdnSubmitClicked", "true"}, {"cmbViewBy", "Vendor"}})
+        Catch ex As HttpUnhandledException ' the data host is away: no list comes back to bind
+        End Try
+        ' The list is asked again, for the vendor view with its box emptied.
+        Assert.Contains(" WHERE TimeEntry.EmployeeID = '' AND ", CStr(PageHost.Session("TCSV_sSQL")))
+    End Sub
+
+    <Fact>
+    Public Sub TimeCardSubmitHandsTheSubmitFormItsView()
+        InSite("005_WebSuite", AddressOf TimeCardSubmit)
+    End Sub
+    Private Shared Sub TimeCardSubmit()
+        LogIn()
+        PageHost.Session("gi_ShowSubmitOptionsWhenSubmittingTime") = True
+        Dim r = Open("TimeExpense/TC1_AJAX.aspx")
+        Dim lo_Grid = r.Control(Of DataGrid)("gridTE")
+        Dim lo_Rows As New DataTable ' two entries listed, the first ticked
+        For Each ls_Field In lo_Grid.Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"TransactionID", "ApprovalStatus"})
+            lo_Rows.Columns.Add(ls_Field)
+        Next
+        lo_Rows.Rows.Add(lo_Rows.NewRow()) : lo_Rows.Rows(0)("TEID") = "T1"
+        lo_Rows.Rows.Add(lo_Rows.NewRow()) : lo_Rows.Rows(1)("TEID") = "T2"
+        lo_Grid.DataSource = lo_Rows
+        lo_Grid.DataBind()
+        CType(lo_Grid.Items(0).FindControl("chkSelected"), CheckBox).Checked = True
+        ' Submit clicked, in a request of its own.
+        Dim lo_Click As New HttpContext(New Hosting.SimpleWorkerRequest("TimeExpense/TC1_AJAX.aspx", "", New IO.StringWriter))
+        SessionStateUtility.AddHttpSessionStateToContext(lo_Click, New HttpSessionStateContainer("s", PageHost.Session, New HttpStaticObjectsCollection, 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        HttpContext.Current = lo_Click
+        GetType(Page).GetMethod("SetContext", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(r.Page, {lo_Click})
+        GetType(HttpContext).GetMethod("BeginTimeoutPossible", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Click, Nothing) ' as a page's request, which Response.End ends
+        Try
+            CType(r.Control(Of LinkButton)("lnkSubmit"), IPostBackEventHandler).RaisePostBackEvent("")
+        Catch ex As ThreadAbortException ' Response.Redirect ends the request
+            Thread.ResetAbort()
+        End Try
+        Assert.EndsWith("SubmitForm.aspx", lo_Click.Response.RedirectLocation)
+        Assert.Equal({"T1"}, CType(PageHost.Session("SubmitTEIDs"), String()))
+        Assert.True(PageHost.Session("FROM_TCSV")) ' its entries are chosen from the time card's list (TCSV_Where)
+        ' The submit form, cancelled, goes back to the time card and puts the flag down.
+        Dim lo_Form = PostBack(Open("TimeExpense/SubmitForm.aspx"), "lnkCancel")
+        Assert.EndsWith("TC1_AJAX.aspx", lo_Form.RedirectLocation)
+        Assert.False(PageHost.Session("FROM_TCSV"))
+    End Sub
+
+    <Fact>
+    Public Sub ReviewerOpenedFirstInTheSessionOffersItsPeriods()
+        InSite("005_WebSuite", AddressOf ReviewerFirst)
+    End Sub
+    Private Shared Sub ReviewerFirst()
+        LogIn()
+        Dim lo_Periods = Open("TimeExpense/Reviewer.aspx").Control(Of DropDownList)("cmbPeriod")
+        Assert.Equal("All", lo_Periods.Items(0).Text)
+        Assert.NotNull(lo_Periods.Items.FindByText("This Month"))
     End Sub
 
     <Fact>
@@ -84,7 +191,8 @@ Public Class TimeCardPagesTests
         Assert.Equal(ld_First.ToShortDateString, Ctl(Of TextBox)(lo_Page, "txtDateFrom").Text)
         Assert.Equal(ld_First.AddMonths(1).AddDays(-1).ToShortDateString, Ctl(Of TextBox)(lo_Page, "txtDateTo").Text)
         Choose(lo_Page, "cmbPeriod", "All")
-        Assert.Equal(WebSuite.mdlGProc.gf_ConvertDateToString("31", "12", "2020"), Ctl(Of TextBox)(lo_Page, "txtDateTo").Text)
+        Assert.Equal(New Date(1900, 1, 1).ToShortDateString, Ctl(Of TextBox)(lo_Page, "txtDateFrom").Text)
+        Assert.Equal(New Date(2099, 1, 1).ToShortDateString, Ctl(Of TextBox)(lo_Page, "txtDateTo").Text)
     End Sub
 
     <Fact>

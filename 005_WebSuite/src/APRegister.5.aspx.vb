@@ -285,7 +285,7 @@ Partial Public Class APRegister
         ' all, and no child grid is shown.
         If ls_VendorBillID <> "" Then
             Dim strSQL = "SELECT Count(*)  FROM  APTransactionDetails " & _
-                      "WHERE TransactionType=" & TransactionType.Vendor_Bill & "  AND VendorBillID= "
+                      "WHERE TransactionType=" & TransactionType.Bill & "  AND VendorBillID= "
             strSQL += IIf(Session("gs_DataProvider").ToUpper = "SQL", "'" & ff_GuidText(ls_VendorBillID) & "'", "{guid {" & ff_GuidText(ls_VendorBillID) & "}}") & " AND HasTE <> -1; "
             If CInt(gf_ExecuteQueryScalar(strSQL, CType(Session("cnGlobal"), OleDbConnection))) > 0 Then
 

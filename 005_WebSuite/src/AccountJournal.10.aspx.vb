@@ -254,9 +254,9 @@ Partial Public Class AccountJournal
                         ' Matches are updated and grid rows without a match get a new detail.
                         ' Stored details with no grid row are left as they are.
                         larr_PayeeRows = dsAP.Tables("DepositDetails").Select("APTransDetailID='" & ldg_Item.Cells(gp_GetCellIndex(lGrid, "APTransDetailID")).Text & "'")
-                        ' Split rows of the AccountsPayableDeposit type never get a deposit detail
+                        ' Split rows of type Bill never get a deposit detail
                         ' row.
-                        If ldg_Item.Cells(gp_GetCellIndex(lGrid, "TransactionType")).Text = TransactionType.AccountsPayableDeposit Then
+                        If ldg_Item.Cells(gp_GetCellIndex(lGrid, "TransactionType")).Text = TransactionType.Bill Then
                             Continue For
                         Else
                             If larr_PayeeRows.Length > 0 Then
@@ -350,9 +350,9 @@ Partial Public Class AccountJournal
                     Dim ldg_Item As DataGridItem
                     For Each ldg_Item In lGrid.Items
 
-                        ' Same rule as the update path: AccountsPayableDeposit split rows are
+                        ' Same rule as the update path: Bill split rows are
                         ' skipped.
-                        If ldg_Item.Cells(gp_GetCellIndex(lGrid, "TransactionType")).Text = TransactionType.AccountsPayableDeposit Then
+                        If ldg_Item.Cells(gp_GetCellIndex(lGrid, "TransactionType")).Text = TransactionType.Bill Then
                             Continue For
                         Else
                             ldr_Check = dsAP.Tables("DepositDetails").NewRow

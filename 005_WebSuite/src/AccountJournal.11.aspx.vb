@@ -252,11 +252,11 @@ Partial Public Class AccountJournal
                 End If
 
                 ' This condition reduces to: parent is GENJRNL, the split's account differs from
-                ' this journal's account, the split's type is not INTFER, and the parent amount
+                ' this journal's account, the split is not the parent line (20), and the parent amount
                 ' chosen above is filled. Only then is the amount negated. Example: GENJRNL with
                 ' CreditAmount 250 and the parent Decrease box filled gives Amount -250; otherwise
                 ' it gives 250.
-                If Not (parent_TransactionType <> mdlAP.TransactionType.GENJRNL OrElse Not (dt_SplitGridDetails.Rows(j)("Account") & "" <> fAccountID And dt_SplitGridDetails.Rows(j)("TransactionType") <> mdlAP.TransactionType.INTFER) OrElse Not lsAmount <> "") Then
+                If Not (parent_TransactionType <> mdlAP.TransactionType.GENJRNL OrElse Not (dt_SplitGridDetails.Rows(j)("Account") & "" <> fAccountID And dt_SplitGridDetails.Rows(j)("TransactionType") <> mdlAP.TransactionType.JRNL_PARENT_ENTRY) OrElse Not lsAmount <> "") Then
 
                     dt_SplitGridDetails.Rows(j)("Amount") = -(CDbl(dt_SplitGridDetails.Rows(j)("CreditAmount").ToString))
 
@@ -284,7 +284,7 @@ Partial Public Class AccountJournal
                 ' This is the same test as on the credit side, applied to DebitAmount. Example:
                 ' DebitAmount 80 under the same conditions gives -80. If DebitAmount is empty,
                 ' Amount keeps its prior value.
-                If Not (parent_TransactionType <> mdlAP.TransactionType.GENJRNL OrElse Not (dt_SplitGridDetails.Rows(j)("Account") & "" <> fAccountID And dt_SplitGridDetails.Rows(j)("TransactionType") <> mdlAP.TransactionType.INTFER) OrElse Not lsAmount <> "") Then
+                If Not (parent_TransactionType <> mdlAP.TransactionType.GENJRNL OrElse Not (dt_SplitGridDetails.Rows(j)("Account") & "" <> fAccountID And dt_SplitGridDetails.Rows(j)("TransactionType") <> mdlAP.TransactionType.JRNL_PARENT_ENTRY) OrElse Not lsAmount <> "") Then
 
                     dt_SplitGridDetails.Rows(j)("Amount") = -(CDbl(dt_SplitGridDetails.Rows(j)("DebitAmount").ToString))
 

@@ -342,6 +342,17 @@ Partial Public Class br
           ddArAccountID_BR.Enabled = False
         End If
 
+        ' What the build gave the row and the grid does not show, kept for processing (fp_ReFillArrays).
+        CType(e.Row.FindControl("hdnWUDGrid"), HiddenField).Value = fs_WUD(e.Row.RowIndex)
+        If ViewState("fs_USEDWUD" & e.Row.RowIndex) IsNot Nothing Then CType(e.Row.FindControl("UsedWUD"), HiddenField).Value = ViewState("fs_USEDWUD" & e.Row.RowIndex)
+        ViewState("fs_ExpMarkup" & e.Row.RowIndex) = fs_ExpMarkup(e.Row.RowIndex)
+        ViewState("fs_VenServiceAmt" & e.Row.RowIndex) = fs_VenServiceAmt(e.Row.RowIndex)
+        ViewState("fs_VenServiceTaxAmt" & e.Row.RowIndex) = fs_VenServiceTaxAmt(e.Row.RowIndex)
+        ViewState("fs_VenExpAmt" & e.Row.RowIndex) = fs_VenExpAmt(e.Row.RowIndex)
+        ViewState("fs_VenExpTaxAmt" & e.Row.RowIndex) = fs_VenExpTaxAmt(e.Row.RowIndex)
+        ViewState("fs_ExpensesPartOfContract" & e.Row.RowIndex) = fs_ExpensesPartOfContract(e.Row.RowIndex)
+        ViewState("fs_RetainagePayAmtToDate" & e.Row.RowIndex) = fs_RetainagePayAmtToDate(e.Row.RowIndex)
+
 
       Case DataControlRowType.Footer
         e.Row.Cells(gp_GetCellIndex(gridBR, "Hrs")).Text = FormatNumber(f_HrsTotal, gs_DecimalPlacesForUnits)

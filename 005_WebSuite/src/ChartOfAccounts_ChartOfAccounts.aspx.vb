@@ -1287,7 +1287,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
                     fp_InitReconiliation(pAccountNo, CDec(lsAmt), False, lsAPTransactionID)
                 End If
 
-                If pTransTypeId = TransactionType.Adjustment Then
+                If pTransTypeId = TransactionType.Deposit Then
                     'Make it a deposit, so that it appears in withdraw funds
                     fp_MakeDeposit(lsAPTransactionID, pAccountNo, Math.Abs(CDbl(lsAmt)), lsOpenBalEqtyAcID)
                 End If

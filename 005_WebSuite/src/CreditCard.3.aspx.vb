@@ -286,7 +286,7 @@ Partial Public Class CreditCard
             lsSQL = lsSQL & "APTransactionDetails.DebitAmount AS [Pay Amount],APTransactionDetails.VendorBillID AS VendorBillID "
             lsSQL = lsSQL & " FROM (VendorBill INNER JOIN "
             lsSQL = lsSQL & "(SELECT  AP.TransactionAmount As Amount, APTD.VendorBillID  FROM APTransactionTable AP INNER JOIN APTransactionDetails APTD ON AP.APTransactionID=APTD.ApTransactionID"
-            lsSQL = lsSQL & " WHERE AP.TransactionType = " & TransactionType.Reimbursable_Vendor_Bill & " And APTD.TransactionType =" & TransactionType.Reimbursable_Vendor
+            lsSQL = lsSQL & " WHERE AP.TransactionType = " & TransactionType.Bill & " And APTD.TransactionType =" & TransactionType.JRNL_PARENT_ENTRY
             lsSQL = lsSQL & " ) APD " _
                         & " ON VendorBill.VendorBillID=APD.VendorBillID) "
             lsSQL = lsSQL & "  INNER JOIN APTransactionDetails ON VendorBill.VendorBillID = APTransactionDetails.VendorBillID"
@@ -304,7 +304,7 @@ Partial Public Class CreditCard
                         lsSQL = lsSQL & "{guid {" & APTransactionID & "}}"
                     End If
                 End If
-                lsSQL = lsSQL & " AND TransactionType <>" & TransactionType.Void_Check
+                lsSQL = lsSQL & " AND TransactionType <>" & TransactionType.Discount
             End If
             lsSQL = lsSQL & " GROUP BY VendorBill.VendorBillID, APTransactionDetails.VendorBillID, APTransactionDetails.DebitAmount,APTransactionDetails.TransactionType"
             ldtAPReimbAccts = New DataTable
@@ -314,7 +314,7 @@ Partial Public Class CreditCard
                 If ldtAPReimbAccts.Rows(i).Item("Type") = TransactionType.Discount Then
                     Continue For
                 End If
-                lsQuery = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE (TransactionType=" & TransactionType.Void_Discount & " OR TransactionType=" & TransactionType.Void_Check & ") AND VendorBillID="
+                lsQuery = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE (TransactionType=" & TransactionType.BillPay & " OR TransactionType=" & TransactionType.Discount & ") AND VendorBillID="
                 If UCase(Session("gs_DataProvider")) = "JET" Then
                     lsQuery = lsQuery & "{guid {" & ldtAPReimbAccts.Rows(i).Item("VendorBillID").ToString & "}} AND APTransactionID<>{guid {" & APTransactionID & "}};"
                 Else
@@ -322,7 +322,7 @@ Partial Public Class CreditCard
                 End If
                 DiscountVoid = mdlGDataAccess.gf_ExecuteQueryScalar(lsQuery, CType(Session("cnGlobal"), OleDbConnection))
 
-                lsQuery = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE (TransactionType=" & TransactionType.Void_Discount & " OR TransactionType=" & TransactionType.Void_Check & ") AND VendorBillID="
+                lsQuery = "SELECT SUM(DebitAmount) FROM APTransactionDetails WHERE (TransactionType=" & TransactionType.BillPay & " OR TransactionType=" & TransactionType.Discount & ") AND VendorBillID="
                 If UCase(Session("gs_DataProvider")) = "JET" Then
                     lsQuery = lsQuery & "{guid {" & ldtAPReimbAccts.Rows(i).Item("VendorBillID").ToString & "}};"
                 Else

@@ -52,10 +52,10 @@ Partial Public Class CreditCard
             End Select
 
             If hdnIsSystem.Value = "-1" Then
-                l_APTransaction = New APTransaction(hdnAPTransID.Value, TransactionType.VP_VENDOR_PAYMENT, gf_CleanString(txtCheckNo.Text), hdnPayeeId.Value, hdnPayeeType.Value,
+                l_APTransaction = New APTransaction(hdnAPTransID.Value, TransactionType.BillPay, gf_CleanString(txtCheckNo.Text), hdnPayeeId.Value, hdnPayeeType.Value,
                                         String.Empty, strDate, txtMainMemo.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), hdnPayAcctID.Value)
                 l_APTransaction.UpdateAPTransaction()
-                l_APTransactionDetails = New APTransactionDetails(hdnAPTransID.Value, strDate, TransactionType.VP_VENDOR_PAYMENT, txtCheckNo.Text, hdnPayeeType.Value, hdnPayeeId.Value,
+                l_APTransactionDetails = New APTransactionDetails(hdnAPTransID.Value, strDate, TransactionType.BillPay, txtCheckNo.Text, hdnPayeeType.Value, hdnPayeeId.Value,
                                                                   , , l_strPayAcctId, , gf_ConvertNumToUSDecimal(txtAmount.Text))
                 l_APTransactionDetails.UpdateAPTransactionDetails(True, "")
                 l_APTransactionDetails.UpdateApTransactionDetailsMemo(hdnAPTransID.Value, txtMainMemo.Text.Replace("'", "''"))
@@ -64,10 +64,10 @@ Partial Public Class CreditCard
                     fp_New()
                 End If
             Else
-                l_APTransaction = New APTransaction(hdnAPTransID.Value, TransactionType.CREDIT_CARD, gf_CleanString(txtCheckNo.Text), hdnPayeeId.Value, hdnPayeeType.Value,
+                l_APTransaction = New APTransaction(hdnAPTransID.Value, TransactionType.CCCHARGE, gf_CleanString(txtCheckNo.Text), hdnPayeeId.Value, hdnPayeeType.Value,
                                                 String.Empty, strDate, txtMainMemo.Text, gf_ConvertNumToUSDecimal(txtAmount.Text), hdnPayAcctID.Value)
                 l_APTransaction.UpdateAPTransaction()
-                l_APTransactionDetails = New APTransactionDetails(hdnAPTransID.Value, strDate, TransactionType.CREDIT_CARD, txtCheckNo.Text, hdnPayeeType.Value, hdnPayeeId.Value,
+                l_APTransactionDetails = New APTransactionDetails(hdnAPTransID.Value, strDate, TransactionType.CCCHARGE, txtCheckNo.Text, hdnPayeeType.Value, hdnPayeeId.Value,
                                                                 , , l_strPayAcctId, , gf_ConvertNumToUSDecimal(txtAmount.Text))
                 l_APTransactionDetails.UpdateAPTransactionDetails(True, "")
                 l_APTransactionDetails.UpdateApTransactionDetailsMemo(hdnAPTransID.Value, txtMainMemo.Text.Replace("'", "''"))
@@ -96,7 +96,7 @@ Partial Public Class CreditCard
             Session("FromAPWriteChecks") = False
             Session("FromAPCreditCard") = True
 
-            If rdPurchase.SelectedValue = TransactionType.PURCHASE Then
+            If rdPurchase.SelectedValue = TransactionType.CCCHARGE Then
                 If hdnMode.Value = "New" Then
                     Dim l_guid As Guid
                     l_guid = Guid.NewGuid()
@@ -250,7 +250,7 @@ Partial Public Class CreditCard
                     Page.ClientScript.RegisterClientScriptBlock(GetType(CreditCard), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data updated successfully','MID'); </script>")
                 End If
 
-            ElseIf rdPurchase.SelectedValue = TransactionType.CHARGE Then
+            ElseIf rdPurchase.SelectedValue = TransactionType.CCCREDIT Then
                 If hdnMode.Value = "New" Then
                     Dim l_guid As Guid
                     l_guid = Guid.NewGuid()

@@ -234,6 +234,17 @@ Partial Public Class CreditCard
         Ssql = ""
         Dim AddDistinct As Boolean = False
 
+        Ssql = AllCreditCardTransactionsSQL()
+
+        Dim fdt_CreditCards As New DataTable
+        fdt_CreditCards = mdlGDataAccess.gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), Ssql, True)
+        Session("CreditCards") = fdt_CreditCards
+    End Sub
+
+    ''' <summary>The card charges and credits and the card bills not yet paid, their dates in the region's form.</summary>
+    Friend Shared Function AllCreditCardTransactionsSQL() As String
+        Dim Ssql As String
+
         Ssql = "SELECT Cast(APTransactionID AS nvarchar(50)) as ID,Ref,PayeeID,"
 
         Ssql = Ssql & "Case When PayeeType=" & 0 & " Then 'Vendor' else Case When PayeeType=" & 1 & " then 'Employee' else 'Client' End End AS PayeeType,"
@@ -250,11 +261,8 @@ Partial Public Class CreditCard
         Ssql = Ssql + ",Case When TransactionType=" & 9 & " Then 'Charge' else Case When TransactionType=" & 10 & " then 'Credit' else '' End End As TransactionType "
 
         Ssql = Ssql & "FROM APTransactionTable   WHERE TransactionType=" & 9 & " OR TransactionType=" & 10 & " OR (TransactionType=" & -4 & " AND CheckID IS NULL) ;"
-
-        Dim fdt_CreditCards As New DataTable
-        fdt_CreditCards = mdlGDataAccess.gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), Ssql, True)
-        Session("CreditCards") = fdt_CreditCards
-    End Sub
+        Return Ssql
+    End Function
 
     Private Sub lnkNext_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkNext.Click
         If Session("CreditCards") IsNot Nothing Then

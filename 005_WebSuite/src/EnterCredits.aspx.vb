@@ -201,33 +201,54 @@ Public Class EnterCredits
     Private Sub fp_fillProject()
         Try
             Dim sql As String = ""
-            Dim projectCombo As String = ""
-            Dim controlCombo As String = ""
             Dim dt As DataTable
-            controlCombo = "Select ID FROM "
-            controlCombo += "(SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project "
-            controlCombo += " LEFT JOIN ProjectControl ON Project.ProjectID = ProjectControl.ProjectID  WHERE (ProjectStatus = 'Active') AND ProjectControlOff = 0 "
-            controlCombo += " AND (ProjectControl.ProjectID IS NOT NULL) AND (ProjectControl.ControlType=1) "
-            controlCombo += " AND (ProjectControl.ControlID='" + fp_SqlEscape(txtVendorID.Text) + "') " '-1 for unchecked(off) control
-            controlCombo += " UNION ALL "
-
-
-            controlCombo += " SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID "
-            controlCombo += " FROM Project  LEFT JOIN (SELECT ProjectControl.ProjectID"
-            controlCombo += " FROM ProjectControl  WHERE ControlType=1) dProjectControl ON Project.ProjectID = dProjectControl.ProjectID "
-            controlCombo += " WHERE (ProjectStatus = 'Active') AND  (((dProjectControl.ProjectID) Is  Null)) AND ProjectControlOff = 0 "
-            controlCombo += ")"
-            projectCombo = " UNION ALL SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID "
-            projectCombo += " FROM Project WHERE (ProjectStatus = 'Active') AND ProjectControlOff = -1 "
-            controlCombo += " as myProj  "
-            sql = controlCombo & projectCombo & " ORDER BY ID"
+            sql = VendorProjectsSQL(fp_SqlEscape(txtVendorID.Text))
             dt = gf_GetDataTable2(Context.Session("cnGlobal"), sql, True)
             Session("ProjectsEC") = dt
         Catch ex As Exception
             Call gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' The active projects open to vendor pVendorID (its quotes doubled): those whose control lists
+    ''' the vendor or lists no vendor, and those with project control off.
+    ''' </summary>
+    Friend Shared Function VendorProjectsSQL(ByVal pVendorID As String) As String
+        Dim sql As String = ""
+        Dim projectCombo As String = ""
+        Dim controlCombo As String = ""
+        controlCombo = "Select ID FROM "
+        controlCombo += "(SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project "
+        controlCombo += " LEFT JOIN ProjectControl ON Project.ProjectID = ProjectControl.ProjectID  WHERE (ProjectStatus = 'Active') AND ProjectControlOff = 0 "
+        controlCombo += " AND (ProjectControl.ProjectID IS NOT NULL) AND (ProjectControl.ControlType=1) "
+        controlCombo += " AND (ProjectControl.ControlID='" + pVendorID + "') " '-1 for unchecked(off) control
+        controlCombo += " UNION ALL "
+
+
+        controlCombo += " SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID "
+        controlCombo += " FROM Project  LEFT JOIN (SELECT ProjectControl.ProjectID"
+        controlCombo += " FROM ProjectControl  WHERE ControlType=1) dProjectControl ON Project.ProjectID = dProjectControl.ProjectID "
+        controlCombo += " WHERE (ProjectStatus = 'Active') AND  (((dProjectControl.ProjectID) Is  Null)) AND ProjectControlOff = 0 "
+        controlCombo += ")"
+        projectCombo = " UNION ALL SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID "
+        projectCombo += " FROM Project WHERE (ProjectStatus = 'Active') AND ProjectControlOff = -1 "
+        controlCombo += " as myProj  "
+        sql = controlCombo & projectCombo & " ORDER BY ID"
+        Return sql
+    End Function
     Function fp_fillAccountsCombo(Optional ByVal pAccountsPayable As Boolean = False, Optional ByVal pUnDepositedFundAccount As String = "", Optional ByVal pARAccount As String = "", Optional ByVal pAccountTypeID As Integer = -1, Optional ByRef pAccountID As String = "", Optional lb_ExpPriorty As Boolean = False, Optional lb_IncomePriority As Boolean = False)
+        Dim sql As String = AccountsComboSQL(pAccountsPayable, fp_SqlEscape(pUnDepositedFundAccount), fp_SqlEscape(pARAccount), pAccountTypeID, fp_SqlEscape(pAccountID), lb_ExpPriorty)
+        Dim dt As DataTable = gf_GetDataTable2(Context.Session("cnGlobal"), sql, True)
+        Return dt
+
+    End Function
+
+    ''' <summary>
+    ''' The active accounts but type 10, without the accounts given (their quotes doubled): the
+    ''' accounts payable accounts with pAccountsPayable, else the others.
+    ''' </summary>
+    Friend Shared Function AccountsComboSQL(ByVal pAccountsPayable As Boolean, ByVal pUnDepositedFundAccount As String, ByVal pARAccount As String, ByVal pAccountTypeID As Integer, ByVal pAccountID As String, ByVal lb_ExpPriorty As Boolean) As String
         Dim sql As String
         If pUnDepositedFundAccount <> "" And pARAccount <> "" Then
             sql = "SELECT AccountID + ' . ' + AccountName + ' | ' + AccountTypeName AS ID "
@@ -240,7 +261,7 @@ Public Class EnterCredits
         sql = sql & " AND  AccountList.AccountTypeID<>10"
 
         If pAccountID <> "" Then
-            sql = sql & " AND AccountID <> '" & fp_SqlEscape(pAccountID) & "'"
+            sql = sql & " AND AccountID <> '" & pAccountID & "'"
         End If
         If pAccountTypeID <> -1 Then
             sql = sql & " AND AccountList.AccountTypeID = " & pAccountTypeID
@@ -249,10 +270,10 @@ Public Class EnterCredits
             End If
         End If
         If pUnDepositedFundAccount <> "" Then
-            sql = sql & " AND AccountID <> '" & fp_SqlEscape(pUnDepositedFundAccount) & "'"
+            sql = sql & " AND AccountID <> '" & pUnDepositedFundAccount & "'"
         End If
         If pARAccount <> "" Then
-            sql = sql & " AND AccountID <> '" & fp_SqlEscape(pARAccount) & "'"
+            sql = sql & " AND AccountID <> '" & pARAccount & "'"
         End If
         If pAccountsPayable Then
             sql = sql & " AND AccountTypeList.AccountTypeName = 'Accounts Payable'"
@@ -264,9 +285,7 @@ Public Class EnterCredits
         sql += gf_SetAccountOrderBy(lb_ExpPriorty) '(mdlGProc.vb)
 
         sql += ";"
-        Dim dt As DataTable = gf_GetDataTable2(Context.Session("cnGlobal"), sql, True)
-        Return dt
-
+        Return sql
     End Function
     Public Sub GetPrevCreditDetails(Optional ByVal lb_SchemaOnly As Boolean = False, Optional ByVal APTransactionID As String = "")
         Dim Sql As String = ""
@@ -359,7 +378,7 @@ Public Class EnterCredits
             gridAccounts.DataSource = dsAccountPayable.Tables("ApTransactionDetail")
             gridAccounts.DataBind()
         Else
-            AP_Trans_Det_Rows = dsAccountPayable.Tables("ApTransactionDetail").Select("TransactionType<>" & TransactionType.UnPaid)
+            AP_Trans_Det_Rows = dsAccountPayable.Tables("ApTransactionDetail").Select("TransactionType<>" & TransactionType.JRNL_PARENT_ENTRY)
             If AP_Trans_Det_Rows.Count > 0 Then
                 Dim dt As DataTable
                 dt = AP_Trans_Det_Rows.CopyToDataTable
@@ -420,7 +439,7 @@ Public Class EnterCredits
     End Sub
     Private Sub fp_BindPreviosCRGrid()
         Dim dt As DataTable
-        Dim sql As String = "SELECT * FROM APTransactionTable WHERE TransactionType=" & TransactionType.Paid & ";"
+        Dim sql As String = "SELECT * FROM APTransactionTable WHERE TransactionType=" & TransactionType.BillCredit & ";"
         dt = gf_GetDataTable2(Context.Session("cnGlobal"), sql, True)
         grdPrevCredits.VirtualItemCount = dt.Rows.Count
         grdPrevCredits.PageSize = ddRows.SelectedValue
@@ -543,7 +562,7 @@ Public Class EnterCredits
                 Else
                     tempTransDate = "'" & MakeUSDATE(txtDate.Text.Trim(), False) & "'"
                 End If
-                APTransaction = New APTransaction(APTransactionGuid.ToString, TransactionType.Paid, txtReference.Text.Trim, txtVendorID.Text.Trim, "0", "", tempTransDate, txtMemo.Text.Trim, gf_ConvertNumToUSDecimal(txtCreditAmount.Text), hdnAccountsPayable.Value, 0)
+                APTransaction = New APTransaction(APTransactionGuid.ToString, TransactionType.BillCredit, txtReference.Text.Trim, txtVendorID.Text.Trim, "0", "", tempTransDate, txtMemo.Text.Trim, gf_ConvertNumToUSDecimal(txtCreditAmount.Text), hdnAccountsPayable.Value, 0)
                 APTransaction.InsertAPTransaction()
                 AddNewAccountRow(AddNewRecord:=False)
                 If ViewState("fdt_AccountsSource") IsNot Nothing Then
@@ -554,7 +573,7 @@ Public Class EnterCredits
                         accountId = dr("CreditAccountID").ToString.Split(".")(0).Trim
                     End If
                     If dr("CreditAmount") <> 0 Then
-                        APTransactionDetails = New APTransactionDetails(dr("APTransactionID").ToString, tempTransDate, TransactionType.Paid, txtReference.Text.Trim, -1, dr("PayeeID").ToString, 0, accountId, accountId, gf_CleanString(dr("TransactionMemo").ToString), gf_ConvertNumToUSDecimal(dr("CreditAmount").ToString), "", 0)
+                        APTransactionDetails = New APTransactionDetails(dr("APTransactionID").ToString, tempTransDate, TransactionType.BillCredit, txtReference.Text.Trim, -1, dr("PayeeID").ToString, 0, accountId, accountId, gf_CleanString(dr("TransactionMemo").ToString), gf_ConvertNumToUSDecimal(dr("CreditAmount").ToString), "", 0)
                         APTransactionDetails.InsertApTransactionDetails(True, False, "", "", "")
                     End If
                 Next
@@ -584,7 +603,7 @@ Public Class EnterCredits
                 Dim APTransaction_Id As String
                 APTransaction_Id = Guid.NewGuid.ToString
                 Try
-                    gp_InsertIntoAPTransactionDetail(APTransaction_Id, APTransactionGuid.ToString, txtDate.Text, TransactionType.UnPaid, txtReference.Text, "", "", 0, hdnAccountsPayable.Value, "", "", Nothing, txtCreditAmount.Text, Nothing, Now, Session("gs_UserID"), trans)
+                    gp_InsertIntoAPTransactionDetail(APTransaction_Id, APTransactionGuid.ToString, txtDate.Text, TransactionType.JRNL_PARENT_ENTRY, txtReference.Text, "", "", 0, hdnAccountsPayable.Value, "", "", Nothing, txtCreditAmount.Text, Nothing, Now, Session("gs_UserID"), trans)
                     Dim strQuery As String = "Update APTransactionDetails set AccountLineIDType='0', AccountLineID='" & fp_SqlEscape(txtVendorID.Text.Trim()) & "' Where APTransDetailID="
                     If UCase(Session("gs_DataProvider")) = "JET" Then
                         strQuery = strQuery & " {guid {" & APTransaction_Id & "}}"
@@ -623,7 +642,7 @@ Public Class EnterCredits
                 Else
                     tempTransDate = "'" & MakeUSDATE(txtDate.Text.Trim(), False) & "'"
                 End If
-                APTransaction = New APTransaction(hdnAPTransactionID.Value, TransactionType.Paid, txtReference.Text.Trim, txtVendorID.Text.Trim, "0", "", tempTransDate, txtMemo.Text.Trim, gf_ConvertNumToUSDecimal(txtCreditAmount.Text), hdnAccountsPayable.Value, 0)
+                APTransaction = New APTransaction(hdnAPTransactionID.Value, TransactionType.BillCredit, txtReference.Text.Trim, txtVendorID.Text.Trim, "0", "", tempTransDate, txtMemo.Text.Trim, gf_ConvertNumToUSDecimal(txtCreditAmount.Text), hdnAccountsPayable.Value, 0)
                 APTransaction.UpdateAPTransaction()
                 AddNewAccountRow(AddNewRecord:=False)
 
@@ -634,7 +653,7 @@ Public Class EnterCredits
                     If dr("CreditAccountID").ToString <> "" Then
                         accountId = dr("CreditAccountID").ToString.Split(".")(0).Trim
                     End If
-                    APTransactionDetails = New APTransactionDetails(dr("APTransactionID").ToString, tempTransDate, TransactionType.Paid, txtReference.Text.Trim, -1, dr("PayeeID").ToString, 0, accountId, accountId, dr("TransactionMemo").ToString, gf_ConvertNumToUSDecimal(dr("CreditAmount").ToString), "", 0)
+                    APTransactionDetails = New APTransactionDetails(dr("APTransactionID").ToString, tempTransDate, TransactionType.BillCredit, txtReference.Text.Trim, -1, dr("PayeeID").ToString, 0, accountId, accountId, dr("TransactionMemo").ToString, gf_ConvertNumToUSDecimal(dr("CreditAmount").ToString), "", 0)
                     If dr("CreditAmount") <> 0 And dr("Mode") = "Add" Then
                         APTransactionDetails.InsertApTransactionDetails(True, False, "", "", "")
                     ElseIf dr("CreditAmount") <> 0 And dr("Mode") = "Edit" Then
@@ -795,7 +814,7 @@ Public Class EnterCredits
                     Case Else
                         s = s & " '{" + fp_SqlEscape(ApTransactionDetailID) + "}'"
                 End Select
-                s = s & "  AND TransactionType = " & TransactionType.UnPaid & ";" 'EC W/O Expense
+                s = s & "  AND TransactionType = " & TransactionType.JRNL_PARENT_ENTRY & ";" 'EC W/O Expense
             Else
                 s = "Update APTransactionDetails set CreditAmount="
                 s = s & Amount + ","

@@ -695,7 +695,7 @@ Public Class GeneralJournal
                 lsQuery &= "ON AP.APtransactionID=APD.APTransactionID WHERE (AP.TransactionType=" & TransactionType.GENJRNL & _
                             " OR AP.TransactionType = " & TransactionType.GENJRNL_Accrual & _
                             " OR AP.TransactionType = " & TransactionType.GENJRNL_Cash & _
-                            ") " & " AND APD.TransactionType=" & TransactionType.GENJRNL_DETAIL
+                            ") " & " AND APD.TransactionType=" & TransactionType.JRNL_PARENT_ENTRY
                 If pDateFiltersOn Then
                     lsQuery &= " AND AP.TransactionDate BETWEEN '" & MakeUSDATE(CDate(txtFrom.Text.Trim), False) & "' AND '" & MakeUSDATE(CDate(txtTo.Text.Trim)) & "';"
                 End If
@@ -707,7 +707,7 @@ Public Class GeneralJournal
                 lsQuery &= "ON AP.APtransactionID=APD.APTransactionID WHERE (AP.TransactionType=" & TransactionType.GENJRNL & _
                             " OR AP.TransactionType = " & TransactionType.GENJRNL_Accrual & _
                             " OR AP.TransactionType = " & TransactionType.GENJRNL_Cash & _
-                            ") " & " AND APD.TransactionType=" & TransactionType.GENJRNL_DETAIL
+                            ") " & " AND APD.TransactionType=" & TransactionType.JRNL_PARENT_ENTRY
                 If pDateFiltersOn Then
                     lsQuery &= " AND AP.TransactionDate BETWEEN #" & MakeUSDATE(CDate(txtFrom.Text.Trim), False) & "# AND #" & MakeUSDATE(CDate(txtTo.Text.Trim)) & "#;"
                 End If
@@ -1059,7 +1059,7 @@ Public Class GeneralJournal
                     ' selected entry type. fp_EditGJEntry reads the entry type back from those
                     ' later lines.
                     If i = 0 Then
-                        gridJournalEntry.Rows(i).Cells(gp_GetCellIndex(gridJournalEntry, "TransactionType")).Text = TransactionType.GENJRNL_DETAIL
+                        gridJournalEntry.Rows(i).Cells(gp_GetCellIndex(gridJournalEntry, "TransactionType")).Text = TransactionType.JRNL_PARENT_ENTRY
                     Else
                         gridJournalEntry.Rows(i).Cells(gp_GetCellIndex(gridJournalEntry, "TransactionType")).Text = ddEntryType.SelectedItem.Value
                     End If
@@ -1500,7 +1500,7 @@ Public Class GeneralJournal
             dtSourceTable.Rows(ipRowCount).Item("APTransDetailID") = System.Guid.NewGuid()
 
             'For the journal detail line, prefix the memo with the reversed entry number
-            If Val(dtSourceTable.Rows(ipRowCount).Item("TransactionType") & "") = TransactionType.GENJRNL_DETAIL Then
+            If Val(dtSourceTable.Rows(ipRowCount).Item("TransactionType") & "") = TransactionType.JRNL_PARENT_ENTRY Then
                 ' For example, Ref "105" with memo "Rent" becomes "Reverse of GJE 105--Rent".
                 dtSourceTable.Rows(ipRowCount).Item("TransactionMemo") _
                     = "Reverse of GJE " & dtSourceTable.Rows(ipRowCount).Item("Ref") & "--" & dtSourceTable.Rows(ipRowCount).Item("TransactionMemo")
@@ -1595,7 +1595,7 @@ Public Class GeneralJournal
 
 
             'For the journal detail line, prefix the memo with the cloned entry number
-            If dtSourceTable.Rows(ipRowCount).Item("TransactionType") = TransactionType.GENJRNL_DETAIL Then
+            If dtSourceTable.Rows(ipRowCount).Item("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
 
 
                 dtSourceTable.Rows(ipRowCount).Item("TransactionMemo") _
@@ -1756,7 +1756,7 @@ Public Class GeneralJournal
         strSqlString = "SELECT * FROM APTransactionDetails WHERE (TransactionType =" & mdlAP.TransactionType.GENJRNL _
                    & " OR TransactionType = " & mdlAP.TransactionType.GENJRNL_Accrual & _
                      " OR TransactionType = " & mdlAP.TransactionType.GENJRNL_Cash & _
-                     " OR  TransactionType =" & TransactionType.GENJRNL_DETAIL & ") And "
+                     " OR  TransactionType =" & TransactionType.JRNL_PARENT_ENTRY & ") And "
 
         If UCase(Session("gs_DataProvider").ToString()) = "SQL" Then
             strSqlString &= " APTransactionID = ? "

@@ -201,12 +201,16 @@ Partial Public Class InvReview
     End Sub
     ''' <summary>Schedules the selected manual invoice on the memorized invoices page, which returns here.</summary>
     Private Sub lnkMemorize_Click(sender As Object, e As EventArgs) Handles lnkMemorize.Click
+        If Session("IR_TransID") & "" = "" Then
+            Alert.Show("Please select atleast one invoice record.", "", False, "", Page.Title)
+            Exit Sub
+        End If
         Response.Redirect("MemorizedInvoicesMain.aspx?CalledFrom=IR&TransactionID=" & Uri.EscapeDataString(Session("IR_TransID") & "") & "&TransactionInvNum=" & Uri.EscapeDataString(Session("IR_InvNum") & ""))
     End Sub
     ''' <summary>The selected invoice's attached files (to add one or pick an existing one), as the other entry pages open them.</summary>
     Private Sub lnkAttachFiles_Click(sender As Object, e As EventArgs) Handles lnkAttachFiles.Click, lnkSelectExisting.Click
         If Session("IR_TransID") & "" = "" Then Exit Sub
-        ClientScript.RegisterClientScriptBlock(GetType(InvReview), "MyWin", "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" & Uri.EscapeDataString(Session("IR_TransID").ToString) &
+        ClientScript.RegisterClientScriptBlock(GetType(InvReview), "MyWin", "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" & Uri.EscapeDataString(Session("IR_InvNum").ToString) &
                                                "&Type=" & FileAttachmentEntryType.Invoice & "','FileAttach'," & Session("FileLinkingWindowsOpenParams") & ");Wnd.focus()</script>")
     End Sub
     Private Sub lnkUpdateInvNo_Click(sender As Object, e As EventArgs) Handles lnkUpdateInvNo.Click

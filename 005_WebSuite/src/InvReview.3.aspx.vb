@@ -303,6 +303,12 @@ Partial Public Class InvReview
     ''' number '0' are left out.
     ''' </summary>
     Private Sub fp_FillInvoiceCombos(ByVal isDraft As Boolean)
+        Dim strFilter As String = InvoiceNumbersSQL(isDraft)
+        Session("InvReviewInvoiceTableAJAX") = gf_GetDataTable(Session("cnGlobal"), strFilter, , , Session("MaximumRecords"))
+    End Sub
+
+    ''' <summary>The invoice numbers, of the draft invoices with isDraft, else of the final ones.</summary>
+    Friend Shared Function InvoiceNumbersSQL(ByVal isDraft As Boolean) As String
         Dim strFilter As String
         If isDraft Then
             ' Drafts are stored as -1.
@@ -311,8 +317,8 @@ Partial Public Class InvReview
             ' A null IsDraft counts as not a draft.
             strFilter = " SELECT Distinct(TransactionInvNum) AS ID From TransactionTable WHERE TransactionInvNum <> '0'  AND ((IsDraft = 0) Or (IsDraft Is Null)) ORDER BY TransactionInvNum;"
         End If
-        Session("InvReviewInvoiceTableAJAX") = gf_GetDataTable(Session("cnGlobal"), strFilter, , , Session("MaximumRecords"))
-    End Sub
+        Return strFilter
+    End Function
 
 #End Region
 

@@ -269,13 +269,7 @@ Partial Public Class MultiPurposeAJAXFunctions
         Dim strSQLQry As String
         Dim oDT As DataTable
 
-        ' JET joins strings with & and the other provider with +.
-        If UCase(Session("gs_DataProvider")) = "JET" Then
-            ' DISTINCT makes a project with several allocation rows appear once.
-            strSQLQry = "SELECT allocProj.ProjectID & ' |. ' & Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
-        Else
-            strSQLQry = "SELECT allocProj.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
-        End If
+        strSQLQry = ProjectsWithAllocationSQL()
 
         oDT = gf_GetDataTable(CType(Session("CnGlobal"), OleDb.OleDbConnection), strSQLQry, 1, 50, 1000, True)
 
@@ -283,6 +277,19 @@ Partial Public Class MultiPurposeAJAXFunctions
 
         Response.Write("SessionUpdated")
     End Sub
+
+    ''' <summary>One row per project with allocation rows, as "ProjectID |. ProjectName".</summary>
+    Friend Shared Function ProjectsWithAllocationSQL() As String
+        Dim strSQLQry As String
+        ' JET joins strings with & and the other provider with +.
+        If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
+            ' DISTINCT makes a project with several allocation rows appear once.
+            strSQLQry = "SELECT allocProj.ProjectID & ' |. ' & Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
+        Else
+            strSQLQry = "SELECT allocProj.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
+        End If
+        Return strSQLQry
+    End Function
 
     ''' <summary>
     ''' Writes "true" when any fee schedule detail row for the employee has a non-null

@@ -256,6 +256,15 @@ Partial Public Class PayVendorBills
         Context.Session("PayeeIDTable") = odtAjaxTable.GetDataTable(BQENUMS.BQWS_TableName.EmpVen, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, "", 999, True)
         ls_SQL = ""
 
+        ls_SQL = BillNumbersSQL()
+
+        Session("BillNumberAjax") = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), ls_SQL, True)
+        Context.Session("PaymentAccountsAP") = GetPaymentAccounts("0", hdnAcctDisplayType.Value)
+    End Sub
+
+    ''' <summary>The vendor bills, each as "bill number |. vendor".</summary>
+    Friend Shared Function BillNumbersSQL() As String
+        Dim ls_SQL As String
         If System.Web.HttpContext.Current.Session("gs_DataProvider").ToUpper() = "SQL" Then
             ' SQL Server concatenates with + and Access with &. Both yield "BillNumber |.
             ' VendorID" as one ID column.
@@ -265,9 +274,7 @@ Partial Public Class PayVendorBills
         End If
 
         ls_SQL += " FROM VendorBill Order by BillNumber;"
-
-        Session("BillNumberAjax") = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), ls_SQL, True)
-        Context.Session("PaymentAccountsAP") = GetPaymentAccounts("0", hdnAcctDisplayType.Value)
-    End Sub
+        Return ls_SQL
+    End Function
 
 End Class

@@ -93,11 +93,11 @@ Partial Public Class PayVendorBills
             '*************************************************************************
 
             ls_SQLstring &= " GROUP BY VendorBill.BillNumber,VendorBill.VendorBillID,VendorBill.APAccountID  ) Q LEFT JOIN "
-            ' Paid amount is the detail debits of every type except vendor bill, credit card and
-            ' purchase, plus applied credits. UNION ALL keeps both sources, and the outer GROUP BY
+            ' Paid amount is the detail debits of every type except the bill's own lines (6, 35
+            ' and 20), plus applied credits. UNION ALL keeps both sources, and the outer GROUP BY
             ' adds them per bill.
             ls_SQLstring &= "(SELECT VendorBillID,SUM(PVBG.PaidAmount) AS PaidAmount FROM (SELECT VendorBillID,SUM(DebitAmount) as PaidAmount " _
-               & " FROM APTransactionDetails WHERE TransactionType<>" & TransactionType.DTVendorBill & "   AND TransactionType<>" & TransactionType.ICCreditCard & "  AND   TransactionType<>" & TransactionType.DTPurchase _
+               & " FROM APTransactionDetails WHERE TransactionType<>" & TransactionType.Bill & "   AND TransactionType<>" & TransactionType.PurchaseTax & "  AND   TransactionType<>" & TransactionType.JRNL_PARENT_ENTRY _
                & "   Group BY VendorBillID"
             ls_SQLstring += " UNION ALL"
             ls_SQLstring += " SELECT VendorBillID,SUM(Amount) AS PaidAmount  FROM APCreditUsed  GROUP BY VendorBillID) PVBG GROUP BY VendorBillID " _
@@ -196,7 +196,7 @@ Partial Public Class PayVendorBills
 
                 End If
 
-                ls_SQLstring &= " AND (TransactionType =" & TransactionType.ICPayableCharge & " OR TransactionType=" & TransactionType.DTDirectPay & "  OR TransactionType=" & TransactionType.CreditMemo & ")"
+                ls_SQLstring &= " AND (TransactionType =" & TransactionType.BillPay & " OR TransactionType=" & TransactionType.Discount & "  OR TransactionType=" & TransactionType.CREDMEMO & ")"
 
                 ls_invoiceAmount = gf_ExecuteQueryScalar(ls_SQLstring, Session("cnGlobal"))
 
@@ -246,7 +246,7 @@ Partial Public Class PayVendorBills
                 End If
                 'Available Credits
                 If UCase(Session("gs_DataProvider")) = "SQL" Then
-                    ' Vendor credit is its DTCredit transactions (limited to the bill's AP account
+                    ' Vendor credit is its BillCredit transactions (limited to the bill's AP account
                     ' when one is set) plus positive type-0 detail debits, minus everything in
                     ' APCreditUsed for the vendor. For example, 500 + 200 - 150 = 550. The value
                     ' is per vendor, so it repeats on each of that vendor's bills.
@@ -256,7 +256,7 @@ Partial Public Class PayVendorBills
                         & " -  IIF(ISNULL(SUM(CreditAval.AmountUsed)),0,SUM(CreditAval.AmountUsed)) AS CreditAvailable"
                 End If
                 ls_SQLstring &= " from ( SELECT TransactionAmount AS Amount, 0 AS AmountUsed FROM APTransactionTable AP "
-                ls_SQLstring &= " WHERE PayeeID = '" & Convert.ToString(lo_DataTable.Rows(lnCounter)("Vendor ID")).Replace("'", "''") & "' And TransactionType = " & CStr(TransactionType.DTCredit) & " "
+                ls_SQLstring &= " WHERE PayeeID = '" & Convert.ToString(lo_DataTable.Rows(lnCounter)("Vendor ID")).Replace("'", "''") & "' And TransactionType = " & CStr(TransactionType.BillCredit) & " "
 
 
                 If Convert.ToString(lo_DataTable.Rows(lnCounter)("APAccountID")) <> "" Then

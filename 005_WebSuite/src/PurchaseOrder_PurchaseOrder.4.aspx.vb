@@ -57,12 +57,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                 txtShipToAjx.Attributes.Add("onkeyup", "javascript:GetItems(this,event,'cClientTableAjax',true)")
 
             Case 1
-                If UCase(Session("gs_DataProvider")) = "JET" Then
-                    lsTemp = "SELECT  CliConID + ' |. ' + IIF(ISNULL(CliConCompany),'',CliConCompany) AS ID"
-                Else
-                    lsTemp = "SELECT  CliConID + ' |. ' + ISNULL(CliConCompany,'') as ID "
-                End If
-                lsTemp = lsTemp & " FROM ClientContact "
+                lsTemp = ClientContactsSQL()
                 If Session("giPO_SkipEmployeeControl") = False And Session("gb_SecurityOn") = True And Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
                     lsTemp = lsTemp & "INNER JOIN (SELECT DISTINCT CLIENTID FROM Project INNER JOIN "
                     lsTemp = lsTemp & "(SELECT ControlID FROM EmployeeControl WHERE ControlType =1 and EmployeeControl.EmployeeID = '" & Replace(CStr(Session("gs_UserID")), "'", "''") & "') EC2 "
@@ -113,6 +108,18 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         txtShipToAjx.Attributes.Add("autocomplete", "off")
 
     End Sub
+
+    ''' <summary>The client contacts, each as "CliConID |. company" (the ship-to list's query before its joins and filter).</summary>
+    Friend Shared Function ClientContactsSQL() As String
+        Dim lsTemp As String
+        If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
+            lsTemp = "SELECT  CliConID + ' |. ' + IIF(ISNULL(CliConCompany),'',CliConCompany) AS ID"
+        Else
+            lsTemp = "SELECT  CliConID + ' |. ' + ISNULL(CliConCompany,'') as ID "
+        End If
+        lsTemp = lsTemp & " FROM ClientContact "
+        Return lsTemp
+    End Function
 
     
     Protected Sub txtShipToAjx_TextChanged(sender As Object, e As EventArgs) Handles txtShipToAjx.TextChanged

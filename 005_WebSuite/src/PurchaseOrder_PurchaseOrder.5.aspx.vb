@@ -216,19 +216,25 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
     Sub fp_FillPOAjaxDD()
         Try
-            Dim sSQLstring As String
-            If UCase(Session("gs_DataProvider")) = "SQL" Then
-                ' POID is cast because SQL Server cannot join a uniqueidentifier to text with +.
-                sSQLstring = "SELECT POID, CAST(POID AS NVARCHAR(36)) + ' |. ' + PONumber + ' | ' + VendorID  as ID FROM PurchaseOrder order by PONumber "
-            Else
-                sSQLstring = "SELECT POID, POID & "" |. "" & PONumber & "" | "" & VendorID  as ID FROM PurchaseOrder order by PONumber "
-            End If
+            Dim sSQLstring As String = PONumbersWithIDSQL()
             Dim dt As DataTable = gf_GetDataTable(Session("CnGlobal"), sSQLstring, 1, 50, Session("MaximumRecords"), True)
             Session("POIDTableAjax") = dt
         Catch ex As Exception
         Finally
         End Try
     End Sub
+
+    ''' <summary>The purchase orders, each as "POID |. PO number | vendor".</summary>
+    Friend Shared Function PONumbersWithIDSQL() As String
+        Dim sSQLstring As String
+        If UCase(HttpContext.Current.Session("gs_DataProvider")) = "SQL" Then
+            ' POID is cast because SQL Server cannot join a uniqueidentifier to text with +.
+            sSQLstring = "SELECT POID, CAST(POID AS NVARCHAR(36)) + ' |. ' + PONumber + ' | ' + VendorID  as ID FROM PurchaseOrder order by PONumber "
+        Else
+            sSQLstring = "SELECT POID, POID & "" |. "" & PONumber & "" | "" & VendorID  as ID FROM PurchaseOrder order by PONumber "
+        End If
+        Return sSQLstring
+    End Function
     Sub fp_ClearPurchaseOrder()
         TxtAjxVendor.Text = ""
         ' Index 0 resets the ship-to type to client.

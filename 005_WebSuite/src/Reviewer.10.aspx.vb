@@ -244,6 +244,7 @@ Partial Public Class Reviewer
     ''' views named with the custom labels and the user's last selection, then lists the entries.
     ''' </summary>
     Private Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        gp_HandleSessionTimeout(ViewState)
         If Session("ID") <> Session.SessionID Then
             gp_DisplaySessionTimeOutMessage("")
             Response.Write(gs_SessionExpireMessage)
@@ -284,11 +285,12 @@ Partial Public Class Reviewer
         grdReviewer.Columns(25).Visible = f_DT IsNot Nothing AndAlso f_DT.Select("Convert(HasLinkedFiles, 'System.String') = '-1'").Length > 0
     End Sub
 
-    ' A period works out its dates from today; All leaves them empty, which the query reads as
-    ' every date, and Custom keeps the dates typed.
+    ' A period works out its dates from today; All takes every date (the open range of the time
+    ' and expense lists), and Custom keeps the dates typed.
     Private Sub cmbPeriod_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmbPeriod.SelectedIndexChanged
         If cmbPeriod.SelectedIndex = 0 Then
-            txtDateFrom.Text = ""
+            txtDateFrom.Text = gf_ConvertDateToString("1", "1", "1900")
+            txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
         ElseIf cmbPeriod.SelectedItem.Text <> "Custom" Then
             Dim ld_From As Date = Today, ld_To As Date = Today
             gp_selStaticDate(cmbPeriod.SelectedItem.Text, ld_From, ld_To)

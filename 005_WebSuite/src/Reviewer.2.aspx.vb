@@ -191,11 +191,7 @@ Partial Public Class Reviewer
                 ' UNION joins users flagged BQUser = -1 with employees that have a web user
                 ' record and drops duplicate rows. This list ignores FiltersOn, Status and the
                 ' managed-only limit, and the ID is the bare EmployeeID.
-                lsSQL = " Select  Employee.EmployeeID AS ID, Employee.EmpLName,  Employee.EmpFName,  Employee.EmpMI FROM Employee " &
-                         " where  Employee.BQUser=-1 " &
-                        " UNION (SELECT DISTINCT Employee.EmployeeID AS ID,  Employee.EmpLName, Employee.EmpFName, Employee.EmpMI  FROM Employee" &
-                        " RIGHT JOIN WebUsers ON Employee.EmployeeID  = WebUsers.EmployeeID)" &
-                         "ORDER BY EmployeeID;"
+                lsSQL = AllAssignedEmpAndVenSQL()
                 dtFill = mdlGDataAccess.gf_GetDataTable(CN, lsSQL, 0, 10, MaxRecords, True)
                 Session("RevEmpTable") = dtFill
                 Return dtFill
@@ -247,6 +243,15 @@ Partial Public Class Reviewer
             Case Else
                 Return Nothing
         End Select
+    End Function
+
+    ''' <summary>Users flagged BQUser and employees with a web user record (the AllAssignedEmpAndVen list).</summary>
+    Friend Shared Function AllAssignedEmpAndVenSQL() As String
+        Return " Select  Employee.EmployeeID AS ID, Employee.EmpLName,  Employee.EmpFName,  Employee.EmpMI FROM Employee " &
+                 " where  Employee.BQUser=-1 " &
+                " UNION (SELECT DISTINCT Employee.EmployeeID AS ID,  Employee.EmpLName, Employee.EmpFName, Employee.EmpMI  FROM Employee" &
+                " RIGHT JOIN WebUsers ON Employee.EmployeeID  = WebUsers.EmployeeID)" &
+                 "ORDER BY EmployeeID;"
     End Function
 
     ''' <summary>

@@ -43,6 +43,7 @@ Partial Public Class SubmitForm
             Success = cmdSubmit_ClickTC(objConnection)
             If Success Then
                 Session("AJAX") = False
+                Session("FROM_TCSV") = False
                 Response.Redirect("..\TimeExpense\TC1_AJAX.aspx?Success=True&WorkFlowAction=" & ViewState("WorkFlowAction"))
                 Exit Sub
             End If

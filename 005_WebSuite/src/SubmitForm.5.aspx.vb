@@ -228,6 +228,7 @@ Partial Public Class SubmitForm
 
         If Session("AJAX") = True Then
             Session("AJAX") = False
+            Session("FROM_TCSV") = False
             Response.Redirect("..\TimeExpense\TC1_AJAX.aspx")
             Exit Sub
         End If

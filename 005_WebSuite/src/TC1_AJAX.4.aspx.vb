@@ -103,6 +103,7 @@ Partial Public Class TC1_AJAX
             End If
             ' Response.Redirect ends the request here, so the code below only runs when a default
             ' approver type was resolved.
+            Session("FROM_TCSV") = True
             Response.Redirect("SubmitForm.aspx")
 
         Else

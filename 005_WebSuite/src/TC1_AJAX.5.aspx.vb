@@ -99,7 +99,7 @@ Partial Public Class TC1_AJAX
         txtEmpProj.Text = ""
         txtEmpProj2.Text = ""
         fp_SaveDisplaySettings()
-        fp_CallRefresh()
+        fp_Refresh(0)
     End Sub
 
     Private Sub lnkSubmit_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkSubmit.Click

@@ -220,9 +220,7 @@ Public Class TransferFunds
     Public Sub fp_FillcmbThisAcc()
         Dim sSQL As String = ""
         Try
-            sSQL = "SELECT  AccountID + ' . ' + AccountName + ' | ' +  AccountTypeName AS ID" _
-                & " FROM AccountList INNER JOIN AccountTypeList ON AccountTypeList.AccountTypeID= AccountList.AccountTypeID " _
-                & " WHERE AccountList.AccountTypeID IN (7,13,5,2,12,9,11,4) AND IsInActive=0"
+            sSQL = ThisAccountsSQL()
 
             da_TF = New OleDbDataAdapter(sSQL, CType(Session("cnGlobal"), OleDbConnection))
             If Not ds_TransferFunds.Tables("Accountlist") Is Nothing Then
@@ -236,6 +234,13 @@ Public Class TransferFunds
         End Try
 
     End Sub
+
+    ''' <summary>The active accounts funds can be transferred between (account types 7, 13, 5, 2, 12, 9, 11 and 4).</summary>
+    Friend Shared Function ThisAccountsSQL() As String
+        Return "SELECT  AccountID + ' . ' + AccountName + ' | ' +  AccountTypeName AS ID" _
+                & " FROM AccountList INNER JOIN AccountTypeList ON AccountTypeList.AccountTypeID= AccountList.AccountTypeID " _
+                & " WHERE AccountList.AccountTypeID IN (7,13,5,2,12,9,11,4) AND IsInActive=0"
+    End Function
     Private Sub fp_FillTFPreviuosGrid()
         Dim sSQL As String = ""
         Try

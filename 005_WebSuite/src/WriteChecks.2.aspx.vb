@@ -108,15 +108,7 @@ Partial Public Class APWriteChecks
         Dim dt_PreviousChecks As DataTable
         Dim ls_Query As String
         Try
-            ls_Query = "SELECT CheckDetails.APTransactionID " _
-                & ",CheckDetails.CheckID,CheckNumber + ' |. ' + CONVERT(VARCHAR, CheckDate, 120) + ' |. ' + CAST(CheckDetails.Amount AS varchar) + ' |. ' + CheckDetails.PayeeFullName AS ID" _
-                & ",APTransactionTable.TransactionType" _
-                & ",CheckDate,CheckDetails.PayeeFullName,"
-            ls_Query = ls_Query + "CheckDetails.Amount,PrintStatus,APTransactionTable.PayeeID," + "'Previous Checks'".Replace("Check", HttpContext.Current.Session("CMainCheck")) + " AS Displaytext,IsVoid" + " FROM CheckDetails "
-            ls_Query += "INNER JOIN (APTransactionTable INNER JOIN APTransactionDetails "
-            ls_Query += "ON APTransactionTable.APTransactionID=APTransactionDetails.APTransactionID) "
-            ls_Query = ls_Query + "ON CheckDetails.APTransactionID= APTransactionTable.APTransactionID" + " WHERE APTransactionDetails.CreditAccountID='" + hdnPayAcctID.Value.Replace("'", "''") + "' "
-            ls_Query = ls_Query + "AND APTransactionDetails.TransactionType=" & CStr(20) & ";"
+            ls_Query = PreviousChecksSQL(hdnPayAcctID.Value)
 
             dt_PreviousChecks = New DataTable
 
@@ -125,6 +117,21 @@ Partial Public Class APWriteChecks
             gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
+
+    ''' <summary>The checks written from paying account pPayAccountID, each as "number |. date |. amount |. payee".</summary>
+    Friend Shared Function PreviousChecksSQL(ByVal pPayAccountID As String) As String
+        Dim ls_Query As String
+        ls_Query = "SELECT CheckDetails.APTransactionID " _
+            & ",CheckDetails.CheckID,CheckNumber + ' |. ' + CONVERT(VARCHAR, CheckDate, 120) + ' |. ' + CAST(CheckDetails.Amount AS varchar) + ' |. ' + CheckDetails.PayeeFullName AS ID" _
+            & ",APTransactionTable.TransactionType" _
+            & ",CheckDate,CheckDetails.PayeeFullName,"
+        ls_Query = ls_Query + "CheckDetails.Amount,PrintStatus,APTransactionTable.PayeeID," + "'Previous Checks'".Replace("Check", HttpContext.Current.Session("CMainCheck")) + " AS Displaytext,IsVoid" + " FROM CheckDetails "
+        ls_Query += "INNER JOIN (APTransactionTable INNER JOIN APTransactionDetails "
+        ls_Query += "ON APTransactionTable.APTransactionID=APTransactionDetails.APTransactionID) "
+        ls_Query = ls_Query + "ON CheckDetails.APTransactionID= APTransactionTable.APTransactionID" + " WHERE APTransactionDetails.CreditAccountID='" + pPayAccountID.Replace("'", "''") + "' "
+        ls_Query = ls_Query + "AND APTransactionDetails.TransactionType=" & CStr(20) & ";"
+        Return ls_Query
+    End Function
     Private Sub fp_GetSecurity()
         Dim ls_Security As String
         'bind default security

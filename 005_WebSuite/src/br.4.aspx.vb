@@ -692,7 +692,7 @@ ProcessBills_Error:
     ''' The per-row arrays that processing reads, filled again from the review grid (a page is
     ''' built anew for each request): the reverse of fp_AddData, each row's columns by name and the
     ''' amounts, group and date as entered in its boxes; a ticked row bills ("-1"). What the grid
-    ''' does not show stays empty, as processing expects.
+    ''' does not show comes from the view state the build kept per row (gridBR_RowDataBound).
     ''' </summary>
     Private Sub fp_ReFillArrays()
         Dim n As Integer = gridBR.Rows.Count - 1
@@ -785,6 +785,13 @@ ProcessBills_Error:
             fs_ClientRetApplied(i) = "0"
             fs_USEDWUD(i) = CType(r.FindControl("UsedWUD"), HiddenField).Value
             fs_WUD(i) = CType(r.FindControl("hdnWUDGrid"), HiddenField).Value
+            fs_ExpMarkup(i) = ViewState("fs_ExpMarkup" & i)
+            fs_VenServiceAmt(i) = ViewState("fs_VenServiceAmt" & i)
+            fs_VenServiceTaxAmt(i) = ViewState("fs_VenServiceTaxAmt" & i)
+            fs_VenExpAmt(i) = ViewState("fs_VenExpAmt" & i)
+            fs_VenExpTaxAmt(i) = ViewState("fs_VenExpTaxAmt" & i)
+            fs_ExpensesPartOfContract(i) = ViewState("fs_ExpensesPartOfContract" & i)
+            fs_RetainagePayAmtToDate(i) = ViewState("fs_RetainagePayAmtToDate" & i)
             If lf("BSDCounter") <> "" Then fs_BSDCounter(i) = New Guid(lf("BSDCounter"))
             fs_ProjJointFlag(i) = (lf("ProjJointFlag") = "True")
         Next

@@ -233,8 +233,17 @@ Partial Public Class frmVendorBills
 
 #Region "FillVendorBillNoAjaxDT"
     Private Sub fp_FillVendorBillNoAjaxDT()
+        Dim strSQL As String = VendorBillNumbersSQL()
+        Dim dtVBID As DataTable = gf_GetDataTable((Session("cnGlobal")), strSQL, 1, 10, 1000)
+
+        Session("VendorBillsID") = dtVBID
+
+    End Sub
+
+    ''' <summary>The vendor bill numbers.</summary>
+    Friend Shared Function VendorBillNumbersSQL() As String
         Dim strSQL As String
-        If UCase(Session("gs_DataProvider")) = "SQL" Then
+        If UCase(HttpContext.Current.Session("gs_DataProvider")) = "SQL" Then
             strSQL = "SELECT " & "BillNumber  as ID"
 
         Else
@@ -243,11 +252,8 @@ Partial Public Class frmVendorBills
 
         strSQL += " FROM VendorBill  "
         strSQL += " ORDER BY BillNumber;"
-        Dim dtVBID As DataTable = gf_GetDataTable((Session("cnGlobal")), strSQL, 1, 10, 1000)
-
-        Session("VendorBillsID") = dtVBID
-
-    End Sub
+        Return strSQL
+    End Function
 #End Region
 
 #Region "GetVendorBillIDJetSql"

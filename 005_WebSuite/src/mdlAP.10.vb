@@ -71,7 +71,7 @@ Partial Public Module mdlAP
                '*************
                'Insert into APTransactionTable Table
                lsSQL = "INSERT INTO APTransactionTable (Ref,APTransactionID,TransactionType,TransactionDate,CreatedOn,TransactionMemo,LastUpdated,LastUpdatedBy,TransactionAmount,ParentAccountID)"
-               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "','" & lsApTransactionId & "'," & CInt(TransactionType.JRNL_ENTRY)
+               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "','" & lsApTransactionId & "'," & CInt(TransactionType.GENJRNL)
                lsSQL = lsSQL & _
                   " ,'" & MakeUSDATE(CDate(PreviousCheckDate)) & "','" &
                   MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "','For " &
@@ -87,7 +87,7 @@ Partial Public Module mdlAP
                lsSQL = "INSERT INTO APTransactionDetails (APTransDetailID,APTransactionID,TransactionDate,TransactionType,CreditAccountID,DebitAccountID,CreditAmount,DebitAmount,LastUpdated,LastUpdatedBy,CreatedOn,ThisAccountID)"
                lsSQL = lsSQL & "Select  NEWID(),'" & lsApTransactionId & "','" & MakeUSDATE(CDate(PreviousCheckDate)) & "'," &
                               " CASE WHEN TransactionType=" & CInt(TransactionType.JRNL_PARENT_ENTRY) & " THEN TransactionType"
-               lsSQL = lsSQL & " ELSE " & CInt(TransactionType.JRNL_ENTRY) & " END,"
+               lsSQL = lsSQL & " ELSE " & CInt(TransactionType.GENJRNL) & " END,"
                lsSQL = lsSQL & _
                   " CreditAccountID,DebitAccountID,CreditAmount,DebitAmount" _
                   & ",'" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "'," _
@@ -104,7 +104,7 @@ Partial Public Module mdlAP
                'BUG610-- CREATE A REVERSAL OF THE UNVOID JOURNAL
                'Insert into APTransactionTable Table
                lsSQL = "INSERT INTO APTransactionTable (Ref,APTransactionID,TransactionType,TransactionDate,CreatedOn,TransactionMemo,LastUpdated,LastUpdatedBy,TransactionAmount,ParentAccountID)"
-               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "R','" & lsApTransactionId & "'," & CInt(TransactionType.JRNL_ENTRY)
+               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "R','" & lsApTransactionId & "'," & CInt(TransactionType.GENJRNL)
                lsSQL = lsSQL & " ,'" & MakeUSDATE(CDate(CheckDate)) & "','" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "','Void:Reverse GJE,RGJE created On " & CheckDate & " '," & "'" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "','" & Current.Session("gs_UserID") & "',TransactionAmount,ParentAccountID FROM APTransactionTable WHERE"
 
                lsSQL = lsSQL & " APTransactionID = '" & APTransactionID & "'"
@@ -115,7 +115,7 @@ Partial Public Module mdlAP
                lsSQL = "INSERT INTO APTransactionDetails (APTransDetailID,APTransactionID,TransactionDate,TransactionType,CreditAccountID,DebitAccountID,CreditAmount,DebitAmount,LastUpdated,LastUpdatedBy,CreatedOn,ThisAccountID)"
                lsSQL = lsSQL & "Select NEWID(),'" & lsApTransactionId & "','" & MakeUSDATE(CDate(CheckDate)) & "'," &
                               " CASE WHEN TransactionType=" & CInt(TransactionType.JRNL_PARENT_ENTRY) & " THEN TransactionType"
-               lsSQL = lsSQL & " ELSE " & CInt(TransactionType.JRNL_ENTRY) & " END,"
+               lsSQL = lsSQL & " ELSE " & CInt(TransactionType.GENJRNL) & " END,"
                lsSQL = lsSQL & " DebitAccountID,CreditAccountID,DebitAmount,CreditAmount" _
                                & ",'" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "'," _
                                & "'" & Current.Session("gs_UserID") & "','" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "'," _
@@ -131,7 +131,7 @@ Partial Public Module mdlAP
                '*************
                'Insert into APTransaction Table
                lsSQL = "INSERT INTO APTransactionTable (Ref,APTransactionID,TransactionType,TransactionDate,CreatedOn,TransactionMemo,LastUpdated,LastUpdatedBy,TransactionAmount,ParentAccountID)"
-               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "','" & lsApTransactionId & "'," & CInt(TransactionType.JRNL_ENTRY)
+               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "','" & lsApTransactionId & "'," & CInt(TransactionType.GENJRNL)
                lsSQL = lsSQL & " ,#" & MakeUSDATE(CDate(PreviousCheckDate)) & "#,#" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "#,'For " & Current.Session("CMainCheck".ToString) & " " & CheckNo & " voided On " & CheckDate & " ',#" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "#,'" & Current.Session("gs_UserID") & "',TransactionAmount,ParentAccountID FROM APTransactionTable WHERE"
                lsSQL = lsSQL & " APTransactionID = {guid {" & APTransactionID & "}}"
                gf_ExecuteQuery(DirectCast(Current.Session("cnGlobal"), System.Data.OleDb.OleDbConnection), 
@@ -153,7 +153,7 @@ Partial Public Module mdlAP
                   If rs.Rows(i).Item("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
                      lsSQL = lsSQL & "," & CInt(TransactionType.JRNL_PARENT_ENTRY)
                   Else
-                     lsSQL = lsSQL & "," & CInt(TransactionType.JRNL_ENTRY)
+                     lsSQL = lsSQL & "," & CInt(TransactionType.GENJRNL)
                   End If
 
                   If rs.Rows(i).Item("CreditAccountID") Is System.DBNull.Value Then
@@ -184,7 +184,7 @@ Partial Public Module mdlAP
                ' CREATE A REVERSAL OF THE ORIGINAL JOURNAL
                'TO INSERT FROM
                lsSQL = "INSERT INTO APTransactionTable (Ref,APTransactionID,TransactionType,TransactionDate,CreatedOn,TransactionMemo,LastUpdated,LastUpdatedBy,TransactionAmount,ParentAccountID)"
-               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "R','" & lsApTransactionId & "'," & CInt(TransactionType.JRNL_ENTRY)
+               lsSQL = lsSQL & " Select '" & lsCurrentEntryNo & "R','" & lsApTransactionId & "'," & CInt(TransactionType.GENJRNL)
                lsSQL = lsSQL & " ,#" & MakeUSDATE(CDate(CheckDate)) & "#,#" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "#,'Void:Reverse GJE,RGJE created On " & CheckDate & " ',#" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now())) & "#,'" & Current.Session("gs_UserID") & "',TransactionAmount,ParentAccountID FROM APTransactionTable WHERE"
                lsSQL = lsSQL & " APTransactionID = {guid {" & APTransactionID & "}}"
 
@@ -197,7 +197,7 @@ Partial Public Module mdlAP
                   If rs.Rows(i).Item("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
                      lsSQL = lsSQL & "," & CInt(TransactionType.JRNL_PARENT_ENTRY)
                   Else
-                     lsSQL = lsSQL & "," & CInt(TransactionType.JRNL_ENTRY)
+                     lsSQL = lsSQL & "," & CInt(TransactionType.GENJRNL)
                   End If
                   If rs.Rows(i).Item("DebitAccountID") Is System.DBNull.Value Then
                      lsSQL = lsSQL & ",Null"

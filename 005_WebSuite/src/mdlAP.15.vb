@@ -191,7 +191,7 @@ Partial Public Module mdlAP
                     End If
                     ' The debit side only changes lines without a credit account, and skips
                     ' CreditPayApplyToInvoice lines.
-                    StrSql += " AND CreditAccountID is null AND TransactionType <> " & mdlAP.TransactionType.CreditPayApplyToInvoice & ";"
+                    StrSql += " AND CreditAccountID is null AND TransactionType <> " & mdlAP.TransactionType.Discount & ";"
                 Else
                     StrSql = "Update APTransactionDetails set CreditAmount="
                     StrSql = StrSql & AmountText(CreditAmount) & ","

@@ -270,37 +270,6 @@ Partial Public Module mdlAP
         Service = 43
         Expense = 44
         PurchaseTax = 35
-        ' Other names the screens use: the same codes where the SQL shows which (a vendor bill is 6,
-        ' a vendor credit 7), free codes for the rest.
-        Vendor_Bill = Bill
-        DTVendorBill = Bill
-        Reimbursable_Vendor_Bill = Bill
-        DTCredit = BillCredit
-        CreditMemo = CREDMEMO
-        BillPayment = BillPay
-        VP_VENDOR_PAYMENT = BillPay
-        CREDIT_CARD = CCCHARGE
-        CreditCard = CCCHARGE
-        CHARGE = CCCHARGE
-        ICCreditCard = CCCHARGE
-        INTFER = Transfer
-        Reimbursable_Vendor = PurchaseTax
-        JRNL_ENTRY = 47
-        GENJRNL_DETAIL = JRNL_ENTRY
-        PURCHASE = 48
-        Void_Check = 49
-        Void_Discount = 50
-        Paid = 51
-        UnPaid = 52
-        DebitEntry = 53
-        DTDirectPay = 54
-        DTPurchase = 55
-        ICPayableCharge = 56
-        AccountsPayableDeposit = 57
-        Adjustment = 58
-        DebitCard = 59
-        DebitCardDeposit = 60
-        CreditPayApplyToInvoice = 61
     End Enum
 #End Region
 

@@ -1,9 +1,10 @@
 Imports System.Data.OleDb
 
-' The module form of ff_Build_ddTables that ListHandler calls for its pick lists. Each list's
-' query is the one the pages (Reviewer's page copy, the AP, purchase order, project and billing
-' pages) and AJAXEngine.GetDataTables already use for the same list; the few lists no page builds
-' are written from the tables their pages read.
+' The module form of ff_Build_ddTables that ListHandler calls for its pick lists. Where the
+' program already builds a list (AJAXEngine.GetDataTables, Reviewer's page copy, the AP, purchase
+' order, billing and allocation pages), the case takes its query from there; the employee, project
+' and group lists follow Reviewer's page copy, and the lists no page builds are written from the
+' tables their pages read.
 Partial Public Module mdlGProc
 
     ''' <summary>
@@ -55,12 +56,13 @@ Partial Public Module mdlGProc
                 ' engine's EV list (the employee/vendor part alone) with the saved employee filter.
                 lsOrder = " ORDER BY ID ASC; "
                 If pTableName = "EmpVenClient" OrElse pTableName = "TimeEntryEmployeeVendor" Then
-                    If jet Then
-                        lsSQL = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active'))"
-                        If pTableName = "EmpVenClient" Then lsSQL &= " UNION ALL SELECT  Client.ClientID & "" |. ""  & ClientLName & "" |. ""   & ClientFName & "" |. ""  & ClientCompany & "" |. ""  & EmployeeID  as ID  FROM Client"
-                    Else
-                        lsSQL = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' + (CASE WHEN Employee.IsSub='-1' then 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active'))"
-                        If pTableName = "EmpVenClient" Then lsSQL &= " UNION ALL SELECT Client.ClientID + ' |. ' + coalesce(ClientLName,'') + ' |. ' + coalesce(ClientFName,'') + ' |. ' +  coalesce(ClientCompany,'') + ' |. ' + coalesce(EmployeeID,'') as ID FROM Client"
+                    lsSQL = AJAXEngine.GetDataTables.EmpVenSQL(jet)
+                    If pTableName = "EmpVenClient" Then
+                        If jet Then
+                            lsSQL &= " UNION ALL SELECT  Client.ClientID & "" |. ""  & ClientLName & "" |. ""   & ClientFName & "" |. ""  & ClientCompany & "" |. ""  & EmployeeID  as ID  FROM Client"
+                        Else
+                            lsSQL &= " UNION ALL SELECT Client.ClientID + ' |. ' + coalesce(ClientLName,'') + ' |. ' + coalesce(ClientFName,'') + ' |. ' +  coalesce(ClientCompany,'') + ' |. ' + coalesce(EmployeeID,'') as ID FROM Client"
+                        End If
                     End If
                     If pTableName = "TimeEntryEmployeeVendor" Then
                         lsFilterKey = "EMP_FILTERS" : lsFilterField = "EmployeeID" : lsFilterWord = " AND "
@@ -87,11 +89,7 @@ Partial Public Module mdlGProc
 
             Case "Assigned Employee"
                 ' Reviewer's AllAssignedEmpAndVen: users flagged BQUser and employees with a web user record.
-                lsSQL = " Select  Employee.EmployeeID AS ID, Employee.EmpLName,  Employee.EmpFName,  Employee.EmpMI FROM Employee " &
-                         " where  Employee.BQUser=-1 " &
-                        " UNION (SELECT DISTINCT Employee.EmployeeID AS ID,  Employee.EmpLName, Employee.EmpFName, Employee.EmpMI  FROM Employee" &
-                        " RIGHT JOIN WebUsers ON Employee.EmployeeID  = WebUsers.EmployeeID)" &
-                         "ORDER BY EmployeeID;"
+                lsSQL = Reviewer.AllAssignedEmpAndVenSQL()
 
             Case "WebUsers"
                 ' Written from the log-in's web user check: employees that have a WebUsers record.
@@ -113,19 +111,19 @@ Partial Public Module mdlGProc
                 lsOrder = "ORDER BY ProjectID;"
 
             Case "ControlProjects"
-                ' The engine's GetControlProject with the allocations page's field names, on its
-                ' default path (no employee or project control): active projects.
-                lsSQL = "SELECT ProjectID + ' |. ' + ProjectName AS ID, ProjectName AS NAME FROM PROJECT   WHERE (ProjectStatus = 'Active') "
+                ' The engine's GetControlProject query (GenerateQueryForProject) set up as the
+                ' allocations page sets it, on its default path (no employee or project control):
+                ' active projects.
+                Dim lo_Engine As New AJAXEngine.GetDataTables(CN)
+                lo_Engine.ProjectFieldNames = "ProjectID + ' |. ' + ProjectName"
+                lo_Engine.CallingPage = BQENUMS.BQWS_CallingPage.ProjectControl
+                lsSQL = lo_Engine.GenerateQueryForProject()
                 lsFilterKey = "PROJ_FILTERS" : lsFilterField = "Project.ProjectID"
                 lsOrder = " ORDER BY Project.ProjectID ASC "
 
             Case "GetProjectsWithAllocation"
                 ' MultiPurposeAJAXFunctions' GetProjectsWithAllocation: projects with allocation rows.
-                If jet Then
-                    lsSQL = "SELECT allocProj.ProjectID & ' |. ' & Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
-                Else
-                    lsSQL = "SELECT allocProj.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project INNER JOIN ( SELECT DISTINCT ProjectID FROM EmployeeProjectData) allocProj ON Project.ProjectID = allocProj.ProjectID "
-                End If
+                lsSQL = MultiPurposeAJAXFunctions.ProjectsWithAllocationSQL()
 
             Case "Client and Groups", "Project and Groups"
                 ' Written in the form of the employee lists with groups: each client or project as
@@ -141,16 +139,12 @@ Partial Public Module mdlGProc
 
             Case "Client Contact"
                 ' The purchase order's ship-to contacts (warehouse), with the saved client filter.
-                If jet Then
-                    lsSQL = "SELECT  CliConID + ' |. ' + IIF(ISNULL(CliConCompany),'',CliConCompany) AS ID"
-                Else
-                    lsSQL = "SELECT  CliConID + ' |. ' + ISNULL(CliConCompany,'') as ID "
-                End If
-                lsSQL &= " FROM ClientContact "
+                lsSQL = PurchaseOrder_PurchaseOrder.ClientContactsSQL()
                 lsFilterKey = "CLIENT_FILTERS" : lsFilterField = "ClientContact.ClientID" : lsFilterWord = "WHERE "
 
             Case "SFS", "EFS", "Budget", "Estimate"
-                ' The project page's fee schedule, expense fee schedule, budget and estimate lists.
+                ' The project page's fee schedule, expense fee schedule, budget and estimate combos,
+                ' written with the ID column ListHandler reads (the page's own are myText).
                 Dim lsKey As String = If(pTableName = "SFS", "FSID", If(pTableName = "EFS", "FSExpID", "BudgetID"))
                 Dim lsName As String = If(lsKey = "BudgetID", "BudgetGroupDesc", "FSName")
                 lsSQL = "SELECT " & lsKey & ", " & lsKey & If(jet, " & "" |. ""  & " & lsName, " + ' |. ' + coalesce(" & lsName & ",'')") & " AS ID FROM " &
@@ -174,7 +168,7 @@ Partial Public Module mdlGProc
                 ' (the reference field it sends, RFNumber or ReferenceNum) and each project's
                 ' invoices written in the same form.
                 If pTableName = "INVNUM" Then
-                    lsSQL = " SELECT Distinct(TransactionInvNum) AS ID From TransactionTable WHERE TransactionInvNum <> '0'  AND ((IsDraft = 0) Or (IsDraft Is Null)) ORDER BY TransactionInvNum;"
+                    lsSQL = InvReview.InvoiceNumbersSQL(False)
                 ElseIf pTableName = "REFNUM" Then
                     Dim lsField As String = If(UCase(rq.Params("pReferenceField") & "") = "RFNUMBER", "RFNumber", "ReferenceNum")
                     lsSQL = " SELECT Distinct(" & lsField & ") AS ID From TransactionTable WHERE " & lsField & " IS NOT NULL AND ((IsDraft = 0) Or (IsDraft Is Null)) ORDER BY " & lsField & ";"
@@ -187,20 +181,16 @@ Partial Public Module mdlGProc
             Case "PONumbersWithID", "PONumbers", "VBNumbers", "BillNoAP"
                 ' The purchase order page's PO list (POID |. number | vendor) and PO numbers written
                 ' in the form of the vendor bill page's bill numbers; the pay bills page's bill
-                ' number list (number |. vendor). ORDER BY is written in capitals, as ListHandler's
+                ' number list (number |. vendor). ORDER BY is put in capitals, as ListHandler's
                 ' re-sort looks for it.
                 If pTableName = "PONumbersWithID" Then
-                    If jet Then
-                        lsSQL = "SELECT POID, POID & "" |. "" & PONumber & "" | "" & VendorID  as ID FROM PurchaseOrder ORDER BY PONumber "
-                    Else
-                        lsSQL = "SELECT POID, CAST(POID AS NVARCHAR(36)) + ' |. ' + PONumber + ' | ' + VendorID  as ID FROM PurchaseOrder ORDER BY PONumber "
-                    End If
+                    lsSQL = PurchaseOrder_PurchaseOrder.PONumbersWithIDSQL().Replace(" order by ", " ORDER BY ")
                 ElseIf pTableName = "PONumbers" Then
                     lsSQL = "SELECT PONumber as ID FROM PurchaseOrder  ORDER BY PONumber;"
                 ElseIf pTableName = "VBNumbers" Then
-                    lsSQL = "SELECT BillNumber as ID FROM VendorBill  ORDER BY BillNumber;"
+                    lsSQL = frmVendorBills.VendorBillNumbersSQL()
                 Else
-                    lsSQL = If(jet, "SELECT  BillNumber & ' |. ' &  VendorID    AS ID", "SELECT  BillNumber + ' |. ' +  VendorID    AS ID") & " FROM VendorBill ORDER BY BillNumber;"
+                    lsSQL = PayVendorBills.BillNumbersSQL().Replace(" Order by ", " ORDER BY ")
                 End If
 
             Case "Items", "APTEItems", "POActExp"
@@ -209,44 +199,14 @@ Partial Public Module mdlGProc
                 ' the saved activity and expense filters. Items (the allocations page) also lists
                 ' the groups; the check, credit card, receivables and purchase order item boxes
                 ' take the list without them, as their pages' own lists do.
-                Dim lsAct, lsAG, lsExp, lsXG As String
-                If jet Then
-                    lsAct = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
-                        & " '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
-                        & " &  Tax3_Rate  &  ' |. ' & ' |. ' & case when ActivityBillable ='-1' then 'B' else 'NB' end & ' |. '  & " _
-                        & "'Activity' AS ID "
-                    lsAG = " UNION SELECT AGID,AGID  & ' |. '  & 'Service'  & ' |. '  &" _
-                        & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & 'ActivityGroup' as ID  "
-                    lsExp = "SELECT ExpID,ExpID & ' |. ' & ExpDescription & ' |. ' & " _
-                        & " '0' & ' |. ' & ExpCost & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
-                        & " &  Tax3_Rate &  ' |. ' &  ExpMarkup  & ' |. ' & case when ExpBillable ='-1' then 'B' else 'NB' end & ' |. ' & " _
-                        & " 'Expense' AS ID "
-                    lsXG = " UNION SELECT XGID,XGID  & ' |. '  & 'Expense'  & ' |. '  &" _
-                        & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' &  ' |. ' &  ' |. ' & 'ExpenseGroup' as ID  "
-                Else
-                    lsAct = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + " _
-                        & " '1' + ' |. ' + CAST(AC_BillRate AS nvarchar) + ' |. ' + CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
-                        & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar)  +  ' |. ' + " _
-                        & "' |. ' + case when ActivityBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
-                        & "'Activity' AS ID "
-                    lsAG = " UNION SELECT AGID,AGID  + ' |. '  + 'Service' + ' |. '  +" _
-                        & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + 'ActivityGroup' as ID  "
-                    lsExp = "SELECT ExpID,ExpID + ' |. ' + ExpDescription + ' |. ' + " _
-                        & " '0' + ' |. ' + CAST(ExpCost AS nvarchar) + ' |. ' +  CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
-                        & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar) +  ' |. ' + " _
-                        & " CAST(ExpMarkup AS nvarchar) + ' |. '  + case when ExpBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
-                        & " 'Expense' AS ID "
-                    lsXG = " UNION SELECT XGID,XGID  + ' |. '  + 'Expense'  + ' |. '  +" _
-                        & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' +  ' |. ' + ' |. ' + ' |. ' + 'ExpenseGroup' as ID  "
-                End If
                 Dim lsAF As String = If(FiltersOn, lf_SavedFilter(CN, "ACTIVITY_FILTERS", pUserID), "")
                 Dim lsEF As String = If(FiltersOn, lf_SavedFilter(CN, "EXPENSE_FILTERS", pUserID), "")
-                lsSQL = lsAct & " FROM Activity WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+                lsSQL = AJAXEngine.GetDataTables.ItemActivitiesSQL(jet)
                 If lsAF <> "" Then lsSQL &= " AND (ActivityID IN(" & lsAF & ")) "
-                If pTableName = "Items" Then lsSQL &= lsAG & " FROM ActivityGroup WHERE (IsInActive = 0 OR IsInActive IS NULL) "
-                lsSQL &= " UNION " & lsExp & " FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+                If pTableName = "Items" Then lsSQL &= AJAXEngine.GetDataTables.ItemActivityGroupsSQL(jet)
+                lsSQL &= " UNION " & AJAXEngine.GetDataTables.ItemExpensesSQL(jet)
                 If lsEF <> "" Then lsSQL &= " AND (ExpID IN(" & lsEF & ")) "
-                If pTableName = "Items" Then lsSQL &= lsXG & " FROM ExpenseGroup WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+                If pTableName = "Items" Then lsSQL &= AJAXEngine.GetDataTables.ItemExpenseGroupsSQL(jet)
                 lsOrder = " ORDER BY ID ASC ;"
 
             Case "Client"
@@ -296,39 +256,24 @@ Partial Public Module mdlGProc
                 End If
 
             Case "Activity", "Activity and Groups", "TimeEntryActivity", "ControlActivity"
-                ' The time card's activity list (the engine's GetActivities) and its control list
-                ' (GetControlActivities) build the plain list on their default path.
-                If jet Then
-                    lsSQL = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
-                              & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity WHERE IsInActive<>-1 "
-                    If pTableName = "Activity and Groups" Then lsSQL &= "UNION Select AGID ,  AGID & ' |. ' & AGDesc & ' |. ' & 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
-                Else
-                    lsSQL = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
-                              & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity WHERE IsInActive<>-1 "
-                    If pTableName = "Activity and Groups" Then lsSQL &= "UNION Select AGID ,  AGID  + ' |. ' + AGDesc + ' |. ' + 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
-                End If
+                ' The engine's activity list (GetActivities), with the groups as on its project
+                ' control page; the time card's list and the control list (GetControlActivities,
+                ' the same query on its default path) take the saved activity filter.
+                lsSQL = AJAXEngine.GetDataTables.ActivitiesSQL(jet, pTableName = "Activity and Groups")
                 If pTableName <> "Activity and Groups" Then
-                    lsFilterKey = "ACTIVITY_FILTERS" : lsFilterField = "ActivityID"
+                    lsFilterKey = "ACTIVITY_FILTERS" : lsFilterField = "ActivityID" : lsFilterWord = " AND "
                     lsOrder = If(pTableName = "ControlActivity", " ORDER BY ID ASC ", " ORDER BY Activity.ActivityID ASC ")
                 Else
                     lsOrder = " ORDER BY ID ASC "
                 End If
 
             Case "Expense", "Expense and Groups", "ControlExpenses"
-                If jet Then
-                    lsSQL = "SELECT [Expense].[ExpID], [Expense].[ExpID]&' |. '&[Expense].[ExpDescription] &' |. ' & " _
-                            & "(IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  " _
-                            & "[ExpMarkUp] & ' |. ' & " _
-                            & "(IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID FROM Expense WHERE ([Expense].[IsInActive] = 0 Or [Expense].[IsInActive] Is Null) "
-                    If pTableName = "Expense and Groups" Then lsSQL &= "UNION SELECT XGID ,  XGID & ' |. ' & XGName  & ' |. ' & 'IsGroup' AS ID FROM ExpenseGroup WHERE IsInActive<> -1  "
-                Else
-                    lsSQL = "SELECT Expense.ExpID,Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END) " _
-                         & " + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + " _
-                         & "(CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID FROM Expense WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) "
-                    If pTableName = "Expense and Groups" Then lsSQL &= "UNION SELECT DISTINCT ExpenseGroupDetail.XGID as ExpID,(ExpenseGroupDetail.XGID) + ' |. ' + 'Expenses' + ' |. ' + 'IsGroup' AS ID FROM ExpenseGroupDetail  "
-                End If
+                ' The engine's expense list (GetExpenses), with the groups as on its project control
+                ' page; the control list (GetControlExpenses, the same query on its default path)
+                ' takes the saved expense filter as the plain list does.
+                lsSQL = AJAXEngine.GetDataTables.ExpensesSQL(jet, pTableName = "Expense and Groups")
                 If pTableName <> "Expense and Groups" Then
-                    lsFilterKey = "EXPENSE_FILTERS" : lsFilterField = "ExpID"
+                    lsFilterKey = "EXPENSE_FILTERS" : lsFilterField = "ExpID" : lsFilterWord = " AND "
                     lsOrder = If(pTableName = "ControlExpenses", " ORDER BY ID ASC ;", " ORDER BY [Expense].[ExpID] ASC ;")
                 Else
                     lsOrder = " ORDER BY ID ASC ;"
@@ -353,40 +298,26 @@ Partial Public Module mdlGProc
                     "UNION SELECT CliConID AS ID,CliConID  AS  Name ,'Contact ID' AS [ContactType], CliConID AS PayeeID FROM ClientContact WHERE   (CliConCompany IS NULL  OR CliConCompany='') AND ISNull(CliConFName,'') + ' ' + ISNull(CliConLName,'') =' ' "
 
             Case "TEELIncomeExpenseAccountID", "BankAccountAP", "WriteCheckBankAccountAP", "ReconciliationAccountsAP", "AccountList"
-                ' AccountList is the engine's account list (GetAccounts), as WriteCheckBankAccountAP.
-                Dim c As String = If(jet AndAlso pTableName <> "ReconciliationAccountsAP", " & ", " + ")
+                ' The engine's account lists: GetIncomeExpenseAccount, GetBankAccounts,
+                ' GetReconciliationAccounts, and GetAccounts for the write checks page's list and
+                ' AccountList.
                 If pTableName = "TEELIncomeExpenseAccountID" Then
-                    lsSQL = "SELECT AccountID" & c & "' . '" & c & "AccountName" & c & "' . '" & c & "AccountTypeName AS ID, AccountID, AccountTypeName As [Account Type] "
-                    lsSQL &= "FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID  WHERE IsInActive <> -1"
-                    lsSQL += " AND AccountID <> '" + s("cUnDepositedFundAccount") + "'"
-                    lsSQL &= " ORDER BY AccountID;"
+                    lsSQL = AJAXEngine.GetDataTables.IncomeExpenseAccountsSQL(jet, "")
+                ElseIf pTableName = "BankAccountAP" Then
+                    lsSQL = AJAXEngine.GetDataTables.BankAccountsSQL(jet, "")
+                ElseIf pTableName = "ReconciliationAccountsAP" Then
+                    lsSQL = AJAXEngine.GetDataTables.ReconciliationAccountsSQL()
                 Else
-                    lsSQL = "SELECT AccountID" & c & "' . '" & c & "AccountName" & c & "' | '" & c & "AccountTypeName AS ID, AccountID, " &
-                        If(pTableName = "BankAccountAP", "AccountTypeName", "AccountName") & " As [Account Type] FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID"
-                    If pTableName = "BankAccountAP" Then
-                        lsSQL += " WHERE (AccountList.AccountTypeID=2 OR AccountList.AccountTypeID=12 ) AND IsInActive=0 AND AccountID <> '" & s("cUnDepositedFundAccount") & "'" & " AND AccountID <> '" & "12010" & "' "
-                    ElseIf pTableName = "WriteCheckBankAccountAP" OrElse pTableName = "AccountList" Then
-                        lsSQL &= " WHERE AccountList.AccountTypeID <> 10  "
-                        lsSQL &= " AND  AccountList.AccountTypeID <> 0"
-                        If s("CurrentSelectedAccount") IsNot Nothing AndAlso s("CurrentSelectedAccount") <> "" Then
-                            lsSQL += "  AND AccountList.AccountID <> '" & s("CurrentSelectedAccount") & "' "
-                        End If
-                        lsSQL += "  AND AccountList.AccountID <> '" + s("cUnDepositedFundAccount") + "'"
-                    Else
-                        lsSQL &= " WHERE IsInActive=0 AND "
-                        lsSQL += " AccountID <>'12010' AND  AccountID<>'" & s("cMainServiceTaxAccount") & "' AND  AccountID<>'" & s("cMainExpenseTaxAccount") & "' AND  AccountID<>'" & s("cServiceTaxAccount") & "' AND  AccountID<>'" & s("cExpenseTaxAccount") & "' AND  AccountID<>'" & s("cDefaultRetainerLiabilityAccount") & "' AND "
-                        lsSQL &= "AccountList.AccountTypeID <> 6 AND AccountList.AccountTypeID <> 3 AND AccountList.AccountTypeID <> 8 AND AccountList.AccountTypeID <> 10 AND "
-                        lsSQL &= "AccountList.AccountTypeID <> 14 AND AccountList.AccountTypeID <> 15 AND AccountList.AccountTypeID <> 0  AND AccountList.AccountTypeID <> 1  AND "
-                        lsSQL += "AccountList.AccountID <> '" & s("cUnDepositedFundAccount") & "' AND AccountList.AccountID <> '3900' "
-                    End If
-                    lsSQL &= " ORDER BY " & gf_SetAccountOrderBy(False) & ";"
+                    lsSQL = AJAXEngine.GetDataTables.AccountsSQL(jet, "")
                 End If
 
             Case "DepositorsAP"
                 lsSQL = AJAXEngine.GetDataTables.DepositorsSQL(jet)
 
             Case "DepositAccountAP"
-                ' The make deposits page's deposit-to accounts (mdlAP's GetPaymentAccounts for a bank).
+                ' The make deposits page's deposit-to accounts (mdlAP's GetPaymentAccounts for a
+                ' bank). Written here: mdlAP's own field (an OleDbConnection made as the module
+                ' loads) keeps the module from loading where OleDb is missing, as under Mono.
                 If jet Then
                     lsSQL = " SELECT AccountID & ' . ' & AccountName & ' | ' & 'Bank'  AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
                 Else
@@ -396,63 +327,28 @@ Partial Public Module mdlGProc
 
             Case "BankAccountTransferFunds"
                 ' The transfer funds page's account list.
-                lsSQL = "SELECT  AccountID + ' . ' + AccountName + ' | ' +  AccountTypeName AS ID" _
-                    & " FROM AccountList INNER JOIN AccountTypeList ON AccountTypeList.AccountTypeID= AccountList.AccountTypeID " _
-                    & " WHERE AccountList.AccountTypeID IN (7,13,5,2,12,9,11,4) AND IsInActive=0"
+                lsSQL = TransferFunds.ThisAccountsSQL()
 
             Case "BankAccountEnterCredits"
                 ' The enter credits page's accounts: its accounts payable accounts for the AP box
                 ' (isAccountsPayable=true), else its other accounts (no undeposited funds or AR).
-                lsSQL = "SELECT AccountID + ' . ' + AccountName + ' | ' + AccountTypeName AS ID FROM AccountList " &
-                    "INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID  WHERE IsInActive=0 AND  AccountList.AccountTypeID<>10"
                 If UCase(rq.QueryString("isAccountsPayable") & "") = "TRUE" Then
-                    lsSQL &= " AND AccountTypeList.AccountTypeName = 'Accounts Payable'"
+                    lsSQL = EnterCredits.AccountsComboSQL(True, "", "", -1, "", False)
                 Else
-                    If s("cUnDepositedFundAccount") & "" <> "" Then lsSQL &= " AND AccountID <> '" & Replace(s("cUnDepositedFundAccount"), "'", "''") & "'"
-                    If cARAccount & "" <> "" Then lsSQL &= " AND AccountID <> '" & Replace(cARAccount, "'", "''") & "'"
-                    lsSQL &= " AND AccountTypeList.AccountTypeName <> 'Accounts Payable'"
+                    lsSQL = EnterCredits.AccountsComboSQL(False, Replace(s("cUnDepositedFundAccount") & "", "'", "''"), Replace(cARAccount & "", "'", "''"), -1, "", False)
                 End If
-                lsSQL &= " ORDER BY " & gf_SetAccountOrderBy(False) & ";"
 
             Case "ProjectsEnterCredits"
-                ' The enter credits page's projects for the vendor it sends (VendorID): those whose
-                ' control lists the vendor or that control no one, and those with control off.
-                Dim lsVendor As String = Replace(rq.QueryString("VendorID") & "", "'", "''")
-                lsSQL = "Select ID FROM (SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project " &
-                    " LEFT JOIN ProjectControl ON Project.ProjectID = ProjectControl.ProjectID  WHERE (ProjectStatus = 'Active') AND ProjectControlOff = 0 " &
-                    " AND (ProjectControl.ProjectID IS NOT NULL) AND (ProjectControl.ControlType=1) " &
-                    " AND (ProjectControl.ControlID='" & lsVendor & "')  UNION ALL  SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID " &
-                    " FROM Project  LEFT JOIN (SELECT ProjectControl.ProjectID FROM ProjectControl  WHERE ControlType=1) dProjectControl ON Project.ProjectID = dProjectControl.ProjectID " &
-                    " WHERE (ProjectStatus = 'Active') AND  (((dProjectControl.ProjectID) Is  Null)) AND ProjectControlOff = 0 ) as myProj  " &
-                    " UNION ALL SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID  FROM Project WHERE (ProjectStatus = 'Active') AND ProjectControlOff = -1  ORDER BY ID"
+                ' The enter credits page's projects for the vendor it sends (VendorID).
+                lsSQL = EnterCredits.VendorProjectsSQL(Replace(rq.QueryString("VendorID") & "", "'", "''"))
 
             Case "PreviousChecksAP"
                 ' The write checks page's previous checks from the paying account it sends (WC).
-                lsSQL = "SELECT CheckDetails.APTransactionID " _
-                    & ",CheckDetails.CheckID,CheckNumber + ' |. ' + CONVERT(VARCHAR, CheckDate, 120) + ' |. ' + CAST(CheckDetails.Amount AS varchar) + ' |. ' + CheckDetails.PayeeFullName AS ID" _
-                    & ",APTransactionTable.TransactionType" _
-                    & ",CheckDate,CheckDetails.PayeeFullName,"
-                lsSQL = lsSQL + "CheckDetails.Amount,PrintStatus,APTransactionTable.PayeeID," + "'Previous Checks'".Replace("Check", s("CMainCheck")) + " AS Displaytext,IsVoid" + " FROM CheckDetails "
-                lsSQL += "INNER JOIN (APTransactionTable INNER JOIN APTransactionDetails "
-                lsSQL += "ON APTransactionTable.APTransactionID=APTransactionDetails.APTransactionID) "
-                lsSQL = lsSQL + "ON CheckDetails.APTransactionID= APTransactionTable.APTransactionID" + " WHERE APTransactionDetails.CreditAccountID='" + Replace(rq.QueryString("WC") & "", "'", "''") + "' "
-                lsSQL = lsSQL + "AND APTransactionDetails.TransactionType=" & CStr(20) & ";"
+                lsSQL = APWriteChecks.PreviousChecksSQL(rq.QueryString("WC") & "")
 
             Case "PreviousCCAP"
                 ' The credit card page's previous entries (charges, credits and unpaid card bills).
-                Dim lsRegion As String = Globalization.RegionInfo.CurrentRegion.DisplayName.ToString().ToUpper()
-                lsSQL = "SELECT Cast(APTransactionID AS nvarchar(50)) as ID,Ref,PayeeID,"
-                lsSQL = lsSQL & "Case When PayeeType=" & 0 & " Then 'Vendor' else Case When PayeeType=" & 1 & " then 'Employee' else 'Client' End End AS PayeeType,"
-                If lsRegion = "UNITED STATES" Then
-                    lsSQL = lsSQL & " CONVERT(nvarchar(15), TransactionDate , 101) AS [TransactionDate]"
-                ElseIf lsRegion = "FINLAND" Then
-                    lsSQL = lsSQL & " CONVERT(nvarchar(15), TransactionDate , 104) AS [TransactionDate]"
-                ElseIf lsRegion = "AUSTRALIA" Then
-                    lsSQL = lsSQL & " CONVERT(nvarchar(15), TransactionDate , 103) AS [TransactionDate]"
-                End If
-                lsSQL = lsSQL + (" ,ROUND(CAST(TransactionAmount AS DECIMAL(32," & s("DecimalPlacesForAmounts") & "))," & s("DecimalPlacesForAmounts") & ") AS Amount ")
-                lsSQL = lsSQL + ",Case When TransactionType=" & 9 & " Then 'Charge' else Case When TransactionType=" & 10 & " then 'Credit' else '' End End As TransactionType "
-                lsSQL = lsSQL & "FROM APTransactionTable   WHERE TransactionType=" & 9 & " OR TransactionType=" & 10 & " OR (TransactionType=" & -4 & " AND CheckID IS NULL) ;"
+                lsSQL = CreditCard.AllCreditCardTransactionsSQL()
 
             Case Else
                 Return Nothing

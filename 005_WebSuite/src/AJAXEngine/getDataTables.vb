@@ -543,11 +543,7 @@ Public Class GetDataTables
                 _ssql = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') as ID FROM Employee WHERE ((Status = 'Active' AND IsSub = -1)) "
             End If
         ElseIf str_TableName = "EV" Then    'For Expense log viewby
-            If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-                _ssql = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active'))"
-            ElseIf _DataBaseType = BQWS_DataBaseType.SQL Then
-                _ssql = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' + (CASE WHEN Employee.IsSub='-1' then 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active'))"
-            End If
+            _ssql = EmpVenSQL(_DataBaseType = BQWS_DataBaseType.MSAccess)
         ElseIf str_TableName = "EG" Then
             If _DataBaseType = BQWS_DataBaseType.MSAccess Then
                 If _Status = BQWS_Status.Active Then
@@ -700,6 +696,17 @@ Public Class GetDataTables
         Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
 
 
+    End Function
+
+    ''' <summary>Active employees and vendors, each row labelled EMP or VEN (the "EV" list; pJet: the Access form).</summary>
+    Friend Shared Function EmpVenSQL(ByVal pJet As Boolean) As String
+        Dim _ssql As String
+        If pJet Then
+            _ssql = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + IIf(Employee.IsSub=-1,'VEN','EMP') as ID FROM Employee WHERE ((Status = 'Active'))"
+        Else
+            _ssql = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' + (CASE WHEN Employee.IsSub='-1' then 'VEN' ELSE 'EMP' END) as ID FROM Employee WHERE ((Status = 'Active'))"
+        End If
+        Return _ssql
     End Function
     Public Function GenerateQueryForProject() As String
         Dim ssql As String = String.Empty
@@ -987,31 +994,7 @@ Public Class GetDataTables
                     End If
                 End If
 
-                If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-                    If pCallingPage = BQWS_CallingPage.ProjectControl Then
-                        _ssql = "SELECT [Expense].[ExpID], [Expense].[ExpID]&' |. '&[Expense].[ExpDescription] &' |. ' & " _
-                                    & "(IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  " _
-                                    & "[ExpMarkUp] & ' |. ' & " _
-                                    & "(IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID FROM Expense WHERE ([Expense].[IsInActive] = 0 Or [Expense].[IsInActive] Is Null )UNION SELECT XGID , " _
-                                    & " XGID & ' |. ' & XGName  & ' |. ' & 'IsGroup' AS ID FROM ExpenseGroup WHERE IsInActive<> -1  "
-                    Else
-                        _ssql = "SELECT [Expense].[ExpID], [Expense].[ExpID]&' |. '&[Expense].[ExpDescription] &' |. ' & " _
-                                & "(IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  " _
-                                & "[ExpMarkUp] & ' |. ' & " _
-                                & "(IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID FROM Expense WHERE ([Expense].[IsInActive] = 0 Or [Expense].[IsInActive] Is Null) "
-                    End If
-                ElseIf _DataBaseType = BQWS_DataBaseType.SQL Then
-                    If pCallingPage = BQWS_CallingPage.ProjectControl Then
-                        _ssql = "SELECT Expense.ExpID,Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END) " _
-                             & " + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + " _
-                             & "(CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID FROM Expense WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) UNION SELECT DISTINCT ExpenseGroupDetail.XGID as ExpID," _
-                             & "(ExpenseGroupDetail.XGID) + ' |. ' + 'Expenses' + ' |. ' + 'IsGroup' AS ID FROM ExpenseGroupDetail  "
-                    Else
-                        _ssql = "SELECT Expense.ExpID,Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END) " _
-                             & " + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + " _
-                             & "(CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID FROM Expense WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) "
-                    End If
-                End If
+                _ssql = ExpensesSQL(_DataBaseType = BQWS_DataBaseType.MSAccess, pCallingPage = BQWS_CallingPage.ProjectControl)
 
                 sbudet = 0
 
@@ -1093,6 +1076,37 @@ Public Class GetDataTables
             End If
         End Try
 
+    End Function
+
+    ''' <summary>Active expenses ("ID |. description |. B/NB |. cost |. markup |. R/NR"), with the expense groups after a UNION when pGroups (pJet: the Access form).</summary>
+    Friend Shared Function ExpensesSQL(ByVal pJet As Boolean, ByVal pGroups As Boolean) As String
+        Dim _ssql As String
+        If pJet Then
+            If pGroups Then
+                _ssql = "SELECT [Expense].[ExpID], [Expense].[ExpID]&' |. '&[Expense].[ExpDescription] &' |. ' & " _
+                            & "(IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  " _
+                            & "[ExpMarkUp] & ' |. ' & " _
+                            & "(IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID FROM Expense WHERE ([Expense].[IsInActive] = 0 Or [Expense].[IsInActive] Is Null )UNION SELECT XGID , " _
+                            & " XGID & ' |. ' & XGName  & ' |. ' & 'IsGroup' AS ID FROM ExpenseGroup WHERE IsInActive<> -1  "
+            Else
+                _ssql = "SELECT [Expense].[ExpID], [Expense].[ExpID]&' |. '&[Expense].[ExpDescription] &' |. ' & " _
+                        & "(IIf([Expense].[ExpBillable]=-1,'B','NB')) & ' |. ' & [ExpCost] & ' |. ' &  " _
+                        & "[ExpMarkUp] & ' |. ' & " _
+                        & "(IIf([Expense].[Reimbursable]=-1,'R','NR')) AS ID FROM Expense WHERE ([Expense].[IsInActive] = 0 Or [Expense].[IsInActive] Is Null) "
+            End If
+        Else
+            If pGroups Then
+                _ssql = "SELECT Expense.ExpID,Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END) " _
+                     & " + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + " _
+                     & "(CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID FROM Expense WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) UNION SELECT DISTINCT ExpenseGroupDetail.XGID as ExpID," _
+                     & "(ExpenseGroupDetail.XGID) + ' |. ' + 'Expenses' + ' |. ' + 'IsGroup' AS ID FROM ExpenseGroupDetail  "
+            Else
+                _ssql = "SELECT Expense.ExpID,Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END) " _
+                     & " + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + " _
+                     & "(CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID FROM Expense WHERE (Expense.IsInActive = 0 OR Expense.IsInActive IS NULL) "
+            End If
+        End If
+        Return _ssql
     End Function
 
     Private Function GetActivities(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
@@ -1177,25 +1191,7 @@ Public Class GetDataTables
                 End If
             End If
 
-            If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-                If pCallingPage = BQWS_CallingPage.ProjectControl Then
-                    _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
-                              & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity WHERE IsInActive<>-1 " _
-                              & "UNION Select AGID ,  AGID & ' |. ' & AGDesc & ' |. ' & 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
-                Else
-                    _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
-                              & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  WHERE IsInActive<>-1"
-                End If
-            Else
-                If pCallingPage = BQWS_CallingPage.ProjectControl Then
-                    _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
-                              & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity WHERE IsInActive<>-1 " _
-                              & "UNION Select AGID ,  AGID  + ' |. ' + AGDesc + ' |. ' + 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
-                Else
-                    _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
-                              & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  WHERE IsInActive<>-1"
-                End If
-            End If
+            _ssql = ActivitiesSQL(_DataBaseType = BQWS_DataBaseType.MSAccess, pCallingPage = BQWS_CallingPage.ProjectControl)
 
             sbudet = 0
             If _CurrentProjectID <> "" And _ProjectControl Then
@@ -1262,15 +1258,47 @@ Public Class GetDataTables
         Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
 
     End Function
+
+    ''' <summary>Active activities ("ID |. description |. B/NB |. minimum hours"), with the activity groups after a UNION when pGroups (pJet: the Access form).</summary>
+    Friend Shared Function ActivitiesSQL(ByVal pJet As Boolean, ByVal pGroups As Boolean) As String
+        Dim _ssql As String
+        If pJet Then
+            If pGroups Then
+                _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
+                          & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity WHERE IsInActive<>-1 " _
+                          & "UNION Select AGID ,  AGID & ' |. ' & AGDesc & ' |. ' & 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
+            Else
+                _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
+                          & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity  WHERE IsInActive<>-1"
+            End If
+        Else
+            If pGroups Then
+                _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
+                          & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity WHERE IsInActive<>-1 " _
+                          & "UNION Select AGID ,  AGID  + ' |. ' + AGDesc + ' |. ' + 'IsGroup' AS ID FROM ActivityGroup WHERE IsInActive<>-1"
+            Else
+                _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
+                          & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  WHERE IsInActive<>-1"
+            End If
+        End If
+        Return _ssql
+    End Function
     Private Function GetIncomeExpenseAccount(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
-        If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-            If AccountDisplayType = "-1" Then
+        _ssql = IncomeExpenseAccountsSQL(_DataBaseType = BQWS_DataBaseType.MSAccess, AccountDisplayType)
+        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+    End Function
+
+    ''' <summary>The active accounts but undeposited funds, as "ID . name . type" (pJet: the Access form).</summary>
+    Friend Shared Function IncomeExpenseAccountsSQL(ByVal pJet As Boolean, ByVal pAccountDisplayType As String) As String
+        Dim _ssql As String
+        If pJet Then
+            If pAccountDisplayType = "-1" Then
                 _ssql = "SELECT  AccountID & ' . ' & AccountName & ' . ' & AccountTypeName  AS ID, AccountID, AccountTypeName As [Account Type] "
             Else
                 _ssql = "SELECT AccountID & ' . ' & AccountName & ' . ' & AccountTypeName  AS ID, AccountID, AccountTypeName As [Account Type] "
             End If
         Else
-            If AccountDisplayType = "-1" Then
+            If pAccountDisplayType = "-1" Then
                 _ssql = "SELECT  AccountID + ' . ' + AccountName + ' . ' + AccountTypeName AS ID, AccountID, AccountTypeName As [Account Type] "
             Else
                 _ssql = "SELECT AccountID + ' . ' + AccountName + ' . ' + AccountTypeName AS ID, AccountID, AccountTypeName As [Account Type] "
@@ -1282,17 +1310,24 @@ Public Class GetDataTables
         _ssql += " AND AccountID <> '" + HttpContext.Current.Session("cUnDepositedFundAccount") + "'"
         _ssql = _ssql & " ORDER BY AccountID"
         _ssql = _ssql & ";"
-        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+        Return _ssql
     End Function
     Private Function GetBankAccounts(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
-        If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-            If AccountDisplayType = "-1" Then
+        _ssql = BankAccountsSQL(_DataBaseType = BQWS_DataBaseType.MSAccess, AccountDisplayType)
+        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+    End Function
+
+    ''' <summary>The active bank and type 12 accounts but undeposited funds and 12010, as "ID . name | type" (pJet: the Access form).</summary>
+    Friend Shared Function BankAccountsSQL(ByVal pJet As Boolean, ByVal pAccountDisplayType As String) As String
+        Dim _ssql As String
+        If pJet Then
+            If pAccountDisplayType = "-1" Then
                 _ssql = "SELECT  AccountID & ' . ' & AccountName & ' | ' & AccountTypeName  AS ID, AccountID, AccountTypeName As [Account Type] "
             Else
                 _ssql = "SELECT AccountID & ' . ' & AccountName & ' | ' & AccountTypeName  AS ID, AccountID, AccountTypeName As [Account Type] "
             End If
         Else
-            If AccountDisplayType = "-1" Then
+            If pAccountDisplayType = "-1" Then
                 _ssql = "SELECT  AccountID + ' . ' + AccountName + ' | ' + AccountTypeName AS ID, AccountID, AccountTypeName As [Account Type] "
             Else
                 _ssql = "SELECT AccountID + ' . ' + AccountName + ' | ' + AccountTypeName AS ID, AccountID, AccountTypeName As [Account Type] "
@@ -1304,19 +1339,28 @@ Public Class GetDataTables
         _ssql = _ssql & "ORDER BY "
         _ssql = _ssql & gf_SetAccountOrderBy(False)
         _ssql = _ssql & ";"
-        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+        Return _ssql
     End Function
 
     Private Function GetAccounts(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
 
-        If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-            If AccountDisplayType = "-1" Then
+        _ssql = AccountsSQL(_DataBaseType = BQWS_DataBaseType.MSAccess, AccountDisplayType, _ExcludeZeroAccountType, _ShowActiveAccounts, _ExcludeUndepositedFundAccount)
+
+        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+    End Function
+
+    ''' <summary>The accounts but type 10 and the selected account, as "ID . name | type"; the options default as the engine's own (pJet: the Access form).</summary>
+    Friend Shared Function AccountsSQL(ByVal pJet As Boolean, ByVal pAccountDisplayType As String, Optional ByVal pExcludeZeroAccountType As Boolean = True,
+                                       Optional ByVal pShowActiveAccounts As Boolean = False, Optional ByVal pExcludeUndepositedFundAccount As Boolean = True) As String
+        Dim _ssql As String
+        If pJet Then
+            If pAccountDisplayType = "-1" Then
                 _ssql = "SELECT  AccountID & ' . ' & AccountName &' | '& AccountTypeName  AS ID, AccountID, AccountName As [Account Type] "
             Else
                 _ssql = "SELECT AccountID & ' . ' & AccountName  &' | '& AccountTypeName AS ID, AccountID, AccountName As [Account Type] "
             End If
         Else
-            If AccountDisplayType = "-1" Then
+            If pAccountDisplayType = "-1" Then
                 _ssql = "SELECT  AccountID + ' . ' + AccountName +' | '+ AccountTypeName  AS ID, AccountID, AccountName As [Account Type] "
             Else
                 _ssql = "SELECT AccountID + ' . ' + AccountName  +' | '+ AccountTypeName AS ID, AccountID, AccountName As [Account Type] "
@@ -1325,10 +1369,10 @@ Public Class GetDataTables
 
         _ssql = _ssql & "FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID"
         _ssql = _ssql & " WHERE AccountList.AccountTypeID <> 10  "
-        If _ExcludeZeroAccountType Then
+        If pExcludeZeroAccountType Then
             _ssql = _ssql & " AND  AccountList.AccountTypeID <> 0"
         End If
-        If _ShowActiveAccounts Then
+        If pShowActiveAccounts Then
             _ssql = _ssql & "  AND AccountList.IsInActive=0  "
         End If
 
@@ -1338,7 +1382,7 @@ Public Class GetDataTables
             End If
         End If
 
-        If _ExcludeUndepositedFundAccount Then
+        If pExcludeUndepositedFundAccount Then
             _ssql += "  AND AccountList.AccountID <> '" + HttpContext.Current.Session("cUnDepositedFundAccount") + "'"
         End If
 
@@ -1346,7 +1390,7 @@ Public Class GetDataTables
         _ssql = _ssql & gf_SetAccountOrderBy(False)
         _ssql = _ssql & ";"
 
-        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+        Return _ssql
     End Function
 
     Private Function GetDepositors(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
@@ -1398,6 +1442,13 @@ Public Class GetDataTables
     End Function
 
     Private Function GetReconciliationAccounts(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
+        _ssql = ReconciliationAccountsSQL()
+        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+    End Function
+
+    ''' <summary>The active accounts that can be reconciled: not the tax, retainer, undeposited funds, 12010 and 3900 accounts nor the account types 0, 1, 3, 6, 8, 10, 14 and 15.</summary>
+    Friend Shared Function ReconciliationAccountsSQL() As String
+        Dim _ssql As String
         _ssql = "SELECT  AccountID + ' . ' + AccountName + ' | ' + AccountTypeName AS ID, AccountID, AccountName As [Account Type] FROM AccountList "
         _ssql = _ssql & " INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
         _ssql = _ssql & " WHERE IsInActive=0 AND "
@@ -1414,7 +1465,7 @@ Public Class GetDataTables
         _ssql = _ssql & "AccountList.AccountID <> '3900' "
         _ssql = _ssql & "ORDER BY "
         _ssql = _ssql & gf_SetAccountOrderBy(False)
-        Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+        Return _ssql
     End Function
 #End Region
     Private Function GetItems() As DataTable
@@ -1459,20 +1510,7 @@ Public Class GetDataTables
                     _ssql = _ssql & " WHERE [ProjectControl].[ControlType]=2 And [ProjectControl].[ProjectID]='" & _CurrentProjectID & "' AND (isInActive=0 OR isInActive Is Null)"
                 End If
             Else
-                If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-                    _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
-                        & " '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
-                        & " &  Tax3_Rate  &  ' |. ' & ' |. ' & case when ActivityBillable ='-1' then 'B' else 'NB' end & ' |. '  & " _
-                        & "'Activity' AS ID "
-                    _ssql = _ssql & " FROM Activity WHERE (IsInActive = 0 OR IsInActive IS NULL) "
-                Else
-                    _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + " _
-                        & " '1' + ' |. ' + CAST(AC_BillRate AS nvarchar) + ' |. ' + CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
-                        & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar)  +  ' |. ' + " _
-                        & "' |. ' + case when ActivityBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
-                        & "'Activity' AS ID "
-                    _ssql = _ssql & " FROM Activity WHERE (IsInActive = 0 OR IsInActive IS NULL) "
-                End If
+                _ssql = ItemActivitiesSQL(_DataBaseType = BQWS_DataBaseType.MSAccess)
 
                 If _FiltersONOFF Then
                     _FilterList = gf_GetSettings(_Connection, "ACTIVITY_FILTERS", "", True, _CurrentUserLoggedIn, False)
@@ -1485,17 +1523,7 @@ Public Class GetDataTables
         End If
 
         If _ShowActivityExpenseGroup Then
-            If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-                _ssql = _ssql & " UNION SELECT AGID,AGID  & ' |. '  & 'Service'  & ' |. '  &" _
-                    & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & 'ActivityGroup' as ID  "
-                _ssql = _ssql & " FROM ActivityGroup "
-
-            Else
-                _ssql = _ssql & " UNION SELECT AGID,AGID  + ' |. '  + 'Service' + ' |. '  +" _
-                    & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + 'ActivityGroup' as ID  "
-                _ssql = _ssql & " FROM ActivityGroup "
-            End If
-            _ssql = _ssql & "WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+            _ssql = _ssql & ItemActivityGroupsSQL(_DataBaseType = BQWS_DataBaseType.MSAccess)
         End If
 
         _ssql = _ssql & " UNION "
@@ -1537,20 +1565,7 @@ Public Class GetDataTables
                     _ssql = _ssql & " WHERE [ProjectControl].[ControlType]=3 And [ProjectControl].[ProjectID]='" & _CurrentProjectID & "' AND (isInActive=0 OR isInActive Is Null) "
                 End If
             Else
-                If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-                    _ssql = _ssql & "SELECT ExpID,ExpID & ' |. ' & ExpDescription & ' |. ' & " _
-                        & " '0' & ' |. ' & ExpCost & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
-                        & " &  Tax3_Rate &  ' |. ' &  ExpMarkup  & ' |. ' & case when ExpBillable ='-1' then 'B' else 'NB' end & ' |. ' & " _
-                        & " 'Expense' AS ID "
-                    _ssql = _ssql & " FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL) "
-                Else
-                    _ssql = _ssql & "SELECT ExpID,ExpID + ' |. ' + ExpDescription + ' |. ' + " _
-                        & " '0' + ' |. ' + CAST(ExpCost AS nvarchar) + ' |. ' +  CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
-                        & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar) +  ' |. ' + " _
-                        & " CAST(ExpMarkup AS nvarchar) + ' |. '  + case when ExpBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
-                        & " 'Expense' AS ID "
-                    _ssql = _ssql & " FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL) "
-                End If
+                _ssql = _ssql & ItemExpensesSQL(_DataBaseType = BQWS_DataBaseType.MSAccess)
 
                 If _FiltersONOFF Then
                     _FilterList = gf_GetSettings(_Connection, "EXPENSE_FILTERS", "", True, _CurrentUserLoggedIn, False)
@@ -1562,16 +1577,7 @@ Public Class GetDataTables
         End If
 
         If _ShowActivityExpenseGroup Then
-            If _DataBaseType = BQWS_DataBaseType.MSAccess Then
-                _ssql = _ssql & " UNION SELECT XGID,XGID  & ' |. '  & 'Expense'  & ' |. '  &" _
-                    & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' &  ' |. ' &  ' |. ' & 'ExpenseGroup' as ID  "
-                _ssql = _ssql & " FROM ExpenseGroup "
-            Else
-                _ssql = _ssql & " UNION SELECT XGID,XGID  + ' |. '  + 'Expense'  + ' |. '  +" _
-                    & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' +  ' |. ' + ' |. ' + ' |. ' + 'ExpenseGroup' as ID  "
-                _ssql = _ssql & " FROM ExpenseGroup "
-            End If
-            _ssql = _ssql & "WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+            _ssql = _ssql & ItemExpenseGroupsSQL(_DataBaseType = BQWS_DataBaseType.MSAccess)
         End If
 
         If _ssql <> "" Then
@@ -1582,6 +1588,79 @@ Public Class GetDataTables
 
         Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
 
+    End Function
+
+    ''' <summary>Active activities as items ("ID |. description |. 1 |. rate |. taxes |.  |. B/NB |. Activity"; pJet: the Access form).</summary>
+    Friend Shared Function ItemActivitiesSQL(ByVal pJet As Boolean) As String
+        Dim _ssql As String
+        If pJet Then
+            _ssql = "SELECT ActivityID,ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
+                & " '1' & ' |. ' & AC_BillRate & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
+                & " &  Tax3_Rate  &  ' |. ' & ' |. ' & case when ActivityBillable ='-1' then 'B' else 'NB' end & ' |. '  & " _
+                & "'Activity' AS ID "
+            _ssql = _ssql & " FROM Activity WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+        Else
+            _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + " _
+                & " '1' + ' |. ' + CAST(AC_BillRate AS nvarchar) + ' |. ' + CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
+                & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar)  +  ' |. ' + " _
+                & "' |. ' + case when ActivityBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
+                & "'Activity' AS ID "
+            _ssql = _ssql & " FROM Activity WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+        End If
+        Return _ssql
+    End Function
+
+    ''' <summary>The active activity groups as items, after a UNION (pJet: the Access form).</summary>
+    Friend Shared Function ItemActivityGroupsSQL(ByVal pJet As Boolean) As String
+        Dim _ssql As String = ""
+        If pJet Then
+            _ssql = _ssql & " UNION SELECT AGID,AGID  & ' |. '  & 'Service'  & ' |. '  &" _
+                & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' & 'ActivityGroup' as ID  "
+            _ssql = _ssql & " FROM ActivityGroup "
+
+        Else
+            _ssql = _ssql & " UNION SELECT AGID,AGID  + ' |. '  + 'Service' + ' |. '  +" _
+                & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + ' |. ' + 'ActivityGroup' as ID  "
+            _ssql = _ssql & " FROM ActivityGroup "
+        End If
+        _ssql = _ssql & "WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+        Return _ssql
+    End Function
+
+    ''' <summary>Active expenses as items ("ID |. description |. 0 |. cost |. taxes |. markup |. B/NB |. Expense"; pJet: the Access form).</summary>
+    Friend Shared Function ItemExpensesSQL(ByVal pJet As Boolean) As String
+        Dim _ssql As String = ""
+        If pJet Then
+            _ssql = _ssql & "SELECT ExpID,ExpID & ' |. ' & ExpDescription & ' |. ' & " _
+                & " '0' & ' |. ' & ExpCost & ' |. ' &  Tax1_Rate &  ' |. ' &  Tax2_Rate &  ' |. '" _
+                & " &  Tax3_Rate &  ' |. ' &  ExpMarkup  & ' |. ' & case when ExpBillable ='-1' then 'B' else 'NB' end & ' |. ' & " _
+                & " 'Expense' AS ID "
+            _ssql = _ssql & " FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+        Else
+            _ssql = _ssql & "SELECT ExpID,ExpID + ' |. ' + ExpDescription + ' |. ' + " _
+                & " '0' + ' |. ' + CAST(ExpCost AS nvarchar) + ' |. ' +  CAST(Tax1_Rate AS nvarchar)  +  ' |. '" _
+                & " +  CAST(Tax2_Rate AS nvarchar) +  ' |. ' +  CAST(Tax3_Rate AS nvarchar) +  ' |. ' + " _
+                & " CAST(ExpMarkup AS nvarchar) + ' |. '  + case when ExpBillable ='-1' then 'B' else 'NB' end + ' |. ' + " _
+                & " 'Expense' AS ID "
+            _ssql = _ssql & " FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+        End If
+        Return _ssql
+    End Function
+
+    ''' <summary>The active expense groups as items, after a UNION (pJet: the Access form).</summary>
+    Friend Shared Function ItemExpenseGroupsSQL(ByVal pJet As Boolean) As String
+        Dim _ssql As String = ""
+        If pJet Then
+            _ssql = _ssql & " UNION SELECT XGID,XGID  & ' |. '  & 'Expense'  & ' |. '  &" _
+                & "  ' |. ' & ' |. ' & ' |. ' & ' |. ' & ' |. ' &  ' |. ' &  ' |. ' & 'ExpenseGroup' as ID  "
+            _ssql = _ssql & " FROM ExpenseGroup "
+        Else
+            _ssql = _ssql & " UNION SELECT XGID,XGID  + ' |. '  + 'Expense'  + ' |. '  +" _
+                & "  ' |. ' + ' |. ' + ' |. ' + ' |. ' +  ' |. ' + ' |. ' + ' |. ' + 'ExpenseGroup' as ID  "
+            _ssql = _ssql & " FROM ExpenseGroup "
+        End If
+        _ssql = _ssql & "WHERE (IsInActive = 0 OR IsInActive IS NULL) "
+        Return _ssql
     End Function
 
     Private Function GetControlExpenses(Optional ByVal pCallingPage As BQWS_CallingPage = 100) As DataTable
@@ -2001,6 +2080,13 @@ Public Class GetDataTables
     Public Function GetDataTable(ByVal TableName As BQWS_TableName, ByVal Status As BQWS_Status, Optional ByVal pCallingPage As BQWS_CallingPage = BQWS_CallingPage.None, _
                                  Optional ByVal pArgument As String = "", Optional ByVal pViewBy As Integer = 999, _
                                  Optional ByVal pShowActivityGroup As Boolean = True) As DataTable
+        ' Active and pending projects: the list is built as for active ones, then taken with the
+        ' pending ones beside them.
+        If Status = BQWS_Status.ActiveAndPending Then
+            GetDataTable(TableName, BQWS_Status.Active, pCallingPage, pArgument, pViewBy, pShowActivityGroup)
+            _ssql = _ssql.Replace("(ProjectStatus = 'Active')", "(ProjectStatus = 'Active' OR ProjectStatus = 'Pending')")
+            Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
+        End If
         _Status = Status
         _CallingPage = pCallingPage
         _Arguments = pArgument

@@ -16,10 +16,14 @@
 <asp:LinkButton ID="lnkNext" runat="server" Text="Next" />
 <asp:Panel ID="pnlSelector" runat="server" />
 <asp:Label ID="lblBankAccount" runat="server" />
+<asp:TextBox ID="txtBankAccount" runat="server" />
+<asp:HiddenField ID="hdnPayAcctID" runat="server" />
+<asp:HiddenField ID="hdnAcctDisplayType" runat="server" />
 <asp:Image ID="imgListBankAccount" runat="server" />
 <asp:Label ID="lblEndingBalance" runat="server" />
 <asp:TextBox ID="txtEndingBalance" runat="server" />
 <asp:Label ID="lblPreviousChecks" runat="server" />
+<asp:TextBox ID="txtPreviousChecks" runat="server" />
 <asp:HiddenField ID="hdnAccountsOnly" runat="server" />
 <asp:HiddenField ID="hdnReImbursableAmount" runat="server" />
 <asp:HiddenField ID="hdnOldPayeeId" runat="server" />
@@ -37,7 +41,8 @@
 <asp:HiddenField ID="hdnClosingDate" runat="server" />
 <asp:HiddenField ID="hdnHeaderText" runat="server" />
 <asp:Image ID="imgPreviousChecks" runat="server" />
-<asp:RadioButtonList ID="rdPurchase" runat="server"><asp:ListItem Value="48">Purchase</asp:ListItem><asp:ListItem Value="9">Charge</asp:ListItem><asp:ListItem Value="10">Credit</asp:ListItem></asp:RadioButtonList>
+<asp:RadioButtonList ID="rdPurchase" runat="server"><asp:ListItem Value="9">Charge</asp:ListItem><asp:ListItem Value="10">Credit</asp:ListItem></asp:RadioButtonList>
+<asp:Panel ID="WriteChecks" runat="server" />
 <asp:Panel ID="pnlCheck" runat="server" />
 <asp:Label ID="lblChkNo" runat="server" />
 <asp:TextBox ID="txtCheckNo" runat="server" />

@@ -24,18 +24,18 @@ Partial Public Class Project_AllocateHrsUnits
         ' CurrentEmployeeID.
         If ddViewBy.Text = Session("gs_Employee_CusLabels_0").ToString Then
             objGetDataTbl.CurrentEmployeeID = Session("ProjIdSelecte").ToString.Trim
-            Session("ProjCtrl2Proj") = objGetDataTbl.GetDataTable(BQWS_TableName.ControlProject, If(chkShowActiveProjOnly.Checked, BQWS_Status.Active, BQWS_Status.All), BQWS_CallingPage.ProjectControl, "", 999, True)
+            Session("ProjCtrl2Proj") = objGetDataTbl.GetDataTable(BQWS_TableName.ControlProject, If(chkShowActiveProjOnly.Checked, BQWS_Status.ActiveAndPending, BQWS_Status.All), BQWS_CallingPage.ProjectControl, "", 999, True)
         ElseIf Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
             objGetDataTbl.ProjectFieldNames = "ProjectID + ' |. ' + ProjectName"
             objGetDataTbl.CurrentEmployeeID = txtEmployee.Text.Trim
             objGetDataTbl.CurrentUserLoggedIn = Session("gs_UserID").ToString
             objGetDataTbl.SkipEmployeeControl = Session("Allocate_EmployeeControl")
             objGetDataTbl.RestrictToManager = Session("Allocate_AllowViewAllProjects")
-            Session("ProjCtrl2Proj") = objGetDataTbl.GetDataTable(BQWS_TableName.ControlProject, If(chkShowActiveProjOnly.Checked, BQWS_Status.Active, BQWS_Status.All), BQWS_CallingPage.ProjectControl, "", 999, True)
+            Session("ProjCtrl2Proj") = objGetDataTbl.GetDataTable(BQWS_TableName.ControlProject, If(chkShowActiveProjOnly.Checked, BQWS_Status.ActiveAndPending, BQWS_Status.All), BQWS_CallingPage.ProjectControl, "", 999, True)
         Else
             ' SUPERVISOR sees every project from the Projects table, with no project-control
             ' filtering.
-            Session("ProjCtrl2Proj") = objGetDataTbl.GetDataTable(BQWS_TableName.Projects, If(chkShowActiveProjOnly.Checked, BQWS_Status.Active, BQWS_Status.All), BQWS_CallingPage.None, "", 999, True)
+            Session("ProjCtrl2Proj") = objGetDataTbl.GetDataTable(BQWS_TableName.Projects, If(chkShowActiveProjOnly.Checked, BQWS_Status.ActiveAndPending, BQWS_Status.All), BQWS_CallingPage.None, "", 999, True)
         End If
 
         ' This guarantees a non-null value, so the ToString call in the next test cannot throw.

@@ -72,6 +72,7 @@ Namespace BQENUMS
         Active
         InActive
         All
+        ActiveAndPending
     End Enum
 
     Public Enum BQWS_CompTimeFrequency

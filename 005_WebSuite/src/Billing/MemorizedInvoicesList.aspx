@@ -25,9 +25,9 @@
 <asp:BoundColumn DataField="NextInvNo" HeaderText="NextInvNo" />
 <asp:BoundColumn DataField="RecMemo" HeaderText="RecMemo" />
 <asp:BoundColumn DataField="UseMemoOnInvoice" HeaderText="UseMemoOnInvoice" />
-<asp:BoundColumn DataField="ProcessCounter" HeaderText="ProcessCounter" />
-<asp:BoundColumn DataField="StartDate" HeaderText="StartDate" />
 <asp:BoundColumn DataField="FrequencyCounter" HeaderText="FrequencyCounter" />
+<asp:BoundColumn DataField="StartDate" HeaderText="StartDate" />
+<asp:BoundColumn DataField="ProcessCounter" HeaderText="ProcessCounter" />
 <asp:BoundColumn DataField="TransactionID" HeaderText="TransactionID" />
 </Columns></asp:DataGrid>
 <asp:Panel ID="PnlConfirmPanel" runat="server" />

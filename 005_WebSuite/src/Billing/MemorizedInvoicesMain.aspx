@@ -25,7 +25,7 @@
 <asp:BoundColumn DataField="Frequency" HeaderText="Frequency" />
 <asp:BoundColumn DataField="StartDate" HeaderText="StartDate" />
 <asp:BoundColumn DataField="TransactionID" HeaderText="TransactionID" />
-<asp:BoundColumn DataField="ProcessCounter" HeaderText="ProcessCounter" />
+<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgType" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="Description" HeaderText="Description" />
 <asp:BoundColumn DataField="RecurOption" HeaderText="RecurOption" />
 <asp:BoundColumn DataField="RecurValue" HeaderText="RecurValue" />
@@ -35,7 +35,7 @@
 <asp:BoundColumn DataField="RecMemo" HeaderText="RecMemo" />
 <asp:BoundColumn DataField="CreatedBy" HeaderText="CreatedBy" />
 <asp:TemplateColumn HeaderText="Inactive"><ItemTemplate><asp:CheckBox ID="chkGridInactive" runat="server" Checked='<%# Eval("isInActive").ToString() == "-1" || Eval("isInActive").ToString() == "True" %>' /></ItemTemplate></asp:TemplateColumn>
-<asp:TemplateColumn HeaderText=""><ItemTemplate><asp:Image ID="imgType" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:BoundColumn DataField="ProcessCounter" HeaderText="ProcessCounter" />
 <asp:BoundColumn DataField="BQTableID" HeaderText="BQTableID" />
 <asp:BoundColumn DataField="UseMemoOnInvoice" HeaderText="UseMemoOnInvoice" />
 <asp:BoundColumn DataField="InvBillAmt" HeaderText="Amount" />

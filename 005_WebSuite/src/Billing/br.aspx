@@ -101,7 +101,7 @@
 <asp:Panel ID="pnlMemo" runat="server" />
 <asp:TextBox ID="txtMemo" runat="server" />
 <asp:HiddenField ID="currentDateString" runat="server" />
-<asp:HiddenField ID="hdnPercentageChanged" runat="server" />
+<asp:HiddenField ID="hdnPercentageChanged" runat="server" Value="false" />
 <asp:HiddenField ID="hdnFromWUD" runat="server" />
 <asp:HiddenField ID="hdnBillable" runat="server" />
 <asp:HiddenField ID="hdnSelectedRowNumber" runat="server" />
@@ -111,7 +111,7 @@
 <asp:BoundField DataField="ProjectID" HeaderText="ProjectID" />
 <asp:BoundField DataField="Description" HeaderText="Description" />
 <asp:BoundField DataField="AmtBilled" HeaderText="AmtBilled" />
-<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkProjJournal" runat="server" Text="Journal" /> <asp:LinkButton ID="LnkMemo" runat="server" Text="Memo" /> <asp:LinkButton ID="lnkWUD" runat="server" Text="WUD" OnClick="lnkWUD_Click" /> <asp:LinkButton ID="lnkTimeDetails" runat="server" Text="Time" OnClick="fp_GridBRShowTimeDetails" /> <asp:LinkButton ID="lnkExpenseDetails" runat="server" Text="Expenses" OnClick="fp_GridBRShowExpenseDetails" /> <asp:DropDownList ID="ddClassID_BR" runat="server" /> <asp:DropDownList ID="ddARAccountID_BR" runat="server" /></ItemTemplate></asp:TemplateField>
+<asp:TemplateField HeaderText=""><ItemTemplate><asp:LinkButton ID="lnkProjJournal" runat="server" Text="Journal" /> <asp:LinkButton ID="LnkMemo" runat="server" Text="Memo" /> <asp:LinkButton ID="lnkWUD" runat="server" Text="WUD" OnClick="lnkWUD_Click" /> <asp:LinkButton ID="gridTimeDetails" runat="server" Text="Time" OnClick="fp_GridBRShowTimeDetails" /> <asp:LinkButton ID="gridExpenseDetails" runat="server" Text="Expenses" OnClick="fp_GridBRShowExpenseDetails" /> <asp:DropDownList ID="ddClassID_BR" runat="server" /> <asp:DropDownList ID="ddARAccountID_BR" runat="server" /></ItemTemplate></asp:TemplateField>
 <asp:BoundField DataField="ContractType" HeaderText="ContractType" />
 <asp:BoundField DataField="DueDate" HeaderText="DueDate" />
 <asp:TemplateField HeaderText="Net Bill"><ItemTemplate><asp:TextBox ID="txtAmtNextDue" runat="server" Text='<%# Eval("AmtNextDue") %>' AutoPostBack="true" OnTextChanged="txtAmtNextDue_TextChanged" /></ItemTemplate></asp:TemplateField>
@@ -181,6 +181,7 @@
 <asp:BoundField DataField="ExtraTaxAmtBilledToDate" HeaderText="ExtraTaxAmtBilledToDate" />
 <asp:BoundField DataField="ExtraExpAmountBilledToDate" HeaderText="ExtraExpAmountBilledToDate" />
 <asp:BoundField DataField="ExtraExpTaxAmtBilledToDate" HeaderText="ExtraExpTaxAmtBilledToDate" />
+<asp:TemplateField HeaderText="OriginalNetBill" />
 </Columns></asp:GridView>
 <asp:HiddenField ID="txtBufferState" runat="server" />
 </form>

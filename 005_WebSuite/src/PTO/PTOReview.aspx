@@ -33,7 +33,7 @@
 <asp:CheckBox ID="chkSubmittedOnly" runat="server" />
 <asp:CheckBox ID="chkRejectedOnly" runat="server" />
 <asp:Label ID="lblPeriod" runat="server" />
-<asp:DropDownList ID="ddPTOPeriod" runat="server" AutoPostBack="true" />
+<asp:DropDownList ID="ddPTOPeriod" runat="server" AutoPostBack="true"><asp:ListItem>All</asp:ListItem><asp:ListItem>This Month</asp:ListItem><asp:ListItem>Last Month</asp:ListItem><asp:ListItem>As Of Last Month</asp:ListItem><asp:ListItem>This Year To Date</asp:ListItem><asp:ListItem>This Year</asp:ListItem><asp:ListItem>This Fiscal Year To Date</asp:ListItem><asp:ListItem>This Fiscal Year</asp:ListItem><asp:ListItem>Last 2 Months</asp:ListItem><asp:ListItem>Last 3 Months</asp:ListItem><asp:ListItem>Custom</asp:ListItem></asp:DropDownList>
 <asp:Label ID="Label4" runat="server" />
 <asp:TextBox ID="txtDateFrom" runat="server" />
 <asp:Label ID="lblToday" runat="server" />

@@ -72,6 +72,7 @@
 <asp:BoundColumn DataField="Memo22" HeaderText="Memo Text" SortExpression="Memo22" />
 <asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Files"><ItemTemplate><asp:LinkButton ID="imgAttachments" runat="server" /></ItemTemplate></asp:TemplateColumn>
+<asp:TemplateColumn HeaderText="Approval"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /></ItemTemplate></asp:TemplateColumn>
 </Columns></asp:DataGrid>
 <asp:Panel ID="pnlMemo" runat="server" />
 <asp:TextBox ID="txtMemo" runat="server" />

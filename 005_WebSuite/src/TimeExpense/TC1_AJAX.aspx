@@ -18,7 +18,7 @@
 <asp:BoundColumn DataField="TEPosted" HeaderText="Approved" SortExpression="TimeEntry.TEPosted" />
 <asp:BoundColumn DataField="TEBillStatus" HeaderText="Bill Status" SortExpression="TimeEntry.TEBillStatus" />
 <asp:BoundColumn DataField="TEMemoExists" HeaderText="Memo" SortExpression="TimeEntry.TEMemoExists" />
-<asp:BoundColumn DataField="ApprovalStatus" HeaderText="Status" SortExpression="TimeEntry.ApprovalStatus" />
+<asp:TemplateColumn HeaderText="Status" SortExpression="TimeEntry.ApprovalStatus"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="TransactionInvNum" HeaderText="Invoice" SortExpression="TimeEntry.TransactionInvNum" />
 <asp:BoundColumn DataField="CreatedOn" HeaderText="Created On" SortExpression="TimeEntry.CreatedOn" />

@@ -37,7 +37,7 @@
 <asp:BoundColumn DataField="TEMemoExists" HeaderText="Memo" SortExpression="TEMemoExists" />
 <asp:TemplateColumn HeaderText="Bill"><ItemTemplate><asp:Image ID="imgVendorBill" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="CreatedOn" HeaderText="Created On" SortExpression="CreatedOn" />
-<asp:BoundColumn DataField="ApprovalStatus" HeaderText="Status" SortExpression="ApprovalStatus" />
+<asp:TemplateColumn HeaderText="Status" SortExpression="ApprovalStatus"><ItemTemplate><asp:Image ID="imgSubmit" runat="server" /></ItemTemplate></asp:TemplateColumn>
 <asp:BoundColumn DataField="TEOT" HeaderText="OT" SortExpression="TEOT" />
 </Columns></asp:DataGrid>
 <asp:Label ID="lblBHours" runat="server" />
