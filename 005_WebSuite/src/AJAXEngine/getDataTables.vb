@@ -708,6 +708,10 @@ Public Class GetDataTables
         End If
         Return _ssql
     End Function
+    ''' <summary>The project lists' status filter: active projects, with the pending ones for ActiveAndPending.</summary>
+    Private Function ActiveStatus() As String
+        Return If(_Status = BQWS_Status.ActiveAndPending, "(ProjectStatus = 'Active' OR ProjectStatus = 'Pending')", "(ProjectStatus = 'Active')")
+    End Function
     Public Function GenerateQueryForProject() As String
         Dim ssql As String = String.Empty
         If Allow_View_all_proj = "True" Then
@@ -718,8 +722,8 @@ Public Class GetDataTables
                 ssql = ssql & "ON Project.ProjectID = EC.ControlID "
             End If
 
-            If _Status = BQWS_Status.Active Then
-                ssql = ssql & " WHERE (ProjectStatus = 'Active')"
+            If _Status = BQWS_Status.Active OrElse _Status = BQWS_Status.ActiveAndPending Then
+                ssql = ssql & " WHERE " & ActiveStatus()
                 If CallingPage = BQWS_CallingPage.SimpleTimeCardPage OrElse CallingPage = BQWS_CallingPage.TimeCardPage Then
                     ssql = ssql & " AND (PreventTEEL <> -1) "
                 ElseIf CallingPage = BQWS_CallingPage.ExpenseLogPage OrElse CallingPage = BQWS_CallingPage.SimpleExpenseLog Then
@@ -748,8 +752,8 @@ Public Class GetDataTables
         Else
             ssql = "SELECT " & _FieldNames & " AS ID, ProjectName AS NAME FROM PROJECT WHERE "
 
-            If _Status = BQWS_Status.Active Then
-                ssql = ssql & " (ProjectStatus = 'Active') "
+            If _Status = BQWS_Status.Active OrElse _Status = BQWS_Status.ActiveAndPending Then
+                ssql = ssql & " " & ActiveStatus() & " "
                 If CallingPage = BQWS_CallingPage.SimpleTimeCardPage OrElse CallingPage = BQWS_CallingPage.TimeCardPage Then
                     ssql = ssql & " AND (PreventTEEL <> -1) "
                 ElseIf CallingPage = BQWS_CallingPage.ExpenseLogPage OrElse CallingPage = BQWS_CallingPage.SimpleExpenseLog Then
@@ -810,8 +814,8 @@ Public Class GetDataTables
                 End If
 
                 _ssql = _ssql & " LEFT JOIN ProjectControl ON Project.ProjectID = ProjectControl.ProjectID "
-                If _Status = BQWS_Status.Active Then
-                    _ssql = _ssql & "WHERE (ProjectStatus = 'Active') "
+                If _Status = BQWS_Status.Active OrElse _Status = BQWS_Status.ActiveAndPending Then
+                    _ssql = _ssql & "WHERE " & ActiveStatus() & " "
                 ElseIf _Status = BQWS_Status.All Then
                 ElseIf _Status = BQWS_Status.InActive Then
                     _ssql = _ssql & "WHERE (ProjectStatus = 'InActive')  "
@@ -832,8 +836,8 @@ Public Class GetDataTables
                 End If
                 _ssql = _ssql & " FROM Project LEFT JOIN (SELECT ProjectControl.ProjectID FROM ProjectControl WHERE ControlType=1) dProjectControl ON Project.ProjectID = dProjectControl.ProjectID "
 
-                If _Status = BQWS_Status.Active Then
-                    _ssql = _ssql & " WHERE (ProjectStatus = 'Active')  "
+                If _Status = BQWS_Status.Active OrElse _Status = BQWS_Status.ActiveAndPending Then
+                    _ssql = _ssql & " WHERE " & ActiveStatus() & "  "
                 ElseIf _Status = BQWS_Status.All Then
                 ElseIf _Status = BQWS_Status.InActive Then
                     _ssql = _ssql & " WHERE (ProjectStatus = 'InActive') "
@@ -2017,8 +2021,8 @@ Public Class GetDataTables
 
                     _ssql = "SELECT Project.ProjectID + ' |. ' + Project.ProjectName as ID, Project.ProjectID, Project.ProjectName  FROM Project "
                     _ssql = _ssql & " LEFT JOIN ProjectControl ON Project.ProjectID = ProjectControl.ProjectID "
-                    If _Status = BQWS_Status.Active Then
-                        _ssql = _ssql & "WHERE (ProjectStatus = 'Active') "
+                    If _Status = BQWS_Status.Active OrElse _Status = BQWS_Status.ActiveAndPending Then
+                        _ssql = _ssql & "WHERE " & ActiveStatus() & " "
                     ElseIf _Status = BQWS_Status.All Then
                     ElseIf _Status = BQWS_Status.InActive Then
                         _ssql = _ssql & "WHERE (ProjectStatus = 'InActive')  "
@@ -2027,8 +2031,8 @@ Public Class GetDataTables
 
                     _ssql = _ssql & " UNION SELECT Project.ProjectID + ' |. ' + Project.ProjectName as ID , Project.ProjectID, Project.ProjectName"
                     _ssql = _ssql & " FROM Project LEFT JOIN (SELECT ProjectControl.ProjectID FROM ProjectControl WHERE ControlType=1) dProjectControl ON Project.ProjectID = dProjectControl.ProjectID "
-                    If _Status = BQWS_Status.Active Then
-                        _ssql = _ssql & " WHERE (ProjectStatus = 'Active')  "
+                    If _Status = BQWS_Status.Active OrElse _Status = BQWS_Status.ActiveAndPending Then
+                        _ssql = _ssql & " WHERE " & ActiveStatus() & "  "
                     ElseIf _Status = BQWS_Status.All Then
                     ElseIf _Status = BQWS_Status.InActive Then
                         _ssql = _ssql & " WHERE (ProjectStatus = 'InActive') "
@@ -2080,13 +2084,6 @@ Public Class GetDataTables
     Public Function GetDataTable(ByVal TableName As BQWS_TableName, ByVal Status As BQWS_Status, Optional ByVal pCallingPage As BQWS_CallingPage = BQWS_CallingPage.None, _
                                  Optional ByVal pArgument As String = "", Optional ByVal pViewBy As Integer = 999, _
                                  Optional ByVal pShowActivityGroup As Boolean = True) As DataTable
-        ' Active and pending projects: the list is built as for active ones, then taken with the
-        ' pending ones beside them.
-        If Status = BQWS_Status.ActiveAndPending Then
-            GetDataTable(TableName, BQWS_Status.Active, pCallingPage, pArgument, pViewBy, pShowActivityGroup)
-            _ssql = _ssql.Replace("(ProjectStatus = 'Active')", "(ProjectStatus = 'Active' OR ProjectStatus = 'Pending')")
-            Return gf_GetDataTable(_Connection, _ssql, 0, 10, _MaximumRecords, True)
-        End If
         _Status = Status
         _CallingPage = pCallingPage
         _Arguments = pArgument
