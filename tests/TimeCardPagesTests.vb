@@ -91,6 +91,8 @@ Public Class TimeCardPagesTests
         Dim ld_First As New Date(Today.Year, Today.Month, 1)
         Assert.Equal(ld_First.ToShortDateString, r.Control(Of TextBox)("txtDateFrom").Text)
         Assert.Equal(ld_First.AddMonths(1).AddDays(-1).ToShortDateString, r.Control(Of TextBox)("txtDateTo").Text)
+        r = PostBack(r, "ddPTOPeriod", New NameValueCollection From {{"ddPTOPeriod", "All"}})
+        Assert.True(CDate(r.Control(Of TextBox)("txtDateTo").Text) > Today) ' All takes today's requests too
     End Sub
 
     <Fact>

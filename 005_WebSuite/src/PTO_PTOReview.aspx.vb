@@ -107,7 +107,7 @@ Partial Public Class PTO_PTOReview
         Select Case ddPTOPeriod.SelectedValue.ToString.ToUpper
             Case "ALL"
                 txtDateFrom.Text = CDate("1/1/1970").Date
-                txtDateTo.Text = CDate("1/1/2020").Date
+                txtDateTo.Text = CDate("1/1/2099").Date
 
             Case "THIS MONTH"
                 oDateFrom = Now.ToString
