@@ -281,7 +281,7 @@ Partial Public Class APRegister
         Dim ll_TransactionType As mdlAP.TransactionType
 
         ls_VendorBillID = gf_CleanedHTMLDecode(GridCells(gp_GetCellIndex(gridAP, "VendorBillID")).Text)
-        ' A vendor bill with any Vendor_Bill detail line whose HasTE is not -1 is not split at
+        ' A vendor bill with any Bill detail line whose HasTE is not -1 is not split at
         ' all, and no child grid is shown.
         If ls_VendorBillID <> "" Then
             Dim strSQL = "SELECT Count(*)  FROM  APTransactionDetails " & _

@@ -190,7 +190,7 @@ Partial Public Module mdlAP
                         StrSql = StrSql & " '{" & GuidText(ApTransactionID) & "}'"
                     End If
                     ' The debit side only changes lines without a credit account, and skips
-                    ' CreditPayApplyToInvoice lines.
+                    ' Discount lines.
                     StrSql += " AND CreditAccountID is null AND TransactionType <> " & mdlAP.TransactionType.Discount & ";"
                 Else
                     StrSql = "Update APTransactionDetails set CreditAmount="
