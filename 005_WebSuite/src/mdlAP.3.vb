@@ -223,27 +223,7 @@ Partial Public Module mdlAP
             accountType = ""
             If paymentMethod = "1" Then accountType = "Credit Card" Else accountType = "Bank"
 
-            strSQL = ""
-
-            If acctDisplayType = "-1" Then
-                If UCase(HttpContext.Current.Session("gs_DataProvider")) = "SQL" Then
-                    strSQL = " SELECT AccountID + ' . ' + AccountName + ' | ' + '" & accountType & " '  AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
-                Else
-                    strSQL = " SELECT AccountID & ' . ' & AccountName & ' | ' & '" & accountType & "'  AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
-                End If
-            Else 'acct number is first
-                If UCase(HttpContext.Current.Session("gs_DataProvider")) = "SQL" Then
-                    strSQL = " SELECT AccountID + ' . ' + AccountName + ' | ' + '" & accountType & "' AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
-                Else
-                    strSQL = " SELECT AccountID & ' . ' & AccountName & ' | ' & '" & accountType & "' AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
-                End If
-            End If
-            If paymentMethod <> String.Empty AndAlso paymentMethod <> "1" Then
-                strSQL = strSQL & "WHERE AccountList.AccountTypeID IN (2)"
-            Else
-                strSQL = strSQL & "WHERE AccountList.AccountTypeID IN (4)"
-            End If
-            strSQL = strSQL & " AND IsInActive=0 ;"
+            strSQL = PaymentAccountsSQL(paymentMethod, acctDisplayType, accountType)
 
             Return gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), strSQL)
 

@@ -315,15 +315,8 @@ Partial Public Module mdlGProc
                 lsSQL = AJAXEngine.GetDataTables.DepositorsSQL(jet)
 
             Case "DepositAccountAP"
-                ' The make deposits page's deposit-to accounts (mdlAP's GetPaymentAccounts for a
-                ' bank). Written here: mdlAP's own field (an OleDbConnection made as the module
-                ' loads) keeps the module from loading where OleDb is missing, as under Mono.
-                If jet Then
-                    lsSQL = " SELECT AccountID & ' . ' & AccountName & ' | ' & 'Bank'  AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
-                Else
-                    lsSQL = " SELECT AccountID + ' . ' + AccountName + ' | ' + 'Bank' AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
-                End If
-                lsSQL &= "WHERE AccountList.AccountTypeID IN (2) AND IsInActive=0 ;"
+                ' The make deposits page's deposit-to accounts (mdlAP's GetPaymentAccounts for a bank).
+                lsSQL = PaymentAccountsSQL("0", CStr(s("AcctDisplayType")), "Bank")
 
             Case "BankAccountTransferFunds"
                 ' The transfer funds page's account list.
@@ -361,6 +354,33 @@ Partial Public Module mdlGProc
         lsSQL &= lsOrder
         HttpContext.Current.Session("lstsSQL") = lsSQL
         Return gf_GetDataTable(CN, lsSQL, 0, 10, MaxRecords, True)
+    End Function
+
+    ''' <summary>The payment accounts of mdlAP's GetPaymentAccounts: credit cards for method "1", else banks, each labelled with accountType.</summary>
+    Friend Function PaymentAccountsSQL(ByVal paymentMethod As String, ByVal acctDisplayType As String, ByVal accountType As String) As String
+        Dim strSQL As String
+        strSQL = ""
+
+        If acctDisplayType = "-1" Then
+            If UCase(HttpContext.Current.Session("gs_DataProvider")) = "SQL" Then
+                strSQL = " SELECT AccountID + ' . ' + AccountName + ' | ' + '" & accountType & " '  AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
+            Else
+                strSQL = " SELECT AccountID & ' . ' & AccountName & ' | ' & '" & accountType & "'  AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
+            End If
+        Else 'acct number is first
+            If UCase(HttpContext.Current.Session("gs_DataProvider")) = "SQL" Then
+                strSQL = " SELECT AccountID + ' . ' + AccountName + ' | ' + '" & accountType & "' AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
+            Else
+                strSQL = " SELECT AccountID & ' . ' & AccountName & ' | ' & '" & accountType & "' AS ID FROM AccountList INNER JOIN AccountTypeList ON AccountList.AccountTypeID=AccountTypeList.AccountTypeID "
+            End If
+        End If
+        If paymentMethod <> String.Empty AndAlso paymentMethod <> "1" Then
+            strSQL = strSQL & "WHERE AccountList.AccountTypeID IN (2)"
+        Else
+            strSQL = strSQL & "WHERE AccountList.AccountTypeID IN (4)"
+        End If
+        strSQL = strSQL & " AND IsInActive=0 ;"
+        Return strSQL
     End Function
 
     ''' <summary>The user's saved filter list pKey (SQL literals such as 'E01','E02'), one trailing comma cut.</summary>
