@@ -197,10 +197,7 @@ Public Class BankingPagesTests
 
     ' The session the log-in leaves for a user with security off, joined to pHost.
     Private Shared Sub LogIn(ByVal pHost As DataHost)
-        PageHost.Session.Clear()
-        PageHost.Session("ID") = "s"
-        PageHost.Session("gs_UserID") = "ADMIN"
-        PageHost.Session("gb_SecurityOn") = False
+        PageHost.LogIn()
         PageHost.Session("gs_ProdFlavorFullName") = "Enterprise"
         PageHost.Session("MainSecurity_AccountJournal") = True
         PageHost.Session("MainSecurity_CreditCard") = True
@@ -211,7 +208,6 @@ Public Class BankingPagesTests
         PageHost.Session("AllowDelete_CreditCard") = True
         PageHost.Session("gs_ClosingDate") = ""
         PageHost.Session("DecimalPlacesForAmounts") = 2
-        PageHost.Session("gs_DataProvider") = "SQL"
         PageHost.Session("gs_ConnectStringSQLNative") = pHost.ConnectString
         PageHost.Session("cnGlobalSQLNative") = New Data.SqlClient.SqlConnection()
     End Sub
@@ -261,20 +257,28 @@ Public Class BankingPagesTests
         Using host As New DataHost
             LogIn(host)
             Dim a = Guid.NewGuid().ToString(), b = Guid.NewGuid().ToString()
-            host.Answer("FROM APTransactionTable   WHERE TransactionType=", "ID", a, b) ' the entries Next and Previous step through
+            Dim entries As New DataTable ' the entries Next and Previous step through, as each load lists them
+            entries.Columns.Add("ID")
+            entries.Rows.Add(a) : entries.Rows.Add(b)
+            PageHost.Session("CreditCards") = entries
             Dim accounts As New DataTable
             accounts.Columns.Add("ID")
             accounts.Rows.Add("2100 . Visa | Credit Card")
             PageHost.Session("AccountsPayable_EC") = accounts ' as the first load lists them
-            Dim r = PostBack(OpenPosted("AccountsPayable/CreditCard.aspx"), "lnkNew")
-            Assert.Equal("2100 . Visa", r.Control(Of TextBox)("txtBankAccount").Text)
-            Assert.Equal("2100", r.Control(Of HiddenField)("hdnPayAcctID").Value.Trim())
-            Assert.Contains("'txtBankAccount','hdnPayAcctID'", r.Control(Of TextBox)("txtBankAccount").Attributes("onkeyup"))
-            r = PostBack(PostBack(r, "lnkNext"), "lnkNext")
-            Assert.Equal(b, r.Control(Of HiddenField)("hdnAPTransID").Value)
-            r = PostBack(r, "lnkPrevious")
-            Assert.Equal(a, r.Control(Of HiddenField)("hdnAPTransID").Value)
-            Assert.Equal("Previous Entries", r.Control(Of TextBox)("txtPreviousChecks").Text)
+            ' Its load stops here at the credit card account check (OleDb): the page's buttons, then its render.
+            Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
+            Dim find = Function(pID As String) page.FindControl(pID)
+            PageHost.Click(page, "lnkNew")
+            PageHost.PreRender(page)
+            Assert.Equal("2100 . Visa", CType(find("txtBankAccount"), TextBox).Text)
+            Assert.Equal("2100", CType(find("hdnPayAcctID"), HiddenField).Value.Trim())
+            Assert.Contains("'txtBankAccount','hdnPayAcctID'", CType(find("txtBankAccount"), TextBox).Attributes("onkeyup"))
+            PageHost.Click(page, "lnkNext")
+            PageHost.Click(page, "lnkNext")
+            Assert.Equal(b, CType(find("hdnAPTransID"), HiddenField).Value)
+            PageHost.Click(page, "lnkPrevious")
+            Assert.Equal(a, CType(find("hdnAPTransID"), HiddenField).Value)
+            Assert.Equal("Previous Entries", CType(find("txtPreviousChecks"), TextBox).Text)
         End Using
     End Sub
 
@@ -287,13 +291,20 @@ Public Class BankingPagesTests
     Private Shared Sub CreditCardKinds()
         Using host As New DataHost
             LogIn(host)
-            Dim r = OpenPosted("AccountsPayable/CreditCard.aspx")
-            Dim kinds = r.Control(Of RadioButtonList)("rdPurchase").Items.Cast(Of ListItem).Select(Function(i) i.Value).ToArray
-            Assert.NotEmpty(kinds)
-            For Each kind In kinds
+            Dim kinds = PageHost.Built("AccountsPayable/CreditCard.aspx").FindControl("rdPurchase")
+            Assert.NotEmpty(CType(kinds, RadioButtonList).Items)
+            For Each kind In CType(kinds, RadioButtonList).Items.Cast(Of ListItem).Select(Function(i) i.Value)
+                ' Its load stops at the credit card account check (OleDb): the save on the page as the form posts it.
+                Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
+                CType(page.FindControl("rdPurchase"), RadioButtonList).SelectedValue = kind
+                For Each field In {"hdnMode New", "hdnPayAcctID 2100", "hdnPayeeId V1", "hdnPayeeType Vendor"}
+                    CType(page.FindControl(field.Split(" "c)(0)), HiddenField).Value = field.Split(" "c)(1)
+                Next
+                CType(page.FindControl("txtPaymentDate"), TextBox).Text = "1/2/2026"
+                CType(page.FindControl("txtAmount"), TextBox).Text = "10"
                 host.Received()
-                PostBack(r, "lnkSave", New NameValueCollection From {{"rdPurchase", kind}, {"hdnMode", "New"}, {"hdnPayAcctID", "2100"},
-                    {"hdnPayeeId", "V1"}, {"hdnPayeeType", "Vendor"}, {"txtPaymentDate", "1/2/2026"}, {"txtAmount", "10"}})
+                PageHost.Click(page, "lnkSave")
+                page.GetType().BaseType.GetMethod("GetAllCreditCardTransactions", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(page, Nothing) ' as the next load lists the entries
                 Dim sent = host.Received()
                 Assert.Matches("Insert into  APTransactionTable [^\n]* Values \( '\{[0-9a-f-]+\}'," & kind & ",", sent)
                 Assert.Matches("FROM APTransactionTable +WHERE [^\n]*TransactionType=" & kind & " ", sent)

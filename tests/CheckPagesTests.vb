@@ -175,7 +175,7 @@ Public Class CheckPagesTests
         For Each ls_From In {"", "True"}
             Dim lo_Page = PageHost.Built("AccountsPayable/WriteChecks.aspx")
             CType(lo_Page.FindControl("hdnFromPayVb"), HiddenField).Value = ls_From
-            GetType(Control).GetMethod("OnPreRender", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {EventArgs.Empty})
+            PageHost.PreRender(lo_Page)
             Assert.Equal(ls_From <> "True", CType(lo_Page.FindControl("imgPayee"), WebControl).Attributes("onclick") IsNot Nothing)
         Next
     End Sub

@@ -92,12 +92,15 @@ Public Module PageHost
     ' The session the test's requests share, as the log-in leaves it.
     Public Session As New SessionStateItemCollection
 
-    ' The session as the log-in (gf_DoPostLoginWork) leaves it for a user with security off; the data host does not answer.
+    ' The session as the log-in (gf_DoPostLoginWork) leaves it for a user with security off (its own
+    ' gp_SetSecuritySessionVariables and gp_InitializeGlobilization); the data host does not answer.
     Public Sub LogIn()
         Session.Clear()
+        Request("default.aspx", Nothing, New StringWriter)
+        WebSuite.mdlGProc.gp_SetSecuritySessionVariables()
+        WebSuite.mdlGProc.gp_InitializeGlobilization()
         Session("ID") = "s"
         Session("gs_UserID") = "ADMIN"
-        Session("gb_SecurityOn") = False
         Session("gs_DataProvider") = "SQL"
         Session("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=1"
         Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(Session("gs_ConnectStringSQLNative"))
@@ -129,7 +132,12 @@ Public Module PageHost
         SessionStateUtility.AddHttpSessionStateToContext(lo_Context, New HttpSessionStateContainer("s", Session, New HttpStaticObjectsCollection, 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         lo_Context.ApplicationInstance = New HttpApplication
         HttpContext.Current = lo_Context
-        Return CType(BuildManager.CreateInstanceFromVirtualPath("/" & ls_Path, GetType(Page)), Page)
+        ' As the server serves a page: Response.End ends it, the culture is web.config's, the page is the handler.
+        GetType(HttpContext).GetMethod("BeginTimeoutPossible", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Context, Nothing)
+        Dim ls_Culture = CType(Configuration.WebConfigurationManager.GetSection("system.web/globalization"), Configuration.GlobalizationSection).Culture
+        If ls_Culture <> "" AndAlso Not ls_Culture.StartsWith("auto") Then Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo(ls_Culture)
+        lo_Context.Handler = CType(BuildManager.CreateInstanceFromVirtualPath("/" & ls_Path, GetType(Page)), Page)
+        Return lo_Context.Handler
     End Function
 
     ' Page pUrl built from its .aspx, its controls made and initialised as the markup declares them, serving
@@ -141,6 +149,17 @@ Public Module PageHost
         GetType(Control).GetMethod("InitRecursive", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {Nothing})
         Return lo_Page
     End Function
+
+    ' A click on link or button pID of a built page, raised as its post-back raises it.
+    Public Sub Click(ByVal pPage As Page, ByVal pID As String)
+        Dim lo_Control = pPage.FindControl(pID)
+        lo_Control.GetType().GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Control, {EventArgs.Empty})
+    End Sub
+
+    ' The PreRender of a built page, which runs before every render.
+    Public Sub PreRender(ByVal pPage As Page)
+        GetType(Control).GetMethod("OnPreRender", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(pPage, {EventArgs.Empty})
+    End Sub
 
     ' Requests page pUrl ("Billing/br.aspx?x=1") of the site, built from its .aspx, with the test's session and form pForm.
     Public Function Open(ByVal pUrl As String, Optional ByVal pForm As NameValueCollection = Nothing) As Response

@@ -143,12 +143,6 @@ Public Class VendorBillPagesTests
         PageHost.Session("MainSecurity_VendorBill") = True
     End Sub
 
-    ' A click on link or button pID, raised as its post-back raises it.
-    Private Shared Sub Click(ByVal pPage As Page, ByVal pID As String)
-        Dim lo_Control = pPage.FindControl(pID)
-        lo_Control.GetType().GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Control, {EventArgs.Empty})
-    End Sub
-
     ' The bill's bottom links are in pnlBottom: the unbilled time and expense dialog turns them off, and
     ' its close, the alert's and the unbilled message's cancel and the PO receipts' close turn them back
     ' on; the Previous Bills tab leaves Close on and Save off, the General tab turns them on again.
@@ -162,17 +156,17 @@ Public Class VendorBillPagesTests
         Dim lo_Bottom = CType(lo_Page.FindControl("pnlBottom"), Panel)
         CType(lo_Page.FindControl("txtVendorID"), TextBox).Text = "V1"
         For Each ls_Close In {"lnkCloseTE", "cmdAlertCancel", "BtnCancelPnlMsgOnbilled", "lnkPORecvClose"}
-            Click(lo_Page, "lnkTD")
+            PageHost.Click(lo_Page, "lnkTD")
             Assert.False(lo_Bottom.Enabled)
-            Click(lo_Page, ls_Close)
+            PageHost.Click(lo_Page, ls_Close)
             Assert.True(lo_Bottom.Enabled, ls_Close)
         Next
         WebSuite.mdlWebUI.gp_FillNumofGridRowsDropdown(CType(lo_Page.FindControl("ddRows"), DropDownList)) ' as the page's Load fills it
         Dim lo_Save = CType(lo_Page.FindControl("lnkSave"), LinkButton)
-        Click(lo_Page, "lnkEPreviousBillsTab")
+        PageHost.Click(lo_Page, "lnkEPreviousBillsTab")
         Assert.False(lo_Save.Enabled)
         Assert.True(CType(lo_Page.FindControl("lnkClose"), LinkButton).Enabled)
-        Click(lo_Page, "lnkViewGeneralTab")
+        PageHost.Click(lo_Page, "lnkViewGeneralTab")
         Assert.True(lo_Bottom.Enabled And lo_Save.Enabled)
     End Sub
 
