@@ -17,13 +17,6 @@ Public Class AdminTests
         If Directory.Exists(Root) Then Directory.Delete(Root, True)
     End Sub
 
-    ' The page's controls, as its markup declares them.
-    Private Shared Sub DeclareControls(ByVal pPage As Page, ByVal pType As Type)
-        For Each p In pType.GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
-            If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(pPage, Activator.CreateInstance(p.PropertyType))
-        Next
-    End Sub
-
     ' frmNewdatabase with the controls its markup declares, clicked as the user does.
     Private Class NewDatabasePage
         Inherits WebSuiteAdmin.frmNewdatabase

@@ -11,18 +11,6 @@ Imports Xunit
 ' and vendor credits.
 Public Class BankingPagesTests
 
-    ' A page with the controls its markup declares.
-    Private Shared Function WithControls(Of T As Page)(ByVal pPage As T) As T
-        For Each p In GetType(T).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
-            If GetType(Control).IsAssignableFrom(p.PropertyType) AndAlso p.CanWrite AndAlso p.GetIndexParameters().Length = 0 AndAlso p.DeclaringType.Assembly Is GetType(T).Assembly Then p.SetValue(pPage, Activator.CreateInstance(p.PropertyType))
-        Next
-        Return pPage
-    End Function
-
-    Private Shared Function Run(ByVal pTarget As Object, ByVal pMethod As String, ByVal ParamArray pArgs() As Object) As Object
-        Return pTarget.GetType().GetMethod(pMethod, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(pTarget, pArgs)
-    End Function
-
     ' Opened with the data host away, the budget page still lists its blank choices and shows a
     ' zero budget; its tabs show the services fields (hours, rates, activity) or the expense
     ' fields (units, cost, markup, expense).
@@ -32,7 +20,8 @@ Public Class BankingPagesTests
         Try
             context.Session("ID") = context.Session.SessionID
             context.Session("NumberFormat") = "0.00"
-            Dim page = WithControls(New WebSuite.Budget())
+            Dim page As New WebSuite.Budget()
+            DeclareControls(page)
             Run(page, "SetContext", context) ' as the host does before a page runs
             Run(page, "Page_Load", Nothing, EventArgs.Empty)
             Dim c = Function(n As String) CType(Run(page, "get_" & n), WebControls.WebControl)

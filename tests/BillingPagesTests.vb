@@ -26,14 +26,6 @@ Public Class BillingPagesTests
         Return pPage
     End Function
 
-    Private Shared Sub Run(ByVal pPage As Object, ByVal pName As String)
-        Dim t As Type = pPage.GetType()
-        Do Until t.GetMethod(pName, Hidden) IsNot Nothing
-            t = t.BaseType
-        Loop
-        t.GetMethod(pName, Hidden).Invoke(pPage, Nothing)
-    End Sub
-
     Private Class ReviewDates
         Inherits WebSuite.br
         Public Function Dates(ByVal pPeriod As String, ByVal pFrom As Date, ByVal pTo As Date) As String

@@ -7,21 +7,6 @@ Imports Xunit
 ' The accounts payable check pages of 005 (issue 12): write checks, print checks, pay bills, AP register.
 Public Class CheckPagesTests
 
-    ' The page's controls, as its markup declares them.
-    Private Shared Sub DeclareControls(ByVal pPage As Page, ByVal pType As Type)
-        For Each p In pType.GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
-            If GetType(Control).IsAssignableFrom(p.PropertyType) AndAlso p.CanWrite Then p.SetValue(pPage, Activator.CreateInstance(p.PropertyType))
-        Next
-    End Sub
-
-    Private Shared Function Run(ByVal pPage As Page, ByVal pMethod As String, ByVal ParamArray pArgs() As Object) As Object
-        Dim t = pPage.GetType()
-        Do While t.GetMethod(pMethod, BindingFlags.Instance Or BindingFlags.NonPublic) Is Nothing
-            t = t.BaseType
-        Loop
-        Return t.GetMethod(pMethod, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(pPage, pArgs)
-    End Function
-
     ' A grid row's controls, as the grid's template column holds them (type from the ID's prefix).
     Private Class RowTemplate
         Implements ITemplate

@@ -8,12 +8,6 @@ Imports Xunit
 ' with the controls their markup declares, run in a logged-in session whose data host is away.
 Public Class ExpensePagesTests
 
-    Private Shared Sub DeclareControls(ByVal pPage As Page, ByVal pType As Type)
-        For Each p In pType.GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
-            If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(pPage, Activator.CreateInstance(p.PropertyType))
-        Next
-    End Sub
-
     Private Shared Function LoggedIn(ByVal pUrl As String) As HttpContext
         Dim context = NewContext(pUrl)
         context.Session("ID") = context.Session.SessionID

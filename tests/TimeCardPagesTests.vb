@@ -16,10 +16,8 @@ Public Class TimeCardPagesTests
     ' hands it the request so).
     Private Shared Function Declared(Of T As {Page, New})() As T
         Dim lo_Page As New T
-        GetType(Page).GetMethod("SetContext", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {HttpContext.Current})
-        For Each p In GetType(T).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
-            If GetType(Control).IsAssignableFrom(p.PropertyType) Then p.SetValue(lo_Page, Activator.CreateInstance(p.PropertyType))
-        Next
+        Run(lo_Page, "SetContext", HttpContext.Current)
+        DeclareControls(lo_Page)
         Return lo_Page
     End Function
 

@@ -8,10 +8,6 @@ Imports Xunit
 ' The vendor bill and payment pages (005, issue 12): rules that need no database.
 Public Class VendorBillPagesTests
 
-    Private Shared Function Run(ByVal pType As Type, ByVal pPage As Object, ByVal pName As String, ByVal ParamArray pArgs() As Object) As Object
-        Return pType.GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic).First(Function(m) m.Name = pName AndAlso m.GetParameters().Length = pArgs.Length).Invoke(pPage, pArgs)
-    End Function
-
     ' A grid cell holding the control a template column of the markup holds.
     Private Class Holds
         Implements ITemplate
@@ -37,7 +33,7 @@ Public Class VendorBillPagesTests
             grid.DataBind()
             ' the grid's own column handlers are left out: this grid holds the image column alone
             GetType(WebSuite.frmVendorBills).GetField("_gridVendorBillsItems", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Me, grid)
-            Run(GetType(WebSuite.frmVendorBills), Me, "fp_BindSubmitImages", dt)
+            Run(Me, "fp_BindSubmitImages", dt)
             Return grid.Items
         End Function
     End Class
@@ -60,7 +56,7 @@ Public Class VendorBillPagesTests
             For i = 0 To 11
                 grdApplyPayments.Columns.Add(New BoundColumn)
             Next
-            Run(GetType(WebSuite.BQWS_Payments.Payment), Me, "InitializeLayoutGridInvoices")
+            Run(Me, "InitializeLayoutGridInvoices")
             Return (From c As DataGridColumn In grdApplyPayments.Columns Select c.HeaderText).ToArray()
         End Function
     End Class
@@ -125,7 +121,7 @@ Public Class VendorBillPagesTests
             Dim state = CType(GetType(Control).GetProperty("ViewState", f).GetValue(page), StateBag)
             state("fdt_AccountsSource") = lines
 
-            Run(t, page, "AddNewAccountRow", True, False)
+            Run(page, "AddNewAccountRow", True, False)
 
             Assert.Equal(2, lines.Rows.Count)
             Assert.Equal(id, lines.Rows(0)("VendorBillDetailID"))
