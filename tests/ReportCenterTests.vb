@@ -84,9 +84,11 @@ Public Class ReportCenterTests
                 Assert.Equal("INV-7", PageHost.Session("IR_TransNum"))
             Finally
                 Directory.Delete(ls_Reports, True)
-                For Each f In Directory.GetFiles(Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports"), "Made Up Report_*.pdf") ' the page exports twice
+                Dim ls_Exports = Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports")
+                For Each f In Directory.GetFiles(ls_Exports, "Made Up Report_*.pdf") ' the page exports twice
                     File.Delete(f)
                 Next
+                If Not Directory.EnumerateFileSystemEntries(ls_Exports).Any() Then Directory.Delete(ls_Exports)
             End Try
         End Sub
     End Class
