@@ -173,7 +173,7 @@ Public Class EnterCredits
         imgListAccountsPayable.Attributes.Add("onclick", "JavaScript:GetFullList('isAccountsPayable=true&isOtherAccounts=false&txtBx=BankAccountEnterCredits&ReqObj=2&reqtextbxName=txtAccountsPayable','divFullList','txtAccountsPayable',false,'hdnAccountsPayable',0,false,true);return false;")
     End Sub
 
-    Private Function fp_SqlEscape(ByVal pValue As String) As String
+    Private Shared Function fp_SqlEscape(ByVal pValue As String) As String
         If pValue Is Nothing Then Return pValue
         Return pValue.Replace("'", "''")
     End Function
@@ -202,7 +202,7 @@ Public Class EnterCredits
         Try
             Dim sql As String = ""
             Dim dt As DataTable
-            sql = VendorProjectsSQL(fp_SqlEscape(txtVendorID.Text))
+            sql = VendorProjectsSQL(txtVendorID.Text)
             dt = gf_GetDataTable2(Context.Session("cnGlobal"), sql, True)
             Session("ProjectsEC") = dt
         Catch ex As Exception
@@ -211,7 +211,7 @@ Public Class EnterCredits
     End Sub
 
     ''' <summary>
-    ''' The active projects open to vendor pVendorID (its quotes doubled): those whose control lists
+    ''' The active projects open to vendor pVendorID: those whose control lists
     ''' the vendor or lists no vendor, and those with project control off.
     ''' </summary>
     Friend Shared Function VendorProjectsSQL(ByVal pVendorID As String) As String
@@ -222,7 +222,7 @@ Public Class EnterCredits
         controlCombo += "(SELECT Project.ProjectID + ' |. ' + Project.ProjectName AS ID FROM Project "
         controlCombo += " LEFT JOIN ProjectControl ON Project.ProjectID = ProjectControl.ProjectID  WHERE (ProjectStatus = 'Active') AND ProjectControlOff = 0 "
         controlCombo += " AND (ProjectControl.ProjectID IS NOT NULL) AND (ProjectControl.ControlType=1) "
-        controlCombo += " AND (ProjectControl.ControlID='" + pVendorID + "') " '-1 for unchecked(off) control
+        controlCombo += " AND (ProjectControl.ControlID='" + fp_SqlEscape(pVendorID) + "') " '-1 for unchecked(off) control
         controlCombo += " UNION ALL "
 
 
@@ -238,14 +238,14 @@ Public Class EnterCredits
         Return sql
     End Function
     Function fp_fillAccountsCombo(Optional ByVal pAccountsPayable As Boolean = False, Optional ByVal pUnDepositedFundAccount As String = "", Optional ByVal pARAccount As String = "", Optional ByVal pAccountTypeID As Integer = -1, Optional ByRef pAccountID As String = "", Optional lb_ExpPriorty As Boolean = False, Optional lb_IncomePriority As Boolean = False)
-        Dim sql As String = AccountsComboSQL(pAccountsPayable, fp_SqlEscape(pUnDepositedFundAccount), fp_SqlEscape(pARAccount), pAccountTypeID, fp_SqlEscape(pAccountID), lb_ExpPriorty)
+        Dim sql As String = AccountsComboSQL(pAccountsPayable, pUnDepositedFundAccount, pARAccount, pAccountTypeID, pAccountID, lb_ExpPriorty)
         Dim dt As DataTable = gf_GetDataTable2(Context.Session("cnGlobal"), sql, True)
         Return dt
 
     End Function
 
     ''' <summary>
-    ''' The active accounts but type 10, without the accounts given (their quotes doubled): the
+    ''' The active accounts but type 10, without the accounts given: the
     ''' accounts payable accounts with pAccountsPayable, else the others.
     ''' </summary>
     Friend Shared Function AccountsComboSQL(ByVal pAccountsPayable As Boolean, ByVal pUnDepositedFundAccount As String, ByVal pARAccount As String, ByVal pAccountTypeID As Integer, ByVal pAccountID As String, ByVal lb_ExpPriorty As Boolean) As String
@@ -261,7 +261,7 @@ Public Class EnterCredits
         sql = sql & " AND  AccountList.AccountTypeID<>10"
 
         If pAccountID <> "" Then
-            sql = sql & " AND AccountID <> '" & pAccountID & "'"
+            sql = sql & " AND AccountID <> '" & fp_SqlEscape(pAccountID) & "'"
         End If
         If pAccountTypeID <> -1 Then
             sql = sql & " AND AccountList.AccountTypeID = " & pAccountTypeID
@@ -270,10 +270,10 @@ Public Class EnterCredits
             End If
         End If
         If pUnDepositedFundAccount <> "" Then
-            sql = sql & " AND AccountID <> '" & pUnDepositedFundAccount & "'"
+            sql = sql & " AND AccountID <> '" & fp_SqlEscape(pUnDepositedFundAccount) & "'"
         End If
         If pARAccount <> "" Then
-            sql = sql & " AND AccountID <> '" & pARAccount & "'"
+            sql = sql & " AND AccountID <> '" & fp_SqlEscape(pARAccount) & "'"
         End If
         If pAccountsPayable Then
             sql = sql & " AND AccountTypeList.AccountTypeName = 'Accounts Payable'"

@@ -328,12 +328,12 @@ Partial Public Module mdlGProc
                 If UCase(rq.QueryString("isAccountsPayable") & "") = "TRUE" Then
                     lsSQL = EnterCredits.AccountsComboSQL(True, "", "", -1, "", False)
                 Else
-                    lsSQL = EnterCredits.AccountsComboSQL(False, Replace(s("cUnDepositedFundAccount") & "", "'", "''"), Replace(cARAccount & "", "'", "''"), -1, "", False)
+                    lsSQL = EnterCredits.AccountsComboSQL(False, s("cUnDepositedFundAccount") & "", cARAccount & "", -1, "", False)
                 End If
 
             Case "ProjectsEnterCredits"
                 ' The enter credits page's projects for the vendor it sends (VendorID).
-                lsSQL = EnterCredits.VendorProjectsSQL(Replace(rq.QueryString("VendorID") & "", "'", "''"))
+                lsSQL = EnterCredits.VendorProjectsSQL(rq.QueryString("VendorID") & "")
 
             Case "PreviousChecksAP"
                 ' The write checks page's previous checks from the paying account it sends (WC).
