@@ -202,11 +202,9 @@ Public Class BankingPagesTests
     End Sub
 
     ' A page built from its markup and posted back once (a first load reads lists the data host
-    ' doesn't hold); then the number settings the log-in makes in its request.
+    ' doesn't hold).
     Private Shared Function OpenPosted(ByVal pUrl As String) As Response
-        Dim r = Open(pUrl, New NameValueCollection From {{"__EVENTTARGET", ""}})
-        WebSuite.mdlGProc.gp_InitializeGlobilization()
-        Return r
+        Return Open(pUrl, New NameValueCollection From {{"__EVENTTARGET", ""}})
     End Function
 
     ' The registers write an entry's type by name, "_" as spaces, into the Type cell and read it

@@ -22,7 +22,7 @@ Public Class BillingPagesTests
 
     ' A page as the host runs it: the current request is its own.
     Private Shared Function Served(Of T As Page)(ByVal pPage As T, ByVal pUrl As String) As T
-        GetType(Page).GetMethod("SetContext", Hidden).Invoke(pPage, {NewContext(pUrl)})
+        Run(pPage, "SetContext", NewContext(pUrl))
         Return pPage
     End Function
 
@@ -54,7 +54,7 @@ Public Class BillingPagesTests
         Inherits WebSuite.InvReview
         Public Sub Memorize()
             lnkMemorize = New LinkButton
-            lnkMemorize.GetType().GetMethod("OnClick", Hidden).Invoke(lnkMemorize, {EventArgs.Empty})
+            Run(lnkMemorize, "OnClick", EventArgs.Empty)
         End Sub
     End Class
 
@@ -100,11 +100,6 @@ Public Class BillingPagesTests
         PageHost.Session("MainSecurity_SYS_SETTINGS") = True
     End Sub
 
-    ' A control's event as its post-back raises it (on a page that has already rendered).
-    Private Shared Sub Raise(ByVal pControl As Control, ByVal pEvent As String, Optional ByVal pArgs As EventArgs = Nothing)
-        pControl.GetType().GetMethod(pEvent, Hidden).Invoke(pControl, {If(pArgs, EventArgs.Empty)})
-    End Sub
-
     <Fact>
     Public Sub SettingsCloseButtonLogsOut()
         InSite("005_WebSuite", AddressOf SettingsClose)
@@ -134,8 +129,6 @@ Public Class BillingPagesTests
     Private Shared Function Reviewed() As PageHost.Response
         LogIn()
         Dim r = Open("Billing/br.aspx")
-        Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
-        WebSuite.mdlGProc.gp_InitializeGlobilization()
         For Each kv In New Dictionary(Of String, String()) From {{"fs_WUD", {"1", "0.8"}}, {"fs_ExpMarkup", {"1", "1.1"}},
                 {"fs_VenServiceAmt", {"0", "12"}}, {"fs_VenServiceTaxAmt", {"0", "1.2"}}, {"fs_VenExpAmt", {"0", "3"}}, {"fs_VenExpTaxAmt", {"0", "0.3"}},
                 {"fs_ExpensesPartOfContract", {"0", "1"}}, {"fs_RetainagePayAmtToDate", {"0", "40"}}}
@@ -175,12 +168,12 @@ Public Class BillingPagesTests
         Try
             Dim r = Reviewed()
             Dim grid = r.Control(Of GridView)("gridBR")
-            Raise(grid.Rows(1).FindControl("gridTimeDetails"), "OnClick")
+            Run(grid.Rows(1).FindControl("gridTimeDetails"), "OnClick", EventArgs.Empty)
             Assert.Equal("1", r.Control(Of HiddenField)("CurrentRowIndex").Value)
-            Raise(grid.Rows(0).FindControl("gridExpenseDetails"), "OnClick")
+            Run(grid.Rows(0).FindControl("gridExpenseDetails"), "OnClick", EventArgs.Empty)
             Assert.Equal("0", r.Control(Of HiddenField)("CurrentRowIndex").Value)
             CType(grid.Rows(1).FindControl("txtAmtNextDue"), TextBox).Text = "90"
-            Raise(grid.Rows(1).FindControl("txtAmtNextDue"), "OnTextChanged")
+            Run(grid.Rows(1).FindControl("txtAmtNextDue"), "OnTextChanged", EventArgs.Empty)
             Assert.Equal("$90.00", grid.Rows(1).Cells(WebSuite.mdlWebUI.GetIndexByHeaderText(grid, "OriginalNetBill")).Text)
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
@@ -233,9 +226,9 @@ Public Class BillingPagesTests
             "RecurValue", "0", "EmployeeID", "ADMIN", "TransactionOption", "1", "NextInvNo", ChrW(254) & "7" & ChrW(254), "RecMemo", "", "CreatedBy", "ADMIN",
             "isInActive", "True", "BQTableID", "0", "UseMemoOnInvoice", "False", "InvBillAmt", "100", "AlertType", "1", "ProcessAsDraft", "False")
         grid.DataBind()
-        Raise(grid.Items(0).FindControl("imgEdit"), "OnCommand", New CommandEventArgs("Select", ""))
+        Run(grid.Items(0).FindControl("imgEdit"), "OnCommand", New CommandEventArgs("Select", ""))
         r.Control(Of CheckBox)("chkInactive").Checked = False
-        Raise(r.Control(Of LinkButton)("lnkUpdate"), "OnClick")
+        Run(r.Control(Of LinkButton)("lnkUpdate"), "OnClick", EventArgs.Empty)
         Dim lo_Html As New IO.StringWriter
         r.Page.RenderControl(New HtmlTextWriter(lo_Html))
         Assert.Contains("Invoice updated successfully!", lo_Html.ToString())

@@ -187,8 +187,7 @@ Public Class CheckPagesTests
         lo_Grid.DataSource = lo_Entries
         lo_Grid.DataBind()
         Assert.Equal({False, True}, lo_Grid.Rows.Cast(Of GridViewRow).Select(Function(r) CType(r.FindControl("chkExclude"), CheckBox).Checked))
-        Dim lo_OK = lo_Page.FindControl("lnkOK") ' clicked with nothing changed
-        lo_OK.GetType().GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_OK, {EventArgs.Empty})
+        PageHost.Click(lo_Page, "lnkOK") ' clicked with nothing changed
         Assert.Equal(New Object() {"E2"}, CType(PageHost.Session("ExcludedELs"), ArrayList).ToArray())
     End Sub
 

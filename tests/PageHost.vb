@@ -96,7 +96,7 @@ Public Module PageHost
     ' gp_SetSecuritySessionVariables and gp_InitializeGlobilization); the data host does not answer.
     Public Sub LogIn()
         Session.Clear()
-        Request("default.aspx", Nothing, New StringWriter)
+        Serve("default.aspx")
         WebSuite.mdlGProc.gp_SetSecuritySessionVariables()
         WebSuite.mdlGProc.gp_InitializeGlobilization()
         Session("ID") = "s"
@@ -125,18 +125,24 @@ Public Module PageHost
         Return Nothing
     End Function
 
-    ' The current request for page pUrl with the test's session and form pForm, and the page built from its .aspx.
-    Private Function Request(ByVal pUrl As String, ByVal pForm As NameValueCollection, ByVal pOutput As TextWriter) As Page
+    ' The current request for page pUrl with the test's session and form pForm, served as the server serves a
+    ' page: Response.End ends it, and the culture is web.config's.
+    Public Function Serve(ByVal pUrl As String, Optional ByVal pForm As NameValueCollection = Nothing, Optional ByVal pOutput As TextWriter = Nothing) As HttpContext
         Dim ls_Path = pUrl.Split("?"c)(0), ls_Query = If(pUrl.Contains("?"), pUrl.Substring(pUrl.IndexOf("?"c) + 1), "")
-        Dim lo_Context As New HttpContext(New WorkerRequest(ls_Path, ls_Query, pOutput, pForm))
+        Dim lo_Context As New HttpContext(New WorkerRequest(ls_Path, ls_Query, If(pOutput, New StringWriter), pForm))
         SessionStateUtility.AddHttpSessionStateToContext(lo_Context, New HttpSessionStateContainer("s", Session, New HttpStaticObjectsCollection, 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         lo_Context.ApplicationInstance = New HttpApplication
         HttpContext.Current = lo_Context
-        ' As the server serves a page: Response.End ends it, the culture is web.config's, the page is the handler.
         GetType(HttpContext).GetMethod("BeginTimeoutPossible", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Context, Nothing)
         Dim ls_Culture = CType(Configuration.WebConfigurationManager.GetSection("system.web/globalization"), Configuration.GlobalizationSection).Culture
         If ls_Culture <> "" AndAlso Not ls_Culture.StartsWith("auto") Then Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo(ls_Culture)
-        lo_Context.Handler = CType(BuildManager.CreateInstanceFromVirtualPath("/" & ls_Path, GetType(Page)), Page)
+        Return lo_Context
+    End Function
+
+    ' The current request for page pUrl (Serve), and the page built from its .aspx as the request's handler.
+    Private Function Request(ByVal pUrl As String, ByVal pForm As NameValueCollection, ByVal pOutput As TextWriter) As Page
+        Dim lo_Context = Serve(pUrl, pForm, pOutput)
+        lo_Context.Handler = CType(BuildManager.CreateInstanceFromVirtualPath("/" & pUrl.Split("?"c)(0), GetType(Page)), Page)
         Return lo_Context.Handler
     End Function
 
@@ -144,7 +150,7 @@ Public Module PageHost
     ' a request with the test's session; its Load (which fills its lists from the data host) is not run.
     Public Function Built(ByVal pUrl As String) As Page
         Dim lo_Page = Request(pUrl, Nothing, New StringWriter)
-        GetType(Page).GetMethod("SetContext", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {HttpContext.Current})
+        Run(lo_Page, "SetContext", HttpContext.Current)
         lo_Page.GetType().GetMethod("FrameworkInitialize", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, Nothing)
         GetType(Control).GetMethod("InitRecursive", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Page, {Nothing})
         Return lo_Page
@@ -152,13 +158,12 @@ Public Module PageHost
 
     ' A click on link or button pID of a built page, raised as its post-back raises it.
     Public Sub Click(ByVal pPage As Page, ByVal pID As String)
-        Dim lo_Control = pPage.FindControl(pID)
-        lo_Control.GetType().GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Control, {EventArgs.Empty})
+        Run(pPage.FindControl(pID), "OnClick", EventArgs.Empty)
     End Sub
 
     ' The PreRender of a built page, which runs before every render.
     Public Sub PreRender(ByVal pPage As Page)
-        GetType(Control).GetMethod("OnPreRender", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(pPage, {EventArgs.Empty})
+        Run(pPage, "OnPreRender", EventArgs.Empty)
     End Sub
 
     ' Requests page pUrl ("Billing/br.aspx?x=1") of the site, built from its .aspx, with the test's session and form pForm.

@@ -149,10 +149,8 @@ Public Class ProjectPagesTests
     Private Shared Sub GlobalSettingsCulture()
         LogIn()
         PageHost.Session("AllowUpdate_Setting") = True
-        Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
         Dim ls_Config = HttpRuntime.AppDomainAppPath & "web.config", ls_Was = IO.File.ReadAllText(ls_Config)
         Try
-            Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US") ' as web.config sets it
             Dim r = Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
             Try
                 PageHost.PostBack(r, "lnkSave", New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"txtYearFirstDay", "1/1/2026"}, {"txtYearLastDay", "12/31/2026"}})
@@ -161,7 +159,6 @@ Public Class ProjectPagesTests
             End Try
             Assert.Equal(ls_Was, IO.File.ReadAllText(ls_Config))
         Finally
-            Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
             If IO.File.ReadAllText(ls_Config) <> ls_Was Then IO.File.WriteAllText(ls_Config, ls_Was)
         End Try
     End Sub

@@ -151,11 +151,8 @@ Public Class TimeCardPagesTests
         lo_Grid.DataBind()
         CType(lo_Grid.Items(0).FindControl("chkSelected"), CheckBox).Checked = True
         ' Submit clicked, in a request of its own.
-        Dim lo_Click As New HttpContext(New Hosting.SimpleWorkerRequest("TimeExpense/TC1_AJAX.aspx", "", New IO.StringWriter))
-        SessionStateUtility.AddHttpSessionStateToContext(lo_Click, New HttpSessionStateContainer("s", PageHost.Session, New HttpStaticObjectsCollection, 20, False, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
-        HttpContext.Current = lo_Click
-        GetType(Page).GetMethod("SetContext", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(r.Page, {lo_Click})
-        GetType(HttpContext).GetMethod("BeginTimeoutPossible", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(lo_Click, Nothing) ' as a page's request, which Response.End ends
+        Dim lo_Click = PageHost.Serve("TimeExpense/TC1_AJAX.aspx")
+        Run(r.Page, "SetContext", lo_Click)
         Try
             CType(r.Control(Of LinkButton)("lnkSubmit"), IPostBackEventHandler).RaisePostBackEvent("")
         Catch ex As ThreadAbortException ' Response.Redirect ends the request
