@@ -196,8 +196,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
             For Each f In DataDefinition.FormulaFields
                 text.AppendLine("Formula " & f.Name & " = " & f.Text)
             Next
-            For Each p In DataDefinition.ParameterFields
-                text.AppendLine("Parameter " & p.Name & " = " & String.Join(", ", p.CurrentValues.Select(Function(v) CStr(v.Value))))
+            For Each p In ReportClientDocument.DataDefController.ParameterFieldController.CurrentValues
+                text.AppendLine("Parameter " & p.Key & " = " & String.Join(", ", p.Value))
             Next
             File.WriteAllText(If(disk IsNot Nothing, disk.DiskFileName, Path.Combine(Path.GetTempPath(), Name & ".mail.txt")), text.ToString())
         End Sub
@@ -233,7 +233,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public Property RecordSelectionFormula As String = ""
         Public Property GroupSelectionFormula As String = ""
         Public ReadOnly Property FormulaFields As New NamedList(Of FormulaFieldDefinition)
-        Public ReadOnly Property ParameterFields As New NamedList(Of ParameterFieldDefinition)
         Public ReadOnly Property RunningTotalFields As New NamedList(Of RunningTotalFieldDefinition)
     End Class
 
@@ -251,11 +250,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
                 Return "{@" & Name & "}"
             End Get
         End Property
-    End Class
-
-    Public Class ParameterFieldDefinition
-        Inherits Named
-        Public ReadOnly Property CurrentValues As New List(Of CrystalDecisions.Shared.ParameterDiscreteValue)
     End Class
 
     Public Class ReportDefinition
@@ -316,12 +310,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public Property LeftLineStyle As CrystalDecisions.Shared.LineStyle
         Public Property RightLineStyle As CrystalDecisions.Shared.LineStyle
         Public Property HasDropShadow As Boolean
-    End Class
-End Namespace
-
-Namespace CrystalDecisions.Shared
-    Public Class ParameterDiscreteValue
-        Public Property Value As Object
     End Class
 End Namespace
 
@@ -394,6 +382,9 @@ Namespace CrystalDecisions.ReportAppServer.Controllers
     End Class
 
     Public Class FieldController
+        ''' <summary>The current values set on each parameter, by its name; the report's export lists them.</summary>
+        Public ReadOnly Property CurrentValues As New Dictionary(Of String, IEnumerable(Of Object))
+
         Public Sub Add(field As Object)
         End Sub
 
@@ -404,9 +395,11 @@ Namespace CrystalDecisions.ReportAppServer.Controllers
         End Sub
 
         Public Sub SetCurrentValues(subreportName As String, name As String, values As Object)
+            CurrentValues(name) = CType(values, IEnumerable(Of Object)).Select(Function(v) v.Value).ToList()
         End Sub
 
         Public Sub SetCurrentValue(subreportName As String, name As String, value As Object)
+            CurrentValues(name) = {value}
         End Sub
     End Class
 
