@@ -45,6 +45,17 @@ Public Class ReportCenterTests
         Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w=1", lo_Session("gs_ConnectString"))
     End Sub
 
+    ' The report centre refuses its file upload, before anyone has come through the connector, with
+    ' the program's permission message.
+    <Fact>
+    Public Sub UploadRefusalSaysWhy()
+        InSite("006_ValreLio", AddressOf OpenUpload)
+    End Sub
+    Private Shared Sub OpenUpload()
+        PageHost.Session.Clear()
+        Assert.Contains("You do not have permission to use this screen.", PageHost.Open("FileAttach/UploadFile.aspx").Output)
+    End Sub
+
     ' A report link that 005 builds reaches the report centre's landing page with every value as it
     ' was sent: the selection, formula values, e-mail and invoice number go encrypted (base64, whose
     ' "+" a query string parser takes for a space), and the page exports the report with them.

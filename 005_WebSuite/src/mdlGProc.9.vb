@@ -7,7 +7,7 @@ Imports System.Web.UI.WebControls
 Imports BQTimeLock2017Netx64
 
 Partial Public Module mdlGProc
-    Public gs_SecurityPermissionMessage As String
+    Public gs_SecurityPermissionMessage As String = gs_SecurityPermissionMessageRoot
     ''' <summary>
     ''' Records that the current session user has used a project (type 1), activity (type 2) or
     ''' expense (type 3). The count check means each user, type and ID combination is inserted only
