@@ -20,7 +20,7 @@ Public Class ReportCenterTests
                 .Item("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w=1"
                 .Item("gb_SecurityOn") = False
                 .Item("gs_UserID") = "SUPERVISOR"
-                .Item("gs_UserPassword") = "secret"
+                .Item("gs_UserPassword") = "" ' a user with no password
                 .Item("LinkedFilePath") = "/tmp/files"
             End With
             ls_Url = WebSuite.mdlReports.gf_BuildReportCenterLandingPageURL(WebSuite.mdlReports.LandingModule.ContextReport)
@@ -38,7 +38,7 @@ Public Class ReportCenterTests
             HttpContext.Current = Nothing
         End Try
         Assert.Equal("SUPERVISOR", lo_Session("gs_UserID"))
-        Assert.Equal("secret", lo_Session("gs_UserPassword"))
+        Assert.Equal("", lo_Session("gs_UserPassword"))
         Assert.Equal("en-US", lo_Session("gs_currentCulture"))
         Assert.Equal("/tmp/files", lo_Session("LinkedFilePath"))
         Assert.Equal("127.0.0.1", lo_Session("gs_ServerName"))
