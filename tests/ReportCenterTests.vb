@@ -56,16 +56,16 @@ Public Class ReportCenterTests
         Assert.Contains("You do not have permission to use this screen.", PageHost.Open("FileAttach/UploadFile.aspx").Output)
     End Sub
 
-    ' A report link that 005 builds reaches the report centre's landing page with every value as it
-    ' was sent: the selection, formula values, e-mail and invoice number go encrypted (base64, whose
-    ' "+" a query string parser takes for a space), and the page exports the report with them.
+    ' A report link that 005 builds reaches the report centre's landing page with every value and name
+    ' as it was sent ("+", "%20", "&" too): they go encrypted (base64, whose "+" a query string parser
+    ' takes for a space), and the page exports the report with them.
     <Fact>
     Public Sub ReportLinkOf005ArrivesAsItWasSent()
         Dim lo_Link As New LandingLink
         ' A report opened from the dashboard: 005 keeps its link in the session.
         NewContext("http://127.0.0.1/Home.aspx").Session("FromHome") = True
         Try
-            WebSuite.mdlReports.gp_PrintReportNET("PDFEXPORT", "C:\Reports\Made Up Report.rpt", "{Client.ClientID} = 'ACME'", 1, {"Title"}, {"Q3 fees"}, "a@example.com", True, InvNum:="INV-7")
+            WebSuite.mdlReports.gp_PrintReportNET("PDFEXPORT", "C:\Reports\Made Up Report & Co.rpt", "{Project.ProjectID} = 'P+1'", 1, {"Title"}, {"5%20off"}, "ann+x@example.com", True, InvNum:="INV+7")
             lo_Link.Url = HttpContext.Current.Session("redirectURL")
         Finally
             HttpContext.Current = Nothing
@@ -80,7 +80,7 @@ Public Class ReportCenterTests
         Public Sub Open()
             Dim ls_Reports = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(Path.Combine(ls_Reports, "Clients"))
-            File.WriteAllText(Path.Combine(ls_Reports, "Clients", "Made Up Report.rpt"), "")
+            File.WriteAllText(Path.Combine(ls_Reports, "Clients", "Made Up Report & Co.rpt"), "")
             PageHost.Session.Clear()
             PageHost.Session("ReportsPath") = ls_Reports
             PageHost.Session("gs_DataProvider") = "JET"
@@ -90,13 +90,13 @@ Public Class ReportCenterTests
                 Dim r = PageHost.Open("ContextReportLanding.aspx" & Url.Substring(Url.IndexOf("?")))
                 Dim ls_File = Path.Combine(r.Context.Request.PhysicalApplicationPath, "ReportExports", PageHost.Session("FilenameWithoutExtension") & ".pdf")
                 Dim ls_Text = File.ReadAllText(ls_File)
-                Assert.Contains("Record selection: {Client.ClientID} = 'ACME'", ls_Text)
-                Assert.Contains("Formula Title = Q3 fees", ls_Text)
-                Assert.Equal("INV-7", PageHost.Session("IR_TransNum"))
+                Assert.Contains("Record selection: {Project.ProjectID} = 'P+1'", ls_Text)
+                Assert.Contains("Formula Title = 5%20off", ls_Text)
+                Assert.Equal("INV+7", PageHost.Session("IR_TransNum"))
             Finally
                 Directory.Delete(ls_Reports, True)
                 Dim ls_Exports = Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports")
-                For Each f In Directory.GetFiles(ls_Exports, "Made Up Report_*.pdf") ' the page exports twice
+                For Each f In Directory.GetFiles(ls_Exports, "Made Up Report & Co_*.pdf") ' the page exports twice
                     File.Delete(f)
                 Next
                 If Not Directory.EnumerateFileSystemEntries(ls_Exports).Any() Then Directory.Delete(ls_Exports)

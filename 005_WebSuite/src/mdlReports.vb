@@ -482,8 +482,8 @@ Public Module mdlReports
         If InvNum <> "" Then InvNum = DoEncryptSafeMode(InvNum)
 
         Dim ls_url As String = ""
-        ls_url += "&PRorPV=" + prEXport & "&ReportName=" & ls_ReportFile & "&SelectionFormula=" & ls_SelectionFormula
-        ls_url += "&FormulaCount=" & li_FormulaCount & "&FormulaName=" & ls_formulaName & "&FormulaValue=" & ls_formulaValue
+        ls_url += "&PRorPV=" + prEXport & "&ReportName=" & DoEncryptSafeMode(ls_ReportFile) & "&SelectionFormula=" & ls_SelectionFormula
+        ls_url += "&FormulaCount=" & li_FormulaCount & "&FormulaName=" & DoEncryptSafeMode(ls_formulaName) & "&FormulaValue=" & ls_formulaValue
         ls_url += "&EmailString=" & emailString & "&AppendFormula=" & lb_AppendFormula & "&pInvNumber=" & InvNum & "&pEmailNoPreview=" & pEmailNoPreview
         ls_url += "&pBQSDataSetParamKey=" & pBQSDataSetParamKey
 

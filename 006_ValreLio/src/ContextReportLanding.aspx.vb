@@ -121,6 +121,7 @@ Public Class ContextReportLanding
                 End If
 
                 rptName = If(pNameValueCollection.GetValues("ReportName") IsNot Nothing, pNameValueCollection.GetValues("ReportName")(0), "")
+                If gbAttachInvtoSingleEmail = False Then rptName = DoDecryptSafeMode(rptName)
 
                 If Not Session("MemorizedDashboard") Is Nothing AndAlso Session("MemorizedDashboard") = True Then
                     ' Keeps the leading backslash: "C:\Rpts\Sales.rpt" gives "\Sales.rpt". A name
@@ -130,10 +131,9 @@ Public Class ContextReportLanding
                 End If
 
                 vFormula = If(pNameValueCollection.GetValues("SelectionFormula") IsNot Nothing, pNameValueCollection.GetValues("SelectionFormula")(0), "")
-                ' Outside batch mode, each field is encrypted and URL-encoded separately inside
-                ' the request.
+                ' Outside batch mode, each field is encrypted separately inside the request.
                 If gbAttachInvtoSingleEmail = False Then
-                    vFormula = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(vFormula))
+                    vFormula = DoDecryptSafeMode(vFormula)
                 End If
 
                 ' The formula is a settings key here. The key is read first, then every BQSTable
@@ -156,15 +156,16 @@ Public Class ContextReportLanding
                 vBQSDataSetParamKey = If(pNameValueCollection.GetValues("pBQSDataSetParamKey") IsNot Nothing, pNameValueCollection.GetValues("pBQSDataSetParamKey")(0), "")
 
                 If gbAttachInvtoSingleEmail = False Then
-                    vFormulaValue = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(vFormulaValue))
+                    vFormulaName = DoDecryptSafeMode(vFormulaName)
+                    vFormulaValue = DoDecryptSafeMode(vFormulaValue)
                 End If
 
                 If strEmailTo <> "" AndAlso gbAttachInvtoSingleEmail = False Then
-                    strEmailTo = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(strEmailTo))
+                    strEmailTo = DoDecryptSafeMode(strEmailTo)
                 End If
 
                 If strInvNumber <> "" AndAlso gbAttachInvtoSingleEmail = False Then
-                    strInvNumber = System.Web.HttpUtility.UrlDecode(DoDecryptSafeMode(strInvNumber))
+                    strInvNumber = DoDecryptSafeMode(strInvNumber)
                 End If
 
                 ' An earlier invoice number stays in the session unless a new one is given.
