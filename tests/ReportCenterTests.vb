@@ -17,9 +17,9 @@ Public Class ReportCenterTests
             Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
             With NewContext("http://127.0.0.1/Home.aspx").Session
                 .Item("gs_DataProvider") = "SQL"
-                .Item("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w=1"
+                .Item("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20"
                 .Item("gb_SecurityOn") = False
-                .Item("gs_UserID") = "SUPERVISOR"
+                .Item("gs_UserID") = "SUPER+VISOR"
                 .Item("gs_UserPassword") = "" ' a user with no password
                 .Item("LinkedFilePath") = "/tmp/files"
             End With
@@ -37,12 +37,12 @@ Public Class ReportCenterTests
         Finally
             HttpContext.Current = Nothing
         End Try
-        Assert.Equal("SUPERVISOR", lo_Session("gs_UserID"))
+        Assert.Equal("SUPER+VISOR", lo_Session("gs_UserID"))
         Assert.Equal("", lo_Session("gs_UserPassword"))
         Assert.Equal("en-US", lo_Session("gs_currentCulture"))
         Assert.Equal("/tmp/files", lo_Session("LinkedFilePath"))
         Assert.Equal("127.0.0.1", lo_Session("gs_ServerName"))
-        Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w=1", lo_Session("gs_ConnectString"))
+        Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20", lo_Session("gs_ConnectString"))
     End Sub
 
     ' The report centre refuses its file upload, before anyone has come through the connector, with

@@ -129,7 +129,7 @@ Module mdlReportCenterConnector
                 response.Write("Report Center Application  - ReportCenterParams QueryString DBConString value is empty")
                 response.End()
             Else
-                ls_ConnectString = HttpUtility.UrlDecode(DoDecryptSafeMode(ls_ConnectString))
+                ls_ConnectString = DoDecryptSafeMode(ls_ConnectString)
             End If
 
             'IsSecurityOn
@@ -151,7 +151,7 @@ Module mdlReportCenterConnector
             Else
                 ls_UserID = ""
             End If
-            ls_UserID = HttpUtility.UrlDecode(DoDecryptSafeMode(ls_UserID))
+            ls_UserID = DoDecryptSafeMode(ls_UserID)
             If ls_UserID = "" Then
                 response.Write("Report Center Application  - ReportCenterParams QueryString ls_UserID value is empty")
                 response.End()
@@ -210,7 +210,7 @@ Module mdlReportCenterConnector
             Else
                 ls_UserPassword = ""
             End If
-            ls_UserPassword = HttpUtility.UrlDecode(DoDecryptSafeMode(ls_UserPassword))
+            ls_UserPassword = DoDecryptSafeMode(ls_UserPassword)
 
             'ProductFlavor
             ls_ProductFlavor = ""
