@@ -139,11 +139,12 @@ Public Class ProjectPagesTests
         Assert.Contains("Data Saved Successfully.", r.Output)
     End Sub
 
-    ' A save keeps the site's culture in web.config. The load reads the data host before it selects the
-    ' culture, so the page is drawn from a post-back; the year's dates stand for what the load fills in,
-    ' and a rates choice is posted because Mono refuses a post-back whose radio group has none chosen.
+    ' A save writes the culture chosen into web.config (restored after) and binds the settings again
+    ' from the data host. The first load ends at Mono's OleDb (mdlAP), so the page is drawn from a
+    ' post-back; the year's dates stand for what the load fills in, and a rates choice is posted
+    ' because Mono refuses a post-back whose radio group has none chosen.
     <Fact>
-    Public Sub GlobalSettingsSaveKeepsTheCulture()
+    Public Sub GlobalSettingsSaveWritesTheChosenCultureAndBindsAgain()
         InSite("005_WebSuite", AddressOf GlobalSettingsCulture)
     End Sub
     Private Shared Sub GlobalSettingsCulture()
@@ -151,13 +152,12 @@ Public Class ProjectPagesTests
         PageHost.Session("AllowUpdate_Setting") = True
         Dim ls_Config = HttpRuntime.AppDomainAppPath & "web.config", ls_Was = IO.File.ReadAllText(ls_Config)
         Try
-            Dim r = Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
-            Try
-                PageHost.PostBack(r, "lnkSave", New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"txtYearFirstDay", "1/1/2026"}, {"txtYearLastDay", "12/31/2026"}})
-            Catch ex As HttpUnhandledException When ex.InnerException.StackTrace.Contains("GlobalSettings.fp_BindControlsToPage")
-                ' After the save the settings are read back from the data host.
-            End Try
-            Assert.Equal(ls_Was, IO.File.ReadAllText(ls_Config))
+            Using host As New DataHost
+                PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+                Dim r = Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
+                PageHost.PostBack(r, "lnkSave", New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"txtYearFirstDay", "1/1/2026"}, {"txtYearLastDay", "12/31/2026"}, {"ddCulture", "en-GB"}})
+            End Using
+            Assert.Contains("culture=""en-GB""", IO.File.ReadAllText(ls_Config))
         Finally
             If IO.File.ReadAllText(ls_Config) <> ls_Was Then IO.File.WriteAllText(ls_Config, ls_Was)
         End Try

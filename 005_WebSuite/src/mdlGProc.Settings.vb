@@ -187,6 +187,7 @@ Partial Public Module mdlGProc
         gs_SecurityPermissionMessage = gs_SecurityPermissionMessageRoot
         Dim nf As NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
         gs_decChar = nf.NumberDecimalSeparator
+        gs_DecimalSeperator = nf.NumberDecimalSeparator
         gs_decGroupSep = nf.NumberGroupSeparator
         gs_decCurrSym = nf.CurrencySymbol
         gp_SetCultureSessions()

@@ -282,7 +282,7 @@
 <asp:DropDownList ID="ddDecNo" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
 <asp:DropDownList ID="ddDecNoUnits" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
 <asp:DropDownList ID="ddDecNoRate" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
-<asp:DropDownList ID="ddCulture" runat="server"><asp:ListItem>en-US</asp:ListItem></asp:DropDownList>
+<asp:DropDownList ID="ddCulture" runat="server"><asp:ListItem>en-US</asp:ListItem><asp:ListItem>en-AU</asp:ListItem><asp:ListItem>en-GB</asp:ListItem><asp:ListItem>en-NZ</asp:ListItem><asp:ListItem>fi-FI</asp:ListItem></asp:DropDownList>
 <asp:Label ID="Label44" runat="server" />
 <asp:DropDownList ID="ddDaysofWeek" runat="server" />
 <asp:DropDownList ID="ddFirstDayOfBiWeeklyPeriod" runat="server"><asp:ListItem Value="SUNDAY">Sunday</asp:ListItem><asp:ListItem Value="MONDAY">Monday</asp:ListItem><asp:ListItem Value="TUESDAY">Tuesday</asp:ListItem><asp:ListItem Value="WEDNESDAY">Wednesday</asp:ListItem><asp:ListItem Value="THURSDAY">Thursday</asp:ListItem><asp:ListItem Value="FRIDAY">Friday</asp:ListItem><asp:ListItem Value="SATURDAY">Saturday</asp:ListItem></asp:DropDownList>
