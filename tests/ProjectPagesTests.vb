@@ -163,6 +163,24 @@ Public Class ProjectPagesTests
         End Try
     End Sub
 
+    ' Later pages are read from the data host in the order the first page is sorted in (Invoice, TranDate),
+    ' so they continue it; here a change of rows per page reads the page again.
+    <Fact>
+    Public Sub ClientHistoryReadsLaterPagesInTheFirstPagesOrder()
+        InSite("005_WebSuite", AddressOf ClientHistoryOrder)
+    End Sub
+    Private Shared Sub ClientHistoryOrder()
+        LogIn()
+        Using host As New DataHost
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            host.Answer("FROM TransactionTable", "Invoice", "1000", "1001")
+            Dim r = Open("Client/ClientHistory.aspx")
+            host.Received()
+            PostBack(r, "ddRows", New NameValueCollection From {{"ddRows", "20"}})
+            Assert.EndsWith(" ORDER BY Invoice, TranDate", host.Received().Split(CChar(vbLf)).Last())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ClientHistoryShowsEachPagesRows()
         InSite("005_WebSuite", AddressOf ClientHistoryPages)

@@ -185,7 +185,7 @@ Public Class ClientHistory
                     Session("TotAmt") = Session("TotAmt") + dt.Rows(I).Item("Amount")
                 Next
             Else
-                dt = gf_GetDataTable(Session("cnGlobal"), strsql_invoice & strsql_payments & strsql_Retainer & strsql_APRetainer & strsql_Credit & strsql_Debit & strsql_Writeoff, PageNumber, ddRows.SelectedValue, fs_MaxRecords, False)
+                dt = gf_GetDataTable(Session("cnGlobal"), strsql_invoice & strsql_payments & strsql_Retainer & strsql_APRetainer & strsql_Credit & strsql_Debit & strsql_Writeoff & " ORDER BY Invoice, TranDate", PageNumber, ddRows.SelectedValue, fs_MaxRecords, False)
             End If
 
             ' Default order is Invoice then TranDate. A chosen sort field replaces it rather than
