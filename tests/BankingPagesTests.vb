@@ -42,6 +42,21 @@ Public Class BankingPagesTests
         End Try
     End Sub
 
+    ' A user with every right (security off) may add budgets and delete their rows: the first load
+    ' sets add new (bit 3) and delete row (4), so New and Create Estimate stay on after a tab.
+    <Fact>
+    Public Sub BudgetAddNewAndRowDeleteAreOnWithEveryRight()
+        InSite("005_WebSuite", AddressOf BudgetAddAndDelete)
+    End Sub
+    Private Shared Sub BudgetAddAndDelete()
+        PageHost.LogIn()
+        PageHost.Session("NumberFormat") = "0.00"
+        Dim r = PageHost.PostBack(Open("Budget/Budget.aspx"), "btnExpense")
+        Assert.True(r.Control(Of LinkButton)("lnkNew").Enabled And r.Control(Of LinkButton)("lnkCreateEst").Enabled)
+        Assert.Contains("NewBudget.aspx", r.Control(Of LinkButton)("lnkNew").Attributes("href"))
+        Assert.True(PageHost.Session("DeleteRow_Budget"))
+    End Sub
+
     ' Credit card SQL puts ids inside GUID literals: an id with or without braces gives the bare
     ' GUID, and one that is no GUID gives the empty GUID, so the literal stays well formed.
     <Fact>

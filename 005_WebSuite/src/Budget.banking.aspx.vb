@@ -31,9 +31,11 @@ Partial Public Class Budget
 
         If Not IsPostBack Then
             ' The budget module's rights are numbered in the order fp_KillSessionVariables clears
-            ' them (use 0, update 1, delete 2, add new 3 as the project page reads it, ... update
-            ' approved 7); submit sits beside approve, 10, which the submit form reads.
+            ' them (use 0, update 1, delete 2, add new 3 as the project page reads it, delete row 4,
+            ' ... update approved 7); submit sits beside approve, 10, which the submit form reads.
             Session("AllowUpdate_Budget") = gf_GetSingleSecuritySetting(SecurityModuleID.Budget, 1)
+            Session("AllowAddNew_Budget") = gf_GetSingleSecuritySetting(SecurityModuleID.Budget, 3)
+            Session("DeleteRow_Budget") = gf_GetSingleSecuritySetting(SecurityModuleID.Budget, 4)
             Session("AllowUpdateApproved_Budget") = gf_GetSingleSecuritySetting(SecurityModuleID.Budget, 7)
             Session("AllowSubmit_Budget") = gf_GetSingleSecuritySetting(SecurityModuleID.Budget, 9)
             Session("BudgetMode") = ""
