@@ -130,6 +130,20 @@ Public Class LedgerPagesTests
         Assert.True(GetType(WebSuite.ARRegister).IsAssignableFrom(Compilation.BuildManager.GetCompiledType("/AccountsPayable/Registers/AccountReceivableRegister.aspx")))
     End Sub
 
+    ' Opened from a split entry (mdlAP's gf_OpenJournal), the AR register takes the account it is
+    ' given; its load then ends at the title's look-up in mdlAP, which Mono's OleDb keeps from loading.
+    <Fact>
+    Public Sub ARRegisterFromASplitEntryTakesItsAccount()
+        InSite("005_WebSuite", AddressOf ARRegisterFromSplit)
+    End Sub
+    Private Shared Sub ARRegisterFromSplit()
+        PageHost.LogIn()
+        PageHost.Session("gs_ProdFlavorFullName") = "Enterprise"
+        Dim lo_Page = PageHost.Built("AccountsPayable/Registers/AccountReceivableRegister.aspx?splitOperation=true&pAccountID=1200&apTransID=" & Guid.NewGuid().ToString())
+        Assert.IsType(Of TypeInitializationException)(Assert.ThrowsAny(Of Exception)(Sub() Run(lo_Page, "Page_Load", Nothing, EventArgs.Empty)).InnerException)
+        Assert.Equal("1200", CType(GetType(Control).GetProperty("ViewState", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(lo_Page), StateBag)("AccountID"))
+    End Sub
+
     ' The budget page sets its rights from the user's security on its first load (security off: all
     ' granted), so its Submit goes on to the submit form.
     <Fact>

@@ -50,6 +50,9 @@ Public Class ARRegister
             If Not String.IsNullOrEmpty(Request.QueryString("acctID")) Then
                 ViewState("AccountID") = Request.QueryString("acctID")
             End If
+            If Not String.IsNullOrEmpty(Request.QueryString("splitOperation")) Then
+                ViewState("AccountID") = Request.QueryString("pAccountID")
+            End If
             Call fp_GetARRegisterSecurity()
 
             If Session("AllowRead_AR") = False Then
