@@ -137,6 +137,22 @@ Public Class CheckPagesTests
         End Try
     End Sub
 
+    ' Refresh asks, for each unpaid bill, what is paid on it: a system bill's payments (-4, as the
+    ' save writes them) beside payments (4), discounts (11) and credit memos (8).
+    <Fact>
+    Public Sub PayBillsCountsASystemBillsPaymentsAsPaid()
+        InSite("005_WebSuite", AddressOf SystemBillPaid)
+    End Sub
+    Private Shared Sub SystemBillPaid()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            host.Answer("FROM VendorBill INNER JOIN", "VendorBillID", Guid.NewGuid().ToString())
+            PageHost.Click(PageHost.Built("AccountsPayable/PayVendorBills.aspx"), "lnkRefresh")
+            Assert.Contains("(TransactionType =4 OR TransactionType=-4 OR TransactionType=11", host.Received())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub APRegisterLeavesOutJournalParentEntriesUnlessThereIsNothingElse()
         Dim page As New WebSuite.APRegister

@@ -196,7 +196,7 @@ Partial Public Class PayVendorBills
 
                 End If
 
-                ls_SQLstring &= " AND (TransactionType =" & TransactionType.BillPay & " OR TransactionType=" & TransactionType.Discount & "  OR TransactionType=" & TransactionType.CREDMEMO & ")"
+                ls_SQLstring &= " AND (TransactionType =" & TransactionType.BillPay & " OR TransactionType=" & TransactionType.PayExpense & " OR TransactionType=" & TransactionType.Discount & "  OR TransactionType=" & TransactionType.CREDMEMO & ")"
 
                 ls_invoiceAmount = gf_ExecuteQueryScalar(ls_SQLstring, Session("cnGlobal"))
 
