@@ -112,22 +112,26 @@ Public Class BillingPagesTests
         Assert.Contains("LogoutNavigator(false)", PostBack(r, "", New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"cmdClose.x", "1"}, {"cmdClose.y", "1"}}).Output)
     End Sub
 
-    ' Refresh with only the last ID typed: the build gets past its percent-complete check and fills the first ID.
+    ' Refresh with no ID says which is missing; with only the last ID typed the build gets past its percent-complete
+    ' check and fills the first ID.
     <Fact>
-    Public Sub ReviewRefreshGoesOnToBuildTheBills()
+    Public Sub ReviewRefreshSaysAMissingIDOrGoesOnToBuildTheBills()
         InSite("005_WebSuite", AddressOf ReviewRefresh)
     End Sub
     Private Shared Sub ReviewRefresh()
         LogIn()
         Dim r = PostBack(Open("Billing/br.aspx"), "cmbViewBy", New NameValueCollection From {{"cmbViewBy", "Project"}})
+        Assert.Contains("You must enter a Project ID before generating bills.", PostBack(r, "lnkRefresh").Output)
         r = PostBack(r, "lnkRefresh", New NameValueCollection From {{"txtIDTo", "P-1"}})
         Assert.Equal("P-1", r.Control(Of TextBox)("txtIDFrom").Text)
     End Sub
 
     ' The review page from its markup with two projects as the build leaves them (the data host does not answer
-    ' here): the build's per-row values set, its rows bound to the grid. Amounts show in the site's culture.
+    ' here): the build's per-row values set, its rows bound to the grid, the page rendered so for the row jobs'
+    ' post-backs. Amounts show in the site's culture.
     Private Shared Function Reviewed() As PageHost.Response
         LogIn()
+        PageHost.Session("gd_FromDate") = #1/1/1970# ' the start of the period "All", as the log-in leaves it
         Dim r = Open("Billing/br.aspx")
         For Each kv In New Dictionary(Of String, String()) From {{"fs_WUD", {"1", "0.8"}}, {"fs_ExpMarkup", {"1", "1.1"}},
                 {"fs_VenServiceAmt", {"0", "12"}}, {"fs_VenServiceTaxAmt", {"0", "1.2"}}, {"fs_VenExpAmt", {"0", "3"}}, {"fs_VenExpTaxAmt", {"0", "0.3"}},
@@ -155,10 +159,20 @@ Public Class BillingPagesTests
         Dim grid = r.Control(Of GridView)("gridBR")
         grid.DataSource = dt
         grid.DataBind()
+        Run(r.Page, "SavePageViewState")
+        Dim lo_Html As New IO.StringWriter
+        r.Page.RenderControl(New HtmlTextWriter(lo_Html))
+        r.Output = lo_Html.ToString()
         Return r
     End Function
 
-    ' The time and expense links and a Net Bill change act on the row they are in.
+    ' The post-back name of the control pID in row pRow of the review's grid.
+    Private Shared Function RowControl(ByVal r As PageHost.Response, ByVal pRow As Integer, ByVal pID As String) As String
+        Return r.Control(Of GridView)("gridBR").Rows(pRow).FindControl(pID).UniqueID
+    End Function
+
+    ' The time, expense and write-up links and a Net Bill change, posted back, act on the row they are in; the
+    ' write-up link counts that project's entries of this review.
     <Fact>
     Public Sub ReviewRowLinksAndNetBillFindTheirRow()
         InSite("005_WebSuite", AddressOf ReviewRowLinks)
@@ -166,21 +180,23 @@ Public Class BillingPagesTests
     Private Shared Sub ReviewRowLinks()
         Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
-            Dim r = Reviewed()
-            Dim grid = r.Control(Of GridView)("gridBR")
-            Run(grid.Rows(1).FindControl("gridTimeDetails"), "OnClick", EventArgs.Empty)
-            Assert.Equal("1", r.Control(Of HiddenField)("CurrentRowIndex").Value)
-            Run(grid.Rows(0).FindControl("gridExpenseDetails"), "OnClick", EventArgs.Empty)
-            Assert.Equal("0", r.Control(Of HiddenField)("CurrentRowIndex").Value)
-            CType(grid.Rows(1).FindControl("txtAmtNextDue"), TextBox).Text = "90"
-            Run(grid.Rows(1).FindControl("txtAmtNextDue"), "OnTextChanged", EventArgs.Empty)
-            Assert.Equal("$90.00", grid.Rows(1).Cells(WebSuite.mdlWebUI.GetIndexByHeaderText(grid, "OriginalNetBill")).Text)
+            Using host As New DataHost
+                Dim r = Reviewed()
+                PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+                Assert.Equal("1", PostBack(r, RowControl(r, 1, "gridTimeDetails")).Control(Of HiddenField)("CurrentRowIndex").Value)
+                Assert.Equal("0", PostBack(r, RowControl(r, 0, "gridExpenseDetails")).Control(Of HiddenField)("CurrentRowIndex").Value)
+                host.Answer("SELECT COUNT(TEID)", "n", "3")
+                Assert.Contains("EditWUD.aspx", PostBack(r, RowControl(r, 1, "lnkWUD")).Output)
+                Assert.Contains("BRID = '{" & CStr(PageHost.Session("BR_SessionGUID")) & "}')AND ProjectID='P-2'", host.Received())
+                Dim grid = PostBack(r, RowControl(r, 1, "txtAmtNextDue"), New NameValueCollection From {{RowControl(r, 1, "txtAmtNextDue"), "90"}}).Control(Of GridView)("gridBR")
+                Assert.Equal("$90.00", grid.Rows(1).Cells(WebSuite.mdlWebUI.GetIndexByHeaderText(grid, "OriginalNetBill")).Text)
+            End Using
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
         End Try
     End Sub
 
-    ' Processing reads back, for a ticked row, the amounts as entered and what the build gave the row.
+    ' Processing, posted back, reads for a ticked row its amounts and what the build gave the row.
     <Fact>
     Public Sub ProcessingTakesTheTickedRowsAsBuiltAndEntered()
         InSite("005_WebSuite", AddressOf ProcessingRows)
@@ -189,12 +205,9 @@ Public Class BillingPagesTests
         Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Dim r = Reviewed()
-            Dim grid = r.Control(Of GridView)("gridBR")
-            CType(grid.Rows(1).FindControl("chkBill"), CheckBox).Checked = True
-            CType(grid.Rows(1).FindControl("txtAmtNextDue"), TextBox).Text = "250"
-            Run(r.Page, "fp_ReFillArrays")
+            r = PostBack(r, "lnkProcess", New NameValueCollection From {{RowControl(r, 1, "chkBill"), "on"}})
             Assert.Equal({"0", "-1"}, Member(r.Page, "fs_Bill"))
-            Assert.Equal({"P-2", "250", "0.8", "1.1", "12", "1.2", "3", "0.3", "1", "40"},
+            Assert.Equal({"P-2", "100", "0.8", "1.1", "12", "1.2", "3", "0.3", "1", "40"},
                 {"fs_ProjID", "fs_AmtNextDue", "fs_WUD", "fs_ExpMarkup", "fs_VenServiceAmt", "fs_VenServiceTaxAmt", "fs_VenExpAmt", "fs_VenExpTaxAmt",
                  "fs_ExpensesPartOfContract", "fs_RetainagePayAmtToDate"}.Select(Function(a) CStr(Member(r.Page, a)(1))))
         Finally

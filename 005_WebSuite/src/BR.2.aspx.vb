@@ -10,9 +10,10 @@ Partial Public Class br
 
 
     ''' <summary>
-    ''' Start of every request: the session check, then the form's settings (the tax ceilings are page
-    ''' values, needed by each request that processes); on first load the review's own ID, rights,
-    ''' the user's last filters and the lock check. The dates follow the period on every load. Called
+    ''' Start of every request: the session check, then the tax ceilings (page values, needed by each
+    ''' request that builds or processes); on first load the form's other settings and its empty grid
+    ''' (a post-back keeps the grid's rows), the review's own ID, rights, the user's last filters and
+    ''' the lock check. The dates follow the period on every load. Called
     ''' from a memorized invoice (pCalledFromMI), the project named by ID is billed up to the
     ''' scheduled date, as a draft when ProcessAsDraft asks.
     ''' </summary>
@@ -25,9 +26,9 @@ Partial Public Class br
             Response.End()
         End If
         gp_AddGlobalClientVar(Page)
-        subInitiliazeForm()
+        If IsPostBack Then fp_GetCeilingTaxSettings() Else subInitiliazeForm()
         If Not IsPostBack Then
-            If Session("BR_SessionGUID") Is Nothing Then Session("BR_SessionGUID") = Guid.NewGuid()
+            If Session("BR_SessionGUID") Is Nothing Then Session("BR_SessionGUID") = Guid.NewGuid().ToString()
             gp_FillNumofGridRowsDropdown(ddRows)
             ' The view-by texts are the ones fp_GenerateBills compares, in the order fp_FillFromToAjaxText reads.
             Dim sClient As String = Session("Client_CustomLabel") & "", sProject As String = Session("gs_Project_CusLabels_0") & ""

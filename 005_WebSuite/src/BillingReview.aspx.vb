@@ -188,6 +188,7 @@ Partial Public Class br
             End Select
 
             If Not lb_OKtoContinue Then
+                Alert.Show(ls_ErrMsg, "", False, "", Me.Page.Title)
                 Exit Sub
             End If
 
