@@ -139,6 +139,26 @@ Public Class VendorBillPagesTests
         PageHost.Session("MainSecurity_VendorBill") = True
     End Sub
 
+    ' The activity and project boxes post back on focus once their full list was opened, as flagged in hidden
+    ' fields of the form that the list's click sets.
+    <Fact>
+    Public Sub VendorBillListFlagsAreInTheForm()
+        InSite("005_WebSuite", AddressOf ListFlags)
+    End Sub
+    Private Shared Sub ListFlags()
+        LogIn()
+        Dim lo_Page = PageHost.Built("VendorBills/frmVendorBills.aspx") ' its Load reaches OleDb
+        For Each ls_ID In {"gridVendorBillsItems", "pnlVBItemDetails"} ' shown or hidden, as the Load leaves them
+            CType(lo_Page.FindControl(ls_ID), WebControl).Style("display") = "none"
+        Next
+        PageHost.PreRender(lo_Page)
+        Dim ls_Markup = String.Concat(lo_Page.Form.Controls.OfType(Of LiteralControl).Select(Function(c) c.Text)) ' the form's plain markup
+        For Each ls_Box In {"txtActivity", "txtProj"}
+            Dim ls_Flag = Text.RegularExpressions.Regex.Match(CType(lo_Page.FindControl(ls_Box), TextBox).Attributes("onfocus"), "getElementById\('(\w+)'\)").Groups(1).Value
+            Assert.Contains("<input type=""hidden"" id=""" & ls_Flag & """", ls_Markup)
+        Next
+    End Sub
+
     ' The bill's bottom links are in pnlBottom: the unbilled time and expense dialog turns them off, and
     ' its close, the alert's and the unbilled message's cancel and the PO receipts' close turn them back
     ' on; the Previous Bills tab leaves Close on and Save off, the General tab turns them on again.

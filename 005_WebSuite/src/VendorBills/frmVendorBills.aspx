@@ -224,6 +224,8 @@
 <asp:HiddenField ID="hdnProdFlavor" runat="server" />
 <asp:HiddenField ID="hdnAcctDisplayType" runat="server" />
 <asp:HiddenField ID="hdnIsPaymentAplied" runat="server" />
+<input type="hidden" id="HiddnDoPostBkActivity" value="0" />
+<input type="hidden" id="HiddencDoPostBackProject" value="0" />
 <asp:Panel ID="pnlBottom" runat="server">
 <asp:LinkButton ID="lnklistProjJournal" runat="server" />
 <asp:LinkButton ID="lnkPrint" runat="server" />
