@@ -39,6 +39,7 @@
 <asp:TextBox ID="TxtMemmo" runat="server" />
 <asp:Label ID="LblCreatedBy" runat="server" />
 <asp:HiddenField ID="hdnGetNewPONumber" runat="server" />
+<input type="hidden" id="HiddencDoPostBackProject" value="0" />
 <asp:Panel ID="CommandPanel" runat="server" />
 <asp:LinkButton ID="LnlClose" runat="server" />
 <asp:Panel ID="pnlSchedule" runat="server" />
