@@ -31,14 +31,26 @@ Public Class ListBuilderTests
         Assert.Contains("'ActivityGroup' as ID   FROM ActivityGroup WHERE (IsInActive = 0 OR IsInActive IS NULL)  UNION SELECT ExpID,ExpID + ' |. ' + ExpDescription", ls_Items)
         Assert.Contains("'Expense' AS ID  FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL)  UNION SELECT XGID,XGID", ls_Items)
         Assert.EndsWith("'ExpenseGroup' as ID   FROM ExpenseGroup WHERE (IsInActive = 0 OR IsInActive IS NULL)  ORDER BY ID ASC ;", ls_Items)
-        ' The check, credit card, receivables and purchase order item boxes: the same items, no groups.
-        For Each ls_Query In {"txtBx=APTEItems&ReqObj=0&flts=true", "txtBx=19&ReqObj=0&flts=True"}
+        ' The check and credit card item boxes: the same items, no groups.
+        For Each ls_Query In {"txtBx=APTEItems&ReqObj=0&flts=true"}
             Dim ls_SQL = ListSQL(ls_Query)
             Assert.DoesNotContain("Group", ls_SQL)
             Assert.Equal(ls_Items.Substring(0, ls_Items.IndexOf(" UNION SELECT AGID")), ls_SQL.Substring(0, ls_SQL.IndexOf(" UNION ")))
             Assert.EndsWith("'Expense' AS ID  FROM Expense WHERE (IsInActive = 0 OR IsInActive IS NULL)  ORDER BY ID ASC ;", ls_SQL)
         Next
         Assert.Contains("'1' & ' |. ' & AC_BillRate", ListSQL("txtBx=Items&flts=True", "JET"))
+    End Sub
+
+    <Fact>
+    Public Sub PurchaseOrderItemsAndReferenceNumbersAreTheirPagesLists()
+        ' The purchase order and vendor bill pages read "ID |. description |. Service/Expense |. cost rate".
+        Dim ls_Items = ListSQL("txtBx=19&ReqObj=0&flts=True")
+        Assert.StartsWith("SELECT Activity.ActivityID + ' |. ' + Activity.ActivityDescription + ' |. ' + 'Service' + ' |. ' + CONVERT(VARCHAR(40),ISNULL(Activity.AC_CostRate,0)) as ID FROM Activity", ls_Items)
+        Assert.Contains(" UNION SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + 'Expense' + ' |. ' + CONVERT(VARCHAR(40),ISNULL(Expense.ExpCost,0)) AS ID", ls_Items)
+        ' The payment page's reference numbers: the field it sends, its employee control, no invoice paid in full.
+        Dim ls_Refs = ListSQL("txtBx=30&pReferenceField=RFNumber")
+        Assert.StartsWith("SELECT MAX([RFNumber]) as ID FROM TransactionTable INNER JOIN (SELECT ControlID FROM EmployeeControl WHERE  ControlType = 1 AND EmployeeControl.EmployeeID = 'E01') EC ", ls_Refs)
+        Assert.EndsWith("HAVING (SUM(TransactionPayAmtApplied) IS NULL OR (SUM(TransactionInvBillAmt) - SUM(TransactionPayAmtApplied)) > 0) ORDER BY ID;", ls_Refs)
     End Sub
 
     <Fact>

@@ -147,6 +147,17 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
     Private Sub fp_FillActExpItems()
         Dim ldt_table As New DataTable
+        ldt_table = gf_GetDataTable(Session("CnGlobal"), ActExpItemsSQL(chkFilters.Checked), 1, 50, 1000, True)
+        Session("ActivityExpenseTableAjx") = ldt_table
+    End Sub
+
+    ''' <summary>
+    ''' The services and expenses a purchase order line can take, each as "ID |. description |.
+    ''' Service/Expense |. cost rate"; with pFilters the user's saved activity and expense filters.
+    ''' ListHandler's list POActExp takes it too.
+    ''' </summary>
+    Friend Shared Function ActExpItemsSQL(ByVal pFilters As Boolean) As String
+        Dim Session As System.Web.SessionState.HttpSessionState = HttpContext.Current.Session
         Dim ls_ActFiltStr As String
         Dim ls_Act As String
         Dim ls_ExpFiltStr As String
@@ -173,7 +184,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         ls_ActFiltStr = gf_GetSettings(Session("cnGlobal"), "ACTIVITY_FILTERS", "", True, UCase(Session("gs_UserID")))
         ' The stored filter is inserted verbatim into IN (...), so it must already be a
         ' comma-separated list of quoted IDs.
-        If chkFilters.Checked = True Then
+        If pFilters = True Then
             If ls_ActFiltStr <> "" Then
                 ls_Act = ls_Act & " AND Activity.ActivityID IN (" & ls_ActFiltStr & ") "
             End If
@@ -201,15 +212,14 @@ Partial Public Class PurchaseOrder_PurchaseOrder
         End If
 
         ls_ExpFiltStr = gf_GetSettings(Session("cnGlobal"), "EXPENSE_FILTERS", "", True, UCase(Session("gs_UserID")))
-        If chkFilters.Checked = True Then
+        If pFilters = True Then
             If ls_ExpFiltStr <> "" Then
                 ls_Exp = ls_Exp & " AND Expense.ExpID IN (" & ls_ExpFiltStr & ") "
             End If
         End If
 
-        ldt_table = gf_GetDataTable(Session("CnGlobal"), ls_Act & ls_Exp, 1, 50, 1000, True)
-        Session("ActivityExpenseTableAjx") = ldt_table
-    End Sub
+        Return ls_Act & ls_Exp
+    End Function
     Public Sub fp_NewMode()
 
         ChkIsActive.Attributes.Remove("onclick")

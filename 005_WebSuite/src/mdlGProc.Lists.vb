@@ -165,13 +165,13 @@ Partial Public Module mdlGProc
 
             Case "INVNUM", "REFNUM", "PROJECTINVOICES"
                 ' The invoice review's final invoice numbers; the payment page's reference numbers
-                ' (the reference field it sends, RFNumber or ReferenceNum) and each project's
+                ' (the reference field it sends, with its employee control) and each project's
                 ' invoices written in the same form.
                 If pTableName = "INVNUM" Then
                     lsSQL = InvReview.InvoiceNumbersSQL(False)
                 ElseIf pTableName = "REFNUM" Then
-                    Dim lsField As String = If(UCase(rq.Params("pReferenceField") & "") = "RFNUMBER", "RFNumber", "ReferenceNum")
-                    lsSQL = " SELECT Distinct(" & lsField & ") AS ID From TransactionTable WHERE " & lsField & " IS NOT NULL AND ((IsDraft = 0) Or (IsDraft Is Null)) ORDER BY " & lsField & ";"
+                    lsSQL = BQENUMS.BL_Payments_Queries.ReferenceNumbersSQL(rq.Params("pReferenceField") & "", s("giPayment_SkipEmployeeControl"), pUserID)
+                    lsOrder = " ORDER BY ID;"
                 Else
                     lsSQL = "SELECT TransactionInvNum" & If(jet, " & ' |. ' & ", " + ' |. ' + ") & "ProjectID AS ID FROM TransactionTable WHERE TransactionInvNum <> '0' AND ((IsDraft = 0) Or (IsDraft Is Null)) "
                     lsFilterKey = "PROJ_FILTERS" : lsFilterField = "ProjectID"
@@ -193,12 +193,18 @@ Partial Public Module mdlGProc
                     lsSQL = PayVendorBills.BillNumbersSQL().Replace(" Order by ", " ORDER BY ")
                 End If
 
-            Case "Items", "APTEItems", "POActExp"
+            Case "POActExp"
+                ' The purchase order page's services and expenses ("ID |. description |.
+                ' Service/Expense |. cost rate"), which the vendor bill page's list has too.
+                lsSQL = PurchaseOrder_PurchaseOrder.ActExpItemsSQL(FiltersOn)
+                lsOrder = " ORDER BY ID ASC ;"
+
+            Case "Items", "APTEItems"
                 ' The engine's GetItems on its default path: active activities and expenses
                 ' ("ID |. description |. 1/0 |. rate |. taxes |. markup |. B/NB |. kind") with
                 ' the saved activity and expense filters. Items (the allocations page) also lists
-                ' the groups; the check, credit card, receivables and purchase order item boxes
-                ' take the list without them, as their pages' own lists do.
+                ' the groups; the check and credit card item boxes take the list without them,
+                ' as their pages' own lists do.
                 Dim lsAF As String = If(FiltersOn, lf_SavedFilter(CN, "ACTIVITY_FILTERS", pUserID), "")
                 Dim lsEF As String = If(FiltersOn, lf_SavedFilter(CN, "EXPENSE_FILTERS", pUserID), "")
                 lsSQL = AJAXEngine.GetDataTables.ItemActivitiesSQL(jet)

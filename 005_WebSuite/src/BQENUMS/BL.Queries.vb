@@ -752,17 +752,26 @@ Public MustInherit Class BL_Payments_Queries
 	' -> Get reference numbers
 	'################################
 	Protected Function GenerateQuery_GetReferenceNumbers() As String
-		m_Query = New System.Text.StringBuilder
-		If m_ReferenceField <> "" Then
+		Return ReferenceNumbersSQL(m_ReferenceField, m_SkipEmployeeControl, m_EmployeeID)
+	End Function
+
+	''' <summary>
+	''' The reference numbers (column pReferenceField, else ReferenceNum) of the invoices not paid in
+	''' full; unless pSkipEmployeeControl, only those on pEmployeeID's projects. ListHandler's list
+	''' REFNUM takes it too.
+	''' </summary>
+	Friend Shared Function ReferenceNumbersSQL(ByVal pReferenceField As String, ByVal pSkipEmployeeControl As Boolean, ByVal pEmployeeID As String) As String
+		Dim m_Query As New System.Text.StringBuilder
+		If pReferenceField <> "" Then
 			' MAX picks one reference per invoice, because the rows are grouped by invoice number
 			' below. The column name comes from ReferenceMethod and is bracket-quoted.
-			m_Query.Append("SELECT MAX(" & SqlName(m_ReferenceField) & ") as ID FROM TransactionTable")
+			m_Query.Append("SELECT MAX(" & SqlName(pReferenceField) & ") as ID FROM TransactionTable")
 		Else
 			m_Query.Append("SELECT MAX(ReferenceNum) as ID FROM TransactionTable")
 		End If
 
-		If m_SkipEmployeeControl = False Then
-			m_Query.Append(" INNER JOIN (SELECT ControlID FROM EmployeeControl WHERE  ControlType = 1 AND EmployeeControl.EmployeeID = '" & SqlText(m_EmployeeID) & "') EC ")
+		If pSkipEmployeeControl = False Then
+			m_Query.Append(" INNER JOIN (SELECT ControlID FROM EmployeeControl WHERE  ControlType = 1 AND EmployeeControl.EmployeeID = '" & SqlText(pEmployeeID) & "') EC ")
 			m_Query.Append(" ON TransactionTable.ProjectID = EC.ControlID ")
 		End If
 
