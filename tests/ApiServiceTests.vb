@@ -46,6 +46,17 @@ Public Class ApiServiceTests
         Assert.Equal("17", v.StringDataValue)
     End Sub
 
+    <Fact>
+    Public Sub UnknownEmployeeHasNoAttributes()
+        ' The data host has no row for the employee.
+        Using host As New DataHost
+            Dim sServer = host.ConnectString.Split(";"c)(0).Substring("Data Source=".Length)
+            Dim v = Service.GetEmployeeAttributes(String.Join("|]", {Enc.EncryptData(sServer), Enc.EncryptData("BQWEBIS"), Enc.EncryptData("u"), Enc.EncryptData("p"), ""}), "NOONE")
+            Assert.Equal("Success", v.Message)
+            Assert.Equal("", v.StringDataValue)
+        End Using
+    End Sub
+
 End Class
 
 ' The service as the running program serves it at /API.

@@ -353,7 +353,7 @@ exitCmdLogin:
 
             Dim strEmployeeAttributes As String = Nothing
             strEmployeeAttributes = clsGlobalProc.gf_getEmployeeAttributes(pEmpID, cnGlobal)
-            employeeAttributesResult.StringDataValue = strEmployeeAttributes.ToString
+            employeeAttributesResult.StringDataValue = strEmployeeAttributes & ""
             employeeAttributesResult.Message = "Success"
         Catch ex As System.Exception
             clsGlobalProc.LogError(ex, False, "")
