@@ -55,4 +55,15 @@ Public Class WebSuiteRightsTests
         Assert.Contains("You do not have permission to use this screen.", Open("ChartofAccounts/ChartofAccounts.aspx").Output)
     End Sub
 
+    ' A screen opened with no session sends to the log-in with its whole address to come back to.
+    <Fact>
+    Public Sub LogInIsToldTheWholeAddress()
+        InSite("005_WebSuite", AddressOf WholeAddress)
+    End Sub
+    Private Shared Sub WholeAddress()
+        PageHost.Session.Clear()
+        Dim ls_To = Open("TimeExpense/TC1_AJAX.aspx?id=T1&DateFrom=1/1/2026&DateTo=1/7/2026").RedirectLocation
+        Assert.EndsWith("/TC1_AJAX.aspx?id=T1&DateFrom=1/1/2026&DateTo=1/7/2026", Web.HttpUtility.ParseQueryString(ls_To.Substring(ls_To.IndexOf("?"c) + 1))("returnurl"))
+    End Sub
+
 End Class

@@ -239,7 +239,7 @@ Partial Module mdlGProc
                 If Not gf_ValidateViewState(ViewState("UserID"), ViewState("UserPwd")) Then
                     If Not HttpContext.Current.Request.Item("ID") = "" Then
                         Dim currentURL = HttpContext.Current.Request.RawUrl
-                        HttpContext.Current.Response.Redirect("../Default.aspx?returnurl=" + currentURL)
+                        HttpContext.Current.Response.Redirect("../Default.aspx?returnurl=" + HttpUtility.UrlEncode(currentURL))
                     Else
                         'Code to redirect to Unauthorized page
 
