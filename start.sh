@@ -33,13 +33,23 @@ http {
   client_body_temp_path $RUN/tmp; fastcgi_temp_path $RUN/tmp; proxy_temp_path $RUN/tmp;
   uwsgi_temp_path $RUN/tmp; scgi_temp_path $RUN/tmp;
   client_max_body_size 50m;
+  # Each application's own folder, where Mono looks for a folder's default page (/ReportCenter/ -> Default.aspx).
+  map \$uri \$script_file {
+    ~^/ReportCenter(?<path>/.*) "$ROOT/006_ValreLio/src\$path";
+    ~^/Admin(?<path>/.*) "$ROOT/003_WebSuiteAdmin/src\$path";
+    ~^/API(?<path>/.*) "$ROOT/001_BQWCFAPI/src\$path";
+    ~^/HostService(?<path>/.*) "$ROOT/stubs\$path";
+    default "$ROOT/005_WebSuite/src\$uri";
+  }
   server {
     listen 127.0.0.1:$PORT;
     root $ROOT/005_WebSuite/src;
     location / {
       include /etc/nginx/fastcgi_params;
+      # Mono's redirects (a folder asked for without its /) are built on HTTP_HOST: keep the port in it.
+      fastcgi_param HTTP_HOST \$host:\$server_port;
       fastcgi_param PATH_INFO "";
-      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+      fastcgi_param SCRIPT_FILENAME \$script_file;
       fastcgi_pass 127.0.0.1:$FCGI_PORT;
     }
   }
