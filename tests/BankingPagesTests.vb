@@ -1,5 +1,4 @@
 Imports System.Collections.Specialized
-Imports System.Data
 Imports System.IO
 Imports System.Reflection
 Imports System.Web

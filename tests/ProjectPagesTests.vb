@@ -1,5 +1,4 @@
 Imports System.Collections.Specialized
-Imports System.Data
 Imports System.Web
 Imports System.Web.UI.WebControls
 Imports Xunit

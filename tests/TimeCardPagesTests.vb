@@ -1,5 +1,4 @@
 Imports System.Collections.Specialized
-Imports System.Data
 Imports System.Reflection
 Imports System.Threading
 Imports System.Web

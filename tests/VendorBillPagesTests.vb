@@ -1,4 +1,3 @@
-Imports System.Data
 Imports System.Reflection
 Imports System.Web
 Imports System.Web.UI

@@ -149,7 +149,6 @@ Public Class WebUITests
         Dim lo_Context As New HttpContext(New HttpRequest("t.aspx", "http://localhost/t.aspx", ""), New HttpResponse(lo_Out))
         lo_Context.Handler = lo_Page
         HttpContext.Current = lo_Context
-        Assert.NotNull(HttpContext.Current)
         Try
             pAction(lo_Page)
             lo_Form.RenderControl(New HtmlTextWriter(lo_Out))
