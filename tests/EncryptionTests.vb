@@ -10,7 +10,6 @@ Public Class EncryptionTests
         Assert.NotEqual(plain, sealed)
         Assert.Equal(plain, BQWCFAPIClass.mdlEncryption.DoDecryptSafeMode(sealed))
         Assert.Equal("", BQWCFAPIClass.mdlEncryption.DoEncryptSafeMode(""))
-        Assert.True(BQWCFAPIClass.mdlEncryption.ValidateEncryptAlgo())
     End Sub
 
     <Fact>

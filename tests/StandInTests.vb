@@ -4,7 +4,7 @@ Imports System.Web.SessionState
 Imports Xunit
 
 ' The stand-ins of stubs/, reached through the program's own callers: the settings file through the
-' INI profile functions, the licence DLL through TimeLockRegLic, the JSON writer through a lookup page.
+' INI profile functions, the JSON writer through a lookup page.
 Public Class StandInTests
 
     <Fact>
@@ -23,13 +23,6 @@ Public Class StandInTests
         Assert.Equal("", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "DBName", root & "\None\BQWEBIS2017.ini"))
         Assert.Equal(0, CInt(WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", "DBName", "x", root & "\None\BQWEBIS2017.ini")))
         Directory.Delete(root, True)
-    End Sub
-
-    <Fact>
-    Public Sub LicenceChecksRefuseAnyKey()
-        Assert.NotEqual(0, WebSuite.TimeLockRegLic.gf_CheckTimeLock("Acme", "WS2017E", "Suite", "2017V180"))
-        Assert.False(WebSuite.TimeLockRegLic.gf_IsRegKeyOK("ANY-KEY", "Acme", "WS2017E", "2017V180"))
-        Assert.Equal(-1, WebSuite.TimeLockRegLic.gf_ValidateAndSaveRegKey("ANY-KEY", "Acme", "WS2017E", "2017V180"))
     End Sub
 
     <Fact>

@@ -7,8 +7,8 @@ Public Class WebSuiteSharedTests
 
     <Fact>
     Public Sub SettingsValueWrittenByAdminSiteIsReadByWebSuite()
-        ' The admin site and the service class seal INI values with the legacy cipher; the web suite opens them.
-        Dim sealed = BQWCFAPIClass.clsBRINOMEXEncryption.DoLegacyEncrypt("Pa55word")
+        ' The admin site seals INI values with its own cipher; the web suite opens them.
+        Dim sealed = Run(New WebSuiteAdmin.frmNewdatabase, "DoEncrypt", "Pa55word")
         Assert.Equal("Pa55word", BQWCFAPIClass.mdlEncryption.DoDecrypt(sealed))
     End Sub
 
