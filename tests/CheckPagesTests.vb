@@ -7,117 +7,65 @@ Imports Xunit
 ' The accounts payable check pages of 005 (issue 12): write checks, print checks, pay bills, AP register.
 Public Class CheckPagesTests
 
-    ' A grid row's controls, as the grid's template column holds them (type from the ID's prefix).
-    Private Class RowTemplate
-        Implements ITemplate
-        Private ReadOnly fIDs() As String
-        Public Sub New(ByVal ParamArray pIDs() As String)
-            fIDs = pIDs
-        End Sub
-        Public Sub InstantiateIn(ByVal container As Control) Implements ITemplate.InstantiateIn
-            For Each id In fIDs
-                Dim c As Control = If(id.StartsWith("chk"), New CheckBox, If(id.StartsWith("hdn"), New HiddenField, If(id.StartsWith("dd"), CType(New DropDownList, Control), New TextBox)))
-                c.ID = id
-                container.Controls.Add(c)
-            Next
-        End Sub
-    End Class
-
-    Private Shared Function TemplateGrid(ByVal pColumns As Integer, ByVal ParamArray pIDs() As String) As GridView
-        Dim grid As New GridView With {.AutoGenerateColumns = False}
-        grid.Columns.Add(New TemplateField With {.ItemTemplate = New RowTemplate(pIDs)})
-        For i = 2 To pColumns
-            grid.Columns.Add(New TemplateField)
-        Next
-        Return grid
-    End Function
-
-    Private Class WriteChecksPage
-        Inherits WebSuite.APWriteChecks
-        Public Sub New()
-            DeclareControls(Me, GetType(WebSuite.APWriteChecks))
-            gridItems = TemplateGrid(13, "txtItemID", "txtDescription", "txtProjectID", "txtQuantity", "txtCost", "chkBillable", "hdnExpenseAccountID", "ddItemClass", "hdnItemType", "hdnItemOperationMode")
-        End Sub
-        Public ReadOnly Property Items As GridView
-            Get
-                Return gridItems
-            End Get
-        End Property
-        Public ReadOnly Property State As StateBag
-            Get
-                Return ViewState
-            End Get
-        End Property
-    End Class
-
+    ' The Add link of a write checks item row: the row's amount is quantity times cost, rounded half away
+    ' from zero, and a new row is added.
     <Fact>
     Public Sub WriteChecksItemLineAmountIsQuantityTimesCostRoundedHalfAwayAndANewLineIsAdded()
-        Dim context = NewContext("http://127.0.0.1/AccountsPayable/WriteChecks.aspx")
-        Try
-            context.Session("DecimalPlacesForAmounts") = 2
-            WebSuite.mdlGProc.gs_decChar = "."
-            Dim items As New DataTable
-            For Each c In {"ItemID", "ItemDescription", "ProjectID", "Account", "CLassID", "ItemType", "Mode"}
-                items.Columns.Add(c)
-            Next
-            items.Columns.Add("ItemQuantity", GetType(Decimal)) : items.Columns.Add("ItemCost", GetType(Decimal)) : items.Columns.Add("ItemAmount", GetType(Decimal))
-            items.Columns.Add("ItemBillable", GetType(Boolean)) : items.Columns.Add("ItemRecordID", GetType(Guid))
-            items.Rows.Add("EXP", "", "", "", DBNull.Value, "Expense", "Edit", 0, 0, 0, False, Guid.NewGuid)
-            Dim page As New WriteChecksPage
-            page.Items.DataSource = items
-            page.Items.DataBind()
-            DirectCast(page.Items.Rows(0).FindControl("txtQuantity"), TextBox).Text = "3"
-            DirectCast(page.Items.Rows(0).FindControl("txtCost"), TextBox).Text = "2.675"
-            DirectCast(page.Items.Rows(0).FindControl("hdnItemOperationMode"), HiddenField).Value = "Edit"
-            page.State("fdt_ItemsSource") = items
-
-            Run(page, "AddNewItemRow", True)
-
-            Dim saved = DirectCast(page.State("fdt_ItemsSource"), DataTable)
-            Assert.Equal(8.03D, saved.Rows(0)("ItemAmount"))
-            Assert.Equal(2, saved.Rows.Count)
-            Assert.Equal("Add", saved.Rows(1)("Mode"))
-            Assert.Equal(2, page.Items.Rows.Count)
-        Finally
-            HttpContext.Current = Nothing
-        End Try
+        InSite("005_WebSuite", AddressOf ItemLineAdded)
+    End Sub
+    Private Shared Sub ItemLineAdded()
+        PageHost.LogIn()
+        PageHost.Session("DecimalPlacesForAmounts") = 2
+        Dim items As New DataTable
+        For Each c In {"ItemID", "ItemDescription", "ProjectID", "Account", "CLassID", "ItemType", "Mode"}
+            items.Columns.Add(c)
+        Next
+        items.Columns.Add("ItemQuantity", GetType(Decimal)) : items.Columns.Add("ItemCost", GetType(Decimal)) : items.Columns.Add("ItemAmount", GetType(Decimal))
+        items.Columns.Add("ItemBillable", GetType(Boolean)) : items.Columns.Add("ItemRecordID", GetType(Guid))
+        items.Rows.Add("EXP", "", "", "", DBNull.Value, "Expense", "Edit", 0, 0, 0, False, Guid.NewGuid)
+        Dim lo_Page = PageHost.Built("AccountsPayable/WriteChecks.aspx")
+        Dim lo_Grid = CType(lo_Page.FindControl("gridItems"), GridView)
+        lo_Grid.DataSource = items
+        lo_Grid.DataBind()
+        CType(Run(lo_Page, "get_ViewState"), StateBag)("fdt_ItemsSource") = items
+        CType(lo_Grid.Rows(0).FindControl("txtQuantity"), TextBox).Text = "3"
+        CType(lo_Grid.Rows(0).FindControl("txtCost"), TextBox).Text = "2.675"
+        Dim lo_Add = CType(lo_Grid.Rows(0).FindControl("lnkNewItem"), LinkButton)
+        Run(lo_Add, "OnCommand", New CommandEventArgs(lo_Add.CommandName, lo_Add.CommandArgument))
+        Assert.Equal(8.03D, items.Rows(0)("ItemAmount"))
+        Assert.Equal(2, items.Rows.Count)
+        Assert.Equal("Add", items.Rows(1)("Mode"))
+        Assert.Equal(2, lo_Grid.Rows.Count)
     End Sub
 
-    Private Class PrintChecksPage
-        Inherits WebSuite.PrintChecks
-        Public Sub New()
-            DeclareControls(Me, GetType(WebSuite.PrintChecks))
-            gridChecks = TemplateGrid(1, "chkSelected", "txtCheckNum")
-        End Sub
-        Public Function Tick(ByVal pFirstNumber As String, ByVal pChecks As DataTable, ByVal ParamArray pSelected() As Boolean) As GridView
-            gridChecks.DataSource = pChecks
-            gridChecks.DataBind()
-            For i = 0 To pSelected.Length - 1
-                DirectCast(gridChecks.Rows(i).FindControl("chkSelected"), CheckBox).Checked = pSelected(i)
-            Next
-            txtCheckNumber.Text = pFirstNumber
-            ViewState("CheckDetails") = pChecks
-            chkSelected_CheckedChanged(Nothing, EventArgs.Empty)
-            Return gridChecks
-        End Function
-    End Class
-
+    ' Ticking checks numbers the ticked ones on from the first number.
     <Fact>
     Public Sub PrintChecksNumbersTheSelectedChecksOnFromTheFirstNumber()
-        NewContext("http://127.0.0.1/AccountsPayable/PrintChecks.aspx")
-        Try
-            Dim checks As New DataTable
-            checks.Columns.Add("SEL", GetType(Integer)) : checks.Columns.Add("CheckNum")
-            For i = 1 To 3
-                checks.Rows.Add(0, DBNull.Value)
-            Next
-            Dim grid = New PrintChecksPage().Tick("1001", checks, True, False, True)
-            Assert.Equal({"1001", "", "1002"}, From r In grid.Rows.Cast(Of GridViewRow)() Select DirectCast(r.FindControl("txtCheckNum"), TextBox).Text)
-            Assert.Equal({"1", "0", "1"}, From r In checks.Rows.Cast(Of DataRow)() Select v = r("SEL").ToString)
-            Assert.Equal({"1001", "", "1002"}, From r In checks.Rows.Cast(Of DataRow)() Select v = r("CheckNum").ToString)
-        Finally
-            HttpContext.Current = Nothing
-        End Try
+        InSite("005_WebSuite", AddressOf ChecksNumbered)
+    End Sub
+    Private Shared Sub ChecksNumbered()
+        PageHost.LogIn()
+        Dim checks As New DataTable
+        For Each c In {"CheckNum", "CheckDate", "PayeeFullName", "Amount"}
+            checks.Columns.Add(c)
+        Next
+        checks.Columns.Add("SEL", GetType(Integer))
+        For i = 1 To 3
+            checks.Rows.Add(DBNull.Value, "1/5/2026", "V" & i, "10", 0)
+        Next
+        Dim lo_Page = PageHost.Built("AccountsPayable/PrintChecks.aspx")
+        Dim lo_Grid = CType(lo_Page.FindControl("gridChecks"), GridView)
+        lo_Grid.DataSource = checks
+        lo_Grid.DataBind()
+        CType(Run(lo_Page, "get_ViewState"), StateBag)("CheckDetails") = checks
+        CType(lo_Page.FindControl("txtCheckNumber"), TextBox).Text = "1001"
+        For Each i In {0, 2}
+            CType(lo_Grid.Rows(i).FindControl("chkSelected"), CheckBox).Checked = True
+        Next
+        Run(lo_Grid.Rows(2).FindControl("chkSelected"), "OnCheckedChanged", EventArgs.Empty)
+        Assert.Equal({"1001", "", "1002"}, From r In lo_Grid.Rows.Cast(Of GridViewRow)() Select CType(r.FindControl("txtCheckNum"), TextBox).Text)
+        Assert.Equal({"1", "0", "1"}, From r In checks.Rows.Cast(Of DataRow)() Select v = r("SEL").ToString)
+        Assert.Equal({"1001", "", "1002"}, From r In checks.Rows.Cast(Of DataRow)() Select v = r("CheckNum").ToString)
     End Sub
 
     <Fact>

@@ -19,48 +19,23 @@ Public Class ExpensePagesTests
         Return context
     End Function
 
-    Private Class ExpenseLogPage
-        Inherits WebSuite.EL1
-        Public Sub New()
-            DeclareControls(Me, GetType(WebSuite.EL1))
-            cmbViewBy.Items.Add("Employee") : cmbViewBy.Items.Add("Project") : cmbViewBy.Items.Add("Vendor")
-            For i = 0 To 25 ' the markup's columns; 15 is the foreign amount
-                gridEL.Columns.Add(New BoundColumn With {.DataField = If(i = 15, "ForeignAmount", "C" & i)})
-            Next
-        End Sub
-        Public ReadOnly Property Grid As DataGrid
-            Get
-                Return gridEL
-            End Get
-        End Property
-        Public ReadOnly Property EmployeeLabel As String
-            Get
-                Return lblEmpProj.Text
-            End Get
-        End Property
-        Public ReadOnly Property RowsOffered As Integer
-            Get
-                Return ddRows.Items.Count
-            End Get
-        End Property
-    End Class
-
     <Fact>
     Public Sub ExpenseLogOpensWithTheUsersSecuritySettingsAndLabels()
-        Dim context = LoggedIn("http://127.0.0.1/TimeExpense/EL1.aspx")
-        Try
-            Dim page As New ExpenseLogPage
-            CType(page, IHttpHandler).ProcessRequest(context)
-            Assert.True(context.Session("giELAllowUpdate"))
-            Assert.Equal("ORDER BY ELDate ", context.Session("EL_OrderByEL"))
-            Assert.Equal("TimeExpense/EL1.aspx", context.Session("ReturnURL"))
-            Assert.Equal("Job ID", page.Grid.Columns(4).HeaderText)
-            Assert.Equal("Staff:", page.EmployeeLabel)
-            Assert.True(page.RowsOffered > 0)
-            Assert.False(page.Grid.Visible) ' no employee chosen yet: the message instead of the list
-        Finally
-            HttpContext.Current = Nothing
-        End Try
+        InSite("005_WebSuite", AddressOf ExpenseLogOpens)
+    End Sub
+    Private Shared Sub ExpenseLogOpens()
+        PageHost.LogIn()
+        PageHost.Session("gs_UserID") = "SUPERVISOR"
+        PageHost.Session("gs_Employee_CusLabels_0") = "Staff"
+        PageHost.Session("gs_Project_CusLabels_0") = "Job"
+        Dim r = Open("TimeExpense/EL1.aspx")
+        Assert.True(PageHost.Session("giELAllowUpdate"))
+        Assert.Equal("ORDER BY ELDate ", PageHost.Session("EL_OrderByEL"))
+        Assert.Equal("TimeExpense/EL1.aspx", PageHost.Session("ReturnURL"))
+        Assert.Equal("Job ID", r.Control(Of DataGrid)("gridEL").Columns(4).HeaderText)
+        Assert.Equal("Staff:", r.Control(Of Label)("lblEmpProj").Text)
+        Assert.True(r.Control(Of DropDownList)("ddRows").Items.Count > 0)
+        Assert.False(r.Control(Of DataGrid)("gridEL").Visible) ' no employee chosen yet: the message instead of the list
     End Sub
 
     Private Class AllocationPage
