@@ -234,20 +234,29 @@ Public Class BillingPagesTests
         Assert.Contains("Invoice updated successfully!", lo_Html.ToString())
     End Sub
 
-    ' Processing a due schedule writes back the frequency counter, which it reads from cell 16.
+    ' Processing a due schedule writes back its frequency counter (cell 16) as the schedule's process counter.
     <Fact>
     Public Sub MemorizedListWritesBackTheFrequencyCounter()
         InSite("005_WebSuite", AddressOf ListCounter)
     End Sub
     Private Shared Sub ListCounter()
-        LogIn()
-        Dim grid = Open("Billing/MemorizedInvoicesList.aspx").Control(Of DataGrid)("gridMI")
-        grid.DataSource = Schedules("RecurringID", Guid.NewGuid().ToString(), "InvoiceNumber", "INV 7", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",
-            "Frequency", "Monthly", "Description", "d", "ScheduledDate", "1/31/2026", "ProcessAsDraft", "False", "BQTableID", "0", "AlertType", "1",
-            "TransactionOption", "1", "NextInvNo", "", "RecMemo", "", "UseMemoOnInvoice", "False", "ProcessCounter", "30", "StartDate", "1/1/2026",
-            "FrequencyCounter", "31", "TransactionID", Guid.NewGuid().ToString())
-        grid.DataBind()
-        Assert.Equal("31", grid.Items(0).Cells(16).Text)
+        Using host As New DataHost
+            LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection()
+            Dim r = Open("Billing/MemorizedInvoicesList.aspx") ' the data host holds no schedules
+            Dim ls_ID = Guid.NewGuid().ToString()
+            Dim grid = r.Control(Of DataGrid)("gridMI")
+            grid.DataSource = Schedules("RecurringID", ls_ID, "InvoiceNumber", "R 7", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",
+                "Frequency", "Monthly", "Description", "d", "ScheduledDate", "1/31/2026", "ProcessAsDraft", "False", "BQTableID", "1", "AlertType", "1",
+                "TransactionOption", "1", "NextInvNo", "", "RecMemo", "", "UseMemoOnInvoice", "False", "ProcessCounter", "30", "StartDate", "1/1/2026",
+                "FrequencyCounter", "31", "TransactionID", Guid.NewGuid().ToString())
+            grid.DataBind()
+            CType(grid.Items(0).FindControl("chkB"), CheckBox).Checked = True
+            host.Answer("PayID IS NULL", "ProjectID") ' the retainer invoice to copy: none
+            Run(r.Control(Of LinkButton)("lnkProcess"), "OnClick", EventArgs.Empty)
+            Assert.Contains("UPDATE RecurringSchedules SET ProcessCounter =  31 WHERE RecurringID= '{" & ls_ID & "}' AND ProcessCounter <=31;", host.Received())
+        End Using
     End Sub
 
     ' The chosen invoice's attachments are opened under its number, as invoices file them.
