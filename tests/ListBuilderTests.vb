@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports System.Web
 Imports Xunit
 
@@ -41,17 +42,76 @@ Public Class ListBuilderTests
         Assert.Contains("'1' & ' |. ' & AC_BillRate", ListSQL("txtBx=Items&flts=True", "JET"))
     End Sub
 
+    ' The columns a list hands its page, in order (each item of its first SELECT, by alias or name), the ID
+    ' column with the field it starts with, the key the page takes from the chosen row.
+    Private Shared Function Columns(ByVal pSQL As String) As String
+        Dim ls_List = Regex.Match(pSQL & "", "^\s*SELECT\s+(DISTINCT\s+)?(.*?)\s+FROM\s", RegexOptions.IgnoreCase Or RegexOptions.Singleline).Groups(2).Value
+        Dim lo_Names As New List(Of String), li_Depth = 0, li_Start = 0
+        For k = 0 To ls_List.Length
+            If k = ls_List.Length OrElse (ls_List(k) = ","c AndAlso li_Depth = 0) Then
+                Dim ls_Item = ls_List.Substring(li_Start, k - li_Start)
+                Dim ls_Name = Regex.Match(ls_Item, "(\[[^\]]*\]|\w+)\s*$").Value.Trim("[] ".ToCharArray())
+                If ls_Name = "ID" Then ls_Name &= "=" & Regex.Match(ls_Item, "\b\w+\b(?!\s*[(.])").Value
+                lo_Names.Add(ls_Name)
+                li_Start = k + 1
+            Else
+                li_Depth += If(ls_List(k) = "("c, 1, If(ls_List(k) = ")"c, -1, 0))
+            End If
+        Next
+        Return String.Join(",", lo_Names)
+    End Function
+
     <Fact>
     Public Sub EveryListListHandlerAsksForIsBuilt()
-        Dim lo_Requests = New List(Of String) From {"1&ReqObj=0", "1&ReqObj=1", "1&ReqObj=2", "2&ReqObj=0", "2&ReqObj=1", "2&ReqObj=3", "Reports&ReqObj=Client"}
-        For i = 3 To 28 : lo_Requests.Add(CStr(i)) : Next
-        For i = 0 To 5 : lo_Requests.Add("29&ReqObj=" & i) : Next
-        lo_Requests.AddRange({"30", "31", "32", "33", "34", "35", "40", "TEELIncomeExpenseAccountID", "DepositAccountAP", "BankAccountAP", "PayeeOrderAP",
-            "PreviousChecksAP", "WriteCheckBankAccountAP", "DepositorsAP", "ReconciliationAccountsAP", "TEELClass", "Items", "PONumbersWithID", "BillNoAP",
-            "APTEItems", "GETPROJECTSWITHALLOCATION", "BankAccountTransferFunds", "BankAccountEnterCredits", "ProjectsEnterCredits", "PreviousCCAP"})
-        For Each ls_Request In lo_Requests
-            Dim ls_SQL = ListSQL("txtBx=" & ls_Request)
-            Assert.True(ls_SQL IsNot Nothing AndAlso ls_SQL.ToUpper.Contains("SELECT ") AndAlso ls_SQL.ToUpper.Contains(" FROM "), "txtBx=" & ls_Request & " built no list")
+        InSite("005_WebSuite", AddressOf EveryList)
+    End Sub
+    Private Shared Sub EveryList()
+        ' Each list's columns, and the requests (txtBx, ReqObj) that ask for it.
+        Dim lo_Lists As New Dictionary(Of String, String()) From {
+            {"ID=EmployeeID,EmpLName,EmpFName,EmpMI", {"1&ReqObj=0", "1&ReqObj=2", "2&ReqObj=1", "28"}},
+            {"ID=ProjectID,ProjectName,ClientID,EmployeeID", {"1&ReqObj=1", "2&ReqObj=0", "17", "22"}},
+            {"ID=EmployeeID", {"2&ReqObj=3", "27", "29&ReqObj=0", "29&ReqObj=2", "32"}},
+            {"IDNAME,ID=ClientID,Name", {"Reports&ReqObj=Client", "5"}},
+            {"ActivityID,ID=ActivityID", {"3", "19", "23", "29&ReqObj=4", "33", "Items", "APTEItems"}},
+            {"ExpID,ID=ExpID", {"4", "24", "29&ReqObj=5"}},
+            {"ID=EGID", {"6", "26"}},
+            {"ID=AGID", {"7"}},
+            {"ID=XGID", {"8"}},
+            {"ID=PGID", {"9"}},
+            {"ID=CGID,NAME,IDNAME", {"10"}},
+            {"ID=TransactionInvNum", {"11", "35"}},
+            {"ID=CliConID", {"12"}},
+            {"FSID,ID=FSID", {"13"}},
+            {"FSExpID,ID=FSExpID", {"14"}},
+            {"BudgetID,ID=BudgetID", {"15", "16"}},
+            {"ID=EmployeeID,EmpLName,EmpFName", {"18"}},
+            {"ID=PONumber", {"20"}},
+            {"ID=BillNumber", {"21", "BillNoAP"}},
+            {"ID=ProjectID,NAME", {"25"}},
+            {"ID=ClientID", {"29&ReqObj=1"}},
+            {"ID=ProjectID", {"29&ReqObj=3", "GETPROJECTSWITHALLOCATION"}},
+            {"ID=ReferenceNum", {"30"}},
+            {"ID=Classification", {"31"}},
+            {"ID=SettingName", {"34"}},
+            {"ID=AccountID,AccountID,Account Type", {"40", "TEELIncomeExpenseAccountID", "BankAccountAP", "WriteCheckBankAccountAP", "ReconciliationAccountsAP"}},
+            {"ID=AccountID", {"DepositAccountAP", "BankAccountTransferFunds", "BankAccountEnterCredits"}},
+            {"ID=EmployeeID,Name,ContactType,PayeeID", {"PayeeOrderAP"}},
+            {"APTransactionID,CheckID,ID=CheckNumber,TransactionType,CheckDate,PayeeFullName,Amount,PrintStatus,PayeeID,Displaytext,IsVoid", {"PreviousChecksAP"}},
+            {"ClientID,ID=ClientID", {"DepositorsAP"}},
+            {"ID=ClassName", {"TEELClass"}},
+            {"POID,ID=POID", {"PONumbersWithID"}},
+            {"ID=ID", {"ProjectsEnterCredits"}},
+            {"ID=APTransactionID,Ref,PayeeID,PayeeType,TransactionDate,Amount,TransactionType", {"PreviousCCAP"}}}
+        PageHost.LogIn()
+        PageHost.Session("MaximumRecords") = 100
+        PageHost.Session("cUnDepositedFundAccount") = "12000"
+        PageHost.Session("cnGlobalSQLNative") = Nothing ' no data host
+        For Each kv In lo_Lists
+            For Each ls_Request In kv.Value
+                PageHost.Session.Remove("lstsSQL")
+                Call New WebSuite.ListHandler().ProcessRequest(PageHost.Serve("ListHandler.ashx?txtBx=" & ls_Request))
+                Assert.Equal(ls_Request & ": " & kv.Key, ls_Request & ": " & Columns(PageHost.Session("lstsSQL")))
+            Next
         Next
     End Sub
 
