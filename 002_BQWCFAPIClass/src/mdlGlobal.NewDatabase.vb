@@ -34,10 +34,10 @@ Partial Public Module mdlGlobal
             Try
                 Dim ls_Code As String = "" & dr("Code"), ls_Sub As String = "" & dr("Sub")
                 Dim ls_ActivityID As String = ls_Code & ":" & ls_Sub
-                gf_ExecuteQuery("INSERT INTO ACTIVITY (ActivityID, ActivityCode,ActivitySub,ActivityDescription, ActivityBillable,IsInActive) VALUES(" &
-                    "'" & ls_ActivityID & "', '" & ls_Code & "', '" & ls_Sub & "', '" & dr("ActivityDescription") & "', " & CStr(If(dr("Billable") = True, -1, 0)) & ",0);", pCN)
-                gf_ExecuteQuery("INSERT INTO ActivityGroupDetail(AGDetailID,ActivityID,AGID, LastUpdated) " &
-                    "VALUES ( '{" & Guid.NewGuid().ToString & "}','" & ls_ActivityID.Trim & "'," & "'" & "ALL" & "', " & "'" & TimeZone.CurrentTimeZone.ToUniversalTime(Now) & "');", pCN)
+                lf_Query("INSERT INTO ACTIVITY (ActivityID, ActivityCode,ActivitySub,ActivityDescription, ActivityBillable,IsInActive) VALUES(@p0, @p1, @p2, @p3, @p4, 0);", pCN, False,
+                    ls_ActivityID, ls_Code, ls_Sub, dr("ActivityDescription") & "", If(dr("Billable") = True, -1, 0))
+                lf_Query("INSERT INTO ActivityGroupDetail(AGDetailID,ActivityID,AGID, LastUpdated) VALUES (@p0, @p1, 'ALL', @p2);", pCN, False,
+                    "{" & Guid.NewGuid().ToString & "}", ls_ActivityID.Trim, TimeZone.CurrentTimeZone.ToUniversalTime(Now))
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "fp_importActivityCodes " & dr("Code") & ":" & dr("Sub"))
             End Try

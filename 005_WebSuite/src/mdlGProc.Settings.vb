@@ -332,13 +332,21 @@ Partial Public Module mdlGProc
 
     ''' <summary>Deletes the files attached to a record and their LinkedFiles rows.</summary>
     Public Sub gp_DeleteAttachedFiles(ByVal pRecordID As String, ByVal pModule As String, ByVal pType As FileAttachmentEntryType)
-        Dim sWhere As String = " FROM LinkedFiles WHERE EntryType = " & CInt(pType) & " AND LinkedRecordID = " & gf_GetFileLinkedRecordIDFormat(pType, pRecordID) & ";"
+        Dim sWhere As String = " FROM LinkedFiles WHERE EntryType = ? AND LinkedRecordID = ?;"
+        ' The record ID as gf_GetFileLinkedRecordIDFormat writes it, as a value: the GUID of {guid {...}}, else the quoted text.
+        Dim sID As String = gf_GetFileLinkedRecordIDFormat(pType, pRecordID)
+        Dim oID As Object = If(sID.StartsWith("{guid {"), CObj(New Guid(sID.Substring(7, 36))), sID.Substring(1, sID.Length - 2).Replace("''", "'"))
         Try
-            Dim dt As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), "SELECT FileURL" & sWhere, True)
-            For Each dr As DataRow In dt.Rows
-                If IO.File.Exists(dr("FileURL") & "") Then IO.File.Delete(dr("FileURL") & "")
-            Next
-            gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "DELETE" & sWhere)
+            Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "SELECT FileURL" & sWhere, CInt(pType), oID)
+                Using dr As OleDbDataReader = cmd.ExecuteReader()
+                    While dr.Read()
+                        If IO.File.Exists(dr("FileURL") & "") Then IO.File.Delete(dr("FileURL") & "")
+                    End While
+                End Using
+            End Using
+            Using cmd As OleDbCommand = lf_Command(HttpContext.Current.Session("cnGlobal"), "DELETE" & sWhere, CInt(pType), oID)
+                cmd.ExecuteNonQuery()
+            End Using
             WriteToEventLogFile(HttpContext.Current.Session("gs_UserID") & "", pModule, "Delete", "Attachments of " & pRecordID)
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
