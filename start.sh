@@ -44,6 +44,8 @@ http {
   server {
     listen 127.0.0.1:$PORT;
     root $ROOT/005_WebSuite/src;
+    # The log-in page is default.aspx; the session checks send to Default.aspx, which Mono finds only once the other was built.
+    rewrite ^/Default\.aspx\$ /default.aspx;
     location / {
       include /etc/nginx/fastcgi_params;
       # Mono's redirects (a folder asked for without its /) are built on HTTP_HOST: keep the port in it.
