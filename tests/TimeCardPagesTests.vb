@@ -102,7 +102,7 @@ Public Class TimeCardPagesTests
         For Each ls_Page In {"TimeExpense/TC1_AJAX.aspx gridTE", "TimeExpense/Reviewer.aspx grdReviewer", "TimeExpense/wbfrmPrintTC.aspx gridTEPrint"}
             Dim lo_Grid = Open(ls_Page.Split(" "c)(0)).Control(Of DataGrid)(ls_Page.Split(" "c)(1))
             Dim lo_Rows As New DataTable ' the columns the grid binds, the entries submitted, approved and rejected
-            For Each ls_Field In lo_Grid.Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"ApprovalStatus", "TransactionID", "Units", "CRate", "BRate", "ChgAmount", "CostAmount", "TEELAmount", "TYPE", "MU", "HasLinkedFiles"}).Distinct()
+            For Each ls_Field In lo_Grid.Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"ApprovalStatus", "TransactionID", "Units", "CRate", "BRate", "ChgAmount", "CAmount", "TEELAmount", "TYPE", "MU", "HasLinkedFiles"}).Distinct()
                 lo_Rows.Columns.Add(ls_Field)
             Next
             For Each ls_Status In {"1", "2", "4"}
