@@ -178,6 +178,24 @@ Public Class TimeCardPagesTests
         Assert.NotNull(lo_Periods.Items.FindByText("This Month"))
     End Sub
 
+    ' After the log-in, "All" runs from the program's start date to 2099: the reviewer opens on it, the billing review too.
+    <Fact>
+    Public Sub AllAfterTheLogInTakesEveryDate()
+        InSite("005_WebSuite", AddressOf AllAfterLogIn)
+    End Sub
+    Private Shared Sub AllAfterLogIn()
+        PageHost.Session.Clear()
+        Dim r = Open("default.aspx")
+        PostBack(r, "", New NameValueCollection From {{"txtUserID", "SUPERVISOR"}, {"txtPassword", "x"}, {"btnLogIn", "Log in"}})
+        PageHost.Session("ID") = r.Context.Session.SessionID ' signed in (the licence stand-in refuses)
+        PageHost.Session("gs_UserID") = "SUPERVISOR"
+        PageHost.Session("MainSecurity_BR") = True
+        For Each ls_Page In {"TimeExpense/Reviewer.aspx", "Billing/br.aspx"}
+            r = Open(ls_Page)
+            Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, r.Control(Of TextBox)("txtDateFrom").Text & "-" & r.Control(Of TextBox)("txtDateTo").Text)
+        Next
+    End Sub
+
     <Fact>
     Public Sub ReviewerPeriodSetsItsDatesAndAllTakesEveryDate()
         NewContext("http://127.0.0.1/TimeExpense/Reviewer.aspx")

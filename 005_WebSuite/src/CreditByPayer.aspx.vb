@@ -42,7 +42,7 @@ Partial Public Class br
             Select Case cmbPeriod.SelectedValue.ToString.ToUpper
                 Case "ALL"
                     txtDateFrom.Text = Session.Item("gd_FromDate")
-                    txtDateTo.Text = gf_ConvertDateToString("1", "1", "2020")
+                    txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
                 Case "AS OF"
                     dFromDate = Session.Item("gd_FromDate")
                     ' An empty To box means up to today.

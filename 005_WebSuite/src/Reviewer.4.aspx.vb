@@ -327,12 +327,12 @@ Partial Public Class Reviewer
 		If Not IsDate(txtDateFrom.Text) Then
 			cmbPeriod.SelectedIndex = 0
 			txtDateFrom.Text = CDate(HttpContext.Current.Session("gd_FromDate"))
-			txtDateTo.Text = gf_ConvertDateToString("31", "12", "2020")
+			txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
 		End If
 		If Not IsDate(txtDateTo.Text) Then
 			cmbPeriod.SelectedIndex = 0
 			txtDateFrom.Text = CDate(HttpContext.Current.Session("gd_FromDate"))
-			txtDateTo.Text = gf_ConvertDateToString("31", "12", "2020")
+			txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
 
 		End If
 		Dim lsSelectStmt As String = String.Empty

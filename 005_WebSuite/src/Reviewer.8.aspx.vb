@@ -302,12 +302,12 @@ Partial Public Class Reviewer
             If IsDate(txtDateFrom.Text) = False Then
                 cmbPeriod.SelectedIndex = 0
                 txtDateFrom.Text = CDate(HttpContext.Current.Session("gd_FromDate"))
-                txtDateTo.Text = gf_ConvertDateToString("31", "12", "2020")
+                txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
             End If
             If IsDate(txtDateTo.Text) = False Then
                 cmbPeriod.SelectedIndex = 0
                 txtDateFrom.Text = CDate(HttpContext.Current.Session("gd_FromDate"))
-                txtDateTo.Text = gf_ConvertDateToString("31", "12", "2020")
+                txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
             End If
         End If
     End Sub
