@@ -167,6 +167,37 @@ Public Class TimeCardPagesTests
         Assert.False(PageHost.Session("FROM_TCSV"))
     End Sub
 
+    ' The reviewer lists another employee's entry as its query returns it, and submits it ticked as its own, though a
+    ' time card submit was left without OK or Cancel: its submit form goes back to the reviewer.
+    <Fact>
+    Public Sub ReviewerSubmitsItsTickedEntryAfterAnUnfinishedTimeCardSubmit()
+        InSite("005_WebSuite", AddressOf ReviewerSubmit)
+    End Sub
+    Private Shared Sub ReviewerSubmit()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("AJAX") = True ' as the time card's submit leaves them
+            PageHost.Session("FROM_TCSV") = True
+            Dim lo_Rows As New DataTable ' the query's columns, an hour of E2's today
+            For Each ls_Field In "TYPE ID EmployeeID dDate ProjectID ProjectName ItemID ClassName Description ApprovalStatus InvNum BillStatus Memo22 HasLinkedFiles VendorBillID IsSystem".Split(" "c)
+                lo_Rows.Columns.Add(ls_Field)
+            Next
+            For Each ls_Amount In "Units CRate BRate MU ChgAmount TEELAmount CAmount".Split(" "c)
+                lo_Rows.Columns.Add(ls_Amount, GetType(Double)).DefaultValue = 1
+            Next
+            lo_Rows.Rows.Add("Time", "T9", "E2", Today.ToShortDateString)
+            host.Answer("FROM ((TimeEntry", lo_Rows)
+            Dim r = Open("TimeExpense/Reviewer.aspx")
+            Dim ls_Tick = Text.RegularExpressions.Regex.Match(r.Output, "name=""([^""]*chkSelected)""").Groups(1).Value
+            r = PostBack(r, "lnkSubmit", New NameValueCollection From {{ls_Tick, "on"}})
+            Assert.EndsWith("SubmitForm.aspx?PSubmit=FrmReveiwer", r.RedirectLocation)
+            Assert.Equal({"T9"}, CType(PageHost.Session("SubmitTEIDs"), String()))
+            Assert.False(PageHost.Session("FROM_TCSV")) ' the submit takes the reviewer's entries (TERevSqlWhere)
+            Assert.EndsWith("Reviewer.aspx", PostBack(Open("TimeExpense/SubmitForm.aspx?PSubmit=FrmReveiwer"), "lnkCancel").RedirectLocation)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ReviewerOpenedFirstInTheSessionOffersItsPeriods()
         InSite("005_WebSuite", AddressOf ReviewerFirst)

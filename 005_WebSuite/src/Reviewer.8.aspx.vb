@@ -141,6 +141,8 @@ Partial Public Class Reviewer
         Session.Add("SubmitELIDs", aryLstrELID)
         Session.Add("SubmitFilterOn", True)
         Session.Add("TEReviewer", True)
+        Session.Add("AJAX", False) ' the time card's submit flags, which the submit form reads first
+        Session.Add("FROM_TCSV", False)
         MaintainScrollPositionOnPostBack = False
         ' Saved before the redirect so the reviewer's filters can be restored on return.
         fp_SaveDisplaySettings()
