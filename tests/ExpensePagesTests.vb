@@ -63,6 +63,22 @@ Public Class ExpensePagesTests
         End Try
     End Sub
 
+    ' The log opened and refreshed on an employee prints that employee's records.
+    <Fact>
+    Public Sub ExpenseLogPrintsTheViewItLists()
+        InSite("005_WebSuite", AddressOf ExpenseLogPrint)
+    End Sub
+    Private Shared Sub ExpenseLogPrint()
+        PageHost.LogIn()
+        PageHost.Session("gs_Employee_CusLabels_0") = "Staff"
+        PageHost.Session("gs_Project_CusLabels_0") = "Job"
+        PageHost.Session("UserLocaleTodayDate") = Today.ToShortDateString
+        PostBack(Open("TimeExpense/EL1.aspx"), "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", "E1"}})
+        For Each ls_Print In {"wbfrmPrintEL", "wbfrmPrintEL2"}
+            Assert.Equal("Staff Expense Records", Open("TimeExpense/" & ls_Print & ".aspx?Source=EL1").Control(Of Label)("lblReportTitle").Text)
+        Next
+    End Sub
+
     Private Class AllocationPage
         Inherits WebSuite.AllocateHrsUnits.Project_AllocateHrsUnits
         Public Sub New()

@@ -70,12 +70,14 @@ Partial Public Class EL1
 
         If cmbViewBy.SelectedIndex = 0 Or cmbViewBy.SelectedIndex = 2 Then
             Session.Item("EL_Where") = " WHERE ExpenseLog.EmployeeID = '" & Replace(lstr_ItemID, "'", "''") & "' AND " & lstr_FilterDateTo & " "
+            Session.Item("ViewBy") = Session.Item("gs_Employee_CusLabels_0")
             gridEL.Columns(4).Visible = True
             gridEL.Columns(5).Visible = False
             'Create a list of the record ids for the next/previous buttons.
             Call fp_GetCurrentIDs()
 
         Else
+            Session.Item("ViewBy") = Session.Item("gs_Project_CusLabels_0")
             If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
                 lstr_output = ""
                 lstr_output2 = ""
