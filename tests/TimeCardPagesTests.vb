@@ -101,7 +101,7 @@ Public Class TimeCardPagesTests
         For Each ls_Page In {"TimeExpense/TC1_AJAX.aspx gridTE", "TimeExpense/Reviewer.aspx grdReviewer", "TimeExpense/wbfrmPrintTC.aspx gridTEPrint"}
             Dim lo_Grid = Open(ls_Page.Split(" "c)(0)).Control(Of DataGrid)(ls_Page.Split(" "c)(1))
             Dim lo_Rows As New DataTable ' the columns the grid binds, the entries submitted, approved and rejected
-            For Each ls_Field In lo_Grid.Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"ApprovalStatus", "TransactionID", "Units", "CRate", "BRate", "ChgAmount", "CostAmount", "TEELAmount", "TYPE", "MU", "HasLinkedFiles"}).Distinct()
+            For Each ls_Field In lo_Grid.Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"ApprovalStatus", "TransactionID", "Units", "CRate", "BRate", "ChgAmount", "CAmount", "TEELAmount", "TYPE", "MU", "HasLinkedFiles"}).Distinct()
                 lo_Rows.Columns.Add(ls_Field)
             Next
             For Each ls_Status In {"1", "2", "4"}
@@ -166,6 +166,37 @@ Public Class TimeCardPagesTests
         Assert.False(PageHost.Session("FROM_TCSV"))
     End Sub
 
+    ' The reviewer lists another employee's entry as its query returns it, and submits it ticked as its own, though a
+    ' time card submit was left without OK or Cancel: its submit form goes back to the reviewer.
+    <Fact>
+    Public Sub ReviewerSubmitsItsTickedEntryAfterAnUnfinishedTimeCardSubmit()
+        InSite("005_WebSuite", AddressOf ReviewerSubmit)
+    End Sub
+    Private Shared Sub ReviewerSubmit()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("AJAX") = True ' as the time card's submit leaves them
+            PageHost.Session("FROM_TCSV") = True
+            Dim lo_Rows As New DataTable ' the query's columns, an hour of E2's today
+            For Each ls_Field In "TYPE ID EmployeeID dDate ProjectID ProjectName ItemID ClassName Description ApprovalStatus InvNum BillStatus Memo22 HasLinkedFiles VendorBillID IsSystem".Split(" "c)
+                lo_Rows.Columns.Add(ls_Field)
+            Next
+            For Each ls_Amount In "Units CRate BRate MU ChgAmount TEELAmount CAmount".Split(" "c)
+                lo_Rows.Columns.Add(ls_Amount, GetType(Double)).DefaultValue = 1
+            Next
+            lo_Rows.Rows.Add("Time", "T9", "E2", Today.ToShortDateString)
+            host.Answer("FROM ((TimeEntry", lo_Rows)
+            Dim r = Open("TimeExpense/Reviewer.aspx")
+            Dim ls_Tick = Text.RegularExpressions.Regex.Match(r.Output, "name=""([^""]*chkSelected)""").Groups(1).Value
+            r = PostBack(r, "lnkSubmit", New NameValueCollection From {{ls_Tick, "on"}})
+            Assert.EndsWith("SubmitForm.aspx?PSubmit=FrmReveiwer", r.RedirectLocation)
+            Assert.Equal({"T9"}, CType(PageHost.Session("SubmitTEIDs"), String()))
+            Assert.False(PageHost.Session("FROM_TCSV")) ' the submit takes the reviewer's entries (TERevSqlWhere)
+            Assert.EndsWith("Reviewer.aspx", PostBack(Open("TimeExpense/SubmitForm.aspx?PSubmit=FrmReveiwer"), "lnkCancel").RedirectLocation)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ReviewerOpenedFirstInTheSessionOffersItsPeriods()
         InSite("005_WebSuite", AddressOf ReviewerFirst)
@@ -175,6 +206,24 @@ Public Class TimeCardPagesTests
         Dim lo_Periods = Open("TimeExpense/Reviewer.aspx").Control(Of DropDownList)("cmbPeriod")
         Assert.Equal("All", lo_Periods.Items(0).Text)
         Assert.NotNull(lo_Periods.Items.FindByText("This Month"))
+    End Sub
+
+    ' After the log-in, "All" runs from the program's start date to 2099: the reviewer opens on it, the billing review too.
+    <Fact>
+    Public Sub AllAfterTheLogInTakesEveryDate()
+        InSite("005_WebSuite", AddressOf AllAfterLogIn)
+    End Sub
+    Private Shared Sub AllAfterLogIn()
+        PageHost.Session.Clear()
+        Dim r = Open("default.aspx")
+        PostBack(r, "", New NameValueCollection From {{"txtUserID", "SUPERVISOR"}, {"txtPassword", "x"}, {"btnLogIn", "Log in"}})
+        PageHost.Session("ID") = r.Context.Session.SessionID ' signed in (the licence stand-in refuses)
+        PageHost.Session("gs_UserID") = "SUPERVISOR"
+        PageHost.Session("MainSecurity_BR") = True
+        For Each ls_Page In {"TimeExpense/Reviewer.aspx", "Billing/br.aspx"}
+            r = Open(ls_Page)
+            Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, r.Control(Of TextBox)("txtDateFrom").Text & "-" & r.Control(Of TextBox)("txtDateTo").Text)
+        Next
     End Sub
 
     <Fact>

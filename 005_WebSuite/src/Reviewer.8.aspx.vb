@@ -141,6 +141,8 @@ Partial Public Class Reviewer
         Session.Add("SubmitELIDs", aryLstrELID)
         Session.Add("SubmitFilterOn", True)
         Session.Add("TEReviewer", True)
+        Session.Add("AJAX", False) ' the time card's submit flags, which the submit form reads first
+        Session.Add("FROM_TCSV", False)
         MaintainScrollPositionOnPostBack = False
         ' Saved before the redirect so the reviewer's filters can be restored on return.
         fp_SaveDisplaySettings()
@@ -302,12 +304,12 @@ Partial Public Class Reviewer
             If IsDate(txtDateFrom.Text) = False Then
                 cmbPeriod.SelectedIndex = 0
                 txtDateFrom.Text = CDate(HttpContext.Current.Session("gd_FromDate"))
-                txtDateTo.Text = gf_ConvertDateToString("31", "12", "2020")
+                txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
             End If
             If IsDate(txtDateTo.Text) = False Then
                 cmbPeriod.SelectedIndex = 0
                 txtDateFrom.Text = CDate(HttpContext.Current.Session("gd_FromDate"))
-                txtDateTo.Text = gf_ConvertDateToString("31", "12", "2020")
+                txtDateTo.Text = gf_ConvertDateToString("1", "1", "2099")
             End If
         End If
     End Sub
