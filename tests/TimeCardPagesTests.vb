@@ -208,7 +208,7 @@ Public Class TimeCardPagesTests
         Assert.NotNull(lo_Periods.Items.FindByText("This Month"))
     End Sub
 
-    ' After the log-in, "All" runs from the program's start date to 2099: the reviewer opens on it, the billing review too.
+    ' After the log-in, "All" runs from the program's start date to 2099: the reviewer opens on it, the billing review and the registers too.
     <Fact>
     Public Sub AllAfterTheLogInTakesEveryDate()
         InSite("005_WebSuite", AddressOf AllAfterLogIn)
@@ -224,6 +224,9 @@ Public Class TimeCardPagesTests
             r = Open(ls_Page)
             Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, r.Control(Of TextBox)("txtDateFrom").Text & "-" & r.Control(Of TextBox)("txtDateTo").Text)
         Next
+        Dim ld_From As Date = Today, ld_To As Date = Today ' the registers' All
+        WebSuite.mdlReports.gp_selStaticDate("All", ld_From, ld_To)
+        Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, ld_From.ToShortDateString & "-" & ld_To.ToShortDateString)
     End Sub
 
     <Fact>

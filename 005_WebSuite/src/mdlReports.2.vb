@@ -297,7 +297,7 @@ Partial Module mdlReports
 
                 ' Unrecognised names also take their start from gd_FromDate.
                 ld_StaticStartDate = HttpContext.Current.Session("gd_FromDate")
-                ld_StaticEndDate = gf_ConvertDateToString("31", "12", "2020")
+                ld_StaticEndDate = gf_ConvertDateToString("1", "1", "2099")
 
         End Select
 
