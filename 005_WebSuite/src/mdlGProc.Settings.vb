@@ -182,9 +182,8 @@ Partial Public Module mdlGProc
         End Try
     End Sub
 
-    ''' <summary>Separators of the current culture, used by gf_ConvertNumToUSDecimal, and its session values; the rights refusal that the screens write.</summary>
+    ''' <summary>Separators of the current culture, used by gf_ConvertNumToUSDecimal, and its session values.</summary>
     Public Sub gp_InitializeGlobilization()
-        gs_SecurityPermissionMessage = gs_SecurityPermissionMessageRoot
         Dim nf As NumberFormatInfo = CultureInfo.CurrentCulture.NumberFormat
         gs_decChar = nf.NumberDecimalSeparator
         gs_DecimalSeperator = nf.NumberDecimalSeparator
