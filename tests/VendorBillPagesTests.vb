@@ -185,4 +185,68 @@ Public Class VendorBillPagesTests
         Assert.True(lo_Bottom.Enabled And lo_Save.Enabled)
     End Sub
 
+    ' The form's plain markup (its hidden inputs) of a page built from its .aspx.
+    Private Shared Function Markup(ByVal pPage As Page) As String
+        Return String.Concat(pPage.Form.Controls.OfType(Of LiteralControl).Select(Function(c) c.Text))
+    End Function
+
+    ' The flag that box pBox's focus script reads (set once its full list was opened, so that the
+    ' next focus posts the chosen value back) is a hidden field of the form.
+    Private Shared Sub FocusFlagIsInTheForm(ByVal pPage As Page, ByVal pBox As String)
+        Dim ls_Flag = Text.RegularExpressions.Regex.Match(CType(pPage.FindControl(pBox), WebControl).Attributes("onfocus"), "getElementById\('(\w+)'\)").Groups(1).Value
+        Assert.Contains("<input type=""hidden"" id=""" & ls_Flag & """", Markup(pPage))
+    End Sub
+
+    ' A new user opens the purchase order: it renders with the previous orders tab closed, and the
+    ' flags of its order number, vendor, ship-to, project and item boxes are in the form.
+    <Fact>
+    Public Sub PurchaseOrderOpensWithTheFlagsItsBoxesRead()
+        InSite("005_WebSuite", AddressOf PurchaseOrderOpens)
+    End Sub
+    Private Shared Sub PurchaseOrderOpens()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("MainSecurity_PurchaseOrder") = True
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            Dim r = Open("PurchaseOrder/PurchaseOrder.aspx")
+            Assert.Equal("none", r.Control(Of Panel)("pnlGridPreviousPOs").Style("display"))
+            For Each ls_Box In {"TxtBxAjxListPON", "TxtAjxVendor", "txtShipToAjx", "txtProjectIDajxForPoDet", "txtItemIDajxForPoDet"}
+                FocusFlagIsInTheForm(r.Page, ls_Box)
+            Next
+        End Using
+    End Sub
+
+    ' The payment page's views (client, project, invoice, reference) take their labels as it loads,
+    ' the reference view lists reference numbers (ListHandler's REFNUM, txtBx=30), and its project
+    ' box's flag is in the form. Its Load builds its data objects on OleDb, which Mono lacks: the
+    ' page is built from its .aspx, the view posted chosen, its list's Load and the PreRender run.
+    <Fact>
+    Public Sub PaymentViewsLoadAndTheReferenceViewListsReferenceNumbers()
+        InSite("005_WebSuite", AddressOf PaymentViews)
+    End Sub
+    Private Shared Sub PaymentViews()
+        PageHost.LogIn()
+        PageHost.Session("Client_CustomLabel") = "Customer"
+        PageHost.Session("PaymentSecurity") = "11111"
+        Dim lo_Page = PageHost.Built("Payments/Payment.aspx")
+        Dim lo_ViewBy = CType(lo_Page.FindControl("ddViewBy"), DropDownList)
+        lo_ViewBy.SelectedValue = "Reference"
+        Run(lo_ViewBy, "OnLoad", EventArgs.Empty)
+        Assert.Equal("Customer", lo_ViewBy.Items(0).Text)
+        PageHost.PreRender(lo_Page)
+        Assert.Contains("txtBx=30&", CType(lo_Page.FindControl("lstclient"), Image).Attributes("onclick"))
+        FocusFlagIsInTheForm(lo_Page, "txtProjectID")
+    End Sub
+
+    ' The flag that the allocations' project box reads on focus (its PreRender, which sets that
+    ' script, first reads allocations with a parameterised query that the data host does not answer).
+    <Fact>
+    Public Sub AllocationsProjectFlagIsInTheForm()
+        InSite("005_WebSuite", AddressOf AllocationsFlag)
+    End Sub
+    Private Shared Sub AllocationsFlag()
+        PageHost.LogIn()
+        Assert.Contains("<input type=""hidden"" id=""hdn_doPostBackProject""", Markup(PageHost.Built("AllocateHrsUnits/AllocateHrsUnits.aspx")))
+    End Sub
+
 End Class

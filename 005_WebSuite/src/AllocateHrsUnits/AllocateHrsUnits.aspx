@@ -2,6 +2,7 @@
 <html><body><form id="form1" runat="server">
 <asp:LinkButton ID="lnkSave" runat="server" Text="Save" />
 <asp:TextBox ID="txtProject" runat="server" AutoPostBack="True" />
+<input type="hidden" id="hdn_doPostBackProject" value="0" />
 <asp:DropDownList ID="ddViewBy" runat="server" AutoPostBack="True" />
 <asp:TextBox ID="txtActivity" runat="server" />
 <asp:TextBox ID="txtControlUnits" runat="server" />

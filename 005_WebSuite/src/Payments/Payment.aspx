@@ -42,7 +42,7 @@
 <asp:ListBox ID="lstbxReference" runat="server"></asp:ListBox>
 <asp:CheckBox ID="chkHidePaidInvoices" runat="server" AutoPostBack="true" />
 <asp:Label ID="lblReference" runat="server" />
-<asp:DropDownList ID="ddViewBy" runat="server" AutoPostBack="true"></asp:DropDownList>
+<asp:DropDownList ID="ddViewBy" runat="server" AutoPostBack="true"><asp:ListItem Value="Client" /><asp:ListItem Value="Project" /><asp:ListItem Value="Invoice" /><asp:ListItem Value="Reference" /></asp:DropDownList>
 <asp:Label ID="lblClient_Inv_ID" runat="server" />
 <asp:Label ID="lblProjectID" runat="server" />
 <asp:CheckBox ID="chkShowActiveClientOnly" runat="server" AutoPostBack="true" />
@@ -75,6 +75,7 @@
 <asp:Image ID="lstclient" runat="server" />
 <asp:TextBox ID="txtProjectID" runat="server" />
 <asp:Image ID="lstproject" runat="server" />
+<input type="hidden" id="HiddenDoPostBackProj" value="0" />
 <asp:CheckBox ID="ChkShowVoidPayments" runat="server" AutoPostBack="true" />
 <asp:ListBox ID="lstReporttypes" runat="server"></asp:ListBox>
 <asp:ListBox ID="lstbxmemo" runat="server"></asp:ListBox>

@@ -40,6 +40,10 @@
 <asp:Label ID="LblCreatedBy" runat="server" />
 <asp:HiddenField ID="hdnGetNewPONumber" runat="server" />
 <input type="hidden" id="HiddencDoPostBackProject" value="0" />
+<input type="hidden" id="HiddnDoPostBkPONO" value="0" />
+<input type="hidden" id="HiddencDoPostBackActivity" value="0" />
+<input type="hidden" id="Hidden3" value="0" />
+<input type="hidden" id="Hidden2" value="0" />
 <asp:Panel ID="CommandPanel" runat="server" />
 <asp:LinkButton ID="LnlClose" runat="server" />
 <asp:Panel ID="pnlSchedule" runat="server" />
@@ -127,6 +131,6 @@
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="imgDeleteButton" runat="server" CommandName="Select" CommandArgument="DeleteRow" /></ItemTemplate></asp:TemplateColumn>
 </Columns>
 </asp:DataGrid>
-<asp:Panel ID="pnlGridPreviousPOs" runat="server" />
+<asp:Panel ID="pnlGridPreviousPOs" runat="server" style="display:none" />
 <asp:Button ID="btnAdd2" runat="server" OnClick="btnAdd2_Click" />
 </form></body></html>
