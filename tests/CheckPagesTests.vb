@@ -1,3 +1,4 @@
+Imports System.Collections.Specialized
 Imports System.Reflection
 Imports System.Web
 Imports System.Web.UI
@@ -153,6 +154,32 @@ Public Class CheckPagesTests
         Assert.Equal({False, True}, lo_Grid.Rows.Cast(Of GridViewRow).Select(Function(r) CType(r.FindControl("chkExclude"), CheckBox).Checked))
         PageHost.Click(lo_Page, "lnkOK") ' clicked with nothing changed
         Assert.Equal(New Object() {"E2"}, CType(PageHost.Session("ExcludedELs"), ArrayList).ToArray())
+    End Sub
+
+    ' Numbers typed into the assign check numbers grid and posted with OK are the ones its OK reads
+    ' (manual numbering; the UPDATE itself waits for mdlAP, which Mono's OleDb keeps from loading).
+    <Fact>
+    Public Sub AssignCheckNumbersOKTakesTheTypedNumbers()
+        InSite("005_WebSuite", AddressOf TypedCheckNumbers)
+    End Sub
+    Private Shared Sub TypedCheckNumbers()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("AssignCheckNo_CheckIDs") = "'C1','C2'"
+            Dim checks As New DataTable
+            For Each c In {"Check Number", "Check Date", "Payee", "Amount", "CheckID", "CreditAccountID", "APTransactionID"}
+                checks.Columns.Add(c)
+            Next
+            checks.Rows.Add("To Print", "1/5/2026", "V1", "10", "C1", "1010", "A1")
+            checks.Rows.Add("To Print", "1/5/2026", "V2", "20", "C2", "1010", "A2")
+            host.Answer("FROM CheckDetails INNER JOIN APTransactionDetails", checks)
+            Dim r = Open("AccountsPayable/AssignCheckNo.aspx?FromPayVB=true")
+            Dim ls_Boxes = From row In r.Control(Of GridView)("gridCheck").Rows.Cast(Of GridViewRow)() Select row.FindControl("txtCheckNumber").UniqueID
+            r = PostBack(r, "lnkOK", New NameValueCollection From {{"AssignChkNo", "rdManAssignChkNum"}, {ls_Boxes(0), "2001"}, {ls_Boxes(1), "2002"}})
+            Assert.Contains("window.close()", r.Output)
+            Assert.Equal({"2001", "2002"}, From row In r.Control(Of GridView)("gridCheck").Rows.Cast(Of GridViewRow)() Select CType(row.FindControl("txtCheckNumber"), TextBox).Text)
+        End Using
     End Sub
 
 End Class

@@ -11,7 +11,7 @@
 <asp:RadioButton ID="rdAutoAssignChkNo" runat="server" GroupName="AssignChkNo" />
 <asp:RadioButton ID="rdManAssignChkNum" runat="server" GroupName="AssignChkNo" />
 <asp:Label ID="lblPaymentAcct" runat="server" />
-<asp:GridView ID="gridCheck" runat="server" AutoGenerateColumns="False"><Columns>
+<asp:GridView ID="gridCheck" runat="server" AutoGenerateColumns="False" EnableViewState="False"><Columns>
 <asp:BoundField DataField="CheckID" HeaderText="CheckID" />
 <asp:BoundField DataField="Check Date" HeaderText="Check Date" />
 <asp:BoundField DataField="APTransactionID" HeaderText="APTransactionID" />
