@@ -73,6 +73,31 @@ Public Class ListBuilderTests
         Assert.EndsWith("HAVING (SUM(TransactionPayAmtApplied) IS NULL OR (SUM(TransactionInvBillAmt) - SUM(TransactionPayAmtApplied)) > 0) ORDER BY ID;", ls_Refs)
     End Sub
 
+    ' The vendor bill page's and the AR register's item list (POActExp) takes the employee control the
+    ' page sends: with security on, skipped for True, the user's for False.
+    <Fact>
+    Public Sub PurchaseOrderItemsTakeTheAskingPagesEmployeeControl()
+        InSite("005_WebSuite", AddressOf AskingPagesEmployeeControl)
+    End Sub
+    Private Shared Sub AskingPagesEmployeeControl()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("gs_UserID") = "E01"
+            PageHost.Session("gb_SecurityOn") = True
+            PageHost.Session("MaximumRecords") = 100
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(host.ConnectString)
+            For Each lb_Skip In {True, False}
+                Call New WebSuite.ListHandler().ProcessRequest(PageHost.Serve("ListHandler.ashx?txtBx=19&ReqObj=0&reqtextbxName=txtActivity&flts=False&SkipEmployeeControl=" & lb_Skip &
+                    "&pProjectID=&pVendorID=V1&pgiVB_AllowPConEC=True&pfrmVendorBills=true"))
+                Dim ls_Sent = host.Received()
+                Assert.Contains("FROM Activity", ls_Sent)
+                Assert.Equal(Not lb_Skip, ls_Sent.Contains("INNER JOIN EmployeeControl ON Activity.ActivityID= EmployeeControl.ControlID  WHERE (EmployeeControl.EmployeeID='E01')"))
+                Assert.Equal(Not lb_Skip, ls_Sent.Contains("INNER JOIN EmployeeControl ON Expense.ExpID= EmployeeControl.ControlID  WHERE (EmployeeControl.EmployeeID='E01')"))
+            Next
+        End Using
+    End Sub
+
     <Fact>
     Public Sub EveryListListHandlerAsksForIsBuilt()
         InSite("005_WebSuite", AddressOf EveryList)

@@ -154,7 +154,6 @@ Partial Public Class PurchaseOrder_PurchaseOrder
     ''' <summary>
     ''' The services and expenses a purchase order line can take, each as "ID |. description |.
     ''' Service/Expense |. cost rate"; with pFilters the user's saved activity and expense filters.
-    ''' ListHandler's list POActExp takes it too.
     ''' </summary>
     Friend Shared Function ActExpItemsSQL(ByVal pFilters As Boolean) As String
         Dim Session As System.Web.SessionState.HttpSessionState = HttpContext.Current.Session

@@ -10,10 +10,20 @@ Partial Public Class frmVendorBills
     ''' </summary>
     Private Sub fp_FillActExpItems()
         Dim dt As New DataTable
+        dt = gf_GetDataTable(Session("CnGlobal"), ActExpItemsSQL(chkFilters.Checked, Session("giVB_SkipEmployeeControl"), txtProj.Text.Trim, Session("giVB_AllowPConEC")), 1, 50, 1000, True)
+        Session("VBActivityExpense") = dt
+    End Sub
+
+    ''' <summary>
+    ''' The services and expenses the user may bill on project pProjectID, each as "ID |.
+    ''' description |. Service/Expense |. cost rate"; with pFilters the user's saved activity and
+    ''' expense filters. ListHandler's list POActExp takes it too, with what the asking page sends.
+    ''' </summary>
+    Friend Shared Function ActExpItemsSQL(ByVal pFilters As Boolean, ByVal pSkipEmployeeControl As Boolean, ByVal pProjectID As String, ByVal pAllowPConEC As Boolean) As String
+        Dim Session As System.Web.SessionState.HttpSessionState = HttpContext.Current.Session
         Dim sSql, sSQLActFilters, sSQLExpFilters As String
         Dim sFilterCriteria, sFilterCriteriaExpense As String
         Dim sProjectCriteria As String
-        Dim cnCBLocal As OleDbConnection
 
         If UCase(Session("gs_DataProvider")) = "JET" Then
             ' Builds one string per service as "ActivityID |. Description |. Service |. CostRate",
@@ -25,12 +35,12 @@ Partial Public Class frmVendorBills
         End If
         ' The security filter applies only when employee control isn't skipped, security is on,
         ' and the user isn't SUPERVISOR.
-        If Session("giVB_SkipEmployeeControl") = False And Session("gb_SecurityOn") = True And Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
-            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(2, txtProj.Text.Trim, CType(Session("cnGlobal"), OleDbConnection))
+        If pSkipEmployeeControl = False And Session("gb_SecurityOn") = True And Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
+            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(2, pProjectID, CType(Session("cnGlobal"), OleDbConnection))
             ' Without project control on employee control, or with no project list, only the
             ' user's EmployeeControl rights limit the services. Otherwise the project's
             ' ProjectControl entries must also match.
-            If Session("giVB_AllowPConEC") = False Or sProjectCriteria = "" Then
+            If pAllowPConEC = False Or sProjectCriteria = "" Then
                 sSql &= " INNER JOIN EmployeeControl ON Activity.ActivityID= EmployeeControl.ControlID "
                 sSql += " WHERE (EmployeeControl.EmployeeID='" & Replace(Session("gs_UserID") & "", "'", "''") & "') AND (EmployeeControl.ControlType=2) "
                 sSql &= "AND (Activity.IsInActive<>-1)"
@@ -39,14 +49,14 @@ Partial Public Class frmVendorBills
                 sSql &= " INNER JOIN ProjectControl ON Activity.ActivityID = ProjectControl.ControlID "
                 sSql += " WHERE (EmployeeControl.EmployeeID='" & Replace(Session("gs_UserID") & "", "'", "''") & "') AND (EmployeeControl.ControlType=2) "
                 sSql &= " AND (Activity.IsInActive<>-1) "
-                sSql = sSql & " AND (ProjectControl.Controltype=2 AND ProjectControl.ProjectID='" & txtProj.Text.Trim.Replace("'", "''") & "') "
+                sSql = sSql & " AND (ProjectControl.Controltype=2 AND ProjectControl.ProjectID='" & pProjectID.Replace("'", "''") & "') "
             End If
         Else
-            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(2, txtProj.Text.Trim, CType(Session("cnGlobal"), OleDbConnection))
+            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(2, pProjectID, CType(Session("cnGlobal"), OleDbConnection))
             ' An empty result and "0" are both treated as having no project control list, so only
             ' inactive items are excluded.
             If sProjectCriteria <> "" And sProjectCriteria <> "0" Then
-                sSql = sSql & " WHERE (Activity.IsInActive <> -1) AND ActivityID IN(SELECT ControlID FROM ProjectControl WHERE ProjectControl.ProjectID='" & txtProj.Text.Trim.Replace("'", "''") & "' AND ProjectControl.ControlType=2) "
+                sSql = sSql & " WHERE (Activity.IsInActive <> -1) AND ActivityID IN(SELECT ControlID FROM ProjectControl WHERE ProjectControl.ProjectID='" & pProjectID.Replace("'", "''") & "' AND ProjectControl.ControlType=2) "
             Else
                 sSql &= " WHERE (Activity.IsInActive <> -1) "
             End If
@@ -55,7 +65,7 @@ Partial Public Class frmVendorBills
         sSQLActFilters = mdlGProc.gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "ACTIVITY_FILTERS", "", True, UCase(Session("gs_UserID")), False)
         ' Every branch above ends in a WHERE clause, so these setting filters can always be
         ' appended with AND. The setting's text goes into the IN list unchanged.
-        If chkFilters.Checked AndAlso sSQLActFilters <> "" Then
+        If pFilters AndAlso sSQLActFilters <> "" Then
             sSql = sSql & " AND Activity.ActivityID IN (" & sSQLActFilters & ") "
         End If
         ' UNION without ALL drops repeated ID strings, so an item reached through more than one
@@ -67,10 +77,10 @@ Partial Public Class frmVendorBills
             sSql = sSql & "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + 'Expense' + ' |. ' + CONVERT(VARCHAR(40),ISNULL(Expense.ExpCost,0)) AS ID FROM Expense "
         End If
 
-        If Session("giVB_SkipEmployeeControl") = False And Session("gb_SecurityOn") = True And Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
+        If pSkipEmployeeControl = False And Session("gb_SecurityOn") = True And Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
 
-            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(3, txtProj.Text.Trim, CType(Session("cnGlobal"), OleDbConnection))
-            If Session("giVB_AllowPConEC") = False Or sProjectCriteria = "" Then
+            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(3, pProjectID, CType(Session("cnGlobal"), OleDbConnection))
+            If pAllowPConEC = False Or sProjectCriteria = "" Then
                 sSql &= " INNER JOIN EmployeeControl ON Expense.ExpID= EmployeeControl.ControlID "
                 sSql += " WHERE (EmployeeControl.EmployeeID='" & Replace(Session("gs_UserID") & "", "'", "''") & "') AND (EmployeeControl.ControlType=3) "
                 sSql &= "AND  (Expense.IsInActive<>-1) "
@@ -79,25 +89,23 @@ Partial Public Class frmVendorBills
                 sSql &= " INNER JOIN ProjectControl ON Expense.ExpID = ProjectControl.ControlID "
                 sSql += " WHERE (EmployeeControl.EmployeeID='" & Replace(Session("gs_UserID") & "", "'", "''") & "') AND (EmployeeControl.ControlType=3) "
                 sSql &= " AND (Expense.IsInActive<>-1) "
-                sSql = sSql & " AND (ProjectControl.Controltype=3 AND ProjectControl.ProjectID='" & txtProj.Text.Trim.Replace("'", "''") & "') "
+                sSql = sSql & " AND (ProjectControl.Controltype=3 AND ProjectControl.ProjectID='" & pProjectID.Replace("'", "''") & "') "
             End If
         Else
-            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(3, txtProj.Text.Trim, CType(Session("cnGlobal"), OleDbConnection))
+            sProjectCriteria = mdlTimeExpense.gf_GetProjectCtrlItems(3, pProjectID, CType(Session("cnGlobal"), OleDbConnection))
             If sProjectCriteria <> "" And sProjectCriteria <> "0" Then
-                sSql = sSql & " WHERE ((Expense.IsInActive <> -1) AND ExpID IN(SELECT ControlID FROM ProjectControl WHERE ProjectControl.ProjectID='" & txtProj.Text.Trim.Replace("'", "''") & "' AND ProjectControl.ControlType=3)) "
+                sSql = sSql & " WHERE ((Expense.IsInActive <> -1) AND ExpID IN(SELECT ControlID FROM ProjectControl WHERE ProjectControl.ProjectID='" & pProjectID.Replace("'", "''") & "' AND ProjectControl.ControlType=3)) "
             Else
                 sSql &= " WHERE (Expense.IsInActive <> -1) "
             End If
         End If
 
         sSQLExpFilters = mdlGProc.gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EXPENSE_FILTERS", "", True, UCase(Session("gs_UserID")), False)
-        If chkFilters.Checked AndAlso sSQLExpFilters <> "" Then
+        If pFilters AndAlso sSQLExpFilters <> "" Then
             sSql = sSql & " AND Expense.ExpID IN (" & sSQLExpFilters & ") "
         End If
-        cnCBLocal = Session("CnGlobal")
-        dt = gf_GetDataTable(cnCBLocal, sSql, 1, 50, 1000, True)
-        Session("VBActivityExpense") = dt
-    End Sub
+        Return sSql
+    End Function
     ''' <summary>
     ''' Loads the bill's expense and time lines into the grid and sums their amounts into
     ''' Session("VBTotAmt").

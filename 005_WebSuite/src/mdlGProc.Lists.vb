@@ -14,7 +14,7 @@ Partial Public Module mdlGProc
     ''' returns Nothing without touching the connection or the session. pProjectID, pEmployeeID
     ''' and pOption complete the callers' form; no list here depends on them. A few lists take the
     ''' option ListHandler's request carries for them (isAccountsPayable, VendorID, WC,
-    ''' pReferenceField).
+    ''' pReferenceField, POActExp's SkipEmployeeControl, pProjectID and pgiVB_AllowPConEC).
     ''' </summary>
     Public Function ff_Build_ddTables(ByVal pTableName As String, ByVal FiltersOn As Boolean,
                                       ByVal pUserID As String, ByVal MaxRecords As Integer,
@@ -194,9 +194,11 @@ Partial Public Module mdlGProc
                 End If
 
             Case "POActExp"
-                ' The purchase order page's services and expenses ("ID |. description |.
-                ' Service/Expense |. cost rate"), which the vendor bill page's list has too.
-                lsSQL = PurchaseOrder_PurchaseOrder.ActExpItemsSQL(FiltersOn)
+                ' The vendor bill page's services and expenses ("ID |. description |.
+                ' Service/Expense |. cost rate"), with no project the purchase order page's, with
+                ' the asking page's employee control (ListHandler's default: skipped), project and
+                ' project control on employee control.
+                lsSQL = frmVendorBills.ActExpItemsSQL(FiltersOn, rq.QueryString("SkipEmployeeControl") <> "False", rq.QueryString("pProjectID") & "", rq.QueryString("pgiVB_AllowPConEC") = "True")
                 lsOrder = " ORDER BY ID ASC ;"
 
             Case "Items", "APTEItems"
