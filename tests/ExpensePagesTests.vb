@@ -96,4 +96,27 @@ Public Class ExpensePagesTests
         End Try
     End Sub
 
+    ' The expense log's session as the log-in leaves it, with a data host, its labels and today.
+    Private Shared Function ExpenseLogIn() As DataHost
+        Dim host As New DataHost
+        PageHost.LogIn()
+        PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+        PageHost.Session("gs_Employee_CusLabels_0") = "Staff"
+        PageHost.Session("gs_Project_CusLabels_0") = "Job"
+        PageHost.Session("UserLocaleTodayDate") = Today.ToShortDateString
+        Return host
+    End Function
+
+    ' A custom period left empty lists the employee's entries from 1970 to 2099.
+    <Fact>
+    Public Sub ExpenseLogEmptyCustomPeriodEndsIn2099()
+        InSite("005_WebSuite", AddressOf EmptyCustomPeriod)
+    End Sub
+    Private Shared Sub EmptyCustomPeriod()
+        Using host = ExpenseLogIn()
+            PostBack(Open("TimeExpense/EL1.aspx"), "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", "E1"}, {"cmbPeriod", "Custom"}, {"txtDateFromEL", ""}, {"txtDateToEL", ""}})
+            Assert.Contains("ELDate BETWEEN '" & WebSuite.mdlGProc.MakeUSDATE(#1/1/1970#, False) & "' AND '" & WebSuite.mdlGProc.MakeUSDATE(#1/1/2099#, False) & "'", CStr(PageHost.Session("EL_Where")))
+        End Using
+    End Sub
+
 End Class

@@ -202,4 +202,21 @@ Public Class ProjectPagesTests
         Assert.Equal({"1020", "1024"}, {grid.Items(0).Cells(1).Text, grid.Items(grid.Items.Count - 1).Cells(1).Text})
     End Sub
 
+    ' The project page's range, where the user's saved one can't be read (the row limit not given: the project
+    ' settings stop), runs from 1970 to 2099. The first load ends at Mono's OleDb (mdlAP) after it sets the range.
+    <Fact>
+    Public Sub ProjectEditDefaultRangeEndsIn2099()
+        InSite("005_WebSuite", AddressOf ProjectEditRange)
+    End Sub
+    Private Shared Sub ProjectEditRange()
+        PageHost.LogIn()
+        PageHost.Session("MainSecurity_PROJECT") = True
+        Try
+            Open("Project/ProjectEdit.aspx")
+        Catch ex As HttpUnhandledException
+        End Try
+        Dim r As New PageHost.Response With {.Page = CType(HttpContext.Current.Handler, System.Web.UI.Page)}
+        Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, r.Control(Of TextBox)("txtFromDate").Text & "-" & r.Control(Of TextBox)("txtToDate").Text)
+    End Sub
+
 End Class

@@ -122,4 +122,19 @@ Public Class WebSuiteSharedTests
         Assert.False(footer.Cells(4).Visible)
     End Sub
 
+    ' The pages' date ranges (MultiPurposeAJAXFunctions' GETDATES): "All", a range it does not know, and a fiscal
+    ' quarter of a fiscal year begun over a year ago (which keeps the default end) end in 2099.
+    <Fact>
+    Public Sub DateRangesAllAndDefaultsEndIn2099()
+        InSite("005_WebSuite", AddressOf DateRanges)
+    End Sub
+    Private Shared Sub DateRanges()
+        PageHost.LogIn()
+        PageHost.Session("gd_FromDate") = #1/1/1970# ' as the log-in leaves it
+        PageHost.Session("gs_CoFYBeginDate") = New Date(Today.Year - 2, 1, 1)
+        For Each ls_Value In {"&value=All", "", "&value=This Fiscal Quarter"}
+            Assert.EndsWith("###" & New Date(2099, 1, 1).ToShortDateString, Open("MultiPurposeAJAXFunctions.aspx?operation=GETDATES" & ls_Value).Output)
+        Next
+    End Sub
+
 End Class

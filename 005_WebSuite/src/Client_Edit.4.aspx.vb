@@ -79,7 +79,7 @@ Partial Public Class Client_Edit
             ' These placeholder dates are overwritten by the saved range that fp_GetClientSettings
             ' loads next.
             txtDateFrom.Text = "01/01/1970"
-            txtDateTo.Text = "01/01/2020"
+            txtDateTo.Text = "01/01/2099"
             fp_GetClientSettings()
             fp_PopulateCombos()
             ' A ClientID in the query string opens an existing client. Without one, the page

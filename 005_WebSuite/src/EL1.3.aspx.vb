@@ -213,7 +213,7 @@ Partial Public Class EL1
                 ' range.
                 If Me.txtDateFromEL.Text = "" OrElse Me.txtDateToEL.Text = "" Then
                     FromDate2 = gf_ConvertDateToString("1", "1", "1970")
-                    ToDate2 = gf_ConvertDateToString("1", "1", "2020")
+                    ToDate2 = gf_ConvertDateToString("1", "1", "2099")
                 Else
                     FromDate2 = Me.txtDateFromEL.Text.Trim
                     ToDate2 = Me.txtDateToEL.Text.Trim

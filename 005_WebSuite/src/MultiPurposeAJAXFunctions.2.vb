@@ -49,7 +49,7 @@ Partial Public Class MultiPurposeAJAXFunctions
                 dDateTo = DateTime.Now().ToShortDateString
             End Try
         Else
-            dDateTo = gf_ConvertDateToString("1", "1", "2020")
+            dDateTo = gf_ConvertDateToString("1", "1", "2099")
         End If
 
         '\\ Get the decenial value to check for "all" or "as of"
@@ -99,7 +99,7 @@ Partial Public Class MultiPurposeAJAXFunctions
                 ' For ALL the query dates are ignored, and the session from date and fixed end
                 ' date are returned unconverted.
                 dDateFrom = CType(Session("gd_FromDate"), Date)
-                dDateTo = gf_ConvertDateToString("1", "1", "2020")
+                dDateTo = gf_ConvertDateToString("1", "1", "2099")
             Case "AS OF"
                 dDateFrom = CType(HttpContext.Current.Session("gd_FromDate"), Date)
                 If Request.QueryString("dateTo") IsNot Nothing _
@@ -394,7 +394,7 @@ Partial Public Class MultiPurposeAJAXFunctions
                 dDateFrom = CType(HttpContext.Current.Session("gd_FromDate"), Date)
 
                 '\\ Assign the To date
-                dDateTo = gf_ConvertDateToString("31", "12", "2020")
+                dDateTo = gf_ConvertDateToString("1", "1", "2099")
         End Select
 
         '\\ Check if we are not returning all dates then convert to the current date format

@@ -57,7 +57,7 @@ Partial Public Class Project_ProjectEdit
             currentDateCulture.Value = currentDateCulture.Value.Replace("yyyy", "yy")
             gp_FillDateRangeOptions(ddDateRange)
             txtFromDate.Text = gf_ConvertDateToString("1", "1", "1970")
-            txtToDate.Text = gf_ConvertDateToString("1", "1", "2020")
+            txtToDate.Text = gf_ConvertDateToString("1", "1", "2099")
             ''To place the calls for getting all project settings for each page refresh
             Call fp_GetProjectSettings()
             Call fp_GetProjectSecurity(Session("gs_UserID").ToString)
