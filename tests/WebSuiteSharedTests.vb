@@ -137,4 +137,22 @@ Public Class WebSuiteSharedTests
         Next
     End Sub
 
+    ' A session lost and restored from the page's view state (gf_ValidateViewState, here ending at the settings
+    ' file that names no company) has the start of "All" that the log-in gives: the reviewer opens on it.
+    <Fact>
+    Public Sub SessionRestoredFromViewStateStartsAllAsTheLogIn()
+        InSite("005_WebSuite", AddressOf RestoredSession)
+    End Sub
+    Private Shared Sub RestoredSession()
+        PageHost.LogIn()
+        PageHost.Session("MainSecurity_TC") = True
+        Dim r = Open("TimeExpense/Reviewer.aspx")
+        PageHost.Session.Clear()
+        PostBack(r, "")
+        PageHost.Session("gs_UserID") = "ADMIN" ' restored (the settings stop it here)
+        PageHost.Session("MainSecurity_TC") = True
+        r = Open("TimeExpense/Reviewer.aspx")
+        Assert.Equal(New Date(1970, 1, 1).ToShortDateString, r.Control(Of System.Web.UI.WebControls.TextBox)("txtDateFrom").Text)
+    End Sub
+
 End Class

@@ -36,6 +36,8 @@ Partial Public Module mdlGProc
         BQSettingpath = (HttpContext.Current.Server.MapPath(HttpContext.Current.Request.ApplicationPath) _
                             + "\Setting\BQWEBIS2017.ini")
         HttpContext.Current.Session("gs_SettingPath") = BQSettingpath
+        ' The start of the "All" and "As of" periods, for a log-in and a session restored from a page's view state.
+        HttpContext.Current.Session("gd_FromDate") = gf_ConvertDateToString("1", "1", "1970")
     End Sub
 
 #End Region

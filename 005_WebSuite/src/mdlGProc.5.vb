@@ -177,8 +177,6 @@ Partial Public Module mdlGProc
         Current.Session("gs_InitialCatalog") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "InitialCatalog", Current.Session("gs_SettingPath"))
 
         Current.Session("gs_ClientIPAddress") = gf_GetClientIPAddress()
-        ' The start of the "All" and "As of" periods.
-        Current.Session("gd_FromDate") = gf_ConvertDateToString("1", "1", "1970")
         ' The connection must be open before the queries below and before gp_IsBQSecurityOn reads
         ' cnGlobal.
         gp_cnGlobal(True)
