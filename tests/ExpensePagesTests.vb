@@ -119,4 +119,32 @@ Public Class ExpensePagesTests
         End Using
     End Sub
 
+    ' The log submits its ticked entry though a time card and a reviewer submit were left without OK or
+    ' Cancel: its submit form takes the log's entries and goes back to the log.
+    <Fact>
+    Public Sub ExpenseLogSubmitsItsTickedEntryAfterUnfinishedSubmits()
+        InSite("005_WebSuite", AddressOf ExpenseLogSubmit)
+    End Sub
+    Private Shared Sub ExpenseLogSubmit()
+        Using host = ExpenseLogIn()
+            PageHost.Session("AJAX") = True ' as the time card's and the reviewer's submits leave them
+            PageHost.Session("TEReviewer") = True
+            PageHost.Session("gi_ELShowSubmitoptionswhensubmitingExpense") = True
+            Dim r = Open("TimeExpense/EL1.aspx")
+            Dim lo_Rows As New DataTable ' an entry of E1's today
+            For Each ls_Field In r.Control(Of DataGrid)("gridEL").Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"TransactionID", "HasLinkedFiles"})
+                lo_Rows.Columns.Add(ls_Field)
+            Next
+            lo_Rows.Rows.Add("X1", Today.ToShortDateString, "P1", "E1")
+            host.Answer("FROM (((ExpenseLog", lo_Rows)
+            r = PostBack(r, "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", "E1"}})
+            Dim ls_Tick = Text.RegularExpressions.Regex.Match(r.Output, "name=""([^""]*chkSelected)""").Groups(1).Value
+            r = PostBack(r, "lnkSubmit", New Collections.Specialized.NameValueCollection From {{ls_Tick, "on"}})
+            Assert.EndsWith("SubmitForm.aspx", r.RedirectLocation)
+            Assert.Equal({"X1"}, CType(PageHost.Session("SubmitELIDs"), String()))
+            Assert.False(PageHost.Session("TEReviewer")) ' the submit takes the log's entries (EL_Where)
+            Assert.EndsWith("EL1.aspx", PostBack(Open("TimeExpense/SubmitForm.aspx"), "lnkCancel").RedirectLocation)
+        End Using
+    End Sub
+
 End Class

@@ -96,6 +96,8 @@ Partial Public Class EL1
         Session("FROM_TCSV3") = False
         Session("FROM_EL3") = True
         Session("FROM_TCWV3") = False
+        Session("AJAX") = False ' the time card's and the reviewer's submit flags, which the submit form reads first
+        Session("TEReviewer") = False
 
         ' Saved here because Response.Redirect below ends the request.
         fp_SaveDisplaySettings()
