@@ -38,7 +38,8 @@ Public Class ExpensePagesTests
         Assert.False(r.Control(Of DataGrid)("gridEL").Visible) ' no employee chosen yet: the message instead of the list
     End Sub
 
-    ' The log opened and refreshed on an employee prints that employee's records.
+    ' The log opened and refreshed on an employee prints that employee's records; a log turned to the
+    ' project view (in another window, before) and refreshed on a project prints that project's.
     <Fact>
     Public Sub ExpenseLogPrintsTheViewItLists()
         InSite("005_WebSuite", AddressOf ExpenseLogPrint)
@@ -48,9 +49,12 @@ Public Class ExpensePagesTests
         PageHost.Session("gs_Employee_CusLabels_0") = "Staff"
         PageHost.Session("gs_Project_CusLabels_0") = "Job"
         PageHost.Session("UserLocaleTodayDate") = Today.ToShortDateString
-        PostBack(Open("TimeExpense/EL1.aspx"), "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", "E1"}})
-        For Each ls_Print In {"wbfrmPrintEL", "wbfrmPrintEL2"}
-            Assert.Equal("Staff Expense Records", Open("TimeExpense/" & ls_Print & ".aspx?Source=EL1").Control(Of Label)("lblReportTitle").Text)
+        Dim lo_ProjectView = PostBack(Open("TimeExpense/EL1.aspx"), "cmbViewBy", New Collections.Specialized.NameValueCollection From {{"cmbViewBy", "Project"}})
+        For Each lo_View In {(Log:=Open("TimeExpense/EL1.aspx"), ID:="E1", Label:="Staff"), (Log:=lo_ProjectView, ID:="P1", Label:="Job")}
+            PostBack(lo_View.Log, "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", lo_View.ID}})
+            For Each ls_Print In {"wbfrmPrintEL", "wbfrmPrintEL2"}
+                Assert.Equal(lo_View.Label & " Expense Records", Open("TimeExpense/" & ls_Print & ".aspx?Source=EL1").Control(Of Label)("lblReportTitle").Text)
+            Next
         Next
     End Sub
 
