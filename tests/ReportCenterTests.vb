@@ -11,38 +11,41 @@ Public Class ReportCenterTests
 
     <Fact>
     Public Sub ConnectorTakesDatabaseAndUserFromTheLinkOf005()
-        Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
-        Dim ls_Url As String
-        Try
-            Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
-            With NewContext("http://127.0.0.1/Home.aspx").Session
-                .Item("gs_DataProvider") = "SQL"
-                .Item("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20"
-                .Item("gb_SecurityOn") = False
-                .Item("gs_UserID") = "SUPER+VISOR"
-                .Item("gs_UserPassword") = "" ' a user with no password
-                .Item("LinkedFilePath") = "/tmp/files"
-            End With
-            ls_Url = WebSuite.mdlReports.gf_BuildReportCenterLandingPageURL(WebSuite.mdlReports.LandingModule.ContextReport)
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
-        End Try
-        Assert.Contains("/ReportCenter/Default.aspx?LoadApp=ContextReport&", ls_Url)
+        ' A user with no password, and one whose password has "+" and "%20" in it.
+        For Each ls_Password In {"", "p+w%201"}
+            Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
+            Dim ls_Url As String
+            Try
+                Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
+                With NewContext("http://127.0.0.1/Home.aspx").Session
+                    .Item("gs_DataProvider") = "SQL"
+                    .Item("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20"
+                    .Item("gb_SecurityOn") = False
+                    .Item("gs_UserID") = "SUPER+VISOR"
+                    .Item("gs_UserPassword") = ls_Password
+                    .Item("LinkedFilePath") = "/tmp/files"
+                End With
+                ls_Url = WebSuite.mdlReports.gf_BuildReportCenterLandingPageURL(WebSuite.mdlReports.LandingModule.ContextReport)
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
+            End Try
+            Assert.Contains("/ReportCenter/Default.aspx?LoadApp=ContextReport&", ls_Url)
 
-        Dim lo_Session = NewContext("http://127.0.0.1/ReportCenter/Default.aspx" & ls_Url.Substring(ls_Url.IndexOf("?"))).Session
-        Try
-            GetType(ValreLio.wbFrmLogin).Assembly.GetType("ValreLio.mdlReportCenterConnector").GetMethod("gp_ConnectToReportCenter").Invoke(Nothing, Nothing)
-        Catch ex As Exception
-            ' The database connection and the settings file need the server: the session is set before them.
-        Finally
-            HttpContext.Current = Nothing
-        End Try
-        Assert.Equal("SUPER+VISOR", lo_Session("gs_UserID"))
-        Assert.Equal("", lo_Session("gs_UserPassword"))
-        Assert.Equal("en-US", lo_Session("gs_currentCulture"))
-        Assert.Equal("/tmp/files", lo_Session("LinkedFilePath"))
-        Assert.Equal("127.0.0.1", lo_Session("gs_ServerName"))
-        Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20", lo_Session("gs_ConnectString"))
+            Dim lo_Session = NewContext("http://127.0.0.1/ReportCenter/Default.aspx" & ls_Url.Substring(ls_Url.IndexOf("?"))).Session
+            Try
+                GetType(ValreLio.wbFrmLogin).Assembly.GetType("ValreLio.mdlReportCenterConnector").GetMethod("gp_ConnectToReportCenter").Invoke(Nothing, Nothing)
+            Catch ex As Exception
+                ' The database connection and the settings file need the server: the session is set before them.
+            Finally
+                HttpContext.Current = Nothing
+            End Try
+            Assert.Equal("SUPER+VISOR", lo_Session("gs_UserID"))
+            Assert.Equal(ls_Password, lo_Session("gs_UserPassword"))
+            Assert.Equal("en-US", lo_Session("gs_currentCulture"))
+            Assert.Equal("/tmp/files", lo_Session("LinkedFilePath"))
+            Assert.Equal("127.0.0.1", lo_Session("gs_ServerName"))
+            Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20", lo_Session("gs_ConnectString"))
+        Next
     End Sub
 
     ' The report centre refuses its file upload, before anyone has come through the connector, with
@@ -58,14 +61,14 @@ Public Class ReportCenterTests
 
     ' A report link that 005 builds reaches the report centre's landing page with every value and name
     ' as it was sent ("+", "%20", "&" too): they go encrypted (base64, whose "+" a query string parser
-    ' takes for a space), and the page exports the report with them.
+    ' takes for a space), and the page mails the report with them.
     <Fact>
     Public Sub ReportLinkOf005ArrivesAsItWasSent()
         Dim lo_Link As New LandingLink
         ' A report opened from the dashboard: 005 keeps its link in the session.
         NewContext("http://127.0.0.1/Home.aspx").Session("FromHome") = True
         Try
-            WebSuite.mdlReports.gp_PrintReportNET("PDFEXPORT", "C:\Reports\Made Up Report & Co.rpt", "{Project.ProjectID} = 'P+1'", 1, {"Title"}, {"5%20off"}, "ann+x@example.com", True, InvNum:="INV+7")
+            WebSuite.mdlReports.gp_PrintReportNET("EMAIL", "C:\Reports\Made Up Report & Co.rpt", "{Project.ProjectID} = 'P+1'", 1, {"Fees & Costs"}, {"5%20off"}, "ann+x@example.com", True, pEmailNoPreview:=True, InvNum:="INV+7")
             lo_Link.Url = HttpContext.Current.Session("redirectURL")
         Finally
             HttpContext.Current = Nothing
@@ -81,25 +84,22 @@ Public Class ReportCenterTests
             Dim ls_Reports = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(Path.Combine(ls_Reports, "Clients"))
             File.WriteAllText(Path.Combine(ls_Reports, "Clients", "Made Up Report & Co.rpt"), "")
+            Dim ls_Mail = Path.Combine(Path.GetTempPath(), "Made Up Report & Co.mail.txt") ' what the report runtime mails
             PageHost.Session.Clear()
             PageHost.Session("ReportsPath") = ls_Reports
             PageHost.Session("gs_DataProvider") = "JET"
             PageHost.Session("gs_UserID") = "SUPERVISOR"
             PageHost.Session("gb_SecurityOn") = False
             Try
-                Dim r = PageHost.Open("ContextReportLanding.aspx" & Url.Substring(Url.IndexOf("?")))
-                Dim ls_File = Path.Combine(r.Context.Request.PhysicalApplicationPath, "ReportExports", PageHost.Session("FilenameWithoutExtension") & ".pdf")
-                Dim ls_Text = File.ReadAllText(ls_File)
+                PageHost.Open("ContextReportLanding.aspx" & Url.Substring(Url.IndexOf("?")))
+                Dim ls_Text = File.ReadAllText(ls_Mail)
+                Assert.Contains("To: ann+x@example.com", ls_Text)
                 Assert.Contains("Record selection: {Project.ProjectID} = 'P+1'", ls_Text)
-                Assert.Contains("Formula Title = 5%20off", ls_Text)
+                Assert.Contains("Formula Fees & Costs = 5%20off", ls_Text)
                 Assert.Equal("INV+7", PageHost.Session("IR_TransNum"))
             Finally
                 Directory.Delete(ls_Reports, True)
-                Dim ls_Exports = Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports")
-                For Each f In Directory.GetFiles(ls_Exports, "Made Up Report & Co_*.pdf") ' the page exports twice
-                    File.Delete(f)
-                Next
-                If Not Directory.EnumerateFileSystemEntries(ls_Exports).Any() Then Directory.Delete(ls_Exports)
+                File.Delete(ls_Mail)
             End Try
         End Sub
     End Class
