@@ -41,19 +41,34 @@ Public Class BankingPagesTests
         End Try
     End Sub
 
+    ' The budget page opened in the session the log-in leaves (security off: every right) and
+    ' posted back by pEventTarget.
+    Friend Shared Function BudgetPostedBack(ByVal pEventTarget As String) As Response
+        PageHost.LogIn()
+        PageHost.Session("NumberFormat") = "0.00"
+        Return PageHost.PostBack(Open("Budget/Budget.aspx"), pEventTarget)
+    End Function
+
     ' A user with every right (security off) may add budgets and delete their rows: the first load
-    ' sets add new (bit 3) and delete row (4), so New and Create Estimate stay on after a tab.
+    ' sets add new (bit 3) and delete row (4), so New and Create Estimate stay on after a tab, and
+    ' a budget row bound later offers its Delete.
     <Fact>
     Public Sub BudgetAddNewAndRowDeleteAreOnWithEveryRight()
         InSite("005_WebSuite", AddressOf BudgetAddAndDelete)
     End Sub
     Private Shared Sub BudgetAddAndDelete()
-        PageHost.LogIn()
-        PageHost.Session("NumberFormat") = "0.00"
-        Dim r = PageHost.PostBack(Open("Budget/Budget.aspx"), "btnExpense")
+        Dim r = BudgetPostedBack("btnExpense")
         Assert.True(r.Control(Of LinkButton)("lnkNew").Enabled And r.Control(Of LinkButton)("lnkCreateEst").Enabled)
         Assert.Contains("NewBudget.aspx", r.Control(Of LinkButton)("lnkNew").Attributes("href"))
-        Assert.True(PageHost.Session("DeleteRow_Budget"))
+        Dim lo_Grid = r.Control(Of DataGrid)("GridExpense")
+        Dim lo_Rows As New DataTable ' one expense row of the budget, with the columns the grid binds
+        For Each ls_Field In lo_Grid.Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField)
+            lo_Rows.Columns.Add(ls_Field)
+        Next
+        lo_Rows.Rows.Add(lo_Rows.NewRow()) : lo_Rows.Rows(0)("BEID") = "BE1"
+        lo_Grid.DataSource = lo_Rows
+        lo_Grid.DataBind()
+        Assert.True(CType(lo_Grid.Items(0).FindControl("imgDeleteButtonExpense"), LinkButton).Enabled)
     End Sub
 
     ' Credit card SQL puts ids inside GUID literals: an id with or without braces gives the bare

@@ -151,10 +151,7 @@ Public Class LedgerPagesTests
         InSite("005_WebSuite", AddressOf BudgetSubmit)
     End Sub
     Private Shared Sub BudgetSubmit()
-        PageHost.LogIn()
-        PageHost.Session("NumberFormat") = "0.00"
-        Dim r = PageHost.PostBack(Open("Budget/Budget.aspx"), "lnkSubmit")
-        Assert.Contains("SubmitForm.aspx?budgetID=", r.RedirectLocation)
+        Assert.Contains("SubmitForm.aspx?budgetID=", BankingPagesTests.BudgetPostedBack("lnkSubmit").RedirectLocation)
     End Sub
 
 End Class
