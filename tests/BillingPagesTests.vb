@@ -196,7 +196,8 @@ Public Class BillingPagesTests
         End Try
     End Sub
 
-    ' Processing, posted back, reads for a ticked row its amounts and what the build gave the row.
+    ' Processing, posted back, reads for a ticked row the Net Bill typed in it (as its change shows it, with the
+    ' write-up factor the change gives), its amounts and what the build gave the row.
     <Fact>
     Public Sub ProcessingTakesTheTickedRowsAsBuiltAndEntered()
         InSite("005_WebSuite", AddressOf ProcessingRows)
@@ -205,9 +206,10 @@ Public Class BillingPagesTests
         Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Dim r = Reviewed()
+            r = PostBack(r, RowControl(r, 1, "txtAmtNextDue"), New NameValueCollection From {{RowControl(r, 1, "txtAmtNextDue"), "250"}}) ' a Net Bill typed
             r = PostBack(r, "lnkProcess", New NameValueCollection From {{RowControl(r, 1, "chkBill"), "on"}})
             Assert.Equal({"0", "-1"}, Member(r.Page, "fs_Bill"))
-            Assert.Equal({"P-2", "100", "0.8", "1.1", "12", "1.2", "3", "0.3", "1", "40"},
+            Assert.Equal({"P-2", "$250.00", "1", "1.1", "12", "1.2", "3", "0.3", "1", "40"},
                 {"fs_ProjID", "fs_AmtNextDue", "fs_WUD", "fs_ExpMarkup", "fs_VenServiceAmt", "fs_VenServiceTaxAmt", "fs_VenExpAmt", "fs_VenExpTaxAmt",
                  "fs_ExpensesPartOfContract", "fs_RetainagePayAmtToDate"}.Select(Function(a) CStr(Member(r.Page, a)(1))))
         Finally
