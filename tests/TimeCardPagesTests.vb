@@ -214,14 +214,11 @@ Public Class TimeCardPagesTests
         InSite("005_WebSuite", AddressOf AllAfterLogIn)
     End Sub
     Private Shared Sub AllAfterLogIn()
-        PageHost.Session.Clear()
-        Dim r = Open("default.aspx")
-        PostBack(r, "", New NameValueCollection From {{"txtUserID", "SUPERVISOR"}, {"txtPassword", "x"}, {"btnLogIn", "Log in"}})
-        PageHost.Session("ID") = r.Context.Session.SessionID ' signed in (the licence stand-in refuses)
+        WebSuiteRightsTests.SignedInThroughTheLogInPage("SUPERVISOR")
         PageHost.Session("gs_UserID") = "SUPERVISOR"
         PageHost.Session("MainSecurity_BR") = True
         For Each ls_Page In {"TimeExpense/Reviewer.aspx", "Billing/br.aspx"}
-            r = Open(ls_Page)
+            Dim r = Open(ls_Page)
             Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, r.Control(Of TextBox)("txtDateFrom").Text & "-" & r.Control(Of TextBox)("txtDateTo").Text)
         Next
         Dim ld_From As Date = Today, ld_To As Date = Today ' the registers' All

@@ -41,16 +41,22 @@ End Class
 ' The rights refusal that every screen writes comes with the session-wide values the log-in sets.
 Public Class WebSuiteRightsTests
 
+    ' The session that pUserID's log-in on the log-in page leaves (the licence stand-in refuses it),
+    ' taken for a signed-in one.
+    Friend Shared Sub SignedInThroughTheLogInPage(ByVal pUserID As String)
+        PageHost.Session.Clear()
+        Dim r = Open("default.aspx")
+        PostBack(r, "", New NameValueCollection From {{"txtUserID", pUserID}, {"txtPassword", "x"}, {"btnLogIn", "Log in"}})
+        PageHost.Session("ID") = r.Context.Session.SessionID
+    End Sub
+
     <Fact>
     Public Sub ScreenWithoutItsRightSaysSo()
         InSite("005_WebSuite", AddressOf RightRefused)
     End Sub
     Private Shared Sub RightRefused()
-        PageHost.Session.Clear()
-        Dim r = Open("default.aspx")
-        PostBack(r, "", New NameValueCollection From {{"txtUserID", "nobody"}, {"txtPassword", "x"}, {"btnLogIn", "Log in"}})
         ' A signed-in user without the right to the chart of accounts.
-        PageHost.Session("ID") = r.Context.Session.SessionID
+        SignedInThroughTheLogInPage("nobody")
         PageHost.Session("MainSecurity_CHARTOFACCOUNTS") = False
         Assert.Contains("You do not have permission to use this screen.", Open("ChartofAccounts/ChartofAccounts.aspx").Output)
     End Sub
