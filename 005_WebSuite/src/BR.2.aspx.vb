@@ -26,8 +26,8 @@ Partial Public Class br
             Response.End()
         End If
         gp_AddGlobalClientVar(Page)
-        If IsPostBack Then fp_GetCeilingTaxSettings() Else subInitiliazeForm()
         If Not IsPostBack Then
+            subInitiliazeForm()
             If Session("BR_SessionGUID") Is Nothing Then Session("BR_SessionGUID") = Guid.NewGuid().ToString()
             gp_FillNumofGridRowsDropdown(ddRows)
             ' The view-by texts are the ones fp_GenerateBills compares, in the order fp_FillFromToAjaxText reads.
@@ -39,6 +39,8 @@ Partial Public Class br
             fp_GetLastUserInfo()
             fp_IsBRLocked()
             fp_FillFromToAjaxText()
+        Else
+            fp_GetCeilingTaxSettings()
         End If
         If Request.QueryString("pCalledFromMI") IsNot Nothing AndAlso Not IsPostBack Then
             cmbViewBy.SelectedIndex = 1

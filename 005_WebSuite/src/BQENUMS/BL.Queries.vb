@@ -761,28 +761,28 @@ Public MustInherit Class BL_Payments_Queries
 	''' REFNUM takes it too.
 	''' </summary>
 	Friend Shared Function ReferenceNumbersSQL(ByVal pReferenceField As String, ByVal pSkipEmployeeControl As Boolean, ByVal pEmployeeID As String) As String
-		Dim m_Query As New System.Text.StringBuilder
+		Dim sbQuery As New System.Text.StringBuilder
 		If pReferenceField <> "" Then
 			' MAX picks one reference per invoice, because the rows are grouped by invoice number
 			' below. The column name comes from ReferenceMethod and is bracket-quoted.
-			m_Query.Append("SELECT MAX(" & SqlName(pReferenceField) & ") as ID FROM TransactionTable")
+			sbQuery.Append("SELECT MAX(" & SqlName(pReferenceField) & ") as ID FROM TransactionTable")
 		Else
-			m_Query.Append("SELECT MAX(ReferenceNum) as ID FROM TransactionTable")
+			sbQuery.Append("SELECT MAX(ReferenceNum) as ID FROM TransactionTable")
 		End If
 
 		If pSkipEmployeeControl = False Then
-			m_Query.Append(" INNER JOIN (SELECT ControlID FROM EmployeeControl WHERE  ControlType = 1 AND EmployeeControl.EmployeeID = '" & SqlText(pEmployeeID) & "') EC ")
-			m_Query.Append(" ON TransactionTable.ProjectID = EC.ControlID ")
+			sbQuery.Append(" INNER JOIN (SELECT ControlID FROM EmployeeControl WHERE  ControlType = 1 AND EmployeeControl.EmployeeID = '" & SqlText(pEmployeeID) & "') EC ")
+			sbQuery.Append(" ON TransactionTable.ProjectID = EC.ControlID ")
 		End If
 
 
-		m_Query.Append(" WHERE (isDraft IS NULL OR isDraft = 0) and (ReferenceNum IS NOT NULL)")
+		sbQuery.Append(" WHERE (isDraft IS NULL OR isDraft = 0) and (ReferenceNum IS NOT NULL)")
 		' An invoice stays in the list while nothing has been applied to it or it still has a
 		' balance. For example, billed 500 and paid 200 leaves 300 and is kept, while billed 500
 		' and paid 500 leaves 0 and is dropped.
-		m_Query.Append(" GROUP BY TransactionInvNum HAVING (SUM(TransactionPayAmtApplied) IS NULL")
-		m_Query.Append(" OR (SUM(TransactionInvBillAmt) - SUM(TransactionPayAmtApplied)) > 0)")
-		Return m_Query.ToString
+		sbQuery.Append(" GROUP BY TransactionInvNum HAVING (SUM(TransactionPayAmtApplied) IS NULL")
+		sbQuery.Append(" OR (SUM(TransactionInvBillAmt) - SUM(TransactionPayAmtApplied)) > 0)")
+		Return sbQuery.ToString
 	End Function
 	#End Region
 End Class
