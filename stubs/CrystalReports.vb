@@ -495,8 +495,6 @@ Namespace CrystalDecisions.ReportAppServer.DataDefModel
         Public Property AllowNullValue As Boolean
         Public Property ValueRangeKind As CrParameterValueRangeKindEnum
         Public Property ReportName As String = ""
-        Public Property CurrentValues As New Values
-        Public Property DefaultValues As New Values
         Public Property Usage As Integer
     End Class
 
