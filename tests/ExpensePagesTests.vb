@@ -45,17 +45,15 @@ Public Class ExpensePagesTests
         InSite("005_WebSuite", AddressOf ExpenseLogPrint)
     End Sub
     Private Shared Sub ExpenseLogPrint()
-        PageHost.LogIn()
-        PageHost.Session("gs_Employee_CusLabels_0") = "Staff"
-        PageHost.Session("gs_Project_CusLabels_0") = "Job"
-        PageHost.Session("UserLocaleTodayDate") = Today.ToShortDateString
-        Dim lo_ProjectView = PostBack(Open("TimeExpense/EL1.aspx"), "cmbViewBy", New Collections.Specialized.NameValueCollection From {{"cmbViewBy", "Project"}})
-        For Each lo_View In {(Log:=Open("TimeExpense/EL1.aspx"), ID:="E1", Label:="Staff"), (Log:=lo_ProjectView, ID:="P1", Label:="Job")}
-            PostBack(lo_View.Log, "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", lo_View.ID}})
-            For Each ls_Print In {"wbfrmPrintEL", "wbfrmPrintEL2"}
-                Assert.Equal(lo_View.Label & " Expense Records", Open("TimeExpense/" & ls_Print & ".aspx?Source=EL1").Control(Of Label)("lblReportTitle").Text)
+        Using ExpenseLogIn()
+            Dim lo_ProjectView = PostBack(Open("TimeExpense/EL1.aspx"), "cmbViewBy", New Collections.Specialized.NameValueCollection From {{"cmbViewBy", "Project"}})
+            For Each lo_View In {(Log:=Open("TimeExpense/EL1.aspx"), ID:="E1", Label:="Staff"), (Log:=lo_ProjectView, ID:="P1", Label:="Job")}
+                PostBack(lo_View.Log, "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", lo_View.ID}})
+                For Each ls_Print In {"wbfrmPrintEL", "wbfrmPrintEL2"}
+                    Assert.Equal(lo_View.Label & " Expense Records", Open("TimeExpense/" & ls_Print & ".aspx?Source=EL1").Control(Of Label)("lblReportTitle").Text)
+                Next
             Next
-        Next
+        End Using
     End Sub
 
     Private Class AllocationPage
