@@ -197,22 +197,76 @@ Public Class VendorBillPagesTests
         Assert.Contains("<input type=""hidden"" id=""" & ls_Flag & """", Markup(pPage))
     End Sub
 
-    ' A new user opens the purchase order: it renders with the previous orders tab closed, and the
-    ' flags of its order number, vendor, ship-to, project and item boxes are in the form.
+    ' The session of a user who may open purchase orders, reading and writing at data host pHost
+    ' (a company with no closing date, as the log-in leaves it).
+    Private Shared Sub PurchaseOrderLogIn(ByVal pHost As DataHost)
+        PageHost.LogIn()
+        PageHost.Session("MainSecurity_PurchaseOrder") = True
+        PageHost.Session("gs_ConnectStringSQLNative") = pHost.ConnectString
+        PageHost.Session("cnGlobalSQLNative") = New Data.SqlClient.SqlConnection(pHost.ConnectString)
+        PageHost.Session("gs_ClosingDate") = WebSuite.mdlGProc.gf_ConvertDateToString("1", "1", "1900")
+    End Sub
+
+    ' A new user opens the purchase order: it renders with the previous orders tab closed and no
+    ' order asked for, and the flags of its order number, vendor, ship-to, project and item boxes
+    ' are in the form.
     <Fact>
     Public Sub PurchaseOrderOpensWithTheFlagsItsBoxesRead()
         InSite("005_WebSuite", AddressOf PurchaseOrderOpens)
     End Sub
     Private Shared Sub PurchaseOrderOpens()
         Using host As New DataHost
-            PageHost.LogIn()
-            PageHost.Session("MainSecurity_PurchaseOrder") = True
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PurchaseOrderLogIn(host)
             Dim r = Open("PurchaseOrder/PurchaseOrder.aspx")
             Assert.Equal("none", r.Control(Of Panel)("pnlGridPreviousPOs").Style("display"))
+            Assert.DoesNotContain("PONumber cannot be left blank.", r.Output)
             For Each ls_Box In {"TxtBxAjxListPON", "TxtAjxVendor", "txtShipToAjx", "txtProjectIDajxForPoDet", "txtItemIDajxForPoDet"}
                 FocusFlagIsInTheForm(r.Page, ls_Box)
             Next
+        End Using
+    End Sub
+
+    ' Opened from a vendor bill's link, the purchase order keeps its order: selecting its line fills
+    ' the line's boxes in the edit panel, with the delete prompt off the page; Update sends the
+    ' order's and the line's UPDATE; the line's delete button shows the prompt in its panel.
+    <Fact>
+    Public Sub PurchaseOrderFromAVendorBillKeepsItsOrderAndAsksInItsPanel()
+        InSite("005_WebSuite", AddressOf PurchaseOrderFromVendorBill)
+    End Sub
+    Private Shared Sub PurchaseOrderFromVendorBill()
+        Using host As New DataHost
+            PurchaseOrderLogIn(host)
+            Dim po = Guid.NewGuid().ToString(), line = Guid.NewGuid().ToString()
+            Dim order As New DataTable, lines As New DataTable
+            For Each c In "VendorID ShipToType PODate ShipToAddress POMemo DueDate ClientID CliConID ProjectID IsInActive TermID ApprovalStatus ApprovedBy SubmittedBy CreatedBy".Split(" "c)
+                order.Columns.Add(c)
+            Next
+            order.Rows.Add("V1", "3", "1/5/2026") ' a custom ship-to address
+            For Each c In "PODetailID ProjectID ItemID Description ItemType POID PODMemo ClientID LineNumber".Split(" "c)
+                lines.Columns.Add(c)
+            Next
+            lines.Columns.Add("Units", GetType(Double)) : lines.Columns.Add("Rate", GetType(Double))
+            lines.Rows.Add(line, "P-1", "A1", "Parts", "0", po, "", "", "0", 2, 5)
+            host.Answer("FROM PurchaseOrder WHERE POID", order)
+            host.Answer("WHERE POID='{" & po & "}' order by", lines)
+            host.Answer("WHERE PODetailID", lines)
+            host.Answer("LineNumber is NULL", "n", "0")
+            host.Answer("WHERE POID='{" & po & "}';", "n", "1")
+            Dim r = Open("PurchaseOrder/PurchaseOrder.aspx?RedirectedFrom=VendorBill&PONumber=PO-1001&POID=" & po)
+            Assert.Equal(po, PageHost.Session("POID"))
+            Assert.Equal("PO-1001", r.Control(Of TextBox)("TxtBxAjxListPON").Text)
+            Dim press = Function(pButton As String) ' the line's image button pButton, as a click posts it
+                            Dim ls_Name = r.Control(Of DataGrid)("GridPODetail").Items(0).FindControl(pButton).UniqueID
+                            Return New Collections.Specialized.NameValueCollection From {{ls_Name & ".x", "1"}, {ls_Name & ".y", "1"}}
+                        End Function
+            r = PostBack(r, "", press("imgSelect"))
+            Assert.DoesNotContain("cmdPnlAlertOk", r.Output)
+            Assert.Matches("(?s)<div id=""PanelEditPOdetail""[^>]*>\s*<input type=""text"" value=""P-1"" name=""txtProjectIDajxForPoDet""(?:(?!</div>).)*name=""txtUnits""", r.Output)
+            host.Received()
+            r = PostBack(r, "lnkUpdate")
+            Assert.Matches("UPDATE PurchaseOrder SET .* WHERE POID='\{" & po & "\}';(?s:.*)\nUPDATE PurchaseOrderDetail SET ProjectID = 'P-1', ItemID = 'A1',.* WHERE PODetailID='\{" & line & "\}';", host.Received())
+            Assert.Matches("<div id=""PanelAlert"">\s*<span id=""lblTextDesc"">Are you sure you want to delete this Item\?</span>\s*<input type=""submit"" name=""cmdPnlAlertOk""",
+                PostBack(r, "", press("imgDeleteButton")).Output)
         End Using
     End Sub
 

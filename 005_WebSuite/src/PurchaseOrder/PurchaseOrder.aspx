@@ -16,7 +16,7 @@
 <asp:Label ID="lblDueDate" runat="server" />
 <asp:Label ID="Label5" runat="server" />
 <asp:HiddenField ID="txtDecPlaces" runat="server" />
-<asp:HiddenField ID="HiddenFieldPOID" runat="server" />
+<asp:HiddenField ID="HiddenFieldPOID" runat="server" Value="3" />
 <asp:Label ID="lblOTMul" runat="server" />
 <asp:Label ID="lblProjID" runat="server" />
 <asp:Label ID="lblMinHrs" runat="server" />
@@ -27,8 +27,6 @@
 <asp:RadioButton ID="RadExpenseOnly" runat="server" />
 <asp:RadioButton ID="RadServicesOnly" runat="server" />
 <asp:RadioButton ID="RadBoth" runat="server" />
-<asp:Button ID="cmdPnlAlertOk" runat="server" />
-<asp:Button ID="cmdPnlAlertCancel" runat="server" />
 <asp:HiddenField ID="currentDateString" runat="server" />
 <asp:HiddenField ID="hdnEmailSendTo" runat="server" />
 <asp:TextBox ID="txtShipAddress" runat="server" />
@@ -48,22 +46,29 @@
 <asp:LinkButton ID="LnlClose" runat="server" />
 <asp:Panel ID="pnlSchedule" runat="server" />
 <asp:Label ID="lblShipTo" runat="server" />
-<asp:Panel ID="PanelEditPOdetail" runat="server" />
+<asp:Panel ID="PanelEditPOdetail" runat="server">
+<asp:TextBox ID="txtProjectIDajxForPoDet" runat="server" />
+<asp:Image ID="ImgListprojectForPoDet" runat="server" />
+<asp:LinkButton ID="FilterProject" runat="server" />
+<asp:TextBox ID="txtItemIDajxForPoDet" runat="server" />
+<asp:Image ID="ImgListItemForPoDet" runat="server" />
+<asp:LinkButton ID="FilterAct" runat="server" />
+<asp:LinkButton ID="FilterExp" runat="server" />
 <asp:TextBox ID="txtUnits" runat="server" />
 <asp:TextBox ID="txtrate" runat="server" />
 <asp:TextBox ID="TxtDescription" runat="server" />
 <asp:TextBox ID="txtAmount" runat="server" />
 <asp:CheckBox ID="chkdServiceOrExp" runat="server" />
 <asp:TextBox ID="TxtLineItemMemo" runat="server" />
-<asp:Panel ID="PanelAlert" runat="server" />
+</asp:Panel>
+<asp:Panel ID="PanelAlert" runat="server" Visible="False">
 <asp:Label ID="lblTextDesc" runat="server" />
+<asp:Button ID="cmdPnlAlertOk" runat="server" />
+<asp:Button ID="cmdPnlAlertCancel" runat="server" />
+</asp:Panel>
 <asp:Image ID="Image1" runat="server" />
 <asp:LinkButton ID="FilterEmpVen" runat="server" />
 <asp:LinkButton ID="lnkAttachFiles" runat="server" />
-<asp:Image ID="ImgListprojectForPoDet" runat="server" />
-<asp:LinkButton ID="FilterAct" runat="server" />
-<asp:LinkButton ID="FilterProject" runat="server" />
-<asp:LinkButton ID="FilterExp" runat="server" />
 <asp:LinkButton ID="lnkHelp" runat="server" />
 <asp:LinkButton ID="LnkNewRecord" runat="server" />
 <asp:Label ID="lblRows" runat="server" />
@@ -110,9 +115,6 @@
 <asp:Image ID="ImgListPONOS" runat="server" />
 <asp:LinkButton ID="FilterClient" runat="server" />
 <asp:LinkButton ID="FilterProjAddrs" runat="server" />
-<asp:TextBox ID="txtProjectIDajxForPoDet" runat="server" />
-<asp:TextBox ID="txtItemIDajxForPoDet" runat="server" />
-<asp:Image ID="ImgListItemForPoDet" runat="server" />
 <asp:DataGrid ID="GridPODetail" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowCustomPaging="true" AllowSorting="true">
 <Columns>
 <asp:TemplateColumn HeaderText=""><ItemTemplate><asp:ImageButton ID="imgSelect" runat="server" CommandName="Select" CommandArgument="SelectRow" /></ItemTemplate></asp:TemplateColumn>
