@@ -185,6 +185,30 @@ Public Class VendorBillPagesTests
         Assert.True(lo_Bottom.Enabled And lo_Save.Enabled)
     End Sub
 
+    ' The bill's prompts are in their panels, which start hidden, their OK buttons with them: a vendor
+    ' with approved unbilled entries shows the unbilled entries' prompt, and its Cancel hides it.
+    <Fact>
+    Public Sub VendorBillPromptsAreInTheirPanels()
+        InSite("005_WebSuite", AddressOf VendorBillPrompts)
+    End Sub
+    Private Shared Sub VendorBillPrompts()
+        Using host As New DataHost
+            LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("cnGlobalSQLNative") = New Data.SqlClient.SqlConnection(host.ConnectString)
+            PageHost.Session("giVB_AllowAddNew") = True ' as the page's Load reads the rights of a user with security off
+            host.Answer("TimeEntry.TEID as gID", "n", "2")
+            Dim lo_Page = PageHost.Built("VendorBills/frmVendorBills.aspx")
+            Dim lo_Ok = lo_Page.FindControl("BtnOkPnlMsgOnbilled"), lo_Vendor = CType(lo_Page.FindControl("txtVendorID"), TextBox)
+            Assert.False(lo_Page.FindControl("cmdAlertOk").Visible Or lo_Page.FindControl("cmdPnlOk").Visible Or lo_Ok.Visible)
+            lo_Vendor.Text = "V1"
+            Record.Exception(Sub() Run(lo_Vendor, "OnTextChanged", EventArgs.Empty)) ' its end reaches module mdlAP, which Mono's OleDb keeps from loading
+            Assert.True(lo_Ok.Visible)
+            PageHost.Click(lo_Page, "BtnCancelPnlMsgOnbilled")
+            Assert.False(lo_Ok.Visible)
+        End Using
+    End Sub
+
     ' The form's plain markup (its hidden inputs) of a page built from its .aspx.
     Private Shared Function Markup(ByVal pPage As Page) As String
         Return String.Concat(pPage.Form.Controls.OfType(Of LiteralControl).Select(Function(c) c.Text))

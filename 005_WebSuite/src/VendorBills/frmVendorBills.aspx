@@ -44,10 +44,11 @@
 <asp:Label ID="lblTotalVBAmount" runat="server" />
 <asp:Label ID="lblBalanceDisplay" runat="server" />
 <asp:Label ID="lblBalanceValue" runat="server" />
-<asp:Panel ID="Panel3" runat="server" />
+<asp:Panel ID="Panel3" runat="server" Visible="False">
 <asp:Label ID="lblTextDesc" runat="server" />
 <asp:Button ID="cmdPnlOk" runat="server" />
 <asp:Button ID="Button1" runat="server" />
+</asp:Panel>
 <asp:Panel ID="pnlVBItemDetails" runat="server" />
 <asp:Label ID="LblDetails" runat="server" />
 <div id="hrDetails" runat="server"></div>
@@ -203,21 +204,23 @@
 <asp:BoundColumn HeaderText="gID" DataField="gID" SortExpression="gID" />
 </Columns>
 </asp:DataGrid>
-<asp:Panel ID="PnlUnbilledTes" runat="server" />
+<asp:Panel ID="PnlUnbilledTes" runat="server" Visible="False">
 <asp:Label ID="LblMsgUnbilledTendEl" runat="server" />
 <asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" />
 <asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" />
-<asp:Panel ID="PanelAlert" runat="server" />
+</asp:Panel>
+<asp:Panel ID="PanelAlert" runat="server" Visible="False">
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
 <asp:Label ID="lblAlertTextDesc" runat="server" />
 <asp:Button ID="cmdAlertOk" runat="server" />
 <asp:Button ID="cmdAlertCancel" runat="server" />
+</asp:Panel>
 <asp:LinkButton ID="lnkSaveYes" runat="server" />
 <asp:LinkButton ID="lnkSaveNo" runat="server" />
 <asp:HiddenField ID="HiddenField1" runat="server" />
 <asp:HiddenField ID="HiddenField2" runat="server" />
-<asp:HiddenField ID="hdnCancel" runat="server" />
-<asp:HiddenField ID="hdnCancel2" runat="server" />
+<asp:HiddenField ID="hdnCancel" runat="server" Value="0" />
+<asp:HiddenField ID="hdnCancel2" runat="server" Value="0" />
 <asp:HiddenField ID="currentDateString" runat="server" />
 <asp:HiddenField ID="hdnCurrentTab" runat="server" />
 <asp:HiddenField ID="hdnInnerTabSel" runat="server" />
