@@ -214,8 +214,8 @@ Public Class VendorBillPagesTests
         Return String.Concat(pPage.Form.Controls.OfType(Of LiteralControl).Select(Function(c) c.Text))
     End Function
 
-    ' The flag that box pBox's focus script reads (set once its full list was opened, so that the
-    ' next focus posts the chosen value back) is a hidden field of the form.
+    ' The flag that box pBox's focus script reads (at 1 the focus posts the box back) is a hidden
+    ' field of the form, so that the script finds it.
     Private Shared Sub FocusFlagIsInTheForm(ByVal pPage As Page, ByVal pBox As String)
         Dim ls_Flag = Text.RegularExpressions.Regex.Match(CType(pPage.FindControl(pBox), WebControl).Attributes("onfocus"), "getElementById\('(\w+)'\)").Groups(1).Value
         Assert.Contains("<input type=""hidden"" id=""" & ls_Flag & """", Markup(pPage))
