@@ -71,6 +71,25 @@ Public Class BankingPagesTests
         Assert.True(CType(lo_Grid.Items(0).FindControl("imgDeleteButtonExpense"), LinkButton).Enabled)
     End Sub
 
+    ' Prompt panels hold their question, OK and Cancel, and the page renders them only when its code
+    ' asks: Exit on a budget whose total was equal to the project's contract amount asks whether to
+    ' update the contract amount (its OK updates the project); the credit card page's alert panel,
+    ' which its code never shows, keeps its OK hidden.
+    <Fact>
+    Public Sub PromptPanelsHoldTheirPromptAndShowItOnlyWhenAsked()
+        InSite("005_WebSuite", AddressOf PromptPanels)
+    End Sub
+    Private Shared Sub PromptPanels()
+        Dim r = BudgetPostedBack("")
+        Assert.DoesNotContain("BtnOkPnlMsgOnbilled", r.Output)
+        PageHost.Session("AllowUpdate_Proj") = True ' as the project page that opens its budget leaves it
+        r = PostBack(r, "lnkExit", New NameValueCollection From {{"fbIsBudgetEqToConAmnt", "True"}, {"txtLabTotal", "5"}})
+        Assert.Matches("<div id=""pnlContractMessage""[^>]*>\s*<span id=""LblMsgContractMessage"">Total [^<]+</span>\s*<input [^>]*name=""BtnOkPnlMsgOnbilled""[^>]*/>\s*<input [^>]*name=""BtnCancelPnlMsgOnbilled""[^>]*/>\s*</div>", r.Output)
+        Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
+        Assert.False(page.FindControl("cmdAlertOk").Visible)
+        Assert.Same(page.FindControl("PanelAlert"), page.FindControl("lblAlertTextDesc").Parent)
+    End Sub
+
     ' Credit card SQL puts ids inside GUID literals: an id with or without braces gives the bare
     ' GUID, and one that is no GUID gives the empty GUID, so the literal stays well formed.
     <Fact>

@@ -112,11 +112,12 @@
 <asp:TextBox ID="txtDiscountAmt" runat="server" />
 <asp:DropDownList ID="ddDiscountAcct" runat="server" />
 <asp:CheckBox ID="chkDeleteTEEntries" runat="server" />
-<asp:Panel ID="PanelAlert" runat="server" />
+<asp:Panel ID="PanelAlert" runat="server" Visible="false">
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
 <asp:Label ID="lblAlertTextDesc" runat="server" />
 <asp:Button ID="cmdAlertOk" runat="server" Text="AlertOk" />
 <asp:Button ID="cmdAlertCancel" runat="server" Text="AlertCancel" />
+</asp:Panel>
 <asp:HiddenField ID="hdnPayeeId" runat="server" />
 <asp:HiddenField ID="hdnCheckId" runat="server" />
 <asp:HiddenField ID="currentDateString" runat="server" />

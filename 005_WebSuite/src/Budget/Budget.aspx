@@ -84,8 +84,6 @@
 <asp:LinkButton ID="lnkCancel0" runat="server" Text="Cancel0" />
 <asp:Panel ID="Panel8" runat="server" />
 <asp:LinkButton ID="lnkShowCustomFields" runat="server" Text="ShowCustomFields" />
-<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="BtnOkPnlMsgOnbilled" />
-<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" Text="BtnCancelPnlMsgOnbilled" />
 <asp:TextBox ID="TxtOther3" runat="server" />
 <asp:TextBox ID="txtTax1" runat="server" />
 <asp:TextBox ID="txtDone" runat="server" />
@@ -107,8 +105,11 @@
 <asp:Panel ID="pnlMain" runat="server" />
 <asp:Label ID="lblCProjectID" runat="server" />
 <asp:DropDownList ID="ddBudgetId" runat="server" />
-<asp:Panel ID="pnlContractMessage" runat="server" />
+<asp:Panel ID="pnlContractMessage" runat="server" Visible="false">
 <asp:Label ID="LblMsgContractMessage" runat="server" />
+<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="BtnOkPnlMsgOnbilled" />
+<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" Text="BtnCancelPnlMsgOnbilled" />
+</asp:Panel>
 <asp:HiddenField ID="fbIsExpPartOfCont" runat="server" />
 <asp:HiddenField ID="fbIsBudgetEqToConAmnt" runat="server" />
 <asp:DataGrid ID="gridService" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowCustomPaging="true" PageSize="10" AllowSorting="true" ShowFooter="true"><Columns>
