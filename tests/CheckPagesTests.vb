@@ -182,4 +182,34 @@ Public Class CheckPagesTests
         End Using
     End Sub
 
+    ' The payee's reimbursable entries prompt (PnlUnbilledTes) and the alert (PanelAlert) are not on the
+    ' page until the code asks; a payee with such entries asks, the question and its OK and Cancel in its panel.
+    <Fact>
+    Public Sub WriteChecksPromptsAreInTheirPanelsAndShownOnlyWhenAsked()
+        InSite("005_WebSuite", AddressOf WriteChecksPrompts)
+    End Sub
+    Private Shared Sub WriteChecksPrompts()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("gs_ProdFlavor") = "ENT"
+            PageHost.Session("ELCustomLabel") = "Expense"
+            Dim lo_Page = PageHost.Built("AccountsPayable/WriteChecks.aspx")
+            Assert.DoesNotMatch("BtnOkPnlMsgOnbilled|cmdAlertOk", Rendered(lo_Page))
+            host.Answer("FROM ExpenseLog INNER JOIN VendorBill", "ItemID", "EXP")
+            For Each f In {"hdnMode:New", "hdnPayeeCheck:True", "hdnPayeeId:E1"}
+                CType(lo_Page.FindControl(f.Split(":"c)(0)), HiddenField).Value = f.Split(":"c)(1)
+            Next
+            Run(lo_Page.FindControl("txtPayee"), "OnTextChanged", EventArgs.Empty)
+            Assert.Matches("<div id=""PnlUnbilledTes""[^>]*>\s*<span id=""LblMsgUnbilledTendEl"">There are reimbursable Expense entries[^<]*</span>\s*<input [^>]*BtnOkPnlMsgOnbilled[^>]*/>\s*<input [^>]*BtnCancelPnlMsgOnbilled[^>]*/>\s*</div>", Rendered(lo_Page))
+        End Using
+    End Sub
+    ' The built page drawn, as its render draws it.
+    Private Shared Function Rendered(ByVal pPage As Page) As String
+        Dim lo_Html As New IO.StringWriter
+        Run(pPage.ClientScript, "ResetEventValidationState")
+        pPage.RenderControl(New HtmlTextWriter(lo_Html))
+        Return lo_Html.ToString()
+    End Function
+
 End Class

@@ -6,10 +6,11 @@
 <asp:TextBox ID="txtDiscountAmt" runat="server" />
 <asp:DropDownList ID="ddDiscountAcct" runat="server" />
 <span id="spnVoidDailog" runat="server"></span>
-<asp:Panel ID="PnlUnbilledTes" runat="server" />
+<asp:Panel ID="PnlUnbilledTes" runat="server" Visible="False">
 <asp:Label ID="LblMsgUnbilledTendEl" runat="server" />
 <asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" />
 <asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" />
+</asp:Panel>
 <asp:Panel ID="pnlfrmTE" runat="server" />
 <asp:Panel ID="Panel7" runat="server" />
 <asp:Label ID="Label3" runat="server" />
@@ -35,11 +36,12 @@
 <asp:BoundColumn DataField="Cost" HeaderText="Cost" SortExpression="Cost" />
 <asp:BoundColumn DataField="gID" HeaderText="gID" SortExpression="gID" />
 </Columns></asp:DataGrid>
-<asp:Panel ID="PanelAlert" runat="server" />
+<asp:Panel ID="PanelAlert" runat="server" Visible="False">
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
 <asp:Label ID="lblAlertTextDesc" runat="server" />
 <asp:Button ID="cmdAlertOk" runat="server" />
 <asp:Button ID="cmdAlertCancel" runat="server" />
+</asp:Panel>
 <asp:Panel ID="pnlCheckCredit" runat="server" />
 <asp:Label ID="lblCCreditDescription" runat="server" />
 <asp:Button ID="lnkYesCCredit" runat="server" />
