@@ -297,5 +297,35 @@ Public Class BillingPagesTests
         Assert.Null(PostBack(Open("Billing/InvReview.aspx"), "lnkMemorize").RedirectLocation)
     End Sub
 
+    ' The list's confirmation (PnlConfirmPanel) is not on the page until processing asks it: a ticked schedule
+    ' after an unticked older one of the same schedule asks, the question and its Yes and No in the panel.
+    <Fact>
+    Public Sub MemorizedListAsksInItsPanelOnlyWhenAnOlderScheduleIsSkipped()
+        InSite("005_WebSuite", AddressOf ListConfirm)
+    End Sub
+    Private Shared Sub ListConfirm()
+        Using host As New DataHost
+            LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            Dim r = Open("Billing/MemorizedInvoicesList.aspx")
+            Assert.DoesNotContain("btnYesConfirm", r.Output)
+            Dim dt = Schedules("RecurringID", Guid.NewGuid().ToString(), "InvoiceNumber", "R 7", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",
+                "Frequency", "Monthly", "Description", "d", "ScheduledDate", "1/1/2026", "ProcessAsDraft", "False", "BQTableID", "1", "AlertType", "1",
+                "TransactionOption", "1", "NextInvNo", "", "RecMemo", "", "UseMemoOnInvoice", "False", "ProcessCounter", "0", "StartDate", "1/1/2026",
+                "FrequencyCounter", "1", "TransactionID", Guid.NewGuid().ToString())
+            dt.Rows.Add(dt.Rows(0).ItemArray)
+            dt.Rows(1)("ScheduledDate") = "2/1/2026"
+            Dim grid = r.Control(Of DataGrid)("gridMI")
+            grid.DataSource = dt
+            grid.DataBind()
+            Run(r.Page, "SavePageViewState")
+            Dim lo_Html As New IO.StringWriter
+            r.Page.RenderControl(New HtmlTextWriter(lo_Html))
+            r.Output = lo_Html.ToString()
+            r = PostBack(r, "lnkProcess", New NameValueCollection From {{grid.Items(1).FindControl("chkB").UniqueID, "on"}})
+            Assert.Matches("<div id=""PnlConfirmPanel"">\s*<span id=""lblConfirm"">You have skipped one or more invoices[^<]*</span>\s*<input [^>]*btnYesConfirm[^>]*/>\s*<input [^>]*btnNoConfirm[^>]*/>\s*</div>", r.Output)
+        End Using
+    End Sub
+
 End Class
 

@@ -30,10 +30,11 @@
 <asp:BoundColumn DataField="ProcessCounter" HeaderText="ProcessCounter" />
 <asp:BoundColumn DataField="TransactionID" HeaderText="TransactionID" />
 </Columns></asp:DataGrid>
-<asp:Panel ID="PnlConfirmPanel" runat="server" />
+<asp:Panel ID="PnlConfirmPanel" runat="server" Visible="False">
 <asp:Label ID="lblConfirm" runat="server" />
 <asp:Button ID="btnYesConfirm" runat="server" />
 <asp:Button ID="btnNoConfirm" runat="server" />
+</asp:Panel>
 </form>
 </body>
 </html>
