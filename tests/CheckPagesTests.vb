@@ -204,6 +204,7 @@ Public Class CheckPagesTests
             Assert.Matches("<div id=""PnlUnbilledTes""[^>]*>\s*<span id=""LblMsgUnbilledTendEl"">There are reimbursable Expense entries[^<]*</span>\s*<input [^>]*BtnOkPnlMsgOnbilled[^>]*/>\s*<input [^>]*BtnCancelPnlMsgOnbilled[^>]*/>\s*</div>", Rendered(lo_Page))
         End Using
     End Sub
+
     ' The built page drawn, as its render draws it.
     Private Shared Function Rendered(ByVal pPage As Page) As String
         Dim lo_Html As New IO.StringWriter

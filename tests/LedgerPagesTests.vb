@@ -154,4 +154,31 @@ Public Class LedgerPagesTests
         Assert.Contains("SubmitForm.aspx?budgetID=", BankingPagesTests.BudgetPostedBack("lnkSubmit").RedirectLocation)
     End Sub
 
+    ' The reconciliation's question (conformationPanel) is not on the page until Reconcile Now finds a difference:
+    ' then it asks, the text and its three buttons in the panel; Return answers it and it goes.
+    <Fact>
+    Public Sub ReconciliationAsksInItsPanelOnlyWhenThereIsADifference()
+        InSite("005_WebSuite", AddressOf ReconciliationAsks)
+    End Sub
+    Private Shared Sub ReconciliationAsks()
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("MainSecurity_AccountReconciliation") = True
+            PageHost.Session("gs_ClosingDate") = "1/1/2000"
+            Dim r = Open("AccountsPayable/AccountReconciliation.aspx")
+            Assert.DoesNotContain("btnYes", r.Output)
+            r.Control(Of Label)("lblDifference").Text = "5.00"
+            Run(r.Page, "SavePageViewState")
+            Dim lo_Html As New IO.StringWriter
+            r.Page.RenderControl(New HtmlTextWriter(lo_Html))
+            r.Output = lo_Html.ToString()
+            r = PageHost.PostBack(r, "lnkReconcileNow", New Specialized.NameValueCollection From {{"txtInterestEarned", "0"}, {"txtFinanceCharge", "0"}, {"txtServiceCharge", "0"}})
+            Assert.Matches("<div id=""conformationPanel"">\s*<span id=""lblconformationCapVal""></span>\s*<span id=""lblconformationTextVal"">There is a discrepancy of \$5.00[^<]*</span>\s*" &
+                           "<input [^>]*value=""Return""[^>]*/>\s*<input [^>]*value=""Save Draft""[^>]*/>\s*<input [^>]*value=""Auto Adjust""[^>]*/>\s*</div>", r.Output)
+            Dim ls_Answered = PageHost.PostBack(r, "", New Specialized.NameValueCollection From {{"btnYes", "Return"}}).Output
+            Assert.True(ls_Answered.Contains("lnkReconcileNow") AndAlso Not ls_Answered.Contains("btnYes"))
+        End Using
+    End Sub
+
 End Class

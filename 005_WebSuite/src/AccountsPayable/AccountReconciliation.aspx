@@ -102,12 +102,13 @@
 <asp:Label ID="lblClearedBalance" runat="server" />
 <asp:Label ID="Label10" runat="server" />
 <asp:Label ID="lblDifference" runat="server" />
-<asp:Panel ID="conformationPanel" runat="server" />
+<asp:Panel ID="conformationPanel" runat="server" Visible="False">
 <span id="lblconformationCapVal" runat="server"></span>
 <span id="lblconformationTextVal" runat="server"></span>
 <asp:Button ID="btnYes" runat="server" Text="btnYes" />
 <asp:Button ID="btnNo" runat="server" Text="btnNo" />
 <asp:Button ID="btnCancel" runat="server" Text="btnCancel" />
+</asp:Panel>
 <asp:HiddenField ID="txtBufferState" runat="server" />
 <asp:HiddenField ID="hdnAcctDisplayType" runat="server" />
 <asp:HiddenField ID="currentDateString" runat="server" />
