@@ -24,18 +24,16 @@ Public Class ExpensePagesTests
         InSite("005_WebSuite", AddressOf ExpenseLogOpens)
     End Sub
     Private Shared Sub ExpenseLogOpens()
-        PageHost.LogIn()
-        PageHost.Session("gs_UserID") = "SUPERVISOR"
-        PageHost.Session("gs_Employee_CusLabels_0") = "Staff"
-        PageHost.Session("gs_Project_CusLabels_0") = "Job"
-        Dim r = Open("TimeExpense/EL1.aspx")
-        Assert.True(PageHost.Session("giELAllowUpdate"))
-        Assert.Equal("ORDER BY ELDate ", PageHost.Session("EL_OrderByEL"))
-        Assert.Equal("TimeExpense/EL1.aspx", PageHost.Session("ReturnURL"))
-        Assert.Equal("Job ID", r.Control(Of DataGrid)("gridEL").Columns(4).HeaderText)
-        Assert.Equal("Staff:", r.Control(Of Label)("lblEmpProj").Text)
-        Assert.True(r.Control(Of DropDownList)("ddRows").Items.Count > 0)
-        Assert.False(r.Control(Of DataGrid)("gridEL").Visible) ' no employee chosen yet: the message instead of the list
+        Using ExpenseLogIn()
+            Dim r = Open("TimeExpense/EL1.aspx")
+            Assert.True(PageHost.Session("giELAllowUpdate"))
+            Assert.Equal("ORDER BY ELDate ", PageHost.Session("EL_OrderByEL"))
+            Assert.Equal("TimeExpense/EL1.aspx", PageHost.Session("ReturnURL"))
+            Assert.Equal("Job ID", r.Control(Of DataGrid)("gridEL").Columns(4).HeaderText)
+            Assert.Equal("Staff:", r.Control(Of Label)("lblEmpProj").Text)
+            Assert.True(r.Control(Of DropDownList)("ddRows").Items.Count > 0)
+            Assert.False(r.Control(Of DataGrid)("gridEL").Visible) ' no employee chosen yet: the message instead of the list
+        End Using
     End Sub
 
     ' The log opened and refreshed on an employee prints that employee's records; a log turned to the

@@ -27,7 +27,7 @@ Partial Public Module mdlGProc
 #Region "Settings"
 
     Public Sub gp_InitializeSettingsFilePath()
-        'Purpose:   set the settings file path
+        'Purpose:   set the settings file path and the start of the "All" and "As of" periods (gd_FromDate)
         'Accepts:   nothing
         'Returns:   nothing
         Dim BQSettingpath As String
