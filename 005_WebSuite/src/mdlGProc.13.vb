@@ -18,6 +18,8 @@ Partial Public Module mdlGProc
         HttpContext.Current.Session("ID") = HttpContext.Current.Session.SessionID
 
         gp_cnGlobal(True)
+        ' The closing date and save/update message setting, as the log-in reads them.
+        gp_GetCompanySessionSettings()
 
         'Check to see if the Enterprise version checks out with a valid licence number
         If InStr(1, HttpContext.Current.Session("gs_ConnectString").ToString(), "SQLOLEDB") <> 0 And UCase(HttpContext.Current.Session("ProdCode")) = "REG" Then

@@ -181,24 +181,10 @@ Partial Public Module mdlGProc
         ' cnGlobal.
         gp_cnGlobal(True)
 
-        'Correct closing date coming out from 1/1/1323
+        ' Read too by a session restored from a page's view state (gf_LoginValidateCode).
+        gp_GetCompanySessionSettings()
+
         Dim dateString As String
-        Try
-            dateString = gf_ExecuteQueryScalar("SELECT MAX(ClosingDate) FROM Company", Current.Session("cnGlobal"))
-
-            If dateString.Trim <> "" Then
-                ' If the query throws, gs_ClosingDate is left as it was, because the Catch does
-                ' nothing.
-                Current.Session("gs_ClosingDate") = CDate(dateString)
-            Else
-                ' With no closing date stored, 1 Jan 1900 is used.
-                Current.Session("gs_ClosingDate") = gf_ConvertDateToString("1", "1", "1900")
-            End If
-
-        Catch ex As Exception
-            'Do nothing
-        End Try
-
         'Determine to display the technical exceptions, or return a gereneric exception message
         Current.Session("DisplayExceptions") = 0
         ' DisplayExceptions is set to 0 first, so a failed read leaves technical errors hidden.
@@ -215,21 +201,6 @@ Partial Public Module mdlGProc
             'Do nothing
         End Try
         'End Display exception settings
-
-        ' Turn off the save/update message alerts
-        Current.Session("TurnOffSaveUpdateMsgAlerts") = 0
-        Try
-            dateString = gf_ExecuteQueryScalar("SELECT ParamValue FROM BQSTable WHERE ParamName ='BQWS2009_TURN_OFF_SAVEUPDATE_MESSAGE';", Current.Session("cnGlobal"))
-
-            ' Only a non-empty value overrides the default of 0.
-            If dateString.Trim <> "" Then
-                Current.Session("TurnOffSaveUpdateMsgAlerts") = dateString
-            End If
-
-        Catch ex As Exception
-            ' do nothing.
-        End Try
-
 
         Current.Session("LinkedFilePath") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "FileAttachmentPath", Current.Session("gs_SettingPath"))
         Current.Session("LogFilePath") = TimeLockRegLic.ff_GetSettings("APPSETTINGS", "LogPath", Current.Session("gs_SettingPath"))
@@ -293,6 +264,44 @@ Partial Public Module mdlGProc
         Return strMessage
 
     End Function
+
+    ''' <summary>
+    ''' The company file's closing date and save/update message setting, read into the session once
+    ''' the connection is open: by the log-in and by a session restored from a page's view state.
+    ''' </summary>
+    Public Sub gp_GetCompanySessionSettings()
+        'Correct closing date coming out from 1/1/1323
+        Dim dateString As String
+        Try
+            dateString = gf_ExecuteQueryScalar("SELECT MAX(ClosingDate) FROM Company", Current.Session("cnGlobal"))
+
+            If dateString.Trim <> "" Then
+                ' If the query throws, gs_ClosingDate is left as it was, because the Catch does
+                ' nothing.
+                Current.Session("gs_ClosingDate") = CDate(dateString)
+            Else
+                ' With no closing date stored, 1 Jan 1900 is used.
+                Current.Session("gs_ClosingDate") = gf_ConvertDateToString("1", "1", "1900")
+            End If
+
+        Catch ex As Exception
+            'Do nothing
+        End Try
+
+        ' Turn off the save/update message alerts
+        Current.Session("TurnOffSaveUpdateMsgAlerts") = 0
+        Try
+            dateString = gf_ExecuteQueryScalar("SELECT ParamValue FROM BQSTable WHERE ParamName ='BQWS2009_TURN_OFF_SAVEUPDATE_MESSAGE';", Current.Session("cnGlobal"))
+
+            ' Only a non-empty value overrides the default of 0.
+            If dateString.Trim <> "" Then
+                Current.Session("TurnOffSaveUpdateMsgAlerts") = dateString
+            End If
+
+        Catch ex As Exception
+            ' do nothing.
+        End Try
+    End Sub
 
     ''' <summary>
     ''' Remaining retainer = retainer payments - retainer applied to invoices - unbilled billable
