@@ -238,15 +238,29 @@ Public Class VendorBillPagesTests
         FocusFlagIsInTheForm(lo_Page, "txtProjectID")
     End Sub
 
-    ' The flag that the allocations' project box reads on focus (its PreRender, which sets that
-    ' script, first reads allocations with a parameterised query that the data host does not answer).
+    ' The allocations page's form holds the flag that its project box's focus script reads, and a
+    ' project posted in the box reaches the select of its allocations (EmployeeProjectData's, with
+    ' the project as a parameter).
     <Fact>
     Public Sub AllocationsProjectFlagIsInTheForm()
         InSite("005_WebSuite", AddressOf AllocationsFlag)
     End Sub
     Private Shared Sub AllocationsFlag()
-        PageHost.LogIn()
-        Assert.Contains("<input type=""hidden"" id=""hdn_doPostBackProject""", Markup(PageHost.Built("AllocateHrsUnits/AllocateHrsUnits.aspx")))
+        Using host As New DataHost
+            PageHost.LogIn()
+            PageHost.Session("MainSecurity_AllocateHoursAndUnits") = True
+            PageHost.Session("gs_ClosingDate") = ""
+            PageHost.Session("gs_Project_CusLabels_0") = "Project"
+            PageHost.Session("gs_Employee_CusLabels_0") = "Employee"
+            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(host.ConnectString)
+            host.Answer("EmployeeProjectData", "EmployeeID") ' no allocations
+            Dim r = Open("AllocateHrsUnits/AllocateHrsUnits.aspx")
+            Dim ls_Flag = Text.RegularExpressions.Regex.Match(r.Control(Of TextBox)("txtProject").Attributes("onfocus"), "getElementById\('(\w+)'\)").Groups(1).Value
+            Assert.Contains("<input type=""hidden"" id=""" & ls_Flag & """", r.Output)
+            PostBack(r, "txtProject", New Collections.Specialized.NameValueCollection From {{"txtProject", "P1"}})
+            Assert.Contains("FROM EmployeeProjectData WHERE EmployeeProjectData.PROJECTID=@ProjectID; @ProjectID=P1", host.Received())
+        End Using
     End Sub
 
 End Class
