@@ -8,8 +8,8 @@
 <span id="spnVoidDailog" runat="server"></span>
 <asp:Panel ID="PnlUnbilledTes" runat="server" Visible="False">
 <asp:Label ID="LblMsgUnbilledTendEl" runat="server" />
-<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" />
-<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" />
+<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="OK" />
+<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:Panel ID="pnlfrmTE" runat="server" />
 <asp:Panel ID="Panel7" runat="server" />
@@ -39,8 +39,8 @@
 <asp:Panel ID="PanelAlert" runat="server" Visible="False">
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
 <asp:Label ID="lblAlertTextDesc" runat="server" />
-<asp:Button ID="cmdAlertOk" runat="server" />
-<asp:Button ID="cmdAlertCancel" runat="server" />
+<asp:Button ID="cmdAlertOk" runat="server" Text="OK" />
+<asp:Button ID="cmdAlertCancel" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:Panel ID="pnlCheckCredit" runat="server" />
 <asp:Label ID="lblCCreditDescription" runat="server" />

@@ -32,8 +32,8 @@
 </Columns></asp:DataGrid>
 <asp:Panel ID="PnlConfirmPanel" runat="server" Visible="False">
 <asp:Label ID="lblConfirm" runat="server" />
-<asp:Button ID="btnYesConfirm" runat="server" />
-<asp:Button ID="btnNoConfirm" runat="server" />
+<asp:Button ID="btnYesConfirm" runat="server" Text="Yes" />
+<asp:Button ID="btnNoConfirm" runat="server" Text="No" />
 </asp:Panel>
 </form>
 </body>

@@ -63,8 +63,8 @@
 </asp:Panel>
 <asp:Panel ID="PanelAlert" runat="server" Visible="False">
 <asp:Label ID="lblTextDesc" runat="server" />
-<asp:Button ID="cmdPnlAlertOk" runat="server" />
-<asp:Button ID="cmdPnlAlertCancel" runat="server" />
+<asp:Button ID="cmdPnlAlertOk" runat="server" Text="OK" />
+<asp:Button ID="cmdPnlAlertCancel" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:Image ID="Image1" runat="server" />
 <asp:LinkButton ID="FilterEmpVen" runat="server" />

@@ -46,8 +46,8 @@
 <asp:Label ID="lblBalanceValue" runat="server" />
 <asp:Panel ID="Panel3" runat="server" Visible="False">
 <asp:Label ID="lblTextDesc" runat="server" />
-<asp:Button ID="cmdPnlOk" runat="server" />
-<asp:Button ID="Button1" runat="server" />
+<asp:Button ID="cmdPnlOk" runat="server" Text="OK" />
+<asp:Button ID="Button1" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:Panel ID="pnlVBItemDetails" runat="server" />
 <asp:Label ID="LblDetails" runat="server" />
@@ -206,14 +206,14 @@
 </asp:DataGrid>
 <asp:Panel ID="PnlUnbilledTes" runat="server" Visible="False">
 <asp:Label ID="LblMsgUnbilledTendEl" runat="server" />
-<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" />
-<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" />
+<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="OK" />
+<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:Panel ID="PanelAlert" runat="server" Visible="False">
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
 <asp:Label ID="lblAlertTextDesc" runat="server" />
-<asp:Button ID="cmdAlertOk" runat="server" />
-<asp:Button ID="cmdAlertCancel" runat="server" />
+<asp:Button ID="cmdAlertOk" runat="server" Text="OK" />
+<asp:Button ID="cmdAlertCancel" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:LinkButton ID="lnkSaveYes" runat="server" />
 <asp:LinkButton ID="lnkSaveNo" runat="server" />
