@@ -159,10 +159,7 @@ Public Class BillingPagesTests
         Dim grid = r.Control(Of GridView)("gridBR")
         grid.DataSource = dt
         grid.DataBind()
-        Run(r.Page, "SavePageViewState")
-        Dim lo_Html As New IO.StringWriter
-        r.Page.RenderControl(New HtmlTextWriter(lo_Html))
-        r.Output = lo_Html.ToString()
+        Redrawn(r)
         Return r
     End Function
 
@@ -318,10 +315,7 @@ Public Class BillingPagesTests
             Dim grid = r.Control(Of DataGrid)("gridMI")
             grid.DataSource = dt
             grid.DataBind()
-            Run(r.Page, "SavePageViewState")
-            Dim lo_Html As New IO.StringWriter
-            r.Page.RenderControl(New HtmlTextWriter(lo_Html))
-            r.Output = lo_Html.ToString()
+            Redrawn(r)
             r = PostBack(r, "lnkProcess", New NameValueCollection From {{grid.Items(1).FindControl("chkB").UniqueID, "on"}})
             Assert.Matches("<div id=""PnlConfirmPanel"">\s*<span id=""lblConfirm"">You have skipped one or more invoices[^<]*</span>\s*<input [^>]*btnYesConfirm[^>]*/>\s*<input [^>]*btnNoConfirm[^>]*/>\s*</div>", r.Output)
         End Using

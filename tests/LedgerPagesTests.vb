@@ -169,10 +169,7 @@ Public Class LedgerPagesTests
             Dim r = Open("AccountsPayable/AccountReconciliation.aspx")
             Assert.DoesNotContain("btnYes", r.Output)
             r.Control(Of Label)("lblDifference").Text = "5.00"
-            Run(r.Page, "SavePageViewState")
-            Dim lo_Html As New IO.StringWriter
-            r.Page.RenderControl(New HtmlTextWriter(lo_Html))
-            r.Output = lo_Html.ToString()
+            Redrawn(r)
             r = PageHost.PostBack(r, "lnkReconcileNow", New Specialized.NameValueCollection From {{"txtInterestEarned", "0"}, {"txtFinanceCharge", "0"}, {"txtServiceCharge", "0"}})
             Assert.Matches("<div id=""conformationPanel"">\s*<span id=""lblconformationCapVal""></span>\s*<span id=""lblconformationTextVal"">There is a discrepancy of \$5.00[^<]*</span>\s*" &
                            "<input [^>]*value=""Return""[^>]*/>\s*<input [^>]*value=""Save Draft""[^>]*/>\s*<input [^>]*value=""Auto Adjust""[^>]*/>\s*</div>", r.Output)

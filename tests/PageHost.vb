@@ -180,6 +180,15 @@ Public Module PageHost
         Return New Response With {.Page = lo_Page, .Output = lo_Output.ToString(), .RedirectLocation = lo_Context.Response.RedirectLocation, .Context = lo_Context}
     End Function
 
+    ' Response r's page drawn again, its view state saved, after the test set its controls: the form a post-back then posts.
+    Public Function Redrawn(ByVal r As Response) As Response
+        Run(r.Page, "SavePageViewState")
+        Dim lo_Html As New StringWriter
+        r.Page.RenderControl(New HtmlTextWriter(lo_Html))
+        r.Output = lo_Html.ToString()
+        Return r
+    End Function
+
     ' Posts pPrevious's form back as a browser does (its inputs, ticked boxes and chosen options), with
     ' pEventTarget (a control's UniqueID, "" for none) and pValues changed; a button is posted by its name.
     Public Function PostBack(ByVal pPrevious As Response, ByVal pEventTarget As String, Optional ByVal pValues As NameValueCollection = Nothing) As Response
