@@ -334,8 +334,7 @@ Public Class VendorBillPagesTests
             PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(host.ConnectString)
             host.Answer("EmployeeProjectData", "EmployeeID") ' no allocations
             Dim r = Open("AllocateHrsUnits/AllocateHrsUnits.aspx")
-            Dim ls_Flag = Text.RegularExpressions.Regex.Match(r.Control(Of TextBox)("txtProject").Attributes("onfocus"), "getElementById\('(\w+)'\)").Groups(1).Value
-            Assert.Contains("<input type=""hidden"" id=""" & ls_Flag & """", r.Output)
+            FocusFlagIsInTheForm(r.Page, "txtProject")
             PostBack(r, "txtProject", New Collections.Specialized.NameValueCollection From {{"txtProject", "P1"}})
             Assert.Contains("FROM EmployeeProjectData WHERE EmployeeProjectData.PROJECTID=@ProjectID; @ProjectID=P1", host.Received())
         End Using
