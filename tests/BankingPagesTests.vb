@@ -102,7 +102,7 @@ Public Class BankingPagesTests
 
     ' The session the log-in leaves for a user with security off, joined to pHost.
     Private Shared Sub LogIn(ByVal pHost As DataHost)
-        PageHost.LogIn()
+        PageHost.LogIn(pHost)
         PageHost.Session("gs_ProdFlavorFullName") = "Enterprise"
         PageHost.Session("MainSecurity_AccountJournal") = True
         PageHost.Session("MainSecurity_CreditCard") = True
@@ -113,7 +113,6 @@ Public Class BankingPagesTests
         PageHost.Session("AllowDelete_CreditCard") = True
         PageHost.Session("gs_ClosingDate") = ""
         PageHost.Session("DecimalPlacesForAmounts") = 2
-        PageHost.Session("gs_ConnectStringSQLNative") = pHost.ConnectString
         PageHost.Session("cnGlobalSQLNative") = New Data.SqlClient.SqlConnection()
     End Sub
 

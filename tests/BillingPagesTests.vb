@@ -89,9 +89,9 @@ Public Class BillingPagesTests
         End Try
     End Sub
 
-    ' The session as the log-in leaves it (PageHost.LogIn), with the labels, amount places and rights these pages read.
-    Private Shared Sub LogIn()
-        PageHost.LogIn()
+    ' The session as the log-in leaves it (PageHost.LogIn, joined to data host pHost if given), with the labels, amount places and rights these pages read.
+    Private Shared Sub LogIn(Optional ByVal pHost As DataHost = Nothing)
+        PageHost.LogIn(pHost)
         PageHost.Session("gs_Project_CusLabels_0") = "Project"
         PageHost.Session("Client_CustomLabel") = "Client"
         PageHost.Session("DecimalPlacesForAmounts") = 2
@@ -129,8 +129,8 @@ Public Class BillingPagesTests
     ' The review page from its markup with two projects as the build leaves them (the data host does not answer
     ' here): the build's per-row values set, its rows bound to the grid, the page rendered so for the row jobs'
     ' post-backs. Amounts show in the site's culture.
-    Private Shared Function Reviewed() As PageHost.Response
-        LogIn()
+    Private Shared Function Reviewed(Optional ByVal pHost As DataHost = Nothing) As PageHost.Response
+        LogIn(pHost)
         PageHost.Session("gd_FromDate") = #1/1/1970# ' the start of the period "All", as the log-in leaves it
         Dim r = Open("Billing/br.aspx")
         For Each kv In New Dictionary(Of String, String()) From {{"fs_WUD", {"1", "0.8"}}, {"fs_ExpMarkup", {"1", "1.1"}},
@@ -178,8 +178,7 @@ Public Class BillingPagesTests
         Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
         Try
             Using host As New DataHost
-                Dim r = Reviewed()
-                PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+                Dim r = Reviewed(host)
                 Assert.Equal("1", PostBack(r, RowControl(r, 1, "gridTimeDetails")).Control(Of HiddenField)("CurrentRowIndex").Value)
                 Assert.Equal("0", PostBack(r, RowControl(r, 0, "gridExpenseDetails")).Control(Of HiddenField)("CurrentRowIndex").Value)
                 host.Answer("SELECT COUNT(TEID)", "n", "3")
@@ -253,8 +252,7 @@ Public Class BillingPagesTests
     End Sub
     Private Shared Sub ListCounter()
         Using host As New DataHost
-            LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            LogIn(host)
             PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection()
             Dim r = Open("Billing/MemorizedInvoicesList.aspx") ' the data host holds no schedules
             Dim ls_ID = Guid.NewGuid().ToString()
@@ -302,8 +300,7 @@ Public Class BillingPagesTests
     End Sub
     Private Shared Sub ListConfirm()
         Using host As New DataHost
-            LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            LogIn(host)
             Dim r = Open("Billing/MemorizedInvoicesList.aspx")
             Assert.DoesNotContain("btnYesConfirm", r.Output)
             Dim dt = Schedules("RecurringID", Guid.NewGuid().ToString(), "InvoiceNumber", "R 7", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",

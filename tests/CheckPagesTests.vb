@@ -94,8 +94,7 @@ Public Class CheckPagesTests
     End Sub
     Private Shared Sub SystemBillPaid()
         Using host As New DataHost
-            PageHost.LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.LogIn(host)
             host.Answer("FROM VendorBill INNER JOIN", "VendorBillID", Guid.NewGuid().ToString())
             PageHost.Click(PageHost.Built("AccountsPayable/PayVendorBills.aspx"), "lnkRefresh")
             Assert.Contains("(TransactionType =4 OR TransactionType=-4 OR TransactionType=11", host.Received())
@@ -164,8 +163,7 @@ Public Class CheckPagesTests
     End Sub
     Private Shared Sub TypedCheckNumbers()
         Using host As New DataHost
-            PageHost.LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.LogIn(host)
             PageHost.Session("AssignCheckNo_CheckIDs") = "'C1','C2'"
             Dim checks As New DataTable
             For Each c In {"Check Number", "Check Date", "Payee", "Amount", "CheckID", "CreditAccountID", "APTransactionID"}
@@ -190,27 +188,18 @@ Public Class CheckPagesTests
     End Sub
     Private Shared Sub WriteChecksPrompts()
         Using host As New DataHost
-            PageHost.LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.LogIn(host)
             PageHost.Session("gs_ProdFlavor") = "ENT"
             PageHost.Session("ELCustomLabel") = "Expense"
             Dim lo_Page = PageHost.Built("AccountsPayable/WriteChecks.aspx")
-            Assert.DoesNotMatch("BtnOkPnlMsgOnbilled|cmdAlertOk", Rendered(lo_Page))
+            Assert.DoesNotMatch("BtnOkPnlMsgOnbilled|cmdAlertOk", Redrawn(New PageHost.Response With {.Page = lo_Page}).Output)
             host.Answer("FROM ExpenseLog INNER JOIN VendorBill", "ItemID", "EXP")
             For Each f In {"hdnMode:New", "hdnPayeeCheck:True", "hdnPayeeId:E1"}
                 CType(lo_Page.FindControl(f.Split(":"c)(0)), HiddenField).Value = f.Split(":"c)(1)
             Next
             Run(lo_Page.FindControl("txtPayee"), "OnTextChanged", EventArgs.Empty)
-            Assert.Matches("<div id=""PnlUnbilledTes""[^>]*>\s*<span id=""LblMsgUnbilledTendEl"">There are reimbursable Expense entries[^<]*</span>\s*<input [^>]*BtnOkPnlMsgOnbilled[^>]*/>\s*<input [^>]*BtnCancelPnlMsgOnbilled[^>]*/>\s*</div>", Rendered(lo_Page))
+            Assert.Matches("<div id=""PnlUnbilledTes""[^>]*>\s*<span id=""LblMsgUnbilledTendEl"">There are reimbursable Expense entries[^<]*</span>\s*<input [^>]*BtnOkPnlMsgOnbilled[^>]*/>\s*<input [^>]*BtnCancelPnlMsgOnbilled[^>]*/>\s*</div>", Redrawn(New PageHost.Response With {.Page = lo_Page}).Output)
         End Using
     End Sub
-
-    ' The built page drawn, as its render draws it.
-    Private Shared Function Rendered(ByVal pPage As Page) As String
-        Dim lo_Html As New IO.StringWriter
-        Run(pPage.ClientScript, "ResetEventValidationState")
-        pPage.RenderControl(New HtmlTextWriter(lo_Html))
-        Return lo_Html.ToString()
-    End Function
 
 End Class

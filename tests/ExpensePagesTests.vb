@@ -99,8 +99,7 @@ Public Class ExpensePagesTests
     ' The expense log's session as the log-in leaves it, with a data host, its labels and today.
     Private Shared Function ExpenseLogIn() As DataHost
         Dim host As New DataHost
-        PageHost.LogIn()
-        PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+        PageHost.LogIn(host)
         PageHost.Session("gs_Employee_CusLabels_0") = "Staff"
         PageHost.Session("gs_Project_CusLabels_0") = "Job"
         PageHost.Session("UserLocaleTodayDate") = Today.ToShortDateString

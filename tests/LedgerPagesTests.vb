@@ -162,8 +162,7 @@ Public Class LedgerPagesTests
     End Sub
     Private Shared Sub ReconciliationAsks()
         Using host As New DataHost
-            PageHost.LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.LogIn(host)
             PageHost.Session("MainSecurity_AccountReconciliation") = True
             PageHost.Session("gs_ClosingDate") = "1/1/2000"
             Dim r = Open("AccountsPayable/AccountReconciliation.aspx")

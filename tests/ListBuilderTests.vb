@@ -81,12 +81,10 @@ Public Class ListBuilderTests
     End Sub
     Private Shared Sub AskingPagesEmployeeControl()
         Using host As New DataHost
-            PageHost.LogIn()
+            PageHost.LogIn(host)
             PageHost.Session("gs_UserID") = "E01"
             PageHost.Session("gb_SecurityOn") = True
             PageHost.Session("MaximumRecords") = 100
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
-            PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(host.ConnectString)
             For Each lb_Skip In {True, False}
                 Call New WebSuite.ListHandler().ProcessRequest(PageHost.Serve("ListHandler.ashx?txtBx=19&ReqObj=0&reqtextbxName=txtActivity&flts=False&SkipEmployeeControl=" & lb_Skip &
                     "&pProjectID=&pVendorID=V1&pgiVB_AllowPConEC=True&pfrmVendorBills=true"))

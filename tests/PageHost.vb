@@ -93,8 +93,8 @@ Public Module PageHost
     Public Session As New SessionStateItemCollection
 
     ' The session as the log-in (gf_DoPostLoginWork) leaves it for a user with security off (its own
-    ' gp_SetSecuritySessionVariables and gp_InitializeGlobilization); the data host does not answer.
-    Public Sub LogIn()
+    ' gp_SetSecuritySessionVariables and gp_InitializeGlobilization), joined to data host pHost (none answers without it).
+    Public Sub LogIn(Optional ByVal pHost As DataHost = Nothing)
         Session.Clear()
         Serve("default.aspx")
         WebSuite.mdlGProc.gp_SetSecuritySessionVariables()
@@ -102,7 +102,7 @@ Public Module PageHost
         Session("ID") = "s"
         Session("gs_UserID") = "ADMIN"
         Session("gs_DataProvider") = "SQL"
-        Session("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=1"
+        Session("gs_ConnectStringSQLNative") = If(pHost Is Nothing, "Data Source=127.0.0.1,1;Initial Catalog=x;User ID=u;Password=p;Connect Timeout=1", pHost.ConnectString)
         Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(Session("gs_ConnectStringSQLNative"))
     End Sub
 
@@ -180,9 +180,10 @@ Public Module PageHost
         Return New Response With {.Page = lo_Page, .Output = lo_Output.ToString(), .RedirectLocation = lo_Context.Response.RedirectLocation, .Context = lo_Context}
     End Function
 
-    ' Response r's page drawn again, its view state saved, after the test set its controls: the form a post-back then posts.
+    ' Response r's page (or a built page) drawn again, its view state saved, after the test set its controls: the form a post-back then posts.
     Public Function Redrawn(ByVal r As Response) As Response
         Run(r.Page, "SavePageViewState")
+        Run(r.Page.ClientScript, "ResetEventValidationState")
         Dim lo_Html As New StringWriter
         r.Page.RenderControl(New HtmlTextWriter(lo_Html))
         r.Output = lo_Html.ToString()

@@ -104,8 +104,8 @@ Public Class ProjectPagesTests
     End Sub
 
     ' The session as the log-in leaves it, with these pages' rights and the row limit as the settings give it.
-    Private Shared Sub LogIn()
-        PageHost.LogIn()
+    Private Shared Sub LogIn(Optional ByVal pHost As DataHost = Nothing)
+        PageHost.LogIn(pHost)
         PageHost.Session("MainSecurity_PROJECT") = True
         PageHost.Session("MainSecurity_SYS_SETTINGS") = True
         PageHost.Session("MainSecurity_USER_SETTINGS") = True
@@ -147,12 +147,11 @@ Public Class ProjectPagesTests
         InSite("005_WebSuite", AddressOf GlobalSettingsCulture)
     End Sub
     Private Shared Sub GlobalSettingsCulture()
-        LogIn()
-        PageHost.Session("AllowUpdate_Setting") = True
         Dim ls_Config = HttpRuntime.AppDomainAppPath & "web.config", ls_Was = IO.File.ReadAllText(ls_Config)
         Try
             Using host As New DataHost
-                PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+                LogIn(host)
+                PageHost.Session("AllowUpdate_Setting") = True
                 Dim r = Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
                 PageHost.PostBack(r, "lnkSave", New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"txtYearFirstDay", "1/1/2026"}, {"txtYearLastDay", "12/31/2026"}, {"ddCulture", "en-GB"}})
             End Using
@@ -169,9 +168,8 @@ Public Class ProjectPagesTests
         InSite("005_WebSuite", AddressOf ClientHistoryOrder)
     End Sub
     Private Shared Sub ClientHistoryOrder()
-        LogIn()
         Using host As New DataHost
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            LogIn(host)
             host.Answer("FROM TransactionTable", "Invoice", "1000", "1001")
             Dim r = Open("Client/ClientHistory.aspx")
             host.Received()

@@ -174,8 +174,7 @@ Public Class TimeCardPagesTests
     End Sub
     Private Shared Sub ReviewerSubmit()
         Using host As New DataHost
-            PageHost.LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
+            PageHost.LogIn(host)
             PageHost.Session("AJAX") = True ' as the time card's submit leaves them
             PageHost.Session("FROM_TCSV") = True
             Dim lo_Rows As New DataTable ' the query's columns, an hour of E2's today

@@ -133,8 +133,8 @@ Public Class VendorBillPagesTests
         End Try
     End Sub
 
-    Private Shared Sub LogIn()
-        PageHost.LogIn()
+    Private Shared Sub LogIn(Optional ByVal pHost As DataHost = Nothing)
+        PageHost.LogIn(pHost)
         PageHost.Session("MainSecurity_VendorBill") = True
     End Sub
 
@@ -193,9 +193,7 @@ Public Class VendorBillPagesTests
     End Sub
     Private Shared Sub VendorBillPrompts()
         Using host As New DataHost
-            LogIn()
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
-            PageHost.Session("cnGlobalSQLNative") = New Data.SqlClient.SqlConnection(host.ConnectString)
+            LogIn(host)
             PageHost.Session("giVB_AllowAddNew") = True ' as the page's Load reads the rights of a user with security off
             host.Answer("TimeEntry.TEID as gID", "n", "2")
             Dim lo_Page = PageHost.Built("VendorBills/frmVendorBills.aspx")
@@ -224,10 +222,8 @@ Public Class VendorBillPagesTests
     ' The session of a user who may open purchase orders, reading and writing at data host pHost
     ' (a company with no closing date, as the log-in leaves it).
     Private Shared Sub PurchaseOrderLogIn(ByVal pHost As DataHost)
-        PageHost.LogIn()
+        PageHost.LogIn(pHost)
         PageHost.Session("MainSecurity_PurchaseOrder") = True
-        PageHost.Session("gs_ConnectStringSQLNative") = pHost.ConnectString
-        PageHost.Session("cnGlobalSQLNative") = New Data.SqlClient.SqlConnection(pHost.ConnectString)
         PageHost.Session("gs_ClosingDate") = WebSuite.mdlGProc.gf_ConvertDateToString("1", "1", "1900")
     End Sub
 
@@ -325,13 +321,11 @@ Public Class VendorBillPagesTests
     End Sub
     Private Shared Sub AllocationsFlag()
         Using host As New DataHost
-            PageHost.LogIn()
+            PageHost.LogIn(host)
             PageHost.Session("MainSecurity_AllocateHoursAndUnits") = True
             PageHost.Session("gs_ClosingDate") = ""
             PageHost.Session("gs_Project_CusLabels_0") = "Project"
             PageHost.Session("gs_Employee_CusLabels_0") = "Employee"
-            PageHost.Session("gs_ConnectStringSQLNative") = host.ConnectString
-            PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection(host.ConnectString)
             host.Answer("EmployeeProjectData", "EmployeeID") ' no allocations
             Dim r = Open("AllocateHrsUnits/AllocateHrsUnits.aspx")
             FocusFlagIsInTheForm(r.Page, "txtProject")
