@@ -190,24 +190,25 @@ Public Module PageHost
         Return r
     End Function
 
-    ' Posts pPrevious's form back as a browser does (its inputs, ticked boxes and chosen options), with
+    ' Posts pPrevious's form back as a browser does (its enabled inputs, ticked boxes and chosen options), with
     ' pEventTarget (a control's UniqueID, "" for none) and pValues changed; a button is posted by its name.
     Public Function PostBack(ByVal pPrevious As Response, ByVal pEventTarget As String, Optional ByVal pValues As NameValueCollection = Nothing) As Response
         Dim lo_Form As New NameValueCollection
         Dim html = pPrevious.Output
         For Each m As Match In Regex.Matches(html, "<input\b[^>]*>", RegexOptions.IgnoreCase)
             Dim ls_Type = Attr(m.Value, "type").ToLower(), ls_Name = Attr(m.Value, "name")
-            If ls_Name = "" OrElse ls_Type = "submit" OrElse ls_Type = "image" OrElse ls_Type = "button" Then Continue For
+            If ls_Name = "" OrElse Disabled(m.Value) OrElse ls_Type = "submit" OrElse ls_Type = "image" OrElse ls_Type = "button" Then Continue For
             If (ls_Type = "checkbox" OrElse ls_Type = "radio") AndAlso Not Regex.IsMatch(m.Value, "\schecked", RegexOptions.IgnoreCase) Then Continue For
             lo_Form(ls_Name) = HttpUtility.HtmlDecode(Attr(m.Value, "value", If(ls_Type = "checkbox", "on", "")))
         Next
         For Each m As Match In Regex.Matches(html, "<select\b[^>]*>.*?</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If Disabled(m.Value) Then Continue For
             Dim lo_Chosen = Regex.Match(m.Value, "<option\b[^>]*selected[^>]*>", RegexOptions.IgnoreCase)
             If Not lo_Chosen.Success Then lo_Chosen = Regex.Match(m.Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
             If lo_Chosen.Success Then lo_Form(Attr(m.Value, "name")) = HttpUtility.HtmlDecode(Attr(lo_Chosen.Value, "value"))
         Next
         For Each m As Match In Regex.Matches(html, "<textarea\b[^>]*>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            lo_Form(Attr(m.Value, "name")) = HttpUtility.HtmlDecode(m.Groups(1).Value)
+            If Not Disabled(m.Value) Then lo_Form(Attr(m.Value, "name")) = HttpUtility.HtmlDecode(m.Groups(1).Value)
         Next
         lo_Form("__EVENTTARGET") = pEventTarget
         lo_Form("__EVENTARGUMENT") = ""
@@ -216,6 +217,10 @@ Public Module PageHost
         End If
         Dim ls_Url = pPrevious.Context.Request.Path.TrimStart("/"c) & If(pPrevious.Context.Request.Url.Query, "")
         Return Open(ls_Url, lo_Form)
+    End Function
+
+    Private Function Disabled(ByVal pTag As String) As Boolean
+        Return Regex.IsMatch(pTag.Substring(0, pTag.IndexOf(">"c)), "\sdisabled\b", RegexOptions.IgnoreCase)
     End Function
 
     Private Function Attr(ByVal pTag As String, ByVal pName As String, Optional ByVal pDefault As String = "") As String
