@@ -202,4 +202,31 @@ Public Class CheckPagesTests
         End Using
     End Sub
 
+    ' The linked-credit question (pnlCheckCredit) and the time and expense dialog (pnlfrmTE) are not on the
+    ' page until asked: Yes posted unasked is refused and deletes nothing; a check's delete that finds credits
+    ' linked to it asks in the panel, No takes the question away and Yes deletes the credits.
+    <Fact>
+    Public Sub WriteChecksDeletesLinkedCreditsOnlyWhenAsked()
+        InSite("005_WebSuite", AddressOf LinkedCredits)
+    End Sub
+    Private Shared Sub LinkedCredits()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("gs_ProdFlavorFullName") = "Enterprise"
+            host.Answer("AccountList.AccountTypeID=2", "n", "1")
+            host.Answer("FROM APCreditUsed", "CreditID", "CR-1")
+            Dim lo_Page = PageHost.Built("AccountsPayable/WriteChecks.aspx")
+            CType(lo_Page.FindControl("hdnAPTransID"), HiddenField).Value = Guid.NewGuid.ToString ' a check loaded
+            Dim r = Redrawn(New PageHost.Response With {.Page = lo_Page, .Context = HttpContext.Current})
+            Assert.DoesNotMatch("lnkYesCCredit|lnkOkTE", r.Output)
+            Assert.Throws(Of HttpUnhandledException)(Function() PostBack(r, "", New NameValueCollection From {{"lnkYesCCredit", "Yes"}}))
+            Assert.DoesNotContain("DELETE", host.Received())
+            r = PostBack(r, "lnkDelete")
+            Assert.Matches("<div id=""pnlCheckCredit""[^>]*>\s*<span id=""lblCCreditDescription"">This transaction is linked to others[^<]*</span>\s*<input [^>]*value=""Yes"" id=""lnkYesCCredit"" />\s*<input [^>]*value=""No"" id=""lnkNoCCredit"" />\s*</div>", r.Output)
+            Assert.DoesNotContain("linked to others", PostBack(r, "", New NameValueCollection From {{"lnkNoCCredit", "No"}}).Output)
+            PostBack(r, "", New NameValueCollection From {{"lnkYesCCredit", "Yes"}})
+            Assert.Contains("DELETE FROM APCreditUsed WHERE CreditID ='CR-1'", host.Received())
+        End Using
+    End Sub
+
 End Class

@@ -11,7 +11,7 @@
 <asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="OK" />
 <asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" Text="Cancel" />
 </asp:Panel>
-<asp:Panel ID="pnlfrmTE" runat="server" />
+<asp:Panel ID="pnlfrmTE" runat="server" Visible="False">
 <asp:Panel ID="Panel7" runat="server" />
 <asp:Label ID="Label3" runat="server" />
 <asp:Panel ID="Panel8" runat="server" />
@@ -36,16 +36,18 @@
 <asp:BoundColumn DataField="Cost" HeaderText="Cost" SortExpression="Cost" />
 <asp:BoundColumn DataField="gID" HeaderText="gID" SortExpression="gID" />
 </Columns></asp:DataGrid>
+</asp:Panel>
 <asp:Panel ID="PanelAlert" runat="server" Visible="False">
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
 <asp:Label ID="lblAlertTextDesc" runat="server" />
 <asp:Button ID="cmdAlertOk" runat="server" Text="OK" />
 <asp:Button ID="cmdAlertCancel" runat="server" Text="Cancel" />
 </asp:Panel>
-<asp:Panel ID="pnlCheckCredit" runat="server" />
+<asp:Panel ID="pnlCheckCredit" runat="server" Visible="False">
 <asp:Label ID="lblCCreditDescription" runat="server" />
-<asp:Button ID="lnkYesCCredit" runat="server" />
-<asp:Button ID="lnkNoCCredit" runat="server" />
+<asp:Button ID="lnkYesCCredit" runat="server" Text="Yes" />
+<asp:Button ID="lnkNoCCredit" runat="server" Text="No" />
+</asp:Panel>
 <asp:RadioButton ID="rdAddNewClient" runat="server" />
 <asp:RadioButton ID="rdAddNewVendor" runat="server" />
 <asp:RadioButton ID="rdAddNewEmployee" runat="server" />
