@@ -277,7 +277,7 @@
 <asp:Image ID="cmdBrowseCostPlus" runat="server" />
 <asp:Image ID="cmdBrowseJoint" runat="server" />
 <asp:Image ID="cmdBrowseRecurrHourly" runat="server" />
-<asp:Panel ID="pnlOptions" runat="server" />
+<asp:Panel ID="pnlOptions" runat="server">
 <asp:Label ID="Label9" runat="server" />
 <asp:DropDownList ID="ddDecNo" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
 <asp:DropDownList ID="ddDecNoUnits" runat="server"><asp:ListItem>0</asp:ListItem><asp:ListItem>1</asp:ListItem><asp:ListItem>2</asp:ListItem><asp:ListItem>3</asp:ListItem><asp:ListItem>4</asp:ListItem></asp:DropDownList>
@@ -295,11 +295,13 @@
 <asp:Label ID="Label10" runat="server" />
 <asp:Label ID="Label72" runat="server" />
 <asp:Label ID="Label73" runat="server" />
-<asp:Panel ID="pnlTop" runat="server" />
+</asp:Panel>
+<asp:Panel ID="pnlTop" runat="server">
 <asp:LinkButton ID="lnkHelp" runat="server" />
 <asp:LinkButton ID="lnkAddInvoice" runat="server" />
 <asp:LinkButton ID="lnkSave" runat="server" />
-<asp:Panel ID="pnlSideNavigation" runat="server" />
+</asp:Panel>
+<asp:Panel ID="pnlSideNavigation" runat="server">
 <asp:Panel ID="pnlTabActivity" runat="server" />
 <asp:Panel ID="pnlTabTimeExp" runat="server" />
 <asp:Panel ID="pnlTabMisc" runat="server" />
@@ -311,6 +313,7 @@
 <asp:Panel ID="pnlTabMailSettings" runat="server" />
 <asp:Panel ID="pnlTabSecurity" runat="server" />
 <asp:Panel ID="pnlCalendarSettings" runat="server" />
+</asp:Panel>
 <asp:Panel ID="pnlTE" runat="server" />
 <asp:Label ID="lblExpenseEntry0" runat="server" />
 <asp:Label ID="lblTimeEntry" runat="server" />
@@ -536,25 +539,27 @@
 <asp:TextBox ID="txtEWSPassword" runat="server" />
 <asp:Button ID="btnTestConnection" runat="server" />
 <asp:Label ID="Label97" runat="server" />
-<asp:Panel ID="pnlChangeDCAASetting" runat="server" />
+<asp:Panel ID="pnlChangeDCAASetting" runat="server" Visible="False">
 <asp:Panel ID="Panel2" runat="server" />
 <asp:LinkButton ID="lnkHelpDCCA" runat="server" />
 <asp:ImageButton ID="cmdDACCOk" runat="server" />
-<asp:LinkButton ID="lnkDACCOk" runat="server" />
+<asp:LinkButton ID="lnkDACCOk" runat="server" Text="OK" />
 <asp:ImageButton ID="cmdDCAAClose" runat="server" />
-<asp:LinkButton ID="lnkDCAAClose" runat="server" />
+<asp:LinkButton ID="lnkDCAAClose" runat="server" Text="Close" />
 <asp:Label ID="Label68" runat="server" />
 <asp:TextBox ID="txtDCAAPass" runat="server" />
-<asp:Panel ID="pnlChangePassword" runat="server" />
+</asp:Panel>
+<asp:Panel ID="pnlChangePassword" runat="server" Visible="False">
 <asp:Panel ID="Panel1" runat="server" />
-<asp:LinkButton ID="lnkChangePassOk" runat="server" />
-<asp:LinkButton ID="lnkChangePassClose" runat="server" />
+<asp:LinkButton ID="lnkChangePassOk" runat="server" Text="OK" />
+<asp:LinkButton ID="lnkChangePassClose" runat="server" Text="Close" />
 <asp:TextBox ID="txtChangeCurrentPass" runat="server" />
 <asp:TextBox ID="txtConfirmPass" runat="server" />
 <asp:TextBox ID="txtNewPass" runat="server" />
 <asp:Label ID="Label69" runat="server" />
 <asp:Label ID="Label70" runat="server" />
 <asp:Label ID="Label71" runat="server" />
+</asp:Panel>
 <asp:TextBox ID="txtpnl" runat="server" />
 <asp:HiddenField ID="hdnCurrentTab" runat="server" />
 <asp:HiddenField ID="currentDateString" runat="server" />
