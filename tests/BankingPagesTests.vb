@@ -84,10 +84,32 @@ Public Class BankingPagesTests
         Assert.DoesNotContain("BtnOkPnlMsgOnbilled", r.Output)
         PageHost.Session("AllowUpdate_Proj") = True ' as the project page that opens its budget leaves it
         r = PostBack(r, "lnkExit", New NameValueCollection From {{"fbIsBudgetEqToConAmnt", "True"}, {"txtLabTotal", "5"}})
-        Assert.Matches("<div id=""pnlContractMessage""[^>]*>\s*<span id=""LblMsgContractMessage"">Total [^<]+</span>\s*<input [^>]*name=""BtnOkPnlMsgOnbilled""[^>]*/>\s*<input [^>]*name=""BtnCancelPnlMsgOnbilled""[^>]*/>\s*</div>", r.Output)
+        Assert.Matches("<div id=""pnlContractMessage""[^>]*>\s*<span id=""LblMsgContractMessage"">Total [^<]+</span>\s*<input [^>]*name=""BtnOkPnlMsgOnbilled"" value=""OK""[^>]*/>\s*<input [^>]*name=""BtnCancelPnlMsgOnbilled"" value=""Cancel""[^>]*/>\s*</div>", r.Output)
         Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
         Assert.False(page.FindControl("cmdAlertOk").Visible)
         Assert.Same(page.FindControl("PanelAlert"), page.FindControl("lblAlertTextDesc").Parent)
+    End Sub
+
+    ' While a new line is entered (Update hidden) the budget's totals are locked: the browser gets
+    ' txtMiscAmt disabled (it neither edits nor posts it) and Save writes BudgetMiscAmt as loaded;
+    ' with the totals open, the budget's Update writes the amount typed.
+    <Fact>
+    Public Sub BudgetTotalsAreLockedWhileANewLineIsEntered()
+        InSite("005_WebSuite", AddressOf BudgetTotalsLocked)
+    End Sub
+    Private Shared Sub BudgetTotalsLocked()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("NumberFormat") = "0.00"
+            host.Answer("FROM Budget WHERE IsEstimate", "myText", "B1")
+            Dim r = Open("Budget/Budget.aspx"), r1 = PostBack(r, "lnkAddNewExpPnlEdit")
+            Assert.Matches("name=""txtMiscAmt"" disabled=", r1.Output)
+            PostBack(r1, "lnkSave", New NameValueCollection From {{"txtEmp", "E1"}})
+            Assert.Contains("BudgetMiscAmt =0,", host.Received())
+            Assert.DoesNotMatch("name=""txtMiscAmt"" disabled=", r.Output)
+            PostBack(r, "lnkUpdate", New NameValueCollection From {{"txtMiscAmt", "7"}})
+            Assert.Contains("BudgetMiscAmt =7,", host.Received())
+        End Using
     End Sub
 
     ' Credit card SQL puts ids inside GUID literals: an id with or without braces gives the bare

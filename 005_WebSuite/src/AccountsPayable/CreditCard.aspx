@@ -115,8 +115,8 @@
 <asp:Panel ID="PanelAlert" runat="server" Visible="false">
 <asp:CheckBox ID="chk_DeleteTEndEXP_OnVendorBillDelelete" runat="server" />
 <asp:Label ID="lblAlertTextDesc" runat="server" />
-<asp:Button ID="cmdAlertOk" runat="server" Text="AlertOk" />
-<asp:Button ID="cmdAlertCancel" runat="server" Text="AlertCancel" />
+<asp:Button ID="cmdAlertOk" runat="server" Text="OK" />
+<asp:Button ID="cmdAlertCancel" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:HiddenField ID="hdnPayeeId" runat="server" />
 <asp:HiddenField ID="hdnCheckId" runat="server" />

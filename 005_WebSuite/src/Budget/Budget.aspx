@@ -13,7 +13,7 @@
 <asp:CheckBox ID="chkApprove" runat="server" />
 <asp:LinkButton ID="lnkbtnshowEst" runat="server" Text="btnshowEst" />
 <asp:CheckBox ID="ChkApprovedOnly" runat="server" AutoPostBack="true" />
-<asp:Panel ID="pnlTotalSummary" runat="server" />
+<asp:Panel ID="pnlTotalSummary" runat="server">
 <asp:Label ID="Label1" runat="server" />
 <asp:TextBox ID="txtLabTotal" runat="server" />
 <asp:Label ID="Label2" runat="server" />
@@ -22,6 +22,7 @@
 <asp:TextBox ID="txtMiscAmt" runat="server" />
 <asp:Label ID="Label4" runat="server" />
 <asp:TextBox ID="txtTotal" runat="server" />
+</asp:Panel>
 <asp:CheckBox ID="chkGetRatesFromActivity" runat="server" AutoPostBack="true" />
 <asp:LinkButton ID="lnkAddNewItem" runat="server" Text="AddNewItem" />
 <asp:Panel ID="Panel1" runat="server" />
@@ -107,8 +108,8 @@
 <asp:DropDownList ID="ddBudgetId" runat="server" />
 <asp:Panel ID="pnlContractMessage" runat="server" Visible="false">
 <asp:Label ID="LblMsgContractMessage" runat="server" />
-<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="BtnOkPnlMsgOnbilled" />
-<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" Text="BtnCancelPnlMsgOnbilled" />
+<asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="OK" />
+<asp:Button ID="BtnCancelPnlMsgOnbilled" runat="server" Text="Cancel" />
 </asp:Panel>
 <asp:HiddenField ID="fbIsExpPartOfCont" runat="server" />
 <asp:HiddenField ID="fbIsBudgetEqToConAmnt" runat="server" />
