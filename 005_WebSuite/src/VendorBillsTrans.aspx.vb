@@ -418,6 +418,7 @@ Partial Class frmVendorBills
         pnlBottom.Enabled = False
 
         fp_displayReceivedItems(txtVendorID.Text)
+        hdnCancel.Value = 1
         txtVendorID_TextChanged(Nothing, Nothing)
 
     End Sub

@@ -45,7 +45,7 @@
 <asp:Label ID="lblBalanceDisplay" runat="server" />
 <asp:Label ID="lblBalanceValue" runat="server" />
 <asp:Panel ID="Panel3" runat="server" Visible="False">
-<asp:Label ID="lblTextDesc" runat="server" />
+<asp:Label ID="lblTextDesc" runat="server" Text="There are received purchase order items not yet billed for this vendor. Would you like to review and include them?" />
 <asp:Button ID="cmdPnlOk" runat="server" Text="OK" />
 <asp:Button ID="Button1" runat="server" Text="Cancel" />
 </asp:Panel>
@@ -149,7 +149,7 @@
 <asp:BoundColumn HeaderText="Linked" DataField="Linked" SortExpression="Linked" />
 </Columns>
 </asp:DataGrid>
-<asp:Panel ID="pnlPODetails" runat="server" />
+<asp:Panel ID="pnlPODetails" runat="server" Visible="False">
 <asp:Panel ID="Panel4" runat="server" />
 <asp:Label ID="lblTitle" runat="server" />
 <asp:Panel ID="Panel5" runat="server" />
@@ -176,7 +176,8 @@
 <asp:BoundColumn HeaderText="POReceiveID" DataField="POReceiveID" />
 </Columns>
 </asp:DataGrid>
-<asp:Panel ID="pnlfrmTE" runat="server" />
+</asp:Panel>
+<asp:Panel ID="pnlfrmTE" runat="server" Visible="False">
 <asp:Panel ID="pnlfrmTETitle" runat="server" />
 <asp:Label ID="Label3" runat="server" />
 <asp:Panel ID="pnlfrmTEToolBar" runat="server" />
@@ -204,6 +205,7 @@
 <asp:BoundColumn HeaderText="gID" DataField="gID" SortExpression="gID" />
 </Columns>
 </asp:DataGrid>
+</asp:Panel>
 <asp:Panel ID="PnlUnbilledTes" runat="server" Visible="False">
 <asp:Label ID="LblMsgUnbilledTendEl" runat="server" />
 <asp:Button ID="BtnOkPnlMsgOnbilled" runat="server" Text="OK" />
