@@ -318,5 +318,27 @@ Public Class BillingPagesTests
         End Using
     End Sub
 
-End Class
+    ' A project's schedule locks its invoice-number options (pnlNotifySettings): ticked in the form, Update still
+    ' writes the schedule's own, while Process as Draft, outside the lock, is taken.
+    <Fact>
+    Public Sub ProjectScheduleUpdateKeepsTheInvoiceOptionsItLocks()
+        InSite("005_WebSuite", AddressOf ProjectScheduleLocks)
+    End Sub
+    Private Shared Sub ProjectScheduleLocks()
+        Using host As New DataHost
+            LogIn(host)
+            Dim r = Open("Billing/MemorizedInvoicesMain.aspx")
+            Dim grid = r.Control(Of DataGrid)("gridMI")
+            grid.DataSource = Schedules("RecurringID", Guid.NewGuid().ToString(), "InvoiceNumber", "", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",
+                "Frequency", "Monthly", "StartDate", "1/1/2026", "TransactionID", Guid.NewGuid().ToString(), "ProcessCounter", "5", "Description", "d", "RecurOption", "1",
+                "RecurValue", "0", "EmployeeID", "ADMIN", "TransactionOption", "1", "NextInvNo", ChrW(254) & "7" & ChrW(254), "RecMemo", "", "CreatedBy", "ADMIN",
+                "isInActive", "False", "BQTableID", "2", "UseMemoOnInvoice", "False", "InvBillAmt", "100", "AlertType", "2", "ProcessAsDraft", "False")
+            grid.DataBind()
+            Redrawn(r)
+            r = PostBack(r, grid.Items(0).FindControl("imgEdit").UniqueID, New NameValueCollection From {{"Expires", "optNeverExpires"}, {"Process", "optAutomaticallyProcess"}, {"InvoiceNo", "optNextInvoiceNo"}})
+            PostBack(r, "lnkUpdate", New NameValueCollection From {{"chkUseMemo", "on"}, {"chkReleaseTime", "on"}, {"chkReleaseExpenses", "on"}, {"chkProcessAsDraft", "on"}})
+            Assert.Matches("TransactionOption = 1, .*UseMemoOnInvoice = 0, ProcessAsDraft = 1,", host.Received())
+        End Using
+    End Sub
 
+End Class

@@ -71,7 +71,7 @@
 <asp:Label ID="lblTimes" runat="server" />
 <asp:TextBox ID="txtStartDate" runat="server" />
 <asp:TextBox ID="txtEndDate" runat="server" />
-<asp:Panel ID="pnlNotifySettings" runat="server" />
+<asp:Panel ID="pnlNotifySettings" runat="server">
 <asp:Label ID="lblOtherSettings" runat="server" />
 <asp:RadioButton ID="optNextInvoiceNo" runat="server" GroupName="InvoiceNo" />
 <asp:RadioButton ID="optCustomInvoiceNo" runat="server" GroupName="InvoiceNo" />
@@ -84,6 +84,7 @@
 <asp:TextBox ID="txtPrefix" runat="server" />
 <asp:TextBox ID="txtLastInvoiceNo" runat="server" />
 <asp:TextBox ID="txtSuffix" runat="server" />
+</asp:Panel>
 <asp:CheckBox ID="chkProcessAsDraft" runat="server" />
 <asp:Label ID="lblMemo" runat="server" />
 <div id="dvTimeStamp" runat="server"></div>

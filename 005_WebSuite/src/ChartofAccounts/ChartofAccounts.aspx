@@ -28,11 +28,12 @@
 <asp:CheckBox ID="chkinactive" runat="server" />
 <asp:Label ID="Label7" runat="server" />
 <asp:TextBox ID="txtaccDescrpsn" runat="server" />
-<asp:Panel ID="pnlOpeningBalance" runat="server" />
+<asp:Panel ID="pnlOpeningBalance" runat="server">
 <asp:Label ID="Label4" runat="server" />
 <asp:Label ID="Label5" runat="server" />
 <asp:TextBox ID="txtaccBlnc" runat="server" />
 <asp:TextBox ID="txtBalanceDate" runat="server" />
+</asp:Panel>
 <asp:Panel ID="pnlAccountTree" runat="server" />
 <asp:Label ID="Label8" runat="server" />
 <asp:TreeView ID="TreeView1" runat="server" />
