@@ -255,4 +255,60 @@ Public Class TimeCardPagesTests
         Assert.Equal(0, lo_Views.SelectedIndex)
     End Sub
 
+    ' Opened as a drill-out the quick entry is locked (pnlNewEntry holds it): its Add stays drawn disabled though New is
+    ' enabled again (as a billed entry's opening leaves it for a user with the right to add), and its post-back adds nothing;
+    ' on the time card itself it adds.
+    <Fact>
+    Public Sub DrillOutLocksTheQuickEntry()
+        InSite("005_WebSuite", AddressOf DrillOutQuickAdd)
+    End Sub
+    Private Shared Sub DrillOutQuickAdd()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            For Each ls_Query In {"", "?ShowTimeEntryDetails=T1"}
+                Dim r = Open("TimeExpense/TC1_AJAX.aspx" & ls_Query)
+                r.Control(Of LinkButton)("lnkNew").Enabled = True
+                r.Control(Of DropDownList)("cmbViewBy").SelectedIndex = 0
+                r.Control(Of TextBox)("txtEmpProj").Text = "E1"
+                r = PostBack(Redrawn(r), "")
+                host.Received()
+                Try
+                    PostBack(r, "btnQEAdd", New NameValueCollection From {{"txtQEEmpProj", "P1"}, {"txtQEActivity", "A1"}})
+                Catch ex As HttpUnhandledException ' refused: a button drawn disabled fails the page's event validation
+                End Try
+                Assert.Equal(ls_Query = "", host.Received().Contains("FROM Activity WHERE ActivityID='A1'"))
+            Next
+        End Using
+    End Sub
+
+    ' Under self-editing only, another employee's entry is locked (pnlMain holds its boxes) and Update refuses it as Save
+    ' does; the user's own entry goes on toward its save (its data's schema is asked).
+    <Fact>
+    Public Sub SelfEditingLocksAndRefusesAnotherEmployeesEntry()
+        InSite("005_WebSuite", AddressOf SelfEditing)
+    End Sub
+    Private Shared Sub SelfEditing()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            For Each ls_Employee In {"E2", "ADMIN"}
+                Dim r = Open("TimeExpense/TC1_AJAX.aspx")
+                PageHost.Session("giTE_SelfEditingOnly") = True
+                r.Control(Of DropDownList)("cmbViewBy").SelectedIndex = 0 ' the entry loaded in employee view, Update drawn
+                For Each ls_Box In ("txtEmpProj=" & ls_Employee & " txtEmpProj2=P1 txtActivity=A1 txtTEID=T1 txtaHours=1 txtTEHours=1 txtTEDate=2024-01-02").Split(" "c)
+                    r.Control(Of TextBox)(ls_Box.Split("="c)(0)).Text = ls_Box.Split("="c)(1)
+                Next
+                r.Control(Of LinkButton)("lnkUpdate").Visible = True
+                r.Control(Of LinkButton)("lnkUpdate").Enabled = True
+                r = PostBack(Redrawn(r), "")
+                Assert.Equal(ls_Employee = "E2", r.Output.Contains("name=""txtTEDescription"" disabled="))
+                host.Received()
+                Try
+                    PostBack(r, "lnkUpdate", New NameValueCollection From {{"txtTEDescription", "changed"}})
+                Catch ex As HttpUnhandledException ' the data host gives the save no schema
+                End Try
+                Assert.Equal(ls_Employee = "ADMIN", host.Received().Contains("FROM EmployeeProjectData"))
+            Next
+        End Using
+    End Sub
+
 End Class

@@ -185,22 +185,23 @@ Partial Public Class TC1_AJAX
         If sender IsNot Nothing AndAlso Me.txtTEID.Text.Trim.Equals(String.Empty) = True Then Exit Sub
 
         'DCAA Compliant Time Setting 
-        If Me.ViewState("DCAA_Compliant") = True Then
+        If Me.ViewState("DCAA_Compliant") = True OrElse Session("giTE_SelfEditingOnly") = True Then
             ' The employee ID is in txtEmpProj except in view 1, where it is in txtEmpProj2. Under
-            ' the DCAA setting a user may update only their own entries.
+            ' DCAA or self-editing only a user may update only their own entries, as on Save; only
+            ' DCAA shows an alert.
             If cmbViewBy.SelectedIndex <> 1 Then
                 If Session("gs_UserID") <> Me.txtEmpProj.Text.Trim Then
                     If Me.ViewState("DCAA_Compliant") = True Then
                         Alert.Show("DCAA Compliant setting is enabled in 'Global Setting' screen. You cannot update time entry with this " & Session("gs_Employee_CusLabels_0") & " ID.", "", False, "", Me.Page.Title)
-                        Exit Sub
                     End If
+                    Exit Sub
                 End If
             Else
                 If Session("gs_UserID") <> Me.txtEmpProj2.Text.Trim Then
                     If Me.ViewState("DCAA_Compliant") = True Then
                         Alert.Show("DCAA Compliant setting is enabled in 'Global Setting' screen. You cannot update time entry with this " & Session("gs_Employee_CusLabels_0") & " ID.", "", False, "", Me.Page.Title)
-                        Exit Sub
                     End If
+                    Exit Sub
                 End If
             End If
         End If

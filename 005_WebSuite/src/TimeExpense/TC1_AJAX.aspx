@@ -26,14 +26,11 @@
 <asp:BoundColumn DataField="TEOT" HeaderText="OT" SortExpression="TimeEntry.TEOT" />
 </Columns></asp:DataGrid>
 <asp:DropDownList ID="cmbViewBy" runat="server" AutoPostBack="true"><asp:ListItem>Employee</asp:ListItem><asp:ListItem>Project</asp:ListItem><asp:ListItem>Vendor</asp:ListItem></asp:DropDownList>
-<asp:TextBox ID="txtEmpProj2" runat="server" AutoPostBack="true" />
 <asp:HiddenField ID="hdnOldBillable" runat="server" />
 <asp:HiddenField ID="hdnOldApproved" runat="server" />
 <asp:LinkButton ID="lnkAttachFiles" runat="server" Text="lnkAttachFiles" />
 <asp:LinkButton ID="lnkDelete" runat="server" Text="lnkDelete" />
 <asp:TextBox ID="txtEmpProj" runat="server" AutoPostBack="true" />
-<asp:Panel ID="pnlMain" runat="server" />
-<asp:Image ID="lstcmbEmp2" runat="server" />
 <asp:HiddenField ID="hdnTrackManuallyCustomChange" runat="server" />
 <asp:DropDownList ID="cmbPeriod" runat="server" />
 <asp:TextBox ID="txtDateFrom" runat="server" />
@@ -108,6 +105,9 @@
 <asp:Image ID="lstcmbEmp1" runat="server" />
 <asp:Panel ID="pnlEdit" runat="server" />
 <asp:Label ID="lblTEDate" runat="server" />
+<asp:Panel ID="pnlMain" runat="server">
+<asp:TextBox ID="txtEmpProj2" runat="server" AutoPostBack="true" />
+<asp:Image ID="lstcmbEmp2" runat="server" />
 <asp:TextBox ID="txtTEDate" runat="server" />
 <asp:Label ID="lblEmpProj2" runat="server" />
 <asp:LinkButton ID="lnkEmpProj2Filters" runat="server" Text="lnkEmpProj2Filters" />
@@ -183,6 +183,7 @@
 <asp:Image ID="imgVB" runat="server" />
 <asp:Label ID="lblCompany" runat="server" />
 <asp:TextBox ID="txtTEID" runat="server" />
+</asp:Panel>
 <asp:Image ID="ImgCover" runat="server" />
 <asp:HiddenField ID="txtDecPlaces" runat="server" />
 <asp:HiddenField ID="txtBufferState" runat="server" />
@@ -194,7 +195,7 @@
 <asp:Label ID="lblTotHrs" runat="server" />
 <asp:ImageButton ID="imgCloseShowTotalPanel" runat="server" />
 <asp:Label ID="lblQuickEntry" runat="server" />
-<asp:Panel ID="pnlNewEntry" runat="server" />
+<asp:Panel ID="pnlNewEntry" runat="server">
 <asp:Label ID="lblQEDateHeader" runat="server" />
 <asp:TextBox ID="txtQEDate" runat="server" />
 <asp:Label ID="lblQEProjectHeader" runat="server" />
@@ -214,4 +215,5 @@
 <asp:HiddenField ID="txtQETEID" runat="server" />
 <asp:HiddenField ID="hdnQEBHrs_original" runat="server" />
 <asp:HiddenField ID="hdnQEAHrs_original" runat="server" />
+</asp:Panel>
 </form></body></html>
