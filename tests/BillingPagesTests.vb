@@ -240,9 +240,7 @@ Public Class BillingPagesTests
         Run(grid.Items(0).FindControl("imgEdit"), "OnCommand", New CommandEventArgs("Select", ""))
         r.Control(Of CheckBox)("chkInactive").Checked = False
         Run(r.Control(Of LinkButton)("lnkUpdate"), "OnClick", EventArgs.Empty)
-        Dim lo_Html As New IO.StringWriter
-        r.Page.RenderControl(New HtmlTextWriter(lo_Html))
-        Assert.Contains("Invoice updated successfully!", lo_Html.ToString())
+        Assert.Contains("Invoice updated successfully!", Redrawn(r).Output)
     End Sub
 
     ' Processing a due schedule writes back its frequency counter (cell 16) as the schedule's process counter.
