@@ -188,10 +188,10 @@ Public Class LedgerPagesTests
         Using host As New DataHost
             PageHost.LogIn(host)
             PageHost.Session("MainSecurity_CHARTOFACCOUNTS") = True
-            host.Answer("ParentAccountID IS NULL", Table({"AccountID", "TText", "IsInactive", "childnodecount"}, "1010", "1010 ( Bank )", "0", "0", "1200", "1200 ( Receivables )", "0", "0"))
+            host.Answer("ParentAccountID IS NULL", Table("AccountID,TText,IsInactive,childnodecount", {"1010", "1010 ( Bank )", "0", "0"}, {"1200", "1200 ( Receivables )", "0", "0"}))
             For Each ls_Account In {"1010", "1200"}
-                host.Answer("AccountID = '" & ls_Account & "'", Table({"AccountID", "AccountTypeID", "AccountName", "ParentAccountID", "AccountDesc", "OpenBalance", "IsInActive", "OpenBalanceDate", "CardNumber", "IsSystemType", "TaxLine"},
-                    ls_Account, If(ls_Account = "1010", "2", "1"), "A", DBNull.Value, "", "0", "False", DBNull.Value, "", "0", ""))
+                host.Answer("AccountID = '" & ls_Account & "'", Table("AccountID,AccountTypeID,AccountName,ParentAccountID,AccountDesc,OpenBalance,IsInActive,OpenBalanceDate,CardNumber,IsSystemType,TaxLine",
+                    {ls_Account, If(ls_Account = "1010", "2", "1"), "A", DBNull.Value, "", "0", "False", DBNull.Value, "", "0", ""}))
             Next
             Dim r = Open("ChartofAccounts/ChartofAccounts.aspx")
             r.Control(Of DropDownList)("DDAcctype").Items.AddRange({New ListItem("Accounts Receivable", "1"), New ListItem("Bank", "2")})
@@ -203,15 +203,5 @@ Public Class LedgerPagesTests
             Assert.Contains("Invalid postback", Assert.ThrowsAny(Of Exception)(Function() lo_Typed("1")).ToString())
         End Using
     End Sub
-
-    ' One table of the named columns, its rows' values one after the other.
-    Private Shared Function Table(ByVal pColumns As String(), ByVal ParamArray pValues() As Object) As DataTable
-        Dim lo_Table As New DataTable
-        For Each c In pColumns : lo_Table.Columns.Add(c) : Next
-        For k = 0 To pValues.Length - 1 Step pColumns.Length
-            lo_Table.Rows.Add(pValues.Skip(k).Take(pColumns.Length).ToArray())
-        Next
-        Return lo_Table
-    End Function
 
 End Class

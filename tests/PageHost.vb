@@ -219,6 +219,18 @@ Public Module PageHost
         Return Open(ls_Url, lo_Form)
     End Function
 
+    ' A table of the named columns (pColumns, comma-separated) and rows pRows, as the data host answers it or a page binds it.
+    Public Function Table(ByVal pColumns As String, ByVal ParamArray pRows()() As Object) As DataTable
+        Dim dt As New DataTable
+        For Each ls_Name In pColumns.Split(","c)
+            dt.Columns.Add(ls_Name)
+        Next
+        For Each lr In pRows
+            dt.Rows.Add(lr)
+        Next
+        Return dt
+    End Function
+
     Private Function Disabled(ByVal pTag As String) As Boolean
         Return Regex.IsMatch(pTag.Substring(0, pTag.IndexOf(">"c)), "\sdisabled\b", RegexOptions.IgnoreCase)
     End Function

@@ -28,17 +28,6 @@ Public Class ProjectPagesTests
         End Function
     End Class
 
-    Private Shared Function Table(ByVal pColumns As String, ByVal ParamArray pRows()() As String) As DataTable
-        Dim dt As New DataTable
-        For Each ls_Name In pColumns.Split(","c)
-            dt.Columns.Add(ls_Name)
-        Next
-        For Each lr In pRows
-            dt.Rows.Add(lr)
-        Next
-        Return dt
-    End Function
-
     ' Details grid of one reminder group, with the columns of Reminders/Reminders.aspx.
     Private Shared Function DetailsGrid(ByVal pDetails As DataTable, ByVal pGroup As String) As DataGrid
         Dim grid As New DataGrid With {.AutoGenerateColumns = False}
