@@ -74,7 +74,7 @@ Public Class BankingPagesTests
     ' Prompt panels hold their question, OK and Cancel, and the page renders them only when its code
     ' asks: Exit on a budget whose total was equal to the project's contract amount asks whether to
     ' update the contract amount (its OK updates the project); the credit card page's alert panel,
-    ' which its code never shows, keeps its OK hidden.
+    ' which its code never shows, keeps its OK hidden; its buttons read OK and Cancel.
     <Fact>
     Public Sub PromptPanelsHoldTheirPromptAndShowItOnlyWhenAsked()
         InSite("005_WebSuite", AddressOf PromptPanels)
@@ -88,6 +88,7 @@ Public Class BankingPagesTests
         Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
         Assert.False(page.FindControl("cmdAlertOk").Visible)
         Assert.Same(page.FindControl("PanelAlert"), page.FindControl("lblAlertTextDesc").Parent)
+        Assert.Equal({"OK", "Cancel"}, {"cmdAlertOk", "cmdAlertCancel"}.Select(Function(ls_ID) CType(page.FindControl(ls_ID), Button).Text))
     End Sub
 
     ' While a new line is entered (Update hidden) the budget's totals are locked: the browser gets

@@ -126,9 +126,9 @@ Public Class BillingPagesTests
         Assert.Equal("P-1", r.Control(Of TextBox)("txtIDFrom").Text)
     End Sub
 
-    ' The review page from its markup with two projects as the build leaves them (the data host does not answer
-    ' here): the build's per-row values set, its rows bound to the grid, the page rendered so for the row jobs'
-    ' post-backs. Amounts show in the site's culture.
+    ' The review page from its markup with two projects as the build leaves them: the build's per-row values
+    ' set, its rows bound to the grid, the page rendered so for the row jobs' post-backs. Amounts show in the
+    ' site's culture.
     Private Shared Function Reviewed(Optional ByVal pHost As DataHost = Nothing) As PageHost.Response
         LogIn(pHost)
         PageHost.Session("gd_FromDate") = #1/1/1970# ' the start of the period "All", as the log-in leaves it

@@ -206,9 +206,11 @@ Public Class ProjectPagesTests
         Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, r.Control(Of TextBox)("txtFromDate").Text & "-" & r.Control(Of TextBox)("txtToDate").Text)
     End Sub
 
-    ' Ticking DCAA Compliant opens its password dialog (here the first password's: Mono's OleDb reads no
-    ' stored one) and locks the tool bar: Save is drawn without its post-back, and posted anyway it is
-    ' refused and sends nothing. After the dialog's Close, Save runs (its views' rebuild reaches the data host).
+    ' The password dialogs' OK, posted before either is asked, is refused and sends nothing. Ticking DCAA
+    ' Compliant opens its password dialog (here the first password's: Mono's OleDb reads no stored one) and
+    ' locks the tool bar, the options and the tabs: Save is drawn without its post-back, and posted anyway
+    ' it is refused and sends nothing. After the dialog's Close, Save runs (its views' rebuild reaches the
+    ' data host).
     <Fact>
     Public Sub GlobalSettingsSaveWaitsWhileThePasswordDialogIsOpen()
         InSite("005_WebSuite", AddressOf GlobalSettingsPasswordDialog)
@@ -218,8 +220,16 @@ Public Class ProjectPagesTests
             LogIn(host)
             PageHost.Session("AllowUpdate_Setting") = True
             Dim f As New NameValueCollection From {{"ApplyRates", "rdbApplyBlank"}, {"txtYearFirstDay", "1/1/2026"}, {"txtYearLastDay", "12/31/2026"}}
-            Dim r = PostBack(Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}}), "chkDCAACompliant", New NameValueCollection(f) From {{"chkDCAACompliant", "on"}})
+            Dim r = Open("ApplicationSettings/GlobalSettings.aspx", New NameValueCollection From {{"__EVENTTARGET", ""}})
+            host.Received()
+            For Each ls_Ok In {"lnkDACCOk", "lnkChangePassOk"}
+                Assert.IsType(Of ArgumentException)(Assert.ThrowsAny(Of Exception)(Sub() PostBack(r, ls_Ok, f)).GetBaseException())
+            Next
+            Assert.Equal("", host.Received())
+            r = PostBack(r, "chkDCAACompliant", New NameValueCollection(f) From {{"chkDCAACompliant", "on"}})
             Assert.Contains("<a id=""lnkSave"" class=""aspNetDisabled"">", r.Output)
+            Assert.Matches("name=""txtYearFirstDay"" disabled=", r.Output)
+            Assert.Contains("<div id=""pnlTabActivity"" class=""aspNetDisabled"">", r.Output)
             host.Received()
             Assert.IsType(Of ArgumentException)(Assert.ThrowsAny(Of Exception)(Sub() PostBack(r, "lnkSave", f)).GetBaseException()) ' event validation
             Assert.Equal("", host.Received())

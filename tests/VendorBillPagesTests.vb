@@ -337,7 +337,7 @@ Public Class VendorBillPagesTests
     ' On an approved bill that the user may not edit, the time and expense dialog's and the received
     ' items dialog's OK are not on the page until asked: their post is refused, Save stays off and
     ' no UPDATE VendorBill is sent. A new bill's vendor with received items not yet billed shows the
-    ' prompt with its question; its OK shows the received items without asking again.
+    ' prompt with its question; its OK lists the vendor's received orders from the first without asking again.
     <Fact>
     Public Sub VendorBillDialogsRefuseAnUnaskedOkAndTheReceivedItemsPromptAsks()
         InSite("005_WebSuite", AddressOf VendorBillDialogs)
@@ -345,12 +345,8 @@ Public Class VendorBillPagesTests
     Private Shared Sub VendorBillDialogs()
         Using host As New DataHost
             LogIn(host)
-            Dim bill As New DataTable
-            For Each c In "VendorID BillMemo BillRef BillDate BillDueDate TermID APAccountID ApprovalStatus".Split(" "c)
-                bill.Columns.Add(c)
-            Next
-            bill.Rows.Add("V1", "", "R-1", "1/5/2026", "2/4/2026", Nothing, Nothing, "2")
-            host.Answer("SELECT * FROM VendorBill WHERE", bill)
+            host.Answer("SELECT * FROM VendorBill WHERE", Table("VendorID,BillMemo,BillRef,BillDate,BillDueDate,TermID,APAccountID,ApprovalStatus",
+                                                               {"V1", "", "R-1", "1/5/2026", "2/4/2026", Nothing, Nothing, "2"}))
             Dim lo_Page = PageHost.Built("VendorBills/frmVendorBills.aspx"), id = Guid.NewGuid().ToString()
             For Each ls_ID In {"gridVendorBillsItems", "pnlVBItemDetails"} ' as the Load leaves them, and its terms list
                 CType(lo_Page.FindControl(ls_ID), WebControl).Style("display") = "none"
@@ -367,14 +363,14 @@ Public Class VendorBillPagesTests
             Assert.DoesNotContain("UPDATE VendorBill", host.Received())
 
             host.Answer("SELECT Count(*) FROM PurchaseOrder", "n", "1")
-            host.Answer("[PurchaseOrder].[PONumber]", "PONumber") ' the vendor's received orders, listed in gridPORecv
+            host.Answer("[PurchaseOrder].[PONumber]", Table("POID,PODate,PONumber", {"1", "1/2/2026", "PO-1001"}, {"2", "1/3/2026", "PO-1002"})) ' the vendor's received orders, listed in gridPORecv
             r = New PageHost.Response With {.Page = PageHost.Built("VendorBills/frmVendorBills.aspx"), .Context = HttpContext.Current}
             Dim lo_Vendor = r.Control(Of TextBox)("txtVendorID")
             lo_Vendor.Text = "V1"
             Record.Exception(Sub() Run(lo_Vendor, "OnTextChanged", EventArgs.Empty)) ' its end reaches module mdlAP, which Mono's OleDb keeps from loading
             Assert.Matches("<div id=""Panel3""[^>]*>\s*<span id=""lblTextDesc"">There are received purchase order items not yet billed for this vendor\.", Redrawn(r).Output)
             Record.Exception(Sub() PageHost.Click(r.Page, "cmdPnlOk")) ' so does its OK's, through the vendor change
-            Assert.Matches("(?s)<div id=""pnlPODetails""[^>]*>.*<table [^>]*id=""gridPORecv""", Redrawn(r).Output)
+            Assert.Matches("(?s)<div id=""pnlPODetails""[^>]*>.*<table [^>]*id=""gridPORecv"".*<td>PO-1001</td>.*<td>PO-1002</td>", Redrawn(r).Output)
             Assert.DoesNotContain("lblTextDesc", r.Output)
         End Using
     End Sub

@@ -134,7 +134,7 @@ Partial Class frmVendorBills
                   "where PurchaseOrderDetail.POID in (" & POIDsSelected & ") AND RecievedUnits <> 0 "
 
             Dim dt As DataTable
-            dt = mdlGDataAccess.gf_GetDataTable(CType(Session("cnGlobal"), OleDb.OleDbConnection), lsSql, 1, 10, Session("MaximumRecords"))
+            dt = mdlGDataAccess.gf_GetDataTable(CType(Session("cnGlobal"), OleDb.OleDbConnection), lsSql, 0, 10, Session("MaximumRecords"))
 
             Dim StrExp As String = mdlGDataAccess.gf_GetDataExpression("Units", "Cost")
             Dim col As New DataColumn("Amount", Type.GetType("System.Double"), StrExp)
@@ -351,7 +351,7 @@ Partial Class frmVendorBills
             lsSql = lsSql & "AND ReceivedUnits <> 0 AND ItemType = 0 "
 
             Dim dt As DataTable
-            dt = mdlGDataAccess.gf_GetDataTable(CType(Session("cnGlobal"), OleDb.OleDbConnection), lsSql, 1, 10, Session("MaximumRecords"))
+            dt = mdlGDataAccess.gf_GetDataTable(CType(Session("cnGlobal"), OleDb.OleDbConnection), lsSql, 0, 10, Session("MaximumRecords"))
 
             Dim strExpr As String = String.Empty
             strExpr = gf_GetDataExpression("Units", "Cost")
@@ -432,7 +432,7 @@ Partial Class frmVendorBills
             lsPOSelected = "SELECT [PurchaseOrder].[POID],[PurchaseOrder].[PODate],  [PurchaseOrder].[PONumber], [PurchaseOrder].[ClientID],[PurchaseOrder].[DueDate] FROM PurchaseOrder " & "WHERE  PurchaseOrder.POID IN (SELECT PurchaseOrderDetail.POID  FROM PurchaseOrderDetail LEFT JOIN " & "(SELECT Sum(UnitsReceived)  AS RecievedUnits, PODetailID,VendorBillID  FROM PurchaseOrderReceived  GROUP BY PODetailID,VendorBillID) AS myPurchaseOrderReceivedTable  ON   PurchaseOrderDetail.PODetailID = myPurchaseOrderReceivedTable.PODetailID"
             lsPOSelected = lsPOSelected & "  WHERE ( (myPurchaseOrderReceivedTable.RecievedUnits<>0)  AND  (myPurchaseOrderReceivedTable.VendorBillID IS NULL))) AND  PurchaseOrder.VendorID='" & Replace(POIDsSelected, "'", "''") & "';"
             Conn = Session("cnGlobal")
-            dt = gf_GetDataTable(Conn, lsPOSelected, 1, 10, Session("MaximumRecords"))
+            dt = gf_GetDataTable(Conn, lsPOSelected, 0, 10, Session("MaximumRecords"))
             gridPORecv.DataSource = dt
             gridPORecv.DataBind()
             gridPORecv.Visible = True
@@ -455,7 +455,7 @@ Partial Class frmVendorBills
             lsPOSelected = lsPOSelected & "AND POR.VendorBillID IS NULL "
             lsPOSelected = lsPOSelected & "AND PO.VendorID='" & Replace(POIDsSelected, "'", "''") & "';"
             Conn = Session("cnGlobal")
-            dtDetail = gf_GetDataTable(Conn, lsPOSelected, 1, 10, Session("MaximumRecords"))
+            dtDetail = gf_GetDataTable(Conn, lsPOSelected, 0, 10, Session("MaximumRecords"))
             gridPORecvItemDetails.DataSource = dtDetail
             gridPORecvItemDetails.DataBind()
             gridPORecv.Visible = False
