@@ -104,7 +104,7 @@ Public Class ExpenseEntry
     Private _WebSuiteVersion As Integer = 12
 
 
-    Private __allowExpenseEntryOverPriorPastDate As String = String.Empty
+    Private __allowExpenseEntryOverPriorPastDate As String = "False"
 
     Public Property Other1() As String
         Get
@@ -621,10 +621,11 @@ Public Class ExpenseEntry
     End Sub
 
     ''' <summary>
-    ''' Replaces the adapter and command builder for the given query and adds its rows to _dt_EL.
+    ''' Replaces the adapter and command builder for the given query and fills _dt_EL with its rows.
     ''' </summary>
     Private Sub GetELDataTableSchema(ByVal sql As String)
         _da_EL = New SqlDataAdapter(sql, _Connection)
+        _dt_EL.Clear()
         Call _da_EL.Fill(_dt_EL)
 
         If Not _cb_EL Is Nothing Then _cb_EL = Nothing
@@ -642,6 +643,7 @@ Public Class ExpenseEntry
 
 
         If GetExpenseEntryDetails(ELID) Then
+            _ELID = ELID
             Call gp_SetDecFormat(_Connection)
 
             Call fp_RedoProjectAmtsChg(False, True)
@@ -697,7 +699,10 @@ Public Class ExpenseEntry
                     objAccounts.DataProvider = "SQL"
                     Dim lsVendorBillID As String = ""
                     Dim lsCheckID As String = ""
-                    If (objAccounts.IsLinkedToPaidAP(ELID, lsVendorBillID, lsCheckID)) Then
+                    Dim lbLinkedToPaidAP As Boolean = objAccounts.IsLinkedToPaidAP(ELID, lsVendorBillID, lsCheckID)
+                    oconn.Close()
+                    oconn.Dispose()
+                    If lbLinkedToPaidAP Then
                         If lsVendorBillID <> "" Then
                             _ReturnMessage = "Expense entry cannot be deleted as it is linked to paid Vendor Bill : " + lsVendorBillID
                         Else
@@ -1125,7 +1130,10 @@ Public Class ExpenseEntry
                 objAccounts.Connection = oconn
                 objAccounts.DataProvider = "SQL"
                 objAccounts.UserID = _gsUserID
-                If (objAccounts.IsLinkedToPaidAP(ELID, lsVendorBillID, lsCheckID)) Then
+                Dim lbLinkedToPaidAP As Boolean = objAccounts.IsLinkedToPaidAP(ELID, lsVendorBillID, lsCheckID)
+                oconn.Close()
+                oconn.Dispose()
+                If lbLinkedToPaidAP Then
                     If lsVendorBillID <> "" Then
                         _ReturnMessage = "Expense entry cannot be updated as it is linked to paid Vendor Bill : " + lsVendorBillID
                     Else
@@ -1350,7 +1358,7 @@ Public Class ExpenseEntry
             End If
         End If
 
-        If ldrEL("ProjectID") <> _ProjectID Or _ExpID <> ldrEL("ExpID") & "" Then
+        If ldrEL("ProjectID", DataRowVersion.Original) <> _ProjectID Or _ExpID <> ldrEL("ExpID", DataRowVersion.Original) & "" Then
             ldrEL("Classification") = _Classification
         End If
 
@@ -1480,6 +1488,7 @@ Public Class ExpenseEntry
 
         lodtEL = New DataTable
 
+        If Not _ds_EL.Tables("ExpenseEntryDetails") Is Nothing Then _ds_EL.Tables("ExpenseEntryDetails").Clear()
         Call _da_EL.Fill(_ds_EL, "ExpenseEntryDetails")
         lodtEL = _ds_EL.Tables("ExpenseEntryDetails")
 
@@ -1715,7 +1724,7 @@ Public Class ExpenseEntry
                 ldCostMarkedUp = lDMarkedUpAndTaxed
             Else
                 LdMarkupTaxes = (lDMarkedUpAndTaxed * (lTax1Perc + lTax2Perc + lTax3Perc))
-                ldCostMarkedUp = ldCostMarkedUp + LdMarkupTaxes
+                ldCostMarkedUp = lDMarkedUpAndTaxed + LdMarkupTaxes
                 '' ++++ Remedy Ticket No: S0060631
                 ldCostMarkedUp = Decimal.Round(ldCostMarkedUp, DecimalPlaces, MidpointRounding.AwayFromZero)
             End If
@@ -1974,7 +1983,8 @@ Public Class ExpenseEntry
 
     ''' <summary>
     ''' Adjusts the project's expense totals instead of re-summing them. For an existing entry it
-    ''' first subtracts the stored cost × units, then (unless deleting) adds the current entry.
+    ''' first subtracts the stored cost × units (the stored charge from the bill totals), then
+    ''' (unless deleting) adds the current entry.
     ''' Billable entries move calc_TotReimbExpCost and the two bill totals; non-billable ones move
     ''' calc_TotNonReimbExpCost; both move calc_TotalExpCostAmt and ProjectCost. Example: a new
     ''' billable entry with cost 10, units 3 and charge 36 raises the three cost figures by 30 and
@@ -2034,6 +2044,7 @@ Public Class ExpenseEntry
             Dim lbBillableExpense As Boolean
             Dim lbSkipTimeCard As Boolean
             Dim ldOldAmount As Double
+            Dim ldOldBill As Double
 
             lbBillableExpense = CBool(lbBillable)
             ' + Rmedy Ticket No: S0078571
@@ -2052,7 +2063,7 @@ Public Class ExpenseEntry
             ' flag and cost × units are read back from the database here. Callers therefore adjust
             ' totals before the DELETE and before _da_EL.Update.
             If isNewEntry = False Then
-                lsSQL = "SELECT ELBillable,(ELCost*ELUnits) AS OrginalAmount FROM ExpenseLog WHERE "
+                lsSQL = "SELECT ELBillable,(ELCost*ELUnits) AS OrginalAmount,ELChgAmt FROM ExpenseLog WHERE "
                 If _databaseType = DataBaseType.MSAccess Then
                     lsSQL = lsSQL & "ELID={guid {" & fp_SqlText(_ELID) & "}};"
                 ElseIf _databaseType = DataBaseType.SQL Then
@@ -2067,6 +2078,7 @@ Public Class ExpenseEntry
                 While lsqlReader.Read
                     lbSkipTimeCard = CBool(lsqlReader(0))
                     ldOldAmount = CDbl(FormatCurrency(CDbl(lsqlReader(1)), DecimalPlaces)) ' + Rmedy Ticket No: S0078571
+                    ldOldBill = If(IsDBNull(lsqlReader(2)), 0.0, CDbl(lsqlReader(2)))
                 End While
 
                 lsqlCmd.Dispose()
@@ -2078,8 +2090,8 @@ Public Class ExpenseEntry
                         lsProjectTotReimbExpCost = lsProjectTotReimbExpCost - ldOldAmount
                         lsProjectTotalExpCostAmt = lsProjectTotalExpCostAmt - ldOldAmount
                         lsProjectCost = lsProjectCost - ldOldAmount
-                        lsProjectTotalExpBillAmt = lsProjectTotalExpBillAmt - ldOldAmount
-                        lsProjectTotalAmtBillable = lsProjectTotalAmtBillable - ldOldAmount
+                        lsProjectTotalExpBillAmt = lsProjectTotalExpBillAmt - ldOldBill
+                        lsProjectTotalAmtBillable = lsProjectTotalAmtBillable - ldOldBill
 
                     End If
 
@@ -2356,12 +2368,12 @@ Public Class ExpenseEntry
                 If Me._ELBillable = 0 Then
                     _gldContractAmtByCurrEntry = Me._ELCost * Me._ELUnits
                 ElseIf Me._ELBillable = -1 And Me._ELXtra = 0 Then
-                    _gldContractAmtByCurrEntry = (Me._ELCost * Me._ELUnits) + (Me._ELCost * Me._ELUnits * (Me._ELMarkup / 100)) + ((Me._ELCost * Me._ELUnits) * (Me._ELMarkup / 100) * ((Me._ELTax1 + Me._ELTax2 + Me._ELTax3) / 100))
+                    _gldContractAmtByCurrEntry = (Me._ELCost * Me._ELUnits) + (Me._ELCost * Me._ELUnits * (Me._ELMarkup / 100)) + ((Me._ELCost * Me._ELUnits) * (1 + Me._ELMarkup / 100) * ((Me._ELTax1 + Me._ELTax2 + Me._ELTax3) / 100))
 
                 End If
             Else
                 If Me._ELBillable = -1 And Me._ELXtra = 0 Then
-                    _gldContractAmtByCurrEntry = (Me._ELCost * Me._ELUnits) + (Me._ELCost * Me._ELUnits * (Me._ELMarkup / 100)) + ((Me._ELCost * Me._ELUnits) * (Me._ELMarkup / 100) * ((Me._ELTax1 + Me._ELTax2 + Me._ELTax3) / 100))
+                    _gldContractAmtByCurrEntry = (Me._ELCost * Me._ELUnits) + (Me._ELCost * Me._ELUnits * (Me._ELMarkup / 100)) + ((Me._ELCost * Me._ELUnits) * (1 + Me._ELMarkup / 100) * ((Me._ELTax1 + Me._ELTax2 + Me._ELTax3) / 100))
 
                 End If
             End If
