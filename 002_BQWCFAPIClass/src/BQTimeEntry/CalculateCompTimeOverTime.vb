@@ -160,8 +160,8 @@ Namespace BQTimeEntry
                     _EndDate = DateAdd(DateInterval.Day, -1, _EndDate)
 
                 Case CompTimeFrequency.SemiMonthly
-                    ' Date strings are built in the order the current culture expects: day first
-                    ' only for exactly this pattern, month first otherwise. The halves are the 1st
+                    ' Day-first date strings are built only for exactly this pattern; otherwise the
+                    ' dates are built from their parts. The halves are the 1st
                     ' to the 15th and the 16th to the month's last day.
                     If System.Globalization.DateTimeFormatInfo.CurrentInfo.ShortDatePattern = "d/MM/yyyy" Then
                         If _StartDate.Day < 16 Then
@@ -173,12 +173,11 @@ Namespace BQTimeEntry
                         End If
                     Else
                         If _StartDate.Day < 16 Then
-                            _StartDate = CDate("#" & _StartDate.Month & "/1/" & _StartDate.Year & "#")
-                            _EndDate = CDate("#" & _StartDate.Month & "/15/" & _StartDate.Year & "#")
+                            _StartDate = New Date(_StartDate.Year, _StartDate.Month, 1)
+                            _EndDate = New Date(_StartDate.Year, _StartDate.Month, 15)
                         Else
-                            _StartDate = CDate("#" & _StartDate.Month & "/16/" & _StartDate.Year & "#")
-                            _EndDate = CDate("#" & _StartDate.Month & "/" & System.DateTime.DaysInMonth(_StartDate.Year, _StartDate.Month) & _
-                             "/" & _StartDate.Year & "#")
+                            _StartDate = New Date(_StartDate.Year, _StartDate.Month, 16)
+                            _EndDate = New Date(_StartDate.Year, _StartDate.Month, System.DateTime.DaysInMonth(_StartDate.Year, _StartDate.Month))
                         End If
                     End If
 
@@ -324,7 +323,7 @@ Namespace BQTimeEntry
                 ' Appending an empty string turns a missing value into an empty string, so a
                 ' missing or blank parameter keeps the default code. Any failure in a block also
                 ' keeps the default.
-                objReturnValue = objCommand.ExecuteScalar & ""
+                objReturnValue = gf_ExecuteQueryScalar(objCommand.CommandText, _connection, True) & ""
                 If objReturnValue.Trim() <> "" Then
                     _CustomizableActivityCodes(3) = CType(objReturnValue, String)
                 End If
@@ -333,7 +332,7 @@ Namespace BQTimeEntry
 
             Try
                 objCommand.CommandText = "SELECT ParamValue FROM BQSTable WHERE ParamName ='ACTIVITY_HOL';"
-                objReturnValue = objCommand.ExecuteScalar & ""
+                objReturnValue = gf_ExecuteQueryScalar(objCommand.CommandText, _connection, True) & ""
                 If objReturnValue.Trim() <> "" Then
                     _CustomizableActivityCodes(2) = CType(objReturnValue, String)
                 End If
@@ -342,7 +341,7 @@ Namespace BQTimeEntry
 
             Try
                 objCommand.CommandText = "SELECT ParamValue FROM BQSTable WHERE ParamName ='ACTIVITY_SICK';"
-                objReturnValue = objCommand.ExecuteScalar & ""
+                objReturnValue = gf_ExecuteQueryScalar(objCommand.CommandText, _connection, True) & ""
                 If objReturnValue.Trim() <> "" Then
                     _CustomizableActivityCodes(1) = CType(objReturnValue, String)
                 End If
@@ -351,7 +350,7 @@ Namespace BQTimeEntry
 
             Try
                 objCommand.CommandText = "SELECT ParamValue FROM BQSTable WHERE ParamName ='ACTIVITY_VAC';"
-                objReturnValue = objCommand.ExecuteScalar & ""
+                objReturnValue = gf_ExecuteQueryScalar(objCommand.CommandText, _connection, True) & ""
                 If objReturnValue.Trim() <> "" Then
                     _CustomizableActivityCodes(0) = CType(objReturnValue, String)
                 End If
@@ -366,6 +365,8 @@ Namespace BQTimeEntry
             Dim lastEntNORHours As Double = _aHours   ' Last entered Non-Overtime hours
             Dim NETOvertimeHours As Double         ' Net overtime hours to be calculated
             Dim OT_NOT_Hours As Double = _aHours      ' overtime not calculated yet
+            _IsOTEntry = False
+            _CompTime = False
             GetLoggedHours()
             ' ok so we have Employee per day hours, alredy logg for the day, per week Hours, alredy logg for the week, comp time
             ' hour, already logg for the comp time
@@ -383,8 +384,8 @@ Namespace BQTimeEntry
                     'overtime hours should be 
                     If _AlreadyLoggedHoursDay > _PerDayHours Then
                         _IsOTEntry = True
-                        lastEntNORHours = _aHours ' last Entered hours should be NORMAL HOURS
-                        NETOvertimeHours = 0.0
+                        lastEntNORHours = 0.0 ' last Entered hours should be OVERTIME HOURS
+                        NETOvertimeHours = _aHours
                     Else
                         RemainingHours = _PerDayHours - _AlreadyLoggedHoursDay    ' get normal hours
                         NETOvertimeHours = _aHours - RemainingHours
@@ -487,7 +488,7 @@ Namespace BQTimeEntry
 
             'Exception no Over time for specifid Activity Code
             If _IsOTEntry Then
-                For iCounter As Integer = 0 To _CustomizableActivityCodes.Length - 1
+                For iCounter As Integer = 0 To _CustomizableActivityCodes.Length - 2
                     If (_ActivityCode = _CustomizableActivityCodes(iCounter)) And _IGNORE_OTRatesFor_COMP_VAC_SICK_HOL Then
                         _IsOTEntry = False
                         ' The normal and overtime parts always add back up to the entered hours,
@@ -501,8 +502,8 @@ Namespace BQTimeEntry
             End If
 
             If _CompTime Then
-                ' Length - 2 checks slots 0 to 3, the four leave codes; the overtime loop above
-                ' also reaches slot 4.
+                ' Length - 2 checks slots 0 to 3, the four leave codes, as the overtime loop
+                ' above does.
                 For iCounter As Integer = 0 To _CustomizableActivityCodes.Length - 2
                     If (_ActivityCode = _CustomizableActivityCodes(iCounter)) And _IGNORE_OTRatesFor_COMP_VAC_SICK_HOL Then
                         _CompTime = False
