@@ -291,7 +291,7 @@ Public Class EmployeeProjectData
 
     ''' <summary>
     ''' The first load runs while ProjectID is still empty, so the cached table only holds rows with
-    ''' an empty PROJECTID until GetEmployeeProjectData is read.
+    ''' an empty PROJECTID until GetEmployeeProjectData is read or a record is inserted or updated.
     ''' </summary>
     Public Sub New(ByVal connection As SqlConnection, ByVal databaseType As DataBaseType)
         Me._Connection = connection
@@ -300,8 +300,8 @@ Public Class EmployeeProjectData
         Me._dt_EmployeeProjectData = New DataTable
         _getEmployeeProjectData()
         ' This must run after _getEmployeeProjectData, because that method replaces
-        ' _da_EmployeeProjectData. The Update calls rely on the command builder attached here to
-        ' generate their insert and update commands.
+        ' _da_EmployeeProjectData. The Update calls rely on the command builder attached to the
+        ' current adapter to generate their insert and update commands.
         GetEmployeeProjectDataTableSchema()
     End Sub
 
@@ -317,6 +317,7 @@ Public Class EmployeeProjectData
 
         Me._da_EmployeeProjectData = New SqlDataAdapter(Me._GetEmployeeProjectDataQuery, _Connection)
         Me._da_EmployeeProjectData.SelectCommand.Parameters.AddWithValue("@ProjectID", Me._ProjectID)
+        _cb_Transaction = New SqlCommandBuilder(Me._da_EmployeeProjectData)
         ' Clearing before Fill keeps rows from an earlier load from piling up next to the new
         ' ones.
         If Not Me._ds_EmployeeProjectData.Tables(_TableName) Is Nothing Then Me._ds_EmployeeProjectData.Tables(_TableName).Clear()
@@ -379,9 +380,9 @@ Public Class EmployeeProjectData
             Return False
         End If
 
-        If _dt_EmployeeProjectData Is Nothing Then _dt_EmployeeProjectData = _getEmployeeProjectData()
 
         Try
+            _dt_EmployeeProjectData = _getEmployeeProjectData()
 
             ' Activity and expense are handled separately, so one call can add two rows.
             If Me._ActivityID.Length > 0 Then
@@ -441,6 +442,7 @@ Public Class EmployeeProjectData
                 Return True
             End If
         Catch Ex As Exception
+            _RtnMessage = "An error occurred while saving an entry."
             Return False
         End Try
     End Function
@@ -482,7 +484,12 @@ Public Class EmployeeProjectData
             _RtnMessage = "Please enter all the required fields."
             Return False
         End If
-        If _dt_EmployeeProjectData Is Nothing Then _dt_EmployeeProjectData = _getEmployeeProjectData()
+        Try
+            _dt_EmployeeProjectData = _getEmployeeProjectData()
+        Catch Ex As Exception
+            _RtnMessage = "An error occurred while updating an entry."
+            Return False
+        End Try
         Dim dr() As DataRow = Nothing
         ' Only the first row matching LineID is edited.
         dr = _dt_EmployeeProjectData.Select("LineID='" + _LineID.ToString + "'")
@@ -500,6 +507,10 @@ Public Class EmployeeProjectData
                     dr(0)("Units") = _AUnits
                     Ins = True
                 Else
+                    If String.Compare(dr(0)("ID").ToString, _ActivityID, True) <> 0 Then
+                        dr(0).CancelEdit()
+                        Return False
+                    End If
                     dr(0)("Units") = _AUnits
                     Ins = True
                 End If
@@ -536,6 +547,7 @@ Public Class EmployeeProjectData
 
             Return True
         Catch Ex As Exception
+            _RtnMessage = "An error occurred while updating an entry."
             Return False
         End Try
     End Function
