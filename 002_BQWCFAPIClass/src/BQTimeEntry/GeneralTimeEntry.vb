@@ -10,11 +10,11 @@ Public Class GeneralTimeEntry
 
 #Region "Classwide Data Decalaration"
     ''' <summary>
-    ''' This connection is shared and is set by every constructor call. A GeneralTimeEntry must be
-    ''' created before ReqFieldValidator runs, and the most recent instance's connection is used for
-    ''' all callers.
+    ''' This connection is held per thread and is set by every constructor call. A GeneralTimeEntry must be
+    ''' created before ReqFieldValidator runs, and the most recent instance's connection on the same
+    ''' thread is used.
     ''' </summary>
-    Private Shared _connection As SqlConnection = Nothing
+    <ThreadStatic()> Private Shared _connection As SqlConnection = Nothing
 #End Region
 
 #Region "Initializer"
@@ -33,9 +33,9 @@ Public Class GeneralTimeEntry
         EndTime.Items.Clear()
         Dim lStartTime As Date = New Date(Date.Today().Year, Date.Today().Month, Date.Today().Day, 0, 0, 0)
         Dim lLastItemPosition As Integer
-        ' The loop adds 97 entries, so at 15 minutes the list runs from midnight to the next
-        ' midnight inclusive.
-        For lLastItemPosition = 0 To 96
+        ' The loop adds one entry per interval in a day plus one, so the list runs from midnight to
+        ' the next midnight inclusive.
+        For lLastItemPosition = 0 To CInt(Fix(1440 / Intervel))
             StartTime.Items.Add(lStartTime.ToShortTimeString())
             EndTime.Items.Add(lStartTime.ToShortTimeString())
             lStartTime = lStartTime.AddMinutes(Intervel)
