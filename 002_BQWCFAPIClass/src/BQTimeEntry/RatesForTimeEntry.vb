@@ -247,7 +247,7 @@ Public Class RatesForTimeEntry
                                     ' ls_TempDirectBillRate as scratch, which is safe because that
                                     ' variable is read only in the no-bill-rate branch.
                                     ls_TempDirectBillRate = gf_ExecuteQueryScalar("SELECT (EmpCostRate*OverheadFactor) FROM Employee WHERE EmployeeID = '" & Replace(_EmployeeID.Trim, "'", "''") & "';", _connection, True)
-                                    If ls_TempDirectBillRate <> 0 Then
+                                    If ls_TempDirectBillRate <> "" AndAlso ls_TempDirectBillRate <> 0 Then
                                         _CostRate = ls_TempDirectBillRate
                                     Else
                                         _CostRate = 0 ' Bug51382
