@@ -1471,8 +1471,10 @@ exitline:
         ' Only MSAccess and SQL reload the row. Other database types keep whatever _dt_TE already
         ' holds.
         If (_databaseType = DataBaseType.MSAccess) Then
+            _dt_TE.Clear()
             GetTEDataTableSchema("SELECT * FROM TimeEntry WHERE TEID = {guid {" & (New Guid(TEID)).ToString & "}};")
         ElseIf (_databaseType = DataBaseType.SQL) Then
+            _dt_TE.Clear()
             GetTEDataTableSchema("SELECT * FROM TimeEntry WHERE TEID = '{" & Replace(TEID, "'", "''") & "}';")
         End If
 
@@ -1502,7 +1504,13 @@ exitline:
                     accTransaction.Connection = connBills
                     accTransaction.DataProvider = "SQL"
 
-                    If accTransaction.IsLinkedToPaidAP(TEID, strProviderType, strProviderName) Then
+                    Dim lb_LinkedToPaidAP As Boolean
+                    Try
+                        lb_LinkedToPaidAP = accTransaction.IsLinkedToPaidAP(TEID, strProviderType, strProviderName)
+                    Finally
+                        connBills.Dispose()
+                    End Try
+                    If lb_LinkedToPaidAP Then
                         If strProviderType <> "" Then
                             _ReturnMessage = "Time entry cannot be updated as it is linked to paid Vendor Bill : " & strProviderType
                         Else
@@ -1700,7 +1708,7 @@ exitline:
                 ls_SQL = ls_SQL & Replace(_TEMemo, "'", "''") & "',-1,7,'"
                 ls_SQL = ls_SQL & Replace(_TEID, "'", "''") & "',"
                 If (UCase(gs_DataProvider) = "SQL") Then
-                    ls_SQL = ls_SQL & "'" & TimeZone.CurrentTimeZone.ToUniversalTime(Now) & "')"
+                    ls_SQL = ls_SQL & "'" & gf_ConvertDateToISOFormat(TimeZone.CurrentTimeZone.ToUniversalTime(Now)) & "')"
                 Else
                     ls_SQL = ls_SQL & "#" & TimeZone.CurrentTimeZone.ToUniversalTime(Now) & "#)"
                 End If
@@ -1821,13 +1829,13 @@ exitline:
             If _TETax3 = 1234567890 Then _TETax3 = 0
         End If
         ' Only a zero tax is taken from the activity. A nonzero tax set by the caller stays.
-        If (_TETax1 = 0 AndAlso (_ActivityTable.Rows(0)("Tax1_Rate").ToString() <> "" Or _ActivityTable.Rows(0)("Tax1_Rate").ToString() <> "0")) Then
+        If (_TETax1 = 0 AndAlso (_ActivityTable.Rows(0)("Tax1_Rate").ToString() <> "" AndAlso _ActivityTable.Rows(0)("Tax1_Rate").ToString() <> "0")) Then
             _TETax1 = _ActivityTable.Rows(0)("Tax1_Rate")
         End If
-        If (_TETax2 = 0 AndAlso (_ActivityTable.Rows(0)("Tax2_Rate").ToString() <> "" Or _ActivityTable.Rows(0)("Tax2_Rate").ToString() <> "0")) Then
+        If (_TETax2 = 0 AndAlso (_ActivityTable.Rows(0)("Tax2_Rate").ToString() <> "" AndAlso _ActivityTable.Rows(0)("Tax2_Rate").ToString() <> "0")) Then
             _TETax2 = _ActivityTable.Rows(0)("Tax2_Rate")
         End If
-        If (_TETax3 = 0 AndAlso (_ActivityTable.Rows(0)("Tax3_Rate").ToString() <> "" Or _ActivityTable.Rows(0)("Tax3_Rate").ToString() <> "0")) Then
+        If (_TETax3 = 0 AndAlso (_ActivityTable.Rows(0)("Tax3_Rate").ToString() <> "" AndAlso _ActivityTable.Rows(0)("Tax3_Rate").ToString() <> "0")) Then
             _TETax3 = _ActivityTable.Rows(0)("Tax3_Rate")
         End If
 
@@ -1962,7 +1970,7 @@ exitline:
                 Else
                     _InsertedGUIDArray &= "," & ls_TempGUID
                 End If
-                SaveRecord(ls_TempGUID)
+                lb_Time = SaveRecord(ls_TempGUID)
 
                 If _ExtraHours > 0 Then
                     ' Second row: the cut-off remainder, saved as non-billable. Example: 4 hours
@@ -1970,6 +1978,7 @@ exitline:
                     _TEHours = lScheckin - _aHours
                     _aHours = lScheckout - _aHours
                     _TEBill = 0
+                    _TEID = System.Guid.NewGuid.ToString
                     If (_TEID <> String.Empty) Then
                         ls_TempGUID = _TEID
                     Else
@@ -1980,13 +1989,15 @@ exitline:
                     Else
                         _InsertedGUIDArray &= "," & ls_TempGUID
                     End If
-                    SaveRecord(ls_TempGUID)
+                    If Not SaveRecord(ls_TempGUID) Then
+                        lb_Time = False
+                    End If
                     ' The split notice is put in front of any message UpdateProjectTable left.
                     _ReturnMessage = "You have exceeded the contract amount. System will adjust the hours to fit within the contract and if applicable a Non-Billable time entry will be added for the remaining time. " & _ReturnMessage
 
                 End If
 
-                Return True
+                Return lb_Time
             Else
 
                 ''' Consider here bug no 2171
@@ -2024,6 +2035,7 @@ exitline:
 
                         ' The original stop time is kept so the second row can end where the entry
                         ' ended.
+                        Dim lb_HasStopTime As Boolean = _StopTime.HasValue
                         If _StopTime.HasValue Then
                             ldbl_ExtraHour = _StopTime.Value
                         End If
@@ -2058,7 +2070,11 @@ exitline:
                         End Try
                         SaveRecord(ls_TempGUID)
                         _StartTime = _StopTime
-                        _StopTime = CInt(ldbl_ExtraHour)
+                        If lb_HasStopTime Then
+                            _StopTime = CInt(ldbl_ExtraHour)
+                        Else
+                            _StopTime = Nothing
+                        End If
                         ' A fresh TEID keeps the second row from reusing the first row's ID.
                         TEID = System.Guid.NewGuid.ToString
                     End If
@@ -2190,7 +2206,13 @@ exitline:
                 accTransaction.Connection = connBills
                 accTransaction.DataProvider = "SQL"
 
-                If accTransaction.IsLinkedToPaidAP(TEID, strProviderType, strProviderName) Then
+                Dim lb_LinkedToPaidAP As Boolean
+                Try
+                    lb_LinkedToPaidAP = accTransaction.IsLinkedToPaidAP(TEID, strProviderType, strProviderName)
+                Finally
+                    connBills.Dispose()
+                End Try
+                If lb_LinkedToPaidAP Then
                     If strProviderType <> "" Then
                         _ReturnMessage = "Time entry cannot be deleted as it is linked to paid Vendor Bill : " & strProviderType
                     Else
@@ -2225,6 +2247,9 @@ exitline:
             _da_TE = New SqlClient.SqlDataAdapter("SELECT * FROM TimeEntry WHERE TEID='{" & Replace(_TEID, "'", "''") & "}'", _Connection)
         Else
             _da_TE = New SqlClient.SqlDataAdapter("SELECT * FROM TimeEntry WHERE TEID='{" & Replace(TEID, "'", "''") & "}'", _Connection)
+        End If
+        If _ds_TE.Tables.Contains("TimeEntryDetails") Then
+            _ds_TE.Tables("TimeEntryDetails").Clear()
         End If
         _da_TE.Fill(_ds_TE, "TimeEntryDetails")
         lv_DataTable = _ds_TE.Tables("TimeEntryDetails")
