@@ -202,7 +202,7 @@ Public Class Project
 
                     'LastUpdated
                     If pLastUpdated <> "" Then
-                        sqlstr += "WHERE (LastUpdated > '" & Replace(pLastUpdated, "'", "''") & "') OR (LastUpdated IS NULL) "
+                        sqlstr += "WHERE ((LastUpdated > '" & Replace(pLastUpdated, "'", "''") & "') OR (LastUpdated IS NULL)) "
                     End If
 
                     If pWhereClause <> "" Then
@@ -218,7 +218,7 @@ Public Class Project
                         If dt IsNot Nothing And dt.Rows.Count > 0 Then
                             For Each dc As Object In dtControlSettings.Rows
                                 Dim ProjectID As String = dc("ProjectID")
-                                Dim projDRs As DataRow() = dt.Select("ProjectID ='" & ProjectID & "'")
+                                Dim projDRs As DataRow() = dt.Select("ProjectID ='" & Replace(ProjectID, "'", "''") & "'")
                                 If projDRs IsNot Nothing AndAlso projDRs.Length > 0 Then
                                     projDRs(0)("IsTEProj") = 1
                                     projDRs(0).AcceptChanges()
@@ -243,7 +243,7 @@ Public Class Project
 
                     'LastUpdated
                     If pLastUpdated <> "" Then
-                        sqlstr += "WHERE (LastUpdated > '" & Replace(pLastUpdated, "'", "''") & "') OR (LastUpdated IS NULL) "
+                        sqlstr += "WHERE ((LastUpdated > '" & Replace(pLastUpdated, "'", "''") & "') OR (LastUpdated IS NULL)) "
                     End If
 
                     If pWhereClause <> "" Then
@@ -259,7 +259,7 @@ Public Class Project
                         If dt IsNot Nothing And dt.Rows.Count > 0 Then
                             For Each dc As Object In dtControlSettings.Rows
                                 Dim ProjectID As String = dc("ProjectID")
-                                Dim projDRs As DataRow() = dt.Select("ProjectID ='" & ProjectID & "'")
+                                Dim projDRs As DataRow() = dt.Select("ProjectID ='" & Replace(ProjectID, "'", "''") & "'")
                                 If projDRs IsNot Nothing AndAlso projDRs.Length > 0 Then
                                     projDRs(0)("IsELProj") = 1
                                     projDRs(0).AcceptChanges()
