@@ -26,7 +26,7 @@ Public Class clsBRINOMEXEncryption
         Else
             m_Key = System.Text.Encoding.ASCII.GetBytes("CHANGEME")
             m_IV = System.Text.Encoding.ASCII.GetBytes("CHANGEME")
-            strData = String.Format("{0,5:00000}" + Convert.ToString(strData), strData.Length)
+            strData = String.Format("{0,5:00000}", strData.Length) + Convert.ToString(strData)
             Dim i As Integer
             Dim base64Str As String
             Dim byteData As Byte() = System.Text.Encoding.UTF8.GetBytes(strData)
@@ -83,7 +83,7 @@ Public Class clsBRINOMEXEncryption
             LenDataVal = Convert.ToInt32(StoreVal.Substring(0, 5))
             Return StoreVal.Substring(5, LenDataVal)
         Catch ex As Exception
-            Return ex.Message
+            Return "Error. Input Data could not be decrypted."
         End Try
     End Function
 
