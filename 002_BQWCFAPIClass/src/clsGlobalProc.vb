@@ -51,8 +51,8 @@ Public Class clsGlobalProc
 
             Try
                 msda = New SqlClient.SqlDataAdapter(pSQL, pConn)
-                ' The table exists before Fill, so if Fill throws the caller gets an empty or
-                ' partly filled table rather than Nothing. The exception is only logged.
+                ' If Fill throws, the exception is logged and the function returns Nothing
+                ' rather than an empty or partly filled table.
                 vData = New DataTable
 
                 ' Notifications, index upkeep and constraint checks are suspended while rows load
@@ -67,6 +67,7 @@ Public Class clsGlobalProc
             Catch ex As Exception
 
                 gp_LogExceptionHandler(ex, , pSQL)
+                vData = Nothing
 
             Finally
                 If Not msda Is Nothing Then
@@ -338,13 +339,17 @@ Public Class clsGlobalProc
         Dim msg As String = "", t As String = ""
         ' ConnStr must not name its own provider, because SQLOLEDB is put in front of it.
         Dim conn As OleDb.OleDbConnection = New OleDb.OleDbConnection("Provider=SQLOLEDB;" & ConnStr)
-        conn.Open()
+        Try
+            conn.Open()
 
-        ' The log folder is named after the connected database.
-        Dim bqa As BQAccounting2017.BQAccounting.BQAccounting = New BQAccounting2017.BQAccounting.BQAccounting("SQL", conn, "C:\BillQuickData\AppLog\" & conn.Database)
-        bqa.Connection = conn
-        bqa.DataProvider = "SQL"
-        Return bqa.IsLinkedToPaidAP(id, msg, t)
+            ' The log folder is named after the connected database.
+            Dim bqa As BQAccounting2017.BQAccounting.BQAccounting = New BQAccounting2017.BQAccounting.BQAccounting("SQL", conn, "C:\BillQuickData\AppLog\" & conn.Database)
+            bqa.Connection = conn
+            bqa.DataProvider = "SQL"
+            Return bqa.IsLinkedToPaidAP(id, msg, t)
+        Finally
+            conn.Dispose()
+        End Try
     End Function
 
 
@@ -372,8 +377,8 @@ Public Class clsGlobalProc
 
     Public Shared Sub NewCoreDataFileCleanUp(cnGlobal As SqlConnection, TemplateDBPath As String, BQViewsPath As String)
 
-        ' The steps run in this order. The first exception stops the rest, is logged and is not
-        ' passed to the caller, so earlier steps stay applied.
+        ' The steps run in this order. The first exception stops the rest, is logged and is
+        ' passed to the caller, and earlier steps stay applied.
         Try
             ' The shared paths are set before any import step runs.
             gs_TemplateDB = TemplateDBPath
@@ -406,6 +411,7 @@ Public Class clsGlobalProc
 
         Catch ex As Exception
             gp_LogExceptionHandler(ex)
+            Throw
         End Try
 
 
