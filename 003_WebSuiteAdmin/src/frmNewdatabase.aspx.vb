@@ -119,6 +119,7 @@ Public Class frmNewdatabase
                     ls_message = fp_checkValidDB(cn)
                     If ls_message <> "" Then
                         txtMessage.Text = ls_message
+                        cn.Close()
                         Exit Sub
                     End If
 
@@ -481,6 +482,8 @@ Public Class frmNewdatabase
     End Sub
 
     Public Sub gp_ImportReportList()
+        Dim cn As OleDbConnection = Nothing
+        Dim dr As OleDbDataReader = Nothing
 
         Try
             Dim strSQL As String = "DELETE FROM ReportList WHERE isSystemReport = -1;"
@@ -490,10 +493,10 @@ Public Class frmNewdatabase
             Dim ls_ActivityCodeFilePath As String = Server.MapPath(".") & "\Setting\Activity.cdb"
             Dim sCon As String = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & ls_ActivityCodeFilePath & ""
 
-            Dim cn As OleDbConnection = New OleDbConnection(sCon)
+            cn = New OleDbConnection(sCon)
             cn.Open()
             Dim cmd As OleDbCommand = New OleDbCommand("SELECT ReportList.* FROM ReportList;", cn)
-            Dim dr As OleDbDataReader = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader()
 
             Dim daReportList As OleDbDataAdapter = New OleDbDataAdapter("SELECT ReportList.* FROM ReportList;", CType(Session("cnGlobal"), OleDbConnection))
             daReportList.Fill(objDataSet, "ReportList")
@@ -521,6 +524,9 @@ Public Class frmNewdatabase
 
         Catch ex As Exception
 
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cn IsNot Nothing Then cn.Close()
         End Try
     End Sub
 
@@ -821,6 +827,7 @@ Public Class frmNewdatabase
             sCon = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & ls_ActivityCodeFilePath & ""
             cnWS2017 = New OleDbConnection(sCon)
             cnWS2017.Open()
+            cnWS2017.Close()
 
             sCon = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & ls_ActivityCodeFilePath & ""
             cnWS2017 = New OleDbConnection(sCon)
