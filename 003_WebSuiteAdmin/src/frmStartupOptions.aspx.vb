@@ -83,11 +83,7 @@ Public Class frmStartupOptions
                             'Disabling SQL option
                             radSQL.Enabled = False
                             'Open the demo url in other tab
-                            Try
-                                System.Diagnostics.Process.Start("http://demo.vendor.example")
-                            Catch ex As Exception
-                                System.Diagnostics.Process.Start("IExplore.exe", "http://demo.vendor.example")
-                            End Try
+                            ClientScript.RegisterStartupScript(Me.GetType(), "OpenSampleDemo", "window.open('http://demo.vendor.example','_blank');", True)
                         Case Else
                             radCompanyFileOptions.Items(1).Selected = True
                     End Select
@@ -210,7 +206,8 @@ Public Class frmStartupOptions
                         Threading.Thread.Sleep(6000)
 
                     Catch ex As Exception
-
+                        txtMessage.Text = "Installed Sample Data file could not be copied."
+                        Exit Sub
                     End Try
 
                 Else
@@ -300,6 +297,8 @@ Public Class frmStartupOptions
 
             End If
 
+        Catch ex As Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
 
             Dim strMsg As String
@@ -354,7 +353,8 @@ Public Class frmStartupOptions
 
         Dim strcore2013RootPath As String
         strcore2013RootPath = Session("strRequestReturnURL") & ""
-        If strcore2013RootPath.Length > 0 Then
+        Dim loReturnUri As Uri = Nothing
+        If strcore2013RootPath.Length > 0 AndAlso Uri.TryCreate(Request.Url, strcore2013RootPath, loReturnUri) AndAlso String.Equals(loReturnUri.Host, Request.Url.Host, StringComparison.OrdinalIgnoreCase) Then
             strcore2013RootPath = strcore2013RootPath.Substring(0, strcore2013RootPath.LastIndexOf("/"))
             Response.Redirect(strcore2013RootPath & "/default.aspx", True)
         End If
