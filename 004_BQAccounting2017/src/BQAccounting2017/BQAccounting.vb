@@ -48,7 +48,7 @@ Partial Public Class BQAccounting : Implements IDisposable
             If _gs_DataProvider.ToUpper = "SQL" Then
                 lsSQL = lsSQL & " '" & MakeUSDATE(DateTime.UtcNow, True) & "' AS LastUpdated, 1 AS OperationID"
             Else
-                lsSQL = lsSQL & " #" & DateTime.UtcNow & "#  AS LastUpdated, 1 AS OperationID"
+                lsSQL = lsSQL & " #" & DateTime.UtcNow.ToString("MM/dd/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#  AS LastUpdated, 1 AS OperationID"
             End If
             lsSQL = lsSQL & " FROM ARTransactionDetails "
             lsSQL = lsSQL & " WHERE " & lsCriteria
@@ -59,6 +59,7 @@ Partial Public Class BQAccounting : Implements IDisposable
             gf_ExecuteQuery(lsSQL, Nothing, 90)
 
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
