@@ -87,6 +87,9 @@ Partial Public Class BQAccounting
                         End If
                     End If
                 Next
+                If sWhereStr.Length = 0 Then
+                    Exit Sub
+                End If
                 sWhereStr.Append(")")
                 sWhereCondition = sWhereStr.ToString
             End If
@@ -1347,6 +1350,7 @@ Partial Public Class BQAccounting
                 '-----------------------------------------------------------------------
                 'we group entries in ARTD to create a single entry with total amount:
                 '-----------------------------------------------------------------------
+                Try
                 If _gs_DataProvider = "JET" Then 'in case of JET we use a temp table
                     gf_ExecuteQuery("SELECT * INTO ARTDTemp FROM ArTransactionDetails WHERE 1=2;", Nothing, 90)
                     ' The Jet INSERT below leaves out TransactionDetailID, so this default gives
@@ -1418,8 +1422,12 @@ Partial Public Class BQAccounting
                     ' SELECT * relies on ARTDTemp having the same column order as
                     ' ARTransactionDetails, which holds because it was created from that table.
                     gf_ExecuteQuery("INSERT INTO ARTransactionDetails SELECT * FROM ARTDTemp;", Nothing, 90)
-                    gf_ExecuteQuery("DROP TABLE ARTDTemp;", Nothing, 90)
                 End If
+                Finally
+                    If _gs_DataProvider = "JET" Then
+                        gf_ExecuteQuery("DROP TABLE ARTDTemp;", Nothing, 90)
+                    End If
+                End Try
                 'NOW WE NEED TO UPDATE ALL CASH RATIOS AND TOP ROW FOR THE TRANSACTIONS
                 ' WHERE A PAYMENT WERE DONE:
                 'I- first the simplest way (sql):
@@ -1691,12 +1699,13 @@ Partial Public Class BQAccounting
 
                 '2010 05 06 REPLACED BY NEW ACCESS CODING
                 'We delete all the records where debit and credit = 0
-                gf_ExecuteQuery("DELETE FROM APTransactionDetails WHERE DebitAmount IS NULL AND CreditAmount IS NULL", Nothing, 90)
+                gf_ExecuteQuery("DELETE FROM ARTransactionDetails WHERE DebitAmount IS NULL AND CreditAmount IS NULL" _
+                    & sWhereCondition.Replace("TransactionTable.TransactionID", "LinkedRecordID"), Nothing, 90)
             End If
         Catch ex As Exception
             ' The catch only logs. Callers are not told the posting failed, and nothing here
-            ' undoes statements that have already run, including temporary tables created by the
-            ' Jet path.
+            ' undoes statements that have already run, including the ratio temporary tables
+            ' created by the Jet path.
             gp_LogExceptionHandler(ex, False, "")
         End Try
 
