@@ -44,10 +44,13 @@ Partial Public Class BQAccounting
             'SubmittedBy and ApprovedBy and IsSystem true)===> ADd Lines to APVB View
 
             For iCounter = 0 To dtIDS.Rows.Count - 1
+                VendorFlag = False
+                DateFlag = False
+                blnIsBalancedVB = False
 
                 If dtIDS.Rows(iCounter)("VendorBillID") Is DBNull.Value Then
                     If Not (dtIDS.Rows(iCounter)("APTransactionID") Is DBNull.Value) Then
-                        Exit Sub
+                        Continue For
                     End If
                     'MY-2119 RCVT SP-27 INSERT INTO VB SHOULD NOT BE +VE
                     If dtIDS.Rows(iCounter)("ApprovalStatus") = 2 AndAlso dtIDS.Rows(iCounter)("ELPaid") = 0 AndAlso _
@@ -144,7 +147,7 @@ Partial Public Class BQAccounting
                 Else
                     If dtIDS.Rows(iCounter)("IsSystem") Is DBNull.Value OrElse dtIDS.Rows(iCounter)("IsSystem") = 0 Then
                         InsertVBIntoAPTables(dtIDS.Rows(iCounter)("VendorBillID").ToString, PayeeType.VENDOR, Nothing)
-                        Exit Sub
+                        Continue For
                     End If
                     If dtIDS.Rows(iCounter)("ELPaid") = -1 OrElse dtIDS.Rows(iCounter)("ELPaid") = 1 Then
                         If (Val(gf_ExecuteQueryScalar("Select Count(APTransactionID) FROM APTransactionDetails WHERE TransactionType<>" & enuAPTransactionType.VendorBill &
