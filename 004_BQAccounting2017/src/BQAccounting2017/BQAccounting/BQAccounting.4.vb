@@ -1,4 +1,5 @@
 Imports System.Data.OleDb
+Imports System.Globalization
 
 Namespace BQAccounting2017.BQAccounting
 Partial Public Class BQAccounting
@@ -13,20 +14,22 @@ Partial Public Class BQAccounting
             Dim lsVBID As String = Replace(pVBID, "'", "''")
             Dim lsUserID As String = Replace(_gs_UserID, "'", "''")
 
+            ' On Access, Guid.Parse throws for a non-GUID id, which reaches the Catch before the
+            ' history row and AP entries are touched.
+            Dim lsDeleteSQL As String = "DELETE FROM VendorBill WHERE  VendorBillID=" & If(_gs_DataProvider.ToUpper = "SQL", "'" & lsVBID & "';", "{guid {" & Guid.Parse(pVBID).ToString("D") & "}};")
+
             If _gs_DataProvider.ToUpper = "SQL" Then
-                lmySQL = "INSERT INTO ChangeIDHistory VALUES ('VendorBill','" & lsVBID & "','" & lsVBID & "','" & lsUserID & "','" & DateTime.UtcNow.ToString & "',1) "
+                lmySQL = "INSERT INTO ChangeIDHistory VALUES ('VendorBill','" & lsVBID & "','" & lsVBID & "','" & lsUserID & "','" & DateTime.UtcNow.ToString("yyyy-MM-dd'T'HH:mm:ss", CultureInfo.InvariantCulture) & "',1) "
             Else
                 ' Access needs # around date literals; SQL Server takes a quoted string.
-                lmySQL = "INSERT INTO ChangeIDHistory VALUES ('VendorBill','" & lsVBID & "','" & lsVBID & "','" & lsUserID & "',#" & DateTime.UtcNow.ToString & "#,1) "
+                lmySQL = "INSERT INTO ChangeIDHistory VALUES ('VendorBill','" & lsVBID & "','" & lsVBID & "','" & lsUserID & "',#" & DateTime.UtcNow.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "#,1) "
             End If
 
             gf_ExecuteQuery(lmySQL, Nothing, 90)
 
             DeleteVBFromAPTables(pVBID)
 
-            ' On Access, Guid.Parse throws for a non-GUID id, which reaches the Catch after the
-            ' history row and AP entries are already handled.
-            gf_ExecuteQuery("DELETE FROM VendorBill WHERE  VendorBillID=" & If(_gs_DataProvider.ToUpper = "SQL", "'" & lsVBID & "';", "{guid {" & Guid.Parse(pVBID).ToString("D") & "}};"), Nothing, 90)
+            gf_ExecuteQuery(lsDeleteSQL, Nothing, 90)
 
             Exit Sub
 
