@@ -272,7 +272,7 @@ Partial Public Class BQAccounting : Implements IDisposable
             ' appended.
             If _gs_DataProvider.ToUpper = "SQL" Then
 
-                sSQL = "UPDATE TT SET TT.ARAccountID=ISNull(P.ARAccountID,'" & cARAccount & "')  FROM TransactionTable TT LEFT JOIN  Project P ON TT.ProjectID=P.ProjectID WHERE TT.ARAccountID IS NULL  OR  TT.ARAccountID='' " & sCriteria.ToString & ";"
+                sSQL = "UPDATE TT SET TT.ARAccountID=ISNull(P.ARAccountID,'" & cARAccount & "')  FROM TransactionTable TT LEFT JOIN  Project P ON TT.ProjectID=P.ProjectID WHERE (TT.ARAccountID IS NULL  OR  TT.ARAccountID='') " & sCriteria.ToString & ";"
 
                 gf_ExecuteQuery(sSQL, Nothing, 90)
                 sSQL = "UPDATE TT SET TT.IncomeAccountID=ISNull(P.IncomeAccountID,'" & Me.cDefaultIncomeAccount & "')  FROM TransactionTable TT LEFT JOIN  Project P ON TT.ProjectID=P.ProjectID WHERE (TT.IncomeAccountID IS NULL OR TT.IncomeAccountID ='' ) AND PayID IS NULL  " & sCriteria.ToString & ";"
@@ -283,7 +283,7 @@ Partial Public Class BQAccounting : Implements IDisposable
 
                 gf_ExecuteQuery(sSQL, Nothing, 90)
             Else
-                sSQL = "UPDATE TransactionTable  LEFT JOIN  Project  ON TransactionTable.ProjectID=Project.ProjectID SET TransactionTable.ARAccountID=IIF(ISNull(Project.ARAccountID),'" & cARAccount & "',Project.ARAccountID)    WHERE TransactionTable.ARAccountID IS NULL  or TransactionTable.ARAccountID='' " & sCriteria.ToString & ";"
+                sSQL = "UPDATE TransactionTable  LEFT JOIN  Project  ON TransactionTable.ProjectID=Project.ProjectID SET TransactionTable.ARAccountID=IIF(ISNull(Project.ARAccountID),'" & cARAccount & "',Project.ARAccountID)    WHERE (TransactionTable.ARAccountID IS NULL  or TransactionTable.ARAccountID='') " & sCriteria.ToString & ";"
                 gf_ExecuteQuery(sSQL, Nothing, 90)
 
                 sSQL = "UPDATE TransactionTable  LEFT JOIN  Project  ON TransactionTable.ProjectID=Project.ProjectID SET TransactionTable.IncomeAccountID=IIF(ISNull(Project.IncomeAccountID),'" & Me.cDefaultIncomeAccount & "',Project.IncomeAccountID)    WHERE (TransactionTable.IncomeAccountID IS NULL OR TransactionTable.IncomeAccountID='' ) AND PayID IS NULL  " & sCriteria.ToString & ";"
