@@ -53,6 +53,7 @@ Namespace BQAccounting2017.BQAccounting
                             End If
                         End If
                     Next
+                    If lvSQLCommand.Length = 0 Then Exit Sub
                     lvSQLCommand.Append(")")
                 End If
                 If Me._gs_DataProvider.ToUpper = "SQL" Then
