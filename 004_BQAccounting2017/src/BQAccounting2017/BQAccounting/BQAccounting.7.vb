@@ -38,9 +38,9 @@ Partial Public Class BQAccounting
             If True Then
                 ' lConn is never assigned, so both counts run on the global connection.
                 Dim lnCount As Double, lConn As OleDbConnection = Nothing
-                ' Val turns an empty result into 0, so a failed count is treated the same as no
-                ' matching rows.
-                lnCount = Val(gf_ExecuteQueryScalar("SELECT Count(*) " & _
+                ' Val turns an empty result into 0; a failed count raises an error and reaches the
+                ' Catch block.
+                lnCount = Val(ExecuteCountScalar("SELECT Count(*) " & _
                        " FROM APTransactionDetails AD INNER JOIN TimeEntry TE ON AD.APTransactionID=TE.APTransactionID" & _
                        " WHERE   TransactionType<>" & 6 & _
                        "  AND   TransactionType<>" & 35 & _
@@ -50,7 +50,7 @@ Partial Public Class BQAccounting
                 ' before concluding there is no link.
                 If lnCount = 0 Then
                     'look for exp log from time entry
-                    lnCount = Val(gf_ExecuteQueryScalar("SELECT Count(*) " & _
+                    lnCount = Val(ExecuteCountScalar("SELECT Count(*) " & _
                           " FROM APTransactionDetails AD INNER JOIN ExpenseLog TE ON AD.APTransactionID=TE.APTransactionID" & _
                           " WHERE  TransactionType<>" & 6 & _
                           "  AND  TransactionType<>" & 35 & _
@@ -107,7 +107,7 @@ Partial Public Class BQAccounting
             End If
             If True Then
                 Dim lnCount As Double, lConn As OleDbConnection = Nothing
-                lnCount = Val(gf_ExecuteQueryScalar("SELECT Count(*) " & _
+                lnCount = Val(ExecuteCountScalar("SELECT Count(*) " & _
                        " FROM APTransactionDetails AD INNER JOIN TimeEntry TE ON AD.APTransactionID=TE.APTransactionID" & _
                        " WHERE   TransactionType<>" & 6 & _
                        "  AND   TransactionType<>" & 35 & _
@@ -115,7 +115,7 @@ Partial Public Class BQAccounting
                        " AND   TEID=" & IIf(_gs_DataProvider.ToUpper = "SQL", "'" & pTEELID & "'", "{guid {" + pTEELID + "}}"), lConn) & "")
                 If lnCount = 0 Then
                     'look for exp log from time entry
-                    lnCount = Val(gf_ExecuteQueryScalar("SELECT Count(*) " & _
+                    lnCount = Val(ExecuteCountScalar("SELECT Count(*) " & _
                           " FROM APTransactionDetails AD INNER JOIN ExpenseLog TE ON AD.APTransactionID=TE.APTransactionID" & _
                           " WHERE  TransactionType<>" & 6 & _
                           "  AND  TransactionType<>" & 35 & _
@@ -486,6 +486,20 @@ Partial Public Class BQAccounting
         Cmd = Nothing
 
         Return retVal
+    End Function
+
+    ''' <summary>
+    ''' Returns the first column of the first row as text, or "" for no row or NULL. Errors are
+    ''' raised to the caller.
+    ''' </summary>
+    Private Function ExecuteCountScalar(ByVal pString As String, ByVal pCN As OleDbConnection) As String
+        Using Cmd As New OleDbCommand(pString, If(pCN Is Nothing, _cnGlobalBQAccounting, pCN))
+            Cmd.CommandType = CommandType.Text
+            Cmd.CommandTimeout = 90
+            Dim objTmp As Object = Cmd.ExecuteScalar()
+            If objTmp Is Nothing OrElse objTmp Is DBNull.Value Then Return ""
+            Return objTmp.ToString()
+        End Using
     End Function
 
 
