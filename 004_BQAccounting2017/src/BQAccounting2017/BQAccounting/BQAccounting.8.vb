@@ -208,7 +208,7 @@ Namespace BQAccounting2017.BQAccounting
                 End If
                 If CreditCardAccID Is Nothing OrElse CreditCardAccID = "" Then Exit Sub
                 str_ApTransTable_SQl.Clear()
-                If _gs_DataProvider = "SQL" Then
+                If _gs_DataProvider.ToUpper = "SQL" Then
                     ' Cost times units is cast to DECIMAL(32,4) and then rounded to cents. For
                     ' example 12.345 × 3 = 37.035 becomes 37.04.
                     str_ApTransTable_SQl.Append("SELECT ExpenseLog.CreatedOn,ELID,ELDate,Employee.EmployeeID,ExpenseLog.ApprovalStatus,Reimbursable,ROUND(CAST(ELCost*ELUnits AS DECIMAL(32,4)),2) AS ELChgAmt,Employee.IsSub,ClassID,APTransactionID,ExpenseAccountID,ELMemo,ExpenseLog.VendorBillID,Employee.APAccountID,VB.IsSystem")
@@ -292,10 +292,9 @@ Namespace BQAccounting2017.BQAccounting
                         strTransDate = "#" & MakeUSDATE(CDate(dt_ApTransTable.Rows(i)("ELDate"))) & "#"
                     End If
 
-                    ' The ID is not reset per row. A row already linked to a transaction reuses
-                    ' that ID, and every later row without its own ID keeps the last one assigned
-                    ' instead of the GUID made before the loop.
-                    If Not dt_ApTransTable.Rows(i)("APTransactionID") Is DBNull.Value Then strAPTransID = dt_ApTransTable.Rows(i)("APTransactionID").ToString
+                    ' A row already linked to a transaction reuses that ID, and every other row
+                    ' gets a fresh GUID of its own.
+                    If Not dt_ApTransTable.Rows(i)("APTransactionID") Is DBNull.Value Then strAPTransID = dt_ApTransTable.Rows(i)("APTransactionID").ToString Else strAPTransID = Guid.NewGuid.ToString
                     str_ApTransTable_SQl.Append("INSERT INTO APTransactionTable ")
                     str_ApTransTable_SQl.Append(" ([APTransactionID],[TransactionType],[PayeeID],[PayeeType],[TransactionDate],[CreatedOn],[TransactionMemo],[LastUpdated],[LastUpdatedBy],[TransactionAmount],[ParentAccountID]) ")
                     str_ApTransTable_SQl.Append(" VALUES ( ")
@@ -457,7 +456,7 @@ Namespace BQAccounting2017.BQAccounting
                     str_ApTransTable_SQl.Clear()
                     'Update the ELID
                     If System.Convert.ToString(dt_ApTransTable.Rows(i)("VendorBillID")) = "" Then
-                        If _gs_DataProvider = "SQL" Then
+                        If _gs_DataProvider.ToUpper = "SQL" Then
                             str_ApTransTable_SQl.Append(" UPDATE ExpenseLog SET Reimbursable=0,ELPaid=0,DatePaid=NULL, APTransactionID ='" & strAPTransID & "'   Where ELID ='" & System.Convert.ToString(dt_ApTransTable.Rows(i)("ELID")) & "'")
                         Else
                             str_ApTransTable_SQl.Append(" UPDATE ExpenseLog SET  Reimbursable=0,ELPaid=0,DatePaid=NULL,  APTransactionID ='" & strAPTransID & "' Where ELID = {guid {" & System.Convert.ToString(dt_ApTransTable.Rows(i)("ELID")) & "}}")
