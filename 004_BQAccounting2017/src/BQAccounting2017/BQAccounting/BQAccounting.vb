@@ -19,20 +19,20 @@ Partial Public Class BQAccounting
     Dim ccExpenseTax As String = "25400"
 
     ''' <summary>
-    ''' Filled by SetDefaultAccounts; any field not yet read when a read throws stays Nothing.
+    ''' Filled by SetDefaultAccounts; any field not yet read when a read throws keeps its built-in default.
     ''' </summary>
-    Dim cAPAccount As String
-    Dim cARAccount As String
-    Dim cUnDepositedFundAccount As String
-    Dim cDefaultIncomeAccount As String
-    Dim cDefaultExpenseAccount As String
-    Dim cDefaultIncomeWithOutItemsAccount As String
-    Dim cDefaultRetainerLiabilityAccount As String
+    Dim cAPAccount As String = ccAPAccount
+    Dim cARAccount As String = ccARAccount
+    Dim cUnDepositedFundAccount As String = ccUnDepositedFundAccount
+    Dim cDefaultIncomeAccount As String = ccDefaultIncomeAccount
+    Dim cDefaultExpenseAccount As String = ccDefaultExpenseAccount
+    Dim cDefaultIncomeWithOutItemsAccount As String = ccDefaultIncomeAccount
+    Dim cDefaultRetainerLiabilityAccount As String = ccDefaultRetainerLiabilityAccount
 
-    Dim cMainServiceTax As String
-    Dim cMainExpenseTax As String
-    Dim cServiceTax As String
-    Dim cExpenseTax As String
+    Dim cMainServiceTax As String = ccMainServiceTax
+    Dim cMainExpenseTax As String = ccMainExpenseTax
+    Dim cServiceTax As String = ccServiceTax
+    Dim cExpenseTax As String = ccExpenseTax
 
     Dim disposed As Boolean = False
     Dim _cnGlobalBQAccounting As System.Data.OleDb.OleDbConnection = Nothing      'Connection Object
