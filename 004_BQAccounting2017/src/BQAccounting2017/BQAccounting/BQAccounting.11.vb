@@ -162,7 +162,7 @@ Namespace BQAccounting2017.BQAccounting
                     SQLStr.Append(" IIF(ISNULL(ExpenseAccountID) ,'" & cDefaultExpenseAccount & "',ExpenseAccountID) AS ExpAccount")
                 End If
                 SQLStr.Append(" ,ClassID AS Class")
-                SQLStr.Append(" FROM TimeEntry WHERE VendorBillID ='" & pVBID & "' Group BY ExpenseAccountID ,ClassID")
+                SQLStr.Append(" FROM TimeEntry WHERE VendorBillID =" & If(_gs_DataProvider.ToUpper = "SQL", "'" & pVBID & "'", "{guid {" & pVBID & "}}") & " Group BY ExpenseAccountID ,ClassID")
                 SQLStr.Append(" UNION ALL ")
                 SQLStr.Append("SELECT ")
                 If _gs_DataProvider.ToUpper() = "SQL" Then
@@ -176,7 +176,7 @@ Namespace BQAccounting2017.BQAccounting
                 End If
 
                 SQLStr.Append(" ,ClassID AS Class")
-                SQLStr.Append(" FROM ExpenseLog WHERE VendorBillID ='" & pVBID & "' Group BY ExpenseAccountID,ClassID")
+                SQLStr.Append(" FROM ExpenseLog WHERE VendorBillID =" & If(_gs_DataProvider.ToUpper = "SQL", "'" & pVBID & "'", "{guid {" & pVBID & "}}") & " Group BY ExpenseAccountID,ClassID")
                 ' The outer GROUP BY merges time and expense rows that share an account and class
                 ' into one debit line.
                 SQLStr.Append(") TE  Group BY ExpAccount,Class") ' for expense log
@@ -598,7 +598,7 @@ Namespace BQAccounting2017.BQAccounting
 
 
                     SQLStr.Clear()
-                    SQLStr.Append("  SELECT APTransDetailID, isTopRow INTO APTransactionDetailsTemp1 FROM ( ")
+                    SQLStr.Append("  SELECT APTransDetailID, CalcRatio INTO APTransactionDetailsTemp1 FROM ( ")
                     SQLStr.Append("  	SELECT APTransDetailID, isTopRow, ")
                     SQLStr.Append("  	CashRatio + IIF(ISNULL(CashRatioDiff),0,CashRatioDiff) as CalcRatio ")
                     SQLStr.Append("  	FROM APTransactionDetails APTD ")
@@ -614,8 +614,8 @@ Namespace BQAccounting2017.BQAccounting
 
                     SQLStr.Clear()
                     SQLStr.Append(" INSERT INTO [APTransactionDetailsTemp1] ")
-                    SQLStr.Append("  ([APTransDetailID], [isTopRow]) ")
-                    SQLStr.Append("  SELECT APTransDetailID, isTopRow  FROM ( ")
+                    SQLStr.Append("  ([APTransDetailID], [CalcRatio]) ")
+                    SQLStr.Append("  SELECT APTransDetailID, CalcRatio  FROM ( ")
                     SQLStr.Append("  	SELECT APTransDetailID, isTopRow, ")
                     SQLStr.Append("  	CashRatio + IIF(ISNULL(CashRatioDiff),0,CashRatioDiff) as CalcRatio ")
                     SQLStr.Append("  	FROM APTransactionDetails APTD ")
@@ -633,7 +633,7 @@ Namespace BQAccounting2017.BQAccounting
                     SQLStr.Append("   UPDATE APTransactionDetails ")
                     SQLStr.Append("  INNER JOIN APTransactionDetailsTemp1 G ")
                     SQLStr.Append("  ON APTransactionDetails.APTransDetailID = G.APTransDetailID ")
-                    SQLStr.Append("  SET APTransactionDetails.IsTopRow = G.isTopRow WHERE APTransactionDetails.APTransactionID={guid {" & APTransID & "}} ;")
+                    SQLStr.Append("  SET APTransactionDetails.CashRatio = G.CalcRatio WHERE APTransactionDetails.APTransactionID={guid {" & APTransID & "}} ;")
                     gf_ExecuteQuery(SQLStr.ToString, Nothing, 90)
 
                     SQLStr.Clear()
