@@ -143,7 +143,7 @@ Partial Public Class BQAccounting
 
             lsJoinNewForCount &= " ON  t.LinkedRecordID = d.actransactionid "
             lsJoinNewForCount &= " AND  t.TransactionType = d.TransactionType "
-            If _gs_DataProvider = "SQL" Then
+            If _gs_DataProvider.ToUpper = "SQL" Then
                 lsJoinNewForCount &= " AND  ISNULL(t.ClassID,'00000000-0000-0000-0000-000000000000') = ISNULL(d.ClassID ,'00000000-0000-0000-0000-000000000000') "
                 lsJoinNewForCount &= " AND  t.TransactionDate = d.TransactionDate "
                 lsJoinNewForCount &= " AND  ISNULL(t.Debitaccountid,'') = ISNULL(d.DebitaccountID ,'') "
