@@ -125,7 +125,7 @@ Public Class APExpenseDetails
             ' bind; otherwise they would keep adding across postbacks.
             ResetViewStates()
             ' This runs after the reload and before binding, so the checkboxes show the exclusions
-            ' kept in the session.
+            ' kept in the session or chosen on other pages.
             fp_CheckExcludedELIds()
 
             '------sorting-------
@@ -147,9 +147,30 @@ Public Class APExpenseDetails
 
     Private Sub grdExpenseDetails_PageIndexChanging(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewPageEventArgs) Handles grdExpenseDetails.PageIndexChanging
         ' Paging rebinds without a sort expression, so the order falls back to ELDate.
+        ViewState("ExcludedELs") = fp_GetExcludedList()
         grdExpenseDetails.PageIndex = e.NewPageIndex
         fp_GetRembExpense(ViewState("reimburVBID"))
     End Sub
+
+    Private Function fp_GetExcludedList() As ArrayList
+        Dim XList As New ArrayList
+        If ViewState("ExcludedELs") IsNot Nothing Then
+            XList.AddRange(CType(ViewState("ExcludedELs"), ArrayList))
+        ElseIf Session("ExcludedELs") IsNot Nothing Then
+            XList.AddRange(CType(Session("ExcludedELs"), ArrayList))
+        End If
+        Dim xgvRow As GridViewRow
+        Dim ls_ELID As String
+        For AT = 0 To grdExpenseDetails.Rows.Count - 1
+            xgvRow = grdExpenseDetails.Rows(AT)
+            ls_ELID = xgvRow.Cells(gp_GetCellIndex(grdExpenseDetails, "ELID")).Text
+            XList.Remove(ls_ELID)
+            If (CType(xgvRow.Cells(0).FindControl("chkExclude"), System.Web.UI.WebControls.CheckBox)).Checked = True Then
+                XList.Add(ls_ELID)
+            End If
+        Next
+        Return XList
+    End Function
 
     Private Sub fp_CheckExcludedELIds()
         Try
@@ -158,9 +179,9 @@ Public Class APExpenseDetails
             Dim XList As ArrayList
             If Not f_dtExplog Is Nothing Then
                 If (f_dtExplog.Rows.Count = 0) Then Return
-                If Session("ExcludedELs") IsNot Nothing Then
+                If Session("ExcludedELs") IsNot Nothing OrElse ViewState("ExcludedELs") IsNot Nothing Then
                     XList = New ArrayList
-                    XList = Session("ExcludedELs")
+                    XList = CType(If(ViewState("ExcludedELs"), Session("ExcludedELs")), ArrayList)
                     For b = 0 To XList.Count - 1
                         rowELID = f_dtExplog.Select("ELID='" & XList.Item(b) & "'")
                         If rowELID.Length > 0 Then  ' found
@@ -255,16 +276,8 @@ Public Class APExpenseDetails
 
     'EXCLUDE EXPENSE LOG
     Private Sub lnkOK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkOK.Click
-        Dim xgvRow As GridViewRow
-        Dim XList As New ArrayList
-        ' Only rows on the current grid page are read, and the result replaces the whole session
-        ' list.
-        For AT = 0 To grdExpenseDetails.Rows.Count - 1
-            xgvRow = grdExpenseDetails.Rows(AT)
-            If (CType(xgvRow.Cells(0).FindControl("chkExclude"), System.Web.UI.WebControls.CheckBox)).Checked = True Then 'if it is checked
-                XList.Add(xgvRow.Cells(gp_GetCellIndex(grdExpenseDetails, "ELID")).Text)
-            End If
-        Next
+        ' Rows on the current grid page are merged into the exclusions kept from other pages.
+        Dim XList As ArrayList = fp_GetExcludedList()
         ' An empty selection clears the session entry, and FromExcludeExpenseDetails is set only
         ' when something is excluded.
         If XList.Count = 0 Then
