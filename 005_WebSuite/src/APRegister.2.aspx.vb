@@ -75,8 +75,14 @@ Partial Public Class APRegister
 
             End If
         Catch ex As Exception
-            ' Flags already set before the error stay as they are, and when the failure comes
-            ' before the check every flag stays enabled.
+            ' While security is on, a failure to read the settings leaves every flag disabled.
+            If Session.Item("gb_SecurityOn") = True Then
+                Session.Item("AllowRead_AP") = False
+                Session.Item("AllowAddNew_AP") = False
+                Session.Item("AllowUpdate_AP") = False
+                Session.Item("AllowDelete_AP") = False
+                Session.Item("AllowViewDetails_AP") = False
+            End If
             gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
@@ -416,7 +422,7 @@ Partial Public Class APRegister
                     lrowData("BillDate") = Now.ToShortDateString
                     ldtAP.Rows.Add(lrowData)
 
-                    gridAP.CurrentPageIndex = gridAP.PageCount - 1
+                    gridAP.CurrentPageIndex = CInt(Math.Ceiling(ldtAP.Rows.Count / gridAP.PageSize)) - 1
 
                 End If
                 Session.Item("fdt_APDataSource") = ldtAP
