@@ -375,11 +375,13 @@ Partial Public Class APRegister
                 gf_ExecuteQuery(lstrSql, CType(Session("cnGlobal"), OleDbConnection), loAPTrans)
 
                 Try
-                    ' A failed commit is only logged, and the event-log entry below is still
+                    ' A failed commit is logged and reported, and no event-log entry is
                     ' written.
                     loAPTrans.Commit()
                 Catch ex As Exception
                     gp_LogExceptionHandler(ex, False, "")
+                    Alert.Show("The transaction could not be deleted.", "alert", False, "MID", "Information")
+                    Exit Sub
                 End Try
 
                 ' loTransactionType is never changed from BillCredit, so every deletion is
