@@ -72,7 +72,7 @@ Partial Public Class APRegister
             Return False
         End If
         ls_Billed = String.Empty
-        If Not String.IsNullOrEmpty(ls_Paid) Then
+        If Not String.IsNullOrEmpty(CType(pGridRow.FindControl("txtPaid"), TextBox).Text.Trim()) Then
             lTrnsType = ApTrasactionEntryType.DEBIT
             ls_Billed = ls_Paid
         ElseIf Not String.IsNullOrEmpty(CType(pGridRow.FindControl("lblBilled"), Label).Text) Then
@@ -174,7 +174,11 @@ Partial Public Class APRegister
                         If dt_VenvorBillDetails.Rows(0).RowState <> DataRowState.Deleted Then
                             ' Every save deletes and reinserts all detail lines of this
                             ' transaction, so lines removed in the grid do not survive an edit.
-                            gf_ExecuteQuery("delete from APTransactionDetails where ApTransactionID= '{" & ls_ApTransactionId & "}'", CType(Session("cnGlobal"), OleDbConnection), ldb_Transaction)
+                            If UCase(Session("gs_DataProvider")) = "JET" Then
+                                gf_ExecuteQuery("delete from APTransactionDetails where ApTransactionID= {guid {" & ls_ApTransactionId & "}}", CType(Session("cnGlobal"), OleDbConnection), ldb_Transaction)
+                            Else
+                                gf_ExecuteQuery("delete from APTransactionDetails where ApTransactionID= '{" & ls_ApTransactionId & "}'", CType(Session("cnGlobal"), OleDbConnection), ldb_Transaction)
+                            End If
 
                             Dim dtr_BillDetails() As DataRow = dt_VenvorBillDetails.Select("TransactionType= " & TransactionType.Bill)
 
@@ -264,7 +268,9 @@ Partial Public Class APRegister
                             ' detail lines whose amounts total 150. Parent journal rows and rows
                             ' with no amount are skipped.
                             For Each drBillDetail As DataRow In dt_VenvorBillDetails.Rows
-                                If Not drBillDetail("TransactionType") Is DBNull.Value AndAlso drBillDetail("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
+                                If drBillDetail.RowState = DataRowState.Deleted Then
+                                    'removed in the grid
+                                ElseIf Not drBillDetail("TransactionType") Is DBNull.Value AndAlso drBillDetail("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
                                     'no need to add parent amount
                                 ElseIf drBillDetail("Amount") Is DBNull.Value Then
                                 Else
