@@ -268,7 +268,7 @@ Partial Public Class APRegister
             ls_SQL = "select APTransDetailid as ID,creditAccountID as  AccountID  " &
                    ",creditAmount as Amount , TransactionMemo,null as AccountType, " &
                    "createdOn,payeeid ,TransactionType from APTransactionDetails APD  " &
-                    "where ApTransactionID = '{" & ff_GuidText(ls_APTransactionID) & "}'"
+                    "where ApTransactionID = " & If(UCase(Session("gs_DataProvider")) = "JET", "{guid {" & ff_GuidText(ls_APTransactionID) & "}}", "'{" & ff_GuidText(ls_APTransactionID) & "}'")
             dt_VenvorBillDetails = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), ls_SQL, True)
             dt_VenvorBillDetails.Columns("CreatedOn").DefaultValue = DateTime.UtcNow
         End If
