@@ -136,7 +136,8 @@ Partial Public Class APRegister : Inherits BasePage
                     lv_JS = lv_JS & "AccountsPayable/TransferFunds.aspx?"
                 Case mdlAP.TransactionType.GENJRNL, _
                     mdlAP.TransactionType.GENJRNL_Accrual, _
-                    mdlAP.TransactionType.GENJRNL_Cash
+                    mdlAP.TransactionType.GENJRNL_Cash, _
+                    mdlAP.TransactionType.JRNL_PARENT_ENTRY
                     lv_JS = lv_JS & "AccountsPayable/GeneralJournal.aspx?"
                 Case mdlAP.TransactionType.Deposit
                     lv_JS = lv_JS & "AccountsPayable/MakeDeposits.aspx?"
@@ -189,17 +190,17 @@ Partial Public Class APRegister : Inherits BasePage
         Dim ldt_StartDate, ldt_EndDate As Date
 
         If reportName.Contains("Accounts Payable(Splits).rpl") OrElse reportName.Contains("Accounts Payable.rpl") Then
-            ' CDate reads the text in the current culture and throws on unparseable input; this
-            ' method does not catch it.
-            ldt_StartDate = CDate(txtFromDate.Text)
-            ldt_EndDate = CDate(txtToDate.Text)
+            ' The dates are read in the current culture; empty or unparseable input prints nothing.
+            If Not Date.TryParse(txtFromDate.Text, ldt_StartDate) OrElse Not Date.TryParse(txtToDate.Text, ldt_EndDate) Then
+                Exit Sub
+            End If
             lv_Criteria = "{TransactionDetail.AccountID} = '" & Session("APAccountID") & "'"
             ' The range is built from year, month and day numbers, so the report formula does not
             ' depend on how the server formats dates.
             lv_Criteria = lv_Criteria & " AND ({TransactionDetail.Date} IN Date(" & ldt_StartDate.Year & "," & ldt_StartDate.Month & "," & ldt_StartDate.Day & ") TO Date(" & ldt_EndDate.Year & "," & ldt_EndDate.Month & "," & ldt_EndDate.Day & ") )"
 
             lt_Names(0) = "OpeningBalance"
-            fdOpenningBalance = New Decimal(mdlAP.gf_AccountBalance(Session("AccountID"), CDate(txtFromDate.Text)))
+            fdOpenningBalance = New Decimal(mdlAP.gf_AccountBalance(Session("APAccountID"), ldt_StartDate))
             lt_Values(0) = CStr(fdOpenningBalance)
 
             mdlReports.gp_PrintReportNET("PV", Session("ReportsPath") & reportName, lv_Criteria, CShort(lt_Names.Length), lt_Names, lt_Values, "", True, "", False, Nothing, "", False, False, "", Nothing, "", "", "")
