@@ -26,7 +26,7 @@ Partial Public Class APWriteChecks
                 Dim insStr As String = ""
                 Dim objAPDiscount As New APDiscount
                 objAPDiscount.VendorBillID = hdnVendorBillID.Value
-                objAPDiscount.DiscountAmt = CType(hdnDiscountAmt.Value, Double)
+                objAPDiscount.DiscountAmt = Double.Parse(hdnDiscountAmt.Value, System.Globalization.CultureInfo.InvariantCulture)
                 objAPDiscount.DiscountAccount = hdnDiscountAcct.Value
 
                 ViewState("ApplyDiscountInWC") = True
@@ -244,7 +244,7 @@ Partial Public Class APWriteChecks
     Private Sub DeleteAccountRow(ByVal ApTransID As String)
         Dim ldtAccounts As DataTable
         Dim ldr As DataRow
-        AddNewItemRow()
+        AddNewAccountRow()
         If Not ViewState("fdt_AccountsSource") Is Nothing Then
             ldtAccounts = ViewState("fdt_AccountsSource")
             If Not ViewState("fdt_DeletedAccounts") Is Nothing Then
