@@ -154,7 +154,7 @@ Partial Public Module mdlAP
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                     sqlQuery += " {guid {" & GuidText(RecordID) & "}};"
                 Else
-                    sqlQuery += " '{" & GuidText(RecordID) & "};'"
+                    sqlQuery += " '{" & GuidText(RecordID) & "}';"
                 End If
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), sqlQuery)
             Else
@@ -179,7 +179,7 @@ Partial Public Module mdlAP
                 Q1 = gf_ExecuteQueryScalar(sqlQuery, HttpContext.Current.Session("cnGlobal"))
                 sqlQuery = String.Empty
                 sqlQuery = "Update APTransactionDetails Set DebitAmount=DebitAmount-"
-                sqlQuery &= Amount
+                sqlQuery &= gf_ConvertNumToUSDecimal(Amount.ToString)
                 sqlQuery += " where APTransDetailID="
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                     sqlQuery += " {guid {" & Q1 & "}}"
@@ -203,7 +203,7 @@ Partial Public Module mdlAP
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                     sqlQuery += " {guid {" & GuidText(RecordID) & "}};"
                 Else
-                    sqlQuery += " '{" & GuidText(RecordID) & "};'"
+                    sqlQuery += " '{" & GuidText(RecordID) & "}';"
                 End If
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), sqlQuery)
                 sqlQuery = String.Empty
@@ -211,13 +211,13 @@ Partial Public Module mdlAP
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                     sqlQuery += " {guid {" & GuidText(RecordID) & "}};"
                 Else
-                    sqlQuery += " '{" & GuidText(RecordID) & "};'"
+                    sqlQuery += " '{" & GuidText(RecordID) & "}';"
                 End If
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), sqlQuery)
             End If
             sqlQuery = String.Empty
             sqlQuery = "Update APTransactionTable Set TransactionAmount=TransactionAmount-"
-            sqlQuery &= Amount
+            sqlQuery &= gf_ConvertNumToUSDecimal(Amount.ToString)
             sqlQuery += " where APTransactionID="
             If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                 sqlQuery += " {guid {" & GuidText(TransactionID) & "}}"
@@ -228,7 +228,7 @@ Partial Public Module mdlAP
 
             sqlQuery = String.Empty
             sqlQuery = "Update APTransactionDetails Set CreditAmount=CreditAmount-"
-            sqlQuery &= Amount
+            sqlQuery &= gf_ConvertNumToUSDecimal(Amount.ToString)
             sqlQuery += " where APTransactionID="
             If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                 sqlQuery += " {guid {" & GuidText(TransactionID) & "}}"
@@ -240,7 +240,7 @@ Partial Public Module mdlAP
 
             sqlQuery = String.Empty
             sqlQuery = "Update CheckDetails Set Amount=Amount-"
-            sqlQuery &= Amount
+            sqlQuery &= gf_ConvertNumToUSDecimal(Amount.ToString)
             sqlQuery += " where APTransactionID="
             If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                 sqlQuery += " {guid {" & GuidText(TransactionID) & "}}"
