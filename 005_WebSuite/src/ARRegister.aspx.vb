@@ -12,7 +12,7 @@ Public Class ARRegister
     Dim dsAR As DataSet = New DataSet
     Dim daTrans As OleDb.OleDbDataAdapter
     Dim daMIDetails As OleDb.OleDbDataAdapter
-    Private Shared fp_toggle As Boolean
+    Private fp_toggle As Boolean
     Dim fdRunningBalance As Decimal
     Dim fdOpenningBalance As Decimal
 
@@ -552,7 +552,8 @@ Public Class ARRegister
     Private Sub gridAR_SortCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridSortCommandEventArgs) Handles gridAR.SortCommand
         '' keep the edited values before sorting
         Call AddNewRow()
-        fp_toggle = Not fp_toggle
+        fp_toggle = Not CBool(ViewState("fp_toggle"))
+        ViewState("fp_toggle") = fp_toggle
         If Not IsNothing(Session("fdt_ARDataSource")) Then
             fdRunningBalance = mdlAP.gf_AccountBalance(ViewState("AccountID"), CDate(txtFromDate.Text))
             fdOpenningBalance = fdRunningBalance
@@ -756,7 +757,7 @@ Public Class ARRegister
             ''#Set FIELD values
 
             ''# tracks the date the record was created
-            drTrans("TransactionDate") = Date.UtcNow
+            If NewRow Then drTrans("TransactionDate") = Date.UtcNow
             ''# InvoiceDate only get updates from the dt.Trans document number date field.
             ''# BillingForm will control Invoice Date state and display.
             If String.IsNullOrEmpty(txtDate) Then
@@ -859,7 +860,7 @@ Public Class ARRegister
 
             drTrans("LastUpdated") = Date.UtcNow
 
-            If String.IsNullOrEmpty(TransID) Then
+            If String.IsNullOrEmpty(TransID) Or TransID = "NULL" Then
                 dsAR.Tables("Trans").Rows.Add(drTrans)
                 pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridAR, "TransactionID")).Text = drTrans("TransactionID").ToString
             End If
@@ -1026,6 +1027,7 @@ Public Class ARRegister
                     grcNum = mdlGDataAccess.gf_ExecuteQueryScalar("SELECT TermID FROM Client WHERE ClientID = '" & clientID & "';", HttpContext.Current.Session("cnGlobal"))
                 End If
                 If grcNum <> "" Then
+                    invTermID = Guid.Parse(grcNum)
                     If UCase(Session("gs_DataProvider")) = "JET" Then
                         grcNum = mdlGDataAccess.gf_ExecuteQueryScalar("SELECT GraceDays FROM TermsTable WHERE TermID = {guid {" & invTermID.ToString & "}};", HttpContext.Current.Session("cnGlobal"))
                     Else
@@ -1107,7 +1109,7 @@ Public Class ARRegister
                     If Session("gb_SecurityOn") = True AndAlso Not (Session("gs_UserID").ToString.ToUpper() = "SUPERVISOR") Then
                         If (Session("MainSecurity_IR") = False OrElse _
                             mdlGProc.gf_GetSingleSecuritySetting(mdlGProc.SecurityModuleID.InvoiceReview, mdlGProc.SecurityModuleSetting.Read) = False OrElse _
-                                       (mdlGProc.gf_GetSingleSecuritySetting(mdlGProc.SecurityModuleID.InvoiceReview, mdlGProc.SecurityModuleSetting.InvoiceView) = True)) = False Then
+                                       (mdlGProc.gf_GetSingleSecuritySetting(mdlGProc.SecurityModuleID.InvoiceReview, mdlGProc.SecurityModuleSetting.InvoiceView) = False)) Then
 
                             Alert.Show("You do not have permission to access this feature.")
                             Return
