@@ -159,8 +159,8 @@ Partial Public Class AccountJournal
                     larr_Rows = dsAP.Tables("CheckDetails").Select("APTransactionID='" & ls_APTransactionID & "'")
                 End If
 
-                ' A failure saving the check is logged here only, so the deposit cleanup below
-                ' still runs.
+                ' A failure saving the check is logged here and ends the method, so the deposit
+                ' is kept.
                 Try
                     ' ** Update the database with the new/updated ROW **
                     daAPCheckDetails.Update(larr_Rows)
@@ -182,10 +182,11 @@ Partial Public Class AccountJournal
 
                 Catch lo_Exception As Exception
                     gp_LogExceptionHandler(lo_Exception, False, "")
+                    Exit Sub
                 End Try
                 ''''''''''''''''''''''''''''''
                 'update Deposit table
-                daAPDeposit = Session("daAPCheckDetails_AJ")
+                daAPDeposit = Session("daAPDeposit_AJ")
                 dsAP = New DataSet
                 daAPDeposit.Fill(dsAP, "Deposit")
                 ls_SQL = "SELECT * FROM Deposit WHERE APTransactionID=" & IIf(UCase(Session("gs_DataProvider")) = "JET", " {guid {" & ls_APTransactionID & "}}", " '{" & ls_APTransactionID & "}'") & ";"
@@ -226,7 +227,9 @@ Partial Public Class AccountJournal
                         larr_Rows(0).Item("TransactionMemo") = ls_MemoText
                     End If
                     larr_Rows(0).Item("DepositTotal") = CDec(ls_Amount)
-                    larr_Rows(0).Item("CreatedOn") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
+                    If IsDBNull(larr_Rows(0).Item("CreatedOn")) Then
+                        larr_Rows(0).Item("CreatedOn") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
+                    End If
                     larr_Rows(0).Item("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
                     larr_Rows(0).Item("LastUpdatedBy") = Session("gs_UserID")
                     ' The header is saved before its details, so the details written below refer
@@ -358,9 +361,9 @@ Partial Public Class AccountJournal
                             ldr_Check = dsAP.Tables("DepositDetails").NewRow
                             ldr_Check.Item("DepositDetailTransactionID") = System.Guid.NewGuid
                             ldr_Check.Item("DepositTransactionID") = ldr_Deposit.Item("DepositTransactionID")
-                            ' Uses the entered date directly, not the header value, because the
-                            ' header was only just built from it.
-                            ldr_Check.Item("TransactionDate") = ls_CheckDate
+                            ' Uses the header value, which was just built from the entered date
+                            ' and stays empty when no date was entered.
+                            ldr_Check.Item("TransactionDate") = ldr_Deposit.Item("TransactionDate")
                             ldr_Check.Item("DepositFromAccountID") = DirectCast(ldg_Item.FindControl("hdnSplitAccountID"), HiddenField).Value
 
                             ' Same rule as above: the split amount is stored as its absolute
