@@ -113,8 +113,7 @@ Partial Public Class AccountJournal
 
             ' Check if transaction is split entry transaction
             Dim fiNewdt As New DataTable
-            ' An exception while updating reconciliations is caught here and does not stop the
-            ' delete.
+            ' An exception while updating reconciliations shows an alert and stops the delete.
             If IsSavedTransaction Then
                 Try
                     Dim dtInput As DataTable = Session.Item("APTransactionDetails_AJ")
@@ -127,6 +126,8 @@ Partial Public Class AccountJournal
                         Next
                     End If
                 Catch ex As Exception
+                    Alert.Show("Reconciliation records could not be updated. The transaction was not deleted.", "alert", False, "MID", "Information")
+                    Throw
                 Finally
                     fiNewdt.Dispose()
                 End Try
@@ -272,7 +273,7 @@ Partial Public Class AccountJournal
                 vCriteria(3) = "OpeningBalance"
 
 
-                vCriteriaV(3) = CStr(gf_AccountBalance(Session("AccountID"), CDate(txtFromDate.Text)))
+                vCriteriaV(3) = CStr(gf_AccountBalance(fAccountID, CDate(txtFromDate.Text)))
             Else
                 whereClause = "{AccountList.AccountID}='" + fAccountID + "'"
             End If
