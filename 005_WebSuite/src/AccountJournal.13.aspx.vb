@@ -34,7 +34,7 @@ Partial Public Class AccountJournal
 
         Dim ls_ReportPath As String
         Dim ldbl_OpenningBalance As Double
-        ldbl_OpenningBalance = gf_AccountBalance(Session("AccountID"), CDate(txtFromDate.Text))
+        ldbl_OpenningBalance = gf_AccountBalance(fAccountID, CDate(txtFromDate.Text))
 
         fdOpenningBalance = CDec(ldbl_OpenningBalance)
 
