@@ -21,7 +21,7 @@ Partial Public Class AccountJournal
             If txtFromDate.Text = "" Then txtFromDate.Text = CStr(Now.Date)
             If txtToDate.Text = "" Then txtToDate.Text = CStr(Now.Date)
             Dim lsFromDate As String = CStr(DateAdd(DateInterval.Day, 0, CDate(txtFromDate.Text)))
-            Dim lsToDate As String = CStr(DateAdd(DateInterval.Day, 0, CDate(txtToDate.Text)))
+            Dim lsToDate As String = CStr(DateAdd(DateInterval.Day, 1, CDate(txtToDate.Text)))
             lsFromDate = MakeUSDATE(CDate(lsFromDate), False)
             lsToDate = MakeUSDATE(CDate(lsToDate), False)
 
@@ -32,10 +32,10 @@ Partial Public Class AccountJournal
             ' SQL Server takes dates as quoted strings, Jet as #...# literals. The same criteria
             ' feed the AR branch with "APT." stripped.
             If Session("gs_DataProvider").ToUpper = "SQL" Then
-                lsCriteria = lsCriteria & " APT.TransactionDate>'" & lsFromDate & "'  " & _
+                lsCriteria = lsCriteria & " APT.TransactionDate>='" & lsFromDate & "'  " & _
                                           "AND APT.TransactionDate<'" & lsToDate & "'  "
             Else
-                lsCriteria = lsCriteria & " APT.TransactionDate>#" & lsFromDate & "#  " & _
+                lsCriteria = lsCriteria & " APT.TransactionDate>=#" & lsFromDate & "#  " & _
                                           "AND APT.TransactionDate<#" & lsToDate & "#  "
             End If
 
@@ -237,7 +237,7 @@ Partial Public Class AccountJournal
                 ' is both the parent and the detail account and the type is not 20. GROUP BY is
                 ' added back at the union.
                 sOldWord = lsSpltQuery.Substring(lsSpltQuery.LastIndexOf(" WHERE "), lsSpltQuery.Substring(lsSpltQuery.LastIndexOf(" WHERE ")).Length)
-                sNewWord = "WHERE (APTD.ThisAccountID = '" & lsAccountID & "' AND  APT.ParentAccountID='" & lsAccountID & "' and APTD.TransactionType<>20) "
+                sNewWord = "WHERE " & lsCriteria & " AND (APTD.ThisAccountID = '" & lsAccountID & "' AND  APT.ParentAccountID='" & lsAccountID & "' and APTD.TransactionType<>20) "
                 lsSpltQuery = lsSpltQuery.Replace(sOldWord, sNewWord)
 
                 ' These old strings must match the IsParentEntry and PartTransaction fragments
@@ -392,10 +392,10 @@ Partial Public Class AccountJournal
             daAPTransaction_Update.Fill(dsAP, "APTransaction_1")
 
             Dim cmdBuilder As New OleDb.OleDbCommandBuilder(daAPTransaction_Update)
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
             daAPTransaction_Update.InsertCommand = cmdBuilder.GetInsertCommand()
             daAPTransaction_Update.UpdateCommand = cmdBuilder.GetUpdateCommand()
             daAPTransaction_Update.DeleteCommand = cmdBuilder.GetDeleteCommand()
-            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
 
 
             sTransactionsQuery = GetAPTransDetailQuery()
@@ -407,20 +407,20 @@ Partial Public Class AccountJournal
             daAPTransactionDetails_Update.Fill(dsAP, "APTransactionDetails_1")
 
             cmdBuilder = New OleDb.OleDbCommandBuilder(daAPTransactionDetails_Update)
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
             daAPTransactionDetails_Update.InsertCommand = cmdBuilder.GetInsertCommand()
             daAPTransactionDetails_Update.UpdateCommand = cmdBuilder.GetUpdateCommand()
             daAPTransactionDetails_Update.DeleteCommand = cmdBuilder.GetDeleteCommand()
-            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
 
             'CheckDetails Adapter Definition
             sTransactionsQuery = "SELECT CheckDetails.* FROM CheckDetails WHERE 1=2; "
             daAPCheckDetails = New OleDb.OleDbDataAdapter(sTransactionsQuery, CType(Session("cnGlobal"), OleDb.OleDbConnection))
 
             cmdBuilder = New OleDb.OleDbCommandBuilder(daAPCheckDetails)
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
             daAPCheckDetails.InsertCommand = cmdBuilder.GetInsertCommand()
             daAPCheckDetails.UpdateCommand = cmdBuilder.GetUpdateCommand()
             daAPCheckDetails.DeleteCommand = cmdBuilder.GetDeleteCommand()
-            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
 
             daAPCheckDetails.Fill(dsAP, "CheckDetails")
 
@@ -429,10 +429,10 @@ Partial Public Class AccountJournal
             daAPDeposit = New OleDb.OleDbDataAdapter(sTransactionsQuery, CType(Session("cnGlobal"), OleDb.OleDbConnection))
 
             cmdBuilder = New OleDb.OleDbCommandBuilder(daAPDeposit)
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
             daAPDeposit.InsertCommand = cmdBuilder.GetInsertCommand()
             daAPDeposit.UpdateCommand = cmdBuilder.GetUpdateCommand()
             daAPDeposit.DeleteCommand = cmdBuilder.GetDeleteCommand()
-            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
 
             daAPDeposit.Fill(dsAP, "Deposit")
 
@@ -441,10 +441,10 @@ Partial Public Class AccountJournal
             daAPDepositDetails = New OleDb.OleDbDataAdapter(sTransactionsQuery, CType(Session("cnGlobal"), OleDb.OleDbConnection))
 
             cmdBuilder = New OleDb.OleDbCommandBuilder(daAPDepositDetails)
+            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
             daAPDepositDetails.InsertCommand = cmdBuilder.GetInsertCommand()
             daAPDepositDetails.UpdateCommand = cmdBuilder.GetUpdateCommand()
             daAPDepositDetails.DeleteCommand = cmdBuilder.GetDeleteCommand()
-            cmdBuilder.ConflictOption = ConflictOption.OverwriteChanges
 
             daAPDepositDetails.Fill(dsAP, "DepositDetails")
 
@@ -520,7 +520,11 @@ Partial Public Class AccountJournal
         sTransactionsQuery = sTransactionsQuery & "MAX(AD1.LastUpdated) AS LastUpdated,MAX(AD1.LastUpdatedBy) AS LastUpdatedBy,"
         sTransactionsQuery = sTransactionsQuery & "MAX(AD1.PayeeID) AS PayeeID,MAX(AD1.PayeeType) AS PayeeType,Max(AD1.TransactionType) AS TransactionType,MAX(AD1.TransactionDate) AS TransactionDate,"
         sTransactionsQuery = sTransactionsQuery & "MAX(AD1.AccountLineIDType) AS AccountLineIDType,MAX(AD1.AccountLineID) AS AccountLineID,'' AS calcAccountType,MAX(AD1.CreatedOn) AS CreatedOn,MAX(AD1.ThisAccountID) AS ThisAccountID "
-        sTransactionsQuery = sTransactionsQuery + ",MAX(AD1.HasTE) AS HasTE, MAX(CAST(AD1.ClassID AS nVARCHAR(65))) AS ClassID, MAX(AD1.Ref) As Ref "
+        If Session("gs_DataProvider").ToUpper = "SQL" Then
+            sTransactionsQuery = sTransactionsQuery + ",MAX(AD1.HasTE) AS HasTE, MAX(CAST(AD1.ClassID AS nVARCHAR(65))) AS ClassID, MAX(AD1.Ref) As Ref "
+        Else
+            sTransactionsQuery = sTransactionsQuery + ",MAX(AD1.HasTE) AS HasTE, MAX(AD1.ClassID) AS ClassID, MAX(AD1.Ref) As Ref "
+        End If
         sTransactionsQuery = sTransactionsQuery & "FROM APTransactionDetails AD1 INNER JOIN APTransactionDetails AD2 ON  AD1.AptransactionID=AD2.AptransactionID "
         sTransactionsQuery = sTransactionsQuery + "WHERE AD1.APtransDetailID <> AD2.APtransDetailID  AND (AD1.ThisAccountID ='" & fp_SqlText(fAccountID) & "' OR AD2.ThisAccountID='" & fp_SqlText(fAccountID) & "') "
         sTransactionsQuery = sTransactionsQuery + "GROUP BY AD1.APtransDetailID,AD1.APTransactionID "
