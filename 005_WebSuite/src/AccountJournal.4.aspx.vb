@@ -51,7 +51,7 @@ Partial Public Class AccountJournal
 
                     ' The new row is appended at the end of the table, so the grid is moved to its
                     ' last page.
-                    gridAcctJournal.CurrentPageIndex = gridAcctJournal.PageCount - 1
+                    gridAcctJournal.CurrentPageIndex = Math.Max(0, (lFdt.Rows.Count - 1) \ gridAcctJournal.PageSize)
                 End If
                 Session("fdt_AccountJournal") = lFdt
 
@@ -258,6 +258,10 @@ Partial Public Class AccountJournal
         ''ticket #1350
         If lsTransactionDate <> "" Then
             If Session("gs_ClosingDate").ToString <> "" Then
+                If Not IsDate(lsTransactionDate) Then
+                    Alert.Show("Transaction date is not valid.", "alert", False, "MID", "Information")
+                    Exit Sub
+                End If
                 If CDate(lsTransactionDate) <= CDate(Session("gs_ClosingDate")) Then
                     Alert.Show("Transaction with date prior to the closing date cannot be Saved.", "alert", False, "MID", "Information")
                     Exit Sub
