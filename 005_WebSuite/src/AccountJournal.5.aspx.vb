@@ -124,8 +124,8 @@ Partial Public Class AccountJournal
 
             Dim lnkEditTransButton As LinkButton = selectedRow.FindControl("imgEditTransButton")
             Dim pstrEditAttributeValue As String = "javascript: var selectedRow = $(this).closest('tr');    if (IsNewEmptyRow(selectedRow) == true) { return false; } var Nwnd= window.open('../../AccountsPayable/"
-            ' With no transaction ID the link is disabled and no URL is built.
-            If strApId = "" Then
+            ' With no transaction ID or no type the link is disabled and no URL is built.
+            If strApId = "" OrElse String.IsNullOrEmpty(strTypeName) Then
                 lnkEditTransButton.Attributes.Add("onclick", "javascript: return false;")
 
                 pstrEditAttributeValue = ""
@@ -189,8 +189,8 @@ Partial Public Class AccountJournal
         End If
         Dim strAccountType As String = CType(pGridRow.FindControl("hdnAccountType"), HiddenField).Value
 
-        ' This parses the Type cell text directly, with no space-to-underscore mapping.
-        lo_TransactionType = [Enum].Parse(GetType(mdlAP.TransactionType), gf_CleanedHTMLDecode(pGridRow.Cells(gp_GetCellIndex(gridAcctJournal, "Type")).Text))
+        ' This parses the Type cell text after turning spaces back into underscores.
+        lo_TransactionType = [Enum].Parse(GetType(mdlAP.TransactionType), gf_CleanedHTMLDecode(pGridRow.Cells(gp_GetCellIndex(gridAcctJournal, "Type")).Text).Replace(" ", "_"))
         Dim lstrAPTransactionID As String = gf_CleanedHTMLDecode(pGridRow.Cells(gp_GetCellIndex(gridAcctJournal, "APTransactionID")).Text)
 
         ViewState("pAPTransactionID") = Nothing
