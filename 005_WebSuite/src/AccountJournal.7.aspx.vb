@@ -247,7 +247,7 @@ Partial Public Class AccountJournal
                 drAPs(0).EndEdit()
 
                 dtAPTransaction.AcceptChanges()
-                If daAPTransaction IsNot Nothing Then Session("daAPTransaction") = daAPTransaction
+                If daAPTransaction IsNot Nothing Then Session("daAPTransaction_AJ") = daAPTransaction
                 Me.ViewState("APTransaction") = dtAPTransaction
 
                 ' Must stay after the total and AmountIn are set above, since the parent detail
@@ -294,7 +294,7 @@ Partial Public Class AccountJournal
 
                 .Item("LastUpdatedBy") = Session("gs_UserID")
                 .Item("LastUpdated") = Date.UtcNow
-                .Item("CreatedOn") = Date.UtcNow
+                If IsDBNull(.Item("CreatedOn")) Then .Item("CreatedOn") = Date.UtcNow
                 .Item("Amount") = fd_TotalSplitLineItemAmount
                 .Item("Ref") = CType(pGridRow.FindControl("txtRefernce"), TextBox).Text
                 .Item("TransactionType") = mdlAP.TransactionType.JRNL_PARENT_ENTRY
