@@ -66,8 +66,10 @@ Partial Public Class AccountJournal
 
                         ' The difference goes into the last child item after the child grid has
                         ' been refilled.
-                        Dim ltxt_split = CType(gridChild.Items(gridChild.Items.Count - 1).FindControl("txtAmount"), TextBox)
-                        ltxt_split.Text = (ldec_newItemAmnt - ldec_OldSplitAmnt).ToString
+                        If CBool(ViewState("AdjustedRow")) Then
+                            Dim ltxt_split = CType(gridChild.Items(gridChild.Items.Count - 1).FindControl("txtAmount"), TextBox)
+                            ltxt_split.Text = (ldec_newItemAmnt - ldec_OldSplitAmnt).ToString
+                        End If
                     End If
 
                 Else
@@ -111,8 +113,10 @@ Partial Public Class AccountJournal
                 If ldec_newItemAmnt > ldec_OldSplitAmnt Then 'If row amount is greater than split grid amount then add one line item into split grid
                     AdjustNewEntryIntoChild(pGridrow)
 
-                    Dim ltxt_split = CType(gridChild.Items(gridChild.Items.Count - 1).FindControl("txtAmount"), TextBox)
-                    ltxt_split.Text = (ldec_newItemAmnt - ldec_OldSplitAmnt).ToString
+                    If CBool(ViewState("AdjustedRow")) Then
+                        Dim ltxt_split = CType(gridChild.Items(gridChild.Items.Count - 1).FindControl("txtAmount"), TextBox)
+                        ltxt_split.Text = (ldec_newItemAmnt - ldec_OldSplitAmnt).ToString
+                    End If
 
                 End If
             End If
@@ -196,9 +200,11 @@ Partial Public Class AccountJournal
         Dim rows() As DataRow
         ' Rows of type 20 are dropped, and rows with no type are kept, oldest LastUpdated first.
         rows = dt.Select("TransactionType <> " & 20 & " OR TransactionType IS NULL ", "LastUpdated ASC")
-        ' If no row survives the filter, the input table is returned unfiltered and unsorted.
+        ' If no row survives the filter, an empty table with the same columns is returned.
         If rows.Length > 0 Then
             dt = rows.CopyToDataTable()
+        Else
+            dt = dt.Clone()
         End If
         Return dt
     End Function
