@@ -238,7 +238,7 @@ Partial Public Class AccountJournal
 							dt_SplitGridDetails.AcceptChanges()
 						End If
 
-						If Not IsDBNull(dt_SplitGridDetails.Rows(k)("TransactionType")) AndAlso dt_SplitGridDetails.Rows(k)("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
+						If k < dt_SplitGridDetails.Rows.Count AndAlso Not IsDBNull(dt_SplitGridDetails.Rows(k)("TransactionType")) AndAlso dt_SplitGridDetails.Rows(k)("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
 							k += 1
 						End If
 
