@@ -60,7 +60,7 @@ Partial Public Class AccountReconciliation
                     txtReconciliationAccount_TextChanged(Nothing, Nothing)
                 Else
                     hdnReconciliationAccountID.Value = ""
-                    hdnAcctDisplayType.Value = ""
+                    hdnReconciliationAccountType.Value = ""
                     txtReconciliationAccount.Text = ""
 
                 End If
