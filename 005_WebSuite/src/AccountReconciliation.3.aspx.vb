@@ -165,6 +165,7 @@ Partial Public Class AccountReconciliation
 
                 Dim readerDetail As OleDb.OleDbDataReader
                 readerDetail = oCommand.ExecuteReader()
+                Try
 
                 ' Each row read overwrites the fields, so if several rows share the serial, the
                 ' last one read wins.
@@ -211,7 +212,7 @@ Partial Public Class AccountReconciliation
                         lsCheckRecon = gf_ExecuteQueryScalar(lsSQL, Session("cnGlobal"))
 
                         If lsCheckRecon <> "" Then
-                            lbLastReconcilationValue.Text = (CDate(readerDetail.Item("StatementDate")).Date)
+                            lbLastReconcilationValue.Text = (CDate(lsCheckRecon).Date)
                         Else
                             lbLastReconcilationValue.Text = "Never"
                         End If
@@ -255,7 +256,9 @@ Partial Public Class AccountReconciliation
 
                 End While
 
-                readerDetail.Close()
+                Finally
+                    readerDetail.Close()
+                End Try
                 ' Undo is offered whenever any reconciliation exists for the account, draft or
                 ' finished.
                 lnkUndoLast.Enabled = True
@@ -354,7 +357,7 @@ Partial Public Class AccountReconciliation
 
     ''' <summary>
     ''' The labels are parsed back from currency text. A failure, such as an empty ending balance,
-    ''' is swallowed and leaves the labels partly updated.
+    ''' is reported to the user and leaves the labels partly updated.
     ''' </summary>
     Private Sub fp_SetGridTab()
 
@@ -375,6 +378,7 @@ Partial Public Class AccountReconciliation
             ' cleared items.
             lblClearedBalance.Text = CDbl(lblBeginningBalanceValue.Text).ToString("c")
         Catch ex As Exception
+            Alert.Show("Please enter valid numeric amounts for the ending balance and charges.", "alert", False, "MID", "Information")
 
         End Try
 
