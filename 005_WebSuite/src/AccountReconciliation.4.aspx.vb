@@ -9,10 +9,17 @@ Partial Public Class AccountReconciliation
     Inherits BasePage
 
     ''' <summary>
-    ''' Shared, so one value serves every user and request in the application. It decides ASC or
+    ''' Kept in Session, so each user has one value across requests. It decides ASC or
     ''' DESC in both ff_GetSortField and fp_BindGrid.
     ''' </summary>
-    Private Shared fp_toggle As Boolean
+    Private Shared Property fp_toggle As Boolean
+        Get
+            Return CBool(System.Web.HttpContext.Current.Session("fp_toggle"))
+        End Get
+        Set(ByVal value As Boolean)
+            System.Web.HttpContext.Current.Session("fp_toggle") = value
+        End Set
+    End Property
 
 #Region " Control Functions "
     Private Sub fp_FillCreditGrid(Optional ByVal sortExpression As String = "")
@@ -86,6 +93,7 @@ Partial Public Class AccountReconciliation
             lblCreditsTotal.Text = loDebitAmount.ToString("c")
 
         Catch ex As Exception
+            Alert.Show("Credit transactions could not be loaded.", "alert", False, "MID", "Information")
 
         End Try
     End Sub
@@ -325,15 +333,17 @@ Partial Public Class AccountReconciliation
 
     Public Sub chkSelectHeaderDebits_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         ' GridView.Rows holds only the current page, so header ticks affect visible rows only.
-        ' Each row goes through the row handler, which updates the total once per row.
+        ' Each row whose state changes goes through the row handler, which updates the total once per row.
         If gridDebits.Rows.Count > 0 Then
             For Each grdRow As Object In gridDebits.Rows
+                If CType(grdRow.Findcontrol("chkSelected"), CheckBox).Checked <> CType(sender, CheckBox).Checked Then
                 If CType(sender, CheckBox).Checked = True Then
                     CType(grdRow.Findcontrol("chkSelected"), CheckBox).Checked = True
                 Else
                     CType(grdRow.Findcontrol("chkSelected"), CheckBox).Checked = False
                 End If
                 gridDebits_SelectedIndexChanged(CType(grdRow.Findcontrol("chkSelected"), CheckBox), Nothing)
+                End If
             Next
         End If
     End Sub
@@ -342,12 +352,14 @@ Partial Public Class AccountReconciliation
         ' As with the debits header, only rows on the current page are touched.
         If gridCredits.Rows.Count > 0 Then
             For Each grdRow As Object In gridCredits.Rows
+                If CType(grdRow.Findcontrol("chkSelected"), CheckBox).Checked <> CType(sender, CheckBox).Checked Then
                 If CType(sender, CheckBox).Checked = True Then
                     CType(grdRow.Findcontrol("chkSelected"), CheckBox).Checked = True
                 Else
                     CType(grdRow.Findcontrol("chkSelected"), CheckBox).Checked = False
                 End If
                 gridCredits_SelectedIndexChanged(CType(grdRow.Findcontrol("chkSelected"), CheckBox), Nothing)
+                End If
             Next
         End If
 
@@ -417,7 +429,7 @@ Partial Public Class AccountReconciliation
             End If
 
             ' Each charge date is checked only when its amount is nonzero. An empty or non-numeric
-            ' amount makes CDbl throw, and the outer Catch ends the method with no message.
+            ' amount makes CDbl throw, and the outer Catch ends the method with a message.
             If CDbl(txtInterestEarned.Text) <> 0 Then
                 If IsDate(txtInterestEarnedDate.Text) Then
                     If Date.Parse(txtInterestEarnedDate.Text) <= Date.Parse(Session("gs_ClosingDate").ToString()) Then
@@ -474,6 +486,7 @@ Partial Public Class AccountReconciliation
             End If
 
         Catch ex As Exception
+            Alert.Show("Reconciliation could not be completed. Check that the amounts entered are numbers.", "alert", False, "MID", "Information")
 
         End Try
     End Sub
