@@ -88,7 +88,7 @@ Partial Public Class AccountReconciliation : Inherits BasePage
             'Check for Finance charge & Balance Adjustment
             If (hdnFinanceChargeAccountID.Value & "" <> "") Then
                 SQLN = SQLN & "'" & Replace(hdnFinanceChargeAccountID.Value, "'", "''") & "',"
-                SQLN = SQLN & gf_CleanNumber(CDbl(lblServChg.Text).ToString) & ","
+                SQLN = SQLN & gf_CleanNumber(If(txtFinanceCharge.Text & "" = "", 0.0, CDbl(txtFinanceCharge.Text)).ToString) & ","
             Else
                 SQLN = SQLN & "NULL,NULL,"
             End If
@@ -178,7 +178,8 @@ Partial Public Class AccountReconciliation : Inherits BasePage
                 End If
             End If
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("The reconciliation could not be saved.", "alert", False, "MID", "Information")
         End Try
     End Sub
 
@@ -285,6 +286,8 @@ Partial Public Class AccountReconciliation : Inherits BasePage
             Exit Sub
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("The previous reconciliation could not be fully undone.", "alert", False, "MID", "Information")
         End Try
     End Sub
 
