@@ -111,8 +111,8 @@ Partial Public Class AccountReconciliation
 
     ''' <summary>
     ''' Writes one APTransactionTable header and two APTransactionDetails lines, one on the
-    ''' reconciled account and one on pComboAccount. Any exception is swallowed, so a failure after
-    ''' the header insert leaves a header without its detail lines.
+    ''' reconciled account and one on pComboAccount. Any exception is passed on to the caller, and
+    ''' a failure after the header insert can leave a header without its detail lines.
     ''' </summary>
     Private Sub fp_MakeAPTablesEntry(ByRef pIsAutoAdjust As Boolean, ByRef pMemo As String, ByRef pAmount As Double, pComboAccount As String, Optional pChargeAmt As Double = 0, Optional pEarnedAmt As Double = 0)
         Dim lsSQL As String
@@ -461,7 +461,7 @@ Partial Public Class AccountReconciliation
 
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Sub

@@ -216,7 +216,13 @@ Partial Public Class AccountReconciliation
 
     Private Sub btnCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnCancel.Click
         If fsReconciliationStatus = "INIT" Then
-            fp_MakeAPTablesEntry(True, "Reconciliation adjustment", lblDifference.Text, "66900", lblDifference.Text, 0)
+            Try
+                fp_MakeAPTablesEntry(True, "Reconciliation adjustment", lblDifference.Text, "66900", lblDifference.Text, 0)
+            Catch ex As Exception
+                gp_LogExceptionHandler(ex, False, "")
+                Alert.Show("The reconciliation adjustment could not be saved.", "alert", False, "MID", "Information")
+                Exit Sub
+            End Try
             fp_InitReconiliation(False, False)
             Session("ShowConfirmationDialog") = True
 
