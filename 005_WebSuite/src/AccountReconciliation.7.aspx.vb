@@ -64,6 +64,7 @@ Partial Public Class AccountReconciliation
             End If
             gf_ExecuteQuery(Context.Session("cnGlobal"), lsSQL)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -140,6 +141,7 @@ Partial Public Class AccountReconciliation
             lsSQL = lsSQL & ");"
             gf_ExecuteQuery(Context.Session("cnGlobal"), lsSQL)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -300,11 +302,13 @@ Partial Public Class AccountReconciliation
                 For i = 0 To larrApDetailsID.Count - 1
 
                     larrSelectedRow = dsAP.Tables(lsGrid).Select("APTransDetailID= '" & larrApDetailsID(i).ToString & "'")
-                    larrSelectedRow(0).BeginEdit()
-                    larrSelectedRow(0)("Clear") = 1
-                    larrSelectedRow(0)("IsCleared") = 1
-                    larrSelectedRow(0)("ReconID") = larrReconID(i)
-                    larrSelectedRow(0).EndEdit()
+                    If larrSelectedRow.Length > 0 Then
+                        larrSelectedRow(0).BeginEdit()
+                        larrSelectedRow(0)("Clear") = 1
+                        larrSelectedRow(0)("IsCleared") = 1
+                        larrSelectedRow(0)("ReconID") = larrReconID(i)
+                        larrSelectedRow(0).EndEdit()
+                    End If
 
                 Next
 
