@@ -5,10 +5,17 @@ Imports System.Web.UI.WebControls
 Partial Class AccountsBudget
     Inherits BasePage
     ''' <summary>
-    ''' A Shared field holds one value for every request and session in the application, not one per
-    ''' page instance. Sorting flips it, and the default AccountID sort resets it to True.
+    ''' The sort toggle is kept in ViewState, so each page keeps its own value across postbacks.
+    ''' Sorting flips it, and the default AccountID sort resets it to True.
     ''' </summary>
-    Private Shared fp_toggle As Boolean
+    Private Property fp_toggle As Boolean
+        Get
+            Return ViewState("fp_toggle") IsNot Nothing AndAlso CBool(ViewState("fp_toggle"))
+        End Get
+        Set(value As Boolean)
+            ViewState("fp_toggle") = value
+        End Set
+    End Property
     Dim dt_DeleteBudgetAccountDetail As New DataTable
 
 #Region "Page Events"
@@ -202,8 +209,12 @@ Partial Class AccountsBudget
 
 
         Catch ex As Exception
-            ' The exception is logged and swallowed. The permissions keep whatever was set before
-            ' it.
+            ' The exception is logged and swallowed. All permissions are then turned off.
+            Session("AllowRead_FB") = False
+            Session("AllowUpdate_FB") = False
+            Session("AllowDelete_FB") = False
+            Session("AllowAdd_FB") = False
+            Session("AllowPrint_FB") = False
             gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
@@ -396,6 +407,7 @@ Partial Class AccountsBudget
             BudgetAcctDetailObj = New mdlAP.BudgetAccountDetail
             dtTempPnL = BudgetAcctDetailObj.GetBudgetAccountDetailsTable(lb_SchemaOnly, BudgetAccountID, txtStartDate.Text, txtEndDate.Text)
             Session("dtTempPnL") = dtTempPnL
+            Session("BudgetAccountDetails") = dtTempPnL
             dtTempPnL = GetParentRowTable(dtTempPnL)
             fp_BindGrid(dtTempPnL, gridBudAccounts)
             fp_CalCulateTotalAmount()
@@ -408,7 +420,7 @@ Partial Class AccountsBudget
 
     ''' <summary>
     ''' With no sort expression and hdnDisableSort "False", the view is sorted by AccountID
-    ''' ascending and the shared toggle is reset. Any other hdnDisableSort value leaves the view
+    ''' ascending and the toggle is reset. Any other hdnDisableSort value leaves the view
     ''' unsorted unless an expression is passed.
     ''' </summary>
     Private Sub fp_BindGrid(ByVal pDt As DataTable, ByRef pGrid As GridView, Optional ByVal pSortExpression As String = "")
@@ -742,7 +754,7 @@ Partial Class AccountsBudget
     End Sub
 
     Private Sub gridBudAccounts_Sorting(sender As Object, e As GridViewSortEventArgs) Handles gridBudAccounts.Sorting
-        ' The shared toggle flips before binding, so each click reverses the direction.
+        ' The toggle flips before binding, so each click reverses the direction.
         fp_toggle = Not fp_toggle
         If Session("dtTempPnL") IsNot Nothing Then
             'Store sort exp to restore when AddNewAccountDetail btn for add New row
@@ -995,6 +1007,9 @@ Partial Class AccountsBudget
                     ' Only entries already captured by AcceptGridChanges are included.
                     BudgetAccountDetailObj.SaveBudgetAccountDetail(CType(Session("dtTempPnL"), DataTable))
 
+                Else
+                    Alert.Show("Budget could not be saved.", "alert", False, "MID", "Information")
+                    Exit Sub
                 End If
 
                 ' Reloading switches the page to Edit mode for the saved budget.
@@ -1021,6 +1036,9 @@ Partial Class AccountsBudget
                     ' full replace.
                     BudgetAccountDetailObj.DeleteBudgetAccountDetails()
                     BudgetAccountDetailObj.SaveBudgetAccountDetail(CType(Session("dtTempPnL"), DataTable))
+                Else
+                    Alert.Show("Budget could not be saved.", "alert", False, "MID", "Information")
+                    Exit Sub
                 End If
 
                 fp_GetBudgetDetails(BudgetAccountObj.BudgetAccountID)
@@ -1326,6 +1344,7 @@ Partial Class AccountsBudget
             lblProfitVal.Text = ""
             totalIncome = 0
             For i = 0 To dtTemp.Rows.Count - 1
+                If dtTemp.Rows(i).RowState = DataRowState.Deleted Then Continue For
                 If IsDBNull(dtTemp.Rows(i)("Amount")) Then
                     Amount = CDec(0)
                 Else
