@@ -105,9 +105,9 @@ Partial Public Class Project_AllocateHrsUnits
                 If Not (pSubTable Is Nothing) AndAlso pSubTable.Rows.Count > 0 Then
 
                     If pViewBy = "Project" Then
-                        lSubTempTable = pSubTable.Select("EID = '" & lID & "'")
+                        lSubTempTable = pSubTable.Select("EID = '" & lID.Replace("'", "''") & "'")
                     Else
-                        lSubTempTable = pSubTable.Select("EID = '" & lID & "'")
+                        lSubTempTable = pSubTable.Select("EID = '" & lID.Replace("'", "''") & "'")
                     End If
                     lhours = 0
                     If Not lSubTempTable Is Nothing AndAlso lSubTempTable.Length > 0 Then
@@ -328,8 +328,10 @@ Partial Public Class Project_AllocateHrsUnits
         ' When the End Date cell is blank, lenddate keeps the default Date value.
         hdnEndDate.Value = lenddate
 
-        If Not IsDBNull(lstartdate) Or IsDBNull(lenddate) Then
+        If lstartdate <> Date.MinValue AndAlso lenddate <> Date.MinValue Then
             Me.ViewState("Duration") = DateDiff(DateInterval.Day, lstartdate, lenddate) + 1
+        Else
+            Me.ViewState("Duration") = Nothing
         End If
 
 
@@ -338,7 +340,7 @@ Partial Public Class Project_AllocateHrsUnits
         txtEmployee.Text = gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid(Session("gs_Employee_CusLabels_0") & " ID")).Text
         Me.ViewState("EmployeeID") = txtEmployee.Text
         txtProject.Text = gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid(Session("gs_Project_CusLabels_0") & " ID")).Text
-        Me.ViewState("ProjectID") = txtEmployee.Text
+        Me.ViewState("ProjectID") = txtProject.Text
         Me.ViewState("ID") = gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("ID")).Text
 
         If Not IsDBNull(gridEmpControlData.SelectedItem.Cells(colEmpControlDataGrid("Delay(Days)")).Text) AndAlso _
