@@ -14,6 +14,7 @@ Partial Public Class Project_AllocateHrsUnits
     ''' </summary>
     Private Sub fp_fillCalViewByEmployee()
 
+        Dim ls_ParentTable As String = ""
         Try
             fp_GetDefaults()
 
@@ -63,7 +64,7 @@ Partial Public Class Project_AllocateHrsUnits
             fp_FillDateRangeArrays(ls_aColStartAt, ls_aColStopAt, StartDate, ls_DateInterval, True)
             'Determine table name
             Dim ls_FilterString As String = ""
-            Dim ls_ParentTable, ls_FinalTable, ls_SQLString As String
+            Dim ls_FinalTable, ls_SQLString As String
 
             ' Start Week View reads EmployeeProjectData by StartDate. Smart View copies
             ' EPDSmartFinal or EPDMonthSmartFinal into a new table. Any other mode reads the week
@@ -567,7 +568,7 @@ Partial Public Class Project_AllocateHrsUnits
             Else
 
                 ls_SQLString = "SELECT AD.* FROM (("
-                ls_SQLString = ls_SQLString & "SELECT ProjectID AS Name,EmpData.EmployeeID AS EID,ID,ActivityDescription AS EmployeeTitle,[Actual Hours],   "
+                ls_SQLString = ls_SQLString & "SELECT ProjectID AS Name,EmpData.EmployeeID AS EID,ProjectID,ID,ActivityDescription AS EmployeeTitle,[Actual Hours], IsItemGroup, IsEmployeeGroup,   "
                 ls_SQLString = ls_SQLString & ls_SumSelect & " AS SchHours, "
                 ls_SQLString = ls_SQLString & ls_Selection & " FROM "
                 ls_SQLString = ls_SQLString & " ((Select EmpProjData.ProjectID ,EmpProjData.EmployeeID,EmpProjData.ID, "
@@ -655,8 +656,7 @@ Partial Public Class Project_AllocateHrsUnits
                 ' The SQL produced quantities with SFSBillRate fixed at 1. Here each child row's
                 ' interval columns and SchHours are multiplied by its looked-up bill rate, and
                 ' then each parent's columns are replaced by the sum of its children. An error
-                ' here is swallowed, so rows converted before it keep their new values and the
-                ' rest stay as loaded.
+                ' here is passed on to the outer handler, which logs it.
                 If ddViewByCalView.SelectedItem.Text.EndsWith("Amounts") Then
                     Dim ls_SumField As String
                     'loop through the child records rate and costrates - get the correct rates from a sub - then loop through the weeks and multiply each week by the rate
@@ -675,9 +675,9 @@ Partial Public Class Project_AllocateHrsUnits
                             If isItemGroup = -1 AndAlso isEmployeeGroup = -1 OrElse isItemGroup <> isEmployeeGroup Then
                                 ' (since the child is an item group then neither of the activities for the employees can be checkedout so no point adding time)
                                 ' Get the correct rate from the FeesheduleRates Table
-                                fp_getGroupRates(fdt_ChildTable.Rows(li_Row)("EmployeeID"), fdt_ChildTable.Rows(li_Row)("ID"), fdt_ChildTable.Rows(li_Row)("ProjectID"), billRate)
+                                fp_getGroupRates(fdt_ChildTable.Rows(li_Row)("EID"), fdt_ChildTable.Rows(li_Row)("ID"), fdt_ChildTable.Rows(li_Row)("ProjectID"), billRate)
                             Else '(calls a function to get the correct rates from the Feescheduler based on the passed in paramters and handles ObjectKey activities)
-                                gp_GetCorrectRates(fdt_ChildTable.Rows(li_Row)("EmployeeID"), fdt_ChildTable.Rows(li_Row)("ID"), fdt_ChildTable.Rows(li_Row)("ProjectID"), False, billRate, costRate, "", "", "", "", 0, -9999, -9999, -9999)
+                                gp_GetCorrectRates(fdt_ChildTable.Rows(li_Row)("EID"), fdt_ChildTable.Rows(li_Row)("ID"), fdt_ChildTable.Rows(li_Row)("ProjectID"), False, billRate, costRate, "", "", "", "", 0, -9999, -9999, -9999)
                             End If
                             'update the row now with the new bill rate
                             For li_column As Integer = 1 To fi_NumberofIntervals
@@ -694,10 +694,10 @@ Partial Public Class Project_AllocateHrsUnits
                     For Li_Loop As Integer = 0 To fdt_ParentTable.Rows.Count - 1
                         For col As Integer = 1 To fi_NumberofIntervals
                             ls_SumField = "Week" & CStr(col)
-                            Dim dummy As Object = fdt_ChildTable.Compute("SUM(" & ls_SumField & ")", "EmployeeID ='" & fdt_ParentTable.Rows(Li_Loop)("ID") & "'")
+                            Dim dummy As Object = fdt_ChildTable.Compute("SUM(" & ls_SumField & ")", "EID ='" & fdt_ParentTable.Rows(Li_Loop)("ID") & "'")
                             fdt_ParentTable.Rows(Li_Loop)(ls_SumField) = Convert.ToDouble(dummy)
                         Next
-                        Dim dum As Object = fdt_ChildTable.Compute("SUM(SchHours)", "EmployeeID ='" & fdt_ParentTable.Rows(Li_Loop)("ID") & "'")
+                        Dim dum As Object = fdt_ChildTable.Compute("SUM(SchHours)", "EID ='" & fdt_ParentTable.Rows(Li_Loop)("ID") & "'")
                         fdt_ParentTable.Rows(Li_Loop)("SchHours") = Convert.ToDouble(dum)
                     Next
 
@@ -705,7 +705,7 @@ Partial Public Class Project_AllocateHrsUnits
 
 
             Catch ex As Exception
-                'do nothing
+                Throw
             End Try
 
 
@@ -778,6 +778,14 @@ Partial Public Class Project_AllocateHrsUnits
         Catch ex As Exception
             ' When the failure comes before DataBind, the grid is left unbound.
             gp_LogExceptionHandler(ex, False, "")
+            ' A copied table of this run may still exist, so it is dropped here.
+            If ls_ParentTable.StartsWith("EPDSmartFinal") OrElse ls_ParentTable.StartsWith("EPDDetails") Then
+                Try
+                    gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), "Drop Table " & ls_ParentTable & ";")
+                Catch
+                    ' The table may not have been created.
+                End Try
+            End If
 
         End Try
     End Sub
