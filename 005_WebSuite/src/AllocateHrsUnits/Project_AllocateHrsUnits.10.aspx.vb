@@ -142,10 +142,10 @@ Partial Public Class Project_AllocateHrsUnits
                 ldbl_80percent = CInt(CDbl(e.Row.Cells(colCalViewGrid("StandardHours")).Text.Trim()) * 0.85)
 
 
-                ' Shading runs only when the grid has more than 10 columns, and only on WEEK1 to
-                ' WEEK5, whatever fi_NumberofIntervals is.
+                ' Shading runs only when the grid has more than 10 columns, on every interval
+                ' column from WEEK1 to WEEK fi_NumberofIntervals.
                 If colCalViewGrid.Count() > 10 Then
-                    For li_weekno = 1 To 5
+                    For li_weekno = 1 To fi_NumberofIntervals
 
                         ' Above standard hours gives a red tint. Above the 85% threshold but not
                         ' above standard gives amber. At or below the threshold there is no shade.
