@@ -198,6 +198,10 @@ Partial Public Class Project_AllocateHrsUnits
       lo_RecReader.Close()
     Catch ex As Exception
       gp_LogExceptionHandler(ex, False, "")
+    Finally
+      If lo_RecReader IsNot Nothing AndAlso Not lo_RecReader.IsClosed Then
+        lo_RecReader.Close()
+      End If
     End Try
   End Sub
   ''*****************************************************
@@ -223,9 +227,9 @@ Partial Public Class Project_AllocateHrsUnits
         ddMode.Items.Add("Smart View")
       End If
       ddMode.Items.Add("Start Week View")
-      ' Index 2 is "Start Week View" only when "Smart View" was added for the SQL provider. The
-      ' order of the adds above decides what this selects.
-      ddMode.SelectedIndex = 2
+      ' The last item is always "Start Week View", whether or not "Smart View" was added for the
+      ' SQL provider.
+      ddMode.SelectedIndex = ddMode.Items.Count - 1
     Catch ex As Exception
       gp_LogExceptionHandler(ex, False, "")
     End Try
@@ -263,7 +267,7 @@ Partial Public Class Project_AllocateHrsUnits
       Dim oldDelayValue As Integer
       Dim newDelayValue As Integer
 
-      If IsDBNull(hdnDelay.Value) Then
+      If hdnDelay.Value.Trim = "" Then
         oldDelayValue = 0
       Else
         oldDelayValue = CType(hdnDelay.Value, Integer)
@@ -280,14 +284,14 @@ Partial Public Class Project_AllocateHrsUnits
       fn_DelayValue = newDelayValue - oldDelayValue
       If fn_DelayValue = 0 Then
         fs_DelayChanged = False
+      Else
+        fs_DelayChanged = True
       End If
-
-      fs_DelayChanged = True
     End If
 
     If hdnPercentComplete.Value <> txtPercentComplete.Text.Trim Then
       ' Any value of 100 or more, for example "100" or "120", marks the task completed.
-      If Not IsDBNull(txtPercentComplete.Text.Trim) AndAlso CType(txtPercentComplete.Text.Trim, Double) >= 100 Then
+      If txtPercentComplete.Text.Trim <> "" AndAlso CType(txtPercentComplete.Text.Trim, Double) >= 100 Then
         fb_TaskCompleted = True
       End If
     End If
