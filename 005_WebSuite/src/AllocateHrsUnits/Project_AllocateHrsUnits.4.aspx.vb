@@ -23,7 +23,7 @@ Partial Public Class Project_AllocateHrsUnits
         ' In the employee view, ProjIdSelecte holds the selected employee, so it is passed as
         ' CurrentEmployeeID.
         If ddViewBy.Text = Session("gs_Employee_CusLabels_0").ToString Then
-            objGetDataTbl.CurrentEmployeeID = Session("ProjIdSelecte").ToString.Trim
+            objGetDataTbl.CurrentEmployeeID = Convert.ToString(Session("ProjIdSelecte")).Trim
             Session("ProjCtrl2Proj") = objGetDataTbl.GetDataTable(BQWS_TableName.ControlProject, If(chkShowActiveProjOnly.Checked, BQWS_Status.ActiveAndPending, BQWS_Status.All), BQWS_CallingPage.ProjectControl, "", 999, True)
         ElseIf Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
             objGetDataTbl.ProjectFieldNames = "ProjectID + ' |. ' + ProjectName"
@@ -63,7 +63,7 @@ Partial Public Class Project_AllocateHrsUnits
         lnkSave.Enabled = True
 
         If Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
-            objGetDataTbl.CurrentProjectID = Session("gs_UserID").ToString
+            objGetDataTbl.CurrentProjectID = Session("ProjIdSelecte").ToString.Trim
             objGetDataTbl.CurrentUserLoggedIn = Session("gs_UserID").ToString
             If Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
                 If Session("Allocate_EmployeeControl") = "False" Then
@@ -136,7 +136,7 @@ Partial Public Class Project_AllocateHrsUnits
                 strParentSQL &= " INNER JOIN (SELECT PredecessorTask FROM EmployeeProjectData where " & tmpField & " ='" & pID.Replace("'", "''") & "' "
                 strParentSQL &= ")x ON x.predecessortask=e1.lineid "
                 ' A new task has no saved line to exclude, so the list is left unfiltered.
-                If lb_OnNew Then
+                If lb_OnNew OrElse tmpFilter = "" Then
                     strParentSQL &= ")A;"
                 Else
                     strParentSQL &= ")A WHERE A.lineid NOT IN(" & tmpFilter & ");"
@@ -152,7 +152,7 @@ Partial Public Class Project_AllocateHrsUnits
                 strParentSQL &= " (ProjectID + ' | ' + EmployeeID+ ' | ' +ID+ ' | ' + str(units)) AS TaskID from EmployeeProjectData  e1 "
                 strParentSQL &= " INNER JOIN (SELECT PredecessorTask FROM EmployeeProjectData where " & tmpField & " ='" & pID.Replace("'", "''") & "' "
                 strParentSQL &= ")x ON x.predecessortask=e1.lineid "
-                If lb_OnNew Then
+                If lb_OnNew OrElse tmpFilter = "" Then
                     strParentSQL &= ")A;"
                 Else
                     strParentSQL &= ")A WHERE A.lineid NOT IN(" & tmpFilter & ");"
