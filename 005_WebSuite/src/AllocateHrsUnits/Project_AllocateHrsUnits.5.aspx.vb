@@ -37,7 +37,7 @@ Partial Public Class Project_AllocateHrsUnits
                         If ldt_Employees.Rows.Count > 0 Then
 
                             For li_count = 0 To ldt_Employees.Rows.Count - 1
-                                lsEmployeeID = gf_ExecuteQueryScalar("SELECT EmpEmail FROM Employee WHERE EmployeeID = '" & ldt_Employees.Rows(li_count)("EmployeeID") & "';", Session("cnGlobal"))
+                                lsEmployeeID = gf_ExecuteQueryScalar("SELECT EmpEmail FROM Employee WHERE EmployeeID = '" & ldt_Employees.Rows(li_count)("EmployeeID").ToString().Replace("'", "''") & "';", Session("cnGlobal"))
                                 lsEmailAddress = lsEmployeeID & vbTab & "" & vbTab & Session("gs_UserID") & " has allocated " & lsActivityName & " to you"
                                 ls_SelectionFormula = "({EmployeeProjectData.EmployeeID}='" & ldt_Employees.Rows(li_count)("EmployeeID").ToString().Replace("'", "''") & "' AND {EmployeeProjectData.CreatedOn}>=Date(" & CStr(DateTime.UtcNow.Year) & "," & CStr(DateTime.UtcNow.Month) & "," & CStr(DateTime.UtcNow.Day) & ") )"
                                 If lsEmployeeID <> "" Then
