@@ -255,16 +255,6 @@ Partial Public Class Project_AllocateHrsUnits
                 ' Actual time is limited to the whole displayed span, from the first interval's
                 ' start to the last interval's end.
                 s_SqlString = s_SqlString & "FROM TIMEENTRY WHERE TEDATE>='" & sa_FromDate.GetValue(1) & "' AND TEDATE<='" & sa_ToDate.GetValue(Me.fi_NumberofIntervals) & "' GROUP BY ProjectID  "
-                s_SqlString = s_SqlString & "UNION ALL "
-                s_SqlString = s_SqlString & " SELECT EG.EGID as EmployeeID,"
-                If Me.ddViewByCalView.SelectedItem.Text.EndsWith("Amounts") Then
-                    s_SqlString = s_SqlString & "SUM(TEHOURS * TEBillRate * WUD) as ActHrs "
-                Else
-                    s_SqlString = s_SqlString & "SUM(aHOURS) as ActHrs "
-                End If
-                s_SqlString = s_SqlString & "FROM EmployeeGroupDetail EG "
-                s_SqlString = s_SqlString & "INNER JOIN TimeEntry TE ON TE.EmployeeID=EG.EmployeeID WHERE TEDATE>='" & sa_FromDate.GetValue(1) & "' "
-                s_SqlString = s_SqlString & "AND TEDATE<='" & sa_ToDate.GetValue(Me.fi_NumberofIntervals) & "' GROUP BY EGID  "
                 s_SqlString = s_SqlString & " ) TE "
                 s_SqlString = s_SqlString & "ON EmpProjData.ProjectID=TE.ProjectID "
                 ' The lower StartDate bound is the first interval's start with its year lowered by
@@ -385,16 +375,6 @@ Partial Public Class Project_AllocateHrsUnits
                     s_SqlString = s_SqlString & "SUM(aHOURS) as ActHrs "
                 End If
                 s_SqlString = s_SqlString & "FROM TIMEENTRY WHERE TEDATE>=#" & sa_FromDate.GetValue(1) & "# AND TEDATE<=#" & sa_ToDate.GetValue(Me.fi_NumberofIntervals) & "#  GROUP BY ProjectID  "
-                s_SqlString = s_SqlString & "UNION ALL "
-                s_SqlString = s_SqlString & " SELECT EG.EGID as EmployeeID,"
-                If Me.ddViewByCalView.SelectedItem.Text.EndsWith("Amounts") Then
-                    s_SqlString = s_SqlString & "SUM(TEHOURS * TEBillRate * WUD) as ActHrs "
-                Else
-                    s_SqlString = s_SqlString & "SUM(aHOURS) as ActHrs "
-                End If
-                s_SqlString = s_SqlString & "FROM EmployeeGroupDetail EG "
-                s_SqlString = s_SqlString & "INNER JOIN TimeEntry TE ON TE.EmployeeID=EG.EmployeeID WHERE TEDATE>=#" & sa_FromDate.GetValue(1) & "# "
-                s_SqlString = s_SqlString & "AND TEDATE<=#" & sa_ToDate.GetValue(Me.fi_NumberofIntervals) & "# GROUP BY EGID  "
                 s_SqlString = s_SqlString & " ) TE "
                 s_SqlString = s_SqlString & "ON EmpProjData.ProjectID=TE.ProjectID "
                 s_SqlString = s_SqlString & "WHERE EmpProjdata.IsExpense = 0 AND (StartDate>=#" & sa_FromDate(1).Replace(CStr(CInt(sa_FromDate(1).Split("/"c)(2))), CStr(CInt(sa_FromDate(1).Split("/"c)(2)) - 1)) & "# AND StartDate<=#" & sa_ToDate.GetValue(Me.fi_NumberofIntervals) & "#)"
@@ -484,7 +464,7 @@ Partial Public Class Project_AllocateHrsUnits
                 s_SqlString = s_SqlString & " LEFT JOIN  Employee  E ON E.EmployeeID=ProjData.EmployeeID"
                 s_SqlString = s_SqlString & " WHERE " & s_MainQclFlds & " <>0"
             Else
-                s_SqlString = "SELECT ProjData.EmployeeID,IIF(ISNULL(EmpFName),ProjData.EmployeeID,EmpFName+' ' +EmpLName)  AS Name,ProjectID AS EID,ID,ActivityDescription AS EmployeeTitle,[Actual Hours], "
+                s_SqlString = "SELECT ProjData.EmployeeID,IIF(ISNULL(EmpFName),ProjData.EmployeeID,EmpFName+' ' +EmpLName)  AS Name,ProjectID AS EID,ProjectID,ID,ActivityDescription AS EmployeeTitle,[Actual Hours],IsItemGroup, IsEmployeeGroup, "
                 s_SqlString = s_SqlString & s_MainQclFlds & " AS SchHours, "
                 s_SqlString = s_SqlString & s_QclFlds & " FROM "
                 s_SqlString = s_SqlString & " ((Select EmpProjData.EmployeeID,EmpProjData.ProjectID,EmpProjData.ID ,"
@@ -549,8 +529,8 @@ Partial Public Class Project_AllocateHrsUnits
             End If
             fdt_ChildTable = gf_GetDataTable2(CType(Session.Item("cnGlobal"), OleDb.OleDbConnection), s_SqlString, False)
 
-            ' Any error while applying rates is discarded. Binding then continues with whatever
-            ' values had already been converted.
+            ' Any error while applying rates is passed on to the outer handler, and the grid is
+            ' not bound.
             Try
                 If Me.ddViewByCalView.SelectedItem.Text.EndsWith("Amounts") Then
                     If fdt_ChildTable IsNot Nothing Then
@@ -605,7 +585,7 @@ Partial Public Class Project_AllocateHrsUnits
                     Next
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
             Me.fp_AddMissingRows(fdt_ParentTable, fdt_ChildTable, "Project")
 
@@ -649,21 +629,25 @@ Partial Public Class Project_AllocateHrsUnits
             Me.gridCalview.DataSource = fds_Allocation.Tables("Table1")
             Me.gridCalview.DataBind()
             ' Binding has finished before the disposal. If either query returned Nothing, these
-            ' Dispose calls throw, and the table drop below is skipped.
+            ' Dispose calls throw, and the table drop still runs in the Finally block.
             fds_Allocation.Dispose()
             fdt_ParentTable.Dispose()
             fdt_ChildTable.Dispose()
 
-            ' This condition mirrors the branches at the top. Only per-request copies are dropped:
-            ' every Smart View copy, and Jet's detail copies. The shared EmployeeProjectData table
-            ' is never dropped.
-            If (CType(Session("gs_DataProvider"), String).ToUpper = "JET" AndAlso ls_SourceTbl <> "EmployeeProjectData") OrElse Me.ddMode.SelectedItem.Text = "Smart View" Then
-                gf_ExecuteQuery(CType(Session.Item("cnGlobal"), OleDb.OleDbConnection), "Drop Table " & ls_SourceTbl & ";")
-            End If
-
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
 
+        Finally
+            ' This condition mirrors the branches at the top. Only per-request copies are dropped:
+            ' every Smart View copy, and Jet's detail copies. The shared EmployeeProjectData table
+            ' is never dropped.
+            Try
+                If Not String.IsNullOrEmpty(ls_SourceTbl) AndAlso ((CType(Session("gs_DataProvider"), String).ToUpper = "JET" AndAlso ls_SourceTbl <> "EmployeeProjectData") OrElse Me.ddMode.SelectedItem.Text = "Smart View") Then
+                    gf_ExecuteQuery(CType(Session.Item("cnGlobal"), OleDb.OleDbConnection), "Drop Table " & ls_SourceTbl & ";")
+                End If
+            Catch exDrop As Exception
+                gp_LogExceptionHandler(exDrop, False, "")
+            End Try
         End Try
 
     End Sub
