@@ -24,8 +24,8 @@ Namespace AllocateHrsUnits
 
             Try
                 ' The rate is cleared first so that a missing fee schedule or an unmatched row
-                ' falls through to the employee's own rate below. On an exception, the caller gets
-                ' whatever value was held at that moment.
+                ' falls through to the employee's own rate below. On an exception, a zero rate
+                ' still falls back to the employee rate read so far.
                 ls_Brate = 0
                 ' Single quotes are doubled because each value is placed inside a quoted SQL
                 ' literal.
@@ -200,6 +200,9 @@ Namespace AllocateHrsUnits
                 End If
 
             Catch ex As Exception
+                If ls_Brate = 0 Then
+                    ls_Brate = ls_Emprate
+                End If
             End Try
         End Sub
 
@@ -339,7 +342,7 @@ Namespace AllocateHrsUnits
         End Function
 
         ''' <summary>
-        ''' Moves the anchor date 35 days forward, then saves the settings and refills the calendar
+        ''' Moves the anchor date 49 days forward, then saves the settings and refills the calendar
         ''' from the new date.
         ''' </summary>
         Private Sub fp_NextSevenWeeks()
@@ -347,7 +350,7 @@ Namespace AllocateHrsUnits
 
             ldte_date = CDate(txtPeriodIncluding.Text)
             Dim lstr_Date As String = gf_ConvertDateToString(ldte_date.Day, ldte_date.Month, ldte_date.Year)
-            Dim ldte_dateFuture As Date = DateAdd(DateInterval.Day, 35, DateValue(lstr_Date))
+            Dim ldte_dateFuture As Date = DateAdd(DateInterval.Day, 49, DateValue(lstr_Date))
             txtPeriodIncluding.Text = CStr(ldte_dateFuture)
             fp_SaveCalViewUserSettings()
             fp_fillCalView()
