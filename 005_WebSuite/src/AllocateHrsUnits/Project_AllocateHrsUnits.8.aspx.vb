@@ -309,6 +309,7 @@ Namespace AllocateHrsUnits
                 If Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
 
                     ClientScript.RegisterClientScriptBlock(GetType(SubmitForm), "Warning!", "<script language=Javascript> BRINOMEXShowModalAlert('" & Page.Title & "','Your email address is blank in the Employee screen and therefore cannot send email.'); </script>")
+                    Exit Sub
 
                 Else
 
