@@ -649,6 +649,7 @@ Namespace BQExpenseLog
 
         Private Sub GetELDataTableSchema(ByVal sql As String)
             _da_EL = New OleDbDataAdapter((sql), _Connection)
+            _dt_EL.Clear()
             Try
                 _da_EL.Fill(_dt_EL)
             Catch ex As Exception
@@ -662,6 +663,7 @@ Namespace BQExpenseLog
 
         Public Sub DeleteExpenseEntry(ByVal ELID As Object)
             If GetExpenseEntryDetails((ELID)) = False Then Exit Sub
+            _ELID = CStr(ELID)
             fp_RedoProjectAmtsChg(False, True)
 
             Dim ls_SQL As String = ""
@@ -1036,7 +1038,6 @@ Namespace BQExpenseLog
                 lb_NeedsRefresh = True
                 Return False
             End If
-            fp_RedoProjectAmtsChg()
 
 
             strExpenseGuid = Guid.NewGuid.ToString
@@ -1056,7 +1057,10 @@ Namespace BQExpenseLog
             End If
 
 
-            If SaveRecord(strExpenseGuid) = True Then Return True
+            If SaveRecord(strExpenseGuid) = True Then
+                fp_RedoProjectAmtsChg()
+                Return True
+            End If
             Return False
         End Function
 
@@ -1150,6 +1154,7 @@ Namespace BQExpenseLog
                             If Not _ExpenseTable.Rows(0).Item("Tax1_Rate").ToString = "" And Not _ExpenseTable.Rows(0).Item("Tax1_Rate").ToString = "0" Then
                                 _ELTax1 = _ExpenseTable.Rows(0).Item("Tax1_Rate")
                             End If
+                        End If
 
 
                             If _ELTax2 = 0 Then
@@ -1180,8 +1185,6 @@ Namespace BQExpenseLog
                                 End If
 
                             End If
-
-                        End If
 
                     Else
                         'Do not default in the Projects Expense A/C or Income A/c
@@ -1445,6 +1448,7 @@ Namespace BQExpenseLog
             Dim lr_EL As DataRow
             Dim ldt_EL As New DataTable
             _ds_EL.EnforceConstraints = False
+            If _ds_EL.Tables.Contains("ExpenseEntryDetails") Then _ds_EL.Tables("ExpenseEntryDetails").Clear()
             Try
                 _da_EL.Fill(_ds_EL, "ExpenseEntryDetails")
             Catch ex As Exception
@@ -1805,7 +1809,7 @@ Namespace BQExpenseLog
                 lr_EL.Item("ELFlag2") = _ELFlag2
                 lr_EL.Item("ELFlag3") = _ELFlag3
                 lr_EL.Item("ELPaid") = _ELPaid
-                If _ELPaid = True Then lr_EL.Item("DatePaid") = _DatePaid
+                If _ELPaid = True Then lr_EL.Item("DatePaid") = IIf(_DatePaid = CDate(Nothing), Date.Now.ToShortDateString, _DatePaid)
                 lr_EL.Item("CreatedOn") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
 
                 If Not _ExpType Is Nothing Then lr_EL.Item("ExpType") = _ExpType
@@ -1902,6 +1906,7 @@ Namespace BQExpenseLog
             Dim ls_TotalAmountBillable As String
             Dim lb_OldBillable As Boolean
             Dim OriginalAmount As Double
+            Dim OriginalChgAmt As Double
             Dim bTrueIsEmployeeValue As Boolean = True
             Dim ls_ExpCost As Decimal
             Dim ls_ExpBillAmt As Decimal
@@ -1976,9 +1981,9 @@ Namespace BQExpenseLog
                     Dim dr_ELRec As IDataReader = Nothing
                     Dim strSQL As String
                     If _databaseType = DataBaseType.SQL Then
-                        strSQL = "SELECT ELBillable,ROUND(CAST(ELCost*ELUnits AS DECIMAL(32,4))," & System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ") AS OrginalAmount FROM ExpenseLog WHERE "
+                        strSQL = "SELECT ELBillable,ROUND(CAST(ELCost*ELUnits AS DECIMAL(32,4))," & System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ") AS OrginalAmount,ELChgAmt FROM ExpenseLog WHERE "
                     Else 'MS Access
-                        strSQL = "SELECT ELBillable,(FORMAT(ELCOST*ELUnits,'" & ls_US_NumberFormat & "')) AS OrginalAmount FROM ExpenseLog WHERE "
+                        strSQL = "SELECT ELBillable,(FORMAT(ELCOST*ELUnits,'" & ls_US_NumberFormat & "')) AS OrginalAmount,ELChgAmt FROM ExpenseLog WHERE "
                     End If
                     If _databaseType = DataBaseType.MSAccess Then
                         strSQL = strSQL & "ELID={guid {" & fs_SqlGuid(_ELID) & "}};"
@@ -1992,8 +1997,10 @@ Namespace BQExpenseLog
                         While dr_ELRec.Read()
                             lb_OldBillable = dr_ELRec(0)
                             OriginalAmount = FormatCurrency(CDbl(dr_ELRec(1)), System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts"))
+                            If Not IsDBNull(dr_ELRec(2)) Then OriginalChgAmt = CDbl(dr_ELRec(2))
                         End While
                     Catch ex As Exception
+                        Throw
                     Finally
                         gp_CloseReader(dr_ELRec)
                     End Try
@@ -2011,8 +2018,8 @@ Namespace BQExpenseLog
                             ls_TotReimbursableExpenseCostAmt -= OriginalAmount
                             ls_TotalExpenseCostAmt -= OriginalAmount
                             ls_EstimatedCost -= OriginalAmount
-                            ls_TotalExpenseBillAmt -= OriginalAmount
-                            ls_TotalAmountBillable -= OriginalAmount
+                            ls_TotalExpenseBillAmt -= OriginalChgAmt
+                            ls_TotalAmountBillable -= OriginalChgAmt
                     End Select
                 End If
 
