@@ -200,7 +200,7 @@ Namespace BQWS_Payments
                 Adapter = New OleDbDataAdapter(Query, m_OledbConnection)
                 'Create the command Builder to update back to database
                 Builder = New OleDbCommandBuilder(Adapter)
-                DataAdaptr.Fill(Data_Set, "TransactionArchive")
+                Adapter.Fill(Data_Set, "TransactionArchive")
 
                 Dim temprow As DataRow
                 For lngCount = 0 To Data_Set.Tables("TransactionTable").Rows.Count - 1
@@ -221,7 +221,7 @@ Namespace BQWS_Payments
                 Adapter = New OleDbDataAdapter(Query, m_OledbConnection)
                 'Create the command Builder to update back to database
                 Builder = New OleDbCommandBuilder(Adapter)
-                DataAdaptr.Fill(Data_Set, "PaymentArchive")
+                Adapter.Fill(Data_Set, "PaymentArchive")
 
                 Dim temprow1 As DataRow
                 For lngCount = 0 To Data_Set.Tables("Payment").Rows.Count - 1
@@ -292,8 +292,8 @@ Namespace BQWS_Payments
                 dr_TransactionTable("IncomeAccountID") = m_IncomeAccount
 
                 Try
-                    dr_TransactionTable("ReferenceNum") = gf_ExecuteQueryScalar("SELECT MAX(ReferenceNum) FROM TransactionTable WHERE TransactionInvNum = '" & m_InvoiceNo & "';", HttpContext.Current.Session("cnGlobal"))
-                    dr_TransactionTable("RFNumber") = gf_ExecuteQueryScalar("SELECT MAX(RFNumber) FROM TransactionTable WHERE TransactionInvNum = '" & m_InvoiceNo & "';", HttpContext.Current.Session("cnGlobal"))
+                    dr_TransactionTable("ReferenceNum") = gf_ExecuteQueryScalar("SELECT MAX(ReferenceNum) FROM TransactionTable WHERE TransactionInvNum = '" & EscapeQuotes(m_InvoiceNo) & "';", HttpContext.Current.Session("cnGlobal"))
+                    dr_TransactionTable("RFNumber") = gf_ExecuteQueryScalar("SELECT MAX(RFNumber) FROM TransactionTable WHERE TransactionInvNum = '" & EscapeQuotes(m_InvoiceNo) & "';", HttpContext.Current.Session("cnGlobal"))
                 Catch ex As Exception
                     gp_LogExceptionHandler(ex)
                 End Try
@@ -848,7 +848,11 @@ Namespace BQWS_Payments
 
                     ntot += pInvRetainerAmtApplied
 
-                    aPercentage = CDbl((ptot - AppliedtotPAidinrow) / (ntot - AppliedtotPAidinrow))
+                    If ntot - AppliedtotPAidinrow = 0 Then
+                        aPercentage = 1.0
+                    Else
+                        aPercentage = CDbl((ptot - AppliedtotPAidinrow) / (ntot - AppliedtotPAidinrow))
+                    End If
 
                     For i = 0 To fdt_Paydetails.Rows.Count - 1
                         If fdt_Paydetails.Rows(i)("Inv #") <> pInvNo Then
@@ -1003,8 +1007,9 @@ Namespace BQWS_Payments
 
                 obj_BL_Payment = New BL_Payments(HttpContext.Current.Session("cnGlobal"), False)
                 'Project ID Code
+                obj_BL_Payment.ProjectID = m_ProjectID
                 retainerPaid = obj_BL_Payment.ProjectRetainerPaid
-                m_Query = "SELECT * FROM Project WHERE ProjectID = '" & m_ProjectID & "';"
+                m_Query = "SELECT * FROM Project WHERE ProjectID = '" & EscapeQuotes(m_ProjectID) & "';"
                 myAdapter = New OleDbDataAdapter(m_Query, m_OledbConnection)
                 cb_Transaction = New OleDbCommandBuilder(myAdapter)
 
@@ -1189,8 +1194,8 @@ Namespace BQWS_Payments
             Dim stb As New StringBuilder
             'Update All Previous payment records with PayID
             '---------------------------------------------------------------------------
-            stb.Append("UPDATE TransactionTable SET TransactionInvSendBillFlag='B' WHERE TransactionInvNum='" & m_InvoiceNo & "' ")
-            stb.Append("AND TransactionTable.ProjectID='" & m_ProjectID & "' AND PayID IS NULL;")
+            stb.Append("UPDATE TransactionTable SET TransactionInvSendBillFlag='B' WHERE TransactionInvNum='" & EscapeQuotes(m_InvoiceNo) & "' ")
+            stb.Append("AND TransactionTable.ProjectID='" & EscapeQuotes(m_ProjectID) & "' AND PayID IS NULL;")
             '---------------------------------------------------------------------------
             gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), stb.ToString)
             stb = Nothing
