@@ -56,7 +56,7 @@ Partial Public Class Payment
             If (Session("PreviousPayments") Is Nothing) = False Then
                 lds_PreviousPayments = CType(Session("PreviousPayments"), DataTable)
             End If
-            ls_SQLString = "SELECT ProjectID,TransactionInvNum,ARAccountID,CurrentMultiplier,InvoiceDate,CurrencyDataFormat,isLateFeeInvoice,TransactionPayAmtApplied,TransactionInvBillAmt,RetainageAmount FROM TransactionTable WHERE PayID='" & Replace(CStr(Session("PrevPayID")), "'", "''") & "';"
+            ls_SQLString = "SELECT ProjectID,TransactionInvNum,ARAccountID,CurrentMultiplier,InvoiceDate,CurrencyDataFormat,isLateFeeInvoice,TransactionPayAmtApplied,TransactionInvBillAmt,RetainageAmount FROM TransactionTable WHERE PayID = " & If(UCase(Session.Item("gs_DataProvider")) = "JET", " {guid {" & Replace(CStr(Session("PrevPayID")), "'", "''") & "}}", "'" & Replace(CStr(Session("PrevPayID")), "'", "''") & "'") & ";"
             lds_NSFClientInvoices = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), ls_SQLString, True) 'need to compare w/ current invoices for remaining balance to void
             If (lds_NSFClientInvoices Is Nothing) = False AndAlso lds_NSFClientInvoices.Rows.Count > 0 Then
                 ' fi_TotRows is Int16, so more than 32767 rows throws OverflowException here; the
@@ -117,7 +117,9 @@ Partial Public Class Payment
             ' braced string. No rows leaves mskpayAmt at "0".
             lds_Invoices = gf_GetDataTable2(CType(Session.Item("cnGlobal"), OleDbConnection), "Select TransactionPayAmtApplied,TransactionInvNum FROM TransactionTable WHERE PayID = " & If(UCase(Session.Item("gs_DataProvider")) = "JET", " {guid {" & Replace(PreviouspayID, "'", "''") & "}}", " '{" & Replace(PreviouspayID, "'", "''") & "}'") & ";", True)
             For li_Row = 0 To lds_Invoices.Rows.Count - 1
-                ls_PreviousPayAmt = ls_PreviousPayAmt + lds_Invoices.Rows(li_Row)("TransactionPayAmtApplied")
+                If Not lds_Invoices.Rows(li_Row).IsNull("TransactionPayAmtApplied") Then
+                    ls_PreviousPayAmt = ls_PreviousPayAmt + lds_Invoices.Rows(li_Row)("TransactionPayAmtApplied")
+                End If
             Next
             mskpayAmt = ls_PreviousPayAmt.ToString
 
@@ -128,6 +130,9 @@ Partial Public Class Payment
                 ' twice within one request.
                 If fb_SaveNFSEntry = False Then
                     fp_SaveNSFEntry()
+                    If fb_SaveNFSEntry = False Then
+                        Exit Sub
+                    End If
                 End If
                 If ViewState("ls_BankAccountID") <> "" AndAlso fb_SaveEFTCheck = False Then
 
@@ -166,8 +171,8 @@ Partial Public Class Payment
             hdnParamsBC.Value = ""
             Page.ClientScript.RegisterClientScriptBlock(GetType(Payment), "Alert Message", "<script language=Javascript>gf_DisplayUpdateAddMessage('NSF Entry Saved Successfully.','MID') ; </script>")
         Catch ex As Exception
-            ' fp_SaveNSFEntry logs its own exceptions, so a failure inside it does not stop the
-            ' later steps or the success message.
+            ' fp_SaveNSFEntry logs its own exceptions; the later steps and the success message
+            ' run only when it completed.
             gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
