@@ -245,9 +245,9 @@ Partial Public Class Payment
         Finally
             fb_SaveManualInvoice = True
             lo_Command.Dispose()
-            lo_SubCmd.Dispose()
+            If lo_SubCmd IsNot Nothing Then lo_SubCmd.Dispose()
             lo_SubDA.Dispose()
-            lo_BankCmd.Dispose()
+            If lo_BankCmd IsNot Nothing Then lo_BankCmd.Dispose()
             lo_BankDa.Dispose()
             lo_Row = Nothing
         End Try
@@ -286,10 +286,10 @@ Partial Public Class Payment
                 ls_Address(0) = lo_Dt.Rows(0)("Company") & "" 'Ticket #3443
                 If lb_Edit = False Then
                     ls_Address(1) = lo_Dt.Rows(0)("FName") & ""
-                    ' The middle initial plus a period replaces the separating space. Without one,
+                    ' The middle initial plus a period sits between single spaces. Without one,
                     ' FName "Ann" and LName "Lee" give "Ann Lee".
                     If (Not (lo_Dt.Rows(0)("MI") Is System.DBNull.Value Or lo_Dt.Rows(0)("MI") & "" = "")) Then
-                        ls_Address(1) += lo_Dt.Rows(0)("MI") & "."
+                        ls_Address(1) += " " & lo_Dt.Rows(0)("MI") & ". "
                     Else
                         ls_Address(1) &= " " 'Ticket #3443
                     End If
