@@ -208,8 +208,22 @@ Partial Public Class Payment
             dsCurrentAPTransDetail.Tables("TransactionDetails").Rows.Add(drw)
 
             ' The header is written before the details, which carry its APTransactionID.
-            dadCurrentAPTransaction.Update(dsCurrentAPTransaction, "TransactionTable")
-            dadCurrentAPTransDetail.Update(dsCurrentAPTransDetail, "TransactionDetails")
+            Dim cnJournal As OleDbConnection = CType(Session("cnGlobal"), OleDbConnection)
+            Dim bOpenedHere As Boolean = (cnJournal.State <> ConnectionState.Open)
+            If bOpenedHere Then cnJournal.Open()
+            Dim trnJournal As OleDbTransaction = cnJournal.BeginTransaction()
+            Try
+                dadCurrentAPTransaction.InsertCommand.Transaction = trnJournal
+                dadCurrentAPTransDetail.InsertCommand.Transaction = trnJournal
+                dadCurrentAPTransaction.Update(dsCurrentAPTransaction, "TransactionTable")
+                dadCurrentAPTransDetail.Update(dsCurrentAPTransDetail, "TransactionDetails")
+                trnJournal.Commit()
+            Catch
+                trnJournal.Rollback()
+                Throw
+            Finally
+                If bOpenedHere Then cnJournal.Close()
+            End Try
         Catch ex As Exception
             ' Errors are only logged and not rethrown, so the caller cannot tell whether the entry
             ' was saved.
