@@ -58,7 +58,7 @@ Partial Public Class Payment
         End If
         'Add the global values in the javascript object of client
         mdlWebUI.gp_AddGlobalClientVar(Me.Page)
-        Response.Write("<script language=javascript>var Client_CustomLabel = '" & Session("Client_CustomLabel") & "'; var gs_Project_CusLabels='" & Session("gs_Project_CusLabels_0") & "'; var gs_Check_CusLabels='" + Session("CMainCheck") + "';</script>")
+        Response.Write("<script language=javascript>var Client_CustomLabel = '" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Session("Client_CustomLabel"))) & "'; var gs_Project_CusLabels='" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Session("gs_Project_CusLabels_0"))) & "'; var gs_Check_CusLabels='" & System.Web.HttpUtility.JavaScriptStringEncode(CStr(Session("CMainCheck"))) & "';</script>")
         ' Must run before the postback branch below, which passes fdt_PayDetails to
         ' RevertPaymentDisbursements.
         fp_CreateDataTableForDetails()
@@ -197,7 +197,7 @@ Partial Public Class Payment
             ' value and throws when no item matches.
             Dim ldt_Data As DataRowCollection = mdlGProc.gf_GetDataRows("SELECT AccountID FROM AccountList al WHERE al.AccountID = '6115' AND al.IsInActive = 0;")
             If Not ldt_Data Is Nothing Then
-                If ldt_Data.Count > 0 And ldt_Data(0)(0) Is DBNull.Value AndAlso Not String.IsNullOrEmpty(CStr(Session("cDefaultExpenseAccount"))) Then
+                If ldt_Data.Count = 0 OrElse (ldt_Data(0)(0) Is DBNull.Value AndAlso Not String.IsNullOrEmpty(CStr(Session("cDefaultExpenseAccount")))) Then
                     ddExpenseAccount.Text = Session("cDefaultExpenseAccount")
                 Else
                     ddExpenseAccount.Text = ldt_Data(0)(0)
