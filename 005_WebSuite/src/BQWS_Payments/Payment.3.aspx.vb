@@ -407,7 +407,7 @@ Partial Public Class Payment
         ' An unreadable payment date is replaced with today before saving.
         If Not IsDate(txtPaymentDate.Text) Then
             txtPaymentDate.Text = Today
-            gf_ConvertDateToString(Today.Day, Today.Month, Today.Year)
+            txtPaymentDate.Text = gf_ConvertDateToString(Today.Day, Today.Month, Today.Year)
         End If
 
         ' Credit card payments cannot be saved when position 8 of the security flags is "0".
