@@ -120,7 +120,7 @@ Namespace BQWS_Payments
             Dim AType As String
             Dim amount, paid, OldAmqtApp, amtApp As Double
             ' Exceptions from the cell conversions or the data-layer calls are caught and
-            ' discarded, leaving the details as they were at the point of failure.
+            ' logged, leaving the details as they were at the point of failure.
             Try
                 If (CType(e.Item.FindControl("chkSelInv"), CheckBox)).Checked Then
 
@@ -183,7 +183,7 @@ Namespace BQWS_Payments
                 End If
 
             Catch ex As Exception
-
+                gp_LogExceptionHandler(ex, False, "")
             End Try
         End Sub
 
