@@ -98,6 +98,7 @@ Partial Public Class Payment
             ' Transactions are written before the payment row, each by its own Update. Rows
             ' inserted before a failing Update remain.
             Adapter.Update(LDS_Temp, "TransactionTable")
+            Me.ViewState("dt_TransactionTable") = CType(Me.ViewState("dt_TransactionTable"), DataTable).Clone()
             ' Clears the rows only; the same DataSet is reused for the Payment table.
             LDS_Temp.Clear()
 
@@ -112,7 +113,7 @@ Partial Public Class Payment
             Adapter.Update(LDS_Temp, "Payment")
 
             ' Clearing the flag and the saved tables makes the restore run once. On an exception
-            ' they stay set, so a later call repeats it.
+            ' they stay set, so a later call repeats what was not yet written.
             Me.ViewState("fb_IsInEditMode") = False
             Me.ViewState("dt_PaymentTable") = Nothing
             Me.ViewState("dt_TransactionTable") = Nothing
@@ -159,10 +160,10 @@ Partial Public Class Payment
         ' Replace does not rescan its own output, so "|||" becomes "|1||" after one pass and
         ' "|1|1|" after two. Repeating it turns every empty field into a 1.
         lsSecString = lsSecString.Replace("||", "|1|").Replace("||", "|1|").Replace("||", "|1|") 'Replace || with |1|
-        ' Pads to 22 characters, which is eleven "x|" pairs, one per flag. For example, "0|1|"
+        ' Pads to at least 22 characters, which is eleven "x|" pairs, one per flag. For example, "0|1|"
         ' gets nine more "1|" pairs, so the flags it leaves out read as granted.
         If lsSecString.Length <= 22 Then
-            While lsSecString.Length <> 22
+            While lsSecString.Length < 22
                 lsSecString += "1|"
             End While
 
