@@ -234,8 +234,10 @@ Partial Public Class Payment
 
     Private Sub gridPreviousPayments_SortCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridSortCommandEventArgs) Handles gridPreviousPayments.SortCommand
         If Not Session("PreviousPayments") Is Nothing Then
-            ' Every sort click flips the direction, even when the column changes. The first click
-            ' after start turns False into True, which sorts ascending.
+            ' Every sort click flips the user's saved direction, even when the column changes. With
+            ' none saved, the first click turns False into True, which sorts ascending.
+            Dim ls_SortOrder As String = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "Payments_SortOrder", "", True, UCase(Session("gs_UserID")), False)
+            If ls_SortOrder <> "" Then fp_toggle = CBool(ls_SortOrder)
             fp_toggle = Not fp_toggle
 
 

@@ -24,10 +24,10 @@ Namespace BQWS_Payments
 
 
         ''' <summary>
-        ''' Shared, so the application holds one sort-direction value for all pages and users. It is
+        ''' Held per page instance, so each request has its own sort-direction value. It is
         ''' reloaded from the user's saved setting before each sorted bind.
         ''' </summary>
-        Private Shared fp_toggle As Boolean
+        Private fp_toggle As Boolean
 
 #Region "Methods"
         ''' <summary>
@@ -165,7 +165,7 @@ Namespace BQWS_Payments
                 ' DataGrid raises an HttpException when CurrentPageIndex is past the last page,
                 ' for example when a narrower filter leaves fewer pages. In that case the grid
                 ' rebinds from the first page with the table already retrieved.
-                If (TypeOf ex Is HttpException) AndAlso grdApplyPayments.CurrentPageIndex = grdApplyPayments.PageCount Then
+                If (TypeOf ex Is HttpException) AndAlso grdApplyPayments.CurrentPageIndex >= grdApplyPayments.PageCount Then
                     grdApplyPayments.CurrentPageIndex = 0
                     grdApplyPayments.DataSource = dt
                     grdApplyPayments.DataBind()
