@@ -161,7 +161,7 @@ Partial Public Class Payment
                         ClientScript.RegisterStartupScript(Me.GetType(), "script", lStrScript, True)
 
                     End If
-                    Me.Page.ClientScript.RegisterClientScriptBlock(GetType(Payment), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Retainer recorded successfully','MID');if(document.getElementById(chkApplyRet) != undefined) {document.getElementById('chkApplyRet').checked=false;}</script>")
+                    Me.Page.ClientScript.RegisterClientScriptBlock(GetType(Payment), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Retainer recorded successfully','MID');if(document.getElementById('chkApplyRet') != undefined) {document.getElementById('chkApplyRet').checked=false;}</script>")
                     lf_Result = True
                     WriteToEventLogFile(Session("gs_UserID").ToString(), "Payment", "New", txtInv_ClientID.Text.Trim + ":" + txtProjectID.Text.Trim)
                 End If
@@ -186,7 +186,7 @@ Partial Public Class Payment
                         Obj_DL_Payment.ProjectID = txtProjectID.Text.Trim()
                     End If
 
-                    If Obj_DL_Payment.SaveRetainerTransactionTable(False) Then
+                    If lf_Result AndAlso Obj_DL_Payment.SaveRetainerTransactionTable(False) Then
                         Me.Page.ClientScript.RegisterStartupScript(GetType(Payment), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('Payment','Payment recorded successfully with unused amount as retainer payment.'); </script>")
                         lf_Result = True
                         WriteToEventLogFile(Session("gs_UserID").ToString(), "Payment", "New", txtInv_ClientID.Text.Trim + ":" + txtProjectID.Text.Trim)
@@ -410,7 +410,7 @@ Partial Public Class Payment
                 ls_Subject = ls_MailID & "" & vbTab & vbTab
                 ' Amount is formatted with the session's decimal places, e.g. "1234.5" with 2
                 ' places gives "$1,234.50" under en-US culture.
-                ls_Subject = ls_Subject & " Thank you for your retainer payment. " & vbTab & " Thank you for your retainer payment of " & FormatCurrency(txtAmount.Text, CInt(System.Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))) & "."
+                ls_Subject = ls_Subject & " Thank you for your retainer payment. " & vbTab & " Thank you for your retainer payment of " & FormatCurrency(gf_ConvertUSNumToGlobalDecimal(txtAmount.Text), CInt(System.Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))) & "."
             Case False
                 ls_Reportname = Session("ReportsPath") & "Payment\Invoice Payment Details.rpl"
                 ls_Subject = ls_MailID & "" & vbTab & vbTab
