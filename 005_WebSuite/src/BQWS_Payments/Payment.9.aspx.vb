@@ -132,6 +132,8 @@ Partial Public Class Payment
             Page.ClientScript.RegisterClientScriptBlock(GetType(Payment), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Payment recorded successfully.','MID'); </script>")
 
             _rtnstatus = True
+        Else
+            _rtnstatus = False
         End If
 
 
