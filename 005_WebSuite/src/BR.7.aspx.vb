@@ -46,14 +46,6 @@ Partial Public Class br
             ViewState(DirectCast(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).ClientID) = DirectCast(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).Text
         End If
 
-        ' These recalculations read the text as entered; the formatting and currency conversion
-        ' below change it only afterwards.
-        hdnPercentageChanged.Value = True
-        fp_ReFillPercentCompleteArray()
-        fp_UpdateRowTotals(iRow, "PercentComplete", False)
-        fp_UpdateRowTotals(iRow, "AmtNextDue", False)
-        fp_UpdateGridTotals()
-
         'assign contract value to local variable
         sContractValue = mdlWebUI.gp_GetCellText(gridBR.Rows(iRow), "ContractAmount")
 
@@ -64,7 +56,7 @@ Partial Public Class br
             ' A currency entry becomes a share of the contract, so $5,000 against a contract of
             ' 20,000 gives 25. A contract of zero or less gives 0 and avoids dividing by zero.
             If dblContractValue > 0 Then
-                CType(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).Text = FormatNumber((gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).Text.Replace(System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol, ""))) / dblContractValue * 100, gs_BQNumberFormatInfo.NumberDecimalDigits)
+                CType(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).Text = FormatNumber((gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).Text.Replace(mdlGProc.gs_decCurrSym, ""))) / dblContractValue * 100, gs_BQNumberFormatInfo.NumberDecimalDigits)
             Else
                 CType(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).Text = 0
             End If
@@ -77,6 +69,14 @@ Partial Public Class br
                 CType(gridBR.Rows(iRow).FindControl("txtPercentComplete"), TextBox).Text = 0
             End If
         End If
+
+        ' These recalculations run after the formatting and currency conversion above, so they
+        ' read the converted percentage.
+        hdnPercentageChanged.Value = True
+        fp_ReFillPercentCompleteArray()
+        fp_UpdateRowTotals(iRow, "PercentComplete", False)
+        fp_UpdateRowTotals(iRow, "AmtNextDue", False)
+        fp_UpdateGridTotals()
     End Sub
 
     Protected Sub txtDiscount_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
