@@ -184,7 +184,7 @@ Partial Public Class br
         If Not IsNumeric(fs_RowDiscount) Then
             fs_RowDiscount = 0
         End If
-        If Not IsNumeric(fs_RowRetainer) Then
+        If Not IsNumeric(fs_RowRetainer) AndAlso Not (colChanged.ToUpper = "RETAINER" AndAlso (fs_RowRetainer & "").Trim.EndsWith("%")) Then
             fs_RowRetainer = 0
         End If
         If Not IsNumeric(fs_NextDue) Then
@@ -247,7 +247,7 @@ Partial Public Class br
                 gridBR.Rows(rowNumber).Cells(40).Text = FormatCurrency(fs_WUDTemp, Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))
 
                 strExpense = ""
-                strExpense = "SELECT ExpPartofContract FROM Project WHERE  ProjectID='" & Replace(fs_ProjectID, "'", "''") & "';"
+                strExpense = "SELECT ExpPartofContract FROM Project WHERE  ProjectID='" & Replace(Server.HtmlDecode(fs_ProjectID).ToString, "'", "''") & "';"
                 boolExpPartofContract = False
                 boolExpPartofContract = CBool(mdlGDataAccess.gf_ExecuteQueryScalar(strExpense, CType(Session("cnGlobal"), OleDbConnection)))
 
@@ -290,7 +290,7 @@ Partial Public Class br
                 CType(gridBR.Rows(rowNumber).FindControl("txtRetainer"), TextBox).Text = FormatCurrency(fs_RowRetainer, Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))
                 CType(gridBR.Rows(rowNumber).FindControl("txtDiscount"), TextBox).Text = FormatCurrency(fs_RowDiscount, Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))
 
-                sqlStatement = "SELECT RetainagePercent FROM Project WHERE ProjectID = '" & Replace(fs_ProjectID, "'", "''") & "'"
+                sqlStatement = "SELECT RetainagePercent FROM Project WHERE ProjectID = '" & Replace(Server.HtmlDecode(fs_ProjectID).ToString, "'", "''") & "'"
                 fs_RetainagePercent = mdlGDataAccess.gf_ExecuteQueryScalar(sqlStatement, CType(Session("cnGlobal"), OleDbConnection))
                 If fs_RetainagePercent = "" Then
                     fs_RetainagePercent = "0"
@@ -514,14 +514,14 @@ Partial Public Class br
 
                     fs_DueTemp = CDec(fs_DueTemp) - CDec(fs_RowDiscount) - CDec(fs_RowRetainer)
 
-                    fs_ActualAmt = CDbl(fs_RowServiceAmt) - CDbl(fs_FixedFeeAmt)
+                    fs_ActualAmt = HttpUtility.HtmlDecode(gridBR.Rows(rowNumber).Cells(mdlWebUI.gp_GetCellIndex(gridBR, "AmtBillable")).Text)
 
                     fs_fixedFee(rowNumber) = fs_FixedFeeAmt
                     fs_ServiceAmt(rowNumber) = fs_RowServiceAmt
                     fs_ActualServiceAmt(rowNumber) = CDbl(fs_ActualAmt)
                     fs_ExtraAmount(rowNumber) = CDbl(ExtraAmount)
 
-                    fs_DueTemp = CDec(fs_DueTemp) - CDec(fs_Retainer(rowNumber)) - CDec(fs_Discount(rowNumber)) + CDec(fs_fixedFee(rowNumber))
+                    fs_DueTemp = CDec(fs_DueTemp) + CDec(fs_fixedFee(rowNumber))
 
                     If Not fs_ActualServiceAmt(rowNumber) Is Nothing Then
                         If ViewState("skipWUDXtraTE") = True Then
@@ -545,7 +545,7 @@ Partial Public Class br
                     If fs_DueTemp <> "" Then
                         If CDec(fs_DueTemp) >= 0 Then
                             CType(gridBR.Rows(rowNumber).FindControl("txtAmtNextDue"), TextBox).Text = FormatCurrency(fs_DueTemp, Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))
-                            gridBR.Rows(rowNumber).Cells(mdlWebUI.GetIndexByHeaderText(gridBR, "OriginalNetBill")).Text = FormatCurrency(mdlGProc.gf_ConvertUSNumToGlobalDecimal(mdlGProc.gf_ConvertNumToUSDecimal(fs_NextDue)), Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))
+                            gridBR.Rows(rowNumber).Cells(mdlWebUI.GetIndexByHeaderText(gridBR, "OriginalNetBill")).Text = FormatCurrency(mdlGProc.gf_ConvertUSNumToGlobalDecimal(mdlGProc.gf_ConvertNumToUSDecimal(fs_DueTemp)), Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))
                         End If
                     End If
                 End If
@@ -622,7 +622,7 @@ Partial Public Class br
                     CType(gridBR.Rows(rowNumber).FindControl("hdnWUDGrid"), HiddenField).Value = fs_WUD(rowNumber)
                 End If
 
-                sqlStatement = "SELECT RetainagePercent FROM Project WHERE ProjectID = '" & Replace(fs_ProjectID, "'", "''") & "'"
+                sqlStatement = "SELECT RetainagePercent FROM Project WHERE ProjectID = '" & Replace(Server.HtmlDecode(fs_ProjectID).ToString, "'", "''") & "'"
                 fs_RetainagePercent = mdlGDataAccess.gf_ExecuteQueryScalar(sqlStatement, CType(Session("cnGlobal"), OleDbConnection))
                 If fs_RetainagePercent = "" Then
                     fs_RetainagePercent = "0"
