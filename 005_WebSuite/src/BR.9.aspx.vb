@@ -277,7 +277,7 @@ Partial Public Class br
         ' Without update permission the journal link is kept, but its click is cancelled.
         If Session("AllowUpdate_BR") = True Then
           CType(e.Row.FindControl("lnkProjJournal"), LinkButton).Attributes.Add("onclick", _
-                                "javascript:var Nwnd= window.open('../Project/ProjectJournal.aspx?jProjectID=" & e.Row.Cells(2).Text & "&jLinkID=" & e.Row.Cells(32).Text & "{}&JType=1','ProjectJournal','status=0,top=200,left=50,toolbar=0,width=960,height=400,scrollbars=0,resizable=0');Nwnd.focus();return false;")
+                                "javascript:var Nwnd= window.open('../Project/ProjectJournal.aspx?jProjectID=" & e.Row.Cells(2).Text & "&jLinkID=" & e.Row.Cells(32).Text & "&JType=1','ProjectJournal','status=0,top=200,left=50,toolbar=0,width=960,height=400,scrollbars=0,resizable=0');Nwnd.focus();return false;")
 
         Else
           CType(e.Row.FindControl("lnkProjJournal"), LinkButton).Attributes.Add("onclick", "javascript:return false;")
@@ -290,7 +290,7 @@ Partial Public Class br
         ' Joint invoicing checks get cell 30's decoded text and the row index.
         CType(e.Row.FindControl("txtGrp"), TextBox).Attributes.Add( _
               "onblur", "javascript:ValidateJointInvoicing(this,'" & _
-              Server.HtmlDecode(e.Row.Cells(30).Text) & "','" & e.Row.RowIndex & "');")
+              HttpUtility.JavaScriptStringEncode(Server.HtmlDecode(e.Row.Cells(30).Text)) & "','" & e.Row.RowIndex & "');")
 
         'Back up the orginal/current value in expenses textbox before user modifies value!!!!!
         CType(e.Row.FindControl("txtExpenses"), TextBox).Attributes.Add("onfocus", "javascript:SaveOriginalAmount(this," & "'" & _
