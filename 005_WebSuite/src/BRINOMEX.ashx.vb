@@ -88,7 +88,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
         sSQL = ""
         Dim objResult As Object
 
-        ' Any failure is swallowed, leaving the ByRef values as far as they got.
+        ' Any failure is logged, not rethrown, leaving the ByRef values as far as they got.
         Try
 
             sSQL = "SELECT ACRateSwitch FROM Project WHERE ProjectID='" & Replace(pProjectID, "'", "''") & "'"
@@ -106,7 +106,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
                 rdoTmp = gf_ExecuteReader(sSQL, System.Web.HttpContext.Current.Session("cnGlobal"))
 
 
-                ' No activity row leaves pRate as passed in. A null rate throws and is swallowed
+                ' No activity row leaves pRate as passed in. A null rate throws and is logged
                 ' by the Catch.
                 If rdoTmp.Read Then
 
@@ -119,10 +119,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
                 End If
 
                 Call gp_CloseReader(rdoTmp)
-                ' Return skips the billable and tax lookup below, so pACBillable and the taxes
-                ' keep the caller's values when the project uses activity rates. Finally still
-                ' closes the reader.
-                Return
+                ' The billable and tax lookup below runs for activity rates as well.
 
             Else
                 ' Load the time rate from employee settings.
@@ -163,7 +160,7 @@ Partial Public Class BRINOMEXAjax : Implements IHttpHandler, IRequiresSessionSta
             Call gp_CloseReader(rdoTmp)
 
         Catch ex As Exception
-
+            Call gp_LogExceptionHandler(ex, False, "")
         Finally
             gp_CloseReader(rdoTmp)
         End Try
