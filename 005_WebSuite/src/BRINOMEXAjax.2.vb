@@ -170,7 +170,7 @@ Partial Public Class BRINOMEXAjax
                 ajaxDP.EmployeeManagerSecurity = context.Session("gi_TEAllow_RUD_EmpMNGR")
                 ajaxDP.ProjectManagerSecurity = context.Session("gi_TEAllow_RUD_ProjMgrOnly")
                 context.Session("TcSTEmployeeTableAJAX") = ajaxDP.GetDataTable(BQENUMS.BQWS_TableName.Employees, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, "", 999, True)
-                context.Session("TcSTEmpVenTableAJAX") = ajaxDP.GetDataTable(BQENUMS.BQWS_TableName.Vendors, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, "", 999, True)
+                context.Session("TcSTEmpVenTableAJAX") = ajaxDP.GetDataTable(BQENUMS.BQWS_TableName.EmpVen, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, "", 999, True)
                 ajaxDP.ProjectFieldNames = "ProjectID + ' |. ' + ProjectName"
                 context.Session("TcSTProjectTableAJAX") = ajaxDP.GetDataTable(BQENUMS.BQWS_TableName.Projects, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.SimpleTimeCardPage, "", 999, True)
                 ajaxDP.ProjectFieldNames = "ProjectName + ' |. ' + ProjectID"
