@@ -146,7 +146,7 @@ Partial Public Class BRINOMEXAjax : Implements System.Web.IHttpHandler, System.W
                 DS.ProjectManagerSecurity = context.Session("gi_TEAllow_RUD_ProjMgrOnly")
                 ' The simple time card loads lists only and writes no response.
                 context.Session("TcSTEmployeeTableAJAX") = DS.GetDataTable(BQENUMS.BQWS_TableName.Employees, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, , 999)
-                context.Session("TcSTEmpVenTableAJAX") = DS.GetDataTable(BQENUMS.BQWS_TableName.Vendors, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, , 999)
+                context.Session("TcSTEmpVenTableAJAX") = DS.GetDataTable(BQENUMS.BQWS_TableName.EmpVen, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.None, , 999)
                 ' The display expression is set before each project table is built: ID first for
                 ' the main list, then name first for the by-name list. DS keeps the name-first
                 ' expression afterwards.
