@@ -225,7 +225,7 @@ Partial Public Class BRINOMEXAjax
         ElseIf operation.ToUpper = "UPDATENAME_EXPENSE_ACCOUNT_SESSIONS" Then
             Dim AccID As String = context.Request.QueryString("AccountID")
             Dim FilterOption As String = context.Request.QueryString("FilterOption")
-            fp_UpdateExpenseAccountSession(AccID, -1, False, CInt(IIf(FilterOption <> "", CInt(FilterOption), 0)))
+            fp_UpdateExpenseAccountSession(AccID, -1, False, CInt(If(FilterOption <> "", CInt(FilterOption), 0)))
         ElseIf operation.ToUpper = "GETOTRATES" Then
             GetOTRatesFromEmp()
         Else
