@@ -199,10 +199,14 @@ Partial Public Class BankRegister
         Dim fsa_ParamFieldName As String() = New String(1) {}
         Dim fsa_ParamFieldValue As String() = New String(1) {}
 
-        ' These hold the From and To dates. CDate throws on empty or unparsable text, and nothing
-        ' in this method catches it.
-        Dim ldt_FrstDayNextMnth As Date = CDate(txtFromDate.Text)
-        Dim ldt_LstDayCurrMnth As Date = CDate(txtToDate.Text)
+        ' These hold the From and To dates. Empty or unparsable text shows a message and nothing
+        ' is printed.
+        Dim ldt_FrstDayNextMnth As Date
+        Dim ldt_LstDayCurrMnth As Date
+        If Not Date.TryParse(txtFromDate.Text, ldt_FrstDayNextMnth) OrElse Not Date.TryParse(txtToDate.Text, ldt_LstDayCurrMnth) Then
+            Alert.Show("Please enter valid From and To dates.", "alert", False, "MID", "Information")
+            Exit Sub
+        End If
 
         If reportName.Contains("Check Details.rpt") Then
             fsa_ParamFieldName(0) = "IsLeftDecrease"
