@@ -52,7 +52,7 @@ Partial Public Class BankRegister
                 Next
 
                 'Return prefix & increment CleanRef by 1
-                Return pOldRef.Replace(strCleanRef, CStr(CInt(CDbl(strCleanRef) + 1)))
+                Return pOldRef.Substring(0, pOldRef.LastIndexOf(strCleanRef, StringComparison.Ordinal)) & CStr(CInt(CDbl(strCleanRef) + 1)) & pOldRef.Substring(pOldRef.LastIndexOf(strCleanRef, StringComparison.Ordinal) + strCleanRef.Length)
 
             End If
         Catch ex As Exception
