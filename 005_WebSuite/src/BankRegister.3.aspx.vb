@@ -56,7 +56,7 @@ Partial Public Class BankRegister
                     dt.Rows.Add(drNew)
                     ' New rows are appended at the end of the table, so the last page is selected
                     ' to show them.
-                    gridBankRegister.CurrentPageIndex = gridBankRegister.PageCount - 1
+                    gridBankRegister.CurrentPageIndex = (dt.Rows.Count - 1) \ gridBankRegister.PageSize
                 End If
 
                 Session("fdt_BankAcctDataSource") = dt
@@ -356,7 +356,7 @@ Partial Public Class BankRegister
             ' Added blur code
             txtAccountID.Attributes.Add("autocomplete", "off")
             txtAccountID.Attributes.Add("onblur", "javascript:hideListbox('lstMatch','" & txtAccountID.ClientID & "')")
-            imgAccountID.Attributes.Add("onclick", "javascript: GetFullList('WC=" + Me.ViewState("BankAccountID") + "&txtBx=WriteCheckBankAccountAP&pfrmOtherRegister=true&ReqObj=0&reqtextbxName" + txtAccountID.ClientID + "=txtAccountID&flts=false','divFullList','" + txtAccountID.ClientID + "', false , '" + CType(e.Item.FindControl("hdnAccountID"), HiddenField).ClientID + "',0 , true,true,'" & CType(e.Item.FindControl("hdnAccountType"), HiddenField).ClientID & "');")
+            imgAccountID.Attributes.Add("onclick", "javascript: GetFullList('WC=" + Me.ViewState("BankAccountID") + "&txtBx=WriteCheckBankAccountAP&pfrmOtherRegister=true&ReqObj=0&reqtextbxName=" + txtAccountID.ClientID + "&flts=false','divFullList','" + txtAccountID.ClientID + "', false , '" + CType(e.Item.FindControl("hdnAccountID"), HiddenField).ClientID + "',0 , true,true,'" & CType(e.Item.FindControl("hdnAccountType"), HiddenField).ClientID & "');")
             ' An empty account and "-split-" have no display name, so the bound text is kept.
             If CType(e.Item.FindControl("hdnAccountID"), HiddenField).Value <> "" AndAlso CType(e.Item.FindControl("hdnAccountID"), HiddenField).Value <> "-split-" Then
                 txtAccountID.Text = GetAccountDisplayName(CType(e.Item.FindControl("hdnAccountID"), HiddenField).Value, False)
@@ -367,6 +367,7 @@ Partial Public Class BankRegister
             ' The balance is carried in ViewState from one bound row to the next, in DataView
             ' order, so it must be seeded before binding. For example, a seed of 1000, a deposit
             ' of 200 and then a payment of 50 show 1200 and then 1150.
+            If e.Item.ItemIndex = 0 Then ViewState("fdRunningBalance") = CDec(ViewState("fdRunningBalance")) + fp_EarlierPagesNet()
             fdRunningBalance = ((ddeposit - dpayment) + ViewState("fdRunningBalance"))
             ViewState("fdRunningBalance") = fdRunningBalance
             CType(e.Item.FindControl("lblBalance"), Label).Text = FormatCurrency(fdRunningBalance, Session("DecimalPlacesForAmounts"))
@@ -391,4 +392,19 @@ Partial Public Class BankRegister
             Call fp_EditTransaction(e.Item)
         End If
     End Sub
+
+    Private Function fp_EarlierPagesNet() As Decimal
+        Dim dv As DataView = TryCast(gridBankRegister.DataSource, DataView)
+        If dv Is Nothing AndAlso TypeOf gridBankRegister.DataSource Is DataTable Then dv = CType(gridBankRegister.DataSource, DataTable).DefaultView
+        If dv Is Nothing Then Return 0
+        Dim dNet As Decimal = 0
+        Dim iEnd As Integer = Math.Min(gridBankRegister.CurrentPageIndex * gridBankRegister.PageSize, dv.Count)
+        For i As Integer = 0 To iEnd - 1
+            Dim sDep As String = dv(i)("Deposit").ToString()
+            Dim sPay As String = dv(i)("Payment").ToString()
+            If sDep <> "" Then dNet += CDec(sDep)
+            If sPay <> "" Then dNet -= CDec(sPay)
+        Next
+        Return dNet
+    End Function
 End Class
