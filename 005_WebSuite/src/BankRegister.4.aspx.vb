@@ -124,7 +124,7 @@ Partial Public Class BankRegister
         End If
 
         lsAccountType = CType(pGridRow.FindControl("hdnAccountType"), HiddenField).Value
-        lo_TransactionType = [Enum].Parse(GetType(mdlAP.TransactionType), gf_CleanedHTMLDecode(pGridRow.Cells(gp_GetCellIndex(gridBankRegister, "Type")).Text))
+        lo_TransactionType = [Enum].Parse(GetType(mdlAP.TransactionType), gf_CleanedHTMLDecode(pGridRow.Cells(gp_GetCellIndex(gridBankRegister, "Type")).Text).Replace(" ", "_"))
         lsAPTransactionID = gf_CleanedHTMLDecode(pGridRow.Cells(gp_GetCellIndex(gridBankRegister, "APTransactionID")).Text)
 
         Session("pAPTransactionID") = Nothing
@@ -235,6 +235,7 @@ Partial Public Class BankRegister
                 'The Below If condition Present so that it checks whether we reiterating the same code of whether it came the first time in case of finding ar or ap account
 
                 If ViewState("AP_AREntryInProcess") IsNot Nothing AndAlso ViewState("AP_AREntryInProcess") = True Then
+                    lsAPTransactionID = gf_CleanedHTMLDecode(rw.Cells(gp_GetCellIndex(gridBankRegister, "APTransactionID")).Text & "")
                 Else
                     lsAPTransactionID = Guid.NewGuid.ToString
                     rw.Cells(gp_GetCellIndex(gridBankRegister, "APTransactionID")).Text = lsAPTransactionID
