@@ -97,6 +97,7 @@ Partial Public Class BankRegister
             fp_InsertEntryInToApTransactionDetailsTable(dr, pGridRow, lo_TransactionType, True)
         Catch ex As Exception
             mdlGProc.gp_LogExceptionHandler(ex, False, "")
+            Throw
         End Try
     End Sub
 
@@ -189,6 +190,7 @@ Partial Public Class BankRegister
 
         Catch ex As Exception
             mdlGProc.gp_LogExceptionHandler(ex, False, "")
+            Throw
         End Try
     End Sub
 
@@ -296,7 +298,10 @@ Partial Public Class BankRegister
 
             lo_TransactionType = mdlAP.gf_CleanTransactionType(mdlGProc.gf_CleanedHTMLDecode(pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "Type")).Text & ""))
             dt_SplitGridDetails = Session("APTransactionDetails")
-            drUpdt = dt_SplitGridDetails.Select("TransactionType = " & CStr(20))
+            drUpdt = dt_SplitGridDetails.Select("TransactionType = " & CStr(20) & " AND APTransactionID='" & pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "APTransactionID")).Text & "'")
+            If drUpdt.Length = 0 Then
+                Exit Sub
+            End If
             drUpdt(0).BeginEdit()
             With drUpdt(0)
                 .Item("TransactionDate") = CType(pGridRow.FindControl("txtTransDate"), TextBox).Text
