@@ -152,10 +152,12 @@ Partial Public Class BankRegister
         ' Rows of type 20 are dropped, null types are kept, and the rest are sorted oldest
         ' LastUpdated first.
         dr = dt.Select("TransactionType <> " & 20 & " OR TransactionType IS NULL ", "LastUpdated ASC")
-        ' CopyToDataTable throws on an empty array, so when nothing matches the input table is
-        ' returned unchanged.
+        ' CopyToDataTable throws on an empty array, so when nothing matches an empty table with
+        ' the same columns is returned.
         If dr.Length > 0 Then
             dt = dr.CopyToDataTable()
+        Else
+            dt = dt.Clone()
         End If
         Return dt
     End Function
