@@ -87,7 +87,8 @@ Partial Public Class BankRegister
 
                         ' For a journal parent entry the first table row is the parent, so the
                         ' split line is written to the next row instead.
-                        If Not IsDBNull(dt_SplitGridDetails.Rows(ChildGridRowIndex)("TransactionType")) AndAlso _
+                        If ChildGridRowIndex < dt_SplitGridDetails.Rows.Count AndAlso _
+                            Not IsDBNull(dt_SplitGridDetails.Rows(ChildGridRowIndex)("TransactionType")) AndAlso _
                             dt_SplitGridDetails.Rows(ChildGridRowIndex)("TransactionType") = TransactionType.JRNL_PARENT_ENTRY Then
                             'In the case of the JRNL_PARENT_ENTRY, the first split row is the parent. If user is adding a line item, make sure its the 2nd row that gets affected
                             ChildGridRowIndex += 1
@@ -382,7 +383,8 @@ Partial Public Class BankRegister
             ' inserted below, so saving twice does not duplicate lines. If the later Update
             ' throws, the error is only logged and the rows deleted here are not restored by
             ' this method.
-            gf_ExecuteQuery(CType(Session("cnGlobal"), OleDb.OleDbConnection), "delete from APTransactionDetails where ApTransactionID= '{" & Replace(pAPTransactionID, "'", "''") & "}'")
+            Dim sqlTransactionID As String = Replace(Replace(pAPTransactionID, "'", "''"), "}", "")
+            gf_ExecuteQuery(CType(Session("cnGlobal"), OleDb.OleDbConnection), "delete from APTransactionDetails where ApTransactionID=" & If(UCase(Session("gs_DataProvider")) = "JET", " {guid {" & sqlTransactionID & "}}", " '{" & sqlTransactionID & "}'"))
 
             If Not dsAP.Tables("APTransaction") Is Nothing Then
                 ' The row must exist when the table does, or indexing the empty result throws.
