@@ -79,6 +79,8 @@ Partial Public Class BankRegister
                     'Set the transaction to be printed by default
                     If lr_CheckDetailsRow(0).Item("CheckNumber") = "To Print" Then
                         lr_CheckDetailsRow(0).Item("PrintStatus") = -1
+                    ElseIf Not IsDBNull(lr_CheckDetailsRow(0).Item("PrintStatus")) AndAlso CInt(lr_CheckDetailsRow(0).Item("PrintStatus")) = -1 Then
+                        lr_CheckDetailsRow(0).Item("PrintStatus") = 0
                     End If
                     'Check date
                     If Not String.IsNullOrEmpty(ldt_TransDate) Then
@@ -188,9 +190,10 @@ Partial Public Class BankRegister
                     End If
                     gf_ExecuteQuery(Session("cnGlobal"), ls_str)
                 Catch ex As Exception
-                    ' A failure in saving the check or linking it is only logged. The deposit
-                    ' cleanup below still runs.
+                    ' A failure in saving the check or linking it is logged. The deposit
+                    ' cleanup below is then skipped.
                     gp_LogExceptionHandler(ex, False, "")
+                    Exit Sub
                 End Try
 
                 'the transaction is a check, so remove any deposit records for it
@@ -249,7 +252,9 @@ Partial Public Class BankRegister
                     ' DepositTotal follows the register amount and is not summed from the split
                     ' lines.
                     lr_DepositRow(0).Item("DepositTotal") = CDec(ls_Amount)
-                    lr_DepositRow(0).Item("CreatedOn") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
+                    If IsDBNull(lr_DepositRow(0).Item("CreatedOn")) Then
+                        lr_DepositRow(0).Item("CreatedOn") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
+                    End If
                     lr_DepositRow(0).Item("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
                     lr_DepositRow(0).Item("LastUpdatedBy") = Session("gs_UserID")
                     'post the changes
@@ -355,7 +360,9 @@ Partial Public Class BankRegister
                             lr_DepositDetail.Item("DepositTransactionID") = lo_Deposit.Item("DepositTransactionID")
                             ' New details take the row's date as typed rather than the header's
                             ' value.
-                            lr_DepositDetail.Item("TransactionDate") = ldt_TransDate
+                            If Not String.IsNullOrEmpty(ldt_TransDate) Then
+                                lr_DepositDetail.Item("TransactionDate") = ldt_TransDate
+                            End If
                             lr_DepositDetail.Item("DepositFromAccountID") = CType(liRow.FindControl("hdnSplitAccountID"), HiddenField).Value
                             lr_DepositDetail.Item("Amount") = System.Math.Abs(CDec(CType(liRow.FindControl("txtAmount"), TextBox).Text))
                             lr_DepositDetail.Item("TransactionMemo") = gf_CleanedHTMLDecode(CType(liRow.FindControl("txtSplitMemo"), TextBox).Text)
@@ -396,9 +403,9 @@ Partial Public Class BankRegister
                 'We do not need to update anything.
             Else
 
-                ' The adapter and DataSet are only loaded here when the page instance has no check
-                ' adapter yet.
-                If daAPCheckDetails Is Nothing Then
+                ' The adapter and DataSet are loaded here when the page instance has no check
+                ' adapter yet or the DataSet holds no CheckDetails table.
+                If daAPCheckDetails Is Nothing OrElse dsAP Is Nothing OrElse Not dsAP.Tables.Contains("CheckDetails") Then
                     'load the Check adapter
                     daAPCheckDetails = Session("daAPCheckDetails")
                     dsAP = New DataSet
@@ -417,16 +424,21 @@ Partial Public Class BankRegister
                     daAPCheckDetails.Update(lr_DepositRow)
                 End If
 
-                ' The deposit adapter is only loaded when the page instance has none yet.
-                If daAPDeposit Is Nothing Then
+                ' The deposit adapter is loaded when the page instance has none yet or the
+                ' DataSet holds no Deposit table.
+                If daAPDeposit Is Nothing OrElse dsAP Is Nothing OrElse Not dsAP.Tables.Contains("Deposit") Then
                     'load the Deposit adapter
                     daAPDeposit = Session("daAPDeposit")
                     dsAP = New DataSet
                     daAPDeposit.Fill(dsAP, "Deposit")
                 End If
+                Dim ll_SelectDeposit As String = "SELECT * FROM Deposit WHERE APTransactionID=" & If(Strings.UCase(Session("gs_DataProvider")) = "JET", " {guid {" & ls_APTransactionID & "}}", " '{" & ls_APTransactionID & "}'") & ";"
+                daAPDeposit.SelectCommand.CommandText = ll_SelectDeposit
+                dsAP.Tables("Deposit").Clear()
+                daAPDeposit.Fill(dsAP, "Deposit")
 
-                ' The Deposit table is not refilled with a narrowed query. The search covers
-                ' whatever rows are already in dsAP.
+                ' The Deposit table is refilled with a narrowed query, so the search covers
+                ' only this transaction's rows.
                 lr_DepositRow = dsAP.Tables("Deposit").Select("APTransactionID='" & ls_APTransactionID & "'")
                 If lr_DepositRow.Length > 0 Then
                     ' Detail lines are deleted before the header, in the same order as in the
