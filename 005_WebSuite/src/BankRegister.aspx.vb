@@ -215,6 +215,13 @@ Partial Class BankRegister
 
         Catch Ex As Exception
             gp_LogExceptionHandler(Ex, False, "")
+            If Session("gb_SecurityOn") = True Then
+                Session("AllowRead_BAR") = False
+                Session("AllowAddNew_BAR") = False
+                Session("AllowUpdate_BAR") = False
+                Session("AllowDelete_BAR") = False
+                Session("AllowViewDetails_BAR") = False
+            End If
         End Try
     End Sub
 
