@@ -220,10 +220,10 @@ Skip:
         End If
 
         Try
-
-        Catch ex As Exception
             fs_AmtNextDue(i) = CDbl(fs_AmtNextDue(i)) - CDbl(fs_MainServiceTaxAmt(i)) + lstrMST
             fs_MainServiceTaxAmt(i) = CStr(lstrMST)
+        Catch ex As Exception
+
         End Try
 
 
