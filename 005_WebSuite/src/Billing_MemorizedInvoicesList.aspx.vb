@@ -298,8 +298,10 @@ Public Class Billing_MemorizedInvoicesList
 
             gridMI.DataSource = dtMI
             gridMI.DataBind()
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
         End Try
 
     End Sub
@@ -355,13 +357,13 @@ Public Class Billing_MemorizedInvoicesList
                         Dim inclSetflag As Boolean = False
                         Dim exclSetflag As Boolean = False
 
-                        If item.Cells(12).Text = "10" OrElse item.Cells(11).Text = "11" Then
+                        If item.Cells(12).Text = "10" OrElse item.Cells(12).Text = "11" Then
                             inclSetflag = True
                             exclSetflag = True
-                        ElseIf item.Cells(12).Text = "4" OrElse item.Cells(11).Text = "5" Then
+                        ElseIf item.Cells(12).Text = "4" OrElse item.Cells(12).Text = "5" Then
                             inclSetflag = True
 
-                        ElseIf item.Cells(12).Text = "7" OrElse item.Cells(11).Text = "8" Then
+                        ElseIf item.Cells(12).Text = "7" OrElse item.Cells(12).Text = "8" Then
                             exclSetflag = True
                         End If
                         lsInvRefNum = fp_GetNewInvoiceNumber(item.Cells(3).Text, item.Cells(12).Text, item.Cells(13).Text)
@@ -382,7 +384,7 @@ Public Class Billing_MemorizedInvoicesList
                             writer.Dispose()
                             writer = Nothing
                         Catch ex As Exception
-
+                            Throw
                         End Try
                         'else if TableStamp is 3 for Bill Manual Invoices
                         'else if TableStamp is 4 for Bill Manual Invoices(Check)
@@ -448,7 +450,7 @@ Public Class Billing_MemorizedInvoicesList
                 autoIncrementcounter += 1
 
             Catch ex As Exception
-
+                autoIncrementcounter += 1
             End Try
 
         Next
@@ -579,7 +581,8 @@ Public Class Billing_MemorizedInvoicesList
             fda_TransactionTable = New OleDbDataAdapter(sSQLstring, fcn_Connection)
             fds_TransactionTable = New DataSet()
             oCommandBuilder = New OleDbCommandBuilder(fda_TransactionTable)
-            cmdDataAdapter = New OleDbCommand
+            oCommandBuilder.ConflictOption = ConflictOption.OverwriteChanges
+            cmdDataAdapter = oCommandBuilder.GetUpdateCommand()
             cmdDataAdapter.Connection = fcn_Connection
             fda_TransactionTable.UpdateCommand = cmdDataAdapter
             fda_TransactionTable.Fill(fds_TransactionTable, "TransactionTable")
@@ -855,7 +858,7 @@ Public Class Billing_MemorizedInvoicesList
                         End If
                     End If
 
-                    dbInvTotal = dr.Item("TransactionInvBillAmt")
+                    dbInvTotal += CDec(dr.Item("TransactionInvBillAmt"))
                 End With
                 'Insert records into AR-GL table
                 gp_InsertInvoicesIntoAR(dr.Item("TransactionID").ToString, False, Nothing)
@@ -864,7 +867,7 @@ Public Class Billing_MemorizedInvoicesList
             mdlGProc.WriteToEventLogFile(Session.Item("gs_UserID").ToString, "Memorized Invoices", "Bill", pTransactionInvNum + ": Manual Invoice")
 
         Catch ex As Exception
-
+            Throw
         End Try
         Return dbInvTotal
 
@@ -909,7 +912,7 @@ Public Class Billing_MemorizedInvoicesList
             Dim lsLastBillDate As String
             Dim lsLastBillInvNum As String = "0"
             Dim lsLastBill As String = ""
-            Dim lngHoursWorked As Long
+            Dim lngHoursWorked As Double
             Dim lngBillable As Long
             Dim retainerAmtApplied As Double = 0
             Dim RetainagePayAmt As Double = 0
@@ -1055,7 +1058,7 @@ Public Class Billing_MemorizedInvoicesList
             sSQLstring &= "From Timeentry "
             sSQLstring &= "WHERE (((TimeEntry.TransactionID)= '" & guidTransaction.ToString & "') AND "
             sSQLstring &= "((TimeEntry.TEBillStatus)='P'));"
-            lngHoursWorked = CLng(gf_ExecuteQueryScalar(sSQLstring, CType(Session.Item("cnGlobal"), OleDb.OleDbConnection), "Double"))
+            lngHoursWorked = CDbl(gf_ExecuteQueryScalar(sSQLstring, CType(Session.Item("cnGlobal"), OleDb.OleDbConnection), "Double"))
             HoursWorked = 0
             If lngHoursWorked <> 0 Then
                 'awip it is a straight 'ADD' processm no 'MULTIPLY' involved
