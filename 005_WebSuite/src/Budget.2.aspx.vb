@@ -257,7 +257,7 @@ Partial Public Class Budget
 
             ' In ProjectToBudget mode the grid is rebuilt from budProjectID, and
             ' fp_FillServiceGrid is skipped. The page index is already changed before either path
-            ' runs, and any exception is ignored.
+            ' runs, and any exception is logged.
             If Not Request.QueryString("ProjectToBudget") Is Nothing AndAlso Request.QueryString("ProjectToBudget") = "true" AndAlso Not Request.QueryString("budProjectID") Is Nothing AndAlso Request.QueryString("budProjectID") <> "" Then
                 fp_GetBudgetDetailsForMain(Request.QueryString("budProjectID").ToString(), "", "")
                 fp_disableDDsforMain(True)
@@ -267,6 +267,8 @@ Partial Public Class Budget
             fp_FillServiceGrid()
 
         Catch ex As Exception
+
+            gp_LogExceptionHandler(ex, False, "")
 
         End Try
     End Sub
