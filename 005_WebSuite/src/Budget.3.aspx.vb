@@ -312,7 +312,7 @@ Partial Public Class Budget
         Try
             gf_ExecuteQuery(Session("cnGlobal"), fs_SQL)
         Catch ex As Exception
-            'discard this
+            Throw
         End Try
 
     End Sub
