@@ -9,6 +9,7 @@ Partial Public Class Budget
 #Region "Declares"
 #Region "Declare Variable"
     Dim totalMisc As Double
+    Dim mb_Saved As Boolean
 #End Region
 
 #Region "Declare Controls"
@@ -123,6 +124,8 @@ Partial Public Class Budget
             End If
         End If
 
+        If Not mb_Saved Then Exit Sub
+
         btnExpense.Enabled = True
         btnService.Enabled = True
         lnkSave.Enabled = False
@@ -210,6 +213,7 @@ Partial Public Class Budget
 
                     gf_ExecuteQuery(Session("cnGlobal"), fs_SQL)
                     Session("BAID") = l_SaveGuid
+                    mb_Saved = True
 
                     Try
                         'Write to the event log file
@@ -224,6 +228,8 @@ Partial Public Class Budget
 
                     End Try
                 Catch ex As Exception
+                    msg = "Unable to save the " & Session("Activity_CustomLabel") & " record."
+                    Page.ClientScript.RegisterClientScriptBlock(GetType(Budget), "Alert Message", "<script language = Javascript> BRINOMEXShowModalAlert('" & Session("Budget_CustomLabel") & "','" & msg & "'); </script>")
                 Finally
 
                 End Try
@@ -282,6 +288,7 @@ Partial Public Class Budget
                     gf_ExecuteQuery(Session("cnGlobal"), fs_SQL)
 
                     Session("BEID") = l_SaveGuid
+                    mb_Saved = True
                     Try
                         WriteToEventLogFile(Session("gs_UserID").ToString, _
                                                       "Budget", _
@@ -295,6 +302,8 @@ Partial Public Class Budget
 
 
                 Catch ex As Exception
+                    msg = "Unable to save the " & Session("EC_CustomLabel") & " record."
+                    Page.ClientScript.RegisterClientScriptBlock(GetType(Budget), "Alert Message", "<script language = Javascript> BRINOMEXShowModalAlert('" & Session("Budget_CustomLabel") & "','" & msg & "'); </script>")
                 Finally
 
                 End Try
