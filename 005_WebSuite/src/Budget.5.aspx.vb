@@ -28,8 +28,8 @@ Partial Public Class Budget
         Dim sGetHours As String = ""
         Dim sGetRate As String
         Dim sAllowZeroRatesSetting As String
-        Dim dRateActivity As Double
-        Dim dCostRateActivity As Double
+        Dim dRateActivity As Object = 0.0
+        Dim dCostRateActivity As Object = 0.0
         Dim sSelectedSfsEmpGid As String = ""
         Dim sFirstGroupPriority As String = ""
 
@@ -74,8 +74,8 @@ Partial Public Class Budget
                     'Start T20120322.0001
                     If chkGetRatesFromActivity.Checked = True Then
                         txtHrs.Text = f_Reader("AC_MinHours") & ""
-                        dRateActivity = f_Reader("AC_BillRate") & ""
-                        dCostRateActivity = f_Reader("AC_CostRate") & ""
+                        dRateActivity = f_Reader("AC_BillRate")
+                        dCostRateActivity = f_Reader("AC_CostRate")
                     End If
 
                     'End T20120322.0001
@@ -95,12 +95,12 @@ Partial Public Class Budget
                     If chkGetRatesFromActivity.Checked = True Then
                         ' If no Activity row was read, dRateActivity is still 0 and the rate
                         ' box shows 0.
-                        txtRate.Text = CType(dRateActivity, String)
+                        txtRate.Text = CType(CDbl(dRateActivity), String)
                     End If
                 End If
                 If IsDBNull(dCostRateActivity) = False Then
                     If chkGetRatesFromActivity.Checked = True Then
-                        TxtCostRate.Text = CType(dCostRateActivity, String)
+                        TxtCostRate.Text = CType(CDbl(dCostRateActivity), String)
                         'end T20120322.0001
                     End If
                 End If
@@ -153,11 +153,6 @@ Partial Public Class Budget
                             If sEmpId = "" Then
                                 If gf_ExecuteQueryScalar("Select count(*) from EmployeeGroupDetail where EGID= '" & sEmpGrpIdEmp.Replace("'", "''") & "' and EmployeeID='" & txtEmp.Text.Trim.Replace("'", "''") & "'", CType(Session("cnGlobal"), OleDb.OleDbConnection)) > 0 Then
                                     bIsEmployeeGroupDetailMatched = True
-                                    ' Records the PriorityNumber of the first group row that
-                                    ' contains the employee. Rows arrive in ascending
-                                    ' PriorityNumber order, so this is the lowest matching
-                                    ' number.
-                                    If sFirstGroupPriority = "" Then sFirstGroupPriority = sSelectedSfsEmpGid
                                 Else
                                     bIsEmployeeGroupDetailMatched = False
                                 End If
@@ -168,6 +163,8 @@ Partial Public Class Budget
                                 Else
                                     bIsEmployeeMatched = False
                                 End If
+                            Else
+                                bIsEmployeeGroupDetailMatched = False
                             End If
 
                             ' A row matches when its employee side fits and its activity
@@ -190,13 +187,15 @@ Partial Public Class Budget
                                     txtHrs.Text = sRowHours
                                 End If
 
-                                ' bIsEmployeeGroupDetailMatched is only reset on rows without
-                                ' an employee, so here it may carry over from an earlier row.
-                                ' When it is set, only the row whose PriorityNumber equals the
-                                ' first group match supplies rates. Otherwise each matching
+                                ' bIsEmployeeGroupDetailMatched is set only on group rows that
+                                ' contain the employee. When it is set, only the row whose
+                                ' PriorityNumber equals the first matching group row supplies
+                                ' rates; rows arrive in ascending PriorityNumber order, so this
+                                ' is the lowest matching number. Otherwise each matching
                                 ' row overwrites the previous one, so the highest
                                 ' PriorityNumber wins.
                                 If bIsEmployeeGroupDetailMatched Then
+                                    If sFirstGroupPriority = "" Then sFirstGroupPriority = sSelectedSfsEmpGid
                                     'if ES-318 error found in rate new code added then updating rate into rate cost box
                                     If sFirstGroupPriority <> "" Then
                                         If sSelectedSfsEmpGid = sFirstGroupPriority Then
@@ -321,9 +320,9 @@ Partial Public Class Budget
             ' END SECTION
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
         Finally
-            ' Any error is swallowed without logging, and pRate keeps whatever was set before
+            ' Any error is logged, not rethrown, and pRate keeps whatever was set before
             ' it.
             gp_CloseReader(f_Reader)
         End Try
