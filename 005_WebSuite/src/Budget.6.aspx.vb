@@ -90,6 +90,7 @@ Partial Public Class Budget
             End If
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         Finally
             pick = Nothing
         End Try
@@ -154,6 +155,7 @@ Partial Public Class Budget
             End If
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         Finally
         End Try
 
@@ -189,7 +191,7 @@ Partial Public Class Budget
         Dim lsSelectionFormula As String = ""
 
         If ddBudgetId.SelectedValue IsNot Nothing Then
-            lsSelectionFormula = "({Budget.BudgetID}='" & ddBudgetId.SelectedValue & "')"
+            lsSelectionFormula = "({Budget.BudgetID}='" & ddBudgetId.SelectedValue.Replace("'", "''") & "')"
         End If
 
         '... Print the report
@@ -248,7 +250,8 @@ Partial Public Class Budget
             gf_WriteSettings(Session("cnGlobal"), "BUDGEXP_GRID_SORTFLD", lsSortOrder, True, Session("gs_UserID").ToUpper)
 
         Catch ex As Exception
-            'do nothing
+            'log the error
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
