@@ -255,6 +255,7 @@ Partial Public Class Budget
                 txtMiscAmt.Text = Format(txtMiscAmt.Text, "currency")
             End If
         Catch ex As Exception
+            Alert.Show(ex.Message, "", False, "", Me.Page.Title)
         End Try
 
     End Sub
@@ -269,19 +270,19 @@ Partial Public Class Budget
 
         Session("FROM_BUDGET") = True
         Dim url As String
-        url = "..\TimeExpense\SubmitForm.aspx?budgetID=" & ddBudgetId.SelectedValue.ToString() & "&employeeID=" & txtCreatedby.Text.Trim
+        url = "..\TimeExpense\SubmitForm.aspx?budgetID=" & ddBudgetId.SelectedValue.ToString() & "&employeeID=" & HttpUtility.UrlEncode(txtCreatedby.Text.Trim)
         Dim ajaxStr As String = ""
 
         If ViewState("ApprovalStatus") IsNot Nothing Then
-            ajaxStr = "&approvalstatus=" + ViewState("ApprovalStatus")
+            ajaxStr = "&approvalstatus=" + HttpUtility.UrlEncode(CStr(ViewState("ApprovalStatus")))
         End If
 
         If ViewState("SubmittedBy") IsNot Nothing Then
-            ajaxStr += "&submittedby=" + ViewState("SubmittedBy")
+            ajaxStr += "&submittedby=" + HttpUtility.UrlEncode(CStr(ViewState("SubmittedBy")))
         End If
 
         If ViewState("ApprovedBy") IsNot Nothing Then
-            ajaxStr += "&approvedBy=" + ViewState("ApprovedBy")
+            ajaxStr += "&approvedBy=" + HttpUtility.UrlEncode(CStr(ViewState("ApprovedBy")))
         End If
         url += ajaxStr
 
