@@ -105,6 +105,7 @@ Partial Public Class Budget
 
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
     Private Sub fp_SetTemplateCellValue(ByVal gridname As String, ByVal rowID As Integer, ByVal controlName As String, ByVal value As Double)
