@@ -44,7 +44,7 @@ Partial Public Class Budget
                         fbIsExpPartOfCont.Value = "True"
                         fd_BudgetAmount = fd_BudgetAmount + Me.txtExpTotal.Text
                     End If
-                    If (fd_ProjConAmt = fd_BudgetAmount) Then
+                    If (Math.Round(fd_ProjConAmt, 2) = Math.Round(fd_BudgetAmount, 2)) Then
                         fbIsBudgetEqToConAmnt.Value = "True"
                         Me.fd_BudgetAmount = fd_BudgetAmount
                         ViewState("fd_BudgetAmount") = fd_BudgetAmount
