@@ -233,7 +233,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
                     sSql &= " WHERE ParentAccountID=AL.AccountID) AS childnodecount FROM AccountList AL WHERE ParentAccountID IS NULL OR ParentAccountID='' "
                 End If
 
-                If sortExp <> "" Then
+                If sortExp <> "" AndAlso System.Text.RegularExpressions.Regex.IsMatch(sortExp, "^\s*ORDER\s+BY\s+[\w\.\[\]]+(\s+(ASC|DESC))?(\s*,\s*[\w\.\[\]]+(\s+(ASC|DESC))?)*\s*$", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then
                     sSql = sSql + sortExp
                 End If
                 folders = gf_GetDataTable(Session("CnGlobal"), sSql, 1, 50, Session("MaximumRecords"), True)
@@ -573,7 +573,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
                 ff_ExecuteParameterizedQuery(sSql, txtaccno.Text)
 
                 child = ff_GetAllChildNodes(txtaccno.Text)
-                If ((child <> "") Or (child IsNot Nothing)) Then
+                If ((child IsNot Nothing) AndAlso (child <> "")) Then
                     sSql = "UPDATE AccountList SET AccountTypeID = " & liAccountTypeID & ",LastUpdated=" & fs_LastUpdated & ""
                     sSql = sSql & " WHERE ParentAccountID IN (" & child & ");"
                     gf_ExecuteQuery(Session("cnGlobal"), sSql)
@@ -642,7 +642,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
         amt = gf_ConvertUSNumToGlobalDecimal(amt)
 
         Dim bVoid As Boolean = False
-        If amt = 0 Then
+        If amt <> 0 Then
 
             If gf_ExecuteQueryScalar("SELECT COUNT(*) FROM APTransactionDetails WHERE CreditAccountID='" & txtaccno.Text.Trim().Replace("'", "''") & "' OR DebitAccountID='" & txtaccno.Text.Trim().Replace("'", "''") & "';", Session("cnGlobal")) = "0" Then
                 bVoid = False
@@ -1478,7 +1478,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
             End If
 
             sSql = sSql & "'" & pDepositToAcId & "',"
-            sSql = sSql & pDepositAmt & ","
+            sSql = sSql & pDepositAmt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
             If UCase(Session("gs_DataProvider")) = "SQL" Then
                 sSql = sSql & "'" & gf_ConvertDateToISOFormat(Now()) & "',"
             Else
@@ -1513,7 +1513,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
                 sSql = sSql & gf_GetDecimalDate(Now()) & ","
             End If
             sSql = sSql & "'" & PDepositFromAcId & "',"
-            sSql = sSql & pDepositAmt & ","
+            sSql = sSql & pDepositAmt.ToString(System.Globalization.CultureInfo.InvariantCulture) & ","
 
             If UCase(Session("gs_DataProvider")) = "SQL" Then
                 sSql = sSql & "'" & gf_ConvertDateToISOFormat(Now()) & "',"
@@ -1537,6 +1537,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
             Call gf_ExecuteQuery(Session("cnGlobal"), sSql)
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
@@ -1637,7 +1638,7 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
                         HttpContext.Current.Session("bMsgShown") = False
 
                         Return fp_Merge(True)
-                    ElseIf bCancel = TriState.True Then
+                    Else
                         Return True
                     End If
 
@@ -1704,19 +1705,20 @@ Partial Public Class ChartOfAccounts_ChartOfAccounts : Inherits BasePage
             End If
 
             'Added to avoid merge of System type account into some other account
-            sSql = "SELECT IsSystemType FROM AccountList WHERE AccountID='" & sAcctDetails.Split(",")(0) & "'"
+            sSql = "SELECT IsSystemType FROM AccountList WHERE AccountID='" & sAcctDetails.Split(",")(0).Replace("'", "''") & "'"
             Dim lsSystemType As String = gf_ExecuteQueryScalar(sSql, Session("cnGlobal"))
             If Val(lsSystemType & "") <> 0 Then 'when the account is a system type
                 Alert.Show("You cannot merge system account into some other account.", "alert", False, "MID", "Information")
                 Return False
             End If
 
-            lsUrl = "../AccountsPayable/MergeAccounts.aspx?ls_accountdetals=" & sAcctDetails
-            sScript = "window.open('" & lsUrl & "', 'Merge Accounts', 'width=560,height=300,left=100,top=200,resizable=no');"
+            lsUrl = "../AccountsPayable/MergeAccounts.aspx?ls_accountdetals=" & HttpUtility.UrlEncode(sAcctDetails)
+            sScript = "window.open('" & HttpUtility.JavaScriptStringEncode(lsUrl) & "', 'Merge Accounts', 'width=560,height=300,left=100,top=200,resizable=no');"
             ClientScript.RegisterStartupScript(Me.GetType(), "script", sScript, True)
             Return True
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            Return True
         End Try
 
 
