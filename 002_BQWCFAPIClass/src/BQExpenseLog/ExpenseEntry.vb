@@ -853,8 +853,8 @@ Public Class ExpenseEntry
     ''' <summary>
     ''' Validates and saves a new entry, and the order matters. It runs date rules and project
     ''' blocks first, then expense-type defaults, then fee schedule and classification, then the
-    ''' charge amount, the contract lock, project totals and finally the row. It returns True once
-    ''' SaveRecord has been called, and SaveRecord reports failures only through ErrorMessage.
+    ''' charge amount, the contract lock, the row and, once it is stored, project totals. It returns
+    ''' True once SaveRecord has been called, and SaveRecord reports failures only through ErrorMessage.
     ''' ProjectTable, ExpenseTable and EmployeeTable must each hold a row.
     ''' </summary>
     Public Function InsertExpenseLog() As Boolean
@@ -1034,10 +1034,6 @@ Public Class ExpenseEntry
         End If
 
 
-        ' The defaults (new entry, not a delete) only add this entry's amounts and subtract
-        ' nothing stored.
-        Call fp_RedoProjectAmtsChg()
-
         ' A caller-supplied ELID is kept, so the caller knows the new row's ID in advance.
         If _ELID <> String.Empty Then
             lsGuid = _ELID
@@ -1062,7 +1058,9 @@ Public Class ExpenseEntry
             _ApprovalStatus = "2"
 
         End If
-        Call SaveRecord(lsGuid)
+        ' The defaults (new entry, not a delete) only add this entry's amounts and subtract
+        ' nothing stored; they move only for a stored row.
+        If SaveRecord(lsGuid) Then Call fp_RedoProjectAmtsChg()
         Return True
 
 
@@ -1738,11 +1736,12 @@ Public Class ExpenseEntry
 
     ''' <summary>
     ''' Inserts a new row built from the fields. A pGUID that is not GUID text raises an exception,
-    ''' which ends up in ErrorMessage. It always returns True; success shows only as "Data saved
-    ''' successfully." in ReturnMessage.
+    ''' which ends up in ErrorMessage. It returns True once the row is stored; success shows as
+    ''' "Data saved successfully." in ReturnMessage.
     ''' </summary>
     Private Function SaveRecord(Optional ByVal pGUID As String = "") As Boolean
         Dim dr As DataRow
+        Dim lbSaved As Boolean
 
         Try
             ' Rebinds the adapter and command builder to a query that returns no rows, so only the
@@ -1942,6 +1941,7 @@ Public Class ExpenseEntry
 
             _dt_EL.Rows.Add(dr)
             Call _da_EL.Update(_dt_EL)
+            lbSaved = True
             Try
 
                 ' Only approval status 2 writes a workflow entry. A workflow failure is ignored,
@@ -1978,7 +1978,7 @@ Public Class ExpenseEntry
             _ErrorMessage = "Error:--- " & objError.Message
 
         End Try
-        Return True
+        Return lbSaved
     End Function
 
     ''' <summary>
