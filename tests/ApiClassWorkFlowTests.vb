@@ -56,4 +56,25 @@ Public Class ApiClassWorkFlowTests
         Assert.DoesNotContain("EmpManager", SqlSent(Sub() gp_GetSubmitToID("[[My Manager]]", "SUPERVISOR", Guid.NewGuid.ToString, enTables.TimeEntries, Unreachable())))
     End Sub
 
+    <Fact>
+    Public Sub EachExpenseEntryLoadedIntoOneObjectIsItsOwn()
+        ' As the service's save of a list: one expense object loads entry after entry by its ELID.
+        Using host As New DataHost
+            Dim lo_Entry As New BQWCFAPIClass.BQExpenseLog.ExpenseEntry(New SqlConnection(host.ConnectString), BQWCFAPIClass.BQExpenseLog.DataBaseType.SqlClient)
+            For Each ls_Project In {"P1", "P2"}
+                Dim ls_ELID As String = Guid.NewGuid.ToString
+                Dim lo_Rows As New DataTable
+                For Each ls_Column In "ELID EmployeeID ProjectID ExpID ELCost ELUnits ELDescription ELDate ELBilled ELBillable ELChgAmt ELMemo ELMarkup ELMemoFlag ELTax1 ELTax2 ELTax3 ELTaxFlag ELFlag1 ELFlag2 ELFlag3 ELPosted Other1 Other2 Other3 Other4 Other5 Other6 DatePaid CreatedOn LastUpdated ELXtra ApprovalStatus ApprovedBy ShowMemoOnInvoice ShowMemoOnJournal WUD IsProduct IsSub Reimbursable ExpType LineNumber".Split(" "c)
+                    lo_Rows.Columns.Add(ls_Column)
+                Next
+                Dim lo_Row = lo_Rows.Rows.Add()
+                lo_Row("ELID") = ls_ELID : lo_Row("ProjectID") = ls_Project : lo_Row("ELDate") = "2024-05-02" : lo_Row("LastUpdated") = "2024-05-02"
+                host.Answer("ELID='{" & ls_ELID & "}'", lo_Rows)
+                lo_Entry.ELID = ls_ELID
+                Assert.True(lo_Entry.GetExpenseEntryDetails(""))
+                Assert.Equal(ls_Project, lo_Entry.ProjectID)
+            Next
+        End Using
+    End Sub
+
 End Class
