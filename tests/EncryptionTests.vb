@@ -23,6 +23,8 @@ Public Class EncryptionTests
     Public Sub ServiceTokenRoundTripsAndRejectsBadInput()
         Dim token = BQWCFAPIClass.clsBRINOMEXEncryption.EncryptData("42|Acme")
         Assert.Equal("42|Acme", BQWCFAPIClass.clsBRINOMEXEncryption.DecryptData(token))
+        ' A password with braces is data, not a format.
+        Assert.Equal("pa{ss}w0rd", BQWCFAPIClass.clsBRINOMEXEncryption.DecryptData(BQWCFAPIClass.clsBRINOMEXEncryption.EncryptData("pa{ss}w0rd")))
         Assert.Equal("Error. Input Data is not base64 encoded.", BQWCFAPIClass.clsBRINOMEXEncryption.DecryptData("not base64!"))
         Assert.Equal("", BQWCFAPIClass.clsBRINOMEXEncryption.EncryptData(""))
     End Sub
