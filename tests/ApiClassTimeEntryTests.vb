@@ -40,6 +40,31 @@ Public Class ApiClassTimeEntryTests
         Assert.Equal(0.0, leave.ExtraHours)
     End Sub
 
+    ' One calculator splits each entry afresh; a blank activity is no leave; a semi-monthly
+    ' employee's period is found in a day-first culture too.
+    <Fact>
+    Public Sub EachEntryIsSplitOnItsOwnInAnyCulture()
+        Dim saved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Dim calc As New CalculateCompTimeOverTime(ApiClassWorkFlowTests.Unreachable(), DataBaseType.SQL)
+            calc.EmployeeDataTable = OneRow("EmployeeID", "E1", "StandardDayHours", 8.0, "StandardHours", 0.0, "CompTimeHours", 0.0, "AutoOTCheck", True, "CompTimeFreq", CInt(CompTimeFrequency.SemiMonthly))
+            calc.IGNORE_OTRatesFor_COMP_VAC_SICK_HOL = True
+            calc.TimeEntryDate = #3/20/2017#
+            calc.aHours = 10
+            calc.CalculateOverTimeCompTime()
+            Assert.True(calc.IsOTEntry)
+            Assert.Equal(2.0, calc.ExtraHours)
+
+            calc.aHours = 4
+            calc.CalculateOverTimeCompTime()
+            Assert.False(calc.IsOTEntry)
+            Assert.Equal(4.0, calc.aHours)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
     <Fact>
     Public Sub RatesComeFromTheActivityThenTheEmployee()
         Dim project As DataTable = OneRow("ProjectID", "P1", "calc_RetainerPaid", DBNull.Value, "ProjectRetainApply", DBNull.Value,
