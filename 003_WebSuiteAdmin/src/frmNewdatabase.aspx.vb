@@ -664,6 +664,9 @@ Public Class frmNewdatabase
             cb4.Dispose()
 
         Catch ex As Exception
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cnWS2017 IsNot Nothing Then cnWS2017.Close()
         End Try
     End Sub
 
@@ -708,6 +711,9 @@ Public Class frmNewdatabase
             cb4.Dispose()
 
         Catch ex As Exception
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cnWS2017 IsNot Nothing Then cnWS2017.Close()
         End Try
     End Sub
 
@@ -762,6 +768,9 @@ Public Class frmNewdatabase
             cb4.Dispose()
 
         Catch ex As Exception
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cnWS2017 IsNot Nothing Then cnWS2017.Close()
         End Try
     End Sub
 
@@ -809,6 +818,9 @@ Public Class frmNewdatabase
             cb4.Dispose()
 
         Catch ex As Exception
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cnWS2017 IsNot Nothing Then cnWS2017.Close()
         End Try
     End Sub
 
@@ -859,6 +871,9 @@ Public Class frmNewdatabase
             cb4.Dispose()
 
         Catch ex As Exception
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cnWS2017 IsNot Nothing Then cnWS2017.Close()
         End Try
     End Sub
 
@@ -912,6 +927,9 @@ Public Class frmNewdatabase
             cb4.Dispose()
 
         Catch ex As Exception
+        Finally
+            If dr IsNot Nothing Then dr.Close()
+            If cnWS2017 IsNot Nothing Then cnWS2017.Close()
         End Try
     End Sub
 
