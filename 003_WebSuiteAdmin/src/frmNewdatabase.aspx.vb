@@ -353,7 +353,8 @@ Public Class frmNewdatabase
             Dim ls_String As String
             ls_String = Session("strRequestReturnURL") & ""
 
-            If ls_String.Length > 0 Then
+            Dim loReturnUri As Uri = Nothing
+            If ls_String.Length > 0 AndAlso Uri.TryCreate(Request.Url, ls_String, loReturnUri) AndAlso String.Equals(loReturnUri.Host, Request.Url.Host, StringComparison.OrdinalIgnoreCase) Then
                 ls_String = ls_String.Substring(0, ls_String.LastIndexOf("/"))
                 If Session("DBMode") = "NEW" Then
                     Response.Redirect(ls_String & "/default.aspx?DBMode=NEW", True)
