@@ -257,6 +257,7 @@ Public Class frmStartupOptions
             Dim strErrMsg As String
             strErrMsg = fp_checkValidDB(pCon)
             If strErrMsg <> "" Then
+                pCon.Close()
                 HttpContext.Current.Response.Write(gf_BuildHTMLErrMsg(strErrMsg, "", ""))
                 HttpContext.Current.Response.End()
                 Exit Sub
