@@ -67,6 +67,7 @@ Partial Public Class BQAccounting
                             End If
                         End If
                     Next
+                    If lsTransactionIDList.Length = 0 Then Exit Try
                     ' Closes the parenthesis opened by the first valid ID.
                     lsTransactionIDList.Append(")")
                     lsCriteria = lsTransactionIDList.ToString

@@ -266,6 +266,7 @@ Partial Public Class BQAccounting : Implements IDisposable
 
                 End If
             Next
+            If sCriteria.Length = 0 Then Exit Sub
             sCriteria.Append(")")
 
             ' These statements mirror the whole-table defaults above, with the ID criteria
