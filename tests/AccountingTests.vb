@@ -47,6 +47,15 @@ Public Class AccountingTests
     End Sub
 
     <Fact>
+    Public Sub PaidAPCheckBlocksWhenTheLinksCannotBeCounted()
+        ' No database to count the AP links of a time entry or expense log: not "not linked".
+        Dim acc = NewAccounting(Path.GetTempPath())
+        Dim bill = "", check = ""
+        Assert.True(acc.IsLinkedToPaidAP(Guid.NewGuid.ToString, bill, check))
+        Assert.True(acc.IsTimeEntryExpenseLogLinkedToPaidAP(Guid.NewGuid.ToString, bill, check, False))
+    End Sub
+
+    <Fact>
     Public Sub ErrorsGoToTheDaysLogFileUnlessIgnored()
         Dim dir = Path.Combine(Path.GetTempPath(), "acclog" & Guid.NewGuid.ToString("N"))
         Dim acc = NewAccounting(dir & "\")
