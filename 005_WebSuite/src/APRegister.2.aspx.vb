@@ -427,7 +427,7 @@ Partial Public Class APRegister
                 End If
                 Session.Item("fdt_APDataSource") = ldtAP
 
-                fdRunningBalance = gf_AccountBalance(ViewState.Item("APAccountID"), CDate(txtFromDate.Text))
+                fdRunningBalance = gf_AccountBalance(Session.Item("APAccountID"), CDate(txtFromDate.Text))
                 fdOpenningBalance = fdRunningBalance
                 ViewState.Item("fdRunningBalance") = fdRunningBalance
 
