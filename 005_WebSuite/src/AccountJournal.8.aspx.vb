@@ -140,7 +140,7 @@ Partial Public Class AccountJournal
         Dim ls_apTransactionID As String
 
         ls_apTransactionID = mdlGProc.gf_CleanedHTMLDecode(pGridrow.Cells(gp_GetCellIndex(gridAcctJournal, "APTransactionID")).Text)
-        lo_TransactionType = [Enum].Parse(GetType(mdlAP.TransactionType), mdlGProc.gf_CleanedHTMLDecode(pGridrow.Cells(gp_GetCellIndex(gridAcctJournal, "Type")).Text))
+        lo_TransactionType = mdlAP.gf_CleanTransactionType(mdlGProc.gf_CleanedHTMLDecode(pGridrow.Cells(gp_GetCellIndex(gridAcctJournal, "Type")).Text))
 
         ldt_temp = Session("APTransactionDetails_AJ")
         lrow_Temp = ldt_temp.NewRow
@@ -163,7 +163,7 @@ Partial Public Class AccountJournal
         End If
         lrow_Temp("LastUpdated") = Date.UtcNow
         lrow_Temp("LastUpdatedBy") = Session("gs_UserID")
-        lrow_Temp("TransactionType") = System.Enum.Parse(GetType(mdlAP.TransactionType), pGridrow.Cells(gp_GetCellIndex(gridAcctJournal, "Type")).Text)
+        lrow_Temp("TransactionType") = mdlAP.gf_CleanTransactionType(pGridrow.Cells(gp_GetCellIndex(gridAcctJournal, "Type")).Text)
         lrow_Temp("TransactionDate") = CType(pGridrow.FindControl("txtTransDate"), TextBox).Text
         lrow_Temp("CreatedOn") = Date.UtcNow()
         Session("APTransactionDetails_AJ") = ldt_temp
