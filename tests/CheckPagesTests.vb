@@ -155,6 +155,27 @@ Public Class CheckPagesTests
         Assert.Equal(New Object() {"E2"}, CType(PageHost.Session("ExcludedELs"), ArrayList).ToArray())
     End Sub
 
+    ' An entry excluded on one page of the expense details stays excluded when the user pages on and presses OK.
+    <Fact>
+    Public Sub APExpenseDetailsKeepTheExclusionsOfOtherPages()
+        InSite("005_WebSuite", AddressOf OtherPageExclusions)
+    End Sub
+    Private Shared Sub OtherPageExclusions()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            host.Answer("FROM ExpenseLog", Table("Exclude,ELID,ELUnits,ELCost,CostAmount,ELChgAmt", {"0", "E1", "1", "5", "5", "5"}, {"0", "E2", "2", "5", "10", "10"}))
+            Dim lo_Page = PageHost.Built("AccountsPayable/APExpenseDetails.aspx")
+            Dim lo_Grid = CType(lo_Page.FindControl("grdExpenseDetails"), GridView)
+            lo_Grid.PageSize = 1
+            Run(lo_Page, "fp_GetRembExpense", "", "")
+            CType(lo_Grid.Rows(0).FindControl("chkExclude"), CheckBox).Checked = True ' E1, on the first page
+            Run(lo_Grid, "OnPageIndexChanging", New GridViewPageEventArgs(1))
+            Assert.Equal("E2", lo_Grid.Rows(0).Cells(5).Text)
+            PageHost.Click(lo_Page, "lnkOK")
+            Assert.Equal(New Object() {"E1"}, CType(PageHost.Session("ExcludedELs"), ArrayList)?.ToArray())
+        End Using
+    End Sub
+
     ' Numbers typed into the assign check numbers grid and posted with OK are the ones its OK reads
     ' (manual numbering; the UPDATE itself waits for mdlAP, which Mono's OleDb keeps from loading).
     <Fact>
