@@ -151,6 +151,7 @@ Partial Public Class AccountReconciliation
             lblDebitsTotal.Text = loDebitAmount.ToString("c")
 
         Catch ex As Exception
+            Alert.Show("Debit transactions could not be loaded.", "alert", False, "MID", "Information")
 
         End Try
     End Sub
