@@ -57,6 +57,17 @@ Public Class LedgerPagesTests
             End Try
             Return lblCreditsTotal.Text & " " & lblClearedBalance.Text & " " & lblDifference.Text & " " & lblDifference.ForeColor.Name
         End Function
+        ' The grid's header box (Clear all) set to pChecked.
+        Public Function TickAll(ByVal pChecked As Boolean) As String
+            NewContext("http://127.0.0.1/AccountsPayable/AccountReconciliation.aspx")
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
+            Try
+                chkSelectHeaderCredits_CheckedChanged(New CheckBox With {.Checked = pChecked}, EventArgs.Empty)
+            Finally
+                HttpContext.Current = Nothing
+            End Try
+            Return lblCreditsTotal.Text & " " & lblClearedBalance.Text & " " & lblDifference.Text & " " & lblDifference.ForeColor.Name
+        End Function
     End Class
 
     <Fact>
@@ -64,6 +75,16 @@ Public Class LedgerPagesTests
         Dim lo_Page As New ReconciliationPage
         Assert.Equal("$150.00 $460.00 $0.00 Black", lo_Page.Tick(True))
         Assert.Equal("$0.00 $310.00 $150.00 Red", lo_Page.Tick(False))
+    End Sub
+
+    ' The header box clears every row once: a row already ticked (or already unticked) is not counted again.
+    <Fact>
+    Public Sub TickingAllCountsEachTransactionOnce()
+        Dim lo_Page As New ReconciliationPage
+        lo_Page.Tick(True)
+        Assert.Equal("$150.00 $460.00 $0.00 Black", lo_Page.TickAll(True))
+        Assert.Equal("$0.00 $310.00 $150.00 Red", lo_Page.TickAll(False))
+        Assert.Equal("$0.00 $310.00 $150.00 Red", lo_Page.TickAll(False))
     End Sub
 
     ' Posts pQuery back to pPage in a logged-in session allowed the registers; returns where the
@@ -201,6 +222,29 @@ Public Class LedgerPagesTests
             Assert.Equal("500", lo_Typed("0"))
             Assert.DoesNotContain("txtBalanceDate", PageHost.PostBack(r, "TreeView1", New Specialized.NameValueCollection From {{"__EVENTARGUMENT", "sel|1"}}).Output)
             Assert.Contains("Invalid postback", Assert.ThrowsAny(Of Exception)(Function() lo_Typed("1")).ToString())
+        End Using
+    End Sub
+
+    ' An account with transactions is not deleted: Delete asks whether to merge it instead, and Delete clicked again
+    ' (the question not answered) asks no more and still deletes nothing.
+    <Fact>
+    Public Sub AccountWithTransactionsIsNotDeleted()
+        InSite("005_WebSuite", AddressOf AccountNotDeleted)
+    End Sub
+    Private Shared Sub AccountNotDeleted()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("MainSecurity_CHARTOFACCOUNTS") = True
+            PageHost.Session("gs_ClosingDate") = "1/1/2000"
+            host.Answer("ParentAccountID IS NULL", Table("AccountID,TText,IsInactive,childnodecount", {"1010", "1010 ( Bank )", "0", "0"}))
+            host.Answer("SELECT IsSystemType", "IsSystemType", "0")
+            host.Answer("COUNT(ParentAccountID)", "Count", "0")
+            host.Answer("SUM(RecordNo)", "RecordNo", "3")
+            Dim r = PageHost.PostBack(Open("ChartofAccounts/ChartofAccounts.aspx"), "TreeView1", New Specialized.NameValueCollection From {{"__EVENTARGUMENT", "sel|0"}})
+            r = PageHost.PostBack(r, "lnkDelete")
+            Assert.Contains("cannot be deleted as it has some transaction(s)", r.Output)
+            PageHost.PostBack(r, "lnkDelete")
+            Assert.DoesNotContain("DELETE FROM AccountList", host.Received())
         End Using
     End Sub
 
