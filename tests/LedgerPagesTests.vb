@@ -198,6 +198,32 @@ Public Class LedgerPagesTests
         End Using
     End Sub
 
+    ' A card's reconciliation with a finance charge of 10.00 and no difference, Reconcile Now clicked: its row keeps
+    ' the finance charge as typed (the summary's label shows it negated), so a draft opened again shows it as it was.
+    <Fact>
+    Public Sub ReconciliationKeepsTheFinanceChargeAsTyped()
+        InSite("005_WebSuite", AddressOf ReconciliationFinanceCharge)
+    End Sub
+    Private Shared Sub ReconciliationFinanceCharge()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("MainSecurity_AccountReconciliation") = True
+            PageHost.Session("gs_ClosingDate") = "1/1/2000"
+            PageHost.Session("fsCurrentReconAccountID") = "2100"
+            Dim r = Open("AccountsPayable/AccountReconciliation.aspx")
+            For Each ls_Label In {"lblDifference", "lblBeginningBalanceValue", "lblDebitsTotal", "lblCreditsTotal", "lblIntEarned"}
+                r.Control(Of Label)(ls_Label).Text = "0.00"
+            Next
+            r.Control(Of Label)("lblServChg").Text = "-$10.00"
+            r.Control(Of Label)("lblEndingBalance").Text = "$10.00"
+            Redrawn(r)
+            host.Received()
+            PageHost.PostBack(r, "lnkReconcileNow", New Specialized.NameValueCollection From {{"txtStatementDate", "3/31/2024"}, {"hdnFinanceChargeAccountID", "6100"},
+                {"txtInterestEarned", "0"}, {"txtFinanceCharge", "$10.00"}, {"txtServiceCharge", "0"}})
+            Assert.Matches("INSERT INTO Reconciliation .*'6100',10,0\)", host.Received())
+        End Using
+    End Sub
+
     ' An Accounts Receivable account takes no opening balance: chosen in the tree, its boxes (pnlOpeningBalance) are
     ' not drawn and a balance posted for it is refused; a bank account's are drawn and take the balance typed. (Update
     ' itself is not drawn under Mono: the edit mode stops at its sub-account list's OleDb adapter.)
