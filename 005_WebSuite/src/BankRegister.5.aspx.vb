@@ -30,7 +30,7 @@ Partial Public Class BankRegister
                 .Item("CheckID") = DBNull.Value
                 .Item("Transaction Memo") = mdlGProc.gf_CleanedHTMLDecode(pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "Transaction Memo")).Text)
                 .Item("TransactionAmount") = pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "TransactionAmount")).Text
-                .Item("Type") = System.Enum.Parse(GetType(mdlAP.TransactionType), mdlGProc.gf_CleanedHTMLDecode(pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "Type")).Text))
+                .Item("Type") = System.Enum.Parse(GetType(mdlAP.TransactionType), mdlGProc.gf_CleanedHTMLDecode(pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "Type")).Text).Replace(" ", "_"))
                 .Item("Balance") = DBNull.Value
                 .Item("Num") = CType(pGridRow.FindControl("txtRefNumber"), TextBox).Text
 
@@ -88,7 +88,7 @@ Partial Public Class BankRegister
             daAPTransaction.Update(dsAP.Tables("APTransaction"))
             Session("daAPTransaction") = daAPTransaction
             ViewState("APTransaction") = dsAP.Tables("APTransaction")
-            lo_TransactionType = System.Enum.Parse(GetType(mdlAP.TransactionType), mdlGProc.gf_CleanedHTMLDecode(pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "Type")).Text))
+            lo_TransactionType = System.Enum.Parse(GetType(mdlAP.TransactionType), mdlGProc.gf_CleanedHTMLDecode(pGridRow.Cells(mdlWebUI.gp_GetCellIndex(gridBankRegister, "Type")).Text).Replace(" ", "_"))
 
             'Insert Debit entry in APTransactionDetails'
             fp_InsertEntryInToApTransactionDetailsTable(dr, pGridRow, lo_TransactionType, False)

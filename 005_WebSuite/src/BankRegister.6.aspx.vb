@@ -96,7 +96,7 @@ Partial Public Class BankRegister
             Dim ls_APTransID As String
 
             ls_APTransID = gf_CleanedHTMLDecode(pGridrow.Cells(gp_GetCellIndex(gridBankRegister, "APTransactionID")).Text)
-            lo_TransactionType = [Enum].Parse(GetType(TransactionType), gf_CleanedHTMLDecode(pGridrow.Cells(gp_GetCellIndex(gridBankRegister, "Type")).Text))
+            lo_TransactionType = [Enum].Parse(GetType(TransactionType), gf_CleanedHTMLDecode(pGridrow.Cells(gp_GetCellIndex(gridBankRegister, "Type")).Text).Replace(" ", "_"))
 
             APTransactionDetailsTable = Session("APTransactionDetails")
             apTransactionDetailRow = APTransactionDetailsTable.NewRow
@@ -121,7 +121,7 @@ Partial Public Class BankRegister
             End If
             apTransactionDetailRow("LastUpdated") = DateTime.UtcNow
             apTransactionDetailRow("LastUpdatedBy") = Session("gs_UserID")
-            apTransactionDetailRow("TransactionType") = [Enum].Parse(GetType(TransactionType), pGridrow.Cells(gp_GetCellIndex(gridBankRegister, "Type")).Text)
+            apTransactionDetailRow("TransactionType") = [Enum].Parse(GetType(TransactionType), pGridrow.Cells(gp_GetCellIndex(gridBankRegister, "Type")).Text.Replace(" ", "_"))
             apTransactionDetailRow("TransactionDate") = CType(pGridrow.FindControl("txtTransDate"), TextBox).Text
             apTransactionDetailRow("CreatedOn") = DateTime.UtcNow
             Session("APTransactionDetails") = APTransactionDetailsTable
