@@ -256,4 +256,35 @@ Public Class BankingPagesTests
         End Using
     End Sub
 
+    ' A budget line takes the rate of the fee schedule row for its activity: the employee is in
+    ' group G1, whose first row (priority 1) is for another activity, and whose row for A1
+    ' (priority 2) bills 120.
+    <Fact>
+    Public Sub BudgetLineTakesTheFeeScheduleRateOfItsEmployeesGroupForItsActivity()
+        InSite("005_WebSuite", AddressOf BudgetGroupRate)
+    End Sub
+    Private Shared Sub BudgetGroupRate()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("NumberFormat") = "0.00"
+            host.Answer("FROM Budget WHERE IsEstimate", "myText", "B1")
+            host.Answer("FROM FeeSchedule WHERE", PageHost.Table("FSID,myText", {"FS1", "FS1"}))
+            host.Answer("from Employee where EmployeeID", PageHost.Table("EmpBillRate,EmpCostRate", {"10", "5"}))
+            host.Answer("FROM FeeScheduleDetail where FSID", PageHost.Table("ActivityID,FSBillRate,EmployeeID,EGID,AGID,FSMinHours,FSCostRate,PriorityNumber",
+                {"A2", "100", "", "G1", "", "", "50", "1"}, {"A1", "120", "", "G1", "", "", "60", "2"}))
+            host.Answer("from EmployeeGroupDetail", "n", "1")
+            host.Answer("from ActivityGroupDetail", "n", "0")
+            Dim r = PostBack(Open("Budget/Budget.aspx"), "lnkAddNewActPnlEdit")
+            r = PostBack(r, "txtact", New NameValueCollection From {{"txtEmp", "E1"}, {"txtact", "A1"}, {"ddSFS", "FS1"}})
+            Assert.Equal({"120", "60"}, {r.Control(Of TextBox)("txtRate").Text, r.Control(Of TextBox)("TxtCostRate").Text})
+        End Using
+    End Sub
+
+    ' A new register entry's number follows the last one: only its last run of digits counts up,
+    ' so "2024-4" is followed by "2024-5".
+    <Fact>
+    Public Sub BankRegisterNumbersTheNextEntryFromTheLastDigitsOnly()
+        Assert.Equal("2024-5", Run(New WebSuite.BankRegister(), "fp_GetNewRefNum", "2024-4"))
+    End Sub
+
 End Class
