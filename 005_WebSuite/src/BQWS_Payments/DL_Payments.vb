@@ -358,7 +358,7 @@ Namespace BQWS_Payments
                 dr_TransactionTable("CurrentMultiplier") = m_CurrentMultiplier
                 dr_TransactionTable("CurrencyDataFormat") = m_CurrencyDataFormat
                 'Get the Current default Retainer liability Account from project Table
-                Dim rdr As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), String.Concat("SELECT LiabilityAccountID,ClassID FROM PROJECT WHERE ProjectID='" & m_ProjectID & "';"), True)
+                Dim rdr As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), String.Concat("SELECT LiabilityAccountID,ClassID FROM PROJECT WHERE ProjectID='" & EscapeQuotes(m_ProjectID) & "';"), True)
                 If rdr IsNot Nothing AndAlso rdr.Rows.Count > 0 Then
                     If Not IsDBNull(rdr.Rows(0)("LiabilityAccountID")) Then
                         dr_TransactionTable("IncomeAccountID") = rdr.Rows(0)("LiabilityAccountID")
@@ -1019,14 +1019,14 @@ Namespace BQWS_Payments
                         .Rows(0)("ProjectConRetainer") = retainerPaid
                         ProjectStatus = .Rows(0)("ProjectStatus")
                         m_Query = "UPDATE Project SET ProjectConRetainer=" & retainerPaid & _
-                                  " WHERE ProjectID = '" & .Rows(0).Item("ProjectID") & "'"
+                                  " WHERE ProjectID = '" & EscapeQuotes(CStr(.Rows(0).Item("ProjectID"))) & "'"
 
                         gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), m_Query)
                     End If
                 End With
 
                 'Update Phase
-                m_Query = "SELECT * FROM Project WHERE ProjectIsPhase = -1 AND  ParentProjectID = '" & m_ProjectID & "'"
+                m_Query = "SELECT * FROM Project WHERE ProjectIsPhase = -1 AND  ParentProjectID = '" & EscapeQuotes(m_ProjectID) & "'"
                 m_OledbCommand.CommandText = m_Query
                 myAdapter.SelectCommand = m_OledbCommand
                 myAdapter.Fill(Data_Set, "PhaseProjectTable")
@@ -1084,7 +1084,7 @@ Namespace BQWS_Payments
             If m_ProjectID.Trim = String.Empty Then
                 m_Query = "SELECT CurrencyID FROM Client WHERE ClientID='" & m_ClientID.Trim & "';"
             Else
-                m_Query = "SELECT CurrencyID FROM Project WHERE ProjectID='" & m_ProjectID.Trim & "';"
+                m_Query = "SELECT CurrencyID FROM Project WHERE ProjectID='" & EscapeQuotes(m_ProjectID.Trim) & "';"
             End If
             Dim CurID As Object = gf_ExecuteQueryScalar(m_Query, HttpContext.Current.Session("cnGlobal"))
             Dim Currguid As Guid

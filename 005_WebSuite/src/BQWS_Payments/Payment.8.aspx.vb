@@ -414,7 +414,7 @@ Partial Public Class Payment
             Case False
                 ls_Reportname = Session("ReportsPath") & "Payment\Invoice Payment Details.rpl"
                 ls_Subject = ls_MailID & "" & vbTab & vbTab
-                ls_Subject = ls_Subject & " Thank you for your payment " & vbTab & " Thank you for your payment of " & FormatCurrency(txtAmount.Text, CInt(System.Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))) & " against the Invoice no. " & Obj_DL_Payment.InvoiceNo
+                ls_Subject = ls_Subject & " Thank you for your payment " & vbTab & " Thank you for your payment of " & FormatCurrency(gf_ConvertUSNumToGlobalDecimal(txtAmount.Text), CInt(System.Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))) & " against the Invoice no. " & Obj_DL_Payment.InvoiceNo
         End Select
 
         ReDim ls_FileNames(0)
