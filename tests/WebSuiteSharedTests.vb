@@ -155,4 +155,24 @@ Public Class WebSuiteSharedTests
         Assert.Equal(New Date(1970, 1, 1).ToShortDateString, r.Control(Of System.Web.UI.WebControls.TextBox)("txtDateFrom").Text)
     End Sub
 
+    ' BRINOMEXAjax as the time card scripts ask it: the simple time card's employee/vendor list holds
+    ' the employees as well as the vendors, and the expense account update with no filter option
+    ' builds the list of filter 0.
+    <Fact>
+    Public Sub AjaxSimpleTimeCardListsEmployeesAndAnEmptyFilterOptionIsZero()
+        InSite("005_WebSuite", AddressOf AjaxLists)
+    End Sub
+    Private Shared Sub AjaxLists()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            host.Answer("then 'VEN' ELSE 'EMP' END", "ID", "E1 |. Ann Lee |. EMP", "V1 |. Bob Ray |. VEN")
+            host.Answer("Status = 'Active' AND IsSub = -1", "ID", "V1 |. Bob Ray") ' the vendors alone
+            host.Answer("FROM AccountList", "ID", "1010 . Bank | Bank")
+            Call New WebSuite.BRINOMEXAjax().ProcessRequest(PageHost.Serve("BRINOMEXAjax.ashx?operation=REFRESHACTIVITYCODELIST&senderid=SIMPLETC&employeeid=E1&projectid=P1&activityid=A1"))
+            Assert.Equal({"E1 |. Ann Lee |. EMP", "V1 |. Bob Ray |. VEN"}, CType(PageHost.Session("TcSTEmpVenTableAJAX"), DataTable).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+            Call New WebSuite.BRINOMEXAjax().ProcessRequest(PageHost.Serve("BRINOMEXAjax.ashx?operation=UPDATENAME_EXPENSE_ACCOUNT_SESSIONS&AccountID=1000&FilterOption="))
+            Assert.Equal("1010 . Bank | Bank", CType(PageHost.Session("BankAccounts"), DataTable).Rows(0)(0))
+        End Using
+    End Sub
+
 End Class
