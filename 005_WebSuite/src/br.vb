@@ -520,7 +520,7 @@ Partial Public Class br
                     If dblConAmtNoCurrency > 0 Then
                         ' E.g. 2500 entered against a 10000 contract gives 25 percent, kept to 10
                         ' decimals.
-                        fs_PercentCompleteValueWithoutRounding(i) = FormatNumber(CDbl(mdlGProc.gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(i).FindControl("txtPercentComplete"), TextBox).Text.Replace(System.Globalization.RegionInfo.CurrentRegion.CurrencySymbol, ""))) / dblConAmtNoCurrency * 100, 10)
+                        fs_PercentCompleteValueWithoutRounding(i) = FormatNumber(CDbl(mdlGProc.gf_ConvertUSNumToGlobalDecimal(CType(gridBR.Rows(i).FindControl("txtPercentComplete"), TextBox).Text.Replace(mdlGProc.gs_decCurrSym, ""))) / dblConAmtNoCurrency * 100, 10)
                     Else
                         fs_PercentCompleteValueWithoutRounding(i) = CStr(0) 'set it to 0
                     End If
