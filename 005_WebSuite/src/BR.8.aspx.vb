@@ -486,7 +486,7 @@ Partial Public Class br
                     sqlStatement = "SELECT "
                     sqlStatement = sqlStatement & " SUM(TransactionTable.fixedfee) AS SumfixedfeeAmountToDate"
                     sqlStatement = sqlStatement & " FROM TransactionTable "
-                    sqlStatement = sqlStatement & " WHERE (TransactionTable.TransactionInvNum <> '0') AND (TransactionTable.ProjectID= '" & Replace(fs_ProjectID, "'", "''") & "');"
+                    sqlStatement = sqlStatement & " WHERE (TransactionTable.TransactionInvNum <> '0') AND (TransactionTable.ProjectID= '" & Replace(Server.HtmlDecode(fs_ProjectID).ToString, "'", "''") & "');"
                     fc_FixFeeAmountToDate = mdlGDataAccess.gf_ExecuteQueryScalar(sqlStatement, CType(Session("cnGlobal"), OleDbConnection))
                     If fc_FixFeeAmountToDate = "" Then
                         fc_FixFeeAmountToDate = "0"
