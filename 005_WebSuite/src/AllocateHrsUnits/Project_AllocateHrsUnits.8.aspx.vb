@@ -480,7 +480,6 @@ Namespace AllocateHrsUnits
                 _objGetDataTables.CurrentProjectID = txtEmployee.Text.Trim
 
                 If Session("gs_UserID").ToUpper <> "SUPERVISOR" Then
-                    _objGetDataTables.CurrentProjectID = Session("gs_UserID").ToString
                     If Session("Allocate_EmployeeControl") = "False" Then
                         _objGetDataTables.SkipEmployeeControl = False
                     End If
