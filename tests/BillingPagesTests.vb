@@ -129,7 +129,7 @@ Public Class BillingPagesTests
     ' The review page from its markup with two projects as the build leaves them: the build's per-row values
     ' set, its rows bound to the grid, the page rendered so for the row jobs' post-backs. Amounts show in the
     ' site's culture.
-    Private Shared Function Reviewed(Optional ByVal pHost As DataHost = Nothing) As PageHost.Response
+    Private Shared Function Reviewed(Optional ByVal pHost As DataHost = Nothing, Optional ByVal pRow As Action(Of DataRow) = Nothing) As PageHost.Response
         LogIn(pHost)
         PageHost.Session("gd_FromDate") = #1/1/1970# ' the start of the period "All", as the log-in leaves it
         Dim r = Open("Billing/br.aspx")
@@ -154,6 +154,7 @@ Public Class BillingPagesTests
             dr("ProjectID") = ls_Project
             dr("BSDCounter") = Guid.NewGuid().ToString()
             dr("AmtNextDue") = 100
+            If pRow IsNot Nothing Then pRow(dr)
             dt.Rows.Add(dr)
         Next
         Dim grid = r.Control(Of GridView)("gridBR")
@@ -213,6 +214,27 @@ Public Class BillingPagesTests
         End Try
     End Sub
 
+    ' A Percent Complete typed on a row with a retainer and a discount, posted back: the Net Bill is the contract's
+    ' share less the retainer and the discount, each taken once.
+    <Fact>
+    Public Sub PercentCompleteNetBillTakesTheRetainerAndDiscountOffOnce()
+        InSite("005_WebSuite", AddressOf PercentCompleteNetBill)
+    End Sub
+    Private Shared Sub PercentCompleteNetBill()
+        Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Dim r = Reviewed(pRow:=Sub(dr)
+                                       dr("ContractAmount") = 1000
+                                       dr("Retainer") = 10
+                                       dr("Discount") = 5
+                                   End Sub)
+            r = PostBack(r, RowControl(r, 0, "txtPercentComplete"), New NameValueCollection From {{RowControl(r, 0, "txtPercentComplete"), "50"}})
+            Assert.Equal("$485.00", CType(r.Control(Of GridView)("gridBR").Rows(0).FindControl("txtAmtNextDue"), TextBox).Text)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
+        End Try
+    End Sub
+
     ' A memorized schedule's grid as its page binds it from RecurringSchedules (one row of each named column).
     Private Shared Function Schedules(ByVal ParamArray pRow() As String) As DataTable
         Dim dt As New DataTable
@@ -264,6 +286,36 @@ Public Class BillingPagesTests
             host.Answer("PayID IS NULL", "ProjectID") ' the retainer invoice to copy: none
             Run(r.Control(Of LinkButton)("lnkProcess"), "OnClick", EventArgs.Empty)
             Assert.Contains("UPDATE RecurringSchedules SET ProcessCounter =  31 WHERE RecurringID= '{" & ls_ID & "}' AND ProcessCounter <=31;", host.Received())
+        End Using
+    End Sub
+
+    ' A ticked schedule whose processing fails (a manual invoice whose project has no row) does not stop the
+    ' ticked schedule after it.
+    <Fact>
+    Public Sub MemorizedListGoesOnToTheNextScheduleAfterOneFails()
+        InSite("005_WebSuite", AddressOf ListAfterFailure)
+    End Sub
+    Private Shared Sub ListAfterFailure()
+        Using host As New DataHost
+            LogIn(host)
+            PageHost.Session("cnGlobalSQLNative") = New SqlClient.SqlConnection()
+            Dim r = Open("Billing/MemorizedInvoicesList.aspx")
+            Dim ls_Retainer = Guid.NewGuid().ToString()
+            Dim dt = Schedules("RecurringID", Guid.NewGuid().ToString(), "InvoiceNumber", "R 7", "ProjID", "P-1", "ClientID", "C1", "RecurringName", "Rent",
+                "Frequency", "Monthly", "Description", "d", "ScheduledDate", "1/31/2026", "ProcessAsDraft", "False", "BQTableID", "0", "AlertType", "1",
+                "TransactionOption", "1", "NextInvNo", "", "RecMemo", "", "UseMemoOnInvoice", "False", "ProcessCounter", "30", "StartDate", "1/1/2026",
+                "FrequencyCounter", "31", "TransactionID", Guid.NewGuid().ToString())
+            dt.Rows.Add(dt.Rows(0).ItemArray)
+            dt.Rows(1)("RecurringID") = ls_Retainer
+            dt.Rows(1)("BQTableID") = "1"
+            Dim grid = r.Control(Of DataGrid)("gridMI")
+            grid.DataSource = dt
+            grid.DataBind()
+            CType(grid.Items(0).FindControl("chkB"), CheckBox).Checked = True
+            CType(grid.Items(1).FindControl("chkB"), CheckBox).Checked = True
+            host.Answer("PayID IS NULL", "ProjectID") ' the retainer invoice to copy: none
+            Run(r.Control(Of LinkButton)("lnkProcess"), "OnClick", EventArgs.Empty)
+            Assert.Contains("WHERE RecurringID= '{" & ls_Retainer & "}'", host.Received())
         End Using
     End Sub
 
