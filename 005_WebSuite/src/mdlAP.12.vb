@@ -156,7 +156,7 @@ Partial Public Module mdlAP
                 If UCase(Current.Session("gs_DataProvider")) = "JET" Then
                     strSql += " {guid {" & RecordID & "}};"
                 Else
-                    strSql += " '{" & RecordID & "};'"
+                    strSql += " '{" & RecordID & "}';"
                 End If
 
                 gf_ExecuteQuery(CType(Current.Session("cnGlobal"), OleDbConnection), strSql)
@@ -197,7 +197,7 @@ Partial Public Module mdlAP
                 ' when the amount reaches exactly zero. For example, 50 minus 50 leaves 0 and the
                 ' row is deleted, while 50 minus 20 leaves 30 and the row is kept.
                 strSql = "Update APTransactionDetails Set CreditAmount=CreditAmount-"
-                strSql = strSql & Amount
+                strSql = strSql & gf_ConvertNumToUSDecimal(Amount.ToString)
                 strSql += " where APTransDetailID="
 
                 If UCase(Current.Session("gs_DataProvider")) = "JET" Then
@@ -228,7 +228,7 @@ Partial Public Module mdlAP
                 If UCase(Current.Session("gs_DataProvider")) = "JET" Then
                     strSql += " {guid {" & RecordID & "}};"
                 Else
-                    strSql += " '{" & RecordID & "};'"
+                    strSql += " '{" & RecordID & "}';"
                 End If
 
                 gf_ExecuteQuery(CType(Current.Session("cnGlobal"), OleDbConnection), strSql)
@@ -239,7 +239,7 @@ Partial Public Module mdlAP
                 If UCase(Current.Session("gs_DataProvider")) = "JET" Then
                     strSql += " {guid {" & RecordID & "}};"
                 Else
-                    strSql += " '{" & RecordID & "};'"
+                    strSql += " '{" & RecordID & "}';"
                 End If
 
                 gf_ExecuteQuery(CType(Current.Session("cnGlobal"), OleDbConnection), strSql)
@@ -248,7 +248,7 @@ Partial Public Module mdlAP
             ' transaction total, the balancing debit line and the check amount by the same Amount.
             strSql = String.Empty
             strSql = "Update APTransactionTable Set TransactionAmount=TransactionAmount-"
-            strSql = strSql & Amount
+            strSql = strSql & gf_ConvertNumToUSDecimal(Amount.ToString)
             strSql += " where APTransactionID="
 
             If UCase(Current.Session("gs_DataProvider")) = "JET" Then
@@ -260,7 +260,7 @@ Partial Public Module mdlAP
             gf_ExecuteQuery(CType(Current.Session("cnGlobal"), OleDbConnection), strSql)
             strSql = String.Empty
             strSql = "Update APTransactionDetails Set DebitAmount=DebitAmount-"
-            strSql = strSql & Amount
+            strSql = strSql & gf_ConvertNumToUSDecimal(Amount.ToString)
             strSql += " where APTransactionID="
 
             If UCase(Current.Session("gs_DataProvider")) = "JET" Then
@@ -276,7 +276,7 @@ Partial Public Module mdlAP
 
             strSql = String.Empty
             strSql = "Update CheckDetails Set Amount=Amount-"
-            strSql = strSql & Amount
+            strSql = strSql & gf_ConvertNumToUSDecimal(Amount.ToString)
             strSql += " where APTransactionID="
 
             If UCase(Current.Session("gs_DataProvider")) = "JET" Then

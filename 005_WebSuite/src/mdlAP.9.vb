@@ -209,7 +209,7 @@ Partial Public Module mdlAP
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                     strSQLQuery &= " {guid {" & FormatGuid(APTransactionID) & "}};"
                 Else
-                    strSQLQuery &= " '{" & FormatGuid(APTransactionID) & "};'"
+                    strSQLQuery &= " '{" & FormatGuid(APTransactionID) & "}';"
                 End If
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), strSQLQuery)
 
