@@ -417,9 +417,9 @@ NextRow23:
                 End If
             Next
             ' The run plus 1 is added as a number, so leading zeros drop ("INV-0099" becomes
-            ' "INV-100"). Replace changes every occurrence of the run, not only the last one. With
-            ' no digits, Replace throws and the result is Nothing.
-            strNewRef = pOldRef.Replace(dblMax, Convert.ToUInt64(dblMax + 1))
+            ' "INV-100"). Only the last run is replaced. With no digits, LastIndexOf throws and the
+            ' result is Nothing.
+            strNewRef = pOldRef.Substring(0, pOldRef.LastIndexOf(dblMax, StringComparison.Ordinal)) & Convert.ToUInt64(dblMax + 1) & pOldRef.Substring(pOldRef.LastIndexOf(dblMax, StringComparison.Ordinal) + dblMax.Length)
 
         Catch ex As Exception
         End Try
