@@ -15,11 +15,6 @@ Partial Public Class BankRegister
     ''' A new DataSet is created with each page instance, so every request starts with it empty.
     ''' </summary>
     Private dsAP As New DataSet
-    ''' <summary>
-    ''' Shared, so one value is held for every instance of this page and every request in the
-    ''' process, not per user or per request.
-    ''' </summary>
-    Private Shared fp_toggle As Boolean
 
 
     Private fdRunningBalance As Decimal

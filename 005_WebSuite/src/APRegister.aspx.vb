@@ -57,11 +57,6 @@ Partial Public Class APRegister
     Protected WithEvents lnkYesGoParent As Global.System.Web.UI.WebControls.LinkButton
     Protected WithEvents lnkNoGoParent As Global.System.Web.UI.WebControls.LinkButton
 
-    ''' <summary>
-    ''' Shared, so one value serves every instance of this page in the application domain, across
-    ''' all users' requests.
-    ''' </summary>
-    Private Shared fp_toggle As Boolean
     Private Shared fo_CreditBill As New CreditBill
     'personal declaration
     Dim fdRunningBalance, fdOpenningBalance As Decimal

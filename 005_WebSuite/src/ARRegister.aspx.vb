@@ -12,7 +12,6 @@ Public Class ARRegister
     Dim dsAR As DataSet = New DataSet
     Dim daTrans As OleDb.OleDbDataAdapter
     Dim daMIDetails As OleDb.OleDbDataAdapter
-    Private fp_toggle As Boolean
     Dim fdRunningBalance As Decimal
     Dim fdOpenningBalance As Decimal
 

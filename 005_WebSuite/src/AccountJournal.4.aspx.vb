@@ -12,7 +12,6 @@ Partial Public Class AccountJournal
 #End Region
 
 #Region "Private variables"
-    Private Shared fp_toggle As Boolean
 
 
     'Used for first balance value and then for maitaing running balance
@@ -80,8 +79,6 @@ Partial Public Class AccountJournal
             lDv = pDt.DefaultView
 
             If pSortExpression <> "" Then
-                ' fp_toggle is Shared, so one sort direction applies to every page instance and
-                ' every user of the application, not just this request.
                 If fp_toggle = True Then
                     lDv.Sort = pSortExpression & " ASC"
                 Else

@@ -8,18 +8,6 @@ Imports System.Web.HttpContext
 Partial Public Class AccountReconciliation
     Inherits BasePage
 
-    ''' <summary>
-    ''' Kept in Session, so each user has one value across requests. It decides ASC or
-    ''' DESC in both ff_GetSortField and fp_BindGrid.
-    ''' </summary>
-    Private Shared Property fp_toggle As Boolean
-        Get
-            Return CBool(System.Web.HttpContext.Current.Session("fp_toggle"))
-        End Get
-        Set(ByVal value As Boolean)
-            System.Web.HttpContext.Current.Session("fp_toggle") = value
-        End Set
-    End Property
 
 #Region " Control Functions "
     Private Sub fp_FillCreditGrid(Optional ByVal sortExpression As String = "")

@@ -4,18 +4,6 @@ Imports System.Web.UI.WebControls
 
 Partial Class AccountsBudget
     Inherits BasePage
-    ''' <summary>
-    ''' The sort toggle is kept in ViewState, so each page keeps its own value across postbacks.
-    ''' Sorting flips it, and the default AccountID sort resets it to True.
-    ''' </summary>
-    Private Property fp_toggle As Boolean
-        Get
-            Return ViewState("fp_toggle") IsNot Nothing AndAlso CBool(ViewState("fp_toggle"))
-        End Get
-        Set(value As Boolean)
-            ViewState("fp_toggle") = value
-        End Set
-    End Property
     Dim dt_DeleteBudgetAccountDetail As New DataTable
 
 #Region "Page Events"

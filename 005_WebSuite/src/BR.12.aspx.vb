@@ -110,8 +110,6 @@ Partial Public Class br
                 ' A missing SortField compares equal to "" here, so the rows keep the query's
                 ' order.
                 If Me.ViewState("SortField") <> "" Then
-                    ' fp_toggle is Shared, so one sort direction is held for every session in the
-                    ' process, not per user.
                     If fp_toggle = True Then
                         dvTable.Sort = Me.ViewState("SortField") & " ASC"
                     Else

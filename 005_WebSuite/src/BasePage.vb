@@ -6,6 +6,19 @@ Public Class BasePage
     Inherits System.Web.UI.Page
 
     ''' <summary>
+    ''' The grids' sort direction, kept in the page's ViewState, so each page keeps its own across
+    ''' post-backs.
+    ''' </summary>
+    Protected Property fp_toggle As Boolean
+        Get
+            Return CBool(ViewState("fp_toggle"))
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("fp_toggle") = value
+        End Set
+    End Property
+
+    ''' <summary>
     ''' Covers the page with pMessage when pControl is clicked, or changed where pOnChange is set
     ''' (lists and boxes that post back on change), until the postback brings the page again.
     ''' </summary>

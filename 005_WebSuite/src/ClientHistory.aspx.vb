@@ -25,11 +25,6 @@ Public Class ClientHistory
     Dim l_ds As New Data.DataSet
     Dim fs_MaxRecords As Integer
     Dim sortField As String = String.Empty
-    ''' <summary>
-    ''' Shared, so one sort direction is kept for the whole application and flips on every sort
-    ''' request from any user.
-    ''' </summary>
-    Private Shared toggle As Boolean
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
 
@@ -195,12 +190,12 @@ Public Class ClientHistory
             ' sortField is set only by SortCommand in the same request, so paging or resizing goes
             ' back to the default order.
             If sortField <> "" Then
-                If toggle Then
+                If fp_toggle Then
                     viewSource.Sort = sortField & " DESC "
                 Else
                     viewSource.Sort = sortField & " ASC "
                 End If
-                toggle = Not toggle
+                fp_toggle = Not fp_toggle
             End If
 
             grdClientHistory.DataSource = viewSource

@@ -62,12 +62,6 @@ Partial Public Class CreditCard
     Dim dt_DeleteItems As New DataTable
     Dim dt_DeleteAccount As New DataTable
 
-    ''' <summary>
-    ''' Shared means there is one value for the whole application domain. It is not per page, per
-    ''' request or per user: every request from every user reads and writes the same flag, and it
-    ''' keeps its value between requests.
-    ''' </summary>
-    Private Shared fp_toggle As Boolean
 
     ' global dataset variables for storing checks data
     Dim da_TransactionDetails As OleDbDataAdapter

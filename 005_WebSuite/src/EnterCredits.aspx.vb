@@ -10,7 +10,6 @@ Public Class EnterCredits
     Dim fdbl_total As Double = 0
     Private Shared APTransactionGuid As Guid
 
-    Shared fp_toggle As Boolean
     Dim bCancel As TriState = TriState.UseDefault
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

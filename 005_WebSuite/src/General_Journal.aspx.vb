@@ -63,7 +63,6 @@ Public Class GeneralJournal
     Dim fb_incompleteEntry As Boolean = False
     Dim fb_changeEntryNo As Boolean = True
     Dim fbSelectByAccountName As Boolean
-    Private Shared fp_toggle As Boolean
     Dim bCancel As TriState = TriState.UseDefault
 
     Dim obj_GetDataTable As GetDataTables
@@ -654,7 +653,7 @@ Public Class GeneralJournal
 
         If Not pSortExpression = "" Then
 
-            ' fp_toggle is Shared, so one value serves every user and request in the application.
+            ' fp_toggle is kept in the page's ViewState, so each page has its own value.
             ' Each sort event flips it, and both grids read it.
             If fp_toggle = True Then
                 dvSortView.Sort = (pSortExpression + " ASC")

@@ -8,7 +8,6 @@ Partial Public Class MakeDeposits
     Private fdt_GridDepositsDataSource As DataTable
     Private fds_APDeposit As DataSet
     Private fda_APTransactionTable, fda_APTransactionDetail, fda_Deposit, fda_DepositDetails As OleDbDataAdapter
-    Private Shared fp_toggle As Boolean
     Private bCancel As TriState = TriState.UseDefault
     Private obj_GetDataTable As AJAXEngine.GetDataTables
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -1095,7 +1094,7 @@ Partial Public Class MakeDeposits
         End Select
     End Function
     ''' <summary>
-    ''' fp_toggle is Shared, so one value serves every request in the application. Each Sorting
+    ''' fp_toggle is kept in the page's ViewState, so each page has its own value. Each Sorting
     ''' event flips it before binding.
     ''' </summary>
     Private Sub fp_BindGrid(ByVal pDt As DataTable, ByRef pGrid As GridView, Optional ByVal pSortExpression As String = "")

@@ -16,7 +16,14 @@ Public Class PrintChecks
     Private f_dtCheckDetails As DataTable
     Public fb_IsFromCheckScreen As Boolean
     Public fs_CheckScreenCheckID As String
-    Private Shared fp_toggle As Boolean
+    Private Property fp_toggle As Boolean
+        Get
+            Return CBool(ViewState("fp_toggle"))
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("fp_toggle") = value
+        End Set
+    End Property
     Private fs_SelFormula As String
     Private fi_CheckNumber As Double
 
@@ -174,7 +181,7 @@ Public Class PrintChecks
         Dim dv As DataView = Nothing
         dv = pDt.DefaultView
         If pSortExpression <> "" Then
-            If PrintChecks.fp_toggle Then
+            If fp_toggle Then
                 dv.Sort = pSortExpression & " ASC"
             Else
                 dv.Sort = pSortExpression & " DESC"
@@ -552,7 +559,7 @@ Public Class PrintChecks
         fp_AssignCheckNumber()
     End Sub
     Private Sub gridChecks_Sorting(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs) Handles gridChecks.Sorting
-        PrintChecks.fp_toggle = Not PrintChecks.fp_toggle
+        fp_toggle = Not fp_toggle
         fp_BindGrid(f_dtCheckDetails, gridChecks, e.SortExpression.ToString())
         Me.ViewState("CheckDetails") = CType(gridChecks.DataSource, DataView).ToTable
         f_dtCheckDetails = Me.ViewState("CheckDetails")

@@ -18,11 +18,6 @@ Imports System.Drawing
 
 Partial Public Class PurchaseOrder_PurchaseOrder
     Inherits BasePage
-    ''' <summary>
-    ''' Shared, so a single value is kept for every session in the application. Each sort click
-    ''' flips it, whoever clicks.
-    ''' </summary>
-    Private Shared toggle As Boolean
 
     Protected WithEvents Image1 As Global.System.Web.UI.WebControls.Image
     Protected WithEvents FilterEmpVen As Global.System.Web.UI.WebControls.LinkButton
@@ -256,7 +251,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             sortfield = e.SortExpression
             Session("sortfield_PODetail") = sortfield
             ' Flips the stored toggle before the grid is rebound.
-            toggle = Not toggle
+            fp_toggle = Not fp_toggle
             ' Rebinds only when the grid has rows. Any error while sorting is swallowed with no
             ' message.
             If GridPODetail.Items.Count > 0 Then fp_BindGrid(GridPODetail.CurrentPageIndex)

@@ -81,7 +81,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             fp_SetAjaxAttributes()
 
             Session("sortfield_PODetail") = "LineNumber"
-            toggle = True
+            fp_toggle = True
             Session("OprsnMode") = "new"
             fp_NewMode()
             TxtAjxVendor.Focus()

@@ -114,9 +114,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder
 
             ldv_ViewDet = dtPoDet.DefaultView
             If Session("sortfield_PODetail") <> "" Then
-                ' toggle is Shared, so one sort direction is used by every session in the
-                ' application.
-                If toggle = True Then
+                If fp_toggle = True Then
                     ldv_ViewDet.Sort = Session("sortfield_PODetail") & " ASC"
                 Else
                     ldv_ViewDet.Sort = Session("sortfield_PODetail") & " DESC"

@@ -14,7 +14,6 @@ Partial Class Reminders
     Dim f_dsReminder As New DataSet
     Dim fs_StartDate As String
     Dim fdr_Reader As IDataReader 'Datareader
-    Private Shared fp_toggle As Boolean
     Private ls_Name As String = "frmReminder"
     ''' <summary>
     ''' Shared, so one value is held for every session and request in the application.

@@ -24,7 +24,6 @@ Partial Public Class Reviewer
 
 #Region "  Variable Declarations  "
     Private fs_sortField As String
-    Private Shared fb_Toggle As Boolean
 
 #End Region
 
@@ -62,12 +61,12 @@ Partial Public Class Reviewer
         dvSource = f_DT.DefaultView()
         If fs_sortField <> "" Then
             dvSource.Sort = ""
-            If Reviewer.fb_Toggle Then
+            If fp_toggle Then
                 dvSource.Sort = fs_sortField & " DESC "
             Else
                 dvSource.Sort = fs_sortField & " ASC "
             End If
-            Reviewer.fb_Toggle = Not Reviewer.fb_Toggle
+            fp_toggle = Not fp_toggle
         End If
 
         grdReviewer.DataSource = Nothing

@@ -7,7 +7,6 @@ Public Class TransferFunds
     Dim da_TF As OleDbDataAdapter
     Dim ds_TransferFunds As New DataSet
     Dim cmd_TF As New OleDbCommand
-    Private Shared fp_toggle As Boolean
     Dim bCancel As TriState = TriState.UseDefault
 #Region "Web controls Events"
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load

@@ -1,10 +1,5 @@
 Partial Public Class APWriteChecks
     Inherits BasePage
-    ''' <summary>
-    ''' Shared, so one sort direction is held for every user and request of this page, not per
-    ''' session.
-    ''' </summary>
-    Private Shared fp_toggle As Boolean
 
     Protected WithEvents txtItemID As Global.System.Web.UI.WebControls.TextBox
     Protected WithEvents txtItemProject As Global.System.Web.UI.WebControls.TextBox

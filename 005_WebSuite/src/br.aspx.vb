@@ -158,11 +158,6 @@ Partial Public Class br
     Dim f_NetBill As String
     Dim f_amount As String
     ''' <summary>
-    ''' Shared, so one value is held for the whole application and seen by every request and user at
-    ''' once, unlike the instance fields here, which belong to a single page request.
-    ''' </summary>
-    Private Shared fp_toggle As Boolean
-    ''' <summary>
     ''' These arrays have no bounds, so they stay Nothing until ReDim; reading an element or Length
     ''' before that throws NullReferenceException.
     ''' </summary>

@@ -34,11 +34,6 @@ Partial Public Class frmVendorBills
     ''' </summary>
     Dim blnDeleteWholeVB As Boolean = False
     ''' <summary>
-    ''' Shared makes this one value for the whole application domain. Every request and every user
-    ''' reads and writes the same flag, unlike the per-request fields around it.
-    ''' </summary>
-    Shared fp_toggle As Boolean
-    ''' <summary>
     ''' This is only declared, so it stays Nothing until some code assigns an adapter. Any use
     ''' before that throws a NullReferenceException.
     ''' </summary>

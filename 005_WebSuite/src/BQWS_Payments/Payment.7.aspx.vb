@@ -23,11 +23,6 @@ Namespace BQWS_Payments
         Inherits BasePage
 
 
-        ''' <summary>
-        ''' Held per page instance, so each request has its own sort-direction value. It is
-        ''' reloaded from the user's saved setting before each sorted bind.
-        ''' </summary>
-        Private fp_toggle As Boolean
 
 #Region "Methods"
         ''' <summary>
