@@ -114,7 +114,7 @@ Namespace BQAccounting2017.BQAccounting
                 End If
                 SQLStr.Append(" FROM (")
                 SQLStr.Append(" SELECT ")
-                If _gs_DataProvider.ToUpper = "SQL" Then
+                If _gs_DataProvider = "SQL" Then
                     ' Each row is rounded to 2 decimals before summing, the same way as the AP
                     ' credit line. Example: 3 hours at 33.333 contributes 100.00.
                     SQLStr.Append(" SUM(ROUND(CAST(TECostRate*aHours AS DECIMAL(32,4)),2)) AS Amt FROM TimeEntry WHERE " &
@@ -125,7 +125,7 @@ Namespace BQAccounting2017.BQAccounting
                 End If
                 SQLStr.Append(" UNION ALL ")
                 SQLStr.Append(" SELECT ")
-                If _gs_DataProvider.ToUpper = "SQL" Then
+                If _gs_DataProvider = "SQL" Then
                     SQLStr.Append(" SUM(ROUND(CAST(ElCost*ELUnits AS DECIMAL(32,4)),2) ) FROM ExpenseLog WHERE " &
                                   " VendorBillID=" & If(_gs_DataProvider.ToUpper = "SQL", "'" & pVBID & "'", "{guid {" & pVBID & "}}"))
                 Else
@@ -148,7 +148,7 @@ Namespace BQAccounting2017.BQAccounting
                 SQLStr.Append("'" & vendorID & "','" & DateTime.UtcNow & "',ExpAccount,NULL,Class,-1")
                 SQLStr.Append("  FROM (") ' for item expense 
                 SQLStr.Append("SELECT ")
-                If _gs_DataProvider.ToUpper = "SQL" Then
+                If _gs_DataProvider = "SQL" Then
                     SQLStr.Append("SUM(ROUND(CAST(TECostRate*aHours AS DECIMAL(32,4)),2)) AS AMT,")
                 Else
                     SQLStr.Append("SUM(FORMAT(TECostRate*aHours,""0.00"")) AS AMT,")
@@ -232,7 +232,7 @@ Namespace BQAccounting2017.BQAccounting
                 SQLStr.Append(",'" & DateTime.UtcNow & "','" & ApAccount & "',NULL,NULL,0 ")
 
                 SQLStr.Append("   FROM (")
-                If _gs_DataProvider.ToUpper = "SQL" Then
+                If _gs_DataProvider = "SQL" Then
                     SQLStr.Append("SELECT SUM(ROUND(CAST(TECostRate*aHours AS DECIMAL(32,4)),2)) AS Amt FROM TimeEntry WHERE " &
                     " VendorBillID=" & If(_gs_DataProvider.ToUpper = "SQL", "'" & pVBID & "'", "{guid {" & pVBID & "}}"))
                     SQLStr.Append(" UNION ALL ")

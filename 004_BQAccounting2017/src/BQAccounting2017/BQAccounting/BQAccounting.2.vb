@@ -109,7 +109,7 @@ Partial Public Class BQAccounting
             sSQLCommandFromPart = "  ) as d "
             sSQLCommandFromPart += " ON  t.LinkedRecordID = d.actransactionid "
             sSQLCommandFromPart += " AND  t.TransactionType = d.TransactionType "
-            If _gs_DataProvider.ToUpper = "SQL" Then
+            If _gs_DataProvider = "SQL" Then
                 sSQLCommandFromPart += " AND  ISNULL(t.ClassID,'00000000-0000-0000-0000-000000000000') = ISNULL(d.ClassID ,'00000000-0000-0000-0000-000000000000') "
                 sSQLCommandFromPart += " AND  t.TransactionDate = d.TransactionDate "
                 sSQLCommandFromPart += " AND  ISNULL(t.Debitaccountid,'') = ISNULL(d.DebitaccountID ,'') "
@@ -1351,14 +1351,14 @@ Partial Public Class BQAccounting
                 'we group entries in ARTD to create a single entry with total amount:
                 '-----------------------------------------------------------------------
                 Try
-                If _gs_DataProvider.ToUpper = "JET" Then 'in case of JET we use a temp table
+                If _gs_DataProvider = "JET" Then 'in case of JET we use a temp table
                     gf_ExecuteQuery("SELECT * INTO ARTDTemp FROM ArTransactionDetails WHERE 1=2;", Nothing, 90)
                     ' The Jet INSERT below leaves out TransactionDetailID, so this default gives
                     ' each row its GUID.
                     gf_ExecuteQuery("ALTER TABLE ARTDTemp Alter COLUMN TransactionDetailID GUID NOT NULL DEFAULT GenGUID()", Nothing, 90)
                 End If
                 sbSQLCommand.Clear()
-                If _gs_DataProvider.ToUpper = "JET" Then
+                If _gs_DataProvider = "JET" Then
                     sbSQLCommand.Append(" INSERT INTO ARTDTemp ")
                     sbSQLCommand.Append(" ( ")
                 Else
@@ -1373,11 +1373,11 @@ Partial Public Class BQAccounting
                 ' Both branches give the same result: SQL Server gets NewID(), and Jet relies on
                 ' the column default set above.
                 If pAllRecords Then
-                    If _gs_DataProvider.ToUpper = "SQL" Then
+                    If _gs_DataProvider = "SQL" Then
                         sbSQLCommand.Append(" NewID(), ")
                     End If
                 Else
-                    If _gs_DataProvider.ToUpper = "SQL" Then
+                    If _gs_DataProvider = "SQL" Then
                         sbSQLCommand.Append(" NewID(), ")
                     End If
                 End If
@@ -1418,13 +1418,13 @@ Partial Public Class BQAccounting
 
                 gf_ExecuteQuery(sbSQLCommand.ToString, Nothing, 90)
 
-                If _gs_DataProvider.ToUpper = "JET" Then 'in case of JET we use a temp table
+                If _gs_DataProvider = "JET" Then 'in case of JET we use a temp table
                     ' SELECT * relies on ARTDTemp having the same column order as
                     ' ARTransactionDetails, which holds because it was created from that table.
                     gf_ExecuteQuery("INSERT INTO ARTransactionDetails SELECT * FROM ARTDTemp;", Nothing, 90)
                 End If
                 Finally
-                    If _gs_DataProvider.ToUpper = "JET" Then
+                    If _gs_DataProvider = "JET" Then
                         gf_ExecuteQuery("DROP TABLE ARTDTemp;", Nothing, 90)
                     End If
                 End Try

@@ -66,7 +66,7 @@ Partial Public Class BQAccounting
                         sb = New StringBuilder
                         sb.Append("SELECT  EL.VendorBillID,EL.VBDate,Month(EL.VBDate) As VBDateMonth,Year(EL.VBDate) as VBDateYear" + _
                                     "	FROM ")
-                        If _gs_DataProvider.ToUpper = "SQL" Then
+                        If _gs_DataProvider = "SQL" Then
                             sb.Append("(SELECT MAX(VendorBill.BillDate) AS VBDate,VendorBill.VendorBillID, SUM(ROUND(CAST(ELCOST*ELUnits" + _
                                       "  AS DECIMAL(32,4)),2)) AS ELAmt  FROM  ")
                         Else

@@ -60,7 +60,7 @@ Partial Public Class BQAccounting
             Return Me._gs_DataProvider
         End Get
         Set(value As String)
-            Me._gs_DataProvider = value
+            Me._gs_DataProvider = UCase(value)
         End Set
     End Property
     Public Property Connection() As System.Data.OleDb.OleDbConnection
