@@ -10,20 +10,12 @@ Imports Jayrock.Json
 Imports System.Linq
 
 Public Class PrintChecks
-    Inherits System.Web.UI.Page
+    Inherits BasePage
     Private daAPCheckDetails As OleDbDataAdapter
     Private dsAP As DataSet
     Private f_dtCheckDetails As DataTable
     Public fb_IsFromCheckScreen As Boolean
     Public fs_CheckScreenCheckID As String
-    Private Property fp_toggle As Boolean
-        Get
-            Return CBool(ViewState("fp_toggle"))
-        End Get
-        Set(ByVal value As Boolean)
-            ViewState("fp_toggle") = value
-        End Set
-    End Property
     Private fs_SelFormula As String
     Private fi_CheckNumber As Double
 
