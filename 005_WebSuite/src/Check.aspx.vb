@@ -84,6 +84,7 @@ Partial Public Class APWriteChecks
             End If
             da_APTransactionTable.Fill(ds_APTransactionTable, "TransactionTable")
         Catch ex As Exception
+            Throw
         Finally
         End Try
     End Sub
@@ -116,9 +117,11 @@ Partial Public Class APWriteChecks
         txtPayee.Enabled = True
         fp_SetVisibilityCssStyle(divItems, False)
         If gf_IsAccountInactive(hdnPayAcctID.Value) Then
-            ' Only ever set to False here, never back to True, so a value from an earlier
-            ' request can survive.
+            ' Set from the current account on every edit, so a value from an earlier
+            ' request cannot survive.
             hdnIsMainAccountActive.Value = False
+        Else
+            hdnIsMainAccountActive.Value = True
         End If
         fp_SetVisibilityCssStyle(divGridPaidBills, False)
         gridItems.Columns(gridItems.Columns.Count - 1).Visible = True
@@ -175,6 +178,8 @@ Partial Public Class APWriteChecks
         ' Checked after either source has set hdnPayAcctID.
         If gf_IsAccountInactive(hdnPayAcctID.Value) Then
             hdnIsMainAccountActive.Value = False
+        Else
+            hdnIsMainAccountActive.Value = True
         End If
         APWriteCheck = New mdlAP.APWriteChecks
         ' The next check number depends on the bank account, so this has to run after
