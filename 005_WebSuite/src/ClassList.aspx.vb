@@ -49,6 +49,8 @@ Partial Public Class ClassList
                 Me.gridClassList.DataBind()
             End If
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("Unable to load the class list.", "", False, "", Me.Page.Title)
         Finally
 
         End Try
@@ -158,11 +160,13 @@ Partial Public Class ClassList
             End If
             gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), strSQLString.ToString)
             Me.Page.ClientScript.RegisterClientScriptBlock(GetType(ClassList), "Alert Message", "<script language=Javascript> window.status='Data Updated Successfully.' ; </script>")
-            WriteToEventLogFile(Session("gs_UserID").ToString, "Class", "Modify", strClassName)
+            WriteToEventLogFile(Session("gs_UserID").ToString, "Class", "New", strClassName)
             Me.gridClassList.EditItemIndex = -1
             Me.gridClassList.ShowFooter = True
             FillClassListGrid()
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("Unable to save the class.", "", False, "", Me.Page.Title)
         End Try
     End Sub
     Private Sub fp_updateClass(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs)
@@ -206,6 +210,8 @@ Partial Public Class ClassList
             Me.gridClassList.ShowFooter = True
             FillClassListGrid()
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("Unable to update the class.", "", False, "", Me.Page.Title)
         End Try
 
     End Sub
@@ -229,13 +235,15 @@ Partial Public Class ClassList
                     Session("RefillClass") = True
                 End If
                 Me.Page.ClientScript.RegisterClientScriptBlock(GetType(ClassList), "Alert Message", "<script language=Javascript> window.status='Data Deleted Successfully.' ; </script>")
+                WriteToEventLogFile(Session("gs_UserID").ToString, "Class", "Delete", CStr(Session("ClassName")))
                 Me.gridClassList.EditItemIndex = -1
                 Me.gridClassList.ShowFooter = True
                 FillClassListGrid()
             End If
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("Unable to delete the class.", "", False, "", Me.Page.Title)
         End Try
-        WriteToEventLogFile(Session("gs_UserID").ToString, "Class", "Delete", CStr(Session("ClassName")))
     End Sub
     Private Sub GetClassSecurity()
         Dim Perm(4) As Byte
