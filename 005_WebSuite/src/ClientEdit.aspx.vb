@@ -32,7 +32,8 @@ Partial Public Class Client_Edit
             End If
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex)
+            Return
         End Try
 
         Dim ls_CurrencyID As String
@@ -89,6 +90,7 @@ Partial Public Class Client_Edit
                     Session("Clie_TermID") = lg_TermID.ToString
                 End If
             End If
+            Session("Clie_CurrencyID") = DBNull.Value
             If Session("Clie_CurrencyCountry") <> "" Then
                 ls_CurrencyCriteria = "SELECT CurrencyID FROM CurrencyMultiplier WHERE Country = '" & Session("Clie_CurrencyCountry").ToString().Replace("'", "''") & "'"
                 ls_CurrencyID = mdlGDataAccess.gf_ExecuteQueryScalar(ls_CurrencyCriteria, Session("cnGlobal"))
@@ -134,7 +136,7 @@ Partial Public Class Client_Edit
             ls_SQL = ls_SQL & gf_AppendSQLUpdateString("DefaultGroupID", txtClientDefaultGroup.Text, "String") & ","
 
             If txtMsgOnInvoice.Text.Length > 255 Then
-                txtMsgOnInvoice.Text = txtMsgOnInvoice.Text.Substring(0, 254)
+                txtMsgOnInvoice.Text = txtMsgOnInvoice.Text.Substring(0, 255)
             End If
             ls_SQL = ls_SQL & gf_AppendSQLUpdateString("MessageOnInvoice", mdlGproc.gf_CleanString(txtMsgOnInvoice.Text.Replace("'", "")), "String") & ","
 
