@@ -385,7 +385,7 @@ Partial Public Class Client_Edit
             Call fp_UpdateClientProjectData()
 
 
-            mdlGProc.gp_UpdateGroupTables(CType(Session("cnGlobal"), OleDbConnection), Trim(txtProjCode.Text) & ":" & Session("ProjPhase"), "Project", Session("gs_DataProvider"), "")
+            mdlGProc.gp_UpdateGroupTables(CType(Session("cnGlobal"), OleDbConnection), l_strNewProjID, "Project", Session("gs_DataProvider"), "")
 
             If l_shtIDChanged = -1 Then
                 l_strIDError = "While automatically adding a new  " & fp_JsText(Session("gs_Project_CusLabels_0")) & " for the " & fp_JsText(Session("Client_CustomLabel")) & ", System detected\n"
