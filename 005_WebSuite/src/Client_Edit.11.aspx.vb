@@ -58,7 +58,7 @@ Partial Public Class Client_Edit
             End If
 
         Catch ex As Exception
-
+            Throw
 
         End Try
     End Sub
