@@ -161,13 +161,15 @@ Partial Public Class Client_Edit
             chkAutoAdd.Style.Add("top", "61px")
             pnlAddNewProj.Visible = False
         End If
-        ' The layout above has already been applied when this check fails. Only the checkbox
-        ' is reset.
+        ' The layout above has already been applied when this check fails, so it is reset
+        ' along with the checkbox.
         If Session("AllowAddNew_ProjthroClient") = False Then
             Page.ClientScript.RegisterStartupScript(GetType(Client_Edit), "Alert Message", "<script language=Javascript>" & _
                                                         "BRINOMEXShowModalAlert('" & Session("Client_CustomLabel") & _
                                                             "','You do not have Permission to Add new " & Session("gs_Project_CusLabels_0") & "'); </script>")
             chkAutoAdd.Checked = False
+            chkAutoAdd.Style.Add("top", "61px")
+            pnlAddNewProj.Visible = False
             Exit Sub
         End If
 
