@@ -238,6 +238,7 @@ Partial Public Class Client_Edit
             cmbsFS.DataSource = ldt
             cmbsFS.DataBind()
         Catch Ex As Exception
+            gp_LogExceptionHandler(Ex, False, "")
 
         End Try
 
@@ -258,6 +259,7 @@ Partial Public Class Client_Edit
             cmbFSExp.DataBind()
 
         Catch Ex As Exception
+            gp_LogExceptionHandler(Ex, False, "")
 
         End Try
     End Sub
@@ -342,6 +344,7 @@ Partial Public Class Client_Edit
             ' outside this request.
             Session("cProjectTableAjax") = ldt
         Catch Ex As Exception
+            gp_LogExceptionHandler(Ex, False, "")
 
         Finally
 
@@ -375,6 +378,7 @@ Partial Public Class Client_Edit
             ' Like the project list, the employee table is kept in Session for later lookups.
             Session("cEmployeeTableAjax") = ldt
         Catch Ex As Exception
+            gp_LogExceptionHandler(Ex, False, "")
 
         Finally
 
