@@ -128,11 +128,11 @@ Partial Public Class Client_Edit
                 ' Index 1 of the status list is treated as the inactive choice. The OK or Cancel
                 ' result is written to Hidden1 as "true" or "false" for the server to read on
                 ' postback.
-                lnkUpdate.Attributes.Add("onclick", "javascript:if (document.getElementById('cmbClientStatus').selectedIndex==1)document.getElementById('Hidden1').value=confirm('Click OK To Inactivate The " & Session("gs_Project_CusLabels_0") & "(s) Linked To This " & Session("Client_CustomLabel") & "');")
+                lnkUpdate.Attributes.Add("onclick", "javascript:if (document.getElementById('cmbClientStatus').selectedIndex==1)document.getElementById('Hidden1').value=confirm('Click OK To Inactivate The " & HttpUtility.JavaScriptStringEncode(Session("gs_Project_CusLabels_0") & "") & "(s) Linked To This " & HttpUtility.JavaScriptStringEncode(Session("Client_CustomLabel") & "") & "');")
             Else
                 ' With no active projects, the prompt appears only when a project code has been
                 ' typed for Auto Add.
-                lnkUpdate.Attributes.Add("onclick", "javascript:if ((document.getElementById('cmbClientStatus').selectedIndex==1) && (document.getElementById('txtProjCode').value!=''))document.getElementById('Hidden1').value=confirm('Click OK To Inactivate The " & Session("gs_Project_CusLabels_0") & "(s) Linked To This " & Session("Client_CustomLabel") & "');")
+                lnkUpdate.Attributes.Add("onclick", "javascript:if ((document.getElementById('cmbClientStatus').selectedIndex==1) && (document.getElementById('txtProjCode').value!=''))document.getElementById('Hidden1').value=confirm('Click OK To Inactivate The " & HttpUtility.JavaScriptStringEncode(Session("gs_Project_CusLabels_0") & "") & "(s) Linked To This " & HttpUtility.JavaScriptStringEncode(Session("Client_CustomLabel") & "") & "');")
             End If
         Else
             lnkUpdate.Attributes.Remove("onclick")
@@ -140,7 +140,7 @@ Partial Public Class Client_Edit
         If chkAutoAdd.Checked = True Then
             ' Save writes its answer to the element with id Hidden2, not Hidden1, so save and
             ' update report to different fields.
-            lnkSave.Attributes.Add("onclick", "javascript:if ((document.getElementById('cmbClientStatus').selectedIndex==1) && (document.getElementById('txtProjCode').value!=''))document.getElementById('Hidden2').value=confirm('Click OK To Inactivate The " & Session("gs_Project_CusLabels_0") & "(s) Linked To This " & Session("Client_CustomLabel") & "');")
+            lnkSave.Attributes.Add("onclick", "javascript:if ((document.getElementById('cmbClientStatus').selectedIndex==1) && (document.getElementById('txtProjCode').value!=''))document.getElementById('Hidden2').value=confirm('Click OK To Inactivate The " & HttpUtility.JavaScriptStringEncode(Session("gs_Project_CusLabels_0") & "") & "(s) Linked To This " & HttpUtility.JavaScriptStringEncode(Session("Client_CustomLabel") & "") & "');")
         Else
             lnkSave.Attributes.Remove("onclick")
         End If
