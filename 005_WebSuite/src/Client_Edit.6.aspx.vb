@@ -163,11 +163,11 @@ Partial Public Class Client_Edit
             Try
                 lrReader = gf_ExecuteReader(lsSQL, Session("cnGlobal"))
                 Do While lrReader.Read
-                    If lrReader("TEXtraWork") = 0 Then  ' $XTR
+                    If lrReader("TEXtraWork") = 0 AndAlso Not IsDBNull(lrReader("aHours")) Then  ' $XTR
                         ldNetLaborCostAmt = ldNetLaborCostAmt + (CDbl(lrReader("TECostRate")) * CDbl(lrReader("aHours")))
                     End If
 
-                    If lrReader("TEXtraWork") = -1 Then ' $XTR
+                    If lrReader("TEXtraWork") = -1 AndAlso Not IsDBNull(lrReader("aHours")) Then ' $XTR
                         ldExtraLaborCostAmt = ldExtraLaborCostAmt + (CDbl(lrReader("TECostRate")) * CDbl(lrReader("aHours")))
                     End If
 
@@ -256,7 +256,9 @@ Partial Public Class Client_Edit
                             ldUnitCost = lrReader("ELUnits")
                         End If
 
-                        ldNetExpCostAmt = ldNetExpCostAmt + (CDbl(lrReader("ELCost")) * ldUnitCost)
+                        If Not IsDBNull(lrReader("ELCost")) Then
+                            ldNetExpCostAmt = ldNetExpCostAmt + (CDbl(lrReader("ELCost")) * ldUnitCost)
+                        End If
 
                     End If
 
