@@ -63,7 +63,7 @@ Partial Public Class Client_Edit
         MainExpenseTax.Attributes.Add("onkeypress", "javascript:return NumericOnly(event);")
 
         txtExt.Attributes.Add("onfocus", "javascript:Focused(this)")
-        txtExt.Attributes.Add("onblur", "javascript:RatesEdited('MainExpenseTax')")
+        txtExt.Attributes.Add("onblur", "javascript:CleanString(this)")
         txtFName.Attributes.Add("onblur", "javascript:CleanString(this)")
         txtLastName.Attributes.Add("onblur", "javascript:CleanString(this)")
         txtOther3.Attributes.Add("onblur", "javascript:CleanString(this)")
@@ -318,6 +318,8 @@ Partial Public Class Client_Edit
             txtProjCode.Text = "" ' clear out linked project
             txtProjPhase.Text = "" ' clear out linked project
         Catch ex As Exception
+            lnkUpdate.Enabled = False
+            Page.ClientScript.RegisterClientScriptBlock(GetType(Client_Edit), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & fp_JsText(Session("Client_CustomLabel")) & "','Unable to load the selected " & fp_JsText(Session("Client_CustomLabel")) & " information.'); </script>")
         End Try
 
     End Sub
