@@ -87,6 +87,8 @@ Partial Public Class Client_Edit
             Session("Clie_TermName") = gf_GetTermName(ls_Temp)
             If ls_Temp = String.Empty Then
                 Session("Clie_TermID") = DBNull.Value
+            Else
+                Session("Clie_TermID") = New Guid(ls_Temp)
             End If
             ' A DBNull currency makes the lookup after the flood skip, unless the loaded record
             ' supplies a CurrencyID.
@@ -312,7 +314,7 @@ Partial Public Class Client_Edit
                     'flood term and currency dropdowns
                     gp_CloseReader(lRead)
 
-                    If Session("Clie_TermID") Is Nothing Then
+                    If Session("Clie_TermID") Is Nothing OrElse IsDBNull(Session("Clie_TermID")) Then
                         Me.ddClientTerm.SelectedIndex = 0
                     Else
                         ' An empty Guid is treated like a missing term and selects the first
