@@ -221,8 +221,9 @@ Partial Public Class Client_Edit
                 Session("Clie_TermID") = strTermID.ToString
             End If
 
-            ' When the currency country is empty, Clie_CurrencyID keeps whatever the session
-            ' already holds.
+            ' When the currency country is empty, the client and its auto-added project get no
+            ' currency.
+            Session("Clie_CurrencyID") = DBNull.Value
             If (Session("Clie_CurrencyCountry") <> "") Then
                 strSQLString = "SELECT CurrencyID FROM CurrencyMultiplier WHERE Country = '" & Replace(CStr(Session("Clie_CurrencyCountry")), "'", "''") & "'"
                 strCurrencyID = gf_ExecuteQueryScalar(strSQLString, Session("cnGlobal"))
@@ -243,8 +244,8 @@ Partial Public Class Client_Edit
                 End If
             End If
 
-            If Not Session("Clie_CurrencyID") Is Nothing Then
-                If Not (IsDBNull(Session("Clie_CurrencyID"))) Then
+            If Not Session("Clie_CurrencyID") Is Nothing AndAlso Session("Clie_CurrencyCountry") <> "" Then
+                If Not (IsDBNull(Session("Clie_CurrencyID"))) AndAlso Session("Clie_CurrencyID").ToString <> "" Then
 
                     dr.Item("CurrencyID") = "{" & Session("Clie_CurrencyID").ToString & "}"
 
