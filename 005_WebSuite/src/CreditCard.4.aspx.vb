@@ -100,6 +100,7 @@ Partial Class CreditCard
                             End If
                         Else
                             'Else Update Discount
+                            If Not IsDBNull(dt_Discount.Compute("MAX(DiscountAmount)", "VendorBillID='" & sVendorBillID & "'")) Then
                             arrDebits = ds_TransactionDetails.Tables("TransactionDetails").Select("VendorBillID='" & sVendorBillID & "' AND ApTransactionID='" & hdnAPTransID.Value & "' AND TransactionType= " & TransactionType.Discount & " AND CreditAccountID Is NULL")
                             If arrDebits.Length > 0 Then
                                 arrDebits(0)("DebitAmount") = dt_Discount.Compute("MAX(DiscountAmount)", "VendorBillID='" & sVendorBillID & "'")
@@ -113,6 +114,7 @@ Partial Class CreditCard
                             ' The credit half is written straight to the database, not through the
                             ' dataset.
                             Me.fp_UpdateDiscountCreditEntry(dt_Discount.Compute("MAX(DiscountAmount)", "VendorBillID='" & sVendorBillID & "'"), dt_Discount.Compute("MAX(AccountID)", "VendorBillID='" & sVendorBillID & "'"), sVendorBillID)
+                            End If
                         End If
                     End If
                     ' Runs for every grid row, checked or not, so each row's pending changes are
@@ -176,6 +178,7 @@ Partial Class CreditCard
                 strUpdateCredit = strUpdateCredit & "{guid {" & fp_SqlGuid(hdnAPTransID.Value) & "}}"
             Else : strUpdateCredit = strUpdateCredit & "'{" & fp_SqlGuid(hdnAPTransID.Value) & "}'"
             End If
+            strUpdateCredit = strUpdateCredit & " AND VendorBillID=" & If(UCase(Session("gs_DataProvider")) = "JET", "{guid {" & fp_SqlGuid(VendorBillID) & "}}", "'{" & fp_SqlGuid(VendorBillID) & "}'")
             strUpdateCredit = strUpdateCredit & " AND TransactionType= " & TransactionType.Discount & " AND DebitAccountID Is NULL;"
             gf_ExecuteQuery(Session("cnGlobal"), strUpdateCredit)
         Catch ex As Exception
