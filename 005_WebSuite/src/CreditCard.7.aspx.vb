@@ -68,7 +68,7 @@ Partial Public Class CreditCard
         If (dt_Discount.Rows.Count > 0) Then
           accInsertRows = AccountPaymentTable.Select("Mode='New'")
           For q As Integer = 0 To accInsertRows.GetUpperBound(0)
-            dt_Discount.Rows.Add(accInsertRows(q))
+            dt_Discount.ImportRow(accInsertRows(q))
           Next
           For j As Integer = 0 To dt_Discount.Rows.Count - 1
             Dim dr_JET_Details As DataRow
@@ -122,7 +122,6 @@ Partial Public Class CreditCard
                 End If
                 dr_JET_Details("ThisAccountID") = dr_JET_Details("CreditAccountID")
               End If
-              dt_Discount.AcceptChanges()
               dr_JET_Details = Nothing
             End If
           Next
@@ -308,6 +307,7 @@ Partial Public Class CreditCard
       End If
       fp_Save()
     Catch ex As Exception
+      mdlGProc.gp_LogExceptionHandler(ex, False, "")
     Finally
       dt_CheckAndUpdateSplitEntryReconciliation.Dispose()
     End Try
