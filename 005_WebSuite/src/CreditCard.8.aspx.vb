@@ -64,6 +64,10 @@ Partial Public Class CreditCard
             End If
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Session("AllowRead_CreditCard") = False
+            Session("AllowUpdate_CreditCard") = False
+            Session("AllowDelete_CreditCard") = False
+            Session("AllowDiscount_CreditCard") = False
         End Try
 
     End Sub
@@ -223,6 +227,7 @@ Partial Public Class CreditCard
 
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Return False
         End Try
         Return True
     End Function
@@ -255,6 +260,8 @@ Partial Public Class CreditCard
             Ssql = Ssql & " CONVERT(nvarchar(15), TransactionDate , 104) AS [TransactionDate]"
         ElseIf (RegionInfo.CurrentRegion.DisplayName.ToString().ToUpper() = "AUSTRALIA") Then
             Ssql = Ssql & " CONVERT(nvarchar(15), TransactionDate , 103) AS [TransactionDate]"
+        Else
+            Ssql = Ssql & " TransactionDate AS [TransactionDate]"
         End If
 
         Ssql = Ssql + (" ,ROUND(CAST(TransactionAmount AS DECIMAL(32," & HttpContext.Current.Session("DecimalPlacesForAmounts") & "))," & HttpContext.Current.Session("DecimalPlacesForAmounts") & ") AS Amount ")
