@@ -230,8 +230,8 @@ Partial Public Class CreditCard
             sSql = "select AccountID,AccountTypeID from accountlist where AccountTypeID='0' or AccountTypeID='1'"
             Dim dt As New DataTable
             dt = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), sSql, True)
+            sSql = ""
             If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
-                sSql = ""
                 For intRow As Integer = 0 To dt.Rows.Count - 1
                     sSql = sSql & dt.Rows(intRow)("AccountID").ToString() & "." & dt.Rows(intRow)("AccountTypeID").ToString() & ","
                 Next
