@@ -19,8 +19,8 @@ Partial Class EL1
 
         Dim ExpenseChk As String()
         ' Text-type fields read ExpenseChk(0) to ExpenseChk(5), so six parts are expected. With
-        ' fewer, the index throws and the empty Catch ends the handler, so the later fields and
-        ' the classification stay as they were.
+        ' fewer, the index throws and the handler ends by logging that error, so the later
+        ' fields and the classification stay as they were.
         ExpenseChk = ExpenseValue.Split("|")
 
         Try
@@ -234,8 +234,9 @@ Partial Class EL1
             End If
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         Finally
-            ' This runs on every path, including after the empty Catch. Custom fields set before a
+            ' This runs on every path, including when an error is logged. Custom fields set before a
             ' failure keep their new values.
             gp_CloseReader(lrReader)
             lsSQL = Nothing
