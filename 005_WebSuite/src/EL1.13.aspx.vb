@@ -150,7 +150,7 @@ Partial Public Class EL1
                 lstcmbEmp1.Style.Add("visibility", "hidden")
             End If
 
-            txtForeignCost.ReadOnly = True
+            txtUnits.ReadOnly = True
             txtForeignCost.ReadOnly = True
             txtMU.ReadOnly = True
             txtchgAmt.ReadOnly = True
