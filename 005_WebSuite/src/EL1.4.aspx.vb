@@ -37,7 +37,7 @@ Partial Public Class EL1
         End If
 
         'If a referrer is being passed, the referrer was a link on an invoice.  Show only the particular selection
-        If Request.QueryString("ShowExpenseEntryDetails") Is Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") = "" Then
+        If Request.QueryString("ShowExpenseEntryDetails") Is Nothing OrElse Request.QueryString("ShowExpenseEntryDetails") = "" Then
             'Otherwise, do not show record as the page is first entered.
             If Page.Request.UrlReferrer Is Nothing OrElse Page.Request.UrlReferrer.ToString.Contains("InvoiceDetails.aspx") = False Then
                 If txtEmpProj.Text = String.Empty Then
@@ -169,9 +169,9 @@ Partial Public Class EL1
         lstr_where = ""
 
         If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
-            lstr_NumRecs = "SELECT COUNT(ExpenseLog.ExpID) FROM (ExpenseLog INNER JOIN Project ON  ExpenseLog.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & ";"
+            lstr_NumRecs = "SELECT COUNT(ExpenseLog.ExpID) FROM (ExpenseLog INNER JOIN Project ON  ExpenseLog.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & ";"
         Else
-            lstr_NumRecs = "SELECT COUNT(ExpID) FROM ExpenseLog INNER JOIN Project ON  ExpenseLog.ProjectID = Project.ProjectID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & ";"
+            lstr_NumRecs = "SELECT COUNT(ExpID) FROM ExpenseLog INNER JOIN Project ON  ExpenseLog.ProjectID = Project.ProjectID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & ";"
         End If
 
         'Include the virtual records on the count.
@@ -232,9 +232,9 @@ Partial Public Class EL1
             Dim strtotAmt As String = ""
             Dim strbillbAmt As String = ""
             If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
-                lstr_SumWhere = ("SELECT SUM(ELChgAmt)  as Amount FROM ExpenseLog INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & " ")
+                lstr_SumWhere = ("SELECT SUM(ELChgAmt)  as Amount FROM (ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & " ")
             Else
-                lstr_SumWhere = "SELECT SUM(ELChgAmt)  as Amount FROM ExpenseLog " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & " "
+                lstr_SumWhere = "SELECT SUM(ELChgAmt)  as Amount FROM ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & " "
             End If
             lstr_SQL = "AND (ELBillable = -1);"
 
@@ -254,9 +254,9 @@ Partial Public Class EL1
             End If
 
             If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
-                lstr_SumWhere = "SELECT SUM(ROUND(CAST(ELCOST*ELUnits AS DECIMAL(32,4))," & HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ")) AS Amount FROM ExpenseLog INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & ";"
+                lstr_SumWhere = "SELECT SUM(ROUND(CAST(ELCOST*ELUnits AS DECIMAL(32,4))," & HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ")) AS Amount FROM (ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & ";"
             Else
-                lstr_SumWhere = "SELECT SUM(ROUND(CAST(ELCOST*ELUnits AS DECIMAL(32,4))," & HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ")) AS Amount FROM ExpenseLog " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & ";"
+                lstr_SumWhere = "SELECT SUM(ROUND(CAST(ELCOST*ELUnits AS DECIMAL(32,4))," & HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ")) AS Amount FROM ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & ";"
             End If
             strtotAmt = gf_ExecuteQueryScalar(lstr_SumWhere, Session.Item("cnGlobal"))
             If strtotAmt = "0" Or strtotAmt = "" Then
@@ -269,9 +269,9 @@ Partial Public Class EL1
             Dim strBillbHrs As String = ""
 
             If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
-                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & ";"
+                lstr_SumWhere = "SELECT SUM(ELUnits) FROM (ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & ";"
             Else
-                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & ";"
+                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & ";"
             End If
             strtotlHrs = gf_ExecuteQueryScalar(lstr_SumWhere, Session.Item("cnGlobal"))
             If strtotlHrs = "" Then strtotlHrs = "0"
@@ -279,9 +279,9 @@ Partial Public Class EL1
             lblTotalUnits.Text = FormatNumber(strtotlHrs, Session.Item("DecimalPlacesForUnits"), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
 
             If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
-                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & " "
+                lstr_SumWhere = "SELECT SUM(ELUnits) FROM (ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & " "
             Else
-                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & " "
+                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & " "
             End If
             lstr_SQL = "AND (ELBillable = -1);"
             strBillbHrs = gf_ExecuteQueryScalar(lstr_SumWhere & lstr_SQL, Session.Item("cnGlobal"))
@@ -301,9 +301,9 @@ Partial Public Class EL1
             End If
 
             If Request.QueryString("ShowExpenseEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowExpenseEntryDetails") <> "" Then
-                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & " "
+                lstr_SumWhere = "SELECT SUM(ELUnits) FROM (ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON ExpenseLog.TransactionID=TransactionTable.TransactionID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & " "
             Else
-                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & " "
+                lstr_SumWhere = "SELECT SUM(ELUnits) FROM ExpenseLog INNER JOIN Project ON ExpenseLog.ProjectID = Project.ProjectID " & Session.Item("EL_Where") & Session.Item("gs_EmpFilter") & Session.Item("gs_ProjManagerFilter") & " "
             End If
             lstr_SQL = "AND (ELBillable = 0);"
 
