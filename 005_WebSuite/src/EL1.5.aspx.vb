@@ -145,16 +145,16 @@ Partial Public Class EL1
         ' Both tests read the same session value, so at most one of them adds a condition. Action
         ' 3 is always included; "Submitted" adds 1 and "Rejected" adds 4.
         If Session("SelectSubmittedFilter") = "Submitted" Then
-            vSQLText = vSQLText & " (WorkFlow.WorkFlowAction=1) "
+            vSQLText = vSQLText & " ((WorkFlow.WorkFlowAction=1) "
             vINVApp = True
         End If
         If Session("SelectSubmittedFilter") = "Rejected" Then
-            vSQLText = vSQLText & " (WorkFlow.WorkFlowAction=4)"
+            vSQLText = vSQLText & " ((WorkFlow.WorkFlowAction=4)"
             vINVRej = True
         End If
         If vINVApp Or vINVRej Then
-            ' The second closing parenthesis ends the derived table opened after INNER JOIN.
-            vSQLText = vSQLText & " OR (WorkFlow.WorkFlowAction=3)) "
+            ' The last closing parenthesis ends the derived table opened after INNER JOIN.
+            vSQLText = vSQLText & " OR (WorkFlow.WorkFlowAction=3))) "
         Else
             vSQLText = vSQLText & " (WorkFlow.WorkFlowAction=3)) "
         End If
@@ -407,8 +407,8 @@ Partial Public Class EL1
 
     ''' <summary>
     ''' Returns False only in views 0 and 2, when the project uses budget employees only and has a
-    ''' BudgetID, the employee is not listed directly on the budget, and the budget has no
-    ''' employee-group rows. Every other path returns True.
+    ''' BudgetID, the employee is not listed directly on the budget, and the employee is in no
+    ''' employee group on the budget. Every other path returns True.
     ''' </summary>
     Private Function ff_CheckBudgetedEmpsOnly(ByVal pProjectID As String, ByVal pEmployeeID As String) As Boolean
         Dim vSqlStr As String = ""
@@ -435,11 +435,11 @@ Partial Public Class EL1
                         gp_CloseReader(dtrt)
                     Else
                         gp_CloseReader(dtrt)
-                        ' This query lists employees from every group on the budget; it has no
-                        ' filter on pEmployeeID.
+                        ' This query looks for pEmployeeID in the employee groups on the
+                        ' budget.
                         vSqlStr = "SELECT EmployeeGroupDetail.EmployeeID FROM BudgetExpense INNER JOIN EmployeeGroupDetail "
                         vSqlStr = vSqlStr & "ON BudgetExpense.EGID = EmployeeGroupDetail.EGID WHERE "
-                        vSqlStr = vSqlStr & "((BudgetExpense.BudgetID = '" & Replace(vProjBudgetID, "'", "''") & "'));"
+                        vSqlStr = vSqlStr & "((BudgetExpense.BudgetID = '" & Replace(vProjBudgetID, "'", "''") & "') AND (EmployeeGroupDetail.EmployeeID = '" & Replace(pEmployeeID, "'", "''") & "'));"
                         dtrt = gf_ExecuteReader(vSqlStr, Session("cnGlobal"))
                         If dtrt.Read Then
                         Else
