@@ -277,7 +277,7 @@ Partial Public Class EL1
             ls_ExpLogDescription = gf_CleanString(ls_ExpLogDescription)
         Else
             ls_Cmd = "SELECT ExpDescription FROM Expense WHERE ExpID = '" & fs_SqlText(ls_ExpenseTemp) & "';"
-            ls_ExpLogDescription = gf_ExecuteQueryScalar(ls_Cmd, CType(Session("CnGlobal"), OleDb.OleDbConnection))
+            ls_ExpLogDescription = fs_SqlText(gf_ExecuteQueryScalar(ls_Cmd, CType(Session("CnGlobal"), OleDb.OleDbConnection)))
         End If
 
         If hdnActualUnits.Value.Trim = "" Then
@@ -390,7 +390,15 @@ Partial Public Class EL1
                 li_Posted = CInt(Me.chkApproved.Checked)
                 li_Approved = li_Posted
             Else
-                If Not hdnELLinkedToAPApproveStatus.Value = "" Then
+                If Session("giELAllowPost") = False Or (Session("gs_UserID").ToUpper() = ls_Employee.ToUpper() And Session("gi_ELAllowApproveMyExpenseEntries") = False) Then
+                    If Session("gs_DataProvider") = "SQL" Then
+                        ls_sqlAP = "SELECT ELPosted FROM ExpenseLog WHERE ELID = '{" & fs_SqlGuid(ls_ELID) & "}';"
+                    Else
+                        ls_sqlAP = "SELECT ELPosted FROM ExpenseLog WHERE ELID = {guid {" & fs_SqlGuid(ls_ELID) & "}};"
+                    End If
+                    ls_TempField = gf_ExecuteQueryScalar(ls_sqlAP, CType(Session("CnGlobal"), OleDb.OleDbConnection))
+                    If ls_TempField <> "" Then li_Approved = CInt(ls_TempField)
+                ElseIf Not hdnELLinkedToAPApproveStatus.Value = "" Then
                     li_Approved = CInt(hdnELLinkedToAPApproveStatus.Value)
                 End If
                 chkApproved.Checked = If(li_Approved = 0, False, True)
@@ -639,7 +647,7 @@ Partial Public Class EL1
 
         ls_ContractCheckMsg = String.Empty
         ls_CostRate = ""
-        If hdnActualMU.Value.Trim = "" Then
+        If hdnActualForeignCost.Value.Trim = "" Then
             ls_CostRate = txtCost.Text.Trim
         Else
             ls_CostRate = hdnActualForeignCost.Value.Trim()
@@ -671,6 +679,8 @@ Partial Public Class EL1
 
             Dim lb_ByPassRaw As Boolean
             lb_ByPassRaw = False
+
+            Try
 
 
             If ldr_EntryDetails.Read() Then
@@ -718,12 +728,12 @@ Partial Public Class EL1
 
                 End If
 
-                If ld_tempELCost = 0 Then
-                    ld_tempELCost = CDec(txtCost.Text)
-                End If
-
                 If txtCost.Text.Trim = "" Then
                     txtCost.Text = CStr(0)
+                End If
+
+                If ld_tempELCost = 0 Then
+                    ld_tempELCost = CDec(txtCost.Text)
                 End If
 
                 If pIsExisting = False And CDbl(txtCost.Text) > 0 Then
@@ -889,7 +899,9 @@ Partial Public Class EL1
                 End If
 
             End If
-            gp_CloseReader(ldr_EntryDetails)
+            Finally
+                gp_CloseReader(ldr_EntryDetails)
+            End Try
 
             If lb_ByPassRaw = False Then
 
@@ -1600,8 +1612,10 @@ Partial Public Class EL1
 
                     End If
 
-                    ls_ExpLogInsert = ls_ExpLogInsert & "DatePaid,"
-                    ls_ExpLogInsertValues = ls_ExpLogInsertValues & "#" & MakeUSDATE(ls_ELPaidDate, False) & "#, "
+                    If Not ls_ELPaidDate = "MM/DD/YYYY" AndAlso ls_ELPaidDate <> "" Then
+                        ls_ExpLogInsert = ls_ExpLogInsert & "DatePaid,"
+                        ls_ExpLogInsertValues = ls_ExpLogInsertValues & "#" & MakeUSDATE(ls_ELPaidDate, False) & "#, "
+                    End If
 
                 End If
 
@@ -1615,7 +1629,7 @@ Partial Public Class EL1
                 ls_ExpLogInsert = ls_ExpLogInsert & "ELDate,"
                 ls_ExpLogInsertValues = ls_ExpLogInsertValues & "'" & MakeUSDATE(ls_EntryDate, False) & "',"
 
-                If li_PaidFlag = -1 Then
+                If li_PaidFlag = -1 AndAlso Not Me.txtddMonthPaid.Text = "MM/DD/YYYY" AndAlso Me.txtddMonthPaid.Text <> "" Then
                     ls_ELPaidDate = gf_ConvertDateToString(CType(Me.txtddMonthPaid.Text, Date).Day, CType(Me.txtddMonthPaid.Text, Date).Month, CType(Me.txtddMonthPaid.Text, Date).Year)
                     ls_ExpLogInsert = ls_ExpLogInsert & "DatePaid,"
                     ls_ExpLogInsertValues = ls_ExpLogInsertValues & "'" & MakeUSDATE(ls_ELPaidDate, False) & "', "
@@ -1844,7 +1858,7 @@ Partial Public Class EL1
             Dim ls_CurrencyID As String
 
             ls_CurrencyID = ""
-            If ddELCurrency.SelectedValue IsNot Nothing Then
+            If ddELCurrency.SelectedItem IsNot Nothing Then
                 ls_CurrencyID = ddELCurrency.SelectedItem.Value.Split(delimitedCurrItems)(0)
             End If
 
