@@ -148,6 +148,7 @@ Partial Public Class EL1
             decMUAmt = CDec(txtchgAmt.Text)
             If AddUpDec = 0 Then
                 decELTax1 = CDec(0)
+                decChgAmt = decMUAmt
             Else
                 ' The three sales taxes are summed and applied once to the marked-up amount:
                 ' 104.55 with 5% and 8% adds 13.5915, giving 118.14.
@@ -598,6 +599,9 @@ Partial Public Class EL1
                     aryToBeDeleted.Add(sDelID.ToString)
                     gp_InsertReimbursableVB(aryToBeDeleted, True, False)
                     nRetVal = gf_DeleteRecord(sDelID, "GUID", "ELID", "ExpenseLog", CType(Session("gs_DataProvider"), String), Session("cnGlobal"))
+                    If nRetVal = 0 Then
+                        gp_ChangeIDHistoryAddRecord(1, "ExpenseLog", sDelID, sDelID, Session("gs_UserID").ToString)
+                    End If
                     gf_DeleteFromWorkFlow(sDelID, True, Nothing, 7)
                 End If
                 aryRows = Nothing
@@ -636,7 +640,6 @@ Partial Public Class EL1
         End Try
 
         If nRetVal = 0 Then
-            gp_ChangeIDHistoryAddRecord(1, "ExpenseLog", sDelID, sDelID, Session("gs_UserID").ToString)
             fp_Refresh(gridEL.CurrentPageIndex)
             gridEL.SelectedIndex = -1
         End If
