@@ -195,6 +195,8 @@ Partial Public Class EL1
                 'Allow To Post Expense Entries when Employee is manager
                 Session("giELPostWhenEmpIsMgr") = False
                 'THERE ARE DIFFERENT VARIABLES FOR EL1,EL2 FOR ALLOW POSTING
+            Else
+                Session("giELPostWhenEmpIsMgr") = True
             End If
 
             If a_SecurityValue(6) = 0 Then
@@ -547,6 +549,8 @@ Partial Public Class EL1
                 gridEL.Columns(9).Visible = True
 
                 lblCost.Visible = True
+                txtCost.Style.Add("display", "block")
+                txtCost.Style.Add("visibility", "visible")
                 txtForeignCost.Style.Add("display", "block")
                 txtForeignCost.Style.Add("visibility", "visible")
             End If
@@ -655,7 +659,7 @@ Partial Public Class EL1
                 lstExpenseAccount.Style.Add("display", "none")
             Else
                 txtExpenseAccount.Style.Add("display", "block")
-                txtIncomeAccount.Style.Add("visibility", "visible")
+                txtExpenseAccount.Style.Add("visibility", "visible")
                 lblExpenseAccount.Style.Add("display", "block")
                 lstExpenseAccount.Style.Add("display", "block")
             End If
