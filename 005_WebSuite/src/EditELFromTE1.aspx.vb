@@ -331,7 +331,7 @@ Partial Public Class EL1
 
 
         If ldt_Temp.Rows(0)("ELBillable") & "" = "" Then
-            chkBillable.Checked = CBool(ldt_Temp.Rows(0)("ELBillable") & "")
+            chkBillable.Checked = False
         Else
             chkBillable.Checked = CBool(ldt_Temp.Rows(0)("ELBillable") & "")
         End If
