@@ -221,6 +221,10 @@ Partial Public Class APWriteChecks
             Dim Payees As String = fp_GetOpenVBLinkedtoEL()
             Dim oDataTable As DataTable
             hdnVendorBillID.Value = Payees.Replace("'", "").Trim()
+            If Payees = "" Then
+                Session("dtReImbExpenseDataInWC") = Nothing
+                Exit Function
+            End If
             Dim fs_sql As String = "SELECT ExpenseLog.ELID as gID, ExpenseLog.ExpID as ItemID, ExpenseLog.ProjectID as ProjectID, "
             fs_sql &= "ExpenseLog.ELDescription as Description, ExpenseLog.ELCost as Cost, "
             fs_sql &= "ExpenseLog.ELDate as dDate, ExpenseLog.ELUnits as Units, ExpenseLog.ELBilled AS BillStatus,  "
@@ -253,8 +257,11 @@ Partial Public Class APWriteChecks
             oDataTable = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), fs_sql, True)
             If oDataTable.Rows.Count > 0 Then
                 Session("dtReImbExpenseDataInWC") = oDataTable
+            Else
+                Session("dtReImbExpenseDataInWC") = Nothing
             End If
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
 
         End Try
     End Function
@@ -315,7 +322,9 @@ Partial Public Class APWriteChecks
                 Return fs_IdsForGroupBy
             End Try
         Finally
-            dt_Temp6.Dispose()
+            If dt_Temp6 IsNot Nothing Then
+                dt_Temp6.Dispose()
+            End If
         End Try
         Return fs_IdsForGroupBy
     End Function
