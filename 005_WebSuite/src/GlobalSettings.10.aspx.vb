@@ -76,9 +76,9 @@ Partial Public Class GlobalSettings
 
             End Select
 
-            ' Otherwise only projects with grace days above zero are changed. Rows with null or
-            ' zero days never match, whatever the rate.
-            strmysql += " WHERE (Project.ProjectIRateDays>0);"
+            ' Otherwise (non-blank rates) the projects with a rate are changed, whatever their
+            ' grace days: the other projects of the blank mode above.
+            strmysql += " WHERE (Project.ProjectIRate<>0);"
         End If
 
         gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), strmysql)
