@@ -88,7 +88,7 @@ Partial Public Class GlobalSettings
                         hdnDefaultUndepositedFunds.Value = hdnUndepositedFunds.Value
                         gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "AP_SYSTEM_DEFAULT_ACC_UNDEPOSITEDFUNDS", hdnUndepositedFunds.Value)
                         mdlGProc.cUnDepositedFundAccount = hdnUndepositedFunds.Value
-                        gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "UPDATE AccountMapping SET AccountID='" & fpSqlText(HttpContext.Current.Session("cUnDepositedFundAccount")) & "',SplitAccount='" & fpSqlText(txtUndepositedFunds.Text) & "',AccountName='" & fpSqlText(txtUndepositedFunds.Text.Replace(mdlGProc.cUnDepositedFundAccount & " . ", "")) & "'  WHERE MapTypeID='UNDEPOSITED_FUNDS'")
+                        gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "UPDATE AccountMapping SET AccountID='" & fpSqlText(mdlGProc.cUnDepositedFundAccount) & "',SplitAccount='" & fpSqlText(txtUndepositedFunds.Text) & "',AccountName='" & fpSqlText(txtUndepositedFunds.Text.Replace(mdlGProc.cUnDepositedFundAccount & " . ", "")) & "'  WHERE MapTypeID='UNDEPOSITED_FUNDS'")
                     End If
                     HttpContext.Current.Session("bMsgShown") = False
                 ElseIf bCancel = TriState.True Then
@@ -214,7 +214,7 @@ Partial Public Class GlobalSettings
                         hdnDefaultMaineExpenseTP.Value = hdnMaineExpenseTP.Value
                         gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "AP_SYSTEM_DEFAULT_ACC_TAX_METP", hdnMaineExpenseTP.Value)
                         mdlGProc.cMainExpenseTaxAccount = hdnMaineExpenseTP.Value
-                        gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "UPDATE AccountMapping SET AccountID='" & fpSqlText(HttpContext.Current.Session("cMainExpenseTaxAccount")) & "',SplitAccount='" & fpSqlText(txtMaineExpenseTP.Text) & "',AccountName='" & fpSqlText(txtMaineExpenseTP.Text.Replace(HttpContext.Current.Session("cMainExpenseTaxAccount") & " . ", "")) & "'  WHERE MapTypeID='MAIN_EXPENSETAX_PAYABLE'")
+                        gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "UPDATE AccountMapping SET AccountID='" & fpSqlText(mdlGProc.cMainExpenseTaxAccount) & "',SplitAccount='" & fpSqlText(txtMaineExpenseTP.Text) & "',AccountName='" & fpSqlText(txtMaineExpenseTP.Text.Replace(mdlGProc.cMainExpenseTaxAccount & " . ", "")) & "'  WHERE MapTypeID='MAIN_EXPENSETAX_PAYABLE'")
                     End If
                     HttpContext.Current.Session("bMsgShown") = False
                 ElseIf bCancel = TriState.True Then
@@ -243,7 +243,7 @@ Partial Public Class GlobalSettings
                 End If
             End If
         End If
-        If hdnDefaultExpenseTP.Value <> hdnExpenseTP.Value AndAlso txtServiceTP.Text <> "" Then
+        If hdnDefaultExpenseTP.Value <> hdnExpenseTP.Value AndAlso txtExpenseTP.Text <> "" Then
             If HttpContext.Current.Session("bMsgShown") = False Then
                 Dim cConfirMsgString As String = cMsg.Replace("#1", "Expense Tax Payable").Replace("#2", hdnDefaultExpenseTP.Value).Replace("#3", hdnExpenseTP.Value)
                 Confirm(cConfirMsgString, "hdnTaxAccounts", "Confirm", "Ok", "Cancel", "false")
@@ -256,7 +256,7 @@ Partial Public Class GlobalSettings
                         hdnDefaultExpenseTP.Value = hdnExpenseTP.Value
                         gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "AP_SYSTEM_DEFAULT_ACC_TAX_ETP", hdnExpenseTP.Value)
                         HttpContext.Current.Session("cExpenseTaxAccount") = hdnExpenseTP.Value
-                        gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "UPDATE AccountMapping SET AccountID='" & fpSqlText(HttpContext.Current.Session("cExpenseTaxAccount")) & "',SplitAccount='" & fpSqlText(txtServiceTP.Text) & "',AccountName='" & fpSqlText(txtServiceTP.Text.Replace(HttpContext.Current.Session("cExpenseTaxAccount") & " . ", "")) & "'  WHERE MapTypeID='EXPENSETAX_PAYABLE'")
+                        gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "UPDATE AccountMapping SET AccountID='" & fpSqlText(HttpContext.Current.Session("cExpenseTaxAccount")) & "',SplitAccount='" & fpSqlText(txtExpenseTP.Text) & "',AccountName='" & fpSqlText(txtExpenseTP.Text.Replace(HttpContext.Current.Session("cExpenseTaxAccount") & " . ", "")) & "'  WHERE MapTypeID='EXPENSETAX_PAYABLE'")
                     End If
                     HttpContext.Current.Session("bMsgShown") = False
                 ElseIf bCancel = TriState.True Then
