@@ -97,6 +97,7 @@ Partial Public Class GlobalSettings
             itxtMaxRecords.Text = Session("MaximumRecords")
         Else
             Session("MaximumRecords") = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "MAX_RECORDS", "10000")
+            itxtMaxRecords.Text = Session("MaximumRecords")
         End If
 
         ' In HOST mode neither txtReportCenterURL nor Session("ReportCenterURL") is touched here.
@@ -127,7 +128,7 @@ Partial Public Class GlobalSettings
                     ' virtual path, with no trailing slash when the application sits below the
                     ' root.
                     Dim baseURL As String = String.Format("{0}://{1}{2}", request.Url.Scheme, request.Url.Authority, appPath)
-                    strReportCenterURL = baseURL + "/ReportCenter/Default.aspx"
+                    strReportCenterURL = baseURL.TrimEnd("/"c) + "/ReportCenter/Default.aspx"
 
                 Catch ex As Exception
 
