@@ -288,10 +288,14 @@ Partial Public Class GlobalSettings
             Else
                 txtLogPath.Text = txtLogPath.Text
             End If
-            ' The stored text is converted to Boolean. If the conversion throws, the Catch logs
-            ' it, and the rest of this method is skipped, including both browse buttons and the
-            ' link path.
-            Me.chkLogPath.Checked = ff_GetSettings("APPSETTINGS", "LogEvents", Session("gs_SettingPath"))
+            ' The stored text is converted to Boolean. If the conversion throws, it is logged
+            ' and the box is left unchecked.
+            Try
+                Me.chkLogPath.Checked = ff_GetSettings("APPSETTINGS", "LogEvents", Session("gs_SettingPath"))
+            Catch exLogEvents As Exception
+                Me.chkLogPath.Checked = False
+                gp_LogExceptionHandler(exLogEvents, False, "")
+            End Try
             lsFolderPath = ""
             ' This drops everything up to the first backslash, e.g. "C:\Logs\App" becomes
             ' "Logs\App". With no backslash, IndexOf gives -1, and the whole string is kept.
@@ -306,7 +310,7 @@ Partial Public Class GlobalSettings
             Else
                 lsFolderPath = lsTempPath
             End If
-            cmdBrowseLogPath.Attributes.Add("onClick", "javascript:var Nwnd= window.open('../folderlist.aspx?frm=GlobalSettings&txtBox=txtLogPath&RootFolder=" & lsFolderPath & "&FileType=mdb&SelMode=Folder&IsAbsolutePath=True','List_Form','status=0,top=20,left=70,toolbar=0,width=580,height=600,scrollbars=1,resizable=1');Nwnd.focus();")
+            cmdBrowseLogPath.Attributes.Add("onClick", "javascript:var Nwnd= window.open('../folderlist.aspx?frm=GlobalSettings&txtBox=txtLogPath&RootFolder=" & Uri.EscapeDataString(lsFolderPath).Replace("'", "%27") & "&FileType=mdb&SelMode=Folder&IsAbsolutePath=True','List_Form','status=0,top=20,left=70,toolbar=0,width=580,height=600,scrollbars=1,resizable=1');Nwnd.focus();")
 
             'Link file Path
             txtLinkFilePath.Text = ff_GetSettings("APPSETTINGS", "FileAttachmentPath", Session("gs_SettingPath"))
@@ -327,7 +331,7 @@ Partial Public Class GlobalSettings
             End If
 
             ' Ticket-2020111310000164-Open UI of Network Folder Selection with the folderlist.aspx wherein "*.*" FileType replaced with "txt"
-            cmdBrowseLinkFilePath.Attributes.Add("onClick", "javascript:var Nwnd= window.open('../folderlist.aspx?frm=GlobalSettings&txtBox=txtLinkFilePath&RootFolder=" & lsFolderPath & "&FileType=txt&SelMode=Folder&IsAbsolutePath=True','List_Form','status=0,top=20,left=70,toolbar=0,width=580,height=600,scrollbars=1,resizable=1');Nwnd.focus();")
+            cmdBrowseLinkFilePath.Attributes.Add("onClick", "javascript:var Nwnd= window.open('../folderlist.aspx?frm=GlobalSettings&txtBox=txtLinkFilePath&RootFolder=" & Uri.EscapeDataString(lsFolderPath).Replace("'", "%27") & "&FileType=txt&SelMode=Folder&IsAbsolutePath=True','List_Form','status=0,top=20,left=70,toolbar=0,width=580,height=600,scrollbars=1,resizable=1');Nwnd.focus();")
 
         Catch ex As Exception
             ' Errors are only logged, and the page keeps whatever values were set before the
