@@ -406,8 +406,8 @@ Partial Public Class GlobalSettings
         If chkPwdClosingDate.Checked = True Then
             gf_WriteSettings(CType(Session("cnGlobal"), Data.OleDb.OleDbConnection), "GENERAL_CLOSINGDATEPWD", "-1", False, "", False)
             ' Only employees whose LastModifiedOn is still NULL get the current time, so existing
-            ' stamps are kept. Now is turned into text with the server's current culture.
-            gf_ExecuteQueryScalar("UPDATE EMPLOYEE SET LastModifiedOn='" & Now & "' WHERE LastModifiedOn IS NULL", Session("cnGlobal"))
+            ' stamps are kept. Now is turned into ISO 8601 text with the invariant culture.
+            gf_ExecuteQueryScalar("UPDATE EMPLOYEE SET LastModifiedOn='" & Now.ToString("yyyy-MM-ddTHH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "' WHERE LastModifiedOn IS NULL", Session("cnGlobal"))
         Else
             gf_WriteSettings(CType(Session("cnGlobal"), Data.OleDb.OleDbConnection), "GENERAL_CLOSINGDATEPWD", "0", False, "", False)
         End If
@@ -434,7 +434,10 @@ Partial Public Class GlobalSettings
                     End If
                 End If
 
-            Catch
+            Catch ex As Exception
+                gp_LogExceptionHandler(ex, False, "")
+                Me.Page.ClientScript.RegisterClientScriptBlock(GetType(GlobalSettings), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Page.Title & "','" & _
+                                          "The display culture could not be saved." & "'); </script>")
             End Try
         End If
 
