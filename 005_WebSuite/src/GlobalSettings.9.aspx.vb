@@ -21,7 +21,7 @@ Partial Public Class GlobalSettings
     Sub fp_populateActivity()
         Dim lsSql As String
         Dim ldt As DataTable
-        ' Any failure is swallowed, and the four lists are left unbound.
+        ' Any failure is reported, and the four lists are left unbound.
         Try
             Dim lconnection As OleDbConnection
             ' The SQL Server dialect concatenates with + and needs coalesce so a NULL description
@@ -55,6 +55,7 @@ Partial Public Class GlobalSettings
             ddCompTime.DataSource = ldt
             ddCompTime.DataBind()
         Catch ex As Exception
+            Alert.Show(ex.Message, "", False, "", Page.Title)
         Finally
         End Try
     End Sub
@@ -204,7 +205,7 @@ Partial Public Class GlobalSettings
                     Select Case UCase(lsSMTPServer)
                         Case "1" 'Anonymous Access
                             lmailClient.UseDefaultCredentials = False
-                        Case "3" 'Basic Authentication
+                        Case "3" 'NTLM (the account the site runs as)
                             lsAuthType = ""
                             lsPassword = ""
                             lmailClient.UseDefaultCredentials = True
@@ -218,8 +219,7 @@ Partial Public Class GlobalSettings
                                 ' before it goes into the credential.
                                 lNetworkCredential.Password = DoDecrypt(lsSMTPServer)
                             End If
-                            lmailClient.Credentials.GetCredential(lsDefaultSmtpHost, lsDefaultSmtpPort, "NTLM")
-                        Case Else 'Windows NT Authentication
+                        Case Else 'Basic Authentication
                             lmailClient.UseDefaultCredentials = False
                             lsSMTPServer = gf_GetSettings(Session("cnGlobal"), "smtpLoginID", "", False, "", False)
                             If lsSMTPServer <> "" Then
@@ -283,11 +283,14 @@ Partial Public Class GlobalSettings
                 End Try
                 Return lsMessage
             Catch ex As Exception
-                Return lsMessage
+                Return ex.Message
             End Try
 
         Catch ex As Exception
             Return ex.Message
+        Finally
+            lmailMessage.Dispose()
+            lmailClient.Dispose()
         End Try
     End Function
 
