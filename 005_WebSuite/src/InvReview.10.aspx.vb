@@ -68,26 +68,26 @@ Partial Public Class InvReview
             hTable_Invoices.Add("ls_REPORTS_HNTEINV", gf_GetSettings(cn, "REPORTS_HNTEINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
             hTable_Invoices.Add("ls_REPORTS_MARKETINGINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
 
-            hTable_Invoices.Add("ls_REPORTS_OVERHEADINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_PERCENTAGEINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_RECURRINGINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_RNTEINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_MANUALINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_JOINTINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_COSTPLUSINV", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_OVERHEADINV", gf_GetSettings(cn, "REPORTS_OVERHEADINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_PERCENTAGEINV", gf_GetSettings(cn, "REPORTS_PERCENTAGEINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_RECURRINGINV", gf_GetSettings(cn, "REPORTS_RECURRINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_RNTEINV", gf_GetSettings(cn, "REPORTS_RNTEINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_MANUALINV", gf_GetSettings(cn, "REPORTS_MANUALINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_JOINTINV", gf_GetSettings(cn, "REPORTS_JOINTINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_COSTPLUSINV", gf_GetSettings(cn, "REPORTS_COSTPLUSINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
 
-            hTable_Invoices.Add("ls_REPORTS_FIXEDST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_HOURLYST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_HNTEST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_MARKETINGST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_FIXEDST", gf_GetSettings(cn, "REPORTS_FIXEDST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_HOURLYST", gf_GetSettings(cn, "REPORTS_HOURLYST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_HNTEST", gf_GetSettings(cn, "REPORTS_HNTEST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_MARKETINGST", gf_GetSettings(cn, "REPORTS_MARKETINGST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
 
-            hTable_Invoices.Add("ls_REPORTS_OVERHEADST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_PERCENTAGEST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_RECURRINGST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_RNTEST", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_OVERHEADST", gf_GetSettings(cn, "REPORTS_OVERHEADST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_PERCENTAGEST", gf_GetSettings(cn, "REPORTS_PERCENTAGEST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_RECURRINGST", gf_GetSettings(cn, "REPORTS_RECURRINGST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_RNTEST", gf_GetSettings(cn, "REPORTS_RNTEST", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
 
             hTable_Invoices.Add("ls_REPORTS_MANUALST", gf_GetSettings(cn, "REPORTS_MANUALST", "Billing\Statement(by project).rpt", False, "", False))
-            hTable_Invoices.Add("ls_REPORTS_RETAINERINVOICE", gf_GetSettings(cn, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+            hTable_Invoices.Add("ls_REPORTS_RETAINERINVOICE", gf_GetSettings(cn, "REPORTS_RETAINERINVOICE", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
 
         Catch ex As Exception
             ' The caller's table reference is cleared through ByRef, so after a failure the caller
