@@ -48,7 +48,7 @@ Partial Public Class InvReview
                     End If
 
                     CType(e.Item.FindControl("txtInvoiceTemplate"), TextBox).Attributes.Add("onfocus", "javascript:if (document.getElementById('Hdn_CheckTemplateChange').value=='true'){js_CheckTemplateChange(this,'" & e.Item.Cells(4).Text & "','" & strLAType & "');return false;}")
-                    CType(e.Item.FindControl("cmdBrowseInvTemplate"), ImageButton).Attributes.Add("onclick", "javascript:window.open('InvoiceTemplate.aspx?pInvoiceFolder=" & lsCustomPath & "&pInvoiceFile=" & Uri.EscapeDataString(lsCustomRptFile) & "&pTextBox=" & CType(e.Item.FindControl("txtInvoiceTemplate"), TextBox).ClientID & "&pHdn_ChkTemplateCahnge=" & Hdn_CheckTemplateChange.ClientID & "','InvoiceTempalte1','width=1000px,height=795px,status=0,top=0,left=0,toolbar=0,scrollbars=1,resizable=1');js_TrapTemplateChange('" & CType(e.Item.FindControl("txtInvoiceTemplate"), TextBox).ClientID & "');return false;")
+                    CType(e.Item.FindControl("cmdBrowseInvTemplate"), ImageButton).Attributes.Add("onclick", "javascript:window.open('InvoiceTemplate.aspx?pInvoiceFolder=" & Uri.EscapeDataString(lsCustomPath) & "&pInvoiceFile=" & Uri.EscapeDataString(lsCustomRptFile) & "&pTextBox=" & CType(e.Item.FindControl("txtInvoiceTemplate"), TextBox).ClientID & "&pHdn_ChkTemplateCahnge=" & Hdn_CheckTemplateChange.ClientID & "','InvoiceTempalte1','width=1000px,height=795px,status=0,top=0,left=0,toolbar=0,scrollbars=1,resizable=1');js_TrapTemplateChange('" & CType(e.Item.FindControl("txtInvoiceTemplate"), TextBox).ClientID & "');return false;")
 
                     'format number
                     If e.Item.Cells(16).Text.Replace("&nbsp;", "") <> "" Then
@@ -96,7 +96,7 @@ Partial Public Class InvReview
 
 
         If Not e.Item.DataItem Is Nothing AndAlso e.Item.Cells(4).Text = "JOINT INV" Then
-            e.Item.Cells(4).Attributes.Add("onmouseover", "ShowTooltipOnJOINTINV('" & DataBinder.Eval(e.Item.DataItem, "ProjIDJoint").ToString & "', event);")
+            e.Item.Cells(4).Attributes.Add("onmouseover", "ShowTooltipOnJOINTINV('" & System.Web.HttpUtility.JavaScriptStringEncode(DataBinder.Eval(e.Item.DataItem, "ProjIDJoint").ToString) & "', event);")
             e.Item.Cells(4).Attributes.Add("onmouseout", "HideToolTip();")
         End If
 
@@ -135,7 +135,7 @@ Partial Public Class InvReview
         End If
     End Sub
     Private Sub chkDraftInv_CheckedChanged(sender As Object, e As EventArgs) Handles chkDraftInv.CheckedChanged
-        On Error Resume Next
+        Try
         txtInvNo.Text = ""
         chkInv.Checked = False
 
@@ -180,6 +180,9 @@ Partial Public Class InvReview
 
             fp_FillInvoiceCombos(False)
         End If
+        Catch ex As Exception
+            Alert.Show(ex.Message.ToString, "", False, "", Me.Page.Title)
+        End Try
 
     End Sub
     Private Sub chkShowLateFeeInv_CheckedChanged(sender As Object, e As EventArgs) Handles chkShowLateFeeInv.CheckedChanged
@@ -253,9 +256,9 @@ Partial Public Class InvReview
             fp_ApplyColorCode()
 
         Catch ex As Exception
-
+            Alert.Show(ex.Message.ToString, "", False, "", Me.Page.Title)
         Finally
-            ldvDataView.Dispose()
+            If ldvDataView IsNot Nothing Then ldvDataView.Dispose()
 
         End Try
     End Sub
@@ -349,7 +352,10 @@ Partial Public Class InvReview
                     'Dont process itself
                     If liIdx = liIdx2 Then Continue For
                     'compare every row in gridIR with the currnet processing row.
-                    Dim lsTempRptFile As String = CType(gridIR.Items(liIdx).FindControl("txtInvoiceTemplate"), TextBox).Text
+                    Dim lsTempRptFile As String = CType(gridIR.Items(liIdx2).FindControl("txtInvoiceTemplate"), TextBox).Text
+                    If Not lsTempRptFile.Contains("[[CIOP]]") Then
+                        lsTempRptFile = lsTempRptFile.Substring(lsTempRptFile.LastIndexOf("\") + 1)
+                    End If
                     If lsRptFile = lsTempRptFile Then
                         lblnIsFound = True
                         'there is record has the same invoice template
@@ -396,7 +402,7 @@ Partial Public Class InvReview
             End If
 
             lsSelecFormula = Session("CurBatchSelectionFormula")
-            lsSelecFormula = lsSelecFormula.Remove(lsSelecFormula.LastIndexOf(" OR"))
+            If lsSelecFormula.LastIndexOf(" OR") >= 0 Then lsSelecFormula = lsSelecFormula.Remove(lsSelecFormula.LastIndexOf(" OR"))
             gf_WriteSettings(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), ("BATCH_INVTEMPLATE_") & lsKey, lsSelecFormula, True, HttpContext.Current.Session("gs_UserID").ToString, False)
         Next lsKey
 
@@ -448,7 +454,7 @@ Partial Public Class InvReview
                        Session("gb_SecurityOn") = True And _
                        Session("gs_UserID").ToUpper <> "SUPERVISOR" And _
                        drIR(0)("TransactionInvSendBill") <> "Y" Then
-                        Exit Sub
+                        Continue For
                     End If
                     drIR(0).BeginEdit()
                     lsDate = txtLateFeeDate.Text
