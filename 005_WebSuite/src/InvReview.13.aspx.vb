@@ -65,10 +65,10 @@ Partial Public Class InvReview
 
                         lb_eligible = False
 
-                        ' Compares against every other row in the grid.
+                        ' Compares against every other selected row in the grid.
                         For i = 0 To .Items.Count - 1
                             ' Skips the current row so it cannot match its own value.
-                            If li_i <> i Then
+                            If li_i <> i AndAlso CType(.Items(i).Cells(1).FindControl("chkSelected"), CheckBox).Checked Then
                                 strOption_CompareValue = ""
 
                                 If strOption = "ClientManager" Then
