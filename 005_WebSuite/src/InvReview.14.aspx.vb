@@ -221,10 +221,10 @@ Partial Public Class InvReview
                                             mdlGProc.gp_CloseReader(lrReader)
                                         End Try
 
-                                    Case "Client Manager"
+                                    Case "Client Manager", "ClientManager"
                                         lsSql = "SELECT Employee.EmpEmail as ClientEmail FROM Employee INNER JOIN Client ON Employee.EmployeeID = Client.EmployeeID"
                                         lsSql &= " WHERE ClientID='" & lsClientID.Replace("'", "''") & "'"
-                                    Case "Project Manager"
+                                    Case "Project Manager", "ProjectManager"
                                         lsSql = "SELECT Employee.EmpEmail as ClientEmail FROM Employee INNER JOIN Project ON Employee.EmployeeID = Project.EmployeeID"
                                         lsSql &= " WHERE ProjectID='" & lsProjectID.Replace("'", "''") & "'"
                                     ' For "Other", a manager address is looked up only when chkSWP
@@ -313,14 +313,14 @@ Partial Public Class InvReview
                             INV_REPT_SET.Add("ls_REPORTS_HOURLYINV", gf_GetSettings(cnCurrent, "REPORTS_HOURLYINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
                             INV_REPT_SET.Add("ls_REPORTS_HNTEINV", gf_GetSettings(cnCurrent, "REPORTS_HNTEINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
                             INV_REPT_SET.Add("ls_REPORTS_MARKETINGINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-                            INV_REPT_SET.Add("ls_REPORTS_OVERHEADINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-                            INV_REPT_SET.Add("ls_REPORTS_PERCENTAGEINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-                            INV_REPT_SET.Add("ls_REPORTS_RECURRINGINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-                            INV_REPT_SET.Add("ls_REPORTS_RNTEINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+                            INV_REPT_SET.Add("ls_REPORTS_OVERHEADINV", gf_GetSettings(cnCurrent, "REPORTS_OVERHEADINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+                            INV_REPT_SET.Add("ls_REPORTS_PERCENTAGEINV", gf_GetSettings(cnCurrent, "REPORTS_PERCENTAGEINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+                            INV_REPT_SET.Add("ls_REPORTS_RECURRINGINV", gf_GetSettings(cnCurrent, "REPORTS_RECURRINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+                            INV_REPT_SET.Add("ls_REPORTS_RNTEINV", gf_GetSettings(cnCurrent, "REPORTS_RNTEINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
                             'Manual Void
                             INV_REPT_SET.Add("ls_REPORTS_MANUALINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-                            INV_REPT_SET.Add("ls_REPORTS_JOINTINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
-                            INV_REPT_SET.Add("ls_REPORTS_COSTPLUSINV", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+                            INV_REPT_SET.Add("ls_REPORTS_JOINTINV", gf_GetSettings(cnCurrent, "REPORTS_JOINTINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
+                            INV_REPT_SET.Add("ls_REPORTS_COSTPLUSINV", gf_GetSettings(cnCurrent, "REPORTS_COSTPLUSINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
                             INV_REPT_SET.Add("ls_REPORTS_FIXEDST", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
                             INV_REPT_SET.Add("ls_REPORTS_HOURLYST", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
                             INV_REPT_SET.Add("ls_REPORTS_HNTEST", gf_GetSettings(cnCurrent, "REPORTS_MARKETINGINV", "Hourly Invoices\Hourly Invoice.rpc", False, "", False))
