@@ -482,6 +482,7 @@ Partial Public Class InvReview
 
             gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), ls_SQL)
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
@@ -510,7 +511,8 @@ Partial Public Class InvReview
             strSql = strSql & "WHERE TransactionTable.TransactionInvNum='" & strInvNos.Replace("'", "''") & "';"
             gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), strSql)
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("Unable to update the memo for invoice " & strInvNos & ".", "", False, "", Page.Title)
         End Try
 
     End Sub
