@@ -176,10 +176,10 @@ Partial Public Class InvReview
                 ' If ViewState holds no custom label, Replace receives Nothing and strips "Late
                 ' Fee" from the text. Once replaced, later calls find nothing to change unless the
                 ' label itself contains "Late Fee".
-                lblLateFeeUpTo.Text = lblLateFeeUpTo.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-                lnkCalLateFee.Text = lnkCalLateFee.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-                lnkCalLateFee.ToolTip = lnkCalLateFee.ToolTip.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-                chkShowLateFeeInv.Text = chkShowLateFeeInv.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
+                lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
+                lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
+                lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
+                chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
             End If
 
             ' Runs after the stored user settings are restored, so reminder links override them.
@@ -213,10 +213,10 @@ Partial Public Class InvReview
             fp_keepListsAlive("hdnSelectedClient")
             fp_keepListsAlive("hdnSelectedInvoices")
 
-            lblLateFeeUpTo.Text = lblLateFeeUpTo.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-            lnkCalLateFee.Text = lnkCalLateFee.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-            lnkCalLateFee.ToolTip = lnkCalLateFee.ToolTip.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-            chkShowLateFeeInv.Text = chkShowLateFeeInv.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
+            lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
+            lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
+            lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
+            chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
 
             Hdn_postback.Value = 1
             'JIRA-1208
@@ -289,20 +289,27 @@ Partial Public Class InvReview
         lnkClientFilters.Text = Session("Client_CustomLabel").ToString & " Filter"
         lnkProjFilter.Text = Session("gs_Project_CusLabels_0").ToString & " Filter"
 
-        lblLateFeeUpTo.Text = lblLateFeeUpTo.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-        lnkCalLateFee.Text = lnkCalLateFee.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-        lnkCalLateFee.ToolTip = lnkCalLateFee.ToolTip.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-        chkShowLateFeeInv.Text = chkShowLateFeeInv.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-        lblLateFeeUpTo.Text = lblLateFeeUpTo.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-        lnkCalLateFee.Text = lnkCalLateFee.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-        lnkCalLateFee.ToolTip = lnkCalLateFee.ToolTip.Replace("Late Fee", ViewState("Company_CL_LateFee"))
-        chkShowLateFeeInv.Text = chkShowLateFeeInv.Text.Replace("Late Fee", ViewState("Company_CL_LateFee"))
+        lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
+        lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
+        lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
+        chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
+        lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
+        lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
+        lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
+        chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
 
         'Bug 12701 Unselect grid when no invoice is bet populated
         gridIR.SelectedIndex = -1
         'even if no records got pulled in ,column header text and data set needs to be set to the grid to remove the default [Column0] text
         gridIR.DataBind()
     End Sub
+    Private Function fp_ReplaceLateFeeLabel(ByVal sText As String) As String
+        Dim sLabel As String = CStr(ViewState("Company_CL_LateFee"))
+        If Not String.IsNullOrEmpty(sLabel) AndAlso sLabel.Contains("Late Fee") AndAlso sText.Contains(sLabel) Then
+            Return sText
+        End If
+        Return sText.Replace("Late Fee", sLabel)
+    End Function
     ''' <summary>
     ''' In draft mode the printed, unprinted, chkISC and chkISO filters are cleared and locked, and
     ''' the mark-printed link is relabelled for processing drafts. lnkProcessAndPreview is only ever
