@@ -73,59 +73,53 @@ Partial Public Class InvReview
                     Dim li_ProjectCnt As Integer = 0
                     Dim i As Integer
                     Dim projectId As String
+                    Dim prjId As String
+                    Dim sb1 As StringBuilder = New StringBuilder()
                     For i = 0 To getProjectIds.Length - 1
                         projectId = getProjectIds(i).ToString
+                        If projectId.Length = 0 OrElse projectId.IndexOf("|.") = -1 Then Continue For
+
+                        ' With the sub-project option on, a parent that has child projects is expanded
+                        ' to all of its sub-level projects.
+                        li_ProjectCnt = 0
+                        If Me.ViewState("Include-SubProjects-On-ParentProject") Then
+                            li_ProjectCnt = Val(gf_ExecuteQueryScalar("SELECT Count(*)  FROM Project WHERE ParentProjectID='" & fp_SqlText(Trim(projectId.Substring(0, projectId.IndexOf("|.")))) & "'", Session("cnGlobal")))
+                        End If
+                        If Me.ViewState("Include-SubProjects-On-ParentProject") AndAlso li_ProjectCnt > 0 Then
+
+                            Dim ls_ParentProjectID As String = Trim(projectId.Substring(0, projectId.IndexOf("|.")))
+                            Dim li_counter As Integer
+                            Dim dtRetPerms As DataTable = Nothing
+                            ls_ProjectIDs = gf_GetSubLevelsOfProject(ls_ParentProjectID, "", dtRetPerms)
+                            If ls_ProjectIDs <> String.Empty Then
+                                ' gf_GetSubLevelsOfProject returns a WHERE condition, which is placed
+                                ' directly after "Where".
+                                List_ProjectDT = gf_GetDataTable2(Session("cnGlobal"), "SELECT ProjectID From Project Where " & ls_ProjectIDs, True)
+                                If Not List_ProjectDT Is Nothing AndAlso List_ProjectDT.Rows.Count > 0 Then
+                                    ls_ProjectIDs = String.Empty
+
+                                    For li_counter = 0 To List_ProjectDT.Rows.Count - 1
+                                        If ls_ProjectIDs = "" Then
+                                            ls_ProjectIDs = "'" & fp_SqlText(Convert.ToString(List_ProjectDT.Rows(li_counter)("ProjectID"))) & "'"
+                                        Else
+                                            ls_ProjectIDs = ls_ProjectIDs & ",'" & fp_SqlText(Convert.ToString(List_ProjectDT.Rows(li_counter)("ProjectID"))) & "'"
+                                        End If
+                                    Next
+                                End If
+
+                            End If
+                            If ls_ProjectIDs <> String.Empty Then sb1.Append(ls_ProjectIDs + ",")
+
+                        Else
+                            sb1.Append("'" + fp_SqlText(projectId.Substring(0, projectId.IndexOf("|."))) + "',")
+                        End If
                     Next
-                    If projectId.Length > 0 Then
+                    prjId = sb1.ToString()
+                    If prjId.Trim.Length > 0 Then
                         If LS_fields <> "" Then LS_fields = LS_fields & " AND "
                         LS_fields += "(Project.ProjectID IN ("
-                    End If
-
-                    ' With the sub-project option on, a parent that has child projects is expanded
-                    ' to all of its sub-level projects.
-                    If Me.ViewState("Include-SubProjects-On-ParentProject") AndAlso projectId.Length > 0 Then
-                        li_ProjectCnt = Val(gf_ExecuteQueryScalar("SELECT Count(*)  FROM Project WHERE ParentProjectID='" & fp_SqlText(Trim(projectId.Substring(0, projectId.IndexOf("|.")))) & "'", Session("cnGlobal")))
-                    End If
-                    If Me.ViewState("Include-SubProjects-On-ParentProject") AndAlso li_ProjectCnt > 0 AndAlso projectId.Length > 0 Then
-
-                        Dim ls_ParentProjectID As String = Trim(projectId.Substring(0, projectId.IndexOf("|.")))
-                        Dim li_counter As Integer
-                        Dim dtRetPerms As DataTable = Nothing
-                        ls_ProjectIDs = gf_GetSubLevelsOfProject(ls_ParentProjectID, "", dtRetPerms)
-                        If ls_ProjectIDs <> String.Empty Then
-                            ' gf_GetSubLevelsOfProject returns a WHERE condition, which is placed
-                            ' directly after "Where".
-                            List_ProjectDT = gf_GetDataTable2(Session("cnGlobal"), "SELECT ProjectID From Project Where " & ls_ProjectIDs, True)
-                            If Not List_ProjectDT Is Nothing AndAlso List_ProjectDT.Rows.Count > 0 Then
-                                ls_ProjectIDs = String.Empty
-
-                                For li_counter = 0 To List_ProjectDT.Rows.Count - 1
-                                    If ls_ProjectIDs = "" Then
-                                        ls_ProjectIDs = "'" & fp_SqlText(Convert.ToString(List_ProjectDT.Rows(li_counter)("ProjectID"))) & "'"
-                                    Else
-                                        ls_ProjectIDs = ls_ProjectIDs & ",'" & fp_SqlText(Convert.ToString(List_ProjectDT.Rows(li_counter)("ProjectID"))) & "'"
-                                    End If
-                                Next
-                            End If
-
-                        End If
-                        LS_fields = LS_fields & ls_ProjectIDs & " ))"
-
-                    Else
-                        Dim prjId As String
-                        Dim sb1 As StringBuilder = New StringBuilder()
-                        For i = 0 To getProjectIds.Length - 1
-                            prjId = getProjectIds(i).ToString
-                            If prjId.Length > 0 AndAlso prjId.IndexOf("|.") <> -1 Then
-                                sb1.Append("'" + fp_SqlText(prjId.Substring(0, prjId.IndexOf("|."))) + "',")
-                            End If
-                        Next
-                        prjId = sb1.ToString()
-                        If prjId.Trim.Length > 0 Then
-                            LS_fields = LS_fields + prjId
-                            LS_fields = LS_fields.Substring(0, LS_fields.Length - 1) + ")) "
-                        End If
-
+                        LS_fields = LS_fields + prjId
+                        LS_fields = LS_fields.Substring(0, LS_fields.Length - 1) + ")) "
                     End If
 
 
@@ -664,6 +658,7 @@ m0:         li = 0
                     End If
                 End While
             Catch ex As Exception
+                Throw
             Finally
                 gp_CloseReader(rdr)
             End Try
