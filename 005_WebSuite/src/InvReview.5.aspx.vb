@@ -180,7 +180,7 @@ Partial Public Class InvReview
             End If
         End If
 
-        If gridIR.Items.Count < 0 Then
+        If fp_getGridSelectedItemsCount() = 0 Then
             'No Invoice Selected. Alert
             Me.Page.ClientScript.RegisterClientScriptBlock(GetType(InvReview), "Alert Message", "<script language = Javascript> BRINOMEXShowModalAlert('Invoice Review','Nothing selected.'); </script>")
         Else
@@ -279,7 +279,7 @@ Partial Public Class InvReview
                             lWIPBal = False
                         End If
                     Catch ex As Exception
-
+                        lWIPBal = True
                     End Try
 
 SkipThis:
