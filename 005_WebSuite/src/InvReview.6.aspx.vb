@@ -83,7 +83,7 @@ Partial Public Class InvReview
         ' Printed is disabled whatever that block decided.
         If Session("AllowUpdate_IR") = False Or Session("AllowToBill_BR") = False Then
             lnkMarkPrinted.Enabled = False
-            lnkProcessAndPreview.Enabled = Not lnIsVoid
+            lnkProcessAndPreview.Enabled = Not lnIsVoid AndAlso Not ((Session("AllowEditingofApprovedInvoice_IR") = False) And (dtr(0)("ApprovalStatus").ToString = "2"))
         End If
 
         '*** Local PDF convert file.
@@ -287,15 +287,16 @@ Partial Public Class InvReview
             ' Only projects that use custom numbering get their counter written back. The
             ' Session-based number is not stored anywhere here.
             If ldt.Rows.Count > 0 Then
-                gf_ExecuteQuery(Session("cnGlobal"), "UPDATE Project SET InvNum = '" & InvoiceNumWithNoPrefixandNoPostFix.Replace("'", "''") & "' WHERE ProjectID = '" & ProjectID.Trim().Replace("'", "''") & "';")
+                gf_ExecuteQuery(Session("cnGlobal"), "UPDATE Project SET InvNum = '" & (InvNumWithAddOn & InvoiceNumWithNoPrefixandNoPostFix).Replace("'", "''") & "' WHERE ProjectID = '" & ProjectID.Trim().Replace("'", "''") & "';")
             End If
 
             ldt.Dispose()
             ldbAdapt.Dispose()
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
 
-        ' Exceptions are swallowed, so an empty string means no free number was produced.
+        ' Exceptions are logged, and an empty string means no free number was produced.
         Return NewInvoiceNumber.Trim()
     End Function
 #End Region
