@@ -155,7 +155,7 @@ Partial Public Class InvReview : Inherits BasePage
             Page.ClientScript.RegisterClientScriptBlock(GetType(InvReview), "Alert Message", "<script language = Javascript> BRINOMEXShowModalAlert('Invoice Review','Invoice number was changed successfully!'); </script>")
 
         Catch ex As Exception
-
+            Page.ClientScript.RegisterClientScriptBlock(GetType(InvReview), "Alert Message", "<script language = Javascript> BRINOMEXShowModalAlert('Invoice Review','" & HttpUtility.JavaScriptStringEncode("The invoice could not be updated: " & ex.Message) & "'); </script>")
         Finally
             ldt.Dispose()
             ldr = Nothing
@@ -222,8 +222,7 @@ Partial Public Class InvReview : Inherits BasePage
 
             ' always set to zero when it's not a number or less than zero (< 0) 
             If Not IsNumeric(lstrUpdateAmt) OrElse Val(lstrUpdateAmt) < 0 Then
-                ' Non-numeric or negative input becomes 0, and 0 is never written by the guard
-                ' below.
+                ' Non-numeric or negative input becomes 0, which the guard below writes.
                 lstrUpdateAmt = 0
             End If
 
@@ -232,11 +231,10 @@ Partial Public Class InvReview : Inherits BasePage
             strSQL = strSQL & " WHERE TransactionTable.isLateFeeInvoice <> 0 and TransactionTable.TransactionID = " & gf_AppendSQLInsertString(ldr(0).Item("TransactionID").ToString, "GUID", Session("gs_DataProvider")) & ";"
 
             ' The amount is written only when the ViewState option is on, the row is a late-fee
-            ' invoice, the amount is nonzero, and TransactionInvSendBill is not "B". The WHERE
+            ' invoice, and TransactionInvSendBill is not "B". The WHERE
             ' clause repeats the late-fee condition on the database side.
             If ViewState("AllowEditNetBillAmountOnLateFee_IR") = True AndAlso _
                     ldr(0).Item("isLateFeeInvoice") & "" <> "0" AndAlso _
-                    lstrUpdateAmt <> "0" AndAlso _
                     ldr(0).Item("TransactionInvSendBill") & "" <> "B" Then
                 gf_ExecuteQueryScalar(strSQL, Session("cnGlobal"))
             End If
