@@ -452,7 +452,7 @@ Partial Public Class InvReview
 
                     gf_ExecuteQueryScalar(lsSQL, Session("cnGlobal"))
                     'Comm#1231: Specify a user responsible for approval at each entity.
-                    WriteToEventLogFile(Session("gs_UserID").ToString, "Invoice Review", "Modify", txtInvNo.Text.Trim)
+                    WriteToEventLogFile(Session("gs_UserID").ToString, "Invoice Review", "Modify", CType(gridIR.Items(indx).FindControl("txtInvoiceNo"), TextBox).Text.Trim)
                     gf_WriteToWorkFlow(arrDtIR(0)("Inv#"), 9, 2, Session("gs_UserID"), arrDtIR(0)("Emp ID") & "", "", "Billing and Payroll", Nothing, Nothing, "", -1)
                 End If
             Next
@@ -462,6 +462,8 @@ Partial Public Class InvReview
             Page.ClientScript.RegisterClientScriptBlock(GetType(InvReview), "Alert Message", "<script language = Javascript> BRINOMEXShowModalAlert('Invoice Review','Invoices approved successfully.'); </script>")
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("An error occurred while approving the invoices.", "", False, "", Page.Title)
         End Try
     End Sub
 
@@ -510,13 +512,17 @@ Partial Public Class InvReview
                 Alert.Show("Please select at least one row.", "", False, "", Page.Title)
                 Exit Sub
             Else
-                ' Response.Redirect ends the request with a ThreadAbortException. The empty Catch
+                ' Response.Redirect ends the request with a ThreadAbortException. The Catch for it
                 ' does not stop it, because that exception is rethrown at the end of the handler.
                 Response.Redirect("..\TimeExpense\SubmitForm.aspx?pIR=InvoiceReview")
             End If
 
-        Catch ex As Exception
+        Catch tae As System.Threading.ThreadAbortException
 
+        Catch ex As Exception
+            Session.Remove("SubmitFromIR")
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("An error occurred while submitting the invoices.", "", False, "", Page.Title)
         End Try
 
     End Sub
