@@ -111,6 +111,7 @@ Partial Public Class InvReview
         Dim ls_TransactionID As String = ""
         Dim ls_reports_void As String = ""
         Dim ls_reports_void_manual As String = ""
+        Dim ls_reports_void_latefee As String = ""
         Dim ls_reports_void_fixed As String = ""
         Dim ls_reports_void_joint As String = ""
         Dim ls_reports_void_hourly As String = ""
@@ -328,11 +329,17 @@ Partial Public Class InvReview
                                 End If
 
                             Case "Void"
-                                ' Manual voids all go to one group whatever their contract type.
+                                ' Manual voids go to one late-fee group or one ordinary group whatever their contract type.
                                 ' Other voids split by the contract type saved before the
                                 ' override, and types not listed fall to the general void group.
                                 If ls_IsManualInv = "-1" Then
-                                    If ls_reports_void_manual = "" Then
+                                    If ls_IsLateFeeInvoice <> 0 Then
+                                        If ls_reports_void_latefee = "" Then
+                                            ls_reports_void_latefee = "{TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID})"
+                                        Else
+                                            ls_reports_void_latefee = ls_reports_void_latefee & " or ({TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID}))"
+                                        End If
+                                    ElseIf ls_reports_void_manual = "" Then
                                         ls_reports_void_manual = "{TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID})"
                                     Else
                                         ls_reports_void_manual = ls_reports_void_manual & " or ({TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID}))"
@@ -411,7 +418,13 @@ Partial Public Class InvReview
 
                                 If ls_IsManualInv = "-1" Then '(Manual Void Invoice)
 
-                                    If ls_reports_void_manual = "" Then
+                                    If ls_IsLateFeeInvoice <> 0 Then
+                                        If ls_reports_void_latefee = "" Then
+                                            ls_reports_void_latefee = "{TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID})"
+                                        Else
+                                            ls_reports_void_latefee = ls_reports_void_latefee & " or ({TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID}))"
+                                        End If
+                                    ElseIf ls_reports_void_manual = "" Then
                                         ls_reports_void_manual = "{TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID})"
                                     Else
                                         ls_reports_void_manual = ls_reports_void_manual & " or ({TransactionArchive.TransactionInvNum} = '" & ls_InvNum & "'" & " AND IsNull({TransactionArchive.PayID}))"
@@ -604,9 +617,12 @@ Partial Public Class InvReview
                     fp_PrintBillsActual("VOID", ls_reports_void, "PV", "\Hourly Invoices\Hourly Void Invoice.rpc")
                 End If
                 If ls_reports_void_manual <> "" Then
-                    ' The manual void group prints with the template chosen by the last CUSTOM
-                    ' manual void row. Only CUSTOM manual void rows set this template.
-                    fp_PrintBillsActual("VOID", ls_reports_void_manual, "PV", ls_REPORTS_CUSTOMVOIDINV)
+                    ' Ordinary manual voids print with the manual void template, and late-fee
+                    ' manual voids with the finance charge void template.
+                    fp_PrintBillsActual("VOID", ls_reports_void_manual, "PV", "Manual Invoices\Manual Void Invoice.rpc")
+                End If
+                If ls_reports_void_latefee <> "" Then
+                    fp_PrintBillsActual("VOID", ls_reports_void_latefee, "PV", "Manual Invoices\Finance Charge Void Invoice.rpc")
                 End If
                 If ls_reports_void_fixed <> "" Then
                     fp_PrintBillsActual("VOID", ls_reports_void_fixed, "PV", "\Fixed Invoices\Fixed Void Invoice.rpc")
