@@ -61,9 +61,9 @@ Partial Public Class InvReview
                     lb_Payment = True
                 End If
             Catch ex As Exception
-                ' A failed lookup is only logged. lb_Payment then stays False and the reversal
-                ' goes on.
+                ' A failed lookup is logged and treated as a payment, so the reversal stops.
                 gp_LogExceptionHandler(ex, False, "")
+                lb_Payment = True
             Finally
                 gp_CloseReader(dr)
             End Try
@@ -119,6 +119,7 @@ Partial Public Class InvReview
                     End While
                 Catch ex As Exception
                     gp_LogExceptionHandler(ex, False, "")
+                    Exit Function
                 Finally
                     gp_CloseReader(dr)
                 End Try
@@ -132,7 +133,7 @@ Partial Public Class InvReview
 
                 Dim lbIsVoid As Boolean = CType(gridIR.SelectedItem.FindControl("chkIsVoid"), CheckBox).Checked
                 If Not lbIsVoid Then
-                    ff_CopyInvoice(ls_filter)
+                    If Not ff_CopyInvoice(ls_filter) Then Exit Function
                     If Session("gs_DataProvider").ToString.ToUpper = "SQL" Then
                         ' LastUpdated is stamped in UTC: ISO text on SQL Server, a decimal date on
                         ' the other provider.
@@ -166,10 +167,12 @@ Partial Public Class InvReview
                     gp_ChangeIDHistoryAddRecord(1, "TransactionArchive", TransactionID.Trim, TransactionID.Trim, Session("gs_Userid"))
                 End If
             Else
-                gf_ExecuteQuery(Session("cnGlobal"), ls_Sql)
                 If Joint Then
                     Dim ls_ARSql As String = "SELECT TransactionID FROM TransactionTable WHERE TransactionInvNum ='" & ff_SqlText(InvNum) & "' AND PayID IS NULL;"
                     dtLoc = gf_GetDataTable2(Session("cnGlobal"), ls_ARSql, True)
+                End If
+                gf_ExecuteQuery(Session("cnGlobal"), ls_Sql)
+                If Joint Then
                     If dtLoc.Rows.Count > 0 Then
                         Dim dr_AR As DataRow
                         For Each dr_AR In dtLoc.Rows
@@ -492,6 +495,7 @@ Partial Public Class InvReview
 
                 arrLstTransactionList.Clear()
                 arrLstTransactionList = Nothing
+                larrLstTransactionList.Clear()
 
                 ' A PDF is made only when this row updated records, the session mode is not HOST,
                 ' and the hidden flag is "true".
