@@ -218,14 +218,15 @@ Partial Public Class ListHandler
                     strUpdatedSql += " ORDER BY " & pSortByField & " DESC;"
                 End If
             End If
-            ' Storing the query back makes the next sort flip from this direction.
-            HttpContext.Current.Session("lstsSQL") = strUpdatedSql
         End If
         '***********************
 
         Try
             cnGlobal = DirectCast(HttpContext.Current.Session("cnGlobal"), OleDbConnection)
-            dt = gf_GetDataTable(cnGlobal, HttpContext.Current.Session("lstsSQL"), PageNo, 30, HttpContext.Current.Session("MaximumRecords"), True)
+            dt = gf_GetDataTable(cnGlobal, strUpdatedSql, PageNo, 30, HttpContext.Current.Session("MaximumRecords"), True)
+            ' Storing the query back makes the next sort flip from this direction. A query that
+            ' failed (gf_GetDataTable logs it and gives Nothing) is not kept.
+            If dt IsNot Nothing Then HttpContext.Current.Session("lstsSQL") = strUpdatedSql
         Catch ex As Exception
             'Error Executing the SQL..
         End Try
