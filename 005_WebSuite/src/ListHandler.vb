@@ -101,9 +101,8 @@ Partial Public Class ListHandler
     ' ReqObj even when no case matches or the build fails.
     context.Session("TxtBox") = Tbx
     context.Session("ViewBy") = ReqObj
-    ' Any exception thrown while a list is built is caught and dropped below. The caller then
-    ' receives the empty DataTable created above. If the failure came before the assignment in
-    ' that case, strVal keeps its previous value.
+    ' Any exception thrown while a list is built is caught and logged below. The caller then
+    ' receives the empty DataTable created above.
     Try
       ' txtBx picks the list. ReqObj only matters for "1", "2", "29" and "Reports". A request
       ' without txtBx leaves Tbx empty, which matches no case, so the empty table is returned and
@@ -293,7 +292,7 @@ Partial Public Class ListHandler
         Case "29"
           ' The cases here are numbers while ReqObj is a string, so each test converts ReqObj to a
           ' number. "03" selects the same list as "3". A value that is not numeric, including an
-          ' empty one, raises a cast error, which the Catch below turns into the empty table.
+          ' empty one, raises a cast error, which the Catch below logs.
           Select Case ReqObj
             Case 0
               dt_objectlist = ff_Build_ddTables("Employee and Groups", filtersON, UCase(context.Session("gs_UserID")), context.Session("MaximumRecords"), UCase(context.Session("gs_DataProvider")), DirectCast(context.Session("cnGlobal"), OleDbConnection), curr_ProjID, curr_EmpID, False)
@@ -456,13 +455,13 @@ Partial Public Class ListHandler
       End Select
 
     Catch ex As Exception
-
+      gp_LogExceptionHandler(ex, False)
     End Try
 
 
     ' The result is never Nothing. The same kind of empty table comes back whether the list has no
-    ' rows, nothing matched, or the build failed, so callers cannot tell these apart from the
-    ' table alone.
+    ' rows, nothing matched, or the build failed (logged), so callers cannot tell these apart from
+    ' the table alone.
     Return dt_objectlist
 
   End Function
