@@ -486,7 +486,7 @@ Partial Public Class MergeAccounts
             gf_ExecuteQuery(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), w_sSQL)
 
             gp_ChangeIDHistoryAddRecord(0, ID_Infixed.Trim, pOldID, pNewID, Session("gs_UserID"))
-            ' Saved report queries are rewritten last, after all table updates. This call catches
+            ' Saved report queries are rewritten last, after all table updates. This call logs
             ' its own errors, so a failure inside it still lets this function return True.
             fs_UpdateQueryTable("AccountID", gf_CleanString(Trim(lbOldText.Text)), gf_CleanString(Trim(txtNewID.Text)))
 
@@ -502,7 +502,8 @@ Partial Public Class MergeAccounts
     ''' <summary>
     ''' Rewrites saved report queries whose Q3 to Q6 field matches ls_Filed. It replaces ls_OldID
     ''' with ls_NewID in the From list and the To value. Each slot is loaded, edited and written
-    ''' back on its own. Any error ends the method silently, and the slots already saved stay saved.
+    ''' back on its own. Any error ends the method and is logged, and the slots already saved stay
+    ''' saved.
     ''' </summary>
     Public Sub fs_UpdateQueryTable(ByVal ls_Filed As String, ByVal ls_OldID As String, ByVal ls_NewID As String)
 
@@ -556,8 +557,7 @@ Partial Public Class MergeAccounts
                 ' LSet to one character less than the current length drops the delimiter added
                 ' above, so the stored list keeps its original ending.
                 lo_Row("qFrom") = LSet(lo_Row("qFrom").ToString(), Len(lo_Row("qFrom").ToString()) - 1)
-                lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
-                lo_Row("EmployeeID") = ls_NewID
+                If lo_Row("qTo").ToString() = ls_OldID OrElse lo_Row("qTo").ToString() = "^" & ls_OldID Then lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
 
             Next
             lo_DataAdapter.Update(lo_DataSet.Tables("Query"))
@@ -584,8 +584,7 @@ Partial Public Class MergeAccounts
                 lo_Row("qFrom") = lo_Row("qFrom").ToString().Replace("^" & ls_OldID & ls_LCondition, "^" & ls_NewID & ls_LCondition)
                 lo_Row("qFrom") = lo_Row("qFrom").ToString().Replace(ls_LCondition & ls_OldID & ls_LCondition, ls_LCondition & ls_NewID & ls_LCondition)
                 lo_Row("qFrom") = LSet(lo_Row("qFrom").ToString(), Len(lo_Row("qFrom").ToString()) - 1)
-                lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
-                lo_Row("EmployeeID") = ls_NewID
+                If lo_Row("qTo").ToString() = ls_OldID OrElse lo_Row("qTo").ToString() = "^" & ls_OldID Then lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
             Next
             lo_DataAdapter.Update(lo_DataSet.Tables("Query"))
 
@@ -608,8 +607,7 @@ Partial Public Class MergeAccounts
                 lo_Row("qFrom") = lo_Row("qFrom").ToString().Replace("^" & ls_OldID & ls_LCondition, "^" & ls_NewID & ls_LCondition)
                 lo_Row("qFrom") = lo_Row("qFrom").ToString().Replace(ls_LCondition & ls_OldID & ls_LCondition, ls_LCondition & ls_NewID & ls_LCondition)
                 lo_Row("qFrom") = LSet(lo_Row("qFrom").ToString(), Len(lo_Row("qFrom").ToString()) - 1)
-                lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
-                lo_Row("EmployeeID") = ls_NewID
+                If lo_Row("qTo").ToString() = ls_OldID OrElse lo_Row("qTo").ToString() = "^" & ls_OldID Then lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
             Next
             lo_DataAdapter.Update(lo_DataSet.Tables("Query"))
 
@@ -632,20 +630,20 @@ Partial Public Class MergeAccounts
                 lo_Row("qFrom") = lo_Row("qFrom").ToString().Replace("^" & ls_OldID & ls_LCondition, "^" & ls_NewID & ls_LCondition)
                 lo_Row("qFrom") = lo_Row("qFrom").ToString().Replace(ls_LCondition & ls_OldID & ls_LCondition, ls_LCondition & ls_NewID & ls_LCondition)
                 lo_Row("qFrom") = LSet(lo_Row("qFrom").ToString(), Len(lo_Row("qFrom").ToString()) - 1)
-                lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
-                lo_Row("EmployeeID") = ls_NewID
+                If lo_Row("qTo").ToString() = ls_OldID OrElse lo_Row("qTo").ToString() = "^" & ls_OldID Then lo_Row("qTo") = lo_Row("qTo").ToString().Replace(ls_OldID, ls_NewID)
             Next
             lo_DataAdapter.Update(lo_DataSet.Tables("Query"))
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False)
         End Try
 
 
     End Sub
     ''' <summary>
     ''' Maps a field name to the alternative text matched by the second LIKE pattern in
-    ''' fs_UpdateQueryTable. For any name not listed, including "AccountID", no Return runs and the
-    ''' function returns Nothing, which adds nothing when concatenated.
+    ''' fs_UpdateQueryTable. For any name not listed, including "AccountID", it returns the same
+    ''' text as the first pattern, so the second pattern matches nothing more.
     ''' </summary>
     Private Function ff_ReturnID(ByVal ls_Filed As String) As String
 
@@ -665,6 +663,8 @@ Partial Public Class MergeAccounts
             Return "Activity ID"
         ElseIf ls_Filed = "ExpID" Then
             Return "Expense ID"
+        Else
+            Return "." & ls_Filed & "}"
         End If
 
     End Function
