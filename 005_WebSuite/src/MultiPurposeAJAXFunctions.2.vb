@@ -139,7 +139,7 @@ Partial Public Class MultiPurposeAJAXFunctions
             Case "AS OF LAST MONTH"
                 dDateFrom = CType(HttpContext.Current.Session("gd_FromDate"), Date)
                 dDateTo = DateAdd(DateInterval.Month, -1, Today)
-                dDateTo = DateAdd(DateInterval.Day, 0 - Today.Day + 1, dDateTo)
+                dDateTo = DateAdd(DateInterval.Day, 0 - dDateTo.Day + 1, dDateTo)
                 dDateTo = DateAdd(DateInterval.Month, 1, dDateTo)
                 dDateTo = DateAdd(DateInterval.Day, -1, dDateTo)
             Case "THIS YEAR TO DATE"
@@ -346,8 +346,8 @@ Partial Public Class MultiPurposeAJAXFunctions
                 dDateFrom = "1/1/" & sYear
                 dDateFrom = FormatDateTime(dDateFrom, DateFormat.ShortDate)
 
-                ' The English month name also has to parse under the current culture.
-                dDateTo = "December 31 " & sYear
+                ' The to date is built from its parts, so it does not depend on the current culture.
+                dDateTo = New Date(CInt(sYear), 12, 31)
                 dDateTo = FormatDateTime(dDateTo, DateFormat.ShortDate)
             Case "TODAY"
                 '\\ Assign the from date
@@ -362,7 +362,7 @@ Partial Public Class MultiPurposeAJAXFunctions
                 '\\ Assign the to date
                 dDateTo = DateAdd(DateInterval.Year, -1, Today)
                 sYear = dDateTo.Year
-                dDateTo = "December 31 " & sYear
+                dDateTo = New Date(CInt(sYear), 12, 31)
                 dDateTo = FormatDateTime(dDateTo, DateFormat.ShortDate)
             Case "CUSTOM"
 
