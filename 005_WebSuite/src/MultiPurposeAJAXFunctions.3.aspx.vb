@@ -299,6 +299,7 @@ Partial Public Class MultiPurposeAJAXFunctions ' 01032007
             Session("Security_UpdateValues") = Nothing
             Response.Write("false")
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
             Response.Write("false")
         End Try
 
