@@ -126,12 +126,12 @@ Partial Public Class MultiPurposeAJAXFunctions
             ' Caclculating AVG Date to Pay
             ' Query used to obtains the Date when the invoice was Paid.
             lsSQL = "SELECT Max(PayDate) As PayDate from Payment WHERE PayId IN("
-            ' JET is given "PayID<>Null" and other providers "IS NOT Null" for the same filter.
+            ' JET and other providers are both given "IS NOT Null" for the same filter.
             If UCase(Session("gs_DataProvider")) = "JET" Then
                 lsSQL = lsSQL & "SELECT PayID FROM " & _
                     " TransactionTable " & _
                     " WHERE TransactionTable.TransactionInvNum = '" & Replace(strInvNum, "'", "''") & "' " & _
-                    " AND PayID<>Null)"
+                    " AND PayID IS NOT Null)"
             Else
                 lsSQL = lsSQL & "SELECT PayID FROM " & _
                     " TransactionTable " & _
