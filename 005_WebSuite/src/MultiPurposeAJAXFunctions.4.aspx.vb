@@ -315,7 +315,7 @@ Partial Public Class MultiPurposeAJAXFunctions
                 Dim childAccountIds As String() = strChildAccountIDS.Split(",")
                 str_Query = ""
                 For j As Integer = 0 To childAccountIds.Length - 1
-                    AddedchildAccounts.Add(childAccountIds(j), True)
+                    AddedchildAccounts(childAccountIds(j)) = True
                     If j = childAccountIds.Length - 1 Then
                         ' Builds a filter such as: AccountID = '10' OR AccountID = '11'
                         str_Query = str_Query & "AccountID = " & childAccountIds(j) & " "
@@ -366,6 +366,8 @@ Partial Public Class MultiPurposeAJAXFunctions
 
                     Catch ex As Exception
                         gp_LogExceptionHandler(ex, False, "")
+                        dr(j).CancelEdit()
+                        Continue For
                     End Try
 
 
@@ -419,7 +421,7 @@ Partial Public Class MultiPurposeAJAXFunctions
             Return objStringBuilder.ToString
         Catch ex As Exception
 
-            Return objStringBuilder.ToString = ""
+            Return String.Empty
         Finally
             gp_CloseReader(dTReader)
         End Try
