@@ -50,10 +50,9 @@ Partial Public Class MultiPurposeAJAXFunctions
                     oDR = oDT.Select("ExpID = '" & fp_EscapeFilterValue(sExpID) & "'")
                 Else 'try comboed table
                     ' The combo ID holds several parts joined by "|."; only the first part is
-                    ' used, as a prefix match. For "E1 |. Meals" the filter is "ID Like 'E1%'",
-                    ' which also matches "E10", and oDR(0) then takes whichever matching row comes
-                    ' first.
-                    oDR = oDT.Select("ID Like '" & fp_EscapeFilterLikeValue(Split(sExpID, "|.")(0).Trim) & "%'")
+                    ' used, matched up to the " |. " separator. For "E1 |. Meals" the filter is
+                    ' "ID Like 'E1 |. %'", so "E10" does not match.
+                    oDR = oDT.Select("ID Like '" & fp_EscapeFilterLikeValue(Split(sExpID, "|.")(0).Trim) & " |. %'")
                 End If
 
                 'Get the slices
@@ -74,7 +73,7 @@ Partial Public Class MultiPurposeAJAXFunctions
                     Dim sPOC As String = gf_ExecuteQueryScalar(sSql, Session("CnGlobal"))
 
                     If sPOC = "-1" Then
-                        sPartOfContract = "0" 'Ignore the exp sel if project POC option is not selected
+                        sPartOfContract = "0" 'Ignore the exp sel if project POC option is selected
                     Else
 
                         If Not sIDSliced Is Nothing Then
@@ -262,7 +261,7 @@ Partial Public Class MultiPurposeAJAXFunctions
                     'Check normal table first
                     oDR = oDT.Select("ActivityID = '" & fp_EscapeFilterValue(sActivityID) & "'")
                 Else 'try comboed table
-                    oDR = oDT.Select("ID Like '" & fp_EscapeFilterLikeValue(Split(sActivityID, "|.")(0).Trim) & "%'")
+                    oDR = oDT.Select("ID Like '" & fp_EscapeFilterLikeValue(Split(sActivityID, "|.")(0).Trim) & " |. %'")
                 End If
 
                 sTEDescr = ""
@@ -368,6 +367,8 @@ Partial Public Class MultiPurposeAJAXFunctions
                 Case Else
                     If Request.QueryString("ProjectGroupID").Trim = "" Then
                         sSql = "SELECT PGID as PG FROM ProjectGroup where PGID <> 'ALL' AND isInactive<>-1 " & "ORDER BY PGID;"
+                    Else
+                        sSql = "SELECT PGID as PG FROM ProjectGroup where PGID <> 'ALL' AND isInactive<>-1 AND (PGID  Like '%" & Replace(Request.QueryString("ProjectGroupID").Trim, "'", "''") & "%') ORDER BY PGID;"
                     End If
             End Select
             oReader = gf_ExecuteReader(sSql, Session("cnGlobal"))
@@ -378,7 +379,10 @@ Partial Public Class MultiPurposeAJAXFunctions
             gp_CloseReader(oReader)
             'Get project group details
             gp_GetLstGroup(Request.Params("ProjectID").ToString.Trim, "Project", lst_ProjGroup)
-            Response.Write(lst_ProjGroup)
+            Dim oSW As New System.IO.StringWriter
+            Dim oHW As New HtmlTextWriter(oSW)
+            lst_ProjGroup.RenderControl(oHW)
+            Response.Write(oSW.ToString())
         Catch ex As Exception
             Response.Write("")
         Finally
