@@ -202,6 +202,7 @@ Partial Public Class MultiPurposeAJAXFunctions
             Me.Session("ActivityExpenseTableAjx") = lrsServiceExpenseItems
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
 
         Finally
             If (lrsServiceExpenseItems IsNot Nothing) Then
