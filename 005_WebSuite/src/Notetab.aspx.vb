@@ -272,6 +272,7 @@ Partial Public Class APWriteChecks
             ' An exception skips both returns and ends in False, the default Boolean value.
             Return True
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Function
 
@@ -283,14 +284,16 @@ Partial Public Class APWriteChecks
             End If
             Return False
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Function
 
     Private Sub lnkYesCCredit_Click(sender As Object, e As EventArgs) Handles lnkYesCCredit.Click
         ' The credit rows must go before the delete runs again, or fp_DeleteVendorCredit would
         ' find them and show this same panel a second time.
-        fp_DeleteVendorCheckCredit(hdnAPTransID.Value)
-        lnkDelete_Click(Nothing, Nothing)
+        If fp_DeleteVendorCheckCredit(hdnAPTransID.Value) Then
+            lnkDelete_Click(Nothing, Nothing)
+        End If
     End Sub
     Private Sub lnkNoCCredit_Click(sender As Object, e As EventArgs) Handles lnkNoCCredit.Click
         pnlCheckCredit.Visible = False
@@ -324,6 +327,7 @@ Partial Public Class APWriteChecks
             End If
             Return True
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Function
 
@@ -358,10 +362,10 @@ Partial Public Class APWriteChecks
             ElseIf pBQTable = 3 Then    'Bill
                 TransType = "Bill"
             End If
-            ' JET gets a braced value with no guid keyword here; other providers get a quoted
+            ' JET gets the {guid {...}} literal here; other providers get a quoted
             ' braced value.
             If Session("gs_DataProvider").ToUpper = "JET" Then
-                pId = "{" & fp_SqlText(pId) & "}"
+                pId = "{guid {" & fp_SqlText(pId) & "}}"
             Else
                 pId = "'" & fp_SqlText(pId) & "'"
             End If
