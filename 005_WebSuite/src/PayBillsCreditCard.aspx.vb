@@ -141,6 +141,12 @@ Partial Public Class CreditCard
                 Else
                     ls_CreditSql = ls_CreditSql & "'{" & lstr_DiscountApTransID & "}'"
                 End If
+                ls_CreditSql = ls_CreditSql & " AND VendorBillID="
+                If UCase(Session("gs_DataProvider")) = "JET" Then
+                    ls_CreditSql = ls_CreditSql & "{guid {" & lstr_DiscountVendorBillID & "}}"
+                Else
+                    ls_CreditSql = ls_CreditSql & "'{" & lstr_DiscountVendorBillID & "}'"
+                End If
                 ls_CreditSql = ls_CreditSql & " AND TransactionType=" & 11
                 ls_CreditSql = ls_CreditSql & "  AND CreditAccountID IS NOT NULL;"
                 ls_DiscountCreditAcct = gf_ExecuteQueryScalar(ls_CreditSql, CType(Session("cnGlobal"), OleDb.OleDbConnection))
