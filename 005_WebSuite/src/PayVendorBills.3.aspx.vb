@@ -146,7 +146,9 @@ Partial Public Class PayVendorBills
                             Me.hdnSelBillNoVBID.Value = gf_ExecuteQueryScalar("Select VendorBillID from VendorBill Where BillNumber='" & Me.txtBillNo.Text.Replace("'", "''") & "'", Session("cnGlobal"))
                         End If
 
-                        If Session("gs_DataProvider").ToUpper = "SQL" Then
+                        If Me.hdnSelBillNoVBID.Value = String.Empty Then
+                            ls_SQLstring += " AND 1=2 "
+                        ElseIf Session("gs_DataProvider").ToUpper = "SQL" Then
                             ls_SQLstring += " AND Q.VendorBillID = '{" & Me.hdnSelBillNoVBID.Value.Replace("'", "''") & "}' "
                         Else
                             ls_SQLstring += " AND Q.VendorBillID = {guid {" & Me.hdnSelBillNoVBID.Value.Replace("'", "''") & "}} "
