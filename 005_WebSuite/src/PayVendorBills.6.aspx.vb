@@ -83,7 +83,7 @@ Partial Public Class PayVendorBills
                 ldt_APcredused.Rows(lintApCreditused)("PayBillTransactionID") = lstrTranGuid
             Next
 
-            OleDbAdapter_updateapcreditused.Update(ldt_APcredused)
+            If ldr_Bill.Length > 0 Then OleDbAdapter_updateapcreditused.Update(ldt_APcredused)
 
             If ldr_Bill.Length > 0 Then
                 If ddPaymentMethod.SelectedValue = 0 OrElse ddPaymentMethod.SelectedValue = 2 Then
@@ -446,16 +446,16 @@ Partial Public Class PayVendorBills
                     strVendorEntry += "NULL,"
                 End If
 
-                If ldr_Bill(0)("IsSystem") = -1 Then
+                If ldr_Bill(0)("IsSystem") IsNot DBNull.Value AndAlso ldr_Bill(0)("IsSystem") = -1 Then
                     strVendorEntry = strVendorEntry & gf_CleanNumber(CDbl(ldt_BillListTable.Compute("SUM([Pay Amount])", "[Pay Amount]> 0 AND IsSystem = -1  AND [Vendor ID] ='" & ldt_PayBillTable.Rows(lintCounter)(0).ToString.Replace("'", "''") & "'"))) & ","
                 Else
-                    strVendorEntry = strVendorEntry & gf_CleanNumber(CDbl(ldt_BillListTable.Compute("SUM([Pay Amount])", "[Pay Amount]> 0 AND IsSystem = 0 AND [Vendor ID] ='" & ldt_PayBillTable.Rows(lintCounter)(0).ToString.Replace("'", "''") & "'"))) & ","
+                    strVendorEntry = strVendorEntry & gf_CleanNumber(CDbl(ldt_BillListTable.Compute("SUM([Pay Amount])", "[Pay Amount]> 0 AND (IsSystem = 0 OR IsSystem IS NULL) AND [Vendor ID] ='" & ldt_PayBillTable.Rows(lintCounter)(0).ToString.Replace("'", "''") & "'"))) & ","
                 End If
 
                 If UCase(Session("gs_DataProvider")) = "SQL" Then
-                    strVendorEntry = strVendorEntry & "'" & gf_ConvertDateToISOFormat(TimeZone.CurrentTimeZone.ToUniversalTime(CDate(txtPaymentDate.Text))) & "',"
+                    strVendorEntry = strVendorEntry & "'" & gf_ConvertDateToISOFormat(TimeZone.CurrentTimeZone.ToUniversalTime(Date.Now)) & "',"
                 Else
-                    strVendorEntry = strVendorEntry & gf_GetDecimalDate(TimeZone.CurrentTimeZone.ToUniversalTime(CDate(txtPaymentDate.Text))) & ","
+                    strVendorEntry = strVendorEntry & gf_GetDecimalDate(TimeZone.CurrentTimeZone.ToUniversalTime(Date.Now)) & ","
                 End If
 
                 strVendorEntry += "'" & Session("gs_UserID") & "',"
@@ -475,10 +475,10 @@ Partial Public Class PayVendorBills
                 strVendorEntry += ";"
                 gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), strVendorEntry)
 
-                If ldr_Bill(0)("IsSystem") = -1 Then
+                If ldr_Bill(0)("IsSystem") IsNot DBNull.Value AndAlso ldr_Bill(0)("IsSystem") = -1 Then
                     ldbl_BilllistTotal = CDbl(ldt_BillListTable.Compute("SUM([Pay Amount])", "[Pay Amount]> 0 AND IsSystem = -1  AND [Vendor ID] ='" & ldt_PayBillTable.Rows(lintCounter)(0).ToString.Replace("'", "''") & "'"))
                 Else
-                    ldbl_BilllistTotal = CDbl(ldt_BillListTable.Compute("SUM([Pay Amount])", "[Pay Amount]> 0 AND IsSystem = 0  AND [Vendor ID] ='" & ldt_PayBillTable.Rows(lintCounter)(0).ToString.Replace("'", "''") & "'"))
+                    ldbl_BilllistTotal = CDbl(ldt_BillListTable.Compute("SUM([Pay Amount])", "[Pay Amount]> 0 AND (IsSystem = 0 OR IsSystem IS NULL)  AND [Vendor ID] ='" & ldt_PayBillTable.Rows(lintCounter)(0).ToString.Replace("'", "''") & "'"))
                 End If
 
                 'Update the Payment Record in the AP Transactions table
