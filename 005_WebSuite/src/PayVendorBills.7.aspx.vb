@@ -43,6 +43,7 @@ Partial Public Class PayVendorBills
 
             Dim i As Integer
             For i = 0 To dt_billcredit.Rows.Count - 1
+                vbillid = Nothing
                 amount = dt_billcredit_temp.Compute("SUM(Amount)", "BillCreditTransactionID='" & dt_billcredit.Rows(i)("APTransactionID").ToString & "'") & ""
 
                 If dt_billcredit_temp.Select("BillCreditTransactionID='" & dt_billcredit.Rows(i)("APTransactionID").ToString & "' AND PayBillTransactionID is Null").Length > 0 Then
@@ -111,7 +112,7 @@ Partial Public Class PayVendorBills
         Dim dc2 As DataColumn
         Dim dc As DataColumn
         Dim dt As DataTable
-        Dim arr_AppliedCredits As String()
+        Dim arr_AppliedCredits As String() = New String() {}
         Dim item_AppliedCredits As String()
         Dim ldr_Applied As DataRow
         Dim strCriteria As String
@@ -167,13 +168,6 @@ Partial Public Class PayVendorBills
                     lclass_APDiscount.DiscountTableStructure()
                     ldt_Discount = lclass_APDiscount.GetDiscountTable()
                 End If
-                If ldt_Discount.Select("VendorBillID='" & hdnVendorBillID.Value & "'").Length = 0 Then
-                    lclass_APDiscount.AddNewDiscountEntry()
-                Else
-                    lclass_APDiscount.EditDiscountEntry()
-                End If
-
-                Me.ViewState("DiscountTable") = lclass_APDiscount.DiscountTable
 
                 For i = 0 To gridPayBills.Items.Count - 1
                     lstr_BillId = gridPayBills.Items(i).Cells(gp_GetCellIndex(gridPayBills, "VendorBillID")).Text
@@ -183,15 +177,15 @@ Partial Public Class PayVendorBills
                         lblDiscount = gridPayBills.Items(i).FindControl("lblDiscount")
                         lblAmtDue = gridPayBills.Items(i).FindControl("lblAmountDue")
                         txtPayAmt = gridPayBills.Items(i).FindControl("txtPayAmtGrid")
-                        lblDiscount.Text = gf_ConvertUSNumToGlobalDecimal(hdnDiscountAmt.Value)
                         l_dblDiscAmt = gf_ConvertUSNumToGlobalDecimal(lblAmtDue.Text) - gf_ConvertUSNumToGlobalDecimal(lblPayBillTrans.Text)
 
-                        If CDbl(lblDiscount.Text) > l_dblDiscAmt Then
+                        If CDbl(gf_ConvertUSNumToGlobalDecimal(hdnDiscountAmt.Value)) > l_dblDiscAmt Then
                             hdnDiscountAmt.Value = ""
                             hdnDiscountAcct.Value = ""
                             Alert.Show("The discount amount cannot be more than the Amount Due", "alert", False, "MID", "Information")
                             Exit Sub
                         End If
+                        lblDiscount.Text = gf_ConvertUSNumToGlobalDecimal(hdnDiscountAmt.Value)
 
                         l_dblDiscount = gf_ConvertUSNumToGlobalDecimal(lblAmtDue.Text) - gf_ConvertUSNumToGlobalDecimal(lblDiscount.Text) - gf_ConvertUSNumToGlobalDecimal(lblPayBillTrans.Text)
 
@@ -200,6 +194,14 @@ Partial Public Class PayVendorBills
 
                     End If
                 Next
+
+                If ldt_Discount.Select("VendorBillID='" & hdnVendorBillID.Value & "'").Length = 0 Then
+                    lclass_APDiscount.AddNewDiscountEntry()
+                Else
+                    lclass_APDiscount.EditDiscountEntry()
+                End If
+
+                Me.ViewState("DiscountTable") = lclass_APDiscount.DiscountTable
 
                 hdnDiscountAmt.Value = String.Empty
                 hdnDiscountAcct.Value = String.Empty
@@ -340,7 +342,7 @@ Partial Public Class PayVendorBills
 
                 hdnApplyCredit.Value = ""
                 hdnSelectedCreditAPTransIDs.Value = ""
-            ElseIf fp_IsCreditExistsForVendorBill() Then
+            ElseIf Not CBool(Me.ViewState("ApplyDiscount")) AndAlso fp_IsCreditExistsForVendorBill() Then
 
                 'Unselected Credits have been removed as a result this have to be deleted from Credit Used Table
 
@@ -372,8 +374,6 @@ Partial Public Class PayVendorBills
                         txtPayAmount_Apply = gridPayBills.Items(lint_l).FindControl("txtPayAmtGrid")
                         hdn_CreditBalance_Apply = gridPayBills.Items(lint_l).Cells(gp_GetCellIndex(gridPayBills, "CreditAvailable")).Text
 
-                        lblCredit_Apply.Text = "0"
-
                         If lblAmountDue_Apply.Text = "" Then
                             db_amountdue_Apply = 0
                         Else
@@ -397,10 +397,11 @@ Partial Public Class PayVendorBills
                             db_CreditBalance_Apply = CDec(CDbl(gf_ConvertUSNumToGlobalDecimal(hdn_CreditBalance_Apply)))
                         End If
 
-                        txtPayAmount_Apply.Text = db_amountdue_Apply - db_discount_Apply - db_credit_Apply
+                        lblCredit_Apply.Text = "0"
+                        txtPayAmount_Apply.Text = db_amountdue_Apply - db_discount_Apply
                         txtPayAmount_Apply.Text = gf_ConvertUSNumToGlobalDecimal(txtPayAmount_Apply.Text)
                         txtPayAmount_Apply.Enabled = True
-                        gridPayBills.Items(lint_l).Cells(gp_GetCellIndex(gridPayBills, "CreditAvailable")).Text = db_CreditBalance_Apply - db_credit_Apply
+                        gridPayBills.Items(lint_l).Cells(gp_GetCellIndex(gridPayBills, "CreditAvailable")).Text = db_CreditBalance_Apply + db_credit_Apply
 
                     End If
 
