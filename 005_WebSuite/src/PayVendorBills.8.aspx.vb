@@ -22,10 +22,10 @@ Partial Public Class PayVendorBills
                 If CType(gridPayBills.Items(idx).FindControl("chkSelectPayBill"), CheckBox).Checked = True Then
                     txtPayAmt = CType(gridPayBills.Items(idx).FindControl("txtPayAmtGrid"), TextBox)
                     txtPayAmt.Enabled = True
-                    ' Select(...)(0) throws when no row matches hdnVendorBillID. The Catch then
+                    ' Select(...)(0) throws when no row matches the row's VendorBillID. The Catch then
                     ' logs it, later checked rows are skipped and the table is not written back to
                     ' ViewState.
-                    dr = dtblBills.Select("VendorBillID='" & hdnVendorBillID.Value & "'")(0)
+                    dr = dtblBills.Select("VendorBillID='" & gridPayBills.Items(idx).Cells(gp_GetCellIndex(gridPayBills, "VendorBillID")).Text.Trim & "'")(0)
                     dr.BeginEdit()
                     dr.Item("Pay") = 1
                     ' CDbl throws on empty or non-numeric text, which ends the loop through the
@@ -166,8 +166,8 @@ Partial Public Class PayVendorBills
                 If txtPaymentAcct.Text <> "" Then
                     hdnPayAcctID.Value = txtPaymentAcct.Text.Split(" ")(0)
                     ' The scalar has the form "ID . Name", for example "1010 . Checking". Part 0
-                    ' is the ID and part 2 is the text after " . ", so the box shows "Checking".
-                    txtPaymentAcct.Text = txtPaymentAcct.Text.Split(" ")(2)
+                    ' is the ID and the name is all text after " . ", so the box shows "Checking".
+                    txtPaymentAcct.Text = txtPaymentAcct.Text.Substring(txtPaymentAcct.Text.IndexOf(" . ") + 3)
                 End If
 
             End If
