@@ -291,7 +291,7 @@ Partial Public Class ProjectClone
                 l_dr("QBLinkID") = DBNull.Value
                 l_dr("PercentComplete") = 0
 
-                If chklistProjectCloneSetting.Items(7).Selected Then
+                If chklistProjectCloneSetting.Items(8).Selected Then
                     If Dt_tmp.Rows(0)("IncomeAccountID") & "" <> "" Then
                         l_dr("IncomeAccountID") = Dt_tmp.Rows(0)("IncomeAccountID")
                     End If
@@ -308,7 +308,7 @@ Partial Public Class ProjectClone
                         l_dr("LiabilityAccountID") = Dt_tmp.Rows(0)("LiabilityAccountID")
                     End If
                 End If
-                If chklistProjectCloneSetting.Items(8).Selected = True Then
+                If chklistProjectCloneSetting.Items(9).Selected = True Then
                     If (Not IsDBNull(Dt_tmp.Rows(0)("ClassID"))) AndAlso CType(Dt_tmp.Rows(0)("ClassID"), Guid) <> Guid.Empty Then
                         l_dr("ClassID") = Dt_tmp.Rows(0)("ClassID")
                     Else
@@ -399,7 +399,7 @@ Partial Public Class ProjectClone
                     fp_CloneProjectAllocations(l_SourceProjectID, txtCloneID.Text.Trim)
                 End If
             Catch ex As Exception
-
+                Throw
             End Try
             Page.ClientScript.RegisterClientScriptBlock(GetType(ProjectClone), "MyWin", "<script language=Javascript>window.close(); try{window.opener.RefreshOpener()}catch(e){window.close();};</script>")
             
@@ -443,7 +443,7 @@ Partial Public Class ProjectClone
     Private Sub lnkSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkSave.Click
         'Handle the clone button click : batch clone for the selected clients or a single clone
         If chkCloneClients.Checked = True Then
-            fp_BatchProjectsCalc(txtProjClone.Text.Trim, txtCloneCode.Text.Trim, txtClonePhase.Text.Trim, txtCloneDescrpt.Text.Trim, chklistProjectCloneSetting.Items(2).Selected, chklistProjectCloneSetting.Items(1).Selected, chklistProjectCloneSetting.Items(7).Selected, chklistProjectCloneSetting.Items(3).Selected, chklistProjectCloneSetting.Items(5).Selected, chklistProjectCloneSetting.Items(0).Selected, chklistProjectCloneSetting.Items(7).Selected, chklistProjectCloneSetting.Items(8).Selected)
+            fp_BatchProjectsCalc(txtProjClone.Text.Trim, txtCloneCode.Text.Trim, txtClonePhase.Text.Trim, txtCloneDescrpt.Text.Trim, chklistProjectCloneSetting.Items(2).Selected, chklistProjectCloneSetting.Items(1).Selected, chklistProjectCloneSetting.Items(7).Selected, chklistProjectCloneSetting.Items(3).Selected, chklistProjectCloneSetting.Items(5).Selected, chklistProjectCloneSetting.Items(0).Selected, chklistProjectCloneSetting.Items(8).Selected, chklistProjectCloneSetting.Items(9).Selected)
         Else
             fp_CreateClone()
             Session("ProjectMode") = ""
@@ -504,6 +504,7 @@ Partial Public Class ProjectClone
                 dr = gf_ExecuteReader(SQLStr, CType(Session("cnGlobal"), OleDb.OleDbConnection))
 
                 While dr.Read()
+                    If arrTasks.Contains(dr("ProjectID")) Then Continue While
                     arrTasks.Add(dr("ProjectID"))
                     sbIDs.Append("'" & Replace(dr("ProjectID").ToString, "'", "''") & "',")
 
@@ -517,9 +518,8 @@ Partial Public Class ProjectClone
                     gp_CloseReader(drSub)
                 End While
 
-                i = 1
+                i += 1
                 gp_CloseReader(dr)
-                arrTasks.Clear()
             End While
 
             If sbIDs.Length <> 0 Then sbIDs = sbIDs.Remove(sbIDs.Length - 1, 1)
@@ -584,11 +584,16 @@ Partial Public Class ProjectClone
                 If myDT.Rows(I)("ProjectPhase") IsNot DBNull.Value Then
                     lsPhaseCode = myDT.Rows(I)("ProjectPhase")
                 Else
-                    lsPhaseCode = myDT.Rows(I)("ProjectID").ToString.Substring(0, myDT.Rows(I)("ProjectID").ToString.LastIndexOf(":"))
+                    lsPhaseCode = myDT.Rows(I)("ProjectID").ToString.Substring(myDT.Rows(I)("ProjectID").ToString.LastIndexOf(":") + 1)
                     If lsPhaseCode.Length > 10 Then lsPhaseCode = lsPhaseCode.Substring(0, 10)
                 End If
                 'Generate Cloned Record Project ID
-                Dim lstrNewProjID As String = strNewCode.Trim & ":" & lsPhaseCode
+                Dim lstrChildCode As String = strNewCode
+                If strNewPhase <> "" Then
+                    lstrChildCode = strNewCode + "-" + strNewPhase
+                    If lstrChildCode.Length > 54 Then lstrChildCode = lstrChildCode.Substring(0, 54)
+                End If
+                Dim lstrNewProjID As String = lstrChildCode.Trim & ":" & lsPhaseCode
                 'Append numeric suffix if duplicate
                 Dim nSuffix As Short = 1
                 Do
@@ -604,7 +609,7 @@ Partial Public Class ProjectClone
                         End If
                         If lsPhaseCode.Length > 8 Then lsPhaseCode = lsPhaseCode.Substring(0, 8)
 
-                        lstrNewProjID = strNewCode.Trim & ":" & lsPhaseCode & "-" & nSuffix.ToString
+                        lstrNewProjID = lstrChildCode.Trim & ":" & lsPhaseCode & "-" & nSuffix.ToString
                     End If
                     nSuffix += 1
                 Loop While nSuffix < Int16.MaxValue
@@ -775,14 +780,14 @@ Partial Public Class ProjectClone
 
             'Group Security
             Try
-                gp_UpdateGroupTables(CType(Session("cnGlobal"), OleDb.OleDbConnection), Session("ProjectID").ToString, "Project", CStr(Session("gs_DataProvider")), "")
+                gp_UpdateGroupTables(CType(Session("cnGlobal"), OleDb.OleDbConnection), ls_NewProjID, "Project", CStr(Session("gs_DataProvider")), "")
             Catch ex As Exception
 
             End Try
 
             fp_ClonePhase = True
         Catch Ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -1030,11 +1035,11 @@ Optional ByVal pAskFirst As Boolean = True, Optional ByVal pUserSelection As Boo
             End If
 
         Catch ex As Exception
-            myDA.Dispose()
+            If myDA IsNot Nothing Then myDA.Dispose()
             myDS.Dispose()
             myDT.Dispose()
         Finally
-            myDA.Dispose()
+            If myDA IsNot Nothing Then myDA.Dispose()
             myDS.Dispose()
             myDT.Dispose()
         End Try
@@ -1114,7 +1119,7 @@ Optional ByVal pAskFirst As Boolean = True, Optional ByVal pUserSelection As Boo
                     l_sql += "ON Client.ClientID = EC.ClientID "
                 End If
 
-                l_sql = l_sql & " WHERE Status Is NULL OR Status IS NOT NULL "
+                l_sql = l_sql & " WHERE (Status Is NULL OR Status IS NOT NULL) "
             End If
             l_DisplayUnassignedRecords = gf_GetSettings(CType(Session("cnGlobal"), OleDb.OleDbConnection), "CLIENT_FILTERS", "", True, CStr(UCase(Session("gs_UserID"))), False)
             If chkFilters.Checked Then
@@ -1235,7 +1240,7 @@ Optional ByVal pAskFirst As Boolean = True, Optional ByVal pUserSelection As Boo
             Dim da As OleDbDataAdapter
             Dim cmdObjCommandBldr As OleDbCommandBuilder
             Dim ds As DataSet = New DataSet
-            larrSQL = "SELECT Project.* FROM Project WHERE ProjectID='" & Replace(Trim(Session("ProjectID")), "'", "''") & "'"
+            larrSQL = "SELECT Project.* FROM Project WHERE ProjectID='" & Replace(Trim(cloneFrom), "'", "''") & "'"
             da = New OleDbDataAdapter(larrSQL, CType(Session("CnGlobal"), OleDb.OleDbConnection))
             cmdObjCommandBldr = New OleDbCommandBuilder(da)
             da.Fill(ds, "Project")
@@ -1359,6 +1364,8 @@ Optional ByVal pAskFirst As Boolean = True, Optional ByVal pUserSelection As Boo
                             If pCloneToDoList = True Then fp_CloneProjectToDo(cloneFrom, PhaseCode)
                             If pCloneAllocations = True Then fp_CloneProjectAllocations(cloneFrom, PhaseCode)
                         Catch ex As Exception
+                            ds.Tables("Project").RejectChanges()
+                            gp_LogExceptionHandler(ex, False, "")
                         End Try
 
 
