@@ -59,7 +59,7 @@ Partial Public Class Project_ProjectEdit
                     Page.ClientScript.RegisterClientScriptBlock(GetType(Project_ProjectEdit), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Session("gs_Project_CusLabels_0") & "','" & ls_MainMessage & "'); </script>")
                 End If
                 ' Recurring type must have a fixed price.
-                If (cmbContractType.SelectedValue = "Recurring" Or cmbContractType.SelectedValue = "Recurring With Cap" Or cmbContractType.SelectedValue = "Recurring + Expense" Or cmbContractType.SelectedValue = "Recurring + Hourly") And (Val(mskRecurring.Text) < 0 Or cmbFreq.SelectedValue = "" Or cmbFreq.Text = "") Then
+                If (cmbContractType.SelectedValue = "Recurring" Or cmbContractType.SelectedValue = "Recurring With Cap" Or cmbContractType.SelectedValue = "Recurring + Expense" Or cmbContractType.SelectedValue = "Recurring + Hourly") And (Val(mskRecurring.Text) <= 0 Or cmbFreq.SelectedValue = "" Or cmbFreq.Text = "") Then
                     Page.ClientScript.RegisterClientScriptBlock(GetType(Project_ProjectEdit), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Session("gs_Project_CusLabels_0") & "','" & "The contract type selected is Recurring type. Please select the recurring amount and frequency at which you like to bill on the billing tab." & "' ); </script>")
                 End If
 
@@ -181,6 +181,9 @@ Partial Public Class Project_ProjectEdit
                 ls_sql = ls_sql & mdlGProc.gf_AppendSQLUpdateString("ProjectConType", cmbContractType.SelectedValue, "String", "JET") & ","
 
                 ' clean value for binding
+                If txtContractAmt.Text = "" Then
+                    txtContractAmt.Text = 0
+                End If
                 ls_sql = ls_sql & mdlGProc.gf_AppendSQLUpdateString("ProjectConAmt", gf_ConvertNumToUSDecimal(FormatNumber(txtContractAmt.Text, HttpContext.Current.Session("DecimalPlacesForAmounts"))), "Number", "JET") & ","
                 ls_sql = ls_sql & mdlGProc.gf_AppendSQLUpdateString("ProjectConSettlementPercent", gf_ConvertNumToUSDecimal(FormatNumber(txtProjectSettelementAmt.Text, HttpContext.Current.Session("DecimalPlacesForAmounts"))), "Number", "JET") & ","
                 ls_sql = ls_sql & mdlGProc.gf_AppendSQLUpdateString("ContractLaborAmount", gf_ConvertNumToUSDecimal(FormatNumber(txtLaborAmt.Text, HttpContext.Current.Session("DecimalPlacesForAmounts"))), "Number", "JET") & ","
@@ -313,7 +316,6 @@ Partial Public Class Project_ProjectEdit
 
                 ls_sql = ls_sql + (" WHERE ProjectID IN ('" & Session("ProjectID") & "');")
 
-                Page.ClientScript.RegisterClientScriptBlock(GetType(Project_ProjectEdit), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('" & "Data Updated successfully!" & "'); </script>")
 
                 If Session("ls_ConType") <> cmbContractType.SelectedValue And (Session("ls_ConType") = "Marketing" Or Session("ls_ConType") = "Overhead") Then
                     Dim strcontractTypeMessage As String
@@ -330,8 +332,9 @@ Partial Public Class Project_ProjectEdit
                     fp_MarkTEBillableStatus(False)
                 End If
 
+                gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), ls_sql)
+                Page.ClientScript.RegisterClientScriptBlock(GetType(Project_ProjectEdit), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('" & "Data Updated successfully!" & "'); </script>")
                 Try
-                    gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), ls_sql)
                     If hdnProjectStatusChanged.Value = "True" Then
                         larr_SubProjects = New ArrayList
                         larr_SubProjects.Add(lblID.Text)
@@ -373,6 +376,7 @@ Partial Public Class Project_ProjectEdit
                 End Try
             Catch ex As Exception
                 gp_LogExceptionHandler(ex)
+                Page.ClientScript.RegisterClientScriptBlock(GetType(Project_ProjectEdit), "Error Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Session("gs_Project_CusLabels_0") & "','" & "Data could not be updated." & "' ); </script>")
             End Try
 
             'to make sure the changes in accounts will be refected in journal entries for the project
