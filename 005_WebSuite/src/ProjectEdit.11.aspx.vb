@@ -38,7 +38,7 @@ Partial Public Class Project_ProjectEdit
                 If UCase(Session("gs_DataProvider")) = "SQL" Then
                     strSQL = "SELECT * FROM Project where ParentProjectID = '" & Replace(strProject, "'", "''") & "' and PhasePercent IS NOT NULL"
                 Else
-                    strSQL = "SELECT * FROM Project where ParentProjectID = '" & Replace(strProject, "'", "''") & "' and PhasePercent <> NULL"
+                    strSQL = "SELECT * FROM Project where ParentProjectID = '" & Replace(strProject, "'", "''") & "' and PhasePercent IS NOT NULL"
 
                 End If
 
