@@ -244,7 +244,7 @@ Partial Public Class Project_ProjectEdit
                 aTemp = sProjs.Split(Chr(254))
 
                 For iloop = 0 To aTemp.Length - 1
-                    sWhereCriteria = sWhereCriteria & "Project.ProjectID ='" & aTemp(iloop) & "' OR "
+                    sWhereCriteria = sWhereCriteria & "Project.ProjectID ='" & Replace(aTemp(iloop), "'", "''") & "' OR "
                 Next
                 sWhereCriteria = sWhereCriteria.Remove(sWhereCriteria.LastIndexOf(" OR "))
 
@@ -369,7 +369,7 @@ Partial Public Class Project_ProjectEdit
         Try
             While sList.Count >= iBase
 
-                sHierarchyLoc = "SELECT ProjectID from Project WHERE ParentProjectID = '" & sList(iBase - 1) & "';"
+                sHierarchyLoc = "SELECT ProjectID from Project WHERE ParentProjectID = '" & Replace(CStr(sList(iBase - 1)), "'", "''") & "';"
 
                 dr = gf_ExecuteReader(sHierarchyLoc, Session("cnGlobal"))
 
@@ -390,7 +390,7 @@ Partial Public Class Project_ProjectEdit
             ff_GetAllChildNodes = strBuilder.ToString
 
         Catch ex As Exception
-            ff_GetAllChildNodes = (strBuilder.ToString = "")
+            ff_GetAllChildNodes = strBuilder.ToString.TrimEnd(","c)
 
 
         Finally
