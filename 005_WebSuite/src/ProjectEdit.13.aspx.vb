@@ -66,7 +66,7 @@ Partial Public Class Project_ProjectEdit
                     If ViewState("NavigatePhases") = True Then
                         'Now check if Phases pointer has reached
                         If (ViewState("PhasesIndex_" & ViewState("CurrentPhaseLevel")) = Nothing) Then
-                            If (ViewState("CurrentPhaseLevel") > 0) Then
+                            If (ViewState("CurrentPhaseLevel") > 1) Then
                                 ViewState("CurrentPhaseLevel") = ViewState("CurrentPhaseLevel") - 1
                                 lb_SelectFromPhaseList = True
                             Else
@@ -153,11 +153,13 @@ Partial Public Class Project_ProjectEdit
             End If
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            fb_FromNextPrevious = True
+            Exit Sub
         End Try
 
-        ' Exceptions in the block above are caught and ignored, so totals and the notes count are
-        ' refreshed even when navigation failed.
+        ' Exceptions in the block above are logged, and totals and the notes count are refreshed
+        ' only when navigation succeeded.
         fp_RefreshProjectTotals()
         ViewState("NotesText") = gf_GetNotesCount(lblID.Text, mdlGProc.enTables.Projects)
 
@@ -267,6 +269,8 @@ Partial Public Class Project_ProjectEdit
                                 ViewState("rowIndex") = ViewState("rowIndex") + 1
                                 If ViewState("rowIndex") >= CType(Session("TempTableProjectID"), DataTable).Rows.Count Then
                                     lnkNext.Enabled = False
+                                    ViewState("rowIndex") = ViewState("rowIndex") - 1
+                                    Exit Try
                                 End If
                                 ViewState("NavigatePhases") = False
                                 ls_ProjectID = CType(Session("TempTableProjectID"), DataTable).Rows(ViewState("rowIndex"))(0).ToString.Trim
@@ -281,6 +285,11 @@ Partial Public Class Project_ProjectEdit
                                 ls_ProjectID = CType(CType(ViewState("ProjectsPhaseIDs_" & ViewState("CurrentPhaseLevel")), DataTable), DataTable).Rows(i)(0)
                             Else
                                 ViewState("rowIndex") = ViewState("rowIndex") + 1
+                                If ViewState("rowIndex") >= CType(Session("TempTableProjectID"), DataTable).Rows.Count Then
+                                    lnkNext.Enabled = False
+                                    ViewState("rowIndex") = ViewState("rowIndex") - 1
+                                    Exit Try
+                                End If
                                 ls_ProjectID = CType(Session("TempTableProjectID"), DataTable).Rows(ViewState("rowIndex"))(0).ToString.Trim
                             End If
                             ' After a Next the index points at the next unread row. Example: with
@@ -315,7 +324,7 @@ Partial Public Class Project_ProjectEdit
                 ViewState("RowIndexForSelection") = CInt(ViewState("RowIndexForSelection")) + 1
             End If
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
         End Try
         fp_RefreshProjectTotals()
         ViewState("NotesText") = gf_GetNotesCount(lblID.Text, mdlGProc.enTables.Projects)
@@ -397,7 +406,7 @@ Partial Public Class Project_ProjectEdit
 
         ' Each click builds a new GUID as the TransactionID. The project ID, contract amount and
         ' name go in the query string.
-        Dim lsTrans As String = "TransactionID=" & Guid.NewGuid().ToString() & "&TransactionInvNum=" & lblID.Text & "&TransactionInvBillAmt=" & txtContractAmt.Text & "&CalledFrom=Project&pName=" & txtName.Text.Trim
+        Dim lsTrans As String = "TransactionID=" & Guid.NewGuid().ToString() & "&TransactionInvNum=" & HttpUtility.UrlEncode(lblID.Text) & "&TransactionInvBillAmt=" & HttpUtility.UrlEncode(txtContractAmt.Text) & "&CalledFrom=Project&pName=" & HttpUtility.UrlEncode(txtName.Text.Trim)
 
         Response.Redirect("../Billing/MemorizedInvoicesMain.aspx?" & lsTrans)
 
