@@ -178,13 +178,27 @@ Partial Public Class Project_ProjectEdit
     End Sub
 
     ''' <summary>
-    ''' Cancel discards the changed flags and the stored old values without updating any phase.
+    ''' Cancel discards the changed flags without updating any phase and keeps the stored old values.
     ''' </summary>
     Private Sub BtnCancelUpdateCustomFields_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles BtnCancelUpdateCustomFields.Click
         pnlUpdateCustomFields.Visible = False
         pnlBottom.Enabled = True
         popDiv.Visible = False
+        Dim lsOld1 As String = ls_ProjectOther1.Value
+        Dim lsOld2 As String = ls_ProjectOther2.Value
+        Dim lsOld3 As String = ls_ProjectOther3.Value
+        Dim lsOld4 As String = ls_ProjectOther4.Value
+        Dim lsOld5 As String = ls_ProjectOther5.Value
+        Dim lsOld6 As String = ls_ProjectOther6.Value
+        Dim lsOld7 As String = ls_ProjectOther7.Value
         fp_ResetCustomFieldVariables()
+        ls_ProjectOther1.Value = lsOld1
+        ls_ProjectOther2.Value = lsOld2
+        ls_ProjectOther3.Value = lsOld3
+        ls_ProjectOther4.Value = lsOld4
+        ls_ProjectOther5.Value = lsOld5
+        ls_ProjectOther6.Value = lsOld6
+        ls_ProjectOther7.Value = lsOld7
     End Sub
 
 #End Region
