@@ -68,7 +68,6 @@ Partial Public Class Project_ProjectEdit
         ElseIf Session("AllowAddNew_Proj") = False Then
             lnkClone.Attributes.Remove("onclick")
         End If
-        lnkClone.Attributes.Add("onclick", "JavaScript:var Nwnd= window.open('../Project/ProjectClone.aspx','ProjectClone','status=0,top=200,left=200,toolbar=0,height=750,scrollbars=0,resizable=0, width=1110');Nwnd.focus();return false;")
         'Attach control attributes on runtime & page design
         Session("Pro_Zip") = gf_chkMask("Project", "Zip")
         ' A mask is applied when the setting supplies one. When it returns False, the zip field
