@@ -311,18 +311,22 @@ Partial Public Class Project_ProjectEdit
                         End If
 
                         ' The column text is converted to Boolean by Visual Basic's string rules:
-                        ' "True" or "-1" checks the box, and "False" or "0" clears it.
-                        chkMSTExcServiceTax.Checked = dtrData.Item("MSTNoItemTax") & ""
-                        chkMETExcExpenseTax.Checked = dtrData.Item("METNoItemTax") & ""
-                        chkExpensePartOfContract.Checked = dtrData.Item("ExpPartofContract") & ""
-                        chkCustInvoiceNo.Checked = dtrData.Item("UseCustomInvNum") & ""
-                        ChkPCOff.Checked = dtrData.Item("ProjectControlOff") & ""
+                        ' "True" or "-1" checks the box, and "False" or "0" clears it. A null clears it.
+                        chkMSTExcServiceTax.Checked = Not IsDBNull(dtrData.Item("MSTNoItemTax")) AndAlso CBool(dtrData.Item("MSTNoItemTax"))
+                        chkMETExcExpenseTax.Checked = Not IsDBNull(dtrData.Item("METNoItemTax")) AndAlso CBool(dtrData.Item("METNoItemTax"))
+                        chkExpensePartOfContract.Checked = Not IsDBNull(dtrData.Item("ExpPartofContract")) AndAlso CBool(dtrData.Item("ExpPartofContract"))
+                        chkCustInvoiceNo.Checked = Not IsDBNull(dtrData.Item("UseCustomInvNum")) AndAlso CBool(dtrData.Item("UseCustomInvNum"))
+                        ChkPCOff.Checked = Not IsDBNull(dtrData.Item("ProjectControlOff")) AndAlso CBool(dtrData.Item("ProjectControlOff"))
 
                         txtLastInvNo.Text = dtrData.Item("InvNum") & ""
                         txtLastInvNoPrefix.Text = dtrData.Item("InvPrefix") & ""
                         txtLastInvNoSuffix.Text = dtrData.Item("InvPostFix") & ""
                         txtRetainage.Text = dtrData.Item("RetainagePercent") & ""
-                        txtRetainageMaxAmt.Text = FormatCurrency(dtrData.Item("MaxRetainageAmt") & "", CInt(Session("DecimalPlacesForAmounts")), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                        If dtrData.Item("MaxRetainageAmt") & "" = "" Then
+                            txtRetainageMaxAmt.Text = ""
+                        Else
+                            txtRetainageMaxAmt.Text = FormatCurrency(dtrData.Item("MaxRetainageAmt") & "", CInt(Session("DecimalPlacesForAmounts")), TriState.UseDefault, TriState.UseDefault, TriState.UseDefault)
+                        End If
                         ' txtMinRetainer is not part of the reset. When the column is empty, the
                         ' box keeps whatever it already held.
                         If dtrData.Item("MinimumRetainer") & "" <> "" Then
