@@ -107,7 +107,7 @@ Partial Public Class Project_ProjectEdit
                 Dim lsLastInvNum As String = String.Empty
                 lsLastInvNum = Session("LastInvNum").ToString().Trim()
                 If Session("LastInvNum").ToString().Trim() <> "" Then
-                    txtLastInvNo.Text = lsLastInvNum.Substring(lsLastInvNum.LastIndexOf("{") + 1, (lsLastInvNum.LastIndexOf("}")) - 2)
+                    txtLastInvNo.Text = lsLastInvNum.Substring(lsLastInvNum.LastIndexOf("{") + 1, lsLastInvNum.LastIndexOf("}") - lsLastInvNum.LastIndexOf("{") - 1)
                 End If
             End If
 
