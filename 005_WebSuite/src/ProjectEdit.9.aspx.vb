@@ -130,7 +130,7 @@ Partial Public Class Project_ProjectEdit
             ' The table is refilled first, so the row found below reflects the current data.
             fp_PopulateProjectDataTable(False)
             'OK, was not in the select, so singular select does not work
-            rowsProjects = f_dtProject.Select("ProjectID = '" & strProjectID & "'")
+            rowsProjects = f_dtProject.Select("ProjectID = '" & strProjectID.Replace("'", "''") & "'")
             ' With no matching row, nothing is computed or saved. The Finally still runs, but
             ' the security call after the Try is skipped.
             If rowsProjects.Length < 1 Then Exit Sub
@@ -487,9 +487,9 @@ Partial Public Class Project_ProjectEdit
                 Case Else
                     strSQL = strSQL & "AND (Payment.PayDate >= #" & strFromDate & "# AND Payment.PayDate <=#" & strToDate & "#)"
             End Select
-            ' Grouped by project, so with cumulative data the query yields one row per
-            ' project. A single scalar value can hold only one of those sums.
-            strSQL = strSQL & " GROUP BY TransactionTable.ProjectID;"
+            ' Not grouped by project, so with cumulative data the query yields one sum over
+            ' all listed projects, which the scalar value holds.
+            strSQL = strSQL & ";"
 
             dblQueryResult = gf_ExecuteQueryScalar(strSQL, CType(Session("cnGlobal"), OleDb.OleDbConnection), "Double")
             If dblQueryResult <> 0 Then dblTotRetainerUsedWithLastBilling = CDbl(dblQueryResult)
