@@ -16,9 +16,10 @@ Partial Public Class Project_ProjectEdit
         Dim lbl_AmountVal As String = ""
 
         'Format text of the contract amount and set empty fields to zero
-        lbl_AmountVal = CDec(gf_ConvertUSNumToGlobalDecimal(txtContractAmt.Text))
+        lbl_AmountVal = gf_ConvertUSNumToGlobalDecimal(txtContractAmt.Text)
 
         If IsNumeric(lbl_AmountVal) = True Then
+            lbl_AmountVal = CDec(lbl_AmountVal)
             txtContractAmt.Text = FormatCurrency(lbl_AmountVal, HttpContext.Current.Session("DecimalPlacesForAmounts"))
         Else
             txtContractAmt.Text = FormatCurrency(0, HttpContext.Current.Session("DecimalPlacesForAmounts"))
@@ -77,7 +78,7 @@ Partial Public Class Project_ProjectEdit
         End If
 
         If Not fp_CheckPhasedProject() Then
-            Exit Function
+            Return True
         End If
 
         If txtClientAjax.Text.Trim() <> String.Empty Then
