@@ -124,7 +124,8 @@ Partial Public Class Project_ProjectEdit
             Try
                 fp_ExecuteParameterized(strSQLSelect, txtClientAjax.Text.Trim)
             Catch ex As Exception
-
+                gp_LogExceptionHandler(ex, False)
+                Alert.Show("The " & Session("Client_CustomLabel") & " could not be updated.")
             Finally
             End Try
         End If
@@ -215,11 +216,11 @@ Partial Public Class Project_ProjectEdit
             'Set ProjectConAmt = 0 if it is blank or equal to '0'
             '=============================================================================================='
 
-            If CDbl(txtContractAmt.Text) <> 0 And txtContractAmt.Text <> "Infinity" Then
+            If txtContractAmt.Text <> "" AndAlso CDbl(txtContractAmt.Text) <> 0 And txtContractAmt.Text <> "Infinity" Then
                 If IsNumeric(CDec(txtContractAmt.Text)) Then
                     strSQLSelect += "ProjectConAmt = " & gf_ConvertNumToUSDecimal(FormatNumber(txtContractAmt.Text, System.Web.HttpContext.Current.Session("DecimalPlacesForAmounts"))) & " "
                 End If
-            ElseIf CDbl(txtContractAmt.Text) = 0 Or txtContractAmt.Text = "" Then
+            ElseIf txtContractAmt.Text = "" OrElse CDbl(txtContractAmt.Text) = 0 Then
                 strSQLSelect += "ProjectConAmt = 0  "
             End If
 
@@ -237,6 +238,9 @@ Partial Public Class Project_ProjectEdit
             Try
                 fp_ExecuteParameterized(strSQLSelect, lstParams.ToArray())
             Catch ex As Exception
+                gp_LogExceptionHandler(ex, False)
+                Alert.Show("The " & Session("gs_Project_CusLabels_0") & " could not be saved.")
+                Exit Sub
             End Try
 
             '=============================================================================================='
@@ -334,7 +338,7 @@ Partial Public Class Project_ProjectEdit
             objDataAdapter = New OleDb.OleDbDataAdapter(strSQLSelect, CType(Session.Item("cnGlobal"), OleDb.OleDbConnection))
             objDataAdapter.Fill(objLangTable)
 
-            objParentRow = objLangTable(0)
+            objParentRow = objLangTable.Rows(0)
 
             'update contract amount for parent
 
@@ -372,6 +376,8 @@ Partial Public Class Project_ProjectEdit
                 Next
             End If
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False)
+            Alert.Show("The contract amounts could not be recalculated.")
         End Try
     End Sub
 
