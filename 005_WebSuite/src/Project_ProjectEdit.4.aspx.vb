@@ -38,7 +38,7 @@ Partial Public Class Project_ProjectEdit
             ' if the Security for EmployeeControl is ON (Session("gb_SecurityOn")= True) and 
             ' if the LoggedOn ID is not the "SUPERVISOR"
             If Session("giProject_SkipEmployeeControl") = False _
-                    And Session("gb_SecurityOn") = True And Session("gs_UserID") & "".ToUpper <> "SUPERVISOR" Then
+                    And Session("gb_SecurityOn") = True And UCase(Session("gs_UserID") & "") <> "SUPERVISOR" Then
                 ' This limits clients to those with at least one project assigned to the user
                 ' through EmployeeControl rows of ControlType 1. DISTINCT keeps a client with
                 ' several such projects from appearing more than once.
@@ -78,6 +78,7 @@ Partial Public Class Project_ProjectEdit
             CType(Session("ClientData"), DataTable).Clear()
             Session("ClientData") = dt
         Catch ex As Exception
+            gp_LogExceptionHandler(ex)
         End Try
 
         ' Passing True refreshes only the client list. The manager and project lists in session
@@ -125,6 +126,7 @@ Partial Public Class Project_ProjectEdit
                 dt.Dispose()
 
             Catch ex As Exception
+                gp_LogExceptionHandler(ex)
             End Try
 
             Try
@@ -159,6 +161,7 @@ Partial Public Class Project_ProjectEdit
                 dt.Dispose()
 
             Catch ex As Exception
+                gp_LogExceptionHandler(ex)
             End Try
         End If
 
