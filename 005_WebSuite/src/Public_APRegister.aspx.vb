@@ -207,7 +207,8 @@ Partial Public Class APRegister
 
     End Sub
     Private Sub fp_MakeSelectionForceAccrossPages()
-        ' Each page is loaded in turn. When the loop ends, gridAP is left on its last page.
+        ' Each page is loaded in turn. gridAP is left on the page holding the match, or on its
+        ' last page when there is none.
         For n As Integer = 0 To gridAP.PageCount - 1
             gridAP.CurrentPageIndex = n
             fp_FillTransactions()
@@ -222,6 +223,7 @@ Partial Public Class APRegister
 
                     Dim chkbx As CheckBox = CType(gridAP.Items(nn).FindControl("chkSelect"), CheckBox)
                     chkbx.Checked = True
+                    Return
                 End If
 
             Next
@@ -414,7 +416,11 @@ Partial Public Class APRegister
                         End If
 
                         dtVenderBillDetails.Rows(nItem).Item("TransactionMemo") = CType(child_grid.Items(nItem).FindControl("txtSplitMemo"), TextBox).Text
-                        dtVenderBillDetails.Rows(nItem).Item("payeeid") = CType(child_grid.Items(nItem).FindControl("txtSplitProjectID"), TextBox).Text
+                        If (lo_TransactionType = mdlAP.TransactionType.GENJRNL Or lo_TransactionType = mdlAP.TransactionType.GENJRNL_Accrual Or lo_TransactionType = mdlAP.TransactionType.GENJRNL_Cash) AndAlso CType(child_grid.Items(nItem).FindControl("txtSplitPayeeID"), TextBox).Text <> "" Then
+                            dtVenderBillDetails.Rows(nItem).Item("payeeid") = CType(child_grid.Items(nItem).FindControl("txtSplitPayeeID"), TextBox).Text
+                        Else
+                            dtVenderBillDetails.Rows(nItem).Item("payeeid") = CType(child_grid.Items(nItem).FindControl("txtSplitProjectID"), TextBox).Text
+                        End If
                         ' Every line takes the transaction type stored in Session, not the type of
                         ' its grid row.
                         dtVenderBillDetails.Rows(nItem).Item("TransactionType") = CType(Session("pTransactionType"), mdlAP.TransactionType)
@@ -537,6 +543,7 @@ Partial Public Class APRegister
     Private Sub lnkDeleteLineItemYes_Click(sender As Object, e As EventArgs) Handles lnkDeleteLineItemYes.Click
         ' Line deletion requires delete permission.
         If Session("AllowDelete_AP") = False Then
+            hdnDeleteLintItemIDs.Value = ""
             Alert.Show("You do not have permission to delete transaction.", "alert", False, "MID", "Information")
             Return
         End If
