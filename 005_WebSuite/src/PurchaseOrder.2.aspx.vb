@@ -223,6 +223,7 @@ Partial Class PurchaseOrder_PurchaseOrder
             End With
 
         Catch objException As Exception
+            gp_LogExceptionHandler(objException, False, "")
         Finally
             myAdapter.Dispose()
 
