@@ -390,7 +390,7 @@ Partial Class PurchaseOrder_PurchaseOrder
             End If
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
         End Try
 
     End Sub
@@ -603,16 +603,16 @@ Partial Class PurchaseOrder_PurchaseOrder
                 ' being edited.
                 ViewState("PODetailID") = GridPODetail.SelectedItem.Cells(1).Text.Trim
 
-                ' A NULL column cannot be assigned to a Text property. The resulting exception
+                ' Appending "" turns a NULL text column into an empty string. Any other exception
                 ' is caught below, and fields not yet filled stay cleared.
-                txtItemIDajxForPoDet.Text = iDataReader("ItemID")
+                txtItemIDajxForPoDet.Text = iDataReader("ItemID") & ""
 
                 'Setting the check value for Service or Expense
                 chkdServiceOrExp.Checked = iDataReader("ItemType")
 
 
-                TxtDescription.Text = iDataReader("Description")
-                txtProjectIDajxForPoDet.Text = iDataReader("ProjectID")
+                TxtDescription.Text = iDataReader("Description") & ""
+                txtProjectIDajxForPoDet.Text = iDataReader("ProjectID") & ""
                 txtUnits.Text = FormatNumber(iDataReader("Units"),
                                              gs_DecimalPlacesForUnits)
                 txtrate.Text = FormatCurrency(iDataReader("Rate"),
@@ -649,6 +649,7 @@ Partial Class PurchaseOrder_PurchaseOrder
             gp_CloseReader(iDataReader)
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         Finally
             'now closing the reader
             gp_CloseReader(iDataReader)
