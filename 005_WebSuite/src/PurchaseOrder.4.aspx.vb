@@ -80,11 +80,11 @@ Partial Class PurchaseOrder_PurchaseOrder
             End If
             sSQLcmd = sSQLcmd & "ShipToType = '" & cmbShipTo.SelectedIndex & "', "
             sSQLcmd = sSQLcmd & "ShipToAddress = '" & gf_CleanString(txtShipAddress.Text) & "', "
-            sSQLcmd = sSQLcmd & "POMemo = '" & gf_CleanString(TxtMemmo.Text) & "', "
+            sSQLcmd = sSQLcmd & "POMemo = '" & gf_CleanString(TxtMemmo.Text) & "' "
             If Request.Form("HiddenInActivePO") = 1 And ChkIsActive.Checked = False Then
-                sSQLcmd = sSQLcmd & "IsInActive = '" & If(ChkIsActive.Checked = True, 0, -1) & "' "
+                sSQLcmd = sSQLcmd & ", IsInActive = '" & If(ChkIsActive.Checked = True, 0, -1) & "' "
             ElseIf Request.Form("HiddenInActivePO") = 0 Then
-                sSQLcmd = sSQLcmd & "IsInActive = '" & If(ChkIsActive.Checked = True, 0, -1) & "' "
+                sSQLcmd = sSQLcmd & ", IsInActive = '" & If(ChkIsActive.Checked = True, 0, -1) & "' "
             End If
             Dim TermID As String = gf_GetBackendCompatibleGuidString(cmbPaymentTerm.SelectedValue.ToString)
             sSQLcmd += ", TermID = " + TermID + ""
@@ -235,7 +235,8 @@ Partial Class PurchaseOrder_PurchaseOrder
             Return False
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            Return True
         End Try
     End Function
     Protected Sub lnkDelete_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lnkDelete.Click
