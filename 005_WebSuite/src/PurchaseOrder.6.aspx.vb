@@ -245,7 +245,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
         Dim Dr As DataRow
 
         Try
-            If Trim(pLastPONum) = "" Then ff_AddCurlyBrackets = "{1000}"
+            If Trim(pLastPONum) = "" Then Return "{1000}"
             lsTemp = Trim(pLastPONum)
             liMin = 9999
 
@@ -368,6 +368,7 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
             gridPreviousPO.CurrentPageIndex = PageNumber
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
