@@ -348,7 +348,12 @@ Partial Public Class PurchaseOrder_PurchaseOrder
                 End If
 
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch
+            Me.MaintainScrollPositionOnPostBack = False
+            Response.Write(gs_SecurityPermissionMessage)
+            Response.End()
         End Try
     End Function
 
