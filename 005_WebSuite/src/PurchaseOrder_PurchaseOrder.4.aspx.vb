@@ -193,6 +193,8 @@ Partial Public Class PurchaseOrder_PurchaseOrder
             End If
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show("The ship-to address and project list could not be loaded.", "alert", False, "MID", "Information")
         End Try
         fp_SetDetailsPanel()
         cmbPaymentTerm.Focus()
