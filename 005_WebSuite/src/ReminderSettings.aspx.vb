@@ -217,9 +217,10 @@ Partial Public Class Reminders
                 lrow_Details = f_dtReminderDetails.NewRow
 
                 li_Value = fdr_Reader("CountTE") & ""
-                ' A zero count ends the loop, and rows after it are not read.
+                ' A zero count is skipped and not counted, and the following rows are still read.
                 If li_Value = 0 Then
-                    Exit While
+                    i = i - 1
+                    Continue While
                 Else
                     ls_temp = fdr_Reader(ls_ObjectID) & ""
                     rowString = ls_TempMessage.Replace("@", fdr_Reader("WorkFlowType")) & " " & ls_temp
