@@ -248,6 +248,7 @@ Partial Public Class Reminders
             lbmb = 0
             lbm = 0
             lb = 0
+            gp_CloseReader(fdr_Reader)
             fdr_Reader = gf_ExecuteReader(lsSQLStatement, Session("cnGlobal"))
             While fdr_Reader.Read   '-- Invoice request Reminders
                 If (fdr_Reader("WorkFlowType") = "Billing and Payroll") Then
