@@ -265,7 +265,7 @@ Partial Class Reminders
                 lsReminderText = " (Assigned to me) "
             Else
                 ls_SQL += " INNER JOIN Project ON Project.ProjectID = ToDoTable.LinkedRecordID "
-                ls_SQL += " WHERE Project.EmployeeID = '" & Replace(CStr(Session("gs_UserID")), "'", "''") & "'"
+                ls_SQL += " WHERE ToDoTable.EntryType = 3 AND Project.EmployeeID = '" & Replace(CStr(Session("gs_UserID")), "'", "''") & "'"
                 lstitle = "ToDoTasks_Late_Projects_I_Manage"
                 lsReminderText = " (" & Session("gs_Project_CusLabels_0") & "s I Manage) "
             End If
