@@ -242,10 +242,12 @@ Partial Public Class Reminders
             ' then logs it.
             If f_dt.Rows.Count > 0 Then
                 fa_DataRow = f_dt.Select("ReminderGroup= '" & Replace(reminderGroup, "'", "''") & "'")
-                ' When no row matches the group, f_dt keeps the whole table and every reminder is
+                ' When no row matches the group, an empty copy of the table's columns is
                 ' bound.
                 If fa_DataRow.Length > 0 Then
                     f_dt = fa_DataRow.CopyToDataTable()
+                Else
+                    f_dt = f_dt.Clone()
                 End If
                 fp_BindGrid(f_dt, pGrid)
                 For fi_count = 0 To pGrid.Items.Count - 1
