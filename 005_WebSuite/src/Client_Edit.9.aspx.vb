@@ -185,10 +185,9 @@ Partial Public Class Client_Edit
             'EmployeeID ClientManager
             dr.Item("EmployeeID") = gf_ValidateConstraints(txtcClientManager.Text, "String")
             dr.Item("Email_Invoice") = CShort(chkEmailInvoice.Checked)
-            ' Text longer than 255 characters is cut to its first 254; for example, 300 characters
-            ' become 254, and exactly 255 is left as is.
+            ' Text longer than 255 characters is cut to its first 255.
             If txtMsgOnInvoice.Text.Length > 255 Then
-                txtMsgOnInvoice.Text = txtMsgOnInvoice.Text.Substring(0, 254)
+                txtMsgOnInvoice.Text = txtMsgOnInvoice.Text.Substring(0, 255)
             End If
             dr.Item("MessageOnInvoice") = gf_ValidateConstraints(gf_CleanString(txtMsgOnInvoice.Text), "String")
             'ClientSince Main Contact
