@@ -44,8 +44,8 @@ Public Class ClientHistory
             grdClientHistory.Columns(gp_GetCellIndex(grdClientHistory, "ProjectID")).HeaderText = Session("gs_Project_CusLabels_0") & " ID"
         End If
 
-        ' The client ID and name labels are filled only when the project custom label is set.
-        If Session("gs_Project_CusLabels_0") & "" <> "" Then
+        ' The client ID and name labels are filled when the client data is set.
+        If Session("cClientID") & "" <> "" OrElse Session("cClientCompany") & "" <> "" Then
             If Session("cClientID") & "" <> "" Then
                 lblClientID.Text = Session("Client_CustomLabel") & " ID : " & Session("cClientID")
             End If
@@ -202,7 +202,8 @@ Public Class ClientHistory
             grdClientHistory.DataBind()
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            Page.ClientScript.RegisterStartupScript(GetType(ClientHistory), "History Error", "<script language=Javascript> alert('The history could not be loaded.'); </script>")
         End Try
 
     End Sub
@@ -226,7 +227,7 @@ Public Class ClientHistory
     End Sub
     Protected Sub grdClientHistory_ItemDataBound(sender As Object, e As DataGridItemEventArgs) Handles grdClientHistory.ItemDataBound
         ' Runs for header and footer items too. Cell 0 is taken to be the transaction type column.
-        If e.Item.Cells(0).Text = "Invoice" Then
+        If e.Item.Cells(0).Text.Trim() = "Invoice" Then
             e.Item.BackColor = System.Drawing.Color.AliceBlue
         End If
         ' Invoice number 0 marks a retainer row: its invoice cell is blanked and the client
