@@ -193,4 +193,22 @@ Public Class WebUITests
         Assert.Contains("function LockScreen(m)", ls_Html)
     End Sub
 
+    ' A client's totals count every time entry of the period, those with no actual hours too.
+    <Fact>
+    Public Sub ClientTotalsCountEntriesAfterOneWithoutActualHours()
+        InSite("005_WebSuite", AddressOf ClientTotals)
+    End Sub
+    Private Shared Sub ClientTotals()
+        Using host As New DataHost
+            LogIn(host)
+            PageHost.Session("MainSecurity_CLIENT") = True
+            PageHost.Session("MaximumRecords") = "10000"
+            host.Answer("FROM Client WHERE ClientID", Table("ClientID,ClientFName,ClientLName,ClientCompany", {"C1", "A", "B", "Co"}))
+            host.Answer("FROM TimeEntry", Table("TEXtraWork,TEBillRate,TETax1,TETax2,TETax3,TEHours,aHours,TECostRate,TEBill,TEBillStatus",
+                {"0", "100", "0", "0", "0", "2", DBNull.Value, "50", "-1", "N"}, {"0", "100", "0", "0", "0", "3", "3", "50", "-1", "N"}))
+            Dim r = Open("Client/Client_Edit.aspx?ClientID=C1")
+            Assert.Equal(FormatCurrency(500, CInt(PageHost.Session("DecimalPlacesForAmounts"))), r.Control(Of TextBox)("lblServicesUnbilled").Text)
+        End Using
+    End Sub
+
 End Class
