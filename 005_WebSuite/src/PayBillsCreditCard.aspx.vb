@@ -412,6 +412,12 @@ Partial Public Class CreditCard
             Else
                 ls_sql = ls_sql & "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(ln_Count).Item("APTransactionID").ToString & "}'"
             End If
+            ls_sql = ls_sql & " AND VendorBillID="
+            If UCase(Session("gs_DataProvider")) = "JET" Then
+                ls_sql = ls_sql & "{guid {" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(ln_Count).Item("VendorBillID").ToString & "}}"
+            Else
+                ls_sql = ls_sql & "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(ln_Count).Item("VendorBillID").ToString & "}'"
+            End If
             ls_sql = ls_sql & " AND TransactionType=" & 11
             ls_sql = ls_sql & "  AND CreditAccountID IS NOT NULL;"
 
