@@ -115,6 +115,12 @@ Partial Public Class APWriteChecks
                 Else
                     strCreditSQL = strCreditSQL & "'{" & strAPTransactionID & "}'"
                 End If
+                strCreditSQL = strCreditSQL & " AND VendorBillID="
+                If UCase(Session("gs_DataProvider")) = "JET" Then
+                    strCreditSQL = strCreditSQL & "{guid {" & strVendorBillID & "}}"
+                Else
+                    strCreditSQL = strCreditSQL & "'{" & strVendorBillID & "}'"
+                End If
                 strCreditSQL = strCreditSQL & " AND TransactionType=" & 11
                 strCreditSQL = strCreditSQL & "  AND CreditAccountID IS NOT NULL;"
 

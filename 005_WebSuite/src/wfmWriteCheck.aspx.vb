@@ -63,6 +63,12 @@ Partial Public Class APWriteChecks
             Else
                 str_DebitAccount += "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(lint_Ctr)("APTransactionID").ToString & "}'"
             End If
+            str_DebitAccount += " AND VendorBillID="
+            If UCase(Session("gs_DataProvider")) = "JET" Then
+                str_DebitAccount += "{guid {" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(lint_Ctr)("VendorBillID").ToString & "}}"
+            Else
+                str_DebitAccount += "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(lint_Ctr)("VendorBillID").ToString & "}'"
+            End If
             str_DebitAccount += " AND TransactionType=" & TransactionType.Discount
             str_DebitAccount += "  AND CreditAccountID IS NOT NULL;"
             dr("AccountID") = gf_ExecuteQueryScalar(str_DebitAccount, Session("cnGlobal")) & ""
@@ -142,7 +148,7 @@ Partial Public Class APWriteChecks
                             ds_TransactionDetails.Tables("TransactionDetails").Rows.Add(ldr_TransactionDtlRow1)
                             ds_TransactionDetails.Tables("TransactionDetails").Rows.Add(ldr_TransactionDtlRow2)
 
-                        Else
+                        ElseIf Not IsDBNull(dt_Discount.Compute("MAX(DiscountAmount)", "VendorBillID='" & lstr_VendorBillID & "'")) Then
                             ldr_SourceRows = ds_TransactionDetails.Tables("TransactionDetails").Select("VendorBillID='" & lstr_VendorBillID & "' AND ApTransactionID='" & hdnAPTransID.Value & "' AND TransactionType= " & TransactionType.Discount & " AND CreditAccountID Is NULL")
 
                             If ldr_SourceRows.Length > 0 Then
@@ -184,6 +190,12 @@ Partial Public Class APWriteChecks
                 lstr_Query += "{guid {" & System.Guid.Parse(hdnAPTransID.Value).ToString() & "}}"
             Else
                 lstr_Query += "'{" & Replace(hdnAPTransID.Value, "'", "''") & "}'"
+            End If
+            lstr_Query += " AND VendorBillID="
+            If UCase(Session("gs_DataProvider")) = "JET" Then
+                lstr_Query += "{guid {" & System.Guid.Parse(VendorBillID).ToString() & "}}"
+            Else
+                lstr_Query += "'{" & Replace(VendorBillID, "'", "''") & "}'"
             End If
             lstr_Query = lstr_Query & " AND TransactionType= " & TransactionType.Discount & " AND DebitAccountID Is NULL;"
             gf_ExecuteQuery(Session("cnGlobal"), lstr_Query)
