@@ -8,7 +8,15 @@ Public Class EnterCredits
     Dim daApTransactionDetail As OleDbDataAdapter
     Dim daAPTransaction As OleDbDataAdapter
     Dim fdbl_total As Double = 0
-    Private Shared APTransactionGuid As Guid
+    Private Property APTransactionGuid As Guid
+        Get
+            If ViewState("APTransactionGuid") Is Nothing Then Return Guid.Empty
+            Return DirectCast(ViewState("APTransactionGuid"), Guid)
+        End Get
+        Set(ByVal value As Guid)
+            ViewState("APTransactionGuid") = value
+        End Set
+    End Property
 
     Dim bCancel As TriState = TriState.UseDefault
 
@@ -424,7 +432,7 @@ Public Class EnterCredits
             txtProjectID.Attributes.Add("onkeyup", "javascript:if(this.value.indexOf('[')>=0)this.value='';GetItemsGeneral(this,event,'../TimeExpense/Script/EmpVen_Engine.aspx?','ProjectsEC',false,'','" & txtProjectID.ClientID & "');")
             txtProjectID.Attributes.Add("autocomplete", "off")
             txtProjectID.Attributes.Add("onblur", "javascript:hideListbox('lstMatch','txtProjectID');")
-            imgListProjectID.Attributes.Add("onclick", "JavaScript:GetFullList('VendorID=" & txtVendorID.Text.Trim() & "&txtBx=ProjectsEnterCredits&ReqObj=2&reqtextbxName=txtProjectID','divFullList','" & txtProjectID.ClientID & "',false);return false;")
+            imgListProjectID.Attributes.Add("onclick", "JavaScript:GetFullList('VendorID=" & HttpUtility.JavaScriptStringEncode(txtVendorID.Text.Trim()) & "&txtBx=ProjectsEnterCredits&ReqObj=2&reqtextbxName=txtProjectID','divFullList','" & txtProjectID.ClientID & "',false);return false;")
         ElseIf e.Row.RowType = DataControlRowType.Footer Then
             Dim lblgrdTActAmount As Label
             lblgrdTActAmount = CType(e.Row.FindControl("lblgrdTActAmount"), Label)
@@ -450,6 +458,7 @@ Public Class EnterCredits
             End If
         End If
 
+        ViewState("PreviousDetails") = dt
         If ViewState("SortExpression") IsNot Nothing Then
             Dim dvPreviousDetails As DataView = Nothing
             dvPreviousDetails = DirectCast(ViewState("PreviousDetails"), DataTable).DefaultView
@@ -591,9 +600,11 @@ Public Class EnterCredits
                             gp_UpdateReconDiscrepancy(tempReconId, cdr("ChangeType"), cdr("APDetailID").ToString, cdr("NewAmount"), cdr("OriginalAmount"))
                         Next
                     ElseIf bCancel = True Then
+                        trans.Rollback()
                         Exit Sub
                     End If
-                Catch
+                Catch ex As Exception
+                    Call gp_LogExceptionHandler(ex, False, "")
                 Finally
                     CommittedTransacionsDt.Dispose()
                 End Try
@@ -620,6 +631,7 @@ Public Class EnterCredits
                         If trans.Connection IsNot Nothing Then
                         End If
                     End Try
+                    Throw
                 End Try
                 Me.Page.ClientScript.RegisterClientScriptBlock(GetType(EnterCredits), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
                 fp_New()
@@ -677,7 +689,8 @@ Public Class EnterCredits
                         Exit Sub
                     End If
 
-                Catch
+                Catch ex As Exception
+                    Call gp_LogExceptionHandler(ex, False, "")
                 Finally
                     CommittedTransacionsDt.Dispose()
                 End Try
@@ -876,7 +889,9 @@ Public Class EnterCredits
             ElseIf bCancel = True Then
                 Exit Sub
             End If
-        Catch
+        Catch ex As Exception
+            Call gp_LogExceptionHandler(ex, False, "")
+            Exit Sub
         Finally
             dt.Dispose()
         End Try
