@@ -243,10 +243,10 @@ Public Class GeneralJournal
         fda_APTransactionTable.Fill(dsGenJournal, "APTransactionTable")
 
         cbTrans = New OleDbCommandBuilder(fda_APTransactionTable)
+        cbTrans.ConflictOption = Data.ConflictOption.OverwriteChanges
         fda_APTransactionTable.InsertCommand = cbTrans.GetInsertCommand()
         fda_APTransactionTable.UpdateCommand = cbTrans.GetUpdateCommand()
         fda_APTransactionTable.DeleteCommand = cbTrans.GetDeleteCommand()
-        cbTrans.ConflictOption = Data.ConflictOption.OverwriteChanges
 
         lsSqlString = "SELECT * FROM APTransactionDetails "
 
@@ -274,10 +274,10 @@ Public Class GeneralJournal
         fda_APTransactionDetail.Fill(dsGenJournal, "APTransactionDetails")
 
         cbTransDetail = New OleDbCommandBuilder(fda_APTransactionDetail)
+        cbTransDetail.ConflictOption = Data.ConflictOption.OverwriteChanges
         fda_APTransactionDetail.InsertCommand = cbTransDetail.GetInsertCommand()
         fda_APTransactionDetail.UpdateCommand = cbTransDetail.GetUpdateCommand()
         fda_APTransactionDetail.DeleteCommand = cbTransDetail.GetDeleteCommand()
-        cbTransDetail.ConflictOption = Data.ConflictOption.OverwriteChanges
         ' Kept in Session so that Page_Load can restore the adapters and their generated commands
         ' on postback.
         Session("fda_APTransactionTable") = fda_APTransactionTable
@@ -433,6 +433,7 @@ Public Class GeneralJournal
                 fda_APTransactionDetail.Update(dsGenJournal.Tables("APTransactionDetails"))
                 dsGenJournal.AcceptChanges()
 
+                Dim lsSavedEntryNo As String = txtEntryNo.Text
                 If fb_changeEntryNo Then
                     With txtEntryNo
                         gp_GetSaveEntryNumber(.Text, False, True)
@@ -445,7 +446,7 @@ Public Class GeneralJournal
 
                 'Save Confirmation Message
                 Page.ClientScript.RegisterClientScriptBlock(GetType(GeneralJournal), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('Data saved successfully','MID'); </script>")
-                WriteToEventLogFile(Session("gs_UserID").ToString(), "General Journal", "New", "Entry No :" & txtEntryNo.Text)
+                WriteToEventLogFile(Session("gs_UserID").ToString(), "General Journal", "New", "Entry No :" & lsSavedEntryNo)
                 ' Cleared so that the next new entry is checked for a duplicate number again.
                 Session("DuplicateEntryNoDisplayed") = Nothing
                 lnkRefresh_Click(Nothing, Nothing)
@@ -713,7 +714,7 @@ Public Class GeneralJournal
             End If
 
             ' The query is built before this clear. A date that CDate cannot parse throws first,
-            ' and the empty Catch leaves the previous list in place.
+            ' and the Catch reports it and leaves the previous list in place.
             If Not dsGenJournal.Tables("dtPreviousEntries") Is Nothing Then
                 dsGenJournal.Tables("dtPreviousEntries").Clear()
                 gridPreviousEntry.DataSource = Nothing
@@ -726,7 +727,8 @@ Public Class GeneralJournal
             gridPreviousEntry.SelectedIndex = -1
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            If pDateFiltersOn Then WebSuite.Alert.Show("The list of entries could not be loaded. Please check the From and To dates.", "alert", False, "MID", "Information")
         End Try
     End Sub
 
@@ -769,13 +771,7 @@ Public Class GeneralJournal
             ' Select with DataViewRowState.Deleted returns only those rows.
             dr = dsGenJournal.Tables("APTransactionDetails").Select(Nothing, Nothing, DataViewRowState.Deleted)
 
-            'If user has deleted the row from the grid,juct display the previous entry for the plus button
-            If dr.Length > 0 AndAlso pIsUpdate = False Then
-
-                Exit Sub
-
-            Else
-
+            ' Deleted rows are skipped in the loop below, so the lines still shown keep what was typed.
 
                 ' iGridRowIndex counts table rows that are not deleted within the page, so it
                 ' stays aligned with rendered grid rows.
@@ -965,8 +961,6 @@ Public Class GeneralJournal
                     iGridRowIndex = iGridRowIndex + 1
 
                 Next iCount
-
-            End If
 
             'For grid button to find all the blank lines and to delete line from grid
             If pIsUpdate Then
@@ -1160,11 +1154,12 @@ Public Class GeneralJournal
             End If
         End If
 
-        ' Blank lines make the save return False silently, after the closing-date check.
+        ' Blank lines stop the save with a message, after the closing-date check.
         ' fp_AcceptGridData deletes blank lines only after validation passes, so a blank line
         ' cannot reach the database.
         If pMissingAccount Then
 
+            WebSuite.Alert.Show("Account and amount are required for each Entry. Please complete or delete blank lines.", "alert", False, "MID", "Information")
             Exit Function
 
         End If
@@ -1287,6 +1282,7 @@ Public Class GeneralJournal
         lnkSave.Enabled = Session("AllowAddNew_GJ")
         gridJournalEntry.Enabled = Session("AllowAddNew_GJ")
         txtEntryNo.Enabled = Session("AllowAddNew_GJ")
+        txtDate.Enabled = True
 
     End Sub
 
@@ -1544,6 +1540,7 @@ Public Class GeneralJournal
         fp_BindGrid(dsGenJournal.Tables("APTransactionDetails"), gridJournalEntry)
         ' Add mode sends the next save down the insert path, which builds a new header row from
         ' the form.
+        txtDate.Enabled = True
         fb_Addnew = True
         ViewState("fb_Addnew") = True
 
@@ -1617,6 +1614,7 @@ Public Class GeneralJournal
 
         Session("dsGenJournal") = dsGenJournal
         fp_BindGrid(dsGenJournal.Tables("APTransactionDetails"), gridJournalEntry)
+        txtDate.Enabled = True
         fb_Addnew = True
         ViewState("fb_Addnew") = True
 
@@ -1629,10 +1627,11 @@ Public Class GeneralJournal
     Private Sub fp_DeleteGJEntry(ByVal pSelectedRow As GridViewRow)
         Dim bCancel As Boolean
 
-            ' The check reads txtDate, the date currently shown in the form.
-            If Not CStr(txtDate.Text) = "" Then
+            ' The check reads the date of the selected list entry.
+            Dim lsDeleteDate As String = CType(pSelectedRow.FindControl("lnkTransactionDate"), LinkButton).Text.Trim()
+            If Not CStr(lsDeleteDate) = "" Then
                 If Not CStr(Session("gs_ClosingDate").ToString) = "" Then
-                    If Date.Compare(CDate(txtDate.Text), CDate(Session("gs_ClosingDate").ToString)) <= 0 Then
+                    If Date.Compare(CDate(lsDeleteDate), CDate(Session("gs_ClosingDate").ToString)) <= 0 Then
                         WebSuite.Alert.Show("Transaction with date prior to the closing date cannot be deleted.", "alert", False, "MID", "Information")
                         Exit Sub
                     End If
@@ -1873,7 +1872,7 @@ Public Class GeneralJournal
         lnkCancel.Enabled = False
         lnkSave.Enabled = Session("AllowUpdate_GJ")
         gridJournalEntry.Enabled = Session("AllowUpdate_GJ")
-        txtDate.Enabled = Session("AllowUpdate_GJ")
+        txtDate.Enabled = txtDate.Enabled AndAlso Session("AllowUpdate_GJ")
         txtEntryNo.Enabled = Session("AllowUpdate_GJ")
         lnkClone.Enabled = Session("AllowClone_GJ")
         lnkReverse.Enabled = Session("AllowReverse_GJ")
@@ -1889,9 +1888,9 @@ Public Class GeneralJournal
 
         If e.CommandArgument = "AddGJRow" Then
             If dsGenJournal.Tables("APTransactionDetails").Rows.Count > 0 Then
-                ' Row count divided by page size, rounded by CInt. For example, 10 rows with page
+                ' Row count divided by page size, rounded down. For example, 10 rows with page
                 ' size 10 give page 1, where the 11th line lands.
-                gridJournalEntry.PageIndex = CInt(dsGenJournal.Tables("APTransactionDetails").Rows.Count / gridJournalEntry.PageSize)
+                gridJournalEntry.PageIndex = dsGenJournal.Tables("APTransactionDetails").Rows.Count \ gridJournalEntry.PageSize
             End If
             fp_AddNewJounalEntryRow()
         End If
@@ -2040,12 +2039,32 @@ Public Class GeneralJournal
 
     Private Sub gridJournalEntry_Sorting(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewSortEventArgs) Handles gridJournalEntry.Sorting
 
-        ' Flips the shared direction, so clicking the same column again reverses the sort.
+        ' Flips this page's direction, so clicking the same column again reverses the sort.
         fp_toggle = fp_toggle Xor True
         ' Saves typed values into the table first, otherwise the rebind would discard them.
         fp_AcceptGridData(False)
         fp_BindGrid(dsGenJournal.Tables("APTransactionDetails"), gridJournalEntry, e.SortExpression.ToString())
+        fp_ApplyDetailSortOrder(dsGenJournal.Tables("APTransactionDetails"))
 
+    End Sub
+
+    ''' <summary>
+    ''' Puts the table rows in the order the sorted view shows them and clears the view sort, so
+    ''' grid rows and table rows keep the same order. Row states are kept.
+    ''' </summary>
+    Private Sub fp_ApplyDetailSortOrder(ByVal pDt As DataTable)
+        Dim dtOrdered As DataTable = pDt.Clone()
+        For Each drvRow As DataRowView In pDt.DefaultView
+            dtOrdered.ImportRow(drvRow.Row)
+        Next
+        For Each drDeleted As DataRow In pDt.Select(Nothing, Nothing, DataViewRowState.Deleted)
+            dtOrdered.ImportRow(drDeleted)
+        Next
+        pDt.Clear()
+        pDt.DefaultView.Sort = ""
+        For Each drOrdered As DataRow In dtOrdered.Rows
+            pDt.ImportRow(drOrdered)
+        Next
     End Sub
     Private Sub gridJournalEntry_PageIndexChanging(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewPageEventArgs) Handles gridJournalEntry.PageIndexChanging
 
