@@ -364,7 +364,7 @@ Partial Public Class MakeDeposits
                       "IIF(DepositDetails.PaymentMethod='7','Credit Card', " &
                       "IIF(DepositDetails.PaymentMethod='8','EFT', " &
                 "IIF(DepositDetails.PaymentMethod='9','Money Order', " &
-                "IIF(DepositDetails.PaymentMethod='5','Other',IIF(DepositDetails.PaymentMethod='12','PayPal',IIF(PaymentMethod='13','E-" & ff_SqlText(Session("CMainCheck").ToString.ToUpper()) & "',IIF(DepositDetails.PaymentMethod='14','Wire Transfer',IIF( DepositDetails.PaymentMethod='5','Other','')      )  )     ))))))) AS [Pay Method],"
+                "IIF(DepositDetails.PaymentMethod='5','Other',IIF(DepositDetails.PaymentMethod='12','PayPal',IIF(PaymentMethod='13','E-" & ff_SqlText(Session("CMainCheck")) & "',IIF(DepositDetails.PaymentMethod='14','Wire Transfer',IIF( DepositDetails.PaymentMethod='5','Other','')      )  )     ))))))) AS [Pay Method],"
                 Else
                     lsSql = lsSql & "CASE DepositDetails.PaymentMethod WHEN 1 THEN '" & ff_SqlText(Session("CMainCheck")) & "' WHEN 2 THEN 'Cash' WHEN 7 THEN 'Credit Card' WHEN 8 THEN 'EFT'" &
                     " WHEN 9 THEN 'Money Order' WHEN 5 THEN 'Other' WHEN 12 THEN 'PayPal' WHEN 13 THEN 'E-" & ff_SqlText(Session("CMainCheck")) & "' WHEN 14 THEN 'Wire Transfer' ELSE '' END AS [Pay Method],"
@@ -927,9 +927,9 @@ Partial Public Class MakeDeposits
             If txtDepositTo.Text = String.Empty Then
                 Dim depositAccounts As DataTable = CType(Session("MakeDepositsAP"), DataTable)
                 If hdnAcctDisplayType.Value = "-1" Then
-                    ' For an ID of the form "A . B|C", splitting on "|" then "." leaves "A".
-                    txtDepositTo.Text = depositAccounts.Rows(0)("ID").ToString().Split("|")(0).Trim().Split(".")(0)
-                    hdnPayAcctID.Value = txtDepositTo.Text
+                    ' For an ID of the form "A . B|C", the box gets "B" and the hidden ID gets "A".
+                    txtDepositTo.Text = depositAccounts.Rows(0)("ID").ToString().Split("|")(0).Trim().Split(".")(1).Trim()
+                    hdnPayAcctID.Value = depositAccounts.Rows(0)("ID").ToString().Split("|")(0).Trim().Split(".")(0).Trim()
                 Else
                     txtDepositTo.Text = depositAccounts.Rows(0)("ID").ToString().Split("|")(0).Trim()
                     hdnPayAcctID.Value = depositAccounts.Rows(0)("ID").ToString().Split("|")(0).Trim().Split(".")(0)
@@ -1484,10 +1484,9 @@ Partial Public Class MakeDeposits
         Dim la_seletedRow As GridViewRow
         If e.CommandArgument = "AddDepositRow" Then
             If fdt_GridDepositsDataSource.Rows.Count > 0 Then
-                ' Count / PageSize is floating division, and CInt rounds halves to even. For
-                ' example, 20 rows at size 10 give page 2, where the new 21st row lands, and 25
-                ' rows also give 2.
-                gridUnDepositedPayments.PageIndex = CInt((fdt_GridDepositsDataSource.Rows.Count / gridUnDepositedPayments.PageSize))
+                ' Count \ PageSize is integer division. For example, 20 rows at size 10 give
+                ' page 2, where the new 21st row lands, and 16 rows give page 1.
+                gridUnDepositedPayments.PageIndex = fdt_GridDepositsDataSource.Rows.Count \ gridUnDepositedPayments.PageSize
             End If
             Call fp_AddDepositAccountRow()
         ElseIf e.CommandArgument = "DeleteRow" Then
@@ -1495,7 +1494,7 @@ Partial Public Class MakeDeposits
             lst_DepositDetailTransactionID = la_seletedRow.Cells(mdlWebUI.gp_GetCellIndex(gridUnDepositedPayments, "DepositDetailTransactionID")).Text
             ' The row is only marked Deleted here. It is removed from the database when the
             ' deposit is saved.
-            ldr_SelectedDepositDetail = fdt_GridDepositsDataSource.Select("DepositDetailTransactionID='" & lst_DepositDetailTransactionID & "'")
+            ldr_SelectedDepositDetail = New DataRow() {fdt_GridDepositsDataSource.DefaultView(gridUnDepositedPayments.PageSize * gridUnDepositedPayments.PageIndex + la_seletedRow.RowIndex).Row}
             If ldr_SelectedDepositDetail.Count > 0 Then
                 ldr_SelectedDepositDetail(0).Delete()
             End If
@@ -1523,8 +1522,8 @@ Partial Public Class MakeDeposits
 
                 ' Depositor type codes: 1 is employee, 2 is client and 0 is vendor. These match
                 ' the codes fp_AcceptGridData writes back.
-                If Not IsDBNull((CType(gridUnDepositedPayments.DataSource, DataView).ToTable.Rows(e.Row.RowIndex)("DepositorType"))) Then
-                    lsDepositType = CType(CType(gridUnDepositedPayments.DataSource, DataView).ToTable.Rows(e.Row.RowIndex)("DepositorType"), Short)
+                If Not IsDBNull((CType(e.Row.DataItem, DataRowView)("DepositorType"))) Then
+                    lsDepositType = CType(CType(e.Row.DataItem, DataRowView)("DepositorType"), Short)
                 End If
 
                 If lsDepositType <> -1 Then
@@ -1709,7 +1708,7 @@ Partial Public Class MakeDeposits
         ' Despite its name, this adds a blank row to the current deposit and moves the grid to the
         ' page that will hold it.
         If fdt_GridDepositsDataSource.Rows.Count > 0 Then
-            gridUnDepositedPayments.PageIndex = CInt((fdt_GridDepositsDataSource.Rows.Count / gridUnDepositedPayments.PageSize))
+            gridUnDepositedPayments.PageIndex = fdt_GridDepositsDataSource.Rows.Count \ gridUnDepositedPayments.PageSize
         End If
         Call fp_AddDepositAccountRow()
     End Sub
