@@ -123,6 +123,24 @@ Public Class BankingPagesTests
         Assert.Equal(Guid.Empty.ToString(), Run(page, "fp_SqlGuid", "&nbsp;"))
     End Sub
 
+    ' A bill's discount changed again on a credit card entry updates that bill's discount credit
+    ' line, not every discount credit line of the entry.
+    <Fact>
+    Public Sub CreditCardDiscountUpdateChangesOnlyItsBillsCreditLine()
+        InSite("005_WebSuite", AddressOf CreditCardDiscountLine)
+    End Sub
+    Private Shared Sub CreditCardDiscountLine()
+        Using host As New DataHost
+            LogIn(host)
+            Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
+            Dim entry = Guid.NewGuid().ToString(), bill = Guid.NewGuid().ToString()
+            CType(page.FindControl("hdnAPTransID"), HiddenField).Value = entry
+            host.Received()
+            Run(page, "fp_UpdateDiscountCreditEntry", "5", "6000", bill)
+            Assert.Matches("Update APTransactionDetails SET CreditAmount=5, CreditAccountID='6000',[^\n]* WHERE ApTransactionID='\{" & entry & "\}' AND VendorBillID='\{" & bill & "\}'", host.Received())
+        End Using
+    End Sub
+
     ' The session the log-in leaves for a user with security off, joined to pHost.
     Private Shared Sub LogIn(ByVal pHost As DataHost)
         PageHost.LogIn(pHost)
