@@ -187,7 +187,7 @@ Partial Public Class TC1_AJAX
                         gp_CloseReader(myReader)
                         SQLString = "SELECT EmployeeGroupDetail.EmployeeID FROM BudgetActivity INNER JOIN EmployeeGroupDetail "
                         SQLString = SQLString & "ON BudgetActivity.EGID = EmployeeGroupDetail.EGID WHERE "
-                        SQLString = SQLString & "((BudgetActivity.BudgetID = '" & Replace(vBudgetID, "'", "''") & "'));"
+                        SQLString = SQLString & "((BudgetActivity.BudgetID = '" & Replace(vBudgetID, "'", "''") & "') AND (EmployeeGroupDetail.EmployeeID = '" & Replace(gc_TimeEntry.EmployeeID, "'", "''") & "'));"
                         myReader = gf_ExecuteReader(SQLString, Session("cnGlobal"))
                         If myReader.Read() Then
                             'Nothing
