@@ -246,15 +246,15 @@ Partial Public Class TC1_AJAX
         '   TC29680.  This change is in getdatatable to use the new function 
         Session("TCSV_sSQL") = Session("TCSV_Select") & Session("TCSV_Where") & Session("gs_EmpFilter") & Session("gs_ProjManagerFilter") & Session("TCSV_OrderBy") & ";"
         If Request.QueryString("ShowTimeEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowTimeEntryDetails") <> "" Then
-            lsSQL = "SELECT COUNT(TimeEntry.TEID) FROM TimeEntry INNER JOIN TransactionTable ON TimeEntry.TransactionID=TransactionTable.TransactionID " & Session("TCSV_Where") & Session("gs_EmpFilter") & ";"
+            lsSQL = "SELECT COUNT(TimeEntry.TEID) FROM (TimeEntry INNER JOIN Project ON TimeEntry.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON TimeEntry.TransactionID=TransactionTable.TransactionID " & Session("TCSV_Where") & Session("gs_EmpFilter") & Session("gs_ProjManagerFilter") & ";"
 
             If Session("IsSQL2000") = True Then
-                lsSQL = "SELECT COUNT(*) FROM TimeEntry INNER JOIN TransactionTable ON TimeEntry.TransactionID=TransactionTable.TransactionID " & Session("TCSV_Where") & Session("gs_EmpFilter") & ";"
+                lsSQL = "SELECT COUNT(*) FROM (TimeEntry INNER JOIN Project ON TimeEntry.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON TimeEntry.TransactionID=TransactionTable.TransactionID " & Session("TCSV_Where") & Session("gs_EmpFilter") & Session("gs_ProjManagerFilter") & ";"
             End If
         Else
-            lsSQL = "SELECT COUNT(TEID) FROM TimeEntry " & Session("TCSV_Where") & Session("gs_EmpFilter") & ";" ' TC7649 ' remove the OrderBy clause from ls_SQL when counting
+            lsSQL = "SELECT COUNT(TEID) FROM TimeEntry INNER JOIN Project ON TimeEntry.ProjectID = Project.ProjectID " & Session("TCSV_Where") & Session("gs_EmpFilter") & Session("gs_ProjManagerFilter") & ";" ' TC7649 ' remove the OrderBy clause from ls_SQL when counting
             If Session("IsSQL2000") = True Then
-                lsSQL = "SELECT COUNT(*) FROM TimeEntry " & Session("TCSV_Where") & Session("gs_EmpFilter") & ";" ' TC7649 ' remove the OrderBy clause from ls_SQL when counting
+                lsSQL = "SELECT COUNT(*) FROM TimeEntry INNER JOIN Project ON TimeEntry.ProjectID = Project.ProjectID " & Session("TCSV_Where") & Session("gs_EmpFilter") & Session("gs_ProjManagerFilter") & ";" ' TC7649 ' remove the OrderBy clause from ls_SQL when counting
             End If
         End If
 
@@ -315,9 +315,9 @@ Partial Public Class TC1_AJAX
 
             'Total Hours
             If Request.QueryString("ShowTimeEntryDetails") IsNot Nothing AndAlso Request.QueryString("ShowTimeEntryDetails") <> "" Then
-                ls_SQL = "SELECT SUM(aHours) FROM TimeEntry  INNER JOIN TransactionTable ON TimeEntry.TransactionID=TransactionTable.TransactionID " & Session("TCSV_Where") & Session("gs_EmpFilter") & " "
+                ls_SQL = "SELECT SUM(aHours) FROM (TimeEntry INNER JOIN Project ON TimeEntry.ProjectID = Project.ProjectID) INNER JOIN TransactionTable ON TimeEntry.TransactionID=TransactionTable.TransactionID " & Session("TCSV_Where") & Session("gs_EmpFilter") & Session("gs_ProjManagerFilter") & " "
             Else
-                ls_SQL = "SELECT SUM(aHours) FROM TimeEntry " & Session("TCSV_Where") & Session("gs_EmpFilter") & " "
+                ls_SQL = "SELECT SUM(aHours) FROM TimeEntry INNER JOIN Project ON TimeEntry.ProjectID = Project.ProjectID " & Session("TCSV_Where") & Session("gs_EmpFilter") & Session("gs_ProjManagerFilter") & " "
             End If
 
             lsSQL2 = ";"
