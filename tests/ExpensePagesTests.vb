@@ -118,6 +118,27 @@ Public Class ExpensePagesTests
         End Using
     End Sub
 
+    ' An entry whose billable field is empty (NULL) opens from the log's list, not ticked billable.
+    <Fact>
+    Public Sub ExpenseEntryWithEmptyBillableOpens()
+        InSite("005_WebSuite", AddressOf EmptyBillableOpens)
+    End Sub
+    Private Shared Sub EmptyBillableOpens()
+        Using host = ExpenseLogIn()
+            Dim r = Open("TimeExpense/EL1.aspx")
+            Dim lo_Rows = Table(String.Join(",", r.Control(Of DataGrid)("gridEL").Columns.OfType(Of BoundColumn).Select(Function(c) c.DataField).Concat({"TransactionID", "HasLinkedFiles"})))
+            lo_Rows.Rows.Add(Guid.NewGuid.ToString, Today.ToShortDateString, "P1", "E1", "X1")
+            host.Answer("FROM (((ExpenseLog", lo_Rows)
+            r = PostBack(r, "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", "E1"}})
+            host.Answer("WHERE ExpenseLog.ELID=", Table("ProjectName,ProjectID,EmployeeID,ExpID,ELDescription,ELUnits,ELCost,ELMarkup,ELCostForeign,ELChgAmt,ELTax1,ELTax2,ELTax3,PurchaseTaxRate,ELDate," &
+                "ELBillable,DatePaid,ELMemo,ELPosted,Reimbursable,ELPaid,ELFlag1,ELFlag2,ELFlag3,ApprovalStatus,ELBilled,Classification,IncomeAccountID,ExpenseAccountID,ClassID,Other1,Other2,Other3,Other4,Other5,Other6,ELXtra,ShowMemoOnInvoice,ShowMemoOnJournal,CurrencyID,CurrencyMultiplier,TransactionID",
+                {"Job one", "P1", "E1", "X1", "Taxi", "1", "10", "0", "10", "10", "0", "0", "0", "0", Today.ToShortDateString}))
+            r = PostBack(r, Text.RegularExpressions.Regex.Match(r.Output, "__doPostBack\((?:'|&#39;)([^'&]*imgEdit)").Groups(1).Value)
+            Assert.Equal("X1", r.Control(Of TextBox)("txtExpense").Text)
+            Assert.False(r.Control(Of CheckBox)("chkBillable").Checked)
+        End Using
+    End Sub
+
     ' The log submits its ticked entry though a time card and a reviewer submit were left without OK or
     ' Cancel: its submit form takes the log's entries and goes back to the log.
     <Fact>
