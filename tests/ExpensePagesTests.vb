@@ -118,6 +118,24 @@ Public Class ExpensePagesTests
         End Using
     End Sub
 
+    ' A user who sees only the entries of the projects he manages (and his own) gets the list's count and
+    ' totals of those entries only.
+    <Fact>
+    Public Sub ExpenseLogCountAndTotalsKeepTheProjectManagerFilter()
+        InSite("005_WebSuite", AddressOf ProjectManagerTotals)
+    End Sub
+    Private Shared Sub ProjectManagerTotals()
+        Using host = ExpenseLogIn()
+            Dim r = Open("TimeExpense/EL1.aspx")
+            PageHost.Session("gi_ELAllow_RUD_ProjMgrOnly") = True ' as the user's security sets it with security on
+            host.Received()
+            PostBack(r, "lnkRefresh", New Collections.Specialized.NameValueCollection From {{"txtEmpProj", "E1"}, {"chkShowTotals", "on"}})
+            Dim lo_Sums = host.Received().Split(CChar(vbLf)).Where(Function(q) q.StartsWith("SELECT COUNT(") OrElse q.StartsWith("SELECT SUM(")).ToList()
+            Assert.True(lo_Sums.Count > 1)
+            Assert.All(lo_Sums, Sub(q) Assert.Contains("OR Project.EmployeeID='ADMIN')", q))
+        End Using
+    End Sub
+
     ' An entry whose billable field is empty (NULL) opens from the log's list, not ticked billable.
     <Fact>
     Public Sub ExpenseEntryWithEmptyBillableOpens()
