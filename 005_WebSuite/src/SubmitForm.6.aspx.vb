@@ -554,7 +554,6 @@ Partial Class SubmitForm
                                 If ls_Temp <> "" Then
                                     lo_cred.Password = DoDecrypt(ls_Temp)
                                 End If
-                                SmtpServer.Credentials.GetCredential(ls_CompanyEmailID, CType(ls_Port, Integer), "NTLM")
                             Case Else 'Network
                                 SmtpServer.UseDefaultCredentials = False
                                 ls_Temp = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "smtpLoginID", "", False, "", False)

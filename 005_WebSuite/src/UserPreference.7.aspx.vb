@@ -150,7 +150,6 @@ Partial Public Class UserPreference
                                     ' is handed to the credential.
                                     pCredential.Password = DoDecrypt(pSettingValue)
                                 End If
-                                smtp.Credentials.GetCredential(pAccountSettings, pPort, "NTLM")
                             Case Else
                                 smtp.UseDefaultCredentials = False
                                 pSettingValue = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EMAIL_USERNAME", "", True, UCase(Session("gs_UserID")), True)

@@ -125,7 +125,6 @@ Public Class clsSMTPEmail
                                         loNetworkCredential.Password = DoDecrypt(ls_SMTPSettingsDefaultValue)
                                     End If
 
-                                    oSMTPClient.Credentials.GetCredential(ls_SMTPServerAddress, CInt(ls_smtpPortNo), "NTLM")
                                 Case Else
                                     oSMTPClient.UseDefaultCredentials = False
 

@@ -895,7 +895,6 @@ STARTEMAIL:
                             If lsFromAddress <> "" Then
                                 objNWCred.Password = DoDecrypt(lsFromAddress)
                             End If
-                            lSmtpClient.Credentials.GetCredential(lsSMTPServer, CInt(lsPortNo), "NTLM")
                         Case Else
                             lSmtpClient.UseDefaultCredentials = False
 
