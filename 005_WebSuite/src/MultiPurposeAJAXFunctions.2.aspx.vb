@@ -613,7 +613,7 @@ Partial Class MultiPurposeAJAXFunctions
                         lsHeader = " (Assigned to me) "
                     Else
                         lsSQL = lsSQL & " INNER JOIN Project ON Project.ProjectID = ToDoTable.LinkedRecordID "
-                        lsSQL = lsSQL & " WHERE Project.EmployeeID = '" & lsUserIDSql & "'"
+                        lsSQL = lsSQL & " WHERE ToDoTable.EntryType = 3 AND Project.EmployeeID = '" & lsUserIDSql & "'"
                         lsHeader = " (" & Session("gs_Project_CusLabels_0") & "s I Manage) "
                     End If
                     ' Requiring an EndDate keeps the CDate below from meeting a DBNull.
