@@ -602,7 +602,7 @@ Partial Public Class InvReview
                     fp_PrintBillsActual("RECURRING", ls_SelectionFormulaRecurring, "PR", ha_TempInvNames("ls_REPORTS_RECURRINGINV"))
                 End If
                 If ls_SelectionFormulaRNTEST <> "" Then
-                    fp_PrintBillsActual("RNTE", ls_SelectionFormulaRNTEST, "PR", ha_TempInvNames("ls_REPORTS_RNTEST"))
+                    fp_PrintBillsActual("RNTE", ls_SelectionFormulaRNTEST, "PR", ha_TempInvNames("ls_REPORTS_RNTEINV"))
                 End If
                 If ls_SelectionFormulaMarketing <> "" Then
                     fp_PrintBillsActual("MARKETING", ls_SelectionFormulaMarketing, "PR", ha_TempInvNames("ls_REPORTS_MARKETINGINV"))
