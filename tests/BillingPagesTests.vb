@@ -391,4 +391,33 @@ Public Class BillingPagesTests
         End Using
     End Sub
 
+    ' An approved invoice, selected by a user without update rights who may not edit approved invoices, stays
+    ' locked: Process and Preview is off.
+    <Fact>
+    Public Sub ApprovedInvoiceStaysLockedForAUserWithoutUpdateRights()
+        InSite("005_WebSuite", AddressOf ApprovedLocked)
+    End Sub
+    Private Shared Sub ApprovedLocked()
+        LogIn()
+        Dim r = Open("Billing/InvReview.aspx")
+        PageHost.Session("AllowUpdate_IR") = False
+        PageHost.Session("AllowEditingofApprovedInvoice_IR") = False
+        Dim dt As DataTable = PageHost.Session("dtIR")
+        Dim dr = dt.NewRow()
+        For Each c As DataColumn In dt.Columns
+            dr(c) = If(c.DataType Is GetType(Date), CObj(Today), If(c.DataType Is GetType(Boolean), CObj(False), If(c.DataType Is GetType(String), CObj(""), CObj(0))))
+        Next
+        dr("Inv#") = "INV 7"
+        dr("Row") = 1
+        dr("TransactionID") = Guid.NewGuid().ToString()
+        dr("ApprovalStatus") = "2"
+        dt.Rows.Add(dr)
+        Dim grid = r.Control(Of DataGrid)("gridIR")
+        grid.DataSource = dt
+        grid.DataBind()
+        Redrawn(r)
+        r = PostBack(r, grid.Items(0).FindControl("lstProjJournal").UniqueID)
+        Assert.False(r.Control(Of LinkButton)("lnkProcessAndPreview").Enabled)
+    End Sub
+
 End Class
