@@ -137,6 +137,24 @@ Public Class WebSuiteSharedTests
         Next
     End Sub
 
+    ' The project's groups (MultiPurposeAJAXFunctions' GETPROJECTGROUPDATA) as the page gets them: the groups
+    ' matching the text typed, as check boxes, the project's own ticked.
+    <Fact>
+    Public Sub ProjectGroupsMatchingTheTextAreSentAsCheckBoxes()
+        InSite("005_WebSuite", AddressOf ProjectGroups)
+    End Sub
+    Private Shared Sub ProjectGroups()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            host.Answer("FROM ProjectGroup where", "PG", "WEST", "WEB")
+            host.Answer("FROM ProjectGroupDetail", "PGID", "WEB")
+            Dim ls_Output = Open("MultiPurposeAJAXFunctions.aspx?operation=GETPROJECTGROUPDATA&ProjectGroupID=WE&ProjectID=P1").Output
+            Assert.Contains("(PGID  Like '%WE%')", host.Received())
+            Assert.Matches("<input [^>]*type=""checkbox""[^>]*/><label [^>]*>WEST</label>", ls_Output)
+            Assert.Matches("<input [^>]*checked=""checked""[^>]*/><label [^>]*>WEB</label>", ls_Output)
+        End Using
+    End Sub
+
     ' A session lost and restored from the page's view state (gf_ValidateViewState, here ending at the settings
     ' file that names no company) has the start of "All" that the log-in gives: the reviewer opens on it.
     <Fact>
