@@ -96,6 +96,18 @@ Public Class ListBuilderTests
         End Using
     End Sub
 
+    ' A sort (SortBy) whose query fails leaves the list's query as it was, for its later pages and sorts.
+    <Fact>
+    Public Sub FailedSortKeepsTheListsQuery()
+        InSite("005_WebSuite", AddressOf FailedSort)
+    End Sub
+    Private Shared Sub FailedSort()
+        PageHost.LogIn() ' no data host: the query fails
+        PageHost.Session("lstsSQL") = "SELECT EmployeeID AS ID FROM Employee ORDER BY ID ASC;"
+        Call New WebSuite.ListHandler().ProcessRequest(PageHost.Serve("ListHandler.ashx?SortBy=ID"))
+        Assert.Equal("SELECT EmployeeID AS ID FROM Employee ORDER BY ID ASC;", PageHost.Session("lstsSQL"))
+    End Sub
+
     <Fact>
     Public Sub EveryListListHandlerAsksForIsBuilt()
         InSite("005_WebSuite", AddressOf EveryList)
