@@ -190,6 +190,11 @@ Public Class PrintChecks
         Try
             If txtCheckNumber.Text.Trim = "" Then Exit Sub
             fi_CheckNumber = txtCheckNumber.Text
+            If f_dtCheckDetails IsNot Nothing Then
+                For j As Integer = 0 To Math.Min(gridChecks.PageSize * gridChecks.PageIndex, f_dtCheckDetails.Rows.Count) - 1
+                    If CInt(f_dtCheckDetails.Rows(j)("SEL")) <> 0 Then fi_CheckNumber += 1
+                Next
+            End If
             For i As Integer = 0 To gridChecks.Rows.Count - 1
                 If CType(gridChecks.Rows(i).FindControl("chkSelected"), CheckBox).Checked Then
                     CType(gridChecks.Rows(i).FindControl("txtCheckNum"), TextBox).Text = fi_CheckNumber
@@ -380,6 +385,7 @@ Public Class PrintChecks
             gp_PrintReport("PV", ls_CheckStyle, vs, ip, IParams, vals, "", True, "", False, Nothing, False, False, "", "", "")
             BQJavaScriptGlobalLib.Confirm("Did all the selected " & Session("CMainCheck").ToString.ToLower & " print correctly?" & Chr(92) & "nIf there was a problem, please choose No and Print again.", "hdnPrintChecks", "Print Checks", "Yes", "No", "true")
         Catch objException As Exception
+            gp_LogExceptionHandler(objException, False, "")
         End Try
     End Sub
     Private Sub fp_LookForInvalidCheckNumbers()
@@ -421,7 +427,7 @@ Public Class PrintChecks
                 dr("PrintStatus") = 0
                 dr("CheckNumber") = dr("CheckNum")
                 dr("LastUpdated") = Now()
-                dr("LastUpdatedBy") = "'" & Session("gs_UserID") & "'"
+                dr("LastUpdatedBy") = Session("gs_UserID")
                 dr.EndEdit()
                 fi_CheckNumber += 1
                 If lb_Eof Then Exit For
@@ -434,7 +440,8 @@ Public Class PrintChecks
             gf_WriteSettings(CType(Session("cnGlobal"), OleDbConnection), "PRINT_CHECKS_" & hdnAccountIDPC.Value.Trim & "_PRINTCHECK_LASTNUMBER_USED", fi_CheckNumber, False, "", False)
 
             gp_UpdateRefNumber("")
-        Catch
+        Catch objException As Exception
+            gp_LogExceptionHandler(objException, False, "")
         End Try
     End Sub
 
@@ -453,7 +460,7 @@ Public Class PrintChecks
                 dr("PrintStatus") = -1
                 dr("CheckNumber") = "To Print"
                 dr("LastUpdated") = Now()
-                dr("LastUpdatedBy") = "'" & Session("gs_UserID") & "'"
+                dr("LastUpdatedBy") = Session("gs_UserID")
                 dr.EndEdit()
 
 
