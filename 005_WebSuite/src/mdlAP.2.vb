@@ -354,8 +354,7 @@ NextRow23:
                 drUpdate(0)("ChangeDate") = Now()
                 drUpdate(0)("ChangeType") = pChangeType
                 drUpdate(0)("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now())
-                ' The single quotes become part of the stored value.
-                drUpdate(0)("LastUpdatedBy") = "'" & Current.Session("gs_UserID") & "'"
+                drUpdate(0)("LastUpdatedBy") = Current.Session("gs_UserID")
                 drUpdate(0).EndEdit()
                 objOLEDA.Update(drUpdate)
             Else
@@ -371,7 +370,7 @@ NextRow23:
                 drInsert("ChangeDate") = Now()
                 drInsert("ChangeType") = pChangeType
                 drInsert("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now())
-                drInsert("LastUpdatedBy") = "'" & Current.Session("gs_UserID") & "'"
+                drInsert("LastUpdatedBy") = Current.Session("gs_UserID")
                 rsReconDiscrepancy.Tables("RECONDIS").Rows.Add(drInsert)
                 objOLEDA.Update(rsReconDiscrepancy.Tables("RECONDIS"))
             End If
