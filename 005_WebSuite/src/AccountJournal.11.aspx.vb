@@ -154,7 +154,7 @@ Partial Public Class AccountJournal
 
         For l_CurrentPageIndex As Integer = 0 To gridAcctJournal.PageCount - 1
 
-            ' The grid is left on its last page when this loop ends.
+            ' The grid is left on the page holding the match, or on its last page when there is none.
             gridAcctJournal.CurrentPageIndex = l_CurrentPageIndex
 
             fp_FillTransactions()
@@ -166,6 +166,7 @@ Partial Public Class AccountJournal
                 If ViewState("pAPTransactionID") = lsAPTranID Then
 
                     CType(gridAcctJournal.Items(iTran).FindControl("chkSelect"), CheckBox).Checked = True
+                    Exit Sub
                 End If
 
             Next
