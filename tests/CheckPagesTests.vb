@@ -69,6 +69,54 @@ Public Class CheckPagesTests
         Assert.Equal({"1001", "", "1002"}, From r In checks.Rows.Cast(Of DataRow)() Select v = r("CheckNum").ToString)
     End Sub
 
+    ' Checks ticked on an earlier page of the grid keep their numbers: the next page numbers on after them.
+    <Fact>
+    Public Sub PrintChecksNumbersALaterPageOnAfterTheChecksOfEarlierPages()
+        InSite("005_WebSuite", AddressOf ChecksNumberedAcrossPages)
+    End Sub
+    Private Shared Sub ChecksNumberedAcrossPages()
+        PageHost.LogIn()
+        Dim checks As New DataTable
+        For Each c In {"CheckNum", "CheckDate", "PayeeFullName", "Amount"}
+            checks.Columns.Add(c)
+        Next
+        checks.Columns.Add("SEL", GetType(Integer))
+        For i = 1 To 3
+            checks.Rows.Add(DBNull.Value, "1/5/2026", "V" & i, "10", 1)
+        Next
+        Dim lo_Page = PageHost.Built("AccountsPayable/PrintChecks.aspx")
+        CType(lo_Page.FindControl("ddRows"), DropDownList).Items.Add("2")
+        CType(lo_Page.FindControl("txtCheckNumber"), TextBox).Text = "1001"
+        GetType(WebSuite.PrintChecks).GetField("f_dtCheckDetails", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(lo_Page, checks)
+        Dim lo_Grid = CType(lo_Page.FindControl("gridChecks"), GridView)
+        Run(lo_Page, "gridChecks_PageIndexChanging", lo_Grid, New GridViewPageEventArgs(1))
+        Assert.Equal("1003", CType(lo_Grid.Rows(0).FindControl("txtCheckNum"), TextBox).Text)
+    End Sub
+
+    ' Ticking several bills marks each of them to be paid, with the amount in its own row.
+    <Fact>
+    Public Sub PayBillsMarksEveryTickedBillWithItsOwnAmount()
+        InSite("005_WebSuite", AddressOf TickedBillsPaid)
+    End Sub
+    Private Shared Sub TickedBillsPaid()
+        PageHost.LogIn()
+        Dim bills = Table("ApprovalStatus,Bill Number,Due Date,Vendor ID,Ref,Aged Days,Amount Due,Discount,Credits,Pay Amount,Memo,CreditAvailable,VendorBillID,Pay",
+                          {"", "B1", "1/5/2026", "V1", "", "0", "40", "0", "0", "", "", "0", "ID1", "0"},
+                          {"", "B2", "1/5/2026", "V2", "", "0", "25", "0", "0", "", "", "0", "ID2", "0"})
+        Dim lo_Page = PageHost.Built("AccountsPayable/PayVendorBills.aspx")
+        Dim lo_Grid = CType(lo_Page.FindControl("gridPayBills"), DataGrid)
+        lo_Grid.DataSource = bills
+        lo_Grid.DataBind()
+        CType(Run(lo_Page, "get_ViewState"), StateBag)("PayGridBillsTable") = bills
+        For Each lo_Item As DataGridItem In lo_Grid.Items
+            CType(lo_Item.FindControl("chkSelectPayBill"), CheckBox).Checked = True
+            CType(lo_Item.FindControl("txtPayAmtGrid"), TextBox).Text = CType(lo_Item.FindControl("lblAmountDue"), Label).Text
+        Next
+        CType(lo_Page.FindControl("hdnVendorBillID"), HiddenField).Value = "ID2" ' the bill ticked last
+        Run(lo_Page, "fp_EnablePayAmtTextBox", False)
+        Assert.Equal({"1:40", "1:25"}, From r In bills.Rows.Cast(Of DataRow)() Select v = r("Pay").ToString & ":" & r("Pay Amount").ToString)
+    End Sub
+
     <Fact>
     Public Sub PayBillsUnpaidBillsClauseTakesOnlyBillIDsInTheProvidersForm()
         Dim context = NewContext("http://127.0.0.1/AccountsPayable/PayVendorBills.aspx")
