@@ -632,7 +632,7 @@ Partial Public Class ProjectClone
                 If chklistProjectCloneSetting.Items(5).Selected = True Then fp_CloneProjectAllocations(strProjectID, strNewCode & ":" & strNewPhase)
 
             Catch ex As Exception
-                'error occured during processing
+                Throw
             End Try
         End If
         myDT.Dispose()
