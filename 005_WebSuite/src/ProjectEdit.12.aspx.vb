@@ -364,7 +364,7 @@ Partial Public Class Project_ProjectEdit
         iBase = 1
         Dim sList As New ArrayList
         sList.Add(sTmp)
-        strBuilder.Append("'" & sTmp & "',")
+        strBuilder.Append("'" & Replace(sTmp, "'", "''") & "',")
 
         Try
             While sList.Count >= iBase
@@ -375,7 +375,7 @@ Partial Public Class Project_ProjectEdit
 
                 While dr.Read = True
                     sList.Add(dr.Item("ProjectID"))
-                    strBuilder.Append("'" & dr.Item("ProjectID") & "',")
+                    strBuilder.Append("'" & Replace(CStr(dr.Item("ProjectID")), "'", "''") & "',")
                 End While
 
                 iBase = iBase + 1
