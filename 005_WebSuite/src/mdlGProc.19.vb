@@ -235,11 +235,11 @@ Partial Public Module mdlGProc
         ElseIf lbEmpManager Then
             ' A SUPERVISOR user gets no manager lookup and goes straight to the project's
             ' EmployeeID.
-            If HttpContext.Current.Session("gs_UserID") & "".ToUpper <> "SUPERVISOR" Then
+            If UCase(HttpContext.Current.Session("gs_UserID") & "") <> "SUPERVISOR" Then
                 lsEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & Replace(CStr(HttpContext.Current.Session("gs_UserID")), "'", "''") & "';", _
                                                     HttpContext.Current.Session("cnGlobal"))
             End If
-            If lsEmpID.Trim = "" Or HttpContext.Current.Session("gs_UserID") & "".ToUpper = "SUPERVISOR" Then
+            If lsEmpID.Trim = "" Or UCase(HttpContext.Current.Session("gs_UserID") & "") = "SUPERVISOR" Then
                 lsEmpID = gf_ExecuteQueryScalar("SELECT EmployeeID FROM Project WHERE ProjectID = '" & Replace(psProjectID, "'", "''") & "';", _
                                                 HttpContext.Current.Session("cnGlobal"))
             End If
@@ -255,11 +255,11 @@ Partial Public Module mdlGProc
         Dim lsEmpID As String = ""
         Try
             'Approve process 
-            If HttpContext.Current.Session("gs_UserID") & "".ToUpper <> "SUPERVISOR" Then
+            If UCase(HttpContext.Current.Session("gs_UserID") & "") <> "SUPERVISOR" Then
                 lsEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & Replace(CStr(HttpContext.Current.Session("gs_UserID")), "'", "''") & "';", _
                                                     HttpContext.Current.Session("cnGlobal"))
             End If
-            If lsEmpID.Trim = "" Or HttpContext.Current.Session("gs_UserID") & "".ToUpper = "SUPERVISOR" Then
+            If lsEmpID.Trim = "" Or UCase(HttpContext.Current.Session("gs_UserID") & "") = "SUPERVISOR" Then
 
                 lsEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & Replace(CStr(HttpContext.Current.Session("gs_UserID")), "'", "''") & "';", _
                                                     HttpContext.Current.Session("cnGlobal"))
@@ -295,11 +295,11 @@ Partial Public Module mdlGProc
             lsEmpID = gf_ExecuteQueryScalar("SELECT EmployeeID FROM Project WHERE ProjectID = '" & Replace(Trim(psProjectID), "'", "''") & "';", _
                                                 HttpContext.Current.Session("cnGlobal"))
         ElseIf lbEmpManager.Checked = True Then
-            If HttpContext.Current.Session("gs_UserID") & "".ToUpper <> "SUPERVISOR" Then
+            If UCase(HttpContext.Current.Session("gs_UserID") & "") <> "SUPERVISOR" Then
                 lsEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & Replace(CStr(HttpContext.Current.Session("gs_UserID")), "'", "''") & "';", _
                                                     HttpContext.Current.Session("cnGlobal"))
             End If
-            If lsEmpID.Trim = "" Or HttpContext.Current.Session("gs_UserID") & "".ToUpper = "SUPERVISOR" Then
+            If lsEmpID.Trim = "" Or UCase(HttpContext.Current.Session("gs_UserID") & "") = "SUPERVISOR" Then
                 lsEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & Replace(CStr(HttpContext.Current.Session("gs_UserID")), "'", "''") & "';", _
                                                     HttpContext.Current.Session("cnGlobal"))
             End If

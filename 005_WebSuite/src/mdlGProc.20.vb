@@ -42,10 +42,10 @@ Partial Module mdlGProc
         ElseIf rbProjManager.Checked Then
             sClientEmpID = gf_ExecuteQueryScalar("SELECT EmpManager FROM Employee WHERE EmployeeID = '" & Trim(psVendorID).Replace("'", "''") & "';", System.Web.HttpContext.Current.Session("cnGlobal"))
         ElseIf rbEmpManager.Checked Then
-            If System.Web.HttpContext.Current.Session("gs_UserID") & "".ToUpper <> "SUPERVISOR" Then
+            If UCase(System.Web.HttpContext.Current.Session("gs_UserID") & "") <> "SUPERVISOR" Then
                 sClientEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & CStr(System.Web.HttpContext.Current.Session("gs_UserID") & "").Replace("'", "''") & "';", System.Web.HttpContext.Current.Session("cnGlobal"))
             End If
-            If sClientEmpID.Trim = "" Or System.Web.HttpContext.Current.Session("gs_UserID") & "".ToUpper = "SUPERVISOR" Then
+            If sClientEmpID.Trim = "" Or UCase(System.Web.HttpContext.Current.Session("gs_UserID") & "") = "SUPERVISOR" Then
                 sClientEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & CStr(System.Web.HttpContext.Current.Session("gs_UserID") & "").Replace("'", "''") & "';", System.Web.HttpContext.Current.Session("cnGlobal"))
             End If
         End If

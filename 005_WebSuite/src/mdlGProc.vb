@@ -263,7 +263,7 @@ Partial Public Module mdlGProc
                             ' When security is on and project setting 14 is 0, only projects
                             ' linked to the user through EmployeeControl with ControlType 1 are
                             ' listed. SUPERVISOR is exempt from this limit.
-                            If ((HttpContext.Current.Session.Item("gs_UserID") & "".ToUpper <> "SUPERVISOR") AndAlso (HttpContext.Current.Session.Item("gb_SecurityOn") = True And gf_GetSingleSecuritySetting(SecurityModuleID.Project, 14) = 0)) Then
+                            If ((UCase(HttpContext.Current.Session.Item("gs_UserID") & "") <> "SUPERVISOR") AndAlso (HttpContext.Current.Session.Item("gb_SecurityOn") = True And gf_GetSingleSecuritySetting(SecurityModuleID.Project, 14) = 0)) Then
                                 strSQL += " INNER JOIN (SELECT ControlID FROM EmployeeControl WHERE ControlType = 1 AND EmployeeID = '" & Replace(CStr(HttpContext.Current.Session.Item("gs_UserID")), "'", "''") & "') EC "
                                 strSQL += " ON Project.ProjectID = EC.ControlID "
                             End If
