@@ -225,7 +225,7 @@ Partial Public Class TC1_AJAX
             If gc_TimeEntry.ActivityTable IsNot Nothing Then
                 gc_TimeEntry.Billable = gc_TimeEntry.ActivityTable.Rows(0)("ActivityBillable")
             End If
-            Dim vControlType As String = gc_TimeEntry.ProjectTable.Select("ProjectID='" & strProjectID & "'")(0)("ProjectControlOff") & ""
+            Dim vControlType As String = gc_TimeEntry.ProjectTable.Select("ProjectID='" & Replace(strProjectID, "'", "''") & "'")(0)("ProjectControlOff") & ""
 
             If Session("giTE_SkipEmployeeControl") = False Then 'If this variable is true then no need to check for employee controls while deciding billability.
                 vcontrolBillable = gf_GetControlBillableFlag("EMPLOYEECONTROL", strEmpID, vActivityID, 2)

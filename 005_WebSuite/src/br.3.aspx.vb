@@ -735,7 +735,7 @@ Partial Class br
                         txtFixedFee.Text = (.Rows(CNTR).Item("FixedFeeAmtBilledtoDate")).ToString
                     End If
                     If dssrc.Tables("PTE").Rows.Count > 0 Then
-                        row = dssrc.Tables("PTE").Select("ProjectID = '" & FromDate & "'")
+                        row = dssrc.Tables("PTE").Select("ProjectID = '" & Replace(FromDate, "'", "''") & "'")
                         If row.Length > 0 Then
                             DO_IT_ANYWAY = True
                             CNTR3 = CNTR3 + 1
@@ -783,7 +783,7 @@ Partial Class br
                         End If
                     End If
                     If dssrc.Tables("PEL").Rows.Count <> 0 Then
-                        row = dssrc.Tables("PEL").Select("ProjectID = '" & FromDate & "'")
+                        row = dssrc.Tables("PEL").Select("ProjectID = '" & Replace(FromDate, "'", "''") & "'")
                         If row.Length > 0 Then
                             If DO_IT_ANYWAY = False Then
                                 CNTR3 = CNTR3 + 1
@@ -819,7 +819,7 @@ Partial Class br
 
                     'BEGIN ADD
                     If dssrc.Tables("VTE").Rows.Count > 0 Then
-                        row = dssrc.Tables("VTE").Select("ProjectID = '" & FromDate & "'")
+                        row = dssrc.Tables("VTE").Select("ProjectID = '" & Replace(FromDate, "'", "''") & "'")
                         If row.Length > 0 Then
                             If Not IsDBNull(row(0).Item("VenAmtBillable")) Then
                                 If Not IsDBNull(row(0).Item("VenServiceAmt")) Then
@@ -839,7 +839,7 @@ Partial Class br
 
                     'BEGIN ADD
                     If dssrc.Tables("VEL").Rows.Count <> 0 Then
-                        row = dssrc.Tables("VEL").Select("ProjectID = '" & FromDate & "'")
+                        row = dssrc.Tables("VEL").Select("ProjectID = '" & Replace(FromDate, "'", "''") & "'")
                         If row.Length > 0 Then
                             If Not IsDBNull(row(0).Item("VenExp")) Then
                                 If Not IsDBNull(row(0).Item("VenExpAmt")) Then
@@ -907,7 +907,7 @@ Partial Class br
                         fs_WUD(CNTR3) = "1"
                         'GET RETAINER AMOUNT
                         If dssrc.Tables("Pay").Rows.Count <> 0 Then
-                            row = dssrc.Tables("Pay").Select("ProjectID = '" & FromDate & "'")
+                            row = dssrc.Tables("Pay").Select("ProjectID = '" & Replace(FromDate, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("RetPayAmt")) Then  'Projects
                                     fs_RetPaid(CNTR3) = row(0).Item("RetPayAmt")
@@ -921,7 +921,7 @@ Partial Class br
 
                         'GET AMOUNT OF RETAINER APPLIED
                         If dssrc.Tables("Transac").Rows.Count <> 0 Then
-                            row = dssrc.Tables("Transac").Select("ProjectID = '" & FromDate & "'")
+                            row = dssrc.Tables("Transac").Select("ProjectID = '" & Replace(FromDate, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("RetAmtApplied")) Then
                                     fs_RetApply(CNTR3) = row(0).Item("RetAmtApplied")
@@ -991,7 +991,7 @@ Partial Class br
 
 
                         If dssrc.Tables("Transac").Rows.Count <> 0 Then
-                            row = dssrc.Tables("Transac").Select("ProjectID = '" & FromClientID & "'")
+                            row = dssrc.Tables("Transac").Select("ProjectID = '" & Replace(FromClientID, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("RetAmtApplied")) Then
                                     fs_PPRetApplied(CNTR3) += row(0).Item("RetAmtApplied")
@@ -1000,7 +1000,7 @@ Partial Class br
                         End If
                         If dssrc.Tables("Pay").Rows.Count <> 0 Then
                             If FromDate <> FromClientID Then
-                                row = dssrc.Tables("Pay").Select("ProjectID = '" & gf_GetGrandParentOfProject(FromClientID) & "'")
+                                row = dssrc.Tables("Pay").Select("ProjectID = '" & Replace(gf_GetGrandParentOfProject(FromClientID), "'", "''") & "'")
                                 If row.Length > 0 Then
                                     If Not IsDBNull(row(0).Item("RetPayAmt")) Then  'Projects
                                         fs_ParentProjectRetAvail(CNTR3) = row(0).Item("RetPayAmt") - CDec(fs_PPRetApplied(CNTR3))
