@@ -206,6 +206,28 @@ Public Class ProjectPagesTests
         Assert.Equal(New Date(1970, 1, 1).ToShortDateString & "-" & New Date(2099, 1, 1).ToShortDateString, r.Control(Of TextBox)("txtFromDate").Text & "-" & r.Control(Of TextBox)("txtToDate").Text)
     End Sub
 
+    ' A project whose flag columns and maximum retainage are NULL is read on past them: the invoice number
+    ' after the flags and the minimum retainer after the maximum show. The row holds the columns read up
+    ' to the minimum retainer (the read stops, logged, at the next one).
+    <Fact>
+    Public Sub ProjectEditLoadsAProjectWithNullFlags()
+        InSite("005_WebSuite", AddressOf ProjectEditNullFlags)
+    End Sub
+    Private Shared Sub ProjectEditNullFlags()
+        Using host As New DataHost
+            LogIn(host)
+            Dim ls_Columns = "ProjectName,ProjectID,ProjectCode,ProjectPhase,ProjectStreet,ProjectStreet2,ProjectCity,ProjectState,ProjectZip,DefaultGroupID,ProjectCountry,ProjectOther1,ProjectOther2,ProjectOther3,ProjectOther4,ClientID,ProjectConType,ProjectConAmt,ProjectConSettlementPercent,ContractLaborAmount,ContractExpAmount,EmployeeID,ProjectStatus,PercentComplete,ProjectPONum,MSTNoItemTax,METNoItemTax,ExpPartofContract,UseCustomInvNum,ProjectControlOff,InvNum,InvPrefix,InvPostFix,RetainagePercent,MaxRetainageAmt,MinimumRetainer"
+            Dim lo_Row = ls_Columns.Split(","c).Select(Function(c) CObj(DBNull.Value)).ToArray()
+            lo_Row(0) = "Project 1" : lo_Row(1) = "P1" : lo_Row(16) = "Hourly" : lo_Row(22) = "Active" : lo_Row(30) = "1001" : lo_Row(35) = "50"
+            host.Answer("FROM Project WHERE ProjectID", Table(ls_Columns, lo_Row))
+            Dim page = PageHost.Built("Project/ProjectEdit.aspx")
+            Run(page, "fp_ProcessControlData", False, True, "P1", False)
+            Assert.Equal("1001", CType(page.FindControl("txtLastInvNo"), TextBox).Text)
+            Assert.Equal("", CType(page.FindControl("txtRetainageMaxAmt"), TextBox).Text)
+            Assert.Equal(FormatCurrency(50, CInt(PageHost.Session("DecimalPlacesForAmounts"))), CType(page.FindControl("txtMinRetainer"), TextBox).Text)
+        End Using
+    End Sub
+
     ' The password dialogs' OK, posted before either is asked, is refused and sends nothing. Ticking DCAA
     ' Compliant opens its password dialog (here the first password's: Mono's OleDb reads no stored one) and
     ' locks the tool bar, the options and the tabs: Save is drawn without its post-back, and posted anyway
