@@ -128,7 +128,7 @@ Partial Public Class Project_ProjectEdit
                 ' limit the length of the memo on invoice because gf_updatesql cuts off the end of the string instead of the beginning
                 If txtMenoOnInvoice.Text.Length > 255 Then
                     ls_cleanString = txtMenoOnInvoice.Text
-                    txtMenoOnInvoice.Text = ls_cleanString.Substring(0, 254)
+                    txtMenoOnInvoice.Text = ls_cleanString.Substring(0, 255)
                 End If
 
                 ls_sql = ls_sql & "MSTNoItemTax = " & CInt(chkMSTExcServiceTax.Checked) & ", "

@@ -265,8 +265,8 @@ Partial Public Class Project_ProjectEdit
             If txtMenoOnInvoice.Text.Length > 255 Then
                 Dim lsMsgOnInvoice As String
                 lsMsgOnInvoice = txtMenoOnInvoice.Text
-                ' Text longer than 255 characters is cut to its first 254 characters.
-                txtMenoOnInvoice.Text = lsMsgOnInvoice.Substring(0, 254)
+                ' Text longer than 255 characters is cut to its first 255 characters.
+                txtMenoOnInvoice.Text = lsMsgOnInvoice.Substring(0, 255)
             End If
             drProjects("MessageOnInvoice") = gf_ValidateConstraints(gf_CleanString(txtMenoOnInvoice.Text), "String")
             drProjects("DelayFSTriggerValue") = gf_ValidateConstraints(txtTriggerValue.Text, "String")
