@@ -101,7 +101,7 @@ Partial Public Class CreditCard
               dr_JET_Details("TransactionDate") = Me.txtPaymentDate.Text.Trim
               dr_JET_Details("PayeeID") = (Me.hdnPayeeID.Value)
               dr_JET_Details("isCleared") = 0
-              dr_JET_Details("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(CDate(Me.txtPaymentDate.Text))
+              dr_JET_Details("LastUpdated") = Date.UtcNow
               dr_JET_Details("LastUpdatedBy") = Session("gs_UserID")
               dr_JET_Details("CreatedOn") = Date.UtcNow
 
@@ -232,7 +232,7 @@ Partial Public Class CreditCard
                 dr_CreditCard("isCleared") = 0
                 dr_CreditCard("TransactionMemo") = DBNull.Value
                 dr_CreditCard("DueDate") = DBNull.Value
-                dr_CreditCard("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(CDate(Me.txtPaymentDate.Text))
+                dr_CreditCard("LastUpdated") = Date.UtcNow
                 dr_CreditCard("LastUpdatedBy") = Session("gs_UserID")
                 dr_CreditCard("CreatedOn") = Date.UtcNow
                 dr_CreditCard("HasTE") = -1
@@ -281,7 +281,7 @@ Partial Public Class CreditCard
                   dr_CreditCard("DebitAmount") = DBNull.Value
                   dr_CreditCard("TransactionType") = mdlAP.TransactionType.CCCREDIT
                 End If
-                dr_CreditCard("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(CDate(Me.txtPaymentDate.Text))
+                dr_CreditCard("LastUpdated") = Date.UtcNow
                 dr_CreditCard("LastUpdatedBy") = Session("gs_UserID")
 
                 dr_CreditCard("HasTE") = -1
