@@ -25,17 +25,17 @@
 <asp:CheckBox ID="chkInv" runat="server" />
 <asp:TextBox ID="txtInvNo" runat="server" />
 <asp:Image ID="lstInvo" runat="server" />
-<asp:ListBox ID="lbInvNo" runat="server" />
+<asp:ListBox ID="lbInvNo" runat="server" SelectionMode="Multiple" />
 <asp:Label ID="Label1" runat="server" />
 <asp:CheckBox ID="chkProj" runat="server" />
 <asp:TextBox ID="txtProj" runat="server" />
 <asp:Image ID="lstproj" runat="server" />
-<asp:ListBox ID="lbProject" runat="server" />
+<asp:ListBox ID="lbProject" runat="server" SelectionMode="Multiple" />
 <asp:Label ID="Label2" runat="server" />
 <asp:CheckBox ID="chkClient" runat="server" />
 <asp:TextBox ID="txtClient" runat="server" />
 <asp:Image ID="lstclient" runat="server" />
-<asp:ListBox ID="lbClient" runat="server" />
+<asp:ListBox ID="lbClient" runat="server" SelectionMode="Multiple" />
 <asp:Panel ID="pnlStatus" runat="server" />
 <asp:CheckBox ID="chkISO" runat="server" />
 <asp:CheckBox ID="chkISC" runat="server" />
@@ -62,9 +62,9 @@
 <asp:TextBox ID="txtDateTo" runat="server" />
 <asp:CheckBox ID="chkPM" runat="server" />
 <asp:LinkButton ID="lnkPMFilters" runat="server" />
-<asp:ListBox ID="lbPM" runat="server" />
-<asp:ListBox ID="lbPG" runat="server" />
-<asp:ListBox ID="lbCG" runat="server" />
+<asp:ListBox ID="lbPM" runat="server" SelectionMode="Multiple" />
+<asp:ListBox ID="lbPG" runat="server" SelectionMode="Multiple" />
+<asp:ListBox ID="lbCG" runat="server" SelectionMode="Multiple" />
 <div id="DivgridHeaderid" runat="server"></div>
 <div id="Divgrid" runat="server"></div>
 <asp:DataGrid ID="gridIR" runat="server" AutoGenerateColumns="false" AllowPaging="true" AllowSorting="true"><Columns>
