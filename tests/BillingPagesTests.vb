@@ -332,6 +332,17 @@ Public Class BillingPagesTests
         Assert.Contains("FileAttach.aspx?ID=INV%207&Type=9'", PostBack(r, "lnkAttachFiles").Output)
     End Sub
 
+    ' Two projects typed into the review's filter stay chosen in its list after a post-back.
+    <Fact>
+    Public Sub InvoiceReviewKeepsTwoFilteredProjectsChosen()
+        InSite("005_WebSuite", AddressOf TwoProjects)
+    End Sub
+    Private Shared Sub TwoProjects()
+        LogIn()
+        Dim r = PostBack(Open("Billing/InvReview.aspx"), "", New NameValueCollection From {{"chkProj", "on"}, {"txtProj", "P1 |. One||P2 |. Two"}})
+        Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(r.Output, "<option selected=""selected"" value=""P[12] ").Count)
+    End Sub
+
     ' Memorize with no invoice chosen stays on the review instead of opening an empty schedule.
     <Fact>
     Public Sub MemorizingWithNoInvoiceChosenStaysOnTheReview()
