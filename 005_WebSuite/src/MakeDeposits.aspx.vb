@@ -541,6 +541,19 @@ Partial Public Class MakeDeposits
             ldr_SelectedDepositDetail = ldt_DepositTable.Select("SEL <> 0")
 
             If ldr_SelectedDepositDetail.Length > 0 Then
+                ' Unticked lines of a loaded deposit are removed from it.
+                For Each deletedRow In ldt_DepositTable.Select("SEL = 0")
+                    If String.Concat(deletedRow("DepositDetailTransactionID").ToString(), "") <> "" Then
+                        For Each ldr_AddedAPTransactionDetails In fds_APDeposit.Tables("DepositDetails").Select("DepositDetailTransactionID = '" & deletedRow("DepositDetailTransactionID").ToString() & "'")
+                            ldr_AddedAPTransactionDetails.Delete()
+                        Next
+                    End If
+                    If String.Concat(deletedRow("APTransDetailID").ToString(), "") <> "" Then
+                        For Each ldr_AddedAPTransactionDetails In fds_APDeposit.Tables("APTransactionDetails").Select("APTransDetailID = '" & deletedRow("APTransDetailID").ToString() & "'")
+                            ldr_AddedAPTransactionDetails.Delete()
+                        Next
+                    End If
+                Next
 
                 If Not String.IsNullOrWhiteSpace(txtDepositTo.Text) Then
                     ' VB Split with a string delimiter splits on the whole " |. " sequence. For
@@ -815,7 +828,7 @@ Partial Public Class MakeDeposits
                 ' keep the values they had when last accepted.
                 If liRecordCount > gRowBuildIndex - 1 AndAlso liRecordCount - gRowBuildIndex < gridUnDepositedPayments.Rows.Count Then
                     ' Only ticked rows are copied back. An unticked row keeps its earlier values,
-                    ' including its SEL.
+                    ' but its SEL is set to 0.
                     If CType(gridUnDepositedPayments.Rows(liRecordCount - gRowBuildIndex).FindControl("chkSelected"), CheckBox).Checked Then
 
                         fdt_GridDepositsDataSource.Rows(liRecordCount).BeginEdit()
@@ -890,6 +903,9 @@ Partial Public Class MakeDeposits
                         fdt_GridDepositsDataSource.Rows(liRecordCount).EndEdit()
                         ' Rows are accepted one by one, so grid edits never show as Modified. The
                         ' table serves only as the grid's state, not as a change set.
+                        fdt_GridDepositsDataSource.Rows(liRecordCount).AcceptChanges()
+                    Else
+                        fdt_GridDepositsDataSource.Rows(liRecordCount)("SEL") = 0
                         fdt_GridDepositsDataSource.Rows(liRecordCount).AcceptChanges()
                     End If
                 End If
