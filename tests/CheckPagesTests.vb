@@ -46,14 +46,7 @@ Public Class CheckPagesTests
     End Sub
     Private Shared Sub ChecksNumbered()
         PageHost.LogIn()
-        Dim checks As New DataTable
-        For Each c In {"CheckNum", "CheckDate", "PayeeFullName", "Amount"}
-            checks.Columns.Add(c)
-        Next
-        checks.Columns.Add("SEL", GetType(Integer))
-        For i = 1 To 3
-            checks.Rows.Add(DBNull.Value, "1/5/2026", "V" & i, "10", 0)
-        Next
+        Dim checks = ChecksToPrint(0)
         Dim lo_Page = PageHost.Built("AccountsPayable/PrintChecks.aspx")
         Dim lo_Grid = CType(lo_Page.FindControl("gridChecks"), GridView)
         lo_Grid.DataSource = checks
@@ -76,14 +69,7 @@ Public Class CheckPagesTests
     End Sub
     Private Shared Sub ChecksNumberedAcrossPages()
         PageHost.LogIn()
-        Dim checks As New DataTable
-        For Each c In {"CheckNum", "CheckDate", "PayeeFullName", "Amount"}
-            checks.Columns.Add(c)
-        Next
-        checks.Columns.Add("SEL", GetType(Integer))
-        For i = 1 To 3
-            checks.Rows.Add(DBNull.Value, "1/5/2026", "V" & i, "10", 1)
-        Next
+        Dim checks = ChecksToPrint(1)
         Dim lo_Page = PageHost.Built("AccountsPayable/PrintChecks.aspx")
         CType(lo_Page.FindControl("ddRows"), DropDownList).Items.Add("2")
         CType(lo_Page.FindControl("txtCheckNumber"), TextBox).Text = "1001"
@@ -92,6 +78,19 @@ Public Class CheckPagesTests
         Run(lo_Page, "gridChecks_PageIndexChanging", lo_Grid, New GridViewPageEventArgs(1))
         Assert.Equal("1003", CType(lo_Grid.Rows(0).FindControl("txtCheckNum"), TextBox).Text)
     End Sub
+
+    ' Three unnumbered checks to print, each ticked (SEL) as pSel says.
+    Private Shared Function ChecksToPrint(ByVal pSel As Integer) As DataTable
+        Dim checks As New DataTable
+        For Each c In {"CheckNum", "CheckDate", "PayeeFullName", "Amount"}
+            checks.Columns.Add(c)
+        Next
+        checks.Columns.Add("SEL", GetType(Integer))
+        For i = 1 To 3
+            checks.Rows.Add(DBNull.Value, "1/5/2026", "V" & i, "10", pSel)
+        Next
+        Return checks
+    End Function
 
     ' Ticking several bills marks each of them to be paid, with the amount in its own row.
     <Fact>
