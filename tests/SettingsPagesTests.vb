@@ -1,7 +1,7 @@
 Imports System.Collections.Specialized
 Imports Xunit
 
-' The settings pages (issue 56): jobs of theirs that write the data host.
+' The settings pages: jobs of theirs that write the data host.
 Public Class SettingsPagesTests
 
     ' An interest rate applied to the projects with a rate (not the blank ones) reaches those whose
