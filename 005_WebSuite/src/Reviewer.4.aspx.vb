@@ -122,8 +122,6 @@ Partial Public Class Reviewer
 			End If
 			If lAryUserSecurity(5) = 0 Then
 				Session("giELPostWhenEmpIsMgr") = False
-			Else
-				Session("giELPostWhenEmpIsMgr") = True
 			End If
 			If lAryUserSecurity(6) = 0 Then
 				Session("giELAllowPost") = False
