@@ -16,9 +16,18 @@ Partial Class Reminders
     Dim fdr_Reader As IDataReader 'Datareader
     Private ls_Name As String = "frmReminder"
     ''' <summary>
-    ''' Shared, so one value is held for every session and request in the application.
+    ''' Held in the current session, so each session keeps its own value across requests.
     ''' </summary>
-    Private Shared fsRemoveRemindersString As String = ""
+    Private Shared Property fsRemoveRemindersString As String
+        Get
+            Dim lo_Value As Object = HttpContext.Current.Session("RemoveRemindersString")
+            If lo_Value Is Nothing Then Return ""
+            Return CStr(lo_Value)
+        End Get
+        Set(ByVal value As String)
+            HttpContext.Current.Session("RemoveRemindersString") = value
+        End Set
+    End Property
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
 
