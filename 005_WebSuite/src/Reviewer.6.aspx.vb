@@ -128,9 +128,9 @@ Partial Public Class Reviewer
                     lstrWhere += " AND TEEL.ProjectID IN (" & ff_GetEmpQuery() & ") "
                 ElseIf Me.cmbViewBy.SelectedItem.Text & "" = "Class" AndAlso Not String.IsNullOrEmpty(Me.cmbFrom.SelectedItem.Text) AndAlso Not String.IsNullOrEmpty(Me.cmbTo.SelectedItem.Text) Then
                     If Me.cmbFrom.SelectedItem.Text = "All Classes" OrElse Me.cmbTo.SelectedItem.Text = "All Classes" Then
-                        lstrWhere += " AND (ClassList.ClassName <> '') "
+                        lstrWhere += " AND (TEEL.ClassName <> '') "
                     Else
-                        lstrWhere += " AND (ClassList.ClassName BETWEEN '" & Me.cmbFrom.SelectedItem.Text.Replace("'", "''") & "' AND '" & Me.cmbTo.SelectedItem.Text.Replace("'", "''") & "' ) "
+                        lstrWhere += " AND (TEEL.ClassName BETWEEN '" & Me.cmbFrom.SelectedItem.Text.Replace("'", "''") & "' AND '" & Me.cmbTo.SelectedItem.Text.Replace("'", "''") & "' ) "
                     End If
                 ElseIf Me.cmbViewBy.Text <> "Approved By" Then
                     lstrWhere += " AND TEEL.EmployeeID IN (" & ff_GetEmpQuery() & ")"
@@ -232,7 +232,7 @@ Partial Public Class Reviewer
             lstrSQL = lstrAddSQL & lstrWhere
             Return lstrSQL
         Catch ex As Exception
-            Return String.Empty
+            Throw
         End Try
     End Function
 
