@@ -137,11 +137,12 @@ Partial Public Class Reviewer
 
                 Case Session("gs_Employee_CusLabels_0") & " Groups"
 
-                    ' With no group range this returns all employees, vendors included, while the
-                    ' vendor group case keeps only isSub=-1.
+                    ' With no group range this returns all employees without vendors (isSub=0),
+                    ' while the vendor group case keeps only isSub=-1.
                     If cmbFrom.Text = "" Or cmbTo.Text = "" Then
                         ws_SQL = "SELECT EmployeeID " &
-                        " FROM Employee"
+                        " FROM Employee" &
+                        " where isSub=0"
                     Else 'From to types
 
                         ' A member of several groups gives several joined rows, hence DISTINCT.
