@@ -37,7 +37,7 @@ Partial Public Class Reviewer
                     DateWorked1 = DateDiff(DateInterval.Day, CDate(SelectedItem.Cells(1).Text), CDate(Now.ToShortDateString))
                     ' Both date checks read the same DATE_ENT_OLDER and DATE_ENT_GREATER session
                     ' limits. Only the row type and the adjust flag decide which check runs.
-                    If Session("giELAllowAdjustDate") = False And SelectedItem.Cells(15).Controls(3).Text <> "Expense" Then
+                    If Session("giELAllowAdjustDate") = False And SelectedItem.Cells(15).Controls(3).Text = "Expense" Then
                         ldi_DaysOldExpense = Session("DATE_ENT_OLDER")
                         ldi_DaysinAdvanceExpense = Session("DATE_ENT_GREATER")
                         Select Case DateWorked1
@@ -47,6 +47,7 @@ Partial Public Class Reviewer
                                 Else
                                     EntryDates = "Your security settings restrict you from recording a time entry "
                                     EntryDates = EntryDates & "that is more than " & ldi_DaysOldExpense & " days old."
+                                    Page.ClientScript.RegisterClientScriptBlock(GetType(Reviewer), "Date Restriction", "<script language=Javascript> alert('" & EntryDates & "'); </script>")
                                     ' A row outside the allowed range is skipped without being
                                     ' approved, and the loop goes on to the next selected row.
                                     Continue For
@@ -55,12 +56,13 @@ Partial Public Class Reviewer
                                 If (0 - DateWorked1) > ldi_DaysinAdvanceExpense Then
                                     EntryDates = "Your security settings restrict you from recording a time entry "
                                     EntryDates = EntryDates & "that is more than " & ldi_DaysinAdvanceExpense & " days in advance."
+                                    Page.ClientScript.RegisterClientScriptBlock(GetType(Reviewer), "Date Restriction", "<script language=Javascript> alert('" & EntryDates & "'); </script>")
                                     Continue For
                                 Else
                                 End If
                         End Select
                     Else
-                        If Session("giTEAdjustDateBeyondSystemSettings") = False And SelectedItem.Cells(15).Controls(3).Text <> "Time" Then
+                        If Session("giTEAdjustDateBeyondSystemSettings") = False And SelectedItem.Cells(15).Controls(3).Text = "Time" Then
                             ldi_DaysOld = Session("DATE_ENT_OLDER")
                             ldi_DaysinAdvance = Session("DATE_ENT_GREATER")
                             Select Case DateWorked1
@@ -70,12 +72,14 @@ Partial Public Class Reviewer
                                     Else
                                         EntryDates = "Your security settings restrict you from recording a time entry "
                                         EntryDates = EntryDates & "that is more than " & ldi_DaysOld & " days old."
+                                        Page.ClientScript.RegisterClientScriptBlock(GetType(Reviewer), "Date Restriction", "<script language=Javascript> alert('" & EntryDates & "'); </script>")
                                         Continue For
                                     End If
                                 Case Is < 0
                                     If (0 - DateWorked1) > ldi_DaysinAdvance Then
                                         EntryDates = "Your security settings restrict you from recording a time entry "
                                         EntryDates = EntryDates & "that is more than " & ldi_DaysinAdvance & " days in advance."
+                                        Page.ClientScript.RegisterClientScriptBlock(GetType(Reviewer), "Date Restriction", "<script language=Javascript> alert('" & EntryDates & "'); </script>")
                                         Continue For
                                     Else
 
