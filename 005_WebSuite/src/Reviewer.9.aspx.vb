@@ -280,10 +280,10 @@ Partial Class Reviewer
                                     ' count lookup and to the FileAttach page, so the two must
                                     ' agree.
                                     CType(e.Item.FindControl("imgAttachments"), LinkButton).ToolTip = gf_GetLinkFilesCount(2, DataBinder.Eval(e.Item.DataItem, "ID").ToString)
-                                    CType(e.Item.FindControl("imgAttachments"), LinkButton).Attributes.Add("onclick", "javascript:var Nwnd= window.open('../FileAttach/FileAttach.aspx?ID=" & DataBinder.Eval(e.Item.DataItem, "ID").ToString & "&Type=" & CType(2, String) & "','','" & Session("FileLinkingWindowsOpenParams") & ");Nwnd.focus(); return false;")
+                                    CType(e.Item.FindControl("imgAttachments"), LinkButton).Attributes.Add("onclick", "javascript:var Nwnd= window.open('../FileAttach/FileAttach.aspx?ID=" & DataBinder.Eval(e.Item.DataItem, "ID").ToString & "&Type=" & CType(2, String) & "',''," & Session("FileLinkingWindowsOpenParams") & ");Nwnd.focus(); return false;")
                                 Case Else
                                     CType(e.Item.FindControl("imgAttachments"), LinkButton).ToolTip = gf_GetLinkFilesCount(1, DataBinder.Eval(e.Item.DataItem, "ID").ToString)
-                                    CType(e.Item.FindControl("imgAttachments"), LinkButton).Attributes.Add("onclick", "javascript:var Nwnd= window.open('../FileAttach/FileAttach.aspx?ID=" & DataBinder.Eval(e.Item.DataItem, "ID").ToString & "&Type=" & CType(1, String) & "','','" & Session("FileLinkingWindowsOpenParams") & ");Nwnd.focus(); return false;")
+                                    CType(e.Item.FindControl("imgAttachments"), LinkButton).Attributes.Add("onclick", "javascript:var Nwnd= window.open('../FileAttach/FileAttach.aspx?ID=" & DataBinder.Eval(e.Item.DataItem, "ID").ToString & "&Type=" & CType(1, String) & "',''," & Session("FileLinkingWindowsOpenParams") & ");Nwnd.focus(); return false;")
 
                             End Select
                             CType(e.Item.FindControl("imgAttachments"), LinkButton).CssClass = "icon-paper-clip"
