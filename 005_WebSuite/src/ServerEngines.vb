@@ -75,7 +75,7 @@ Public Class ServerEngines_empVen
     GenerateDataTable()
 
 
-    If (Request.UrlReferrer.LocalPath.ToString.Contains("SimpleTE.aspx")) Or (Request.UrlReferrer.LocalPath.ToString.Contains("SimpleEL.aspx")) Then
+    If Request.UrlReferrer IsNot Nothing AndAlso ((Request.UrlReferrer.LocalPath.ToString.Contains("SimpleTE.aspx")) Or (Request.UrlReferrer.LocalPath.ToString.Contains("SimpleEL.aspx"))) Then
     ElseIf (Session(SnName) Is Nothing) Then
       GenerateDataTable()
       Session(SnName) = m_dt
@@ -171,7 +171,7 @@ Public Class ServerEngines_empVen
         m_Sql += " SELECT ControlID FROM ProjectControl WHERE ControlType= 1 AND ProjectID='" + m_projectID.Replace("'", "''") + "'"
         m_Sql += ") "
       ElseIf (Not l_budgetID.Length = 0) And l_Use_EFromBudgetOnly Then
-        Dim SqlBudgetID As String = " AND (EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetActivity WHERE BudgetID = '" + l_budgetID.Replace("'", "''") + "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetActivity INNER JOIN EmployeeGroupDetail ON BudgetActivity.EGID = EmployeeGroupDetail.EGID WHERE BudgetActivity.BudgetID = '" + l_budgetID.Replace("'", "''") + "')) "
+        Dim SqlBudgetID As String = " AND ((EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetActivity WHERE BudgetID = '" + l_budgetID.Replace("'", "''") + "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetActivity INNER JOIN EmployeeGroupDetail ON BudgetActivity.EGID = EmployeeGroupDetail.EGID WHERE BudgetActivity.BudgetID = '" + l_budgetID.Replace("'", "''") + "'))) "
         m_Sql += SqlBudgetID
       ElseIf m_FiltersON Then
         m_FilterList = gf_GetSettings(m_Cn, "EMP_FILTERS", "", True, m_currentUserLoggedIn, False)
