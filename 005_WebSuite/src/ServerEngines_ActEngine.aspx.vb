@@ -41,7 +41,7 @@ Public Class ServerEngines_ActEngine
 
         m_InputDataString = Request.QueryString("ids")
         ' Blank input ends the request with an empty body, not an empty JSON array.
-        If m_InputDataString.Trim = String.Empty = True Then
+        If m_InputDataString Is Nothing OrElse m_InputDataString.Trim = String.Empty = True Then
             Exit Sub
         Else
             ' Quotes are doubled so the text stays inside the RowFilter string literal, and
@@ -112,7 +112,7 @@ Public Class ServerEngines_ActEngine
             Dim nAccountID As String
             Dim jsonWrite As JsonTextWriter = New JsonTextWriter(Response.Output)
             jsonWrite.WriteStartArray()
-            For i As Int16 = 0 To m_DV1.Count - 1
+            For i As Integer = 0 To m_DV1.Count - 1
                 jsonWrite.WriteStartObject()
                 jsonWrite.WriteMember("ID")
 
