@@ -246,7 +246,7 @@ Partial Public Class SubmitForm
                                         ' the same approver and becomes 3 when the approver
                                         ' changes. Entries already at 2 or 3 match no branch and
                                         ' keep their status and approver.
-                                        If ThisAppvStatus <> r(0)("ApprovedBy") Then
+                                        If ThisAppvStatus <> r(0)("ApprovedBy") & "" Then
                                             r(0)("ApprovalStatus") = 3
                                         End If
                                         r(0)("ApprovedBy") = ThisAppvStatus
