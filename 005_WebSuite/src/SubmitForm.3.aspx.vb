@@ -107,7 +107,7 @@ Partial Public Class SubmitForm
                             ' Un-submit reverts only entries that have no status or are
                             ' SubmitPending. Any other status keeps its value, but the row is
                             ' still time-stamped below.
-                            If (IsDBNull(rowsTE(0).Item("ApprovalStatus")) Or rowsTE(0).Item("ApprovalStatus") =
+                            If (IsDBNull(rowsTE(0).Item("ApprovalStatus")) OrElse rowsTE(0).Item("ApprovalStatus") =
                                 tCONSTANTS.ConstApprovalStatusSubmitPending) Then
                                 rowsTE(0).BeginEdit()
                                 rowsTE(0).Item("ApprovalStatus") = tCONSTANTS.ConstApprovalStatusNotSet
