@@ -253,12 +253,16 @@ Partial Public Class SubmitForm
                         ln_ApprovalStatus = 0
                         ls_SubApp = CStr(Session("gs_UserID"))
                         ll_NotApproved = True
+                    Else
+                        lb_SameEmployee = True
                     End If
                 ElseIf rbApprove.Checked Then
                     'APPROVE
                     If lb_SecurityItemSetting = True Then
                         ln_ApprovalStatus = 2
                         ls_SubApp = CStr(Session("gs_UserID"))
+                    Else
+                        lb_SameEmployee = True
                     End If
                     ls_SubmittedBy = gf_GetBudgetSubmittedID(ls_BudgetID)
                     If gf_BuildListOfUsersForEmailAndNotification(lstr_ListOfUsers, ls_SubmittedBy) Then
@@ -418,7 +422,7 @@ Partial Public Class SubmitForm
             End If
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
