@@ -59,6 +59,8 @@ Partial Public Class SubmitForm
                 End If
                 If Not Row Is Nothing AndAlso Row.Length > 0 Then
                     gp_ProcessWorkFlow(Page, Row(0), "InvReview", Nothing, strUserID)
+                Else
+                    Continue For
                 End If
                 If Not Row Is Nothing AndAlso Row.Length > 0 AndAlso Row(0).Item("ApprovalStatus") Is DBNull.Value Then
                     Row(0).Item("ApprovalStatus") = 0
@@ -168,7 +170,7 @@ Partial Public Class SubmitForm
                                 AppRejID = EmpManagerID
                             ElseIf (Row(0).Item("ApprovalStatus") = 1) Then
                                 'set pending status
-                                If EmpManagerID.Trim <> Row(0).Item("ApprovedBy") Then
+                                If (EmpManagerID & "").Trim <> Row(0).Item("ApprovedBy") Then
                                     Row(0).Item("SubmittedBy") = Session("gs_UserID")
                                     Row(0).Item("ApprovalStatus") = 3
                                 End If
@@ -188,12 +190,6 @@ Partial Public Class SubmitForm
                             End If
                         End If
 
-                        ' Email Notification action
-                        If gf_BuildListOfUsersForEmailAndNotification(strUserID, EmpManagerID) Then
-                            sNotificationType = "Submit Invoice"
-                        Else
-                            sNotificationType = ""
-                        End If
                     End If
 
                 End If
@@ -217,6 +213,7 @@ Partial Public Class SubmitForm
             End If
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
 
     End Sub
