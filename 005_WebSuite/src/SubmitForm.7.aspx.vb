@@ -227,7 +227,7 @@ Partial Public Class SubmitForm
                          "UPDATE BUDGET SET ApprovalStatus= 4, " &
                          "ApprovedBy='" & Session("gs_UserID") & "' WHERE (ApprovalStatus = 1" &
                           " OR ApprovalStatus = 3)" &
-                         " AND BudgetID = '" & fp_SqlText(Request.Params("LinkedRecordID")) & "';")
+                         " AND BudgetID = '" & fp_SqlText(Request.Params("PLinkedRecordID")) & "';")
 
                         gf_WriteToWorkFlow(Request.Params("PLinkedRecordID"),
                          gEnumEntryType.Budget,
@@ -244,7 +244,7 @@ Partial Public Class SubmitForm
                              "UPDATE BUDGET SET ApprovalStatus= 4, " &
                              "ApprovedBy='" & Session("gs_UserID") & "' WHERE (ApprovalStatus = 1" &
                               " OR ApprovalStatus = 3)" &
-                             " AND BudgetID = '" & fp_SqlText(Request.Params("LinkedRecordID")) & "';")
+                             " AND BudgetID = '" & fp_SqlText(Request.Params("PLinkedRecordID")) & "';")
 
                             gf_WriteToWorkFlow(Request.Params("PLinkedRecordID"),
                              gEnumEntryType.Estimate,
