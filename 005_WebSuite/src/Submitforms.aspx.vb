@@ -149,6 +149,7 @@ Partial Public Class SubmitForm
             End If
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         Finally
         End Try
     End Sub
