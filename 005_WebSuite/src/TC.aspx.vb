@@ -110,6 +110,7 @@ Partial Public Class TC1_AJAX
 
 #Region "Quick Entry Add"
     Private Sub btnQEAdd_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnQEAdd.Click
+        Dim lb_NewEntry As Boolean = False
         Try
 
             ' The memo is cleared so a quick entry does not inherit text from an earlier full
@@ -151,6 +152,7 @@ Partial Public Class TC1_AJAX
                 ' A new entry gets its GUID before saving, and the ID is cleared again after the
                 ' refresh.
                 Me.txtQETEID.Value = System.Guid.NewGuid().ToString
+                lb_NewEntry = True
                 Me.txtaHours.Text = Me.txtQEAHrs.Text
                 Me.txtTEHours.Text = Me.txtQEAHrs.Text
                 'Billable flag 
@@ -169,7 +171,11 @@ Partial Public Class TC1_AJAX
             Me.txtQEAHrs.Text = ""
             Me.chkQEApprove.Checked = False
         Catch ex As Exception
-
+            If lb_NewEntry Then
+                Me.txtQETEID.Value = ""
+            End If
+            gp_LogExceptionHandler(ex, False, "")
+            Alert.Show(ex.Message, "", False, "", Page.Title)
         End Try
 
     End Sub
