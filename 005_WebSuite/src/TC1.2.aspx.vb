@@ -155,9 +155,11 @@ Partial Class TC1_AJAX
         ' One flag per custom field, in order: slot 0 is C1 and slot 5 is C6. Only the exact value
         ' "Cn-No" lets the activity value overwrite a text field; anything else keeps what the
         ' user typed. Example: C1-No|C2-Yes|C3-No|C4-No|C5-No|C6-No refills fields 1, 3, 4, 5 and
-        ' 6 and keeps field 2. An empty value splits into a single empty slot, so reaching slot 1
-        ' throws and the Catch below ends the handler.
+        ' 6 and keeps field 2. An empty value, as the page starts before its first save, counts
+        ' as no manual change (the value a save resets to); other missing slots keep the user's text.
+        If strManualCustomChange = "" Then strManualCustomChange = "C1-No|C2-No|C3-No|C4-No|C5-No|C6-No"
         Dim l_ArrayManualCustomChange As String() = strManualCustomChange.Split("|")
+        If l_ArrayManualCustomChange.Length < 6 Then ReDim Preserve l_ArrayManualCustomChange(5)
 
 
         'Get activities based on activityid as BGV may not be use so
@@ -185,25 +187,25 @@ Partial Class TC1_AJAX
                     Case "Numeric"
                         If txtOther1.Text <> "" Then
                             If Not IsNumeric(txtOther1.Text) Then
-                                txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other1") & "", "")
+                                txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other1") & "", "")
                             End If
                         Else
-                            txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other1") & "", "")
+                            txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other1") & "", "")
                         End If
                     ' Date follows the Numeric rule, with IsDate as the test.
                     Case "Date"
                         If txtOther1.Text <> "" Then
                             If Not IsDate(txtOther1.Text) Then
-                                txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other1") & "", "")
+                                txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other1") & "", "")
                             End If
                         Else
-                            txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other1") & "", "")
+                            txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other1") & "", "")
                         End If
                     ' Currency is replaced on every activity change, whatever the box holds and
                     ' regardless of the manual-change flag. The box is cleared when CustomLabel
                     ' does not list the field as Currency.
                     Case "Currency"
-                        txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")).ToString() = "Currency", l_dr_Activity("Other1") & "", "")
+                        txtOther1.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other1'", HttpContext.Current.Session("cnGlobal")) & "" = "Currency", l_dr_Activity("Other1") & "", "")
                 End Select
 
                 ' Other2 to Other6 repeat these rules, each reading its own session type, flag
@@ -216,21 +218,21 @@ Partial Class TC1_AJAX
                     Case "Numeric"
                         If txtOther2.Text <> "" Then
                             If Not IsNumeric(txtOther2.Text) Then
-                                txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other2") & "", "")
+                                txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other2") & "", "")
                             End If
                         Else
-                            txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other2") & "", "")
+                            txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other2") & "", "")
                         End If
                     Case "Date"
                         If txtOther2.Text <> "" Then
                             If Not IsDate(txtOther2.Text) Then
-                                txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other2") & "", "")
+                                txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other2") & "", "")
                             End If
                         Else
-                            txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other2") & "", "")
+                            txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other2") & "", "")
                         End If
                     Case "Currency"
-                        txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")).ToString() = "Currency", l_dr_Activity("Other2") & "", "")
+                        txtOther2.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other2'", HttpContext.Current.Session("cnGlobal")) & "" = "Currency", l_dr_Activity("Other2") & "", "")
                 End Select
 
                 Select Case Session("Other3TypeAct")
@@ -241,21 +243,21 @@ Partial Class TC1_AJAX
                     Case "Numeric"
                         If txtOther3.Text <> "" Then
                             If Not IsNumeric(txtOther3.Text) Then
-                                txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other3") & "", "")
+                                txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other3") & "", "")
                             End If
                         Else
-                            txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other3") & "", "")
+                            txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other3") & "", "")
                         End If
                     Case "Date"
                         If txtOther3.Text <> "" Then
                             If Not IsDate(txtOther3.Text) Then
-                                txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other3") & "", "")
+                                txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other3") & "", "")
                             End If
                         Else
-                            txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other3") & "", "")
+                            txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other3") & "", "")
                         End If
                     Case "Currency"
-                        txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")).ToString() = "Currency", l_dr_Activity("Other3") & "", "")
+                        txtOther3.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other3'", HttpContext.Current.Session("cnGlobal")) & "" = "Currency", l_dr_Activity("Other3") & "", "")
                 End Select
 
                 Select Case Session("Other4TypeAct")
@@ -266,21 +268,21 @@ Partial Class TC1_AJAX
                     Case "Numeric"
                         If txtOther4.Text <> "" Then
                             If Not IsNumeric(txtOther4.Text) Then
-                                txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other4") & "", "")
+                                txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other4") & "", "")
                             End If
                         Else
-                            txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other4") & "", "")
+                            txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other4") & "", "")
                         End If
                     Case "Date"
                         If txtOther4.Text <> "" Then
                             If Not IsDate(txtOther4.Text) Then
-                                txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other4") & "", "")
+                                txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other4") & "", "")
                             End If
                         Else
-                            txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other4") & "", "")
+                            txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other4") & "", "")
                         End If
                     Case "Currency"
-                        txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")).ToString() = "Currency", l_dr_Activity("Other4") & "", "")
+                        txtOther4.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other4'", HttpContext.Current.Session("cnGlobal")) & "" = "Currency", l_dr_Activity("Other4") & "", "")
                 End Select
                 Select Case Session("Other5TypeAct")
                     Case "String", "Text", ""
@@ -290,21 +292,21 @@ Partial Class TC1_AJAX
                     Case "Numeric"
                         If txtOther5.Text <> "" Then
                             If Not IsNumeric(txtOther5.Text) Then
-                                txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other5") & "", "")
+                                txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other5") & "", "")
                             End If
                         Else
-                            txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other5") & "", "")
+                            txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other5") & "", "")
                         End If
                     Case "Date"
                         If txtOther5.Text <> "" Then
                             If Not IsDate(txtOther5.Text) Then
-                                txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other5") & "", "")
+                                txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other5") & "", "")
                             End If
                         Else
-                            txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other5") & "", "")
+                            txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other5") & "", "")
                         End If
                     Case "Currency"
-                        txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")).ToString() = "Currency", l_dr_Activity("Other5") & "", "")
+                        txtOther5.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other5'", HttpContext.Current.Session("cnGlobal")) & "" = "Currency", l_dr_Activity("Other5") & "", "")
                 End Select
                 Select Case Session("Other6TypeAct")
                     Case "String", "Text", ""
@@ -314,21 +316,21 @@ Partial Class TC1_AJAX
                     Case "Numeric"
                         If txtOther6.Text <> "" Then
                             If Not IsNumeric(txtOther6.Text) Then
-                                txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other6") & "", "")
+                                txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other6") & "", "")
                             End If
                         Else
-                            txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")).ToString() = "Numeric", l_dr_Activity("Other6") & "", "")
+                            txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")) & "" = "Numeric", l_dr_Activity("Other6") & "", "")
                         End If
                     Case "Date"
                         If txtOther6.Text <> "" Then
                             If Not IsDate(txtOther6.Text) Then
-                                txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other6") & "", "")
+                                txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other6") & "", "")
                             End If
                         Else
-                            txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")).ToString() = "Date", l_dr_Activity("Other6") & "", "")
+                            txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")) & "" = "Date", l_dr_Activity("Other6") & "", "")
                         End If
                     Case "Currency"
-                        txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")).ToString() = "Currency", l_dr_Activity("Other6") & "", "")
+                        txtOther6.Text = IIf(gf_ExecuteQueryScalar("SELECT cFieldType FROM CustomLabel WHERE cTablename='Activity Code' AND cFieldName='Other6'", HttpContext.Current.Session("cnGlobal")) & "" = "Currency", l_dr_Activity("Other6") & "", "")
                 End Select
             End If
 
