@@ -358,8 +358,8 @@ Partial Public Class TC1_AJAX
 
                                     ' A True result marks the row as outside the project
                                     ' start-date rule, and the row is not added. The test uses the
-                                    ' source row's project and ldt_Closingdate.
-                                    If Me.ViewState("ALLOW_ENTRY_ON_AND_AFTER_PSD") = True AndAlso mdlGProc.gf_AllowTimeExpAfterProjectStartDate(gridTE.Items(ln_ItemCount).Cells(5).Text.Trim, ldt_Closingdate) Then
+                                    ' source row's project and the copy's date.
+                                    If Me.ViewState("ALLOW_ENTRY_ON_AND_AFTER_PSD") = True AndAlso mdlGProc.gf_AllowTimeExpAfterProjectStartDate(gridTE.Items(ln_ItemCount).Cells(5).Text.Trim, CDate(lrow_Pasterow.Item("TEDate"))) Then
                                         lb_PrevProjectStartDate = True
                                     Else
                                         If lb_pastespecialProjOK = True Then
@@ -470,6 +470,10 @@ Partial Public Class TC1_AJAX
                                             ' copy is kept only if it is the user's own entry or
                                             ' its project is one of the user's.
                                             If Session("gi_TEAllow_RUD_ProjMgrOnly") <> True OrElse lrow_Pasterow.Item("EmployeeID") = Session("gs_UserID").ToString OrElse ldt_ActiveProject.Select("ProjectID='" & Replace(lrow_Pasterow.Item("ProjectID").ToString, "'", "''") & "'").Length <> 0 Then
+                                                If ln_PasteCount >= 30 Then
+                                                    ln_PasteCount += 1
+                                                    Exit For
+                                                End If
                                                 fdt_PasteTC.Rows.Add(lrow_Pasterow)
                                                 ' ls_PasteArray is Nothing until the first ReDim, so
                                                 ' BinarySearch runs only once the array holds an
@@ -489,11 +493,9 @@ Partial Public Class TC1_AJAX
                                                 If (cmbViewBy.SelectedIndex = 1 Or lb_pastespecialProjOK = True) And lb_PasteFromReporting Then
                                                     Exit For
                                                 Else
-                                                    ' The count is tested after the add, so the loop
-                                                    ' stops once the 31st copy is added. Exit For leaves
-                                                    ' only the grid loop, so each later group member
-                                                    ' still gets one copy before this test stops it
-                                                    ' again.
+                                                    ' A 31st copy is not added (tested before the add).
+                                                    ' Exit For leaves the grid loop, and the member loop
+                                                    ' then ends too.
                                                     If ln_PasteCount > 30 Then
                                                         Exit For
                                                     End If
@@ -504,6 +506,9 @@ Partial Public Class TC1_AJAX
                                     End If
                                 End If
                             Next ln_ItemCount
+                            If ln_PasteCount > 30 Then
+                                Exit While
+                            End If
                         End While
                         Exit Try
                     Catch ex As Exception
@@ -688,7 +693,7 @@ Partial Public Class TC1_AJAX
                                 End If
                             End If
 
-                            If Me.ViewState("ALLOW_ENTRY_ON_AND_AFTER_PSD") = True AndAlso mdlGProc.gf_AllowTimeExpAfterProjectStartDate(gridTE.Items(ln_ItemCount).Cells(5).Text.Trim, ldt_Closingdate) Then
+                            If Me.ViewState("ALLOW_ENTRY_ON_AND_AFTER_PSD") = True AndAlso mdlGProc.gf_AllowTimeExpAfterProjectStartDate(gridTE.Items(ln_ItemCount).Cells(5).Text.Trim, CDate(lrow_Pasterow.Item("TEDate"))) Then
                                 lb_PrevProjectStartDate = True
                                 Continue For
                             End If
@@ -753,7 +758,7 @@ Partial Public Class TC1_AJAX
                             End If
                         End If
 
-                        ls_SaveProjRs = gf_ExecuteQueryScalar("select MAX(TEMemoRequired) from project where ProjectID='" & Replace(gridTE.Items(ln_ItemCount).Cells(5).Text.Trim, "'", "''") & "'", CType(Session("CnGlobal"), OleDb.OleDbConnection))
+                        ls_SaveProjRs = gf_ExecuteQueryScalar("select MAX(TEMemoRequired) from project where ProjectID='" & Replace(lrow_Pasterow.Item("ProjectID").ToString, "'", "''") & "'", CType(Session("CnGlobal"), OleDb.OleDbConnection))
                         If ls_SaveProjRs <> "0" Then
                             If lrow_Pasterow.Item("TEmemo") & "" = "" Then
                                 Alert.Show("Memo is requried field, Incomplete Entry", "", False, "", Page.Title)
@@ -771,6 +776,10 @@ Partial Public Class TC1_AJAX
                             lrow_Pasterow.Item("VendorBillID") = DBNull.Value
 
                             If Session("gi_TEAllow_RUD_ProjMgrOnly") <> True OrElse lrow_Pasterow.Item("EmployeeID") = Session("gs_UserID").ToString OrElse ldt_ActiveProject.Select("ProjectID='" & Replace(lrow_Pasterow.Item("ProjectID").ToString, "'", "''") & "'").Length <> 0 Then
+                                If ln_PasteCount >= 30 Then
+                                    ln_PasteCount += 1
+                                    Exit For
+                                End If
                                 fdt_PasteTC.Rows.Add(lrow_Pasterow)
                                 If ll_Count > 0 Then
                                     If Array.BinarySearch(ls_PasteArray, lrow_Pasterow.Item("ProjectID")) < 0 Then
@@ -816,7 +825,7 @@ Partial Public Class TC1_AJAX
                 Alert.Show("Your settings prevent you from entering a date before " & Session("gs_Project_CusLabels_0") & " start date.", "", False, "", Page.Title)
             End If
 
-            ' Reached only after a 31st copy was added, and that copy is saved with the rest.
+            ' Reached once a 31st copy qualifies; that copy is not saved.
             If ln_PasteCount > 30 Then
                 Alert.Show("Only 30 items can be pasted at a time,other entries were skipped.", "", False, "", Page.Title)
             End If
