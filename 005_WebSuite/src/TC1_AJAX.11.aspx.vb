@@ -151,7 +151,7 @@ Partial Public Class TC1_AJAX
             Session.Remove("DATE_ENT_OLDER")
             Session.Remove("DATE_ENT_GREATER")
             Session.Remove("SHOW_START_STOP")
-            Session.Remove("gi_allow_RUD_EmpMNGR")
+            Session.Remove("gi_TEAllow_RUD_EmpMNGR")
             Session.Remove("gi_TEAllow_OT")
             Session.Remove("giAllowEditSubmittedTE")
         End If
