@@ -44,14 +44,14 @@ Partial Public Class TC1_AJAX
         ls_SQL = "SELECT StandardHours FROM Employee WHERE EmployeeID = '" & ls_EmployeeID & "';"
         ls_Sum = gf_ExecuteQueryScalar(ls_SQL, Session("cnGlobal"))
         If ls_Sum = "" Then ls_Sum = "0"
-        ' CInt rounds halves to even, so 37.5 becomes 38 and 7.5 becomes 8.
-        lf_StandardHours = CInt(ls_Sum)
+        ' CSng keeps the fractional part, so 37.5 stays 37.5 and 7.5 stays 7.5.
+        lf_StandardHours = CSng(ls_Sum)
 
         If CBool(ls_Results) = True Then
             ls_SQL = "SELECT StandardDayHours FROM Employee WHERE EmployeeID = '" & ls_EmployeeID & "';"
             ls_Sum = gf_ExecuteQueryScalar(ls_SQL, Session("cnGlobal"))
             If ls_Sum = "" Then ls_Sum = "0"
-            lf_StandardDayHours = CInt(ls_Sum)
+            lf_StandardDayHours = CSng(ls_Sum)
 
 
             If lf_StandardDayHours > 0 Then
