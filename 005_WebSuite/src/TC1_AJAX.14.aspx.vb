@@ -267,7 +267,7 @@ Partial Class TC1_AJAX
             ' When security is on and staff may not approve their own time, approval on a new
             ' entry for the logged-in user is unchecked and locked.
             If Session("gb_SecurityOn") = True Then
-                If txtEmpProj.Text.ToUpper = Session("gs_UserID").ToString.ToUpper And Session("gi_TEAllowApproveOwnTime") = False Then
+                If ls_EmpID.ToUpper = Session("gs_UserID").ToString.ToUpper And Session("gi_TEAllowApproveOwnTime") = False Then
                     chkApproved.Checked = False
                     chkApproved.Enabled = False
                 End If
