@@ -223,7 +223,12 @@ Partial Public Class TC1_AJAX
         End If
 
         If txtaHours.Text.Trim <> "" Then
-            ' This is an implicit String-to-Double conversion, so non-numeric text throws here.
+            ' Non-numeric text is rejected before any update is attempted; the rest converts as
+            ' before.
+            If Not IsNumeric(txtaHours.Text.Trim) Then
+                Alert.Show("Please enter a valid number in the hours field.", "", False, "", Me.Page.Title)
+                Exit Sub
+            End If
             ldbl_ahours = txtaHours.Text.Trim
         End If
 
