@@ -263,6 +263,9 @@ Partial Public Class TC1_AJAX
                 'If user did not set both Date From and Date To, then copy creatDate to both.
                 If txtDateFrom.Text = String.Empty Then txtDateFrom.Text = Date.Now.ToShortDateString
                 If txtDateTo.Text = String.Empty Then txtDateTo.Text = Date.Now.ToShortDateString
+                ' Past the dates, a failing step of the first load is logged (below), and the load
+                ' goes on with the next step.
+                On Error GoTo lbl_LoadError
 
                 lnkCancelAll.Enabled = True
                 lnkDelete.Enabled = True
@@ -310,7 +313,7 @@ Partial Public Class TC1_AJAX
                     Session("ShowSubmittedProjectID") = ""
                 End If
                 ' Links from invoice details always open in project view.
-                If Me.Page.Request.UrlReferrer.ToString.Contains("InvoiceDetails.aspx") Then
+                If Me.Page.Request.UrlReferrer IsNot Nothing AndAlso Me.Page.Request.UrlReferrer.ToString.Contains("InvoiceDetails.aspx") Then
                     Session("CalledFromInvoiceDetails") = True
                     cmbViewBy.SelectedIndex = 1
                 Else
@@ -410,6 +413,10 @@ Partial Public Class TC1_AJAX
             End If
             'End Reminder's Logic-------------------------
         End If
+        Exit Sub
+lbl_LoadError:
+        gp_LogExceptionHandler(Err.GetException(), False, "")
+        Resume Next
     End Sub
     ''' <summary>
     ''' An AP link takes precedence over the billed state. A billed entry without billed-edit rights
