@@ -197,12 +197,12 @@ Partial Public Class TC1_AJAX
                         lrows(0).Item("ApprovalStatus") = 1
                         lrows(0).Item("ApprovedBy") = ls_ApprID
                     End If
+                    'log the last updated date
+                    lrows(0).Item("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
+                    lrows(0).EndEdit()
+                Else
+                    ls_ConfirmMessage = "Some of the Entries were skipped because they were already Approved"
                 End If
-                'log the last updated date
-                lrows(0).Item("LastUpdated") = TimeZone.CurrentTimeZone.ToUniversalTime(Now)
-                lrows(0).EndEdit()
-            Else
-                ls_ConfirmMessage = "Some of the Entries were skipped because they were already Approved"
             End If
             lalist(li_alistindex) = ls_ApprID
             li_alistindex = li_alistindex + 1
