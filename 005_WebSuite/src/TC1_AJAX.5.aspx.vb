@@ -22,6 +22,7 @@ Partial Public Class TC1_AJAX
         Session("TcSVProjectTableAJAX") = Nothing
         Session("TcSVActivityTableAJAX") = Nothing
         Session("TcSVProjectNameTableAJAX") = Nothing
+        Session("TcSVIncomeExpenseAccountTableAJAX") = Nothing
 
         obj_GetDataTable.CurrentEmployeeID = Session("TCSV_CurrentEmployeeID")
         obj_GetDataTable.CurrentProjectID = Session("TCSV_CurrentProjectID")
@@ -178,7 +179,7 @@ Partial Public Class TC1_AJAX
                     ' The ID is the text before the first "|. ". Text without the separator is
                     ' taken whole as the ID. An empty box leaves the session ID unchanged.
                     If sSelText.IndexOf("|. ") <> -1 Then
-                        Session("TCSV_CurrentProjectID") = sSelText.Substring(0, sSelText.IndexOf("|. "))
+                        Session("TCSV_CurrentProjectID") = sSelText.Substring(0, sSelText.IndexOf("|. ")).TrimEnd()
                     Else
                         Session("TCSV_CurrentProjectID") = sSelText
                     End If
@@ -202,7 +203,7 @@ Partial Public Class TC1_AJAX
                 If txtEmpProj.Text <> "" Then
                     sSelText = txtEmpProj.Text
                     If sSelText.IndexOf("|. ") <> -1 Then
-                        Session("TCSV_CurrentProjectID") = sSelText.Substring(0, sSelText.IndexOf("|. "))
+                        Session("TCSV_CurrentProjectID") = sSelText.Substring(0, sSelText.IndexOf("|. ")).TrimEnd()
                     Else
                         Session("TCSV_CurrentProjectID") = sSelText
                     End If
