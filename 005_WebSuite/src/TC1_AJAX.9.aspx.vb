@@ -298,7 +298,7 @@ Partial Public Class TC1_AJAX
 
 
             Else
-                CmdStr = "SELECT COUNT(TEID) FROM TimeEntry WHERE TEID = {" & TEIDval & "} " & _
+                CmdStr = "SELECT COUNT(TEID) FROM TimeEntry WHERE TEID = {guid {" & TEIDval & "}} " & _
                           " AND VendorBillID IS NOT NULL;  "
             End If
 
@@ -313,7 +313,7 @@ Partial Public Class TC1_AJAX
                 imgVB.ImageUrl = "~/Theme/CustomImages/VendorBills.PNG"
                 ' The text is JavaScript-encoded before it is placed inside the inline script
                 ' string.
-                imgVB.Attributes.Add("onClick", "javascript:var Nwnd= window.open('../VendorBills/frmVendorBills.aspx?teVendorID=" & System.Web.HttpUtility.JavaScriptStringEncode(Me.txtEmpProj.Text) & "VBcaldFrm=TEEL');" & "Nwnd.focus();")
+                imgVB.Attributes.Add("onClick", "javascript:var Nwnd= window.open('../VendorBills/frmVendorBills.aspx?teVendorID=" & System.Web.HttpUtility.JavaScriptStringEncode(Me.txtEmpProj.Text) & "&VBcaldFrm=TEEL');" & "Nwnd.focus();")
             Else
                 imgVB.ImageUrl = ""
                 imgVB.Attributes.Remove("onclick")
