@@ -26,7 +26,7 @@ Partial Public Class TC1_AJAX
 
         ' For non-supervisors without rights over other users' entries, the user's own ID is
         ' forced into the employee box and that box is made read-only.
-        If Session("gs_UserID") <> "" And Not (Session("gs_UserID").ToString.ToUpper = "SUPERVISOR") Then
+        If Session("gs_UserID") <> "" AndAlso Not (Session("gs_UserID").ToString.ToUpper = "SUPERVISOR") Then
             If Session("giTERUDNUrTEs") = False Then
                 If Session("gi_TEAllow_RUD_EmpMNGR") = True Then
 
@@ -56,6 +56,32 @@ Partial Public Class TC1_AJAX
                 If Session("UseProjectCtrl") = True Then
                     fp_txtEmpProjTextChange(txtEmpProj)
                 End If
+            End If
+        End If
+
+        If _RequestingControl IsNot Nothing Then
+            ' The ID is compared in upper case, so either casing of the cancel-all controls clears
+            ' the entry fields before the lookups and edit rights below are built from them.
+            If _RequestingControl.ID.ToString.ToUpper() = "CMDCANCELALL" Or _RequestingControl.ID.ToString.ToUpper() = "LNKCANCELALL" Then
+                ' Cancel-all returns the form to a new entry and clears the current entry ID.
+                Session("NewEntry") = True
+                txtQETEID.Value = String.Empty
+
+                If cmbViewBy.SelectedIndex = 0 Or cmbViewBy.SelectedIndex = 2 Then
+                    txtProjectName.Text = String.Empty
+                    txtEmpProj2.Text = String.Empty
+                Else
+                    txtEmpProj2.Text = String.Empty
+                End If
+
+                txtTEBillRate.Text = String.Empty
+                txtTECostRate.Text = String.Empty
+                txtTEDescription.Text = String.Empty
+                txtTEMemo.Text = String.Empty
+                txtTETax1.Text = String.Empty
+                txtTETax2.Text = String.Empty
+                txtTETax3.Text = String.Empty
+                txtActivity.Text = String.Empty
             End If
         End If
 
@@ -151,30 +177,11 @@ Partial Public Class TC1_AJAX
         End If
 
         If _RequestingControl IsNot Nothing Then
-            ' The ID is compared in upper case, so either casing of the cancel-all controls clears
-            ' the entry fields.
+            ' The ID is compared in upper case, so either casing of the cancel-all controls hides
+            ' the start and stop labels.
             If _RequestingControl.ID.ToString.ToUpper() = "CMDCANCELALL" Or _RequestingControl.ID.ToString.ToUpper() = "LNKCANCELALL" Then
                 SetVisibilityCssStyle(Label1, False)
                 SetVisibilityCssStyle(Label2, False)
-                ' Cancel-all returns the form to a new entry and clears the current entry ID.
-                Session("NewEntry") = True
-                txtQETEID.Value = String.Empty
-
-                If cmbViewBy.SelectedIndex = 0 Or cmbViewBy.SelectedIndex = 2 Then
-                    txtProjectName.Text = String.Empty
-                    txtEmpProj2.Text = String.Empty
-                Else
-                    txtEmpProj2.Text = String.Empty
-                End If
-
-                txtTEBillRate.Text = String.Empty
-                txtTECostRate.Text = String.Empty
-                txtTEDescription.Text = String.Empty
-                txtTEMemo.Text = String.Empty
-                txtTETax1.Text = String.Empty
-                txtTETax2.Text = String.Empty
-                txtTETax3.Text = String.Empty
-                txtActivity.Text = String.Empty
             End If
         End If
 
