@@ -215,6 +215,7 @@ Partial Public Class APWriteChecks
             ' At most two characters after the separator are kept. Further digits are dropped, not
             ' rounded.
             Cents = Left(Mid(MyNumber, DecimalPlace + 1), 2)
+            If Len(Cents) = 1 Then Cents = Cents & "0"
             MyNumber = Trim(Left(MyNumber, DecimalPlace - 1))
         End If
 
