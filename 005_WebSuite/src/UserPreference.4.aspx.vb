@@ -230,7 +230,7 @@ Partial Public Class UserPreference
         ' An empty result means success; any other text is the failure reason shown to the
         ' user.
         If fResult <> [String].Empty Then
-            Page.ClientScript.RegisterStartupScript(GetType(UserPreference), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Page.Title & "','Connection failed : " & fResult & "'); </script>")
+            Page.ClientScript.RegisterStartupScript(GetType(UserPreference), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Page.Title & "','Connection failed : " & HttpUtility.JavaScriptStringEncode(fResult) & "'); </script>")
         Else
             Page.ClientScript.RegisterStartupScript(GetType(UserPreference), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Page.Title & "',' Connection was successfully established with the exchange server.'); </script>")
         End If
@@ -271,6 +271,9 @@ Partial Public Class UserPreference
                 End While
             End If
         Catch ex As Exception
+        Finally
+            If drSource IsNot Nothing Then drSource.Close()
+            If CmSource IsNot Nothing Then CmSource.Dispose()
         End Try
 
     End Sub
