@@ -11,7 +11,7 @@ Partial Public Class UserPreference
             ' The string result is converted implicitly to Boolean: "0" gives False and "1" gives
             ' True. Text that is neither a number nor "True" or "False" throws and lands in the
             ' Catch.
-            chkUseSSL.Checked = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EMAIL_USESSL", "0", True, UCase(Session("gs_UserID")), True)
+            chkUseSSL.Checked = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EMAIL_USESSL", "1", True, UCase(Session("gs_UserID")), True)
             ' The user ID is upper-cased on every lookup, so settings are keyed by the upper-case
             ' ID.
             txtOutGoingMailServer.Text = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EMAIL_SMTPSERVERADDRESS", "", True, UCase(Session("gs_UserID")), True)
