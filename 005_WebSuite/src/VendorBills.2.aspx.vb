@@ -25,6 +25,7 @@ Partial Public Class frmVendorBills
             Return lp_getBillableStatus
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Throw
         End Try
     End Function
 
