@@ -253,7 +253,7 @@ Partial Class frmVendorBills
 
                         If Not ls_Guid = "" Then
                             If Session("giVB_AllowUpdate") = False Then
-                                Page.ClientScript.RegisterClientScriptBlock(GetType(frmVendorBills), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('Vendor Bill','You don't have permission to Update Record, Please contact your System Administrator.'); </script>")
+                                Page.ClientScript.RegisterClientScriptBlock(GetType(frmVendorBills), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('Vendor Bill','You don\'t have permission to Update Record, Please contact your System Administrator.'); </script>")
                                 Exit Sub
                             Else
                                 lrsDelete = gf_ExecuteQuery(Session("CnGlobal"), ls_DeleteLog)
@@ -306,7 +306,7 @@ Partial Class frmVendorBills
                             ' check, so a user without update rights can still convert a line
                             ' while adding a bill.
                             If Session("giVB_AllowUpdate") = False AndAlso Not Session("NewMode") = True Then
-                                Page.ClientScript.RegisterClientScriptBlock(GetType(frmVendorBills), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('Vendor Bill','You don't have permission to Update Record, Please contact your System Administrator.'); </script>")
+                                Page.ClientScript.RegisterClientScriptBlock(GetType(frmVendorBills), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('Vendor Bill','You don\'t have permission to Update Record, Please contact your System Administrator.'); </script>")
                                 Exit Sub
                             Else
                                 lrsDelete = gf_ExecuteQuery(Session("CnGlobal"), ls_DeleteLog)
