@@ -238,6 +238,10 @@ Public Class VendorBatchChange
                         ls_Sql.Append("'" & gridEmployee.Items(li_i).Cells(1).Text.Trim.Replace("'", "''") & "'" & ",")
                     End If
                 Next
+                If ls_Sql.ToString.EndsWith("(") Then
+                    Alert.Show("Please select " & Session("VNDRCustonLabel") & "(s) to be changed", "", False, "", Me.Page.Title)
+                    Exit Sub
+                End If
                 ls_SqlSELECT = ls_Sql.ToString.Substring(0, ls_Sql.ToString.Length - 1) & ")"
             Else
                 ls_Sql.Append("SELECT EmployeeGroupDetail.EmployeeID")
