@@ -44,7 +44,7 @@ Partial Public Class TC1_AJAX
       iRecordCount = 0
 
       objdsTemp = New DataSet
-      sSQLstring = "Select * from TimeEntry "
+      sSQLstring = "Select TimeEntry.* from TimeEntry "
       ' Project is joined only when updates are limited to project managers. The filter strings
       ' appended next apply to this result.
       If CBool(Session("gi_TEAllow_RUD_ProjMgrOnly")) Then ' Update,Delete by Proj Mgr
@@ -137,12 +137,8 @@ Partial Public Class TC1_AJAX
 
             '4. Check TE Approval status
             If Session("giAllowEditSubmittedTE") = False Then
-              If rowTemp(0).Item("ApprovalStatus") & "" <> "1" Then
-                ' Not Approved TE then do not allow the TE to be edited
-                Continue For
-              End If
-              If rowTemp(0).Item("ApprovalStatus") & "" <> "3" Then
-                ' Not Payroll Rejected TE then do not allow the TE to be edited
+              If rowTemp(0).Item("ApprovalStatus") & "" = "1" OrElse rowTemp(0).Item("ApprovalStatus") & "" = "3" Then
+                ' Submitted or resubmitted TE (pending approval) then do not allow the TE to be edited
                 Continue For
               End If
             End If
