@@ -50,6 +50,7 @@ Partial Public Class APWriteChecks
                     End If
                 End If
             Next
+            If lsWhereAP = "" Then lsWhereAP = "(1=0"
             lsWhereAP = lsWhereAP & ")"
             ldCheckTotal = gf_ExecuteQueryScalar("SELECT SUM(CreditAmount)" & _
                                           " FROM APTransactionDetails" & _
@@ -76,6 +77,8 @@ Partial Public Class APWriteChecks
                     End If
                 End If
             Next
+            If lsWhereApTransID = "" Then lsWhereApTransID = "(1=0"
+            If lsWhereADTransID = "" Then lsWhereADTransID = "(1=0"
             lsWhereApTransID = lsWhereApTransID & " )"
             lsWhereADTransID = lsWhereADTransID & " )"
             lsNumberFormat = CStr(Session("NumberFormat")).Replace(",", ".")
