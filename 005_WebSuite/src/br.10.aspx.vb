@@ -374,6 +374,7 @@ Partial Public Class br
 
 
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
 
     End Sub
