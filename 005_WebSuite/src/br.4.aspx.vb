@@ -169,8 +169,9 @@ Partial Public Class br
                         da = New OleDb.OleDbDataAdapter(strSQL, CType(Session("cnGlobal"), OleDb.OleDbConnection))
 
                         Dim dcb As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(da)
-                        ' ds lives across the loop, so "BillSched" keeps the rows loaded for
-                        ' earlier ticked rows. The bill number is taken from its last row.
+                        ' ds lives across the loop, so "BillSched" is cleared first and holds
+                        ' only this row's detail. The bill number is taken from its last row.
+                        If Not ds.Tables("BillSched") Is Nothing Then ds.Tables("BillSched").Clear()
                         da.Fill(ds, "BillSched")
                         Dim dt As DataTable
                         dt = ds.Tables("BillSched")
@@ -249,7 +250,7 @@ Partial Public Class br
                         ' Only standard-numbered final invoices are collected for
                         ' subUpdateLastInvNum. Custom-numbered ones update Project.InvNum
                         ' further down. Joint rows that share a number each add it again.
-                        If dtProjectSettings1("UseCustomInvNum") <> -1 Then
+                        If dtProjectSettings1("UseCustomInvNum") <> -1 Or fs_Joint(fi_Counter) = "" Then
                             drNew("IsDraft") = 0
                             Dim s As String = fsInvoiceNum
                             Dim newElement As String = CStr(s)
@@ -278,10 +279,10 @@ Partial Public Class br
 
                     ' The applied retainer is the sum of three per-row session values whose
                     ' keys end in the row index, e.g. "fs_Retainer3".
+                    If Session("fs_ClientRetApplied" & fi_Counter) = "" Then Session("fs_ClientRetApplied" & fi_Counter) = "0"
                     drNew("InvRetainerAmtApplied") = CDec(Session("fs_Retainer" & fi_Counter)) + CDec(Session("fs_ClientRetApplied" & fi_Counter)) + CDec(Session("fs_PPRetApplied" & fi_Counter))
 
                     ' Bugzilla 1682: Use the Client Retainer Applied and PP Retainer Applied in the DB
-                    If Session("fs_ClientRetApplied" & fi_Counter) = "" Then Session("fs_ClientRetApplied" & fi_Counter) = "0"
                     drNew("CRA") = CDec(Session("fs_ClientRetApplied" & fi_Counter))
                     drNew("PPRA") = CDec(Session("fs_PPRetApplied" & fi_Counter))
                     fs_RootProject(fi_Counter) = gf_GetGrandParentOfProject(fs_ProjID(fi_Counter)) + ""
@@ -340,7 +341,7 @@ Partial Public Class br
                     drNew("InvoiceDate") = CDate(fs_InvDate(fi_Counter))
                     drNew("ClientID") = fs_ClientID(fi_Counter)
                     If Not Trim(fs_CliConID(fi_Counter)) = "" Then
-                        drNew("CliConID").Value = fs_CliConID(fi_Counter)
+                        drNew("CliConID") = fs_CliConID(fi_Counter)
                     End If
                     drNew("PercentComplete") = CSng(fs_PercentComplete(fi_Counter))
 
@@ -398,6 +399,7 @@ Partial Public Class br
 
                     If Not Err.Number = 0 Then
                         On Error GoTo ProcessBills_Error
+                        dtOrigTran.Rows.Remove(drNew)
                     Else
                         Call WriteToEventLogFile(Session("gs_UserID"), "Billing Review", "Bill", fs_InvNum(fi_Counter))
                         On Error GoTo ProcessBills_Error
@@ -442,7 +444,7 @@ Partial Public Class br
                         ' ((1+old/100)*factor-1)*100. Example: old 10 with factor 1.2 gives
                         ' (1.1*1.2-1)*100 = 32.
                         If Session("RowsWithModifiedExp").ToString.Contains("|" & fs_Row(fi_Counter) & "|") Then
-                            Session("RowsWithModifiedExp").ToString.Replace("|" & fs_Row(fi_Counter) & "|", "")
+                            Session("RowsWithModifiedExp") = Session("RowsWithModifiedExp").ToString.Replace("|" & fs_Row(fi_Counter) & "|", "")
                             lsSQL = "UPDATE ExpenseLog SET ExpenseLog.ELBilled = 'P', ExpenseLog.ELMarkup=(((1+(ExpenseLog.ELMarkup/100)) * " & gf_CleanNumber(CDec(fs_ExpMarkup(fi_Counter))) & ")-1) *100,"
                             lsSQL = lsSQL & "ExpenseLog.TransactionID = '" & fsTransactionID.ToString() & "'"
                             ' Only posted expenses (-1 or 1) still at 'L' in this review
@@ -619,8 +621,8 @@ Partial Public Class br
                             ' Stores the bare counter in Project.InvNum by removing the prefix
                             ' and postfix. Example: prefix "P-", postfix "-X" and number
                             ' "P-17-X" give "17". Replace removes every occurrence, not only
-                            ' the ends. Skipped when fs_SkipCustomInvoiceUpdate is "-1".
-                            If (dtProjectSettings1("UseCustomInvNum") = -1 And fs_SkipCustomInvoiceUpdate(fi_Counter) & "" <> "-1") Then
+                            ' the ends. Skipped when fs_SkipCustomInvoiceUpdate is "-1" or the joint flag is empty.
+                            If (dtProjectSettings1("UseCustomInvNum") = -1 And fs_SkipCustomInvoiceUpdate(fi_Counter) & "" <> "-1" And fs_Joint(fi_Counter) <> "") Then
                                 Dim cusPre As String = dtProjectSettings1("InvPrefix") & ""
                                 Dim cusPost As String = dtProjectSettings1("InvPostFix") & ""
                                 Dim cuInvNumber As String
