@@ -60,7 +60,7 @@ Partial Public Class br
 			Dim ll_HoursWorked As Double = 0
 			Dim lv_Guid As Guid
 			Dim pgObj As Object
-			Dim ll_Value As Long
+			Dim ll_Value As Double
 			Dim ls_LastBillDate As String = CStr(0)
 			Dim dbl_CalcLastBillAmt = 0.0
 			Dim dbl_CalcLastBillPayAmt = 0.0
@@ -242,7 +242,7 @@ Partial Public Class br
 
 			ll_Value = 0
 			ll_Value = gf_ExecuteQueryScalar(ls_SQL, CType(Session("CnGlobal"), OleDbConnection), "Double")
-			ll_Value = CType(FormatNumber(ll_Value, CType(HttpContext.Current.Session("DecimalPlacesForAmounts"), Integer), , , ), Long)
+			ll_Value = CType(FormatNumber(ll_Value, CType(HttpContext.Current.Session("DecimalPlacesForAmounts"), Integer), , , ), Double)
 			dbl_AmtBillableToDate = ll_Value
 
 			ls_SQL = "SELECT SUM(ELChgAmt) AS AmtBillabletoDate "
@@ -330,6 +330,7 @@ Partial Public Class br
 
 					' We know that we have at least one non-numeric character
 					' in the first half of the string.  Find the end of it
+					lngLastLetter = -1
 					For lngLeftSide = ll_HalfLen To 0 Step -1
 						intASCII = Asc(strInv(ll_Loop).Substring(lngLeftSide, 1))
 						If (intASCII < 48) Or (intASCII > 57) Then ' 0 - 9
