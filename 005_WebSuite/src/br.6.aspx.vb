@@ -251,7 +251,8 @@ Partial Public Class br
 
         Dim sSQL As String
         sSQL = "Select UseCustomInvNum, InvPrefix, InvNum, InvPostFix from Project where ProjectID = '" & strProjID.Replace("'", "''") & "'"
-        dr = gf_GetDataTable(CType(Session("cnGlobal"), OleDbConnection), sSQL, 1, 10, CInt(Session("MaximumRecords")), True).Rows(0)
+        Dim dtProj As DataTable = gf_GetDataTable(CType(Session("cnGlobal"), OleDbConnection), sSQL, 1, 10, CInt(Session("MaximumRecords")), True)
+        If dtProj.Rows.Count > 0 Then dr = dtProj.Rows(0) Else dr = Nothing
 
         If Not dr Is Nothing Then
             strPostFix = dr.Item("InvPrefix") & "{" & dr.Item("InvNum") & "}" & dr.Item("InvPostfix")
