@@ -481,8 +481,8 @@ Partial Public Class br
                 'days table
                 'fixed problem #200
                 strSqlString = "SELECT Max(TransactionTable.InvoiceDate) AS TDate, TransactionTable.ProjectID"
-                strSqlString &= " From TransactionTable Where (((TransactionTable.TransactionInvBillAmt) > 0))"
-                strSqlString &= " OR (TransactionTable.InvRetainerAmtApplied > 0)"
+                strSqlString &= " From TransactionTable Where ((((TransactionTable.TransactionInvBillAmt) > 0))"
+                strSqlString &= " OR (TransactionTable.InvRetainerAmtApplied > 0))"
                 strSqlString = strSqlString + " AND (TransactionTable.IsLateFeeInvoice IS NULL OR TransactionTable.IsLateFeeInvoice = 0) "
                 strSqlString = strSqlString + " GROUP BY TransactionTable.ProjectID HAVING (((TransactionTable.ProjectID)='" & Replace(strProjID, "'", "''") & "'));"
                 If Not dsTemp.Tables("Recurring") Is Nothing Then dsTemp.Tables("Recurring").Clear()
@@ -680,7 +680,7 @@ Partial Public Class br
                 End Try
 nextRow:
                 blnContinue = False
-                If fs_ConType(intTempCnt) = "Recurring With Cap" Then
+                If fs_ConType(intTempCnt) = "Recurring With Cap" AndAlso fs_ConAmt(intTempCnt) <> "" Then
                     If CDec(fs_AmtNextDue(intTempCnt)) + CDec(fs_AmtBilled(intTempCnt)) > CDec(fs_ConAmt(intTempCnt)) Then
                         If CDec(fs_AmtBilled(intTempCnt)) >= CDec(fs_ConAmt(intTempCnt)) Then
                             fs_AmtNextDue(intTempCnt) = 0
