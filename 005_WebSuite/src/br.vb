@@ -370,7 +370,7 @@ Partial Public Class br
     End Function
 
     Private Sub fp_RecalRetainerBS(ByVal i As Integer, ByRef bsClientReatinerUSed As Dictionary(Of String, String), ByRef bsPPReatinerUSed As Dictionary(Of String, String), ByRef bsProjectReatinerUSed As Dictionary(Of String, String))
-        ' Any exception ends this update without logging; the balances and dictionaries changed so
+        ' Any exception ends this update and is logged; the balances and dictionaries changed so
         ' far stay as they are.
         Try
             'Calculate the new retainer left
@@ -379,7 +379,7 @@ Partial Public Class br
             Dim decNewParentRetainer As Double
 
             ' Client retainer still available after this row's applied amount is taken out.
-            decNewRetainer = Convert.ToDouble(fs_ClientRetAvail(i)) - Convert.ToDouble(fs_ClientRetApplied(i))
+            decNewRetainer = Convert.ToDouble(fs_ClientRetAvail(i)) - fp_ToDbl(fs_ClientRetApplied(i))
 
             ' A root project keeps its own available retainer unreduced; a subproject takes its
             ' parent's balance less the amount applied from the parent.
@@ -388,7 +388,7 @@ Partial Public Class br
                 decNewParentRetainer = fs_RetAvail(i)
             Else
                 'Taking the parent's PROJECT's available and adjust it
-                decNewParentRetainer = Convert.ToDouble(fs_ParentProjectRetAvail(i)) - Convert.ToDouble(fs_PPRetApplied(i))
+                decNewParentRetainer = Convert.ToDouble(fs_ParentProjectRetAvail(i)) - fp_ToDbl(fs_PPRetApplied(i))
             End If
 
 
@@ -439,7 +439,7 @@ Partial Public Class br
             If bsClientReatinerUSed.ContainsKey(fs_ClientID(i)) Then
                 ' Running total per client key; the dictionaries are shared across rows by the
                 ' caller.
-                bsClientReatinerUSed(fs_ClientID(i)) = CDbl(bsClientReatinerUSed(fs_ClientID(i))) + CDbl(fs_ClientRetApplied(i))
+                bsClientReatinerUSed(fs_ClientID(i)) = fp_ToDbl(bsClientReatinerUSed(fs_ClientID(i))) + fp_ToDbl(fs_ClientRetApplied(i))
             Else
                 ' The first entry stores the applied value as given; later calls add to it
                 ' numerically.
@@ -448,7 +448,7 @@ Partial Public Class br
 
             'Parent Project
             If bsPPReatinerUSed.ContainsKey(fs_RootProject(i)) Then
-                bsPPReatinerUSed(fs_RootProject(i)) = CDbl(bsPPReatinerUSed(fs_RootProject(i))) + CDbl(fs_PPRetApplied(i))
+                bsPPReatinerUSed(fs_RootProject(i)) = fp_ToDbl(bsPPReatinerUSed(fs_RootProject(i))) + fp_ToDbl(fs_PPRetApplied(i))
             Else
                 bsPPReatinerUSed.Add(fs_RootProject(i), fs_PPRetApplied(i))
             End If
@@ -463,11 +463,18 @@ Partial Public Class br
                 bsProjectReatinerUSed.Add(fs_ProjID(i), fs_Retainer(i))
             End If
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
 
         End Try
 
     End Sub
+
+    Private Function fp_ToDbl(ByVal s As String) As Double
+        If String.IsNullOrEmpty(s) Then
+            Return 0
+        End If
+        Return CDbl(s)
+    End Function
 
     Protected Sub lnkProcess_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles lnkProcess.Click
         fp_ProcessInvoices()
