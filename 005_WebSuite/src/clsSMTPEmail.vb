@@ -192,8 +192,8 @@ Public Class clsSMTPEmail
                     Return ls_ErrorMessage
                 Catch ex As Exception
                     ' Failures other than SmtpException return whatever message was collected so
-                    ' far, which can be an empty string.
-                    Return ls_ErrorMessage
+                    ' far, followed by the exception text.
+                    Return ls_ErrorMessage & "\n\nError Message:\n" & ex.Message
                 End Try
 
             Catch ex As Exception
@@ -201,6 +201,9 @@ Public Class clsSMTPEmail
                 ' CBool cannot read, or a malformed address in To.Add or MailAddress. The raw
                 ' exception text is returned as the result.
                 Return ex.Message
+            Finally
+                oEmailMessage.Dispose()
+                oSMTPClient.Dispose()
             End Try
     End Function
 
