@@ -117,6 +117,9 @@ Partial Public Class CreditCard
                     End If
                 End If
             Next
+            If sEmployee = "" Then
+                sEmployee = "(1=0"
+            End If
             sEmployee = sEmployee & ")"
 
 
@@ -124,7 +127,7 @@ Partial Public Class CreditCard
             ' becomes the divisor for each item's share below.
             vendTotalCredit = gf_ExecuteQueryScalar("SELECT SUM(CreditAmount)" & _
                                     " FROM APTransactionDetails" & _
-                                    " WHERE TransactionType=" & 20 & " AND " & sEmployee, Session("cnGlobal"))
+                                    " WHERE TransactionType=" & 20 & " AND " & sEmployee, CType(Session("cnGlobal"), OleDbConnection), "Double")
 
 
             dtFunds2 = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), "SELECT APTransactionID" & _
@@ -153,6 +156,10 @@ Partial Public Class CreditCard
                     End If
                 End If
             Next
+            If sBilled = "" Then
+                sBilled = "(1=0"
+                sBilledAD = "(1=0"
+            End If
             sBilled = sBilled & " )"
             sBilledAD = sBilledAD & " )"
 
@@ -167,12 +174,20 @@ Partial Public Class CreditCard
                 sSql = sSql & "ROUND(CAST(ELCost*ELUnits AS DECIMAL(32,4))," & System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ")  AS ItemAmount,"
                 ' The share is item amount / total credit * payment. For example, 50 / 200 * 80 =
                 ' 20 applied to that item.
-                sSql = sSql & "ROUND(CAST((((ROUND(CAST(ELCost*ELUnits AS DECIMAL(32,4))," & System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & "))/" & gf_CleanNumber(vendTotalCredit) & ")" & _
-                "*" & gf_CleanNumber(pCheckAmt) & ") AS DECIMAL(32,4))," & System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ") AS AmtApplied,"
+                If vendTotalCredit = 0 Then
+                    sSql = sSql & "0 AS AmtApplied,"
+                Else
+                    sSql = sSql & "ROUND(CAST((((ROUND(CAST(ELCost*ELUnits AS DECIMAL(32,4))," & System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & "))/" & gf_CleanNumber(vendTotalCredit) & ")" & _
+                    "*" & gf_CleanNumber(pCheckAmt) & ") AS DECIMAL(32,4))," & System.Web.HttpContext.Current.Session.Item("DecimalPlacesForAmounts") & ") AS AmtApplied,"
+                End If
             Else
                 sSql = sSql & "FORMAT(ELCost*ELUnits," & "'" & numberFormat & "')  AS ItemAmount,"
-                sSql = sSql & "FORMAT((((FORMAT(ELCost*ELUnits,'" & numberFormat & "'))/" & gf_CleanNumber(vendTotalCredit) & ")" & _
-                "*" & gf_CleanNumber(pCheckAmt) & "),'" & numberFormat & "')  AS AmtApplied,"
+                If vendTotalCredit = 0 Then
+                    sSql = sSql & "0 AS AmtApplied,"
+                Else
+                    sSql = sSql & "FORMAT((((FORMAT(ELCost*ELUnits,'" & numberFormat & "'))/" & gf_CleanNumber(vendTotalCredit) & ")" & _
+                    "*" & gf_CleanNumber(pCheckAmt) & "),'" & numberFormat & "')  AS AmtApplied,"
+                End If
             End If
             sSql = sSql & " ELID AS ItemRecordID,LastUpdated,'EL' AS DATATbl,1 AS SavedEntry,'' AS ProjectName,"
             If UCase(Session("gs_DataProvider")) = "SQL" Then
