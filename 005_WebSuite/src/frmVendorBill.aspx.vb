@@ -151,8 +151,8 @@ Partial Public Class frmVendorBills
             End If
             gridPreviousVBs.PageSize = pPageSize
             gridPreviousVBs.DataSource = MyView
+            gridPreviousVBs.CurrentPageIndex = Math.Max(0, Math.Min(PageNumber, (MyView.Count - 1) \ pPageSize))
             gridPreviousVBs.DataBind()
-            gridPreviousVBs.CurrentPageIndex = PageNumber
 
             ' Status images can only be set after DataBind, because the grid items do not exist
             ' before it.
