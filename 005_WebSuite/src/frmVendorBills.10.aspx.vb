@@ -132,6 +132,7 @@ Partial Public Class frmVendorBills
             Return linReturn
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Return -1
         End Try
     End Function
     'Returns the Billable Status of the Expense, Service, EmployeeExpense, Employee Service.
