@@ -52,8 +52,8 @@ Partial Public Class frmVendorBills
         If IsDate(txtDate.Text.Trim()) Then
             If Not ViewState("Previous_GraceDays") Is Nothing Then
                 ldt_DueDate = DateAdd(DateInterval.Day, CInt(ViewState("Previous_GraceDays")), CDate(txtDate.Text.Trim()))
+                txtDueDate.Text = ldt_DueDate.ToShortDateString
             End If
-            txtDueDate.Text = ldt_DueDate.ToShortDateString
         End If
     End Sub
 
@@ -97,6 +97,7 @@ Partial Public Class frmVendorBills
                 End If
             End If
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
@@ -174,14 +175,14 @@ Partial Public Class frmVendorBills
             If UCase(Session("gs_DataProvider")) = "JET" Then
                 ls_VBdate = "#" & MakeUSDATE(CDate(txtDate.Text.Replace("'", "").Replace(",", "")), False) & "#,"
                 ls_VBduedate = "#" & MakeUSDATE(CDate(txtDueDate.Text.Replace("'", "").Replace(",", "")), False) & "#,"
-                ls_Today = "#" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now), True) & "#,"
+                ls_Today = "#" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now), True) & "#"
                 If ddVBTerm.SelectedValue <> String.Empty Then
                     ls_Terms = "{guid {" & Guid.Parse(ddVBTerm.SelectedValue.ToString).ToString() & "}}"
                 End If
             Else
                 ls_VBdate = "'" & MakeUSDATE(CDate(txtDate.Text.Replace("'", "").Replace(",", "")), False) & "',"
                 ls_VBduedate = "'" & MakeUSDATE(CDate(txtDueDate.Text.Replace("'", "").Replace(",", "")), False) & "',"
-                ls_Today = "'" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now), True) & "', "
+                ls_Today = "'" & MakeUSDATE(TimeZone.CurrentTimeZone.ToUniversalTime(Now), True) & "'"
                 ls_Terms = "'" & ddVBTerm.SelectedValue.ToString.Replace("'", "''") & "'"
             End If
 
@@ -194,7 +195,7 @@ Partial Public Class frmVendorBills
             ls_Sql += "LastUpdated = " & ls_Today & ""
 
             If ddVBTerm.SelectedValue <> String.Empty Then
-                ls_Sql += "TermID = " & ls_Terms & ""
+                ls_Sql += ", TermID = " & ls_Terms & ""
             End If
 
             If ddAcctPayable.SelectedValue <> String.Empty Then
