@@ -150,7 +150,7 @@ Partial Public Class frmVendorBills
                 ' Each row becomes one ID string joined by " |. ". The SQL branch wraps each part
                 ' in coalesce, because with '+' a single NULL column would make the whole string
                 ' NULL.
-                lsSQL = "SELECT EmployeeID + ' |. ' + coalesce(EmpLName,'') + ' |. '  + coalesce(EmpFName,'') + ' |. ' + coalesce(EmpMI,'') + ' |. ' +  coalesce(EmpTitle,'') + coalesce(EmpCompany,'')  as ID"
+                lsSQL = "SELECT EmployeeID + ' |. ' + coalesce(EmpLName,'') + ' |. '  + coalesce(EmpFName,'') + ' |. ' + coalesce(EmpMI,'') + ' |. ' +  coalesce(EmpTitle,'') + ' |. ' + coalesce(EmpCompany,'')  as ID"
             Else
                 lsSQL = "SELECT EmployeeID & "" |. "" & EmpLName & "" |. ""  & EmpFName & "" |. "" & EmpMI & "" |. "" &  EmpTitle  & "" |. "" &  EmpCompany as ID"
             End If
@@ -342,12 +342,12 @@ Partial Public Class frmVendorBills
 
         fp_CancelVB()
         fp_ClearControls()
-        txtBillNo.Text = gf_ExecuteQueryScalar("select top 1 BillNumber from VendorBill ", Session("cnGlobal")).ToString
+        txtBillNo.Text = gf_ExecuteQueryScalar("select top 1 BillNumber from VendorBill order by VendorBillID ", Session("cnGlobal")).ToString
         ' The displayed bill number is also kept in view state.
         ViewState("txtBillNo") = txtBillNo.Text
 
         Dim lsVendBillID As String
-        lsVendBillID = gf_ExecuteQueryScalar("select top 1 VendorBillID from VendorBill ", Session("cnGlobal"))
+        lsVendBillID = gf_ExecuteQueryScalar("select top 1 VendorBillID from VendorBill order by VendorBillID ", Session("cnGlobal"))
         fp_VBDetails(lsVendBillID)
 
 
