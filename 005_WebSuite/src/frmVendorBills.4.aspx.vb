@@ -29,7 +29,7 @@ Partial Public Class frmVendorBills
             ls_VBdate = VBill_Date()
 
             If gridVendorBillsItems.Items.Count > 0 Then
-                If CDate(Session("ls_VBdate")) <= Session("gs_ClosingDate") Then
+                If CDate(ls_VBdate.Replace("'", "").Replace(",", "")) <= CDate(Session("gs_ClosingDate")) Then
                     Me.Page.ClientScript.RegisterStartupScript(GetType(frmVendorBills), "Alert Message", "<script language=Javascript> BQEShowModalAlert('Vendor Bill','Vendor Bill date cannot be older than the closing date.'); </script>")
                     blnIsClosed = True
                     Return
