@@ -132,24 +132,25 @@ Partial Public Class frmVendorBills
                     ls_Sql = ls_Sql & "TEDescription = '" & mdlGProc.gf_CleanString(TxtDescription.Text) & "', "
                     ls_Sql = ls_Sql & "ActivityID = '" & mdlGProc.gf_CleanString(txtActivity.Text) & "', "
                     'TE cost rate update 
-                    If Not CDbl(txtrate.Text) = 0 And Not txtrate.Text = "Infinity" Then
+                    If txtrate.Text.Trim() <> "" AndAlso Not CDbl(txtrate.Text) = 0 AndAlso Not txtrate.Text = "Infinity" Then
                         If IsNumeric(CDec(txtrate.Text)) Then
                             ls_Sql = ls_Sql & "TECostRate = " & mdlGProc.gf_ConvertNumToUSDecimal(txtrate.Text) & ", "
                         End If
-                    ElseIf CDbl(txtrate.Text) = 0 Or txtrate.Text = "" Then
+                    ElseIf txtrate.Text.Trim() = "" OrElse CDbl(txtrate.Text) = 0 Then
                         ls_Sql = ls_Sql & "TECostRate = 0 , "
                     End If
 
                     ls_OldActID = gridVendorBillsItems.SelectedItem.Cells(mdlWebUI.gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim().Substring(0, gridVendorBillsItems.SelectedItem.Cells(mdlWebUI.gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim().IndexOf("|.")).Trim()
                     ls_Sql += "TEBill = " & IIf(chkBillable.Checked = True, -1, 0) & ", "
                     ls_Sql = ls_Sql & "aHours = '" & mdlGProc.gf_ConvertNumToUSDecimal(mdlGProc.gf_CleanString(txtUnits.Text)) & "', "
+                    ls_Sql = ls_Sql & "TEDate = " & ls_VBdate & ", "
 
                     ls_Sql = ls_Sql & "isSub ='-1',"
                     ls_Sql = ls_Sql & "TEXtraWork ='" & CInt(chkXtra.Checked = True) & "',"
 
                     ls_Sql = ls_Sql & "VendorBillID = " & mdlGProc.gf_GetBackendCompatibleGuidString(Me.ViewState("VendorBillGuidID")) & ","
                     ls_Sql = ls_Sql & "ProjectID = '" & txtProj.Text.Replace("'", "''") & "', "
-                    ls_Sql = ls_Sql & "ProjectName = '" & mdlGDataAccess.gf_ExecuteQueryScalar("SELECT ProjectName FROM Project WHERE ProjectID='" & txtProj.Text.Replace("'", "''") & "';", Session("cnGlobal")) & "', "
+                    ls_Sql = ls_Sql & "ProjectName = '" & (mdlGDataAccess.gf_ExecuteQueryScalar("SELECT ProjectName FROM Project WHERE ProjectID='" & txtProj.Text.Replace("'", "''") & "';", Session("cnGlobal")) & "").Replace("'", "''") & "', "
                     li_AppStatus = mdlWebUI.gp_GetCellIndex(gridVendorBillsItems, "ApprovalStatus")
                     If lbln_IsProjAutoApproveTE.Trim() = "-1" Then
                     ElseIf gridVendorBillsItems.SelectedItem.Cells(li_AppStatus).Text.Trim().Replace("&nbsp;", "") = "" OrElse _
@@ -283,23 +284,24 @@ Partial Public Class frmVendorBills
                     ls_Sql = ls_Sql & "TEDescription = '" & mdlGProc.gf_CleanString(TxtDescription.Text) & "', "
                     ls_Sql = ls_Sql & "ActivityID = '" & mdlGProc.gf_CleanString(txtActivity.Text) & "', "
                     'TE cost rate update 
-                    If Not CDbl(txtrate.Text) = 0 And Not txtrate.Text = "Infinity" Then
+                    If txtrate.Text.Trim() <> "" AndAlso Not CDbl(txtrate.Text) = 0 AndAlso Not txtrate.Text = "Infinity" Then
                         If IsNumeric(CDec(txtrate.Text)) Then
                             ls_Sql = ls_Sql & "TECostRate = " & mdlGProc.gf_ConvertNumToUSDecimal(txtrate.Text) & ", "
                         End If
-                    ElseIf CDbl(txtrate.Text) = 0 Or txtrate.Text = "" Then
+                    ElseIf txtrate.Text.Trim() = "" OrElse CDbl(txtrate.Text) = 0 Then
                         ls_Sql = ls_Sql & "TECostRate = 0 , "
                     End If
 
                     ls_OldActID = gridVendorBillsItems.SelectedItem.Cells(mdlWebUI.gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim().Substring(0, gridVendorBillsItems.SelectedItem.Cells(mdlWebUI.gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim().IndexOf("|.")).Trim()
                     ls_Sql += "TEBill = " & IIf(chkBillable.Checked = True, -1, 0) & ", "
                     ls_Sql = ls_Sql & "aHours = '" & mdlGProc.gf_ConvertNumToUSDecimal(mdlGProc.gf_CleanString(txtUnits.Text.Trim())) & "', "
+                    ls_Sql = ls_Sql & "TEDate = " & ls_VBdate & ", "
                     ls_Sql = ls_Sql & "TEXtraWork ='" & CInt(chkXtra.Checked = True) & "',"
                     ls_Sql = ls_Sql & "isSub ='-1',"
 
                     ls_Sql = ls_Sql & "VendorBillID = " & mdlGProc.gf_GetBackendCompatibleGuidString(Me.ViewState("VendorBillGuidID")) & ", "
                     ls_Sql = ls_Sql & "ProjectID = '" & txtProj.Text.Replace("'", "''") & "', "
-                    ls_Sql = ls_Sql & "ProjectName = '" & mdlGDataAccess.gf_ExecuteQueryScalar("SELECT ProjectName FROM Project WHERE ProjectID='" & txtProj.Text.Replace("'", "''") & "';", Session("cnGlobal")) & "', "
+                    ls_Sql = ls_Sql & "ProjectName = '" & (mdlGDataAccess.gf_ExecuteQueryScalar("SELECT ProjectName FROM Project WHERE ProjectID='" & txtProj.Text.Replace("'", "''") & "';", Session("cnGlobal")) & "").Replace("'", "''") & "', "
                     li_Status = mdlWebUI.gp_GetCellIndex(gridVendorBillsItems, "ApprovalStatus")
                     If lbln_IsProjAutoApproveTE.Trim() = "-1" Then
                     ElseIf gridVendorBillsItems.SelectedItem.Cells(li_Status).Text.Trim().Replace("&nbsp;", "") = "" OrElse _
@@ -313,6 +315,7 @@ Partial Public Class frmVendorBills
                         ls_Sql = ls_Sql & "TEMemo = '" & mdlGProc.gf_CleanString(txtNewMemo.Text) & "', "
                         ls_Sql = ls_Sql & "TEMemoExists ='-1',"
                     Else
+                        ls_Sql = ls_Sql & "TEMemo = '', "
                         ls_Sql = ls_Sql & "TEMemoExists ='0',"
                     End If
 
@@ -333,9 +336,9 @@ Partial Public Class frmVendorBills
 
                         End If
                     Else
-                        ls_Sql = ls_Sql & "TETax1 = " & ldec_BTaxRate1 & ", "
-                        ls_Sql = ls_Sql & "TETax2 = " & ldec_BTaxRate2 & ", "
-                        ls_Sql = ls_Sql & "TETax3 = " & ldec_BTaxRate3 & ", "
+                        ls_Sql = ls_Sql & "TETax1 = " & If(ldec_BTaxRate1 = -9999, 0D, ldec_BTaxRate1) & ", "
+                        ls_Sql = ls_Sql & "TETax2 = " & If(ldec_BTaxRate2 = -9999, 0D, ldec_BTaxRate2) & ", "
+                        ls_Sql = ls_Sql & "TETax3 = " & If(ldec_BTaxRate3 = -9999, 0D, ldec_BTaxRate3) & ", "
 
                     End If
                     If ls_OldActID <> txtActivity.Text.Trim Then
@@ -480,7 +483,7 @@ Partial Public Class frmVendorBills
 
                 lrowGnRow.Item("TEBillStatus") = "N"
                 ls_AutoApproveTime = mdlGDataAccess.gf_ExecuteQueryScalar("select AutoApproveTime from employee WHERE employeeID='" & txtVendorID.Text.Replace("'", "''") & "' and Employee.IsSub=-1 AND Employee.Status='Active';", Session("cnGlobal"))
-                If Not ls_AutoApproveTime = "0" Then
+                If ls_AutoApproveTime <> "" AndAlso Not ls_AutoApproveTime = "0" Then
                     lrowGnRow.Item("ApprovalStatus") = 2
                     lrowGnRow.Item("ApprovedBy") = Session("gs_UserID")
                     lrowGnRow.Item("TEPosted") = -1
