@@ -40,6 +40,7 @@ Partial Public Class frmVendorBills
 
         Catch exp As Exception
             gp_LogExceptionHandler(exp)
+            Throw
         End Try
     End Function
     Public Function ff_IsProjectTaxExempted(ByVal strProjectID As String) As Boolean
