@@ -226,7 +226,7 @@ Partial Public Class frmVendorBills
                     lblAlertTextDesc.Text = "Are you sure you want to delete "
                     lblAlertTextDesc.Text += "the existing " & Session("VNDRCustonLabel") & " Bill "
                     PanelAlert.Visible = True
-                    If gridVendorBillsItems.Items.Count = 1 Then
+                    If gridVendorBillsItems.Items.Count = 1 AndAlso gridVendorBillsItems.CurrentPageIndex = 0 Then
                         lblAlertTextDesc.Text += "?"
                         chk_DeleteTEndEXP_OnVendorBillDelelete.Visible = True
                     Else
