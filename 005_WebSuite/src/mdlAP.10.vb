@@ -27,7 +27,12 @@ Partial Public Module mdlAP
                                        
             If lsTmp > "0" Then
                lsSQL = "DELETE FROM RecurringSchedules "
-               lsSQL = lsSQL & "WHERE RecurringSchedules.TransactionId='" & Replace(CheckID, "'", "''") & "';"
+               Select Case UCase(Current.Session("gs_DataProvider"))
+                  Case "JET"
+                     lsSQL = lsSQL & "WHERE RecurringSchedules.TransactionId={guid {" & Guid.Parse(CheckID).ToString() & "}};"
+                  Case Else
+                     lsSQL = lsSQL & "WHERE RecurringSchedules.TransactionId='" & Replace(CheckID, "'", "''") & "';"
+               End Select
                gf_ExecuteQuery(DirectCast(Current.Session("cnGlobal"), System.Data.OleDb.OleDbConnection), 
                     lsSQL)
                
