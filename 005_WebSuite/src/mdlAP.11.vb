@@ -68,6 +68,7 @@ Partial Public Module mdlAP
                 clsAPTransactionDetail.UpdateAPItemIntoTimeEntry(clsTimeEntry)
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
         End Sub
         Public Sub UpdateExpenseEntryForItem(ByVal ELID As String, _
@@ -154,7 +155,7 @@ Partial Public Module mdlAP
                 End If
                 clsExpenseEntry.IsSub = isSub
                 clsExpenseEntry.ApprovalStatus = 0
-                clsExpenseEntry.DatePaid = ELDate
+                clsExpenseEntry.DatePaid = DatePaid
 
                 clsExpenseEntry.Other1 = clsExpenseEntry.ExpenseTable.Rows(0)("Other1").ToString
                 clsExpenseEntry.Other2 = clsExpenseEntry.ExpenseTable.Rows(0)("Other2").ToString
@@ -178,6 +179,7 @@ Partial Public Module mdlAP
                 clsAPTransactionDetail.UpdateAPItemIntoExpenseLog(clsExpenseEntry)
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
         End Sub
         Public Sub InsertIntoAPTransactionDetailGeneral(ByVal pAPTransDetailID As String, _
