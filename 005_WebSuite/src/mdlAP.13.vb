@@ -86,6 +86,7 @@ Partial Public Module mdlAP
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), strQuery)
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
         End Sub
 
@@ -206,7 +207,7 @@ Partial Public Module mdlAP
                 Return strQuery
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
-                Return String.Empty
+                Throw
             End Try
         End Function
 
@@ -245,6 +246,7 @@ Partial Public Module mdlAP
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), strQuery)
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
         End Sub
 
@@ -294,7 +296,11 @@ Partial Public Module mdlAP
                 strQuery = strQuery & "LastUpdatedBy='" & QuoteText(LastUpdatedBy) & "',"
                 strQuery = strQuery & "IsVoid='" & IsVoid & "'"
                 If Not isUnVoid Then
-                    strQuery &= ",TransactionMemo=(CONVERT(varchar(100), TransactionMemo) +CONVERT(varchar(100), 'Voided') )"
+                    If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
+                        strQuery &= ",TransactionMemo=(Left(TransactionMemo, 100) & 'Voided')"
+                    Else
+                        strQuery &= ",TransactionMemo=(CONVERT(varchar(100), TransactionMemo) +CONVERT(varchar(100), 'Voided') )"
+                    End If
                 End If
                 strQuery &= " where APTransactionID="
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
@@ -305,6 +311,7 @@ Partial Public Module mdlAP
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), strQuery)
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
         End Sub
 
