@@ -156,7 +156,11 @@ Partial Public Module mdlAP
                 Dim sSQLCmd As String = "UPDATE APTRANSACTIONDETAILS SET "
                 sSQLCmd = sSQLCmd & "TransactionDate=" & TransactionDate & ","
                 sSQLCmd = sSQLCmd & "Ref='" & SqlText(Ref) & "',"
-                sSQLCmd = sSQLCmd & "PayeeType=" & PayeeType & ","
+                If Me.PayeeType = -1 Then
+                    sSQLCmd = sSQLCmd & "PayeeType=null,"
+                Else
+                    sSQLCmd = sSQLCmd & "PayeeType=" & PayeeType & ","
+                End If
                 sSQLCmd = sSQLCmd & "PayeeID='" & SqlText(PayeeID) & "',"
                 sSQLCmd = sSQLCmd & "isCleared=" & isCleared & ","
                 sSQLCmd = sSQLCmd & "DebitAccountID='" & SqlText(DebitAccountID) & "',"
@@ -262,6 +266,7 @@ Partial Public Module mdlAP
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), sSQLCmd)
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
         End Sub
 
