@@ -43,7 +43,7 @@ Partial Public Module mdlAP
                 If Not isUnVoid Then
                     ' The old memo is cut to 100 characters and "Voided" is appended with no
                     ' separator, so "Rent" becomes "RentVoided".
-                    StrSql = StrSql & "TransactionMemo=(CONVERT(varchar(100), TransactionMemo) +CONVERT(varchar(100), 'Voided') ),"
+                    StrSql = StrSql & If(UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET", "TransactionMemo=(Left(TransactionMemo, 100) & 'Voided'),", "TransactionMemo=(CONVERT(varchar(100), TransactionMemo) +CONVERT(varchar(100), 'Voided') ),")
                 Else
                     ' The unvoid path writes the memo the caller supplies in place of the old one.
                     StrSql = StrSql & "TransactionMemo='" & Replace(TransactionMemo, "'", "''") & "',"
