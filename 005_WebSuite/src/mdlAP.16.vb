@@ -27,6 +27,13 @@ Partial Public Module mdlAP
                 lsSQL = "INSERT INTO APTransactionDetailsArchive (APTransDetailArchiveID,APTransDetailID,ApTransactionID,TransactionDate,TransactionType,Ref,PayeeType,PayeeID,"
                 lsSQL &= "isCleared,DebitAccountID,CreditAccountID,TransactionMemo,DueDate,DebitAmount,CreditAmount,LastUpdated,LastUpdatedBy,VendorBillID,ItemRecordID,AccountLineIDType,"
                 lsSQL &= "AccountLineID,CreatedOn,ThisAccountID,ReconID,ClassID,HasTE,CashRatio,IsTopRow,IsAdjustment) "
+                If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
+                    Dim rsBank As DataTable = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), "SELECT APTransDetailID FROM APTransactionDetails WHERE ApTransactionID= {guid {" & ApTransactionID & "}} AND (HasTE IS NULL OR HasTE =0)")
+                    For Each bankRow As DataRow In rsBank.Rows
+                        gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), lsSQL & "SELECT {guid {" & Guid.NewGuid.ToString() & "}} AS APTransDetailArchiveID, * FROM APTransactionDetails WHERE APTransDetailID= {guid {" & bankRow("APTransDetailID").ToString() & "}}")
+                    Next
+                    Return
+                End If
                 lsSQL &= "SELECT NEWID()"
                 lsSQL &= " AS APTransDetailArchiveID, * "
                 lsSQL &= " FROM APTransactionDetails "
@@ -69,7 +76,7 @@ Partial Public Module mdlAP
                             lsAssignSQL &= If(row("ClassID").ToString() <> "", row("ClassID").ToString(), " IS NULL") & ""
                         End If
                         lsAssignSQL &= If(row("ClassID").ToString <> "", "}'", "")
-                        lsAssignSQL += " AND ExpenseAccountID =" & row("DebitAccountID")
+                        lsAssignSQL += " AND ExpenseAccountID ='" & Replace(row("DebitAccountID").ToString(), "'", "''") & "'"
                         lsAssignSQL += " UNION "
                         lsAssignSQL += "SELECT ROUND(CAST(ELCost*ElUnits AS DECIMAL(32,4))," & HttpContext.Current.Session("DecimalPlacesForAmounts") & ") AS Amount,ELID AS ID FROM ExpenseLog "
                         lsAssignSQL &= "WHERE ApTransactionID = "
@@ -86,7 +93,7 @@ Partial Public Module mdlAP
                             lsAssignSQL &= If(row("ClassID").ToString() <> "", row("ClassID").ToString(), " IS NULL") & ""
                         End If
                         lsAssignSQL &= If(row("ClassID").ToString <> "", "}'", "")
-                        lsAssignSQL += " AND ExpenseAccountID =" & row("DebitAccountID")
+                        lsAssignSQL += " AND ExpenseAccountID ='" & Replace(row("DebitAccountID").ToString(), "'", "''") & "'"
                         rs = gf_GetDataTable2(HttpContext.Current.Session("cnGlobal"), lsAssignSQL)
 
                         If rs.Rows.Count > 0 Then
