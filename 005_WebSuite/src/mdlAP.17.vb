@@ -56,7 +56,7 @@ Partial Public Module mdlAP
                 If BudgetAccountID = "" Then
 
                 Else
-                    strSQL = "SELECT * FROM BudgetAccount WHERE BudgetAccountID='" & Replace(BudgetAccountID, "'", "''") & "';"
+                    strSQL = "SELECT * FROM BudgetAccount WHERE BudgetAccountID='{" & Replace(BudgetAccountID, "'", "''") & "}';"
 
                     dr = gf_ExecuteReader(strSQL, HttpContext.Current.Session("cnGlobal"))
 
@@ -400,7 +400,7 @@ Partial Public Module mdlAP
                 ' When no detail ID is passed, every detail row of the budget account receives the
                 ' same values.
                 If BudgetAccountDetailID <> "" Then
-                    strSQL += " WHERE BudgetAccountDetailID='{" & Replace(_BudgetAccountDetailID, "'", "''") & "}';"
+                    strSQL += " WHERE BudgetAccountDetailID='{" & Replace(BudgetAccountDetailID, "'", "''") & "}';"
                 Else
                     strSQL += " WHERE BudgetAccountID='{" & Replace(_BudgetAccountID, "'", "''") & "}';"
                 End If
