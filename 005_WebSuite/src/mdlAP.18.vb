@@ -117,7 +117,7 @@ Partial Public Module mdlAP
                     psSQL &= " ON al.AccountID=BAD.ParentAccountID WHERE BAD.BudgetAccountDetailID IS NOT  NULL GROUP BY al.AccountID "
                 Else
                     sSQL += "{guid {" & SafeGuidText(BudgetAccountID) & "}} "
-                    sSQL += " AND (pala.InvoiceDate BETWEEN #" & startdate & "# AND #" & enddate & "# OR pala.AccountID IS NULL) GROUP BY bad.AccountID ;"
+                    sSQL += " AND (pala.InvoiceDate BETWEEN #" & MakeUSDATE(CDate(startdate), False) & "# AND #" & MakeUSDATE(CDate(enddate), False) & "# OR pala.AccountID IS NULL) GROUP BY bad.AccountID ;"
                 End If
                 dtSelected = gf_GetDataTable2(CType(Current.Session("cnGlobal"), OleDb.OleDbConnection), sSQL, True)
                 t_dr = gf_GetDataRows(psSQL)
