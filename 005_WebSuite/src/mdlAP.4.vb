@@ -34,6 +34,7 @@ Partial Public Module mdlAP
 
         ls_sql = ls_sql & ";"
         dt = gf_GetDataTable2(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), ls_sql, True)
+        If dt Is Nothing Then Exit Sub
         Dim dr As DataRow
         For Each dr In dt.Rows
             ' The display text becomes "name | type". DataValueField still binds to the raw
@@ -294,16 +295,22 @@ Partial Public Module mdlAP
         ' Each call builds its own accounting object and disposes it right after the single
         ' operation.
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.InsertPaymentsIntoAR(pTransactionID, pAllRecords, pNoDelete, pTransactionListIDs, fbFromNSF)
-        lo.Dispose()
+        Try
+            lo.InsertPaymentsIntoAR(pTransactionID, pAllRecords, pNoDelete, pTransactionListIDs, fbFromNSF)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
     Public Sub gp_InsertInvoicesIntoAR(ByVal pTransactionID As String, _
                                          Optional ByVal pAllRecords As Boolean = False, _
                                          Optional ByVal pTransactionListIDs As ArrayList = Nothing)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.InsertInvoicesIntoAR(pTransactionID, pAllRecords, pTransactionListIDs)
-        lo.Dispose()
+        Try
+            lo.InsertInvoicesIntoAR(pTransactionID, pAllRecords, pTransactionListIDs)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
     ''' <summary>
@@ -324,55 +331,79 @@ Partial Public Module mdlAP
     Public Sub gp_DeleteARTransactionDetail(ByVal pTransactionID As String)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
         ' The second argument is always passed as Nothing from here.
-        lo.DeleteARTransactionDetail(pTransactionID, Nothing)
-        lo.Dispose()
+        Try
+            lo.DeleteARTransactionDetail(pTransactionID, Nothing)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
     Public Sub gp_InsertReimbursableVB(ByVal pELID As ArrayList, _
                                        Optional ByVal IsDeletedEntry As Boolean = False, _
                                        Optional ByVal IsMainEntry As Boolean = False)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.InsertReimbursableVB(pELID, IsDeletedEntry, IsMainEntry)
-        lo.Dispose()
+        Try
+            lo.InsertReimbursableVB(pELID, IsDeletedEntry, IsMainEntry)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
     Public Sub gp_DeleteReimbursableVB(ByVal pVBID As String)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.DeleteReimbursableVB(pVBID)
-        lo.Dispose()
+        Try
+            lo.DeleteReimbursableVB(pVBID)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
     Public Sub gp_InsertVBIntoAPTables(ByVal pVBID As String, _
                                          ByVal pPayeeType As BQAccounting2017.BQAccounting.PayeeType, _
                                          Optional ByVal dtVendorAccounts As DataTable = Nothing)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.InsertVBIntoAPTables(pVBID, pPayeeType, dtVendorAccounts)
-        lo.Dispose()
+        Try
+            lo.InsertVBIntoAPTables(pVBID, pPayeeType, dtVendorAccounts)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
     Public Sub gp_DeleteVBFromAPTables(ByVal pVBID As String)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.DeleteVBFromAPTables(pVBID)
-        lo.Dispose()
+        Try
+            lo.DeleteVBFromAPTables(pVBID)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
     Public Sub gp_UPDatePaymentAPID(ByVal pAPID As String)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.UPDatePaymentAPID(pAPID)
-        lo.Dispose()
+        Try
+            lo.UPDatePaymentAPID(pAPID)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
     Public Sub gp_UpdateReimbPayExpenses(ByVal APTransactionID As String)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.UpdateReimbPayExpenses(APTransactionID)
-        lo.Dispose()
+        Try
+            lo.UpdateReimbPayExpenses(APTransactionID)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
 
     Public Sub gp_InsertCreditCardsIntoAP(ByVal pELID As ArrayList, ByVal CreditCardAccount As String, _
                                           Optional ByVal aDelete As Boolean = False)
         Dim lo As BQAccounting2017.BQAccounting.BQAccounting = fp_IntializeAccountingDll()
-        lo.InsertCreditCardsIntoAP(pELID, CreditCardAccount, aDelete)
-        lo.Dispose()
+        Try
+            lo.InsertCreditCardsIntoAP(pELID, CreditCardAccount, aDelete)
+        Finally
+            lo.Dispose()
+        End Try
     End Sub
 
 
