@@ -56,7 +56,9 @@ Partial Public Module mdlAP
 
             End If
             lsSQLString &= " ) TT"
-            lsSQLString &= " GROUP BY AccountID;"
+            If pAccountID <> "" Then
+                lsSQLString &= " GROUP BY AccountID;"
+            End If
             lsAmount = gf_ExecuteQueryScalar(lsSQLString, Current.Session("cnGlobal"))
             ' No matching rows leave the balance at 0.
             If lsAmount <> "" Then
