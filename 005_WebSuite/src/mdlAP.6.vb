@@ -496,9 +496,9 @@ Partial Public Module mdlAP
             ' void it directly.
             Return True
         Catch ex As Exception
-            ' Any exception returns True, the same result as "no schedule". This includes a
-            ' pId that Guid.Parse rejects under Jet.
-            Return True
+            ' Any exception returns False, so the transaction is not deleted or voided. This
+            ' includes a pId that Guid.Parse rejects under Jet.
+            Return False
         End Try
     End Function
 
