@@ -170,7 +170,7 @@ Partial Public Module mdlAP
 
                     column.ColumnName = "CreditBalance"
 
-                    Type.GetType("System.Decimal")
+                    column.DataType = Type.GetType("System.Decimal")
 
                     creditDT.Columns.Add(column)
                     ' CreditBalance is computed per row, for example 250 - 100 = 150. It
