@@ -124,6 +124,7 @@ Partial Public Module mdlAP
                 gf_ExecuteQuery(CType(Current.Session("cnGlobal"), OleDbConnection), CStr(GetUpdateCheckDetailsQuery()))
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
 
         End Sub
@@ -296,7 +297,7 @@ Partial Public Module mdlAP
                     ExpenseEntryData.ApprovalStatus = 0
                     ExpenseEntryData.ELPosted = 0
                 End If
-                ExpenseEntryData.DatePaid = ELDate
+                ExpenseEntryData.DatePaid = DatePaid
 
                 ExpenseEntryData.Other1 = ExpenseEntryData.ExpenseTable.Rows(0)("Other1").ToString
                 ExpenseEntryData.Other2 = ExpenseEntryData.ExpenseTable.Rows(0)("Other2").ToString
@@ -318,6 +319,7 @@ Partial Public Module mdlAP
                 clsAPTransactionDetail.InsertAPItemIntoExpenseLog(ExpenseEntryData)
             Catch ex As Exception
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
 
         End Sub
