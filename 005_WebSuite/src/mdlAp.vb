@@ -1,12 +1,11 @@
 Imports System.Data.OleDb
 Imports System.Web
 Partial Public Module mdlAP
-    Dim _conn As New OleDbConnection
     Public Function fp_IntializeAccountingDll() As BQAccounting2017.BQAccounting.BQAccounting
         Dim pBq_Accounting_App As BQAccounting2017.BQAccounting.BQAccounting
+        Dim _conn As OleDbConnection
 
-        ' Module fields are shared by every session in the process. The session's connection is
-        ' opened here if it is closed and is left open.
+        ' The session's connection is opened here if it is closed and is left open.
         _conn = HttpContext.Current.Session("cnGlobal")
         If _conn.State = ConnectionState.Closed Then
             _conn.Open()
@@ -291,9 +290,9 @@ Partial Public Module mdlAP
             Return pStr
         End If
 
-        ' From here on every error is skipped. A failed ExecuteScalar leaves pCount as Nothing, so
-        ' the caller gets "" (or "0") instead of an exception.
-        On Error Resume Next
+        ' From here on errors are not skipped. A failed ExecuteScalar raises its exception to the
+        ' caller.
+        On Error GoTo 0
 
         If pCN Is Nothing Then
             gp_cnGlobal(True)
