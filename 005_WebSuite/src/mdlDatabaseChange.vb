@@ -42,7 +42,7 @@ Module mdlDatabaseChange
 
             End If
         Catch ex As Exception
-
+            Call gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
@@ -152,7 +152,7 @@ Module mdlDatabaseChange
                 End If
             End If
         Catch ex As Exception
-
+            Call gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
