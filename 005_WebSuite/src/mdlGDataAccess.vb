@@ -135,7 +135,7 @@ Public Module mdlGDataAccess
                         lsDBConnectionString = HttpContext.Current.Session("gs_ConnectString").ToString().Replace(HttpContext.Current.Session("gs_saPWD").ToString(), "*****")
                     End If
                     If HttpContext.Current.Session("Password") <> "" Then
-                        lsDBConnectionString = HttpContext.Current.Session("gs_ConnectString").ToString().Replace(HttpContext.Current.Session("Password").ToString(), "*****")
+                        lsDBConnectionString = If(lsDBConnectionString = "", HttpContext.Current.Session("gs_ConnectString").ToString(), lsDBConnectionString).Replace(HttpContext.Current.Session("Password").ToString(), "*****")
                     End If
                 Else
                     lsDBConnectionString = ""
@@ -458,7 +458,7 @@ Public Module mdlGDataAccess
                         lsDBConnectionString = HttpContext.Current.Session("gs_ConnectStringSQLNative").ToString().Replace(HttpContext.Current.Session("gs_saPWD").ToString(), "*****")
                     End If
                     If HttpContext.Current.Session("Password") <> "" Then
-                        lsDBConnectionString = HttpContext.Current.Session("gs_ConnectStringSQLNative").ToString().Replace(HttpContext.Current.Session("Password").ToString(), "*****")
+                        lsDBConnectionString = If(lsDBConnectionString = "", HttpContext.Current.Session("gs_ConnectStringSQLNative").ToString(), lsDBConnectionString).Replace(HttpContext.Current.Session("Password").ToString(), "*****")
                     End If
                 Else
                     lsDBConnectionString = ""
@@ -982,10 +982,9 @@ Public Module mdlGDataAccess
         Try
 
             lcmDt = Nothing
-            ' Both factors are Short, so the product is computed as Short and overflows past
-            ' 32767. Page 400 of 100 rows is 40000. Here that lands in the Catch, is logged, and
-            ' Nothing is returned.
-            nStartRecord = pCurrentPage * pPageSize
+            ' The page number is widened to Integer before multiplying, so offsets past 32767,
+            ' such as page 400 of 100 rows (40000), are computed without overflow.
+            nStartRecord = CInt(pCurrentPage) * pPageSize
             ' Constraint checks are off, so Fill does not fail on them.
             lcmDs.EnforceConstraints = False
             If GetAllRows Then
@@ -1198,6 +1197,8 @@ Public Module mdlGDataAccess
             lrdrTemp = LcmQry.ExecuteReader(CommandBehavior.CloseConnection)
         Catch myException As Exception
             gp_LogExceptionHandler(myException, False, sSQL & vbCrLf & gf_MaskConnectionString(LcnGlobal.ConnectionString))
+            LcnGlobal.Close()
+            LcnGlobal.Dispose()
         End Try
 
         Return lrdrTemp
@@ -1232,6 +1233,8 @@ Public Module mdlGDataAccess
             lrdrTemp = LcmQry.ExecuteReader(CommandBehavior.CloseConnection)
         Catch myException As Exception
             gp_LogExceptionHandler(myException, False, pSQL & vbCrLf & gf_MaskConnectionString(lcnGlobalSQLNative.ConnectionString))
+            lcnGlobalSQLNative.Close()
+            lcnGlobalSQLNative.Dispose()
         End Try
 
         Return lrdrTemp
@@ -1241,7 +1244,8 @@ Public Module mdlGDataAccess
     Public Function gf_DeleteRecord(ByVal ls_FieldValue As String, ByVal ls_FieldType As String, ByVal ls_FieldName As String, ByVal ls_TableName As String, ByVal ls_DataProvider As String, ByRef pCN As OleDb.OleDbConnection) As Short
 
         ' Deletes the rows where ls_FieldName equals ls_FieldValue. Returns 1 when any argument is
-        ' empty or the value does not parse as its declared type, otherwise 0. The 0 does not
+        ' empty, the field type is not GUID or Integer, or the value does not parse as its
+        ' declared type, otherwise 0. The 0 does not
         ' reflect how many rows were removed or whether the statement succeeded. Table and field
         ' names are inserted as given.
         Dim ls_SQL_Statement As String
@@ -1268,7 +1272,8 @@ Public Module mdlGDataAccess
                 ' The value must parse as Long, so the inserted literal is numeric.
                 If Not Long.TryParse(ls_FieldValue, lnFieldValue) Then Return 1
                 ls_SQL_Statement += "WHERE " & ls_FieldName & " = " & ls_FieldValue & ";"
-
+            Case Else
+                Return 1
         End Select
 
         lnAffectedRows = gf_ExecuteQuery(pCN, ls_SQL_Statement)
@@ -1299,7 +1304,7 @@ Public Module mdlGDataAccess
     End Function
     ''' <summary>
     ''' Runs a scalar query on the caller's SqlConnection, opening it if closed. With pCloseCon True
-    ''' the connection is closed after a successful read. NULL, no row, a query error and a Nothing
+    ''' the connection is closed after the query runs, whether or not it succeeds. NULL, no row, a query error and a Nothing
     ''' pCN all give "". A failure while opening is logged and the function returns Nothing instead.
     ''' No CommandTimeout is set, so SqlCommand's 30-second default applies.
     ''' </summary>
@@ -1329,6 +1334,7 @@ Public Module mdlGDataAccess
                     Return lsResult
                 Catch myException As Exception
                     gp_LogExceptionHandler(myException, False, pString & vbCrLf & gf_MaskConnectionString(pCN.ConnectionString))
+                    If pCloseCon AndAlso pCN IsNot Nothing Then pCN.Close()
                     Return String.Empty
                 End Try
             End If
@@ -1381,7 +1387,7 @@ Public Module mdlGDataAccess
     End Function
     ''' <summary>
     ''' pCN and ConnectionDBType are not used. The query always runs on a new host connection from
-    ''' gp_cnGlobalHost, which the core call closes after a successful read. If no host connection
+    ''' gp_cnGlobalHost, which the core call closes after the query. If no host connection
     ''' could be built, the result is "".
     ''' </summary>
     Public Function gf_ExecuteQueryScalarNative(ByVal pString As String, ByVal pCN As SqlClient.SqlConnection, Optional ConnectionDBType As String = "HOSTDB") As String
