@@ -22,7 +22,7 @@ Partial Public Module mdlGProc
         'Purpose:   To calibrate an appropriate late fee  
         Dim lvDateOfInvoice As Date = CDate("01/01/1900")
         Dim lvInvoiceNum As String = ""
-        Dim lvIsLateFeeInvoice As String = ""
+        Dim lvIsLateFeeInvoice As String = "0"
         Dim lvDateOfPrevLFInvoice As String = ""
         Dim lvDaysToLateFee As Integer
         Dim lvDaysLate As Integer
@@ -82,12 +82,12 @@ Partial Public Module mdlGProc
                 End If
                 ' Blank account columns fall back to the module defaults, so the new invoice
                 ' always carries an AR and an income account.
-                If String.IsNullOrWhiteSpace(DT.Rows(0).Item("ARAccountID")) Then
+                If String.IsNullOrWhiteSpace(DT.Rows(0).Item("ARAccountID") & "") Then
                     lvARAccountID = ccARAccount
                 Else
                     lvARAccountID = DT.Rows(0).Item("ARAccountID")
                 End If
-                If String.IsNullOrWhiteSpace(DT.Rows(0).Item("IncomeAccountID")) Then
+                If String.IsNullOrWhiteSpace(DT.Rows(0).Item("IncomeAccountID") & "") Then
                     lvIncomeAccount = ccDefaultIncomeAccount
                 Else
                     lvIncomeAccount = DT.Rows(0).Item("IncomeAccountID")
@@ -170,7 +170,7 @@ Partial Public Module mdlGProc
         Do
             ' Truncation happens before each lookup, so the number checked is the number inserted.
             If lvProposedNewInvoiceNum.Length > 95 Then
-                lvProposedNewInvoiceNum = lvProposedNewInvoiceNum.Substring(0, 95)
+                lvProposedNewInvoiceNum = lvInvoiceNum.Substring(0, 95 - (lvProposedNewInvoiceNum.Length - lvInvoiceNum.Length)) & lvProposedNewInvoiceNum.Substring(lvInvoiceNum.Length)
             End If
 
             lvSQLstring = "SELECT TransactionInvNum FROM TransactionTable WHERE TransactionInvNum = '" & gf_CleanString(lvProposedNewInvoiceNum) & "';"
