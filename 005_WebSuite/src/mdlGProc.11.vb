@@ -122,6 +122,8 @@ Partial Public Module mdlGProc
         ' sender handles the whole send, including validation.
         blnSetting = CBool(gf_GetSettings(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), "GENERAL_UP_OVERRIDE_GS_EMAIL_SETTINGS", "0", False, "", False))
         If blnSetting Then
+            MailObject.Dispose()
+            SMTPObject.Dispose()
             Return gf_SendEmailUsingUserSetting(pToAddress, pCCAddress, pBCCAddress, pFromAddress, pSubject, pMessage)
         End If
 
@@ -279,6 +281,10 @@ Partial Public Module mdlGProc
                     ' exception goes to the outer handler. After a successful resend, no event log
                     ' entry is written.
                     HttpContext.Current.Session(HttpContext.Current.Session.SessionID & "_USE_REPLY_TO") = "True"
+                    strMsg = "Mail Sent Successfully."
+                Else
+                    strMsg = "Mail Sent Failed <br>" & strMsg
+                    strMsg += "<br>Change the settings under Global Settings."
                 End If
             Catch exE As System.Exception
                 ' These checks compare the whole exception message, so any change in the message
@@ -300,10 +306,15 @@ Partial Public Module mdlGProc
             End Try
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            strMsg = "Mail Sent Failed <br>" & strMsg
+            strMsg += "<br>Change the settings under Global Settings."
+        Finally
+            MailObject.Dispose()
+            SMTPObject.Dispose()
         End Try
 
-        ' Reached after a logged outer exception or a handled SMTP rejection. strMsg is whatever
-        ' the settings checks left, often empty.
+        ' Reached after a logged outer exception or a handled SMTP rejection. strMsg then holds
+        ' the success or failure text.
         Return strMsg
     End Function
 
@@ -613,7 +624,7 @@ Partial Public Module mdlGProc
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
         End Try
-        Return CStr(True)
+        Return sInput.ToString(System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
 
