@@ -65,8 +65,11 @@ Partial Public Module mdlGProc
                     End With
                     ' The connection is closed afterwards even if it was already open here.
                     If sqlCon.Connection.State = ConnectionState.Closed Then sqlCon.Connection.Open()
-                    sqlCon.ExecuteNonQuery()
-                    sqlCon.Connection.Close()
+                    Try
+                        sqlCon.ExecuteNonQuery()
+                    Finally
+                        sqlCon.Connection.Close()
+                    End Try
                     lsRowData = "Backup is completed successfully and copied to backup folder." & vbCrLf &
                                 " Folder Location: " & lsLogPath & "\" & vbCrLf & "File Name: " & Current.Session("gs_InitialCatalog") & "_" & dateString & ".bak"
                 Else
