@@ -25,6 +25,7 @@ Partial Public Module mdlGProc
     ''' to mean the rule gives no tax rate.
     ''' </summary>
     Public Function gp_GetCorrectRates(ByVal pEmployeeID As String, ByVal pActivityID As String, ByVal pProjectID As String, ByVal pIsOT As Boolean, ByRef pBillRate As Decimal, ByRef pCostRate As Decimal, ByRef pRuleName As String, Optional ByRef pSFSClassification As String = "", Optional ByVal pFSID As String = "", Optional ByRef pMemo As String = "", Optional ByRef pMinHrs As Double = 0, Optional ByRef pSFSTax1 As Double = -9999, Optional ByRef pSFSTax2 As Double = -9999, Optional ByRef pSFSTax3 As Double = -9999)
+      Dim ldecBillRateIn As Decimal = pBillRate, ldecCostRateIn As Decimal = pCostRate
 
       Try
         Dim lFSID As String
@@ -406,9 +407,11 @@ gp_AfterEmpCR:
         End If
 
       Catch ex As Exception
-        ' Errors are logged and not rethrown, so the outputs keep whatever was set before the
-        ' failure.
+        ' Errors are logged, and the bill and cost rates go back to the values passed in, so the
+        ' caller does not use a partly set pair.
         gp_LogExceptionHandler(ex, False, "")
+        pBillRate = ldecBillRateIn
+        pCostRate = ldecCostRateIn
       End Try
 
     End Function
