@@ -47,7 +47,7 @@ Partial Public Module mdlGProc
 
             Dim lwSQLCriteria = " ("
             For wa = 0 To resultDt.Rows.Count - 1
-                lwSQLCriteria += " OR ProjectID='" & resultDt.Rows(wa)(0) & "'"
+                lwSQLCriteria += " OR ProjectID='" & resultDt.Rows(wa)(0).ToString().Replace("'", "''") & "'"
             Next
             If lwSQLCriteria <> " (" Then
                 lwSQLCriteria += ") "
