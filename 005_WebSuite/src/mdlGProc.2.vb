@@ -175,11 +175,13 @@ Partial Public Module mdlGProc
 
                     pX = newNum.Length
 
+                    Err.Clear()
                     If ReducebyOne Then
                         passLen = CInt(newNum) - 1
                     Else
                         passLen = CInt(newNum) + 1
                     End If
+                    If Err.Number <> 0 Then Return gf_AutoIncrement
 
                     newNum = passLen
 
@@ -290,12 +292,15 @@ Partial Public Module mdlGProc
                             sNum = Val(sNum)
                             pLastInvNum = sText & "{" & sNum & "}"
                         Case Else
-                            ' Text before the first digit is the prefix. Val keeps only the
-                            ' leading numeric part of the rest, e.g. "INV-0042" -> "INV-{42}".
+                            ' Text before the first digit is the prefix. The digit run keeps its
+                            ' padding and any text after it is kept, e.g. "INV-0042" -> "INV-{0042}".
                             sText = Left(y, xLen - 1)
-                            sNum = Right(y, Len(Trim(pLastInvNum)) - xLen + 1)
-                            sNum = Val(sNum)
-                            pLastInvNum = sText & "{" & sNum & "}"
+                            xPos = xLen
+                            Do While xPos <= Len(y) AndAlso Mid(y, xPos, 1) Like "[0-9]"
+                                xPos = xPos + 1
+                            Loop
+                            sNum = Mid(y, xLen, xPos - xLen)
+                            pLastInvNum = sText & "{" & sNum & "}" & Mid(y, xPos)
                     End Select
                 End If
 
@@ -385,15 +390,15 @@ Partial Public Module mdlGProc
             ls_LastInvNum = "1000"
         End If
 
-        gs_LastInvNum = ls_LastInvNum
-
         ' A stored number with no "}" after its first character is converted, and the converted
         ' template is also written back to Miscellaneous.
-        If gs_LastInvNum.IndexOf("}") <= 0 Then
-            gs_LastInvNum = gp_AddCurlyBrackets(session, gs_LastInvNum)
+        If ls_LastInvNum.IndexOf("}") <= 0 Then
+            ls_LastInvNum = gp_AddCurlyBrackets(session, ls_LastInvNum)
         End If
 
-        session("LastInvNum") = gs_LastInvNum
+        gs_LastInvNum = ls_LastInvNum
+
+        session("LastInvNum") = ls_LastInvNum
 
         ls_LastDraftInvNum = "1000"
 
@@ -536,9 +541,9 @@ LL1:
             End Try
 
 
-            ' Each remote part must be at least the installed one, and the build must be strictly
-            ' higher. So 5.2.301 over 5.2.300 qualifies, but 6.0.100 over 5.2.300 does not.
-            If CInt(sVmajor) >= CInt(sMajor) And CInt(sVminor) >= CInt(sMinor) And CInt(sVbuild) > CInt(sBuild) Then
+            ' Major, then minor, then build are compared in order. So 5.2.301 over 5.2.300
+            ' qualifies, and so does 6.0.100 over 5.2.300.
+            If CInt(sVmajor) > CInt(sMajor) OrElse (CInt(sVmajor) = CInt(sMajor) AndAlso (CInt(sVminor) > CInt(sMinor) OrElse (CInt(sVminor) = CInt(sMinor) AndAlso CInt(sVbuild) > CInt(sBuild)))) Then
 
                 ' A flag of "1" hides the notice. Without MessageOnly, nothing is returned even
                 ' when an update exists.
@@ -615,6 +620,7 @@ LL1:
         If URL = "" Then Return ""
 
         Dim myHttpWebRequest As WebRequest
+        Dim resp As WebResponse = Nothing
         Try
             Dim totalText As String = String.Empty
             Dim buffer(999) As Byte
@@ -635,7 +641,7 @@ LL1:
             ' Waits at most 3 seconds. Any failure returns an empty string, as does an empty URL.
             myHttpWebRequest.Timeout = 3000
 
-            Dim resp As WebResponse = myHttpWebRequest.GetResponse()
+            resp = myHttpWebRequest.GetResponse()
 
             If ShowProgress Then
 
@@ -652,6 +658,7 @@ LL1:
         Catch ex As Exception
             Return ""
         Finally
+            If resp IsNot Nothing Then resp.Close()
             myHttpWebRequest = Nothing
         End Try
 
