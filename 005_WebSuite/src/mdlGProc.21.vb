@@ -109,8 +109,8 @@ Partial Public Module mdlGProc
         End Try
 
         Try
-            ds.AddAccessRule(New FileSystemAccessRule("IUSR", FileSystemRights.FullControl, AccessControlType.Allow))
-            ds.AddAccessRule(New FileSystemAccessRule("IUSR", FileSystemRights.FullControl, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow))
+            ds.AddAccessRule(New FileSystemAccessRule("IUSR", FileSystemRights.ReadAndExecute, AccessControlType.Allow))
+            ds.AddAccessRule(New FileSystemAccessRule("IUSR", FileSystemRights.ReadAndExecute, InheritanceFlags.ContainerInherit Or InheritanceFlags.ObjectInherit, PropagationFlags.InheritOnly, AccessControlType.Allow))
             pdInfo.SetAccessControl(ds)
         Catch ex As Exception
         End Try
@@ -137,7 +137,7 @@ Partial Public Module mdlGProc
 
             If Not String.IsNullOrEmpty(strIPAddress) Then
                 Dim addresses() As String = strIPAddress.Split(","c)
-                Dim ipAddress As String = addresses(addresses.Length - 1)
+                Dim ipAddress As String = addresses(addresses.Length - 1).Trim()
                 strIPAddress = ipAddress
             Else
                 strIPAddress = Web.HttpContext.Current.Request.ServerVariables("REMOTE_ADDR")
