@@ -356,7 +356,7 @@ Partial Public Module mdlGProc
         Dim strReport As String
         strReport = ""
         If String.IsNullOrEmpty(pReportFilePathName) = False Or String.IsNullOrWhiteSpace(pReportFilePathName) = False Then
-            If pReportFilePathName.Contains("\") = True And pReportFilePathName.Contains(".") = True Then
+            If pReportFilePathName.Contains("\") = True And pReportFilePathName.LastIndexOf(".") > pReportFilePathName.LastIndexOf("\") Then
                 strReport = pReportFilePathName.Substring(pReportFilePathName.LastIndexOf("\") + 1, pReportFilePathName.LastIndexOf(".") - pReportFilePathName.LastIndexOf("\") - 1)
             Else
                 strReport = pReportFilePathName
