@@ -172,7 +172,7 @@ Partial Public Module mdlGProc
             Return lt_Result
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
-            Return Nothing
+            Return New DataTable
         Finally
             If larDA IsNot Nothing Then larDA.Dispose()
         End Try
@@ -269,7 +269,7 @@ Partial Public Module mdlGProc
             End If
             name = name.ToUpper()
             For Each ri As CultureInfo In CultureInfo.GetCultures(CultureTypes.SpecificCultures)
-                Dim ri1 As New RegionInfo(ri.LCID)
+                Dim ri1 As New RegionInfo(ri.Name)
                 If ri1.TwoLetterISORegionName.ToUpper() = name Then
                     Return ri1.ThreeLetterISORegionName
                 End If
@@ -291,7 +291,7 @@ Partial Public Module mdlGProc
         If Directory.Exists(RootDir) Then
             Dim bIsexists As Boolean = False
             For Each strPath In Directory.GetDirectories(RootDir)
-                strFullName = strPath + FileName
+                strFullName = Path.Combine(strPath, FileName)
                 bIsexists = File.Exists(strFullName)
                 If bIsexists Then
                     Exit For
@@ -326,6 +326,7 @@ Partial Public Module mdlGProc
             cmb.DataTextField = "ClassName"
             cmb.DataBind()
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 
@@ -336,11 +337,12 @@ Partial Public Module mdlGProc
             If IsInactive Then
                 ls_SQL = "SELECT *  FROM ClassList;"
             Else
-                ls_SQL = "SELECT *  FROM ClassList WHERE (InActive = 0)"
+                ls_SQL = "SELECT *  FROM ClassList WHERE (InActive IS NULL OR InActive = 0)"
             End If
             lt_ClassList = gf_GetDataTable2(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), ls_SQL, True)
             lt_ClassList.Rows.InsertAt(lt_ClassList.NewRow, 0)
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
         Return lt_ClassList
     End Function
