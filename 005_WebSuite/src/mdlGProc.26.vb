@@ -208,8 +208,8 @@ Partial Public Module mdlGProc
     Public Sub gp_ArchiveProjectData(ByVal pIsArchive As Boolean, ByVal pArrayList As ArrayList)
         Dim strSQL As String
         Dim parrayListProjectCondition As String
-        ' Each statement runs on its own with no shared transaction, and the empty Catch swallows
-        ' every error, so a failure leaves the later steps undone and the caller is not told.
+        ' Each statement runs on its own with no shared transaction, so a failure leaves the
+        ' later steps undone; the error is logged and passed on to the caller.
         Try
             ' A Nothing list exits before any statement runs.
             If pArrayList Is Nothing Then Exit Sub
@@ -333,7 +333,8 @@ Partial Public Module mdlGProc
                 gf_ExecuteQuery(System.Web.HttpContext.Current.Session("cnGlobal"), strSQL)
             End If
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex)
+            Throw
         End Try
 
     End Sub
