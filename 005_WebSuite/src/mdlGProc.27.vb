@@ -201,7 +201,8 @@ Partial Public Module mdlGProc
             End If
         Else
             ' When the project requires a memo, the description is used as the memo.
-            If gf_ExecuteQueryScalar("SELECT TEMemoRequired FROM PROJECT WHERE ProjectID='" & SqlTextValue(sProjectAssoc) & "';", HttpContext.Current.Session("cnGlobal")) Then
+            Dim sMemoRequired As String = gf_ExecuteQueryScalar("SELECT TEMemoRequired FROM PROJECT WHERE ProjectID='" & SqlTextValue(sProjectAssoc) & "';", HttpContext.Current.Session("cnGlobal"))
+            If sMemoRequired <> "" AndAlso CBool(sMemoRequired) Then
                 sTEMemo = Description
             End If
             sError = saveTimeEntryTODO(DateRequested, EmployeeID, sActivityID, pHours, sProjectAssoc, Description, sTEMemo, "PTO", IsComp)
