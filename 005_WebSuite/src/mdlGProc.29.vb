@@ -651,7 +651,7 @@ Partial Public Module mdlGProc
                             strSQL = strSQL & "INNER JOIN ExpenseGroupDetail ON ExpenseLog.ExpID = ExpenseGroupDetail.ExpID "
                             strSQL = strSQL & "WHERE ((EmployeeGroupDetail.EGID='" & EscapeSqlText(CStr(strEGID)) & "') "
 
-                            strSQL = strSQL & "AND ((ExpenseGroupDetail.XGID='" & EscapeSqlText(CStr(strXGID)) & "') "
+                            strSQL = strSQL & "AND (ExpenseGroupDetail.XGID='" & EscapeSqlText(CStr(strXGID)) & "') "
                             If HttpContext.Current.Session("gs_DataProvider") = "SQL" Then
                                 strSQL = strSQL & "AND (ExpenseLog.ELDate >= '" & MakeUSDATE(StartDate, False) & "') "
                                 strSQL = strSQL & "AND (ExpenseLog.ELDate <= '" & MakeUSDATE(EndDate, False) & "') "
@@ -694,6 +694,7 @@ Partial Public Module mdlGProc
             ' all end here. ControlHoursUnitsPresent is not reset on this path, so it keeps its
             ' incoming value or the True already set above.
             gp_LogExceptionHandler(ex, True, "")
+            If ControlHoursUnitsPresent Then HoursUnitsAlreadyLogged = ControlHoursUnits
         End Try
     End Sub
 
