@@ -68,6 +68,7 @@ Partial Public Module mdlGProc
             RtnStatusMsg = "An Error Occurred While Validating Web Users" & ControlChars.CrLf &
                                    "Error: " & ex.Message & ControlChars.CrLf &
                                    "Please Contact Technical Support for Assistance."
+            Return False
 
         End Try
 
