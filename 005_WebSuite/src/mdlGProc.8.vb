@@ -64,13 +64,15 @@ Partial Public Module mdlGProc
                         strSQLstring$ = strSQLstring & gf_GetDecimalDate(TimeZone.CurrentTimeZone.ToUniversalTime(Now)) & ", "
                     End If
                     strSQLstring$ = strSQLstring$ & "{guid {" & Guid.NewGuid.ToString & "}});"
-                    gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), strSQLstring$)
+                    ' gf_ExecuteQuery logs a failed insert and gives -1; the copy then ends as False.
+                    If gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), strSQLstring$) = -1 Then Throw New Exception("ReportControl row not copied.")
                 End While
                 dtrTempData.Close()
 
                 Return True
             Catch ex As Exception
                 If Not dtrTempData.IsClosed Then dtrTempData.Close()
+                Return False
             End Try
         Catch ex As Exception
             ' Any failure on the SQL provider path ends here as False.
