@@ -306,6 +306,23 @@ Partial Public Module mdlGProc
             End If
 
         Catch ex As Exception
+            Current.Session("AllowToUse_Client") = False
+            Current.Session("AllowUpdate_Client") = False
+            Current.Session("AllowDelete_Client") = False
+            Current.Session("AllowAddNew_Client") = False
+            Current.Session("AllowGroupToUse_Client") = False
+            Current.Session("AllowGroupUpdate_Client") = False
+            Current.Session("AllowGroupDelete_Client") = False
+            Current.Session("AllowAccessToAccTab_Client") = False
+            Current.Session("AllowAutoAddProject") = False
+            Current.Session("AllowClientHistory") = False
+            Current.Session("giClient_SkipEmployeeControl") = False
+            Current.Session("showCostOnAccountTabclient") = False
+            Current.Session("AllowToUse_ClientCon") = False
+            Current.Session("AllowUpdate_ClientCon") = False
+            Current.Session("AllowDelete_ClientCon") = False
+            Current.Session("AllowAddNew_ClientCon") = False
+            Current.Session("AllowAcsessClientNotes") = False
             gp_LogExceptionHandler(ex)
         End Try
     End Sub
