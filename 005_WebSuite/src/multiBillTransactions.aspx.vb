@@ -21,9 +21,9 @@ Partial Public Class frmVendorBills
                 divVBAccount.Visible = True
                 gridVBAccounts.Visible = True
                 For i = 0 To gridVBAccounts.Rows.Count - 1
-                    If (fdt_AccountsSource.Rows(rownumber).RowState = DataRowState.Deleted) Then
+                    While (fdt_AccountsSource.Rows(rownumber).RowState = DataRowState.Deleted)
                         rownumber = rownumber + 1
-                    End If
+                    End While
                     strAcctID = ""
                     If (CType(gridVBAccounts.Rows(i).FindControl("txtAccountID"), TextBox).Text <> "") Then
                         strAcctID = CType(gridVBAccounts.Rows(i).FindControl("hdnRowAccountID"), HiddenField).Value
@@ -164,7 +164,7 @@ Partial Public Class frmVendorBills
             End If
             hdnInnerTabSel.Value = "Accounts"
             'check if only one row left then it shld be updated for delete.
-            If (dt_AccountsSource.Rows.Count = 1) Then
+            If (dt_AccountsSource.Select().Length = 1) Then
                 ViewState("UpdateForDelete") = True
             Else
                 ViewState("UpdateForDelete") = False
@@ -307,7 +307,7 @@ Partial Public Class frmVendorBills
 
     Private Sub RemoveNullColumnFromDataTable(ByRef dt As DataTable)
         Dim i As Integer
-        For i = 0 To dt.Rows.Count - 1
+        For i = dt.Rows.Count - 1 To 0 Step -1
             If dt.Rows(i).RowState <> DataRowState.Deleted Then
                 If Information.IsDBNull(dt.Rows(i).Item("Amount")) Then
                     dt.Rows(i).Delete()
@@ -396,7 +396,11 @@ Partial Public Class frmVendorBills
                 strSQLQueryString = strSQLQueryString + " '{" + Replace(VBID, "'", "''") + "}'"
             End If
             If gf_ExecuteQueryScalar(strSQLQueryString, HttpContext.Current.Session("cnGlobal")) > "0" Then
-                gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "DELETE FROM RecurringSchedules WHERE RecurringSchedules.TransactionId='" & Replace(VBID, "'", "''") & "';")
+                If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
+                    gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "DELETE FROM RecurringSchedules WHERE RecurringSchedules.TransactionId={guid {" & VBID & "}};")
+                Else
+                    gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), "DELETE FROM RecurringSchedules WHERE RecurringSchedules.TransactionId='" & Replace(VBID, "'", "''") & "';")
+                End If
             End If
             Return True
         Catch ex As Exception
