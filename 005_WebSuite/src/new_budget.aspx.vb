@@ -127,16 +127,18 @@ Partial Class NewBudget
             Try
                 dtr = gf_ExecuteReader(lv_GetFSDetails, CType(Session("cnGlobal"), OleDbConnection))
                 ' One INSERT per source row. If the source budget has no row, no new budget is
-                ' inserted, and any error here is swallowed.
+                ' inserted, and any error here stops the save.
                 While dtr.Read
 
                     f_SQL = "INSERT INTO Budget(BudgetID,BudgetGroupDesc,Status,EmployeeID,FSID,FSExpID,LastUpdated,CreatedOn, HasLinkedFiles, ApprovalStatus)"
                     f_SQL += " VALUES('" & ff_SqlText(txtNewID.Text.Trim) & "','" & ff_SqlText(txtNewDesc.Text) & "','" & "Active" & "','" & ff_SqlText(dtr.Item("EmployeeID")) & "','" & ff_SqlText(dtr.Item("FSID")) & "','" & ff_SqlText(dtr.Item("FSExpID")) & "'," & fs_LastUpdated & "," & fs_LastUpdated & ","
                     f_SQL += " NULL, NULL );"
 
-                    gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), f_SQL)
+                    If gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), f_SQL) = -1 Then Throw New ApplicationException("The budget row was not inserted.")
                 End While
             Catch ex As Exception
+                Page.ClientScript.RegisterClientScriptBlock(GetType(NewBudget), "Save Error", "<script language = Javascript> BRINOMEXShowModalAlert('" & Session("Budget_CustomLabel") & "','The new " & Session("Budget_CustomLabel") & " could not be created.'); </script>")
+                Exit Sub
             Finally
                 gp_CloseReader(dtr)
             End Try
@@ -187,6 +189,7 @@ Partial Class NewBudget
 
             Session("NewBudgetID") = txtNewID.Text.Trim
         Catch ex As Exception
+            Page.ClientScript.RegisterClientScriptBlock(GetType(NewBudget), "Save Error", "<script language = Javascript> BRINOMEXShowModalAlert('" & Session("Budget_CustomLabel") & "','The new " & Session("Budget_CustomLabel") & " could not be fully copied.'); </script>")
         Finally
             ' The form is cleared whether or not the copy succeeded.
             txtNewID.Text = ""
@@ -256,7 +259,11 @@ Partial Class NewBudget
         Try
             ' Matches "Code" when ProjectPhase is NULL, or "Code:Phase" otherwise (e.g. "P100:A").
             ' Only leading and trailing colons are stripped from the budget ID.
-            lv_sql = "select * FROM (select ProjectCode +  ISNULL(':' + ProjectPhase,'') as aProjectID,ProjectID from Project ) AS Q Where Q.aProjectID = '" & ff_SqlText(Convert.ToString(budgetID).Trim(":"c)) & "'"
+            If UCase(Session("gs_DataProvider")) = "SQL" Then
+                lv_sql = "select * FROM (select ProjectCode +  ISNULL(':' + ProjectPhase,'') as aProjectID,ProjectID from Project ) AS Q Where Q.aProjectID = '" & ff_SqlText(Convert.ToString(budgetID).Trim(":"c)) & "'"
+            Else
+                lv_sql = "select * FROM (select ProjectCode & (':' + ProjectPhase) as aProjectID,ProjectID from Project ) AS Q Where Q.aProjectID = '" & ff_SqlText(Convert.ToString(budgetID).Trim(":"c)) & "'"
+            End If
             lv_dt = gf_GetDataTable2(CType(Session("cnGlobal"), OleDbConnection), lv_sql, True)
 
             If lv_dt.Rows.Count > 0 Then
