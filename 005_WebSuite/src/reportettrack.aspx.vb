@@ -343,7 +343,7 @@ Partial Public Class SubmitForm
                 ' manager, 2 to the project manager and 3 to the employee manager. Any other
                 ' value leaves every radio unchecked.
                 Select Case supervisor
-                    Case 0, ""
+                    Case "", 0
                         rbSubmitTo.Checked = True
 
                         ' This is the only route that re-enables the employee drop-down
