@@ -374,7 +374,7 @@ Public Class wbfrmPrintEL
     'Add check number column in grid
     Private Sub gridELPrint_ItemDataBound(ByVal sender As Object, ByVal e As DataGridItemEventArgs) Handles gridELPrint.ItemDataBound
         Dim drCheck() As DataRow
-        If e.Item.ItemType = ListItemType.Item Then
+        If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
             If DataBinder.Eval(e.Item.DataItem, "HasLinkedFiles") IsNot Nothing Then
                 If DataBinder.Eval(e.Item.DataItem, "HasLinkedFiles") & "".ToString = "-1" Then
                     Dim vendorImg As LinkButton = e.Item.FindControl("imgAttachments")
@@ -427,6 +427,7 @@ Public Class wbfrmPrintEL
             End If
         Else
             strSQL = sSortExpression + " ASC"
+            Session("fs_LastSortOrder") = "ASC"
         End If
 
         Session("fs_LastSortField") = sSortExpression
