@@ -121,6 +121,9 @@ Public Class wbfrmPrintTC
                 sColumns = "SELECT TEDate, TimeEntry.ProjectID as ID," & IIf(ViewState.Item("Show_ProjectName") = True, "ProjectName", "'' As ProjectName") & ", TimeEntry.ActivityID, " & IIf(ViewState.Item("Show_Description") = True, "TEDescription", "'' As TEDescription") & ",aHours, " & IIf(ViewState.Item("Show_OT") = True, "TEOT", "'' As TEOT") & ","
                 sColumns += IIf(ViewState.Item("Show_B-Hrs") = True, "TEhours", "'' As TEhours") & ","
                 sColumns += IIf(ViewState.Item("Show_VBgrid") = True, "VendorBillID", "'' As VendorBillID") & "," & IIf(ViewState.Item("Show_ApprovalStatus") = True, "ApprovalStatus", "'' As ApprovalStatus") & "," & IIf(ViewState.Item("Show_CreatedOn") = True, "CreatedOn", "'' As CreatedOn")
+                If Session("HasCustomField1") = "True" Then
+                    sColumns += ", TEOther1 "
+                End If
             Else
                 sColumns = "SELECT TEDate, TimeEntry.ProjectID as ID, ProjectName, TimeEntry.ActivityID, TEDescription,aHours,'' AS TEOT,'' As TEHours,'' As VendorBillID,'' As ApprovalStatus,'' As CreatedOn"
                 If Session("HasCustomField1") = "True" Then
@@ -145,6 +148,9 @@ Public Class wbfrmPrintTC
                 sColumns = "SELECT TEDate, TimeEntry.EmployeeID as ID," & IIf(ViewState.Item("Show_ProjectName") = True, "ProjectName", "'' As ProjectName") & ", TimeEntry.ActivityID," & IIf(ViewState.Item("Show_Description") = True, "TEDescription", "'' As TEDescription") & ",aHours, " & IIf(ViewState.Item("Show_OT") = True, "TEOT", "'' As TEOT") & ","
                 sColumns += IIf(ViewState.Item("Show_B-Hrs") = True, "TEhours", "'' As TEhours") & ","
                 sColumns += IIf(ViewState.Item("Show_VBgrid") = True, "VendorBillID", "'' As VendorBillID") & "," & IIf(ViewState.Item("Show_ApprovalStatus") = True, "TimeEntry.ApprovalStatus", "'' As ApprovalStatus") & "," & IIf(ViewState.Item("Show_CreatedOn") = True, "CreatedOn", "'' As CreatedOn")
+                If Session("HasCustomField1") = "True" Then
+                    sColumns += ", TEOther1 "
+                End If
             Else
                 sColumns = "SELECT TEDate, TimeEntry.EmployeeID as ID,  ProjectName, TimeEntry.ActivityID, TEDescription, aHours,'' AS TEOT,'' As TEHours,'' As VendorBillID,'' As ApprovalStatus,'' As CreatedOn"
                 If Session("HasCustomField1") = "True" Then
@@ -376,6 +382,7 @@ Public Class wbfrmPrintTC
             End If
         Else
             sLastSort = sSort & " ASC"
+            Session("fs_LastSortOrder") = "ASC"
         End If
         Session("fs_LastSortField") = sSort 'Field to be sorted by
 
