@@ -201,6 +201,7 @@ Partial Public Class APWriteChecks
             gf_ExecuteQuery(Session("cnGlobal"), lstr_Query)
         Catch lexp_Exception As Exception
             gp_LogExceptionHandler(lexp_Exception)
+            Throw
         End Try
     End Sub
 
@@ -261,6 +262,7 @@ Partial Public Class APWriteChecks
             End If
 
             Response.Redirect(HttpContext.Current.Request.Url.ToString, True)
+        Catch lexp_Abort As System.Threading.ThreadAbortException
         Catch ex As System.Exception
             gp_LogExceptionHandler(ex)
         End Try
