@@ -128,6 +128,7 @@ Public Class FileAttach_UploadFile
                             ls_CreateMessage = ls_CreateMessage & "\nEither the folder does not exist or you do not have proper permissions\n"
                             ls_CreateMessage = ls_CreateMessage & "to access this folder.\n"
                             Alert.Show(ls_CreateMessage, "alert", False, "MID", "Alert Panel")
+                            Exit Sub
                         End Try
                     End If
                     If Not lsFilePath.EndsWith("\") Then
@@ -207,7 +208,9 @@ Public Class FileAttach_UploadFile
                         ls_Msg = "Unable to save the selected file\n"
                         ls_Msg = ls_Msg & "\nEither the folder does not exist or you do not have proper permissions\n"
                         ls_Msg = ls_Msg & "to access this folder.\n"
+                        lblWaitStatus.Style.Item("display") = "none"
                         Alert.Show(ls_Msg, "alert", False, "MID", "Alert Panel")
+                        Exit Sub
                     End Try
                     lblWaitStatus.Style.Item("display") = "none"
 
@@ -426,8 +429,11 @@ Public Class FileAttach_UploadFile
         End Select
     End Function
     Protected Sub btnSaveLink_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnSaveLink.Click
+        Dim lsLink As String = txtAddLink.Text.Trim
         fp_SaveURLLink()
-        btnCloseLink_Click(Nothing, Nothing)
+        If lsLink <> "" AndAlso Len(lsLink) <= 255 Then
+            btnCloseLink_Click(Nothing, Nothing)
+        End If
     End Sub
     Protected Sub fp_SaveURLLink()
         Dim lsURL, lsExt As String
