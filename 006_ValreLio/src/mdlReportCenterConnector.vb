@@ -259,6 +259,9 @@ Module mdlReportCenterConnector
                                                ";Initial Catalog=" & HttpContext.Current.Session("gs_InitialCatalog") &
                                                ";User ID=" & HttpContext.Current.Session("gs_saUID") &
                                                ";Password=" & HttpContext.Current.Session("gs_saPWD")
+                If SqlBuilder.IntegratedSecurity Then
+                    HttpContext.Current.Session("gs_ConnectString") = HttpContext.Current.Session("gs_ConnectString") & ";Integrated Security=SSPI"
+                End If
             Else
                 Dim OleConnectionString As String = HttpContext.Current.Session("gs_ConnectString")
                 Dim OleBuilder As OleDb.OleDbConnectionStringBuilder = New OleDb.OleDbConnectionStringBuilder(OleConnectionString)
