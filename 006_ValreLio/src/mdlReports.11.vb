@@ -140,7 +140,7 @@ Partial Public Module mdlReports
                         Case "4"
                             lsValue = "Rejected"
                         Case Else
-                            lsValue = "Value"
+                            lsValue = Value
                     End Select
                 Case "TEMemoExists".ToUpper, "IsSub".ToUpper
                     If Value = "-1" Then
@@ -213,7 +213,7 @@ Partial Public Module mdlReports
                         Case "17"
                             lsValue = "General"
                         Case Else
-                            lsValue = "Value"
+                            lsValue = Value
                     End Select
                 Case "PRIORITY"
                     ' The meaning of the priority number depends on the table. EmployeeProjectData
