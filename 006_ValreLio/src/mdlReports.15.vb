@@ -182,9 +182,9 @@ Partial Public Module mdlReports
 
 										lsubreport.ReportDefController.ReportObjectController.Modify(lfi_FieldObject, lfi_FieldObject)
 									End If
-								ElseIf llo_ReportObject.Kind = CrReportObjectKindEnum.crReportObjectKindText Then
+								ElseIf llo_SubReportObject.Kind = CrReportObjectKindEnum.crReportObjectKindText Then
 									Dim lto_TextObject As CrystalDecisions.ReportAppServer.ReportDefModel.TextObject
-									lto_TextObject = llo_ReportObject
+									lto_TextObject = llo_SubReportObject
 
 									Dim lps_Paragraphs As CrystalDecisions.ReportAppServer.ReportDefModel.Paragraphs
 									lps_Paragraphs = lto_TextObject.Paragraphs
@@ -202,9 +202,9 @@ Partial Public Module mdlReports
 
 												If lfi_FieldObject.FieldFormat.NumericFormat.CurrencySymbol <> "" AndAlso lpe_Element.FieldFormat.NumericFormat.CurrencySymbol <> "%" Then
 													lfi_FieldObject.FieldFormat.NumericFormat.ConditionFormulas(CrystalDecisions.ReportAppServer.ReportDefModel.CrNumericFieldFormatConditionFormulaTypeEnum.crNumericFieldFormatConditionFormulaTypeCurrencySymbol).Syntax = CrFormulaSyntaxEnum.crFormulaSyntaxCrystal
-													lfi_FieldObject.FieldFormat.NumericFormat.ConditionFormulas(CrystalDecisions.ReportAppServer.ReportDefModel.CrNumericFieldFormatConditionFormulaTypeEnum.crNumericFieldFormatConditionFormulaTypeCurrencySymbol).Text = """" & ls_CurrencySymbol & """"
+													lfi_FieldObject.FieldFormat.NumericFormat.ConditionFormulas(CrystalDecisions.ReportAppServer.ReportDefModel.CrNumericFieldFormatConditionFormulaTypeEnum.crNumericFieldFormatConditionFormulaTypeCurrencySymbol).Text = ls_CurrencySymbol
 
-													lrtpt.ReportDefController.ReportObjectController.Modify(lto_TextObject, lto_TextObject)
+													lsubreport.ReportDefController.ReportObjectController.Modify(lto_TextObject, lto_TextObject)
 												End If
 											End If
 										Next
