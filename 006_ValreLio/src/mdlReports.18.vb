@@ -185,10 +185,14 @@ Partial Public Module mdlReports
 
     Try
       'Open the file with FileShare.None to get exclusive access
-      Dim FS As FileStream = File.Open(filename, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.None)
+      Dim FS As FileStream = File.Open(filename, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
 
       'Close the file still active with the following command
       FS.Close()
+
+    Catch ex As FileNotFoundException
+      ' A file that does not exist is not locked.
+      IsFileLocked = False
 
     Catch ex As IOException
       ' Only IOException counts as locked. Other errors, such as denied access, reach the caller.
