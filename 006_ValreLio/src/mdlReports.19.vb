@@ -51,6 +51,8 @@ Partial Public Module mdlReports
         Dim Appname As String
         Dim Recipients As String()
         Dim tempUserID As String
+        Dim ExportedFiles As New ArrayList
+        Dim ReportFailed As Boolean = False
 
         Dim cnGlobal As OleDbConnection = CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection)
         Dim sSettingName As String = "GENERAL_UP_OVERRIDE_GS_EMAIL_SETTINGS"
@@ -141,6 +143,7 @@ Partial Public Module mdlReports
 
                 If IsFileLocked(FilePath) = False Then
                     Report.Export(crExportOpts)
+                    ExportedFiles.Add(FilePath)
                 End If
 
                 ' Create the attachment object with the file path passed to the routine with the report object.
@@ -166,7 +169,7 @@ Partial Public Module mdlReports
                     'Support multiple invoice attachments as a zip file.
                     'Open zip file special for multiple invoices
                     Dim invArchive As IO.Compression.ZipArchive = Nothing
-                    Dim strZipPath As String = gf_GetReportExportsPhysicalFolderPath(True) & "\\" & "Attachments.zip"
+                    Dim strZipPath As String = gf_GetReportExportsPhysicalFolderPath(True) & "\\" & "Attachments_" & Guid.NewGuid().ToString("N") & ".zip"
                     If MultipleInvoicesEnabled Then invArchive = gf_PrepareArchive(strZipPath)
                     For i As Integer = 0 To AttachmentCollection.Count - 1
 
@@ -174,6 +177,7 @@ Partial Public Module mdlReports
                             Dim Attachment As New System.Net.Mail.Attachment(AttachmentCollection(i))
 
                             If MultipleInvoicesEnabled Then
+                                Attachment.Dispose()
                                 invArchive.CreateEntryFromFile(AttachmentCollection(i), Attachment.Name)
                             Else
                                 mailMessage.Attachments.Add(Attachment)
@@ -185,25 +189,28 @@ Partial Public Module mdlReports
                     Next
                     If MultipleInvoicesEnabled Then
                         invArchive.Dispose()
+                        ExportedFiles.Add(strZipPath)
                         Dim mailAttachmentA As New System.Net.Mail.Attachment(strZipPath)
+                        mailAttachmentA.Name = "Attachments.zip"
                         mailMessage.Attachments.Add(mailAttachmentA)
                     End If
                 End If
 
+            Catch ex1 As Exception
+                fp_SendSMTPMail = False
+                ReportFailed = True
+            Finally
                 If Report IsNot Nothing Then
                     Report.Close()
                     Report.Dispose()
                 End If
-
-
-            Catch ex1 As Exception
-                fp_SendSMTPMail = False
             End Try
         Loop
 
 
         'Set up the email.
         Try
+            If ReportFailed Then Return False
 
             'Validate the email address.
             If pMailArray(0).ToString().IndexOf(",") > -1 Then
@@ -243,8 +250,8 @@ Partial Public Module mdlReports
             End If
 
             'SP-745 pMailArray(3) sometimes has carriage returns
-            If Not pMailArray(3) Is Nothing Then
-                mailMessage.Body = pMailArray(3).Replace(vbCr, "<br />").Replace(Environment.NewLine, "<br />")
+            If Not mailMessage.Body Is Nothing Then
+                mailMessage.Body = mailMessage.Body.Replace(vbCr, "<br />").Replace(Environment.NewLine, "<br />")
             End If
 
 
@@ -565,7 +572,7 @@ Partial Public Module mdlReports
                 SmtpHost = gf_GetSettings(CType(HttpContext.Current.Session("cnGlobal"), OleDbConnection), "EMAIL_USESSL", "1", True, UCase(HttpContext.Current.Session("gs_UserID")), True)
             End If
 
-            mailClient.EnableSsl = CBool(SmtpHost)
+            mailClient.EnableSsl = (Not SmtpHost.Trim = "" AndAlso CBool(SmtpHost))
 
             'Finally send the email.
             Try
@@ -588,8 +595,12 @@ Partial Public Module mdlReports
         Finally
 
             Try
+                mailMessage.Dispose()
                 If Not mailAttachment Is Nothing Then mailAttachment.Dispose()
-                Kill(FilePath)
+                For Each ExportedFile As String In ExportedFiles
+                    If IO.File.Exists(ExportedFile) Then IO.File.Delete(ExportedFile)
+                Next
+                If IO.File.Exists(FilePath) Then Kill(FilePath)
                 System.IO.Directory.Delete(FolderPath) ''To remove the empty folder
 
             Catch ex As Exception
