@@ -278,14 +278,14 @@ Partial Public Module mdlReports
                     lClientDoc.DatabaseController.SetTableLocation(lITable, lCommandTable)
 
                     ' Verification runs after each table is replaced. Any failure ends the loop
-                    ' silently, so later tables keep their old location.
+                    ' and is reported, so later tables keep their old location.
                     pRpt.VerifyDatabase()
                 End If
 
             Next
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False)
         End Try
     End Sub
 
