@@ -110,6 +110,7 @@ Partial Public Module mdlReports
                 pFieldType = "Boolean"
                 gf_GetReportFieldEasyName = HttpContext.Current.Session("ELCustomLabel") & " " & HttpContext.Current.Session("ELCustomLabelFlag2")
             Case "{ExpenseLog.ELFlag3}"
+                pFieldType = "Boolean"
                 gf_GetReportFieldEasyName = HttpContext.Current.Session("ELCustomLabel") & " " & HttpContext.Current.Session("ELCustomLabelFlag3")
             Case "{ExpenseLog.ELPosted}"
                 pFieldType = "Boolean"
@@ -266,10 +267,8 @@ Partial Public Module mdlReports
                 pFieldType = "Boolean"
             Case "{TimeExpense.TEBillRate}"
                 gf_GetReportFieldEasyName = "Time Expense Bill Rate"
-                pFieldType = "Boolean"
             Case "{TimeExpense.TECostRate}"
                 gf_GetReportFieldEasyName = "Time Expense Cost Rate"
-                pFieldType = "Boolean"
             Case "{ExpenseLog.Reimbursable}"
                 gf_GetReportFieldEasyName = "Time Expense Reimbursable"
                 pFieldType = "Boolean"
