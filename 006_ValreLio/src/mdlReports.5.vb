@@ -121,7 +121,7 @@ Partial Public Module mdlReports
             Next table
 
             ' Log onto any subreports
-            mySubreport = New CrystalDecisions.CrystalReports.Engine.ReportDocument()
+            mySubreport = Nothing
             ' Loop through the sections to find the ones with report objects
             For sectionCtr = 0 To pRpt.ReportDefinition.Sections.Count - 1
 
@@ -140,10 +140,10 @@ Partial Public Module mdlReports
 
                             ' Loop through all of the necessary tables setting the LogOnInfo for each
                             For i = 0 To mySubreport.Database.Tables.Count - 1
-                                ' This reuses the last LogOnInfo taken from the main report's
-                                ' tables. If the main report has no tables, it is the new
-                                ' TableLogOnInfo from the start, which never had connInfo
-                                ' assigned.
+                                ' Each subreport table's own LogOnInfo is kept, and only its
+                                ' ConnectionInfo is replaced.
+                                logonInfo = mySubreport.Database.Tables(i).LogOnInfo
+                                logonInfo.ConnectionInfo = connInfo
                                 mySubreport.Database.Tables(i).ApplyLogOnInfo(logonInfo)
                             Next i
 
@@ -155,7 +155,7 @@ Partial Public Module mdlReports
             Next sectionCtr
 
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False)
         End Try
 
     End Sub
