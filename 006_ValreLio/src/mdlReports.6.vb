@@ -224,6 +224,8 @@ Partial Public Module mdlReports
             If MyReportDocument.Database.Tables.Count = 0 Then
                 g_ReportErrMessage = "This Report cannot be previewed as it has no tables."
                 gp_PrintReportNET = g_ReportErrMessage
+                MyReportDocument.Close()
+                MyReportDocument.Dispose()
                 Exit Function
             End If
             If HttpContext.Current.Session("gs_DataProvider") <> "JET" Then
@@ -387,7 +389,7 @@ Partial Public Module mdlReports
                                         lsOrigointalFaxPlaceHolder = gs_Company_CusLabels(11).Substring(gs_Company_CusLabels(11).Length - 1, 1)
                                         ls_Fmt = gs_Company_CusLabels(11).Replace(lsOrigointalFaxPlaceHolder, "x")
                                     Else
-                                        ls_Fmt = "(999) 999-9999"
+                                        ls_Fmt = "(xxx) xxx-xxxx"
                                     End If
 
 
@@ -395,7 +397,7 @@ Partial Public Module mdlReports
                                         lsOrigointalFaxPlaceHolder = gs_Company_CusLabels(12).Substring(gs_Company_CusLabels(12).Length - 1, 1)
                                         lsSecondPhoneDisplay = gs_Company_CusLabels(12).Replace(lsOrigointalFaxPlaceHolder, "x")
                                     Else
-                                        lsSecondPhoneDisplay = "(999) 999-9999"
+                                        lsSecondPhoneDisplay = "(xxx) xxx-xxxx"
                                     End If
 
 
@@ -974,6 +976,10 @@ Partial Public Module mdlReports
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False)
             ' Any error is logged, and its message is returned as the result.
+            If Not MyReportDocument Is Nothing Then
+                MyReportDocument.Close()
+                MyReportDocument.Dispose()
+            End If
             Return ex.Message.ToString
         Finally
         End Try
