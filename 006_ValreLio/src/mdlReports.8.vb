@@ -151,7 +151,7 @@ Partial Public Module mdlReports
 							Next
 						ElseIf crReportObject.Kind = CrReportObjectKindEnum.crReportObjectKindSubreport Then
 							Dim larrSecurityControlSubrpt As New ArrayList
-							larrSecurityControlSubrpt = larrSecurityControlName
+							larrSecurityControlSubrpt.AddRange(larrSecurityControlName)
 							Dim lsrSubrpt As CrystalDecisions.ReportAppServer.ReportDefModel.SubreportObject
 							lsrSubrpt = crReportObject
 							Dim CrSubReportDoc As CrystalDecisions.ReportAppServer.Controllers.SubreportClientDocument = crReportClientDoc.SubreportController.GetSubreport(lsrSubrpt.SubreportName)
@@ -220,7 +220,7 @@ Partial Public Module mdlReports
 											If lSubparaphElement.Kind = CrParagraphElementKindEnum.crParagraphElementKindField Then
 												Dim lpfeParagraphField As CrystalDecisions.ReportAppServer.ReportDefModel.ParagraphFieldElement
 												lpfeParagraphField = lSubparaphElement
-												For Each lvarRestrictedFields As Object In larrSecurityControl
+												For Each lvarRestrictedFields As Object In larrSecurityControlSubrpt
 													If lpfeParagraphField.DataSource.Contains(lvarRestrictedFields.ToString) Then
 														lttxSubText.Format.ConditionFormulas(CrystalDecisions.ReportAppServer.ReportDefModel.CrObjectFormatConditionFormulaTypeEnum.crObjectFormatConditionFormulaTypeEnableSuppress).Text = ""
 														lttxSubText.Format.EnableSuppress = True
@@ -238,9 +238,11 @@ Partial Public Module mdlReports
 						End If
 					Next
 				Catch ex As Exception
+					Throw
 				End Try
 			End If
 		Catch ex As Exception
+			Throw
 		End Try
 	End Sub
 
