@@ -185,10 +185,9 @@ EventExitSub:
 				strTemp = "({." & pstrSyncSofware.ToUpper & "_SYNCED} >= 'Yes' AND {." & pstrSyncSofware.ToUpper & "_SYNCED} <= 'Yes')"
 				Call fp_CreateSyncSelectionFormula(pRpt, strSynced, strLinkID, bIncludeNotSynced)
 				' fp_CreateSyncSelectionFormula ends every clause with " AND ", and this cuts off
-				' the last one. If no table has the link field, strSynced stays empty and
-				' LastIndexOf gives -1, so Remove throws. The outer Catch then leaves pRS with
-				' only the replacements already made.
-				strSynced = strSynced.Remove(strSynced.LastIndexOf(" AND "))
+				' the last one. If no table has the link field, strSynced stays empty: no record
+				' is synced, so the condition becomes always false.
+				If strSynced = "" Then strSynced = "1=0" Else strSynced = strSynced.Remove(strSynced.LastIndexOf(" AND "))
 				pRS = pRS.Replace(strTemp, "(" & strSynced & ")")
 			End If
 			
@@ -211,7 +210,7 @@ EventExitSub:
 				strTemp = "({." & pstrSyncSofware.ToUpper & "_SYNCED} >= 'No' AND {." & pstrSyncSofware.ToUpper & "_SYNCED} <= 'No')"
 				strSynced = ""
 				Call fp_CreateSyncSelectionFormula(pRpt, strSynced, strLinkID, bIncludeNotSynced)
-				strSynced = strSynced.Remove(strSynced.LastIndexOf(" AND "))
+				If strSynced = "" Then strSynced = "1=1" Else strSynced = strSynced.Remove(strSynced.LastIndexOf(" AND "))
 				pRS = pRS.Replace(strTemp, "(" & strSynced & ")")
 			End If
 			
@@ -242,7 +241,7 @@ EventExitSub:
 							' ISNULL({Invoice.QBLinkID}) AND CSTR({Invoice.QBLinkID}) <> '' AND ".
 							pStrSel = pStrSel & "NOT ISNULL({" & iTable.Name & "." & pstrFieldName & "}) AND CSTR({" & iTable.Name & "." & pstrFieldName & "}) <> '' AND "
 						Else
-							pStrSel += " ISNULL({" & iTable.Name & "." & pstrFieldName & "}) OR (CSTR({" & iTable.Name & "." & pstrFieldName & "}) = '' " & IIf(pstrFieldName <> "QBLinkID", " OR ({" & iTable.Name & "." & pstrFieldName & "}) = 0)", ")") & " AND "
+							pStrSel += " (ISNULL({" & iTable.Name & "." & pstrFieldName & "}) OR (CSTR({" & iTable.Name & "." & pstrFieldName & "}) = '' " & IIf(pstrFieldName <> "QBLinkID", " OR ({" & iTable.Name & "." & pstrFieldName & "}) = 0)", ")") & ") AND "
 						End If
 					End If
 				Catch ex As Exception
