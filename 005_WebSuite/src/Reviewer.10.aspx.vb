@@ -47,7 +47,8 @@ Partial Public Class Reviewer
             fp_Bind_LinkFileImage()
             fp_AssignTotals(grdReviewer.PageCount, grdReviewer.CurrentPageIndex)
             grdReviewer.SelectedIndex = -1
-        Catch
+        Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 #End Region
@@ -113,6 +114,7 @@ Partial Public Class Reviewer
             grdReviewer.SelectedIndex = -1
             txtFrom.Focus()
         Catch ex As Exception
+            gp_LogExceptionHandler(ex, False, "")
         End Try
     End Sub
 #End Region
