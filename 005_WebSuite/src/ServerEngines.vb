@@ -25,7 +25,7 @@ Public Class ServerEngines_empVen
   Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
     m_Cn = Session("cnGlobal")
     m_InputDataString = Request.QueryString("ids")
-    If m_InputDataString.Trim = String.Empty Then
+    If m_InputDataString Is Nothing OrElse m_InputDataString.Trim = String.Empty Then
       Exit Sub
     End If
     m_InputDataString = m_InputDataString.Replace("'", "''")
@@ -99,9 +99,9 @@ Public Class ServerEngines_empVen
 
     Dim jsonWriter As New Jayrock.Json.JsonTextWriter(Me.Response.Output), fieldName As String
     jsonWriter.WriteStartArray()
-    Dim idx As Int16
+    Dim idx As Integer
 
-    For idx = 0 To CShort(m_DV1.Count - 1)
+    For idx = 0 To m_DV1.Count - 1
       jsonWriter.WriteStartObject()
       jsonWriter.WriteMember("ID")
 
@@ -209,7 +209,7 @@ Public Class ServerEngines_ExpEngine
 
   Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
     m_InputDataString = Request.QueryString("ids")
-    If m_InputDataString.Trim = String.Empty Then
+    If m_InputDataString Is Nothing OrElse m_InputDataString.Trim = String.Empty Then
       Exit Sub
     End If
     m_InputDataString = m_InputDataString.Replace("'", "''")
@@ -255,8 +255,8 @@ Public Class ServerEngines_ExpEngine
 
     Dim jsonWriter As New Jayrock.Json.JsonTextWriter(Me.Response.Output), fieldName As String
     jsonWriter.WriteStartArray()
-    Dim idx As Int16
-    For idx = 0 To CShort(m_DV1.Count - 1)
+    Dim idx As Integer
+    For idx = 0 To m_DV1.Count - 1
       jsonWriter.WriteStartObject()
       jsonWriter.WriteMember("ID")
 
@@ -305,7 +305,7 @@ Public Class ServerEngines_getProjects
   Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
     m_InputDataString = Request.QueryString("ids")
-    If m_InputDataString.Trim = String.Empty Then
+    If m_InputDataString Is Nothing OrElse m_InputDataString.Trim = String.Empty Then
       Exit Sub
     End If
     m_InputDataString = m_InputDataString.Replace("'", "''")
@@ -363,8 +363,8 @@ Public Class ServerEngines_getProjects
 
     Dim jsonWriter As New Jayrock.Json.JsonTextWriter(Me.Response.Output), fieldName As String
     jsonWriter.WriteStartArray()
-    Dim idx As Int16
-    For idx = 0 To CShort(m_DV1.Count - 1)
+    Dim idx As Integer
+    For idx = 0 To m_DV1.Count - 1
       jsonWriter.WriteStartObject()
       jsonWriter.WriteMember("ID")
 
