@@ -278,6 +278,8 @@ Partial Public Class SubmitForm
                         ln_ApprovalStatus = 4
                         ls_SubApp = CStr(Session("gs_UserID"))
                         ll_Rejected = True
+                    Else
+                        lb_SameEmployee = True
                     End If
                     'ApprovedBy=gs_UserID,ApprovalStatus=4, 
                     ls_SubmittedBy = gf_GetBudgetSubmittedID(ls_BudgetID)
