@@ -236,7 +236,7 @@ Partial Public Class SubmitForm
                                     strSpecifiedID = strEmpProjID
                                 ElseIf rowsTE(0).Item("ApprovalStatus") = tCONSTANTS.ConstApprovalStatusSubmitPending Then
                                     ' previously submitted. switch to resubmit mode only if specified approver changed
-                                    If strEmpProjID <> rowsTE(0).Item("ApprovedBy") Then
+                                    If strEmpProjID <> rowsTE(0).Item("ApprovedBy") & "" Then
                                         rowsTE(0).Item("ApprovalStatus") = tCONSTANTS.ConstApprovalStatusResubmitPending
                                         rowsTE(0).Item("ApprovedBy") = strEmpProjID
                                         strSpecifiedID = strEmpProjID
