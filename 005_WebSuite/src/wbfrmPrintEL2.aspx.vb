@@ -279,7 +279,7 @@ Public Class wbfrmPrintEL2
 		End If
 
 		If CStr(Session("gs_DataProvider")).ToUpper = "SQL" Then
-			sSQL = "SELECT SUM(ROUND(CAST(-1*Reimbursable*Elunits*ELcost*ABS(1-ABS(ELPaid)) AS DECIMAL(14,2))," & Web.HttpContext.Current.Session("DecimalPlacesForAmounts") & ")) as ELSumReimbAmt FROM ExpenseLog " & Session("ELPrint_Where") & " " & Session("gs_EmpFilter") & ";"
+			sSQL = "SELECT SUM(ROUND(CAST(-1*Reimbursable*Elunits*ELcost*ABS(1-ABS(ELPaid)) AS DECIMAL(14,4))," & Web.HttpContext.Current.Session("DecimalPlacesForAmounts") & ")) as ELSumReimbAmt FROM ExpenseLog " & Session("ELPrint_Where") & " " & Session("gs_EmpFilter") & ";"
 		Else
 			sSQL = "SELECT SUM(FORMAT(-1*Reimbursable*Elunits*ELcost*ABS(1-ABS(ELPaid)),'" & sFmtNum & "')) as ELSumReimbAmt FROM ExpenseLog " & Session("ELPrint_Where") & " " & Session("gs_EmpFilter") & ";"
 		End If
