@@ -201,7 +201,7 @@ Public Class wbfrmPrintEL
         End If
         'Total Reimbursable amount changes
         If CStr(Session("gs_DataProvider")).ToUpper = "SQL" Then
-            sSum = "SELECT SUM(ROUND(CAST(-1*Reimbursable*Elunits*ELcost*ABS(1-ABS(ELPaid)) AS DECIMAL(14,2))," & HttpContext.Current.Session("DecimalPlacesForAmounts") & ")) as ELSumReimbAmt FROM ExpenseLog " & _
+            sSum = "SELECT SUM(ROUND(CAST(-1*Reimbursable*Elunits*ELcost*ABS(1-ABS(ELPaid)) AS DECIMAL(14,4))," & HttpContext.Current.Session("DecimalPlacesForAmounts") & ")) as ELSumReimbAmt FROM ExpenseLog " & _
                     Session("ELPrint_Where") & sEmpFilter & ";"
         Else
             sSum = "SELECT SUM(FORMAT(-1*Reimbursable*Elunits*ELcost*ABS(1-ABS(ELPaid)),'" & pNumberFormat & "')) as " & _
@@ -217,7 +217,7 @@ Public Class wbfrmPrintEL
 
 
         If CStr(Session("gs_DataProvider")).ToUpper = "SQL" Then
-            sSum = "SELECT SUM(ROUND(CAST((ELunits*ELCostForeign) AS DECIMAL(14,2))," & HttpContext.Current.Session("DecimalPlacesForAmounts") & ")) as CostAmt FROM ExpenseLog " & _
+            sSum = "SELECT SUM(ROUND(CAST((ELunits*ELCostForeign) AS DECIMAL(14,4))," & HttpContext.Current.Session("DecimalPlacesForAmounts") & ")) as CostAmt FROM ExpenseLog " & _
                     Session("ELPrint_Where") & sEmpFilter & ";"
         Else
             sSum = "SELECT SUM(FORMAT((ELunits*ELCostForeign),'" & pNumberFormat & "')) as CostAmt FROM ExpenseLog " & _
