@@ -185,4 +185,23 @@ Public Class ExpensePagesTests
         End Using
     End Sub
 
+    ' A budget forwarded to another approver (status 3) is left as it is by an un-submit, which only
+    ' takes back a submitted budget; the form still goes back to the budgets.
+    <Fact>
+    Public Sub UnsubmitLeavesAForwardedBudgetAsItIs()
+        InSite("005_WebSuite", AddressOf UnsubmitForwardedBudget)
+    End Sub
+    Private Shared Sub UnsubmitForwardedBudget()
+        Using host = ExpenseLogIn()
+            PageHost.Session("FROM_BUDGET") = True
+            Dim r = Open("TimeExpense/SubmitForm.aspx?budgetID=B1&employeeID=E1&ApprovalStatus=3&ApprovedBy=M1")
+            Dim ls_Group = Text.RegularExpressions.Regex.Match(r.Output, "<input[^>]*id=""rbUnSubmit""[^>]*>").Value
+            ls_Group = Text.RegularExpressions.Regex.Match(ls_Group, "name=""([^""]*)""").Groups(1).Value
+            host.Received()
+            r = PostBack(r, "lnkOK", New Collections.Specialized.NameValueCollection From {{ls_Group, "rbUnSubmit"}})
+            Assert.EndsWith("Budget.aspx", r.RedirectLocation)
+            Assert.DoesNotContain("Update Budget", host.Received())
+        End Using
+    End Sub
+
 End Class
