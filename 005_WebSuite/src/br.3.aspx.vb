@@ -762,9 +762,9 @@ Partial Class br
                             fs_WUD(CNTR3) = "1"
                             fs_ExpMarkup(CNTR3) = "1"
                             If Not IsDBNull(row(0).Item("AvgofWUD")) Then  'Projects,,,,
-                                If row(0).Item("AvgofWUD") <> 1 Then fs_USEDWUD(m) = "-1" : ViewState("fs_USEDWUD" & CNTR3) = "-1" Else fs_USEDWUD(m) = "0" : ViewState("fs_USEDWUD" & CNTR3) = "0"
+                                If row(0).Item("AvgofWUD") <> 1 Then fs_USEDWUD(CNTR3) = "-1" : ViewState("fs_USEDWUD" & CNTR3) = "-1" Else fs_USEDWUD(CNTR3) = "0" : ViewState("fs_USEDWUD" & CNTR3) = "0"
                             Else
-                                fs_USEDWUD(m) = "0"
+                                fs_USEDWUD(CNTR3) = "0"
                                 ViewState("fs_USEDWUD" & CNTR3) = "0"
                             End If
 
@@ -935,7 +935,7 @@ Partial Class br
                         'get amount of retainer applied on root project
                         FromClientID = gf_GetGrandParentOfProject(FromDate)
                         If dssrc.Tables("RootProjectRet").Rows.Count <> 0 Then
-                            row = dssrc.Tables("RootProjectRet").Select("RootProjectID = '" & FromDate & "'")
+                            row = dssrc.Tables("RootProjectRet").Select("RootProjectID = '" & Replace(FromDate, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("RetAmtApplied")) Then
                                     fs_RetApply(CNTR3) = CDbl(fs_RetApply(CNTR3)) + row(0).Item("RetAmtApplied")
@@ -945,7 +945,7 @@ Partial Class br
 
                         'GET CLIENT RETAINER APPLIED
                         If dssrc.Tables("Transac2").Rows.Count <> 0 Then
-                            row = dssrc.Tables("Transac2").Select("ClientID = '" & ToDate & "'")
+                            row = dssrc.Tables("Transac2").Select("ClientID = '" & Replace(ToDate, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("ClientRetAmtApplied")) Then
                                     fs_ClientRetApplied(CNTR3) = row(0).Item("ClientRetAmtApplied")
@@ -959,7 +959,7 @@ Partial Class br
 
                         'GET CLIENT RETAINER PAID AMOUNT
                         If dssrc.Tables("ClientRetPaid").Rows.Count <> 0 Then
-                            row = dssrc.Tables("ClientRetPaid").Select("MaxOfClientID = '" & ToDate & "'")
+                            row = dssrc.Tables("ClientRetPaid").Select("MaxOfClientID = '" & Replace(ToDate, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("ClientRetPayAmt")) Then
                                     fs_ClientRetAvail(CNTR3) = row(0).Item("ClientRetPayAmt") - CDec(fs_ClientRetApplied(CNTR3))
@@ -977,7 +977,7 @@ Partial Class br
 
                         'get project's retainer amount
                         If dssrc.Tables("RootProjectRet").Rows.Count <> 0 Then
-                            row = dssrc.Tables("RootProjectRet").Select("RootProjectID = '" & FromClientID & "'")
+                            row = dssrc.Tables("RootProjectRet").Select("RootProjectID = '" & Replace(FromClientID, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("RetAmtApplied")) Then
                                     fs_PPRetApplied(CNTR3) = row(0).Item("RetAmtApplied")
@@ -1198,16 +1198,16 @@ Partial Class br
                             End If
                         End If
 
-                        If mParentRetainer.Count > 0 Then
-                            If mParentRetainer.ContainsKey(fs_ProjID(CNTR3)) Then
-                                fs_RetAvail(CNTR3) = CDbl(fs_RetAvail(CNTR3)) - CDbl(mParentRetainer(fs_ProjID(CNTR3)))
-                            End If
-                        End If
                         fs_Memo2(CNTR3) = ""
                         If (CDbl(fs_RetPaid(CNTR3)) - CDbl(fs_RetApply(CNTR3))) < 0.0 Then
                             fs_RetAvail(CNTR3) = "0"
                         Else
                             fs_RetAvail(CNTR3) = CDbl(fs_RetPaid(CNTR3)) - CDbl(fs_RetApply(CNTR3))
+                            If mParentRetainer.Count > 0 Then
+                                If mParentRetainer.ContainsKey(fs_ProjID(CNTR3)) Then
+                                    fs_RetAvail(CNTR3) = CDbl(fs_RetAvail(CNTR3)) - CDbl(mParentRetainer(fs_ProjID(CNTR3)))
+                                End If
+                            End If
                             Session("fs_RetAvail" & CNTR3) = fs_RetAvail(CNTR3)
                         End If
 
@@ -1429,7 +1429,7 @@ Partial Class br
                             fs_ProjectFixedFee(CNTR3) = gf_ExecuteQueryScalar(SQL, Session("cnGlobal"))
 
                             If dssrc.Tables("PTran").Rows.Count <> 0 Then
-                                row = dssrc.Tables("PTran").Select("ProjID = '" & FromDate & "'")
+                                row = dssrc.Tables("PTran").Select("ProjID = '" & Replace(FromDate, "'", "''") & "'")
                                 If row.Length > 0 Then
                                     If Not IsDBNull(row(0).Item("FixedFeeToDate")) Then  'Projects
                                         fs_fixedFeeToDate(CNTR3) = row(0).Item("FixedFeeToDate")
@@ -1451,7 +1451,7 @@ Partial Class br
                         fs_MaxRetainageAmt(CNTR3) = gf_ExecuteQueryScalar(SQL, Session("cnGlobal"))
 
                         If dssrc.Tables("PTran").Rows.Count <> 0 Then
-                            row = dssrc.Tables("PTran").Select("ProjID = '" & FromDate & "'")
+                            row = dssrc.Tables("PTran").Select("ProjID = '" & Replace(FromDate, "'", "''") & "'")
                             If row.Length > 0 Then
                                 If Not IsDBNull(row(0).Item("RetainageAmountToDate")) Then  'Projects
                                     fs_retainageTillDate(CNTR3) = row(0).Item("RetainageAmountToDate")
@@ -1578,6 +1578,8 @@ Partial Class br
                             gs_LinkELAttachments(CNTR3) = ""
                             fs_ProjectStatus(CNTR3) = ""
                             fs_ProjMgr(CNTR3) = ""
+                            fs_TermID(CNTR3) = Nothing
+                            fs_CurID(CNTR3) = Nothing
                             fs_Row(CNTR3) = ""
                             fs_BillSched(CNTR3) = ""
                             fs_BSDCounter(CNTR3) = Nothing
