@@ -1612,6 +1612,7 @@ Partial Class br
                             fs_ExpAmtBilledtoDate(CNTR3) = ""
                             fs_ExpTaxAmtBilledToDate(CNTR3) = ""
                             fs_USEDWUD(CNTR3) = ""
+                            ViewState("fs_USEDWUD" & CNTR3) = Nothing
                             fs_RetainageAmt(CNTR3) = ""
                             fs_retainageTillDate(CNTR3) = ""
                             fs_MaxRetainageAmt(CNTR3) = ""
