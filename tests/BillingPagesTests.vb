@@ -431,4 +431,34 @@ Public Class BillingPagesTests
         Assert.False(r.Control(Of LinkButton)("lnkProcessAndPreview").Enabled)
     End Sub
 
+    ' Processed invoice numbers raise the stored last number to the highest among them: a number of digits
+    ' followed by letters, after one with a prefix, is read whole.
+    <Fact>
+    Public Sub ProcessedInvoiceNumbersRaiseTheLastNumberToTheHighest()
+        InSite("005_WebSuite", AddressOf LastInvoiceNumber)
+    End Sub
+    Private Shared Sub LastInvoiceNumber()
+        Using host As New DataHost
+            LogIn(host)
+            Dim r = Open("Billing/br.aspx")
+            PageHost.Session("LastInvNum") = "INV{100}"
+            host.Answer("Count(VersionNum)", "n", "1")
+            GetType(WebSuite.br).GetMethod("subUpdateLastInvNum", Hidden).Invoke(r.Page, {New String() {"INV100", "123456X"}})
+            Assert.Equal("INV{123456}", PageHost.Session("LastInvNum"))
+        End Using
+    End Sub
+
+    ' A check's amount in words reads a single digit after the decimal separator as tens of cents.
+    <Fact>
+    Public Sub CheckAmountInWordsReadsOneDecimalDigitAsTensOfCents()
+        Dim ls_Separator = WebSuite.mdlGProc.gs_DecimalSeperator
+        Try
+            WebSuite.mdlGProc.gs_DecimalSeperator = "."
+            Dim page As New WebSuite.APWriteChecks
+            Assert.StartsWith("Twelve and 50 /100", CStr(GetType(WebSuite.APWriteChecks).GetMethod("SpellNumber", Hidden).Invoke(page, {"12.5"})))
+        Finally
+            WebSuite.mdlGProc.gs_DecimalSeperator = ls_Separator
+        End Try
+    End Sub
+
 End Class
