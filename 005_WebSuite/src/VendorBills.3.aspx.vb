@@ -232,7 +232,7 @@ Partial Public Class frmVendorBills
             strSql = ""
 
             'Having only One GridItem available, then Delete the header record(Bill details)
-            If gridVendorBillsItems.Items.Count = 1 AndAlso fp_VBAssociatedAccount() = False Then
+            If gridVendorBillsItems.Items.Count = 1 AndAlso gridVendorBillsItems.CurrentPageIndex = 0 AndAlso fp_VBAssociatedAccount() = False Then
 
                 ' A bill dated on or before the closing date is locked, including one dated
                 ' exactly on it.
