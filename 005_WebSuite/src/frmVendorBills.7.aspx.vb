@@ -610,7 +610,7 @@ Partial Public Class frmVendorBills
 
             ls_AutoApproveFromVendor = gf_ExecuteQueryScalar("select AutoApproveExpense from employee WHERE employeeID='" & Me.txtVendorID.Text.Replace("'", "''") & "' and Employee.IsSub=-1 AND Employee.Status='Active';", CType(Session("cnGlobal"), OleDbConnection))
 
-            If (ls_AutoApproveFromVendor <> "0") Then
+            If (ls_AutoApproveFromVendor <> "" AndAlso ls_AutoApproveFromVendor <> "0") Then
                 drNew.Item("ApprovalStatus") = 2
                 drNew.Item("ApprovedBy") = Session("gs_UserID")
                 drNew.Item("ELPosted") = -1
