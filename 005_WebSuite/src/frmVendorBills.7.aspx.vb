@@ -185,7 +185,7 @@ Partial Public Class frmVendorBills
                     ls_sql = ls_sql & "ELDescription = '" & gf_CleanString(Me.TxtDescription.Text) & "', "
                     ls_sql = ls_sql & "ExpID = '" & gf_CleanString(Me.txtActivity.Text) & "', "
 
-                    If Me.txtrate.Text <> 0 And Me.txtrate.Text <> "Infinity" Then
+                    If Me.txtrate.Text.Trim <> "" AndAlso Me.txtrate.Text <> 0 And Me.txtrate.Text <> "Infinity" Then
                         If IsNumeric(CDec(Me.txtrate.Text)) = True Then
                             ls_uneditedRate = gf_ConvertNumToUSDecimal(CStr(CDec(Me.txtrate.Text.Trim)))
 
@@ -193,7 +193,7 @@ Partial Public Class frmVendorBills
 
                         End If
 
-                    ElseIf Me.txtrate.Text = 0 Or Me.txtrate.Text = "" Then
+                    ElseIf Me.txtrate.Text.Trim = "" OrElse Me.txtrate.Text = 0 Then
                         ls_uneditedRate = "0"
                         ls_sql = ls_sql & "ELCost = 0 , "
                     End If
@@ -364,12 +364,12 @@ Partial Public Class frmVendorBills
                     ls_sql = ls_sql & "ExpID = '" & gf_CleanString(Me.txtActivity.Text) & "', "
 
 
-                    If Me.txtrate.Text <> 0 And Me.txtrate.Text <> "Infinity" Then
+                    If Me.txtrate.Text.Trim <> "" AndAlso Me.txtrate.Text <> 0 And Me.txtrate.Text <> "Infinity" Then
                         If IsNumeric(CDec(Me.txtrate.Text)) = True Then
                             ls_uneditedRate = gf_ConvertNumToUSDecimal(CStr(txtrate.Text.Trim))
                             ls_sql = ls_sql & "ELCost = " & ls_uneditedRate & ", "
                         End If
-                    ElseIf Me.txtrate.Text = 0 Or Me.txtrate.Text = "" Then
+                    ElseIf Me.txtrate.Text.Trim = "" OrElse Me.txtrate.Text = 0 Then
                         ls_uneditedRate = "0"
                         ls_sql = ls_sql & "ELCost = 0 , "
                     End If
