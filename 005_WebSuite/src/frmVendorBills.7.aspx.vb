@@ -201,6 +201,7 @@ Partial Public Class frmVendorBills
                     ls_Activity = Me.gridVendorBillsItems.SelectedItem.Cells(gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim.Substring(0, Me.gridVendorBillsItems.SelectedItem.Cells(gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim.IndexOf("|.")).Trim
                     ls_sql = ls_sql & "ELBillable = " & IIf(Me.chkBillable.Checked = True, -1, 0) & ", "
                     ls_sql = ls_sql & "ELUnits = '" & gf_ConvertNumToUSDecimal(gf_CleanString(Me.txtUnits.Text)) & "', "
+                    ls_sql = ls_sql & "ELDate = " & ls_VBdate & ", "
                     ls_sql = ls_sql & "isSub ='" & "-1" & "',"
                     ls_sql = ls_sql & "VendorBillID = " & gf_GetBackendCompatibleGuidString(ViewState("VendorBillGuidID")) & ", "
 
@@ -377,6 +378,7 @@ Partial Public Class frmVendorBills
                     ls_Activity = Me.gridVendorBillsItems.SelectedItem.Cells(gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim.Substring(0, Me.gridVendorBillsItems.SelectedItem.Cells(gp_GetCellIndex(gridVendorBillsItems, "ItemID")).Text.Trim.IndexOf("|.")).Trim
                     ls_sql = ls_sql & "ELBillable = " & IIf(Me.chkBillable.Checked = True, -1, 0) & ", "
                     ls_sql = ls_sql & "ELUnits = '" & gf_ConvertNumToUSDecimal(gf_CleanString(Me.txtUnits.Text)) & "', "
+                    ls_sql = ls_sql & "ELDate = " & ls_VBdate & ", "
                     ls_sql = ls_sql & "isSub ='" & "-1" & "',"
                     ls_sql = ls_sql & "VendorBillID = " & gf_GetBackendCompatibleGuidString(ViewState("VendorBillGuidID")) & ", "
 
