@@ -375,4 +375,74 @@ Public Class VendorBillPagesTests
         End Using
     End Sub
 
+    ' The view state of page pPage.
+    Private Shared Function State(ByVal pPage As Page) As StateBag
+        Return CType(GetType(Control).GetProperty("ViewState", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(pPage), StateBag)
+    End Function
+
+    ' Update on the previous bills' tab, with no term and no payables account chosen, sends an UPDATE
+    ' VendorBill that goes on from LastUpdated straight to its WHERE.
+    <Fact>
+    Public Sub UpdatingABillWithNoTermSendsAWholeUpdate()
+        InSite("005_WebSuite", AddressOf UpdateWithNoTerm)
+    End Sub
+    Private Shared Sub UpdateWithNoTerm()
+        Using host As New DataHost
+            LogIn(host)
+            PageHost.Session("giVB_AllowUpdate") = True
+            Dim lo_Page = PageHost.Built("VendorBills/frmVendorBills.aspx"), id = Guid.NewGuid().ToString()
+            CType(lo_Page.FindControl("txtDate"), TextBox).Text = "1/5/2026"
+            CType(lo_Page.FindControl("txtDueDate"), TextBox).Text = "2/4/2026"
+            State(lo_Page)("VendorBillGuidID") = id
+            host.Received()
+            PageHost.Click(lo_Page, "lnkUpdateVB")
+            Assert.Matches("UPDATE VendorBill SET .*LastUpdated = '[^']*' WHERE VendorBillID = '\{" & id & "\}';", host.Received())
+        End Using
+    End Sub
+
+    ' A bill's eleventh line is alone on the items grid's second page: deleting it deletes that line
+    ' (its TimeEntry row), not the bill.
+    <Fact>
+    Public Sub DeletingTheOnlyLineOnALaterPageKeepsTheBill()
+        InSite("005_WebSuite", AddressOf DeleteLineOnLaterPage)
+    End Sub
+    Private Shared Sub DeleteLineOnLaterPage()
+        Using host As New DataHost
+            LogIn(host)
+            PageHost.Session("giVB_AllowDelete") = True
+            PageHost.Session("gs_ClosingDate") = WebSuite.mdlGProc.gf_ConvertDateToString("1", "1", "1900")
+            PageHost.Session("ls_VbDate") = "1/5/2026"
+            Dim lo_Page = PageHost.Built("VendorBills/frmVendorBills.aspx"), bill = Guid.NewGuid().ToString(), line = Guid.NewGuid().ToString()
+            Dim lines As New DataTable
+            For Each c In "dDate ProjectID ProjectName ItemID Description Units Cost MarkUp Amount gID BillStatus Type ApprovalStatus TransactionID VendorBillID bMemo Classification PurchaseTaxRate ClassID EmployeeID".Split(" "c)
+                lines.Columns.Add(c)
+            Next
+            For Each c In {"IsService", "Xtra", "Billable", "HasLinkedFiles"}
+                lines.Columns.Add(c, GetType(Integer))
+            Next
+            For i = 1 To 11
+                Dim r = lines.Rows.Add("1/5/2026", "P-1", "Project", "A1 |. Work", "Work", "1", "5", "0", "5", If(i = 11, line, Guid.NewGuid().ToString()))
+                r("IsService") = 1 : r("Xtra") = 0 : r("Billable") = 0 : r("HasLinkedFiles") = 0
+            Next
+            Dim grid = CType(lo_Page.FindControl("gridVendorBillsItems"), DataGrid)
+            grid.PageSize = 10
+            grid.CurrentPageIndex = 1
+            grid.DataSource = lines
+            grid.DataBind()
+            grid.SelectedIndex = 0
+            CType(lo_Page.FindControl("chkdServiceOrExp"), CheckBox).Checked = True
+            Dim accounts As New DataTable
+            accounts.Columns.Add("AccountID") : accounts.Columns.Add("Amount")
+            accounts.Rows.Add(DBNull.Value, DBNull.Value) ' the bill's blank account line
+            State(lo_Page)("fdt_AccountsSource") = accounts
+            State(lo_Page)("VendorBillGuidID_AsString") = bill
+            PageHost.Session("ls_GridGuid") = line
+            host.Received()
+            Run(lo_Page, "fp_DeleteLineItem")
+            Dim ls_Sent = host.Received()
+            Assert.Contains("DELETE FROM TimeEntry WHERE TEID='{" & line & "}'", ls_Sent)
+            Assert.DoesNotContain("DELETE FROM VendorBill ", ls_Sent)
+        End Using
+    End Sub
+
 End Class
