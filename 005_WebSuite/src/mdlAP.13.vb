@@ -224,7 +224,11 @@ Partial Public Module mdlAP
             Dim strQuery As String = "UPDATE APTransactionTable SET "
             strQuery = strQuery & "TransactionDate=" & TransactionDate & ","
             strQuery = strQuery & "Ref='" & Ref & "',"
-            strQuery = strQuery & "PayeeType=" & Me.PayeeType & ","
+            If Me.PayeeType = -1 Then
+                strQuery &= "PayeeType=null,"
+            Else
+                strQuery = strQuery & "PayeeType=" & Me.PayeeType & ","
+            End If
             strQuery = strQuery & "PayeeID='" & QuoteText(PayeeID) & "',"
             strQuery = strQuery & "TransactionMemo='" & QuoteText(TransactionMemo) & "',"
             strQuery = strQuery & "TransactionAmount=" & TransactionAmount & ","
