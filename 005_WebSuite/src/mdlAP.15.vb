@@ -249,7 +249,11 @@ Partial Public Module mdlAP
                 Dim StrSql As String = "UPDATE APTRANSACTIONDETAILS SET "
                 StrSql = StrSql & "TransactionDate=" & TransactionDate & ","
                 StrSql = StrSql & "Ref='" & Replace(Ref, "'", "''") & "',"
-                StrSql = StrSql & "PayeeType=" & PayeeType & ","
+                If Me.PayeeType = -1 Then
+                    StrSql = StrSql & "PayeeType=null,"
+                Else
+                    StrSql = StrSql & "PayeeType=" & PayeeType & ","
+                End If
                 StrSql = StrSql & "PayeeID='" & SqlText(PayeeID) & "',"
                 StrSql = StrSql & "isCleared=" & isCleared & ""
                 StrSql = StrSql & ",CreditAccountID='" & SqlText(CreditAccountID) & "',"
