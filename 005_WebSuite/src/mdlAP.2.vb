@@ -154,7 +154,7 @@ Public Module mdlAP
                                         If drValue(0)("IsCleared") = "1" OrElse drValue(0)("IsCleared") = "-1" Then
                                             drNew = rsChange.NewRow
                                             drNew("ReconID") = drSel("ReconID").ToString
-                                            drNew("ChangeType") = 0
+                                            drNew("ChangeType") = 3
                                             drNew("APDetailID") = drSel("APTransDetailID").ToString
                                             drNew("NewAmount") = drValue(0)("DebitAmount")
                                             drNew("OriginalAmount") = drSel("DebitAmount")
@@ -291,7 +291,8 @@ NextRow23:
             End If
             Return rsChange
         Catch ex As Exception
-
+            gp_LogExceptionHandler(ex, False, "")
+            pCancel = TriState.True
 
         Finally
             ' The scan table is disposed on every exit path, including the early Exit Function
@@ -388,6 +389,7 @@ NextRow23:
             End If
 
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
