@@ -297,4 +297,60 @@ Public Class CheckPagesTests
         End Using
     End Sub
 
+    ' A check line updated with no payee (-1, as the pages set it) stores a null payee type, as its insert
+    ' does (issue 58).
+    <Fact>
+    Public Sub CheckLineUpdatedWithNoPayeeStoresANullPayeeType()
+        InSite("005_WebSuite", AddressOf NoPayeeLine)
+    End Sub
+    Private Shared Sub NoPayeeLine()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            Dim lo_Line As New WebSuite.mdlAP.APTransactionDetails(Guid.NewGuid.ToString, "'1/5/2026'", WebSuite.mdlAP.TransactionType.Check, "101", "-1", "", 0, "5000", "1000", "", "25")
+            lo_Line.UpdateAPTransactionDetails(Guid.NewGuid.ToString)
+            Assert.Contains("PayeeType=null,", host.Received())
+        End Using
+    End Sub
+
+    ' A void archives the check's time and expense lines, looked up by the line's expense account, whose ID
+    ' is text (issue 58).
+    <Fact>
+    Public Sub VoidArchiveLooksUpTimeAndExpenseLinesByTheAccountIDAsText()
+        InSite("005_WebSuite", AddressOf ArchivedByAccount)
+    End Sub
+    Private Shared Sub ArchivedByAccount()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            host.Answer("HasTE =-1", Table("APTransDetailID,ClassID,DebitAccountID", {Guid.NewGuid.ToString, "", "Travel"}))
+            Dim lo_Archive As New WebSuite.mdlAP.APTransactionDetailsArchive(Guid.NewGuid.ToString)
+            lo_Archive.InsertApTransactionDetailsArchive()
+            Assert.Contains("AND ExpenseAccountID ='Travel' UNION ", host.Received())
+        End Using
+    End Sub
+
+    ' A reconciled debit line that is cleared again is recorded as a change of its cleared status (3), as a
+    ' credit line is (issue 58).
+    <Fact>
+    Public Sub ReconciledDebitLineClearedAgainIsAClearedStatusChange()
+        InSite("005_WebSuite", AddressOf ClearedAgain)
+    End Sub
+    Private Shared Sub ClearedAgain()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            Dim ls_Line = Guid.NewGuid.ToString
+            Dim lo_Stored = Table("IsCleared,DebitAccountID,ReconID,APTransDetailID", {"0", "1000", Guid.NewGuid.ToString, ls_Line})
+            lo_Stored.Columns.Add("DebitAmount", GetType(Double))
+            lo_Stored.Rows(0)("DebitAmount") = 100.0
+            host.Answer("AND ReconID IS NOT NULL", lo_Stored)
+            Dim lo_Lines = Table("APTransDetailID,DebitAccountID,IsCleared", {ls_Line, "1000", "0"})
+            lo_Lines.Columns.Add("DebitAmount", GetType(Double))
+            lo_Lines.Rows(0)("DebitAmount") = 100.0
+            lo_Lines.AcceptChanges()
+            lo_Lines.Rows(0)("IsCleared") = "-1"
+            Dim lt_Cancel As TriState = TriState.False
+            Dim lo_Changes = WebSuite.mdlAP.gf_CheckAndUpdateSplitEntryRenconciliation(lo_Lines, lt_Cancel, Guid.NewGuid.ToString)
+            Assert.Equal({"3"}, From r In lo_Changes.Rows.Cast(Of DataRow)() Select v = r("ChangeType").ToString)
+        End Using
+    End Sub
+
 End Class
