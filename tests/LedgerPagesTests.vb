@@ -152,7 +152,7 @@ Public Class LedgerPagesTests
     End Sub
 
     ' Opened from a split entry (mdlAP's gf_OpenJournal), the AR register takes the account it is
-    ' given; its load then ends at the title's look-up in mdlAP, which Mono's OleDb keeps from loading.
+    ' given.
     <Fact>
     Public Sub ARRegisterFromASplitEntryTakesItsAccount()
         InSite("005_WebSuite", AddressOf ARRegisterFromSplit)
@@ -161,7 +161,7 @@ Public Class LedgerPagesTests
         PageHost.LogIn()
         PageHost.Session("gs_ProdFlavorFullName") = "Enterprise"
         Dim lo_Page = PageHost.Built("AccountsPayable/Registers/AccountReceivableRegister.aspx?splitOperation=true&pAccountID=1200&apTransID=" & Guid.NewGuid().ToString())
-        Assert.IsType(Of TypeInitializationException)(Assert.ThrowsAny(Of Exception)(Sub() Run(lo_Page, "Page_Load", Nothing, EventArgs.Empty)).InnerException)
+        Run(lo_Page, "Page_Load", Nothing, EventArgs.Empty)
         Assert.Equal("1200", CType(GetType(Control).GetProperty("ViewState", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(lo_Page), StateBag)("AccountID"))
     End Sub
 
