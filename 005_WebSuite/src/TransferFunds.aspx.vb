@@ -439,6 +439,7 @@ Public Class TransferFunds
                         Exit Sub
                     End If
                 Catch
+                    Throw
                 Finally
                     dt_UnreconciledItems.Dispose()
                 End Try
@@ -470,7 +471,7 @@ Public Class TransferFunds
                         gf_ExecuteQuery(Session("cnGlobal"), sSQL)
 
                         sSQL = "UPDATE  APTransactionDetails SET TransactionDate=#" & MakeUSDATE(CDate(txtDate.Text), False) & "#,DebitAccountID='" & sToAccount & "',ThisAccountID='" & sToAccount & "',"
-                        sSQL = sSQL & "DebitAmount=" & gf_CleanNumber(gf_CleanNumber(CDbl(txtTransferAmount.Text))) & ","
+                        sSQL = sSQL & "DebitAmount=" & gf_ConvertNumToUSDecimal(gf_CleanNumber(CDbl(txtTransferAmount.Text))) & ","
                         sSQL = sSQL & "LastUpdated=" & gf_GetDecimalDate(TimeZone.CurrentTimeZone.ToUniversalTime(Now)) & ",LastUpdatedBy='" & Session("gs_UserID") & "'"
                         sSQL = sSQL & " Where APTransDetailID={guid {" & hdnAPTransDetailID.Value & "}}"
                         gf_ExecuteQuery(Session("cnGlobal"), sSQL)
@@ -500,7 +501,7 @@ Public Class TransferFunds
     End Sub
     Private Sub grdPrevTransferFunds_RowCommand(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewCommandEventArgs) Handles grdPrevTransferFunds.RowCommand
         Dim grdRow As GridViewRow
-        Dim i_Selected As Integer = 0
+        Dim i_Selected As Integer = -1
 
         If e.CommandName = "EditRow" Then
             hdnMode.Value = "Edit"
@@ -514,7 +515,26 @@ Public Class TransferFunds
                     i_Selected = i
                 End If
             Next
-
+            If i_Selected = -1 AndAlso Me.ViewState("PreviousDetails") IsNot Nothing Then
+                ''Not on this page (e.g. opened from a register): show the page that holds it
+                Dim dv_Prev As New DataView(CType(Me.ViewState("PreviousDetails"), DataTable))
+                If Me.ViewState("SortExpression") IsNot Nothing Then dv_Prev.Sort = Me.ViewState("SortExpression").ToString()
+                For i As Integer = 0 To dv_Prev.Count - 1
+                    If dv_Prev(i).Item("APTransactionID").ToString = hdnAPTransactionID.Value Then
+                        grdPrevTransferFunds.PageIndex = i \ grdPrevTransferFunds.PageSize
+                        fp_FillTFPreviuosGrid()
+                        For j As Integer = 0 To grdPrevTransferFunds.Rows.Count - 1
+                            If grdPrevTransferFunds.Rows(j).Cells(gp_GetCellIndex(grdPrevTransferFunds, "APTransactionID")).Text.Trim = hdnAPTransactionID.Value Then i_Selected = j
+                        Next
+                        Exit For
+                    End If
+                Next
+            End If
+            If i_Selected = -1 Then
+                hdnAPTransDetailID.Value = ""
+                hdnAPTransDetailID1.Value = ""
+                Exit Sub
+            End If
             grdRow = grdPrevTransferFunds.Rows(i_Selected)
             txtDate.Text = grdRow.Cells(gp_GetCellIndex(grdPrevTransferFunds, "TransactionDate")).Text
             txtTransferAmount.Text = grdRow.Cells(gp_GetCellIndex(grdPrevTransferFunds, "DebitAmount")).Text
@@ -688,6 +708,7 @@ Public Class TransferFunds
                             Exit Sub
                         End If
                     Catch
+                        Throw
                     Finally
                         dt_UnreconciledItems.Dispose()
                     End Try
