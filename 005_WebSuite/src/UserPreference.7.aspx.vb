@@ -66,6 +66,7 @@ Partial Public Class UserPreference
         Dim pCredential As System.Net.NetworkCredential
         Dim psmtpAuthPassword As String
         Dim psmtpUserName As String
+        Dim pAuthenticate As Boolean
 
         pSettingValue = ""
         pAccountSettings = ""
@@ -90,6 +91,9 @@ Partial Public Class UserPreference
             ' No credentials are sent unless the authentication settings below supply them.
             smtp.UseDefaultCredentials = False
             pSettingValue = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EMAIL_AUTHENTICATE", "1", True, UCase(Session("gs_UserID")), True)
+            ' Authentication turned off ("0") sends no credentials; the server, port and delivery
+            ' below are still read.
+            pAuthenticate = (pSettingValue.Trim() <> "0")
             If pSettingValue.Trim() = "" Or pSettingValue.Trim() = "0" Then
                 pSettingValue = True
             End If
@@ -129,9 +133,10 @@ Partial Public Class UserPreference
                         End Select
                     End If
 
-                    ' With no saved authentication type, the client's credentials are left unset.
+                    ' With no saved authentication type, or authentication off, the client's
+                    ' credentials are left unset.
                     pSettingValue = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EMAIL_AUTHENTICATION", "", True, UCase(Session("gs_UserID")), True)
-                    If pSettingValue <> "" Then
+                    If pSettingValue <> "" AndAlso pAuthenticate Then
                         pCredential = New System.Net.NetworkCredential
                         Select Case UCase(pSettingValue)
                             Case "ANONYMOUS"
@@ -150,6 +155,7 @@ Partial Public Class UserPreference
                                     ' is handed to the credential.
                                     pCredential.Password = DoDecrypt(pSettingValue)
                                 End If
+                                If pCredential.UserName <> "" Then smtp.Credentials = pCredential
                             Case Else
                                 smtp.UseDefaultCredentials = False
                                 pSettingValue = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "EMAIL_USERNAME", "", True, UCase(Session("gs_UserID")), True)
@@ -214,13 +220,16 @@ Partial Public Class UserPreference
                 End Try
                 fp_SendEmail = pError
             Catch Ex As Exception
-                fp_SendEmail = pError
+                fp_SendEmail = "Test Connection Failed <br>" & pError & "\n\nError Message:\n" & Ex.Message
                 Exit Function
             End Try
         Catch Ex As Exception
             ' Problems before sending, such as a malformed address, return the exception's
             ' message.
             fp_SendEmail = Ex.Message
+        Finally
+            msg.Dispose()
+            smtp.Dispose()
         End Try
     End Function
 End Class
