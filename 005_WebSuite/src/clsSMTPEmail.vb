@@ -32,6 +32,7 @@ Public Class clsSMTPEmail
         Dim ls_smtpPortNo As String = ""
         Dim ls_CurrentUserID As String = HttpContext.Current.Session("gs_UserID")
         Dim ls_ErrorMessage As String = ""
+        Dim lb_Authenticate As Boolean
 
         Try
             ' Nothing also counts as "" in Visual Basic, so a missing recipient returns before any
@@ -56,6 +57,9 @@ Public Class clsSMTPEmail
 
                 ' AUTHENTICATION
                 ls_SMTPSettingsDefaultValue = gf_GetSettings(CType(HttpContext.Current.Session("cnGlobal"), OleDb.OleDbConnection), "SMTPUSEAUTHENTICATION", "", False, "", False)
+                ' Authentication turned off ("0") sends no credentials; the server, port and
+                ' delivery below are still read.
+                lb_Authenticate = (ls_SMTPSettingsDefaultValue.Trim <> "0")
                 If (ls_SMTPSettingsDefaultValue.Trim = "" Or ls_SMTPSettingsDefaultValue.Trim = "0") Then
                     ls_SMTPSettingsDefaultValue = True
                 End If
@@ -99,7 +103,7 @@ Public Class clsSMTPEmail
                         ' AUTHENTICATION TYPE
                         ls_SMTPSettingsDefaultValue = gf_GetSettings(CType(HttpContext.Current.Session("cnGlobal"), OleDb.OleDbConnection), "SMTPAUTHTYPE", "", False, "", False)
 
-                        If (ls_SMTPSettingsDefaultValue <> "") Then
+                        If (ls_SMTPSettingsDefaultValue <> "") AndAlso lb_Authenticate Then
                             Dim loNetworkCredential As New System.Net.NetworkCredential
                             Select Case UCase(ls_SMTPSettingsDefaultValue)
                                 Case "1"
@@ -124,6 +128,7 @@ Public Class clsSMTPEmail
                                         ' when it is placed in the credential.
                                         loNetworkCredential.Password = DoDecrypt(ls_SMTPSettingsDefaultValue)
                                     End If
+                                    If loNetworkCredential.UserName <> "" Then oSMTPClient.Credentials = loNetworkCredential
 
                                 Case Else
                                     oSMTPClient.UseDefaultCredentials = False
@@ -140,8 +145,8 @@ Public Class clsSMTPEmail
                                     If (ls_SMTPSettingsDefaultValue <> "") Then
                                         loNetworkCredential.Password = DoDecrypt(ls_SMTPSettingsDefaultValue)
                                     End If
-                                    ' Only this branch attaches the login and password to the
-                                    ' client. An empty stored password leaves Password unset.
+                                    ' The login and password are attached to the client. An
+                                    ' empty stored password leaves Password unset.
                                     oSMTPClient.Credentials = loNetworkCredential
                             End Select
                         End If
