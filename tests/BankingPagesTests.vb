@@ -141,6 +141,42 @@ Public Class BankingPagesTests
         End Using
     End Sub
 
+    ' A credit card entry with no lines besides its own reads its items with filters that match
+    ' nothing, not with a bare parenthesis (whose failure left the items unread).
+    <Fact>
+    Public Sub CreditCardEntryWithoutOtherLinesReadsItsItemsWithAnEmptyFilter()
+        InSite("005_WebSuite", AddressOf CreditCardNoOtherLines)
+    End Sub
+    Private Shared Sub CreditCardNoOtherLines()
+        Using host As New DataHost
+            LogIn(host)
+            PageHost.Session("NumberFormat") = "0.00"
+            host.Answer("SELECT Distinct VendorBillID", "VendorBillID") ' no other lines
+            Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
+            host.Received()
+            Run(page, "fp_APReimbTable", Guid.NewGuid().ToString(), 80D)
+            Assert.Contains("SELECT APTransactionID FROM APTransactionDetails WHERE TransactionType=20 AND (1=0)", host.Received())
+        End Using
+    End Sub
+
+    ' A transfer opened (as from a register) that is not among the previous transfers loads none:
+    ' not the first row, whose detail ids a save would write over the transfer opened.
+    <Fact>
+    Public Sub TransferOpenedThatIsNotListedLoadsNoOtherTransfer()
+        InSite("005_WebSuite", AddressOf TransferNotListed)
+    End Sub
+    Private Shared Sub TransferNotListed()
+        PageHost.LogIn()
+        PageHost.Session("DecimalPlacesForAmounts") = 2
+        Dim page = PageHost.Built("AccountsPayable/TransferFunds.aspx")
+        Dim grid = CType(page.FindControl("grdPrevTransferFunds"), GridView)
+        grid.DataSource = PageHost.Table("APTransactionID,TransactionDate,From,To,DebitAmount,TransactionMemo,APTransDetailID,APTransDetailID1",
+            {"A1", "1/2/2026", "1000 .  Bank", "1100 .  Savings", "10", "", "D1", "D2"})
+        grid.DataBind()
+        Run(page, "grdPrevTransferFunds_RowCommand", grid, New GridViewCommandEventArgs(grid, New CommandEventArgs("EditRow", "B1")))
+        Assert.Equal({"", "", ""}, {"hdnAPTransDetailID", "hdnAPTransDetailID1", "hdnFromAccount"}.Select(Function(ls_ID) CType(page.FindControl(ls_ID), HiddenField).Value))
+    End Sub
+
     ' The session the log-in leaves for a user with security off, joined to pHost.
     Private Shared Sub LogIn(ByVal pHost As DataHost)
         PageHost.LogIn(pHost)

@@ -127,6 +127,19 @@ Public Class ProjectPagesTests
         Assert.Contains("Data Saved Successfully.", r.Output)
     End Sub
 
+    ' E-mail settings that could not be written (no data host here) are not passed off as saved:
+    ' the save says so.
+    <Fact>
+    Public Sub UserPreferencesSaveSaysWhenItsEmailSettingsWereNotWritten()
+        InSite("005_WebSuite", AddressOf UserPreferencesEmailNotWritten)
+    End Sub
+    Private Shared Sub UserPreferencesEmailNotWritten()
+        LogIn()
+        Dim r = Open("ApplicationSettings/UserPreference.aspx")
+        r = PostBack(r, "lnkSave", New NameValueCollection From {{"EmailBody", "rInvoices"}})
+        Assert.Contains("E-mail settings were not all saved.", r.Output)
+    End Sub
+
     ' A save writes the culture chosen into web.config (restored after) and binds the settings again
     ' from the data host. The first load ends at Mono's OleDb (mdlAP), so the page is drawn from a
     ' post-back; the year's dates stand for what the load fills in, and a rates choice is posted
