@@ -289,8 +289,8 @@ Partial Public Module mdlGProc
                                     strSQL = strSQL + dtRptRows.Rows(n).Item(0) + " | " + CDate(dtRptRows.Rows(n).Item(1)).Date + vbCrLf
                                 Next
                             End If
-                            strEmailBody = "For following " & HttpContext.Current.Session.Item("gs_Project_CusLabels_0") & "(s) due date falls within " & strMessage & " day(s)." & vbCrLf & vbCrLf & strSQL
-                            strEmailBody += HttpContext.Current.Session.Item("gs_Project_CusLabels_0") & " | " & "Due Date" & vbCrLf
+                            strEmailBody = "For following " & HttpContext.Current.Session.Item("gs_Project_CusLabels_0") & "(s) due date falls within " & strMessage & " day(s)." & vbCrLf & vbCrLf
+                            strEmailBody += HttpContext.Current.Session.Item("gs_Project_CusLabels_0") & " | " & "Due Date" & vbCrLf & strSQL
                     End Select
 
                     ' An unknown ID or an empty address suppresses only the email. The in-app
