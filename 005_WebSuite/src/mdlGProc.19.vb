@@ -300,8 +300,8 @@ Partial Public Module mdlGProc
                                                     HttpContext.Current.Session("cnGlobal"))
             End If
             If lsEmpID.Trim = "" Or UCase(HttpContext.Current.Session("gs_UserID") & "") = "SUPERVISOR" Then
-                lsEmpID = gf_ExecuteQueryScalar("SELECT Employee.EmpManager FROM Employee WHERE EmployeeID='" & Replace(CStr(HttpContext.Current.Session("gs_UserID")), "'", "''") & "';", _
-                                                    HttpContext.Current.Session("cnGlobal"))
+                lsEmpID = gf_ExecuteQueryScalar("SELECT EmployeeID FROM Project WHERE ProjectID = '" & Replace(Trim(psProjectID), "'", "''") & "';", _
+                                                HttpContext.Current.Session("cnGlobal"))
             End If
         End If
 
