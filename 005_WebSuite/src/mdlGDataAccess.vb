@@ -1078,8 +1078,7 @@ Public Module mdlGDataAccess
     End Function
 
     ''' <summary>
-    ''' Same paging and row-cap rules as gf_GetDataTable, without the retry. Here the Short page
-    ''' product is computed before the Try, so an overflow past 32767 propagates to the caller.
+    ''' Same paging and row-cap rules as gf_GetDataTable, without the retry.
     ''' </summary>
     Public Function gf_GetDataTableSQLNative(ByRef pcnGlobalSQLNative As SqlClient.SqlConnection, ByVal pSQL As String, ByVal pCurrentPage As Short, ByVal pPageSize As Short, ByVal maxRecords As Integer, Optional GetAllRows As Boolean = False) As DataTable
         Dim sSQL As String
@@ -1099,7 +1098,7 @@ Public Module mdlGDataAccess
         Dim lcmDs As New DataSet
         Dim lcmDt As New DataTable
         Dim nStartRecord As Integer
-        nStartRecord = pCurrentPage * pPageSize
+        nStartRecord = CInt(pCurrentPage) * pPageSize
         Try
             ' The passed connection's ConnectionString is reset from the session on every call.
             ' SqlConnection allows this only while closed, so an open connection makes the call
@@ -1416,9 +1415,8 @@ Public Module mdlGDataAccess
         Dim lcmDs As New DataSet
         Dim lcmDt As New DataTable
         Dim nStartRecord As Integer
-        ' Short times Short stays Short. A product above 32767 overflows before the Try and
-        ' propagates.
-        nStartRecord = pCurrentPage * pPageSize
+        ' The page number is widened to Integer, so offsets past 32767 do not overflow.
+        nStartRecord = CInt(pCurrentPage) * pPageSize
         Dim adpComm As SqlClient.SqlDataAdapter
         adpComm = New SqlClient.SqlDataAdapter(SQL, pcnGlobal)
         Try
