@@ -268,19 +268,12 @@ Partial Public Module mdlGProc
                     If xPos < xCharLen And xPos <> 0 Then xCharLen = xPos
                 Next
 
-                ' Digits only: Val drops leading zeros, so "00123" becomes "{123}" and the padding
-                ' width is lost.
-                If xCharLen = 9999 Then
+                ' No digit and no letter or sign: Val gives "{0}". Digits only go to the digit run
+                ' below, so "00123" keeps its padding as "{00123}".
+                If xCharLen = 9999 And xLen = 9999 Then
                     pLastInvNum = "{" & Val(pLastInvNum) & "}"
                 Else
                     Select Case xLen
-                        ' Starts with a digit: the digits before the first non-digit are the
-                        ' number and the rest is kept as text, e.g. "123ABC" -> "{123}ABC".
-                        Case 1
-                            sText = Right(y, Len(Trim(pLastInvNum)) - xCharLen + 1)
-                            sNum = Left(y, xCharLen - 1)
-                            sNum = Val(sNum)
-                            pLastInvNum = "{" & sNum & "}" & sText
                         Case 9999
                             ' No digit at all: a "0" is appended and becomes the counter, e.g.
                             ' "ABC" -> "ABC{0}".
@@ -293,7 +286,8 @@ Partial Public Module mdlGProc
                             pLastInvNum = sText & "{" & sNum & "}"
                         Case Else
                             ' Text before the first digit is the prefix. The digit run keeps its
-                            ' padding and any text after it is kept, e.g. "INV-0042" -> "INV-{0042}".
+                            ' padding and any text after it is kept, e.g. "INV-0042" -> "INV-{0042}"
+                            ' and "0042AB" -> "{0042}AB".
                             sText = Left(y, xLen - 1)
                             xPos = xLen
                             Do While xPos <= Len(y) AndAlso Mid(y, xPos, 1) Like "[0-9]"
