@@ -553,11 +553,13 @@ Partial Public Module mdlGProc
                     charnum = strValuesToReplace.Length
                     Dim iNum As Integer
 
+                    Err.Clear()
                     If ReducebyOne Then
                         iNum = CInt(strValuesToReplace) - 1
                     Else
                         iNum = CInt(strValuesToReplace) + 1
                     End If
+                    If Err.Number <> 0 Then Return gf_AutoIncrement
 
                     Dim strNumNew As String = CStr(iNum)
 
