@@ -480,6 +480,9 @@ Partial Public Module mdlGProc
             ' example for an empty From address.
             strError = exE.Message
             Return strError
+        Finally
+            MailObject.Dispose()
+            SMTPObject.Dispose()
         End Try
     End Function
 
