@@ -66,7 +66,7 @@ Partial Public Module mdlGProc
         Try
             Dim objSecurity As FileSecurity = File.GetAccessControl(pstrFilePathAndName)
             Environment.MachineName.ToString()
-            Dim objAccessRule As New FileSystemAccessRule(Environment.MachineName.ToString() + "\" + "IUSR", FileSystemRights.FullControl, AccessControlType.Allow)
+            Dim objAccessRule As New FileSystemAccessRule(Environment.MachineName.ToString() + "\" + "IUSR", FileSystemRights.ReadAndExecute, AccessControlType.Allow)
             objSecurity.AddAccessRule(objAccessRule)
             File.SetAccessControl(pstrFilePathAndName, objSecurity)
         Catch ex As Exception
