@@ -208,7 +208,7 @@ Partial Public Module mdlGProc
             If Not String.IsNullOrEmpty(addressIP) Then
 
                 Dim addresses() As String = addressIP.Split(","c)
-                Dim address As String = addresses(addresses.Length - 1)
+                Dim address As String = addresses(addresses.Length - 1).Trim()
 
                 addressIP = address
 

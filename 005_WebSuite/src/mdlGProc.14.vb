@@ -182,7 +182,7 @@ Partial Public Module mdlGProc
             If Not String.IsNullOrEmpty(lsIPAddress) Then
                 ' With several forwarded addresses, only the last entry in the list is used.
                 Dim lsAddresses As String() = lsIPAddress.Split(","c)
-                Dim lsLastAddress As String = lsAddresses(lsAddresses.Length - 1)
+                Dim lsLastAddress As String = lsAddresses(lsAddresses.Length - 1).Trim()
                 lsIPAddress = lsLastAddress
             Else
                 lsIPAddress = HttpContext.Current.Request.ServerVariables("REMOTE_ADDR")
