@@ -1,4 +1,6 @@
 Imports System.Globalization
+Imports System.IO
+Imports System.Web
 Imports System.Threading
 Imports Xunit
 
@@ -191,6 +193,72 @@ Public Class WebSuiteSharedTests
             Call New WebSuite.BRINOMEXAjax().ProcessRequest(PageHost.Serve("BRINOMEXAjax.ashx?operation=UPDATENAME_EXPENSE_ACCOUNT_SESSIONS&AccountID=1000&FilterOption="))
             Assert.Equal("1010 . Bank | Bank", CType(PageHost.Session("BankAccounts"), DataTable).Rows(0)(0))
         End Using
+    End Sub
+
+    ' The configuration page shown when the settings name no product code masks the SQL log-in's
+    ' password as well as the data file's, when both are set.
+    <Fact>
+    Public Sub ConfigurationMessageMasksTheSqlPasswordBesideTheFilePassword()
+        Dim ls_Root = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(ls_Root)
+        Dim ls_Ini = ls_Root & "\BQWEBIS2017.ini"
+        Try
+            For Each kv In {({"DataProvider", "SQL"}), ({"ServerName", "srv1"}), ({"InitialCatalog", "Acme"}), ({"UID", "bq"}),
+                            ({"PWD", BQWCFAPIClass.mdlEncryption.DoEncrypt("Sql-Secret1")}), ({"Password", BQWCFAPIClass.mdlEncryption.DoEncrypt("File-Secret2")})}
+                WebSuite.TimeLockRegLic.ff_WriteSettings("APPSETTINGS", kv(0), kv(1), ls_Ini)
+            Next
+            Dim lo_Output As New StringWriter
+            Dim context = NewContext("http://127.0.0.1/default.aspx", lo_Output)
+            context.Session("gs_SettingPath") = ls_Ini
+            Try
+                WebSuite.mdlGDataAccess.gp_cnGlobal(True)
+            Catch ex As ThreadAbortException
+                Thread.ResetAbort()
+            End Try
+            context.Response.Flush()
+            Assert.Contains("User ID=bq;Password=*****", lo_Output.ToString())
+            Assert.DoesNotContain("Sql-Secret1", lo_Output.ToString())
+        Finally
+            HttpContext.Current = Nothing
+            Directory.Delete(ls_Root, True)
+        End Try
+    End Sub
+
+    ' A delete by a field type other than GUID or Integer is refused: no statement without its
+    ' WHERE reaches the table.
+    <Fact>
+    Public Sub DeleteByAnUnknownFieldTypeSendsNoStatement()
+        InSite("005_WebSuite", AddressOf DeleteUnknownType)
+    End Sub
+    Private Shared Sub DeleteUnknownType()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            Assert.Equal(1S, WebSuite.mdlGDataAccess.gf_DeleteRecord(Guid.NewGuid().ToString(), "Guid", "ELID", "ExpenseLog", "SQL", Nothing))
+            Assert.DoesNotContain("DELETE FROM ExpenseLog", host.Received())
+        End Using
+    End Sub
+
+    ' A secured session whose client rights can't be read (no user ID) is given none of them.
+    <Fact>
+    Public Sub ClientRightsAreWithheldWhenTheirCheckFails()
+        Dim context = NewContext("http://127.0.0.1/Client/Client_Edit.aspx")
+        Try
+            context.Session("gb_SecurityOn") = True
+            WebSuite.mdlGProc.gf_GetClientSecurity("", Nothing)
+            Assert.False(CBool(context.Session("AllowUpdate_Client")))
+            Assert.False(CBool(context.Session("AllowDelete_Client")))
+            Assert.False(CBool(context.Session("giClient_SkipEmployeeControl")))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
+    ' A numbering template whose braced field is no number is handed back as it is, not counted
+    ' on from 0.
+    <Fact>
+    Public Sub TemplateWithoutANumberInItsBracesIsNotCountedFromZero()
+        Assert.Equal("P-{AB}", WebSuite.mdlGProc.gf_AutoIncrement(Nothing, "P-{AB}", "LAST_PROJECTID", False, "PROJ"))
+        Assert.Equal("P-{0100}", WebSuite.mdlGProc.gf_AutoIncrement(Nothing, "P-{0099}", "LAST_PROJECTID", False, "PROJ"))
     End Sub
 
 End Class
