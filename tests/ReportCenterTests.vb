@@ -13,32 +13,7 @@ Public Class ReportCenterTests
     Public Sub ConnectorTakesDatabaseAndUserFromTheLinkOf005()
         ' A user with no password, and one whose password has "+" and "%20" in it.
         For Each ls_Password In {"", "p+w%201"}
-            Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
-            Dim ls_Url As String
-            Try
-                Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
-                With NewContext("http://127.0.0.1/Home.aspx").Session
-                    .Item("gs_DataProvider") = "SQL"
-                    .Item("gs_ConnectStringSQLNative") = "Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20"
-                    .Item("gb_SecurityOn") = False
-                    .Item("gs_UserID") = "SUPER+VISOR"
-                    .Item("gs_UserPassword") = ls_Password
-                    .Item("LinkedFilePath") = "/tmp/files"
-                End With
-                ls_Url = WebSuite.mdlReports.gf_BuildReportCenterLandingPageURL(WebSuite.mdlReports.LandingModule.ContextReport)
-            Finally
-                Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
-            End Try
-            Assert.Contains("/ReportCenter/Default.aspx?LoadApp=ContextReport&", ls_Url)
-
-            Dim lo_Session = NewContext("http://127.0.0.1/ReportCenter/Default.aspx" & ls_Url.Substring(ls_Url.IndexOf("?"))).Session
-            Try
-                GetType(ValreLio.wbFrmLogin).Assembly.GetType("ValreLio.mdlReportCenterConnector").GetMethod("gp_ConnectToReportCenter").Invoke(Nothing, Nothing)
-            Catch ex As Exception
-                ' The database connection and the settings file need the server: the session is set before them.
-            Finally
-                HttpContext.Current = Nothing
-            End Try
+            Dim lo_Session = SessionAfterTheLinkOf005("Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20", "SUPER+VISOR", ls_Password)
             Assert.Equal("SUPER+VISOR", lo_Session("gs_UserID"))
             Assert.Equal(ls_Password, lo_Session("gs_UserPassword"))
             Assert.Equal("en-US", lo_Session("gs_currentCulture"))
@@ -46,6 +21,76 @@ Public Class ReportCenterTests
             Assert.Equal("127.0.0.1", lo_Session("gs_ServerName"))
             Assert.Equal("Provider=SQLOLEDB;Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20", lo_Session("gs_ConnectString"))
         Next
+    End Sub
+
+    ' A user of 005 on Windows log-in (no SQL user or password) reaches the report centre's database
+    ' with the same log-in.
+    <Fact>
+    Public Sub ConnectorKeepsTheWindowsLogInOfTheLinkOf005()
+        Dim lo_Session = SessionAfterTheLinkOf005("Data Source=127.0.0.1;Initial Catalog=Demo;Integrated Security = SSPI;", "ADMIN", "")
+        Assert.Equal("Demo", lo_Session("gs_InitialCatalog"))
+        Assert.Contains("Integrated Security=SSPI", lo_Session("gs_ConnectString"))
+    End Sub
+
+    ' The session of the report centre after its connector took the report link that 005 builds for
+    ' a user signed in with that connection.
+    Private Shared Function SessionAfterTheLinkOf005(ByVal pConnect As String, ByVal pUser As String, ByVal pPassword As String) As SessionState.HttpSessionState
+        Dim lo_Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Dim ls_Url As String
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New System.Globalization.CultureInfo("en-US")
+            With NewContext("http://127.0.0.1/Home.aspx").Session
+                .Item("gs_DataProvider") = "SQL"
+                .Item("gs_ConnectStringSQLNative") = pConnect
+                .Item("gb_SecurityOn") = False
+                .Item("gs_UserID") = pUser
+                .Item("gs_UserPassword") = pPassword
+                .Item("LinkedFilePath") = "/tmp/files"
+            End With
+            ls_Url = WebSuite.mdlReports.gf_BuildReportCenterLandingPageURL(WebSuite.mdlReports.LandingModule.ContextReport)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
+        End Try
+        Assert.Contains("/ReportCenter/Default.aspx?LoadApp=ContextReport&", ls_Url)
+
+        Dim lo_Session = NewContext("http://127.0.0.1/ReportCenter/Default.aspx" & ls_Url.Substring(ls_Url.IndexOf("?"))).Session
+        Try
+            GetType(ValreLio.wbFrmLogin).Assembly.GetType("ValreLio.mdlReportCenterConnector").GetMethod("gp_ConnectToReportCenter").Invoke(Nothing, Nothing)
+        Catch ex As Exception
+            ' The database connection and the settings file need the server: the session is set before them.
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Return lo_Session
+    End Function
+
+    ' A link saved without its text is refused with the reason, and the window stays open to enter it.
+    <Fact>
+    Public Sub LinkWithoutTextIsRefusedAndItsWindowStaysOpen()
+        InSite("006_ValreLio", AddressOf SaveEmptyLink)
+    End Sub
+    Private Shared Sub SaveEmptyLink()
+        PageHost.Session.Clear()
+        PageHost.Session("MainSecurity_FileAttach") = True
+        Dim r = PageHost.Open("FileAttach/UploadFile.aspx?AddLink=true&Type=1&ID=x")
+        r = PageHost.PostBack(r, "", New Specialized.NameValueCollection From {{"btnSaveLink", "Save"}, {"txtAddLink", ""}})
+        Assert.Contains("Please enter link data", r.Output)
+        Assert.DoesNotContain("window.close()", r.Output)
+    End Sub
+
+    ' The filter "not synced" on a report whose two tables carry the link ID keeps records unsynced in
+    ' both: each table's test is whole ("A OR B" in brackets), so the AND between them does not split it.
+    <Fact>
+    Public Sub NotSyncedFilterTakesEachTablesTestWhole()
+        Dim lo_Report As New ReportDocument
+        For Each ls_Table In {"Invoice", "Payment"}
+            Dim lo_Table As New Table With {.Name = ls_Table}
+            lo_Table.Fields.Add("QBLinkID", New Named With {.Name = "QBLinkID"})
+            lo_Report.Database.Tables.Add(lo_Table)
+        Next
+        Dim lo_Args As Object() = {"({.QUICKBOOKS_SYNCED} >= 'No' AND {.QUICKBOOKS_SYNCED} <= 'No')", lo_Report, "QuickBooks"}
+        GetType(ValreLio.mdlReports).GetMethod("fp_ApplySyncFilters_ReportTemplates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, lo_Args)
+        Assert.Equal("( (ISNULL({Invoice.QBLinkID}) OR (CSTR({Invoice.QBLinkID}) = '' )) AND  (ISNULL({Payment.QBLinkID}) OR (CSTR({Payment.QBLinkID}) = '' )))", lo_Args(0))
     End Sub
 
     ' The report centre refuses its file upload, before anyone has come through the connector, with
