@@ -260,7 +260,7 @@ Partial Public Class Reviewer
             fs_SQL &= fs_SQLWhere
             Return fs_SQL
         Catch ex As Exception
-            Return String.Empty
+            Throw
         End Try
     End Function
 

@@ -646,13 +646,13 @@ Public Class GetDataTables
             ElseIf sBudgetID.Length <> 0 And bUseEmpFromBudgetOnly = True Then
                 Dim sEmp As String
                 If pCallingPage = BQWS_CallingPage.TimeCardPage Then
-                    sEmp = " AND (EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetActivity WHERE BudgetID = '" _
+                    sEmp = " AND ((EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetActivity WHERE BudgetID = '" _
                         & sBudgetID & "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetActivity INNER JOIN EmployeeGroupDetail ON BudgetActivity.EGID = EmployeeGroupDetail.EGID WHERE BudgetActivity.BudgetID = '" _
-                        & sBudgetID & "')) "
+                        & sBudgetID & "'))) "
                 Else
-                    sEmp = " AND (EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetExpense WHERE BudgetID = '" _
+                    sEmp = " AND ((EmployeeID IN(SELECT DISTINCT EmployeeID FROM BudgetExpense WHERE BudgetID = '" _
                         & sBudgetID & "')) OR (EmployeeID IN(SELECT EmployeeGroupDetail.EmployeeID FROM BudgetExpense INNER JOIN EmployeeGroupDetail ON BudgetExpense.EGID = EmployeeGroupDetail.EGID WHERE BudgetExpense.BudgetID = '" _
-                        & sBudgetID & "')) "
+                        & sBudgetID & "'))) "
                 End If
 
                 _ssql = _ssql & sEmp
