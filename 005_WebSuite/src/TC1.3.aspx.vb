@@ -447,7 +447,7 @@ Partial Public Class TC1_AJAX
                                             End If
                                         End If
 
-                                        ls_SaveProjRs = gf_ExecuteQueryScalar("select MAX(TEMemoRequired) from project where ProjectID='" & Replace(gridTE.Items(ln_ItemCount).Cells(5).Text.Trim, "'", "''") & "'", CType(Session("CnGlobal"), OleDb.OleDbConnection))
+                                        ls_SaveProjRs = gf_ExecuteQueryScalar("select MAX(TEMemoRequired) from project where ProjectID='" & Replace(lrow_Pasterow.Item("ProjectID").ToString, "'", "''") & "'", CType(Session("CnGlobal"), OleDb.OleDbConnection))
                                         If ls_SaveProjRs <> "0" Then
                                             If lrow_Pasterow.Item("TEmemo") & "" = "" Then
                                                 Alert.Show("Memo is requried field, Incomplete Entry", "", False, "", Page.Title)
