@@ -82,11 +82,11 @@ Partial Public Class TC1_AJAX
                     If Guid.TryParse(txtTEID.Text, lgTEID) Then lsTEIDValue = lgTEID.ToString()
                     ''Get VNDRBILLID for this Sequence No.
                     If UCase(Session("gs_DataProvider")) = "SQL" Then
-                        ' The SQL form quotes the braced GUID; the Access form uses an unquoted
-                        ' braced GUID literal.
+                        ' The SQL form quotes the braced GUID; the Access form uses Jet's
+                        ' {guid {...}} literal.
                         lsSQL = "SELECT VendorBillID FROM TimeEntry WHERE TEID =  '{" & lsTEIDValue & "}'  "
                     Else
-                        lsSQL = "SELECT VendorBillID FROM TimeEntry WHERE TEID = {" & lsTEIDValue & "}  "
+                        lsSQL = "SELECT VendorBillID FROM TimeEntry WHERE TEID = {guid {" & lsTEIDValue & "}}  "
                     End If
                     lsVNDRBILLID = gf_ExecuteQueryScalar(lsSQL, Session("cnGlobal"))
                     ' Any vendor bill ID, even one, means the entry is tied to a vendor bill and
