@@ -190,7 +190,7 @@ Partial Public Class TC1_AJAX
                 If txtEmpProj.Text <> "" Then
                     sSelText = txtEmpProj.Text
                     If sSelText.IndexOf("|. ") <> -1 Then
-                        Session("TCSV_CurrentEmployeeID") = sSelText.Substring(0, sSelText.IndexOf("|. "))
+                        Session("TCSV_CurrentEmployeeID") = sSelText.Substring(0, sSelText.IndexOf("|. ")).TrimEnd()
                     Else
                         Session("TCSV_CurrentEmployeeID") = sSelText
                     End If
@@ -214,7 +214,7 @@ Partial Public Class TC1_AJAX
                 If txtEmpProj2.Text <> "" Then
                     sSelText = txtEmpProj2.Text
                     If sSelText.IndexOf("|. ") <> -1 Then
-                        Session("TCSV_CurrentEmployeeID") = sSelText.Substring(0, sSelText.IndexOf("|. "))
+                        Session("TCSV_CurrentEmployeeID") = sSelText.Substring(0, sSelText.IndexOf("|. ")).TrimEnd()
                     Else
                         Session("TCSV_CurrentEmployeeID") = sSelText
                     End If
@@ -224,7 +224,7 @@ Partial Public Class TC1_AJAX
                 If txtActivity.Text <> "" Then
                     sSelText = txtActivity.Text
                     If sSelText.IndexOf("|. ") <> -1 Then
-                        Session("TCSV_CurrentActivityID") = sSelText.Substring(0, sSelText.IndexOf("|. "))
+                        Session("TCSV_CurrentActivityID") = sSelText.Substring(0, sSelText.IndexOf("|. ")).TrimEnd()
                     Else
                         Session("TCSV_CurrentActivityID") = sSelText
                     End If
