@@ -73,7 +73,11 @@ Partial Public Class TC1_AJAX
         End If
 
         If txtaHours.Text.Trim = "" Then
-            txtaHours.Text = 0
+            If txtTEHours.Text.Trim <> "" Then
+                txtaHours.Text = txtTEHours.Text
+            Else
+                txtaHours.Text = 0
+            End If
         End If
         If txtTEHours.Text.Trim = "" Then
             txtTEHours.Text = 0
@@ -145,7 +149,7 @@ Partial Public Class TC1_AJAX
 
 
         Dim intTEMemoRequired As Integer
-        intTEMemoRequired = Val(gc_TimeEntry.ProjectTable.Compute("MAX(TEMemoRequired)", "ProjectID='" & strProjectID & "'") & "")
+        intTEMemoRequired = Val(gc_TimeEntry.ProjectTable.Compute("MAX(TEMemoRequired)", "ProjectID='" & Replace(strProjectID, "'", "''") & "'") & "")
         If intTEMemoRequired Then
             If txtTEMemo.Text.Trim = "" Then
 
@@ -451,7 +455,7 @@ Partial Public Class TC1_AJAX
                 txtTEMemo.Text = CRTF2Text(gc_TimeEntry.Memo & "")
             End If
         ElseIf TEStatus.Trim.ToUpper <> "DATA SAVED SUCCESSFULLY." Then
-            Me.Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Me.Page.Title & "','" & TEStatus & "') </script>")
+            Me.Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" & Me.Page.Title & "','" & HttpUtility.JavaScriptStringEncode(TEStatus) & "') </script>")
             If txtTEMemo.Text = "" Then
                 txtTEMemo.Text = CRTF2Text(gc_TimeEntry.Memo & "")
 
