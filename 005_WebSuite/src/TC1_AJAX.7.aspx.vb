@@ -80,7 +80,7 @@ Partial Public Class TC1_AJAX
             End If
         End If
         If txtTEHours.Text.Trim = "" Then
-            txtTEHours.Text = 0
+            txtTEHours.Text = txtaHours.Text
         End If
 
         If HttpContext.Current.Session("cultureSetting") IsNot Nothing Then
