@@ -311,4 +311,40 @@ Public Class TimeCardPagesTests
         End Using
     End Sub
 
+    ' Opened with no referrer (typed in, or from a bookmark) the time card is not taken for a drill-out from the
+    ' invoice details: it keeps the view it opens on.
+    <Fact>
+    Public Sub TimeCardOpenedWithoutAReferrerIsNoInvoiceDrillOut()
+        InSite("005_WebSuite", AddressOf OpenedWithoutReferrer)
+    End Sub
+    Private Shared Sub OpenedWithoutReferrer()
+        LogIn()
+        Dim r = Open("TimeExpense/TC1_AJAX.aspx")
+        Assert.False(PageHost.Session("CalledFromInvoiceDetails"))
+        Assert.Equal(0, r.Control(Of DropDownList)("cmbViewBy").SelectedIndex)
+    End Sub
+
+    ' Update with hours that are no number refuses them with a message; the page still answers.
+    <Fact>
+    Public Sub UpdateRefusesHoursThatAreNoNumber()
+        InSite("005_WebSuite", AddressOf UpdateHoursNoNumber)
+    End Sub
+    Private Shared Sub UpdateHoursNoNumber()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            Dim r = Open("TimeExpense/TC1_AJAX.aspx")
+            r.Control(Of DropDownList)("cmbViewBy").SelectedIndex = 0 ' an entry loaded in employee view, Update drawn
+            For Each ls_Box In "txtEmpProj=ADMIN txtEmpProj2=P1 txtActivity=A1 txtTEID=T1 txtaHours=1 txtTEHours=1 txtTEDate=2024-01-02".Split(" "c)
+                r.Control(Of TextBox)(ls_Box.Split("="c)(0)).Text = ls_Box.Split("="c)(1)
+            Next
+            r.Control(Of LinkButton)("lnkUpdate").Visible = True
+            r.Control(Of LinkButton)("lnkUpdate").Enabled = True
+            r = PostBack(Redrawn(r), "")
+            host.Received()
+            r = PostBack(r, "lnkUpdate", New NameValueCollection From {{"txtaHours", "two"}})
+            Assert.Contains("Please enter a valid number in the hours field.", r.Output)
+            Assert.DoesNotContain("FROM EmployeeProjectData", host.Received())
+        End Using
+    End Sub
+
 End Class
