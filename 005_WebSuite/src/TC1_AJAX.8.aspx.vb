@@ -391,13 +391,13 @@ Partial Public Class TC1_AJAX
                         Call gp_LogExceptionHandler(ex, False, "")
                     End Try
                 End If
-                Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Alert Message", "<script language=Javascript>window.status='" & ltimeentry.ReturnMessage & "' </script>")
+                Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Alert Message", "<script language=Javascript>window.status='" & HttpUtility.JavaScriptStringEncode(ltimeentry.ReturnMessage) & "' </script>")
             Else
                 If ltimeentry.ErrorMessage <> "" Then
 
                     Alert.Show(ltimeentry.ErrorMessage, "", False, "", Page.Title)
                 Else
-                    Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('" & ltimeentry.ReturnMessage & "','MID'); </script>")
+                    Page.ClientScript.RegisterClientScriptBlock(GetType(TC1_AJAX), "Confirmation Message", "<script language=Javascript> gf_DisplayUpdateAddMessage('" & HttpUtility.JavaScriptStringEncode(ltimeentry.ReturnMessage) & "','MID'); </script>")
                 End If
             End If
             Return bUpdated
