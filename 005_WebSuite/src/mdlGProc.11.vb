@@ -115,7 +115,7 @@ Partial Public Module mdlGProc
         Dim strSMTPServerAddress As String = "", strSMTPServerPort As String = "", strSMTPSendingMethod As String
         Dim strSMTPUserName, strSMTPPassword, strSMTPPickupDirName As String
         Dim strSMTPAuthType As String, strSMTPPrevUserName As String
-        Dim blnSetting As Boolean
+        Dim blnSetting As Boolean, blnAuthenticate As Boolean
         Dim strSenderUserId As String = CStr(HttpContext.Current.Session("gs_UserID"))
 
         ' The per-user override is checked before anything else. When it is on, the per-user
@@ -143,8 +143,9 @@ Partial Public Module mdlGProc
             End If
             SMTPObject.UseDefaultCredentials = False
             strVal = gf_GetSettings(cnGlobal, "SMTPUSEAUTHENTICATION", "", False, "", False)
-            ' A blank or "0" value is turned into True, so the port, delivery and credential
-            ' settings are still read in that case.
+            ' A blank or "0" value is turned into True, so the port and delivery settings are
+            ' still read in that case; "0" (authentication off) sends no credentials.
+            blnAuthenticate = (strVal.Trim <> "0")
             If strVal.Trim = "" Or strVal.Trim = "0" Then
                 strVal = CStr(True)
             End If
@@ -181,12 +182,13 @@ Partial Public Module mdlGProc
                 'Sever Authentication
                 strVal = gf_GetSettings(cnGlobal, "SMTPAUTHTYPE", "", False, "", False)
 
-                If strVal <> "" Then
+                If strVal <> "" AndAlso blnAuthenticate Then
 
                     Dim newCredent As New System.Net.NetworkCredential()
 
-                    ' Auth codes: 1 is anonymous, 3 turns on default credentials, and any other
-                    ' value uses the stored login with the decrypted stored password.
+                    ' Auth codes: 1 is anonymous, 3 is NTLM with the stored login (default
+                    ' credentials when none is stored), and any other value uses the stored login
+                    ' with the decrypted stored password.
                     Select Case UCase(strVal)
                         Case ("1")
                             SMTPObject.UseDefaultCredentials = False
@@ -202,7 +204,7 @@ Partial Public Module mdlGProc
                             If strVal <> "" Then
                                 newCredent.Password = DoDecrypt(strVal)
                             End If
-                            SMTPObject.Credentials.GetCredential(strSMTPServerAddress, CInt(strSMTPServerPort), "NTLM")
+                            If newCredent.UserName <> "" Then SMTPObject.Credentials = newCredent
                         Case Else
                             SMTPObject.UseDefaultCredentials = False
                             strVal = gf_GetSettings(cnGlobal, "smtpLoginID", "", False, "", False)
@@ -335,6 +337,7 @@ Partial Public Module mdlGProc
         Dim strSMTPAuthType As String, strSMTPPrevUserName As String
         Dim strVal As String = ""
         Dim strSenderUserId As String
+        Dim blnAuthenticate As Boolean
         strSenderUserId = CStr(HttpContext.Current.Session("gs_UserID"))
         Try
             If pToAddress = "" Then
@@ -350,8 +353,10 @@ Partial Public Module mdlGProc
                 strMsg = "Please specify SMTP Server Address."
             End If
             SMTPObject.UseDefaultCredentials = False
-            ' As on the global path, a blank or "0" value is treated as True.
+            ' As on the global path, a blank or "0" value is treated as True; "0" sends no
+            ' credentials.
             strVal = gf_GetSettings(cnGlobal, "EMAIL_AUTHENTICATE", "1", True, strSenderUserId, True)
+            blnAuthenticate = (strVal.Trim <> "0")
             If strVal.Trim = "" Or strVal.Trim = "0" Then
                 strVal = CStr(True)
             End If
@@ -360,8 +365,7 @@ Partial Public Module mdlGProc
 
                 ' Specifying the SMTP Seever Name or IP Address
                 strVal = gf_GetSettings(cnGlobal, "EMAIL_SMTPSERVERADDRESS", "", True, strSenderUserId, True)
-                ' The host is read a second time here to record the address that is passed to
-                ' GetCredential.
+                ' The host is read a second time here.
                 If strVal <> "" Then
                     SMTPObject.Host = strVal    'Host Name or IP address
                     strSMTPServerAddress = strVal
@@ -394,7 +398,7 @@ Partial Public Module mdlGProc
 
                 'Sever Authentication
                 strVal = gf_GetSettings(cnGlobal, "EMAIL_AUTHENTICATION", "", True, strSenderUserId, True)
-                If strVal <> "" Then
+                If strVal <> "" AndAlso blnAuthenticate Then
                     Dim newCredent As New System.Net.NetworkCredential()
                     ' Auth is chosen by name: ANONYMOUS, NTLM, or stored username and password for
                     ' any other value.
@@ -413,7 +417,7 @@ Partial Public Module mdlGProc
                             If strVal <> "" Then
                                 newCredent.Password = DoDecrypt(strVal)
                             End If
-                            SMTPObject.Credentials.GetCredential(strSMTPServerAddress, CInt(strSMTPServerPort), "NTLM")
+                            If newCredent.UserName <> "" Then SMTPObject.Credentials = newCredent
                         Case Else
                             SMTPObject.UseDefaultCredentials = False
                             strVal = gf_GetSettings(cnGlobal, "EMAIL_USERNAME", "", True, strSenderUserId, True)
