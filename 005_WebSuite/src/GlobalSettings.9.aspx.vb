@@ -129,6 +129,7 @@ Partial Public Class GlobalSettings
         Dim lsPassword As String
         Dim lsAuthType As String
         Dim lsMessage As String = ""
+        Dim lbAuthenticate As Boolean
         Try
             ' Returns a message instead of throwing, because callers display the result string
             ' directly.
@@ -150,10 +151,11 @@ Partial Public Class GlobalSettings
 
             lsSMTPServer = gf_GetSettings(Session("cnGlobal"), "SMTPUSEAUTHENTICATION", "", False, "", False)
 
-            ' An empty or "0" SMTPUSEAUTHENTICATION becomes the string "True", so the host, port,
-            ' delivery and credential settings below are still read. Any other value must pass
-            ' CBool ("1" does). Otherwise CBool throws, and the outer Catch returns the exception
-            ' text.
+            ' An empty or "0" SMTPUSEAUTHENTICATION becomes the string "True", so the host, port
+            ' and delivery settings below are still read; "0" (authentication off) sends no
+            ' credentials. Any other value must pass CBool ("1" does). Otherwise CBool throws,
+            ' and the outer Catch returns the exception text.
+            lbAuthenticate = (lsSMTPServer.Trim <> "0")
             If lsSMTPServer.Trim = "" Or lsSMTPServer.Trim = "0" Then
                 lsSMTPServer = True
             End If
@@ -200,12 +202,12 @@ Partial Public Class GlobalSettings
                 'To Get the SMTP Authentication
                 lsSMTPServer = gf_GetSettings(Session("cnGlobal"), "SMTPAUTHTYPE", "", False, "", False)
 
-                If lsSMTPServer <> "" Then
+                If lsSMTPServer <> "" AndAlso lbAuthenticate Then
                     Dim lNetworkCredential As System.Net.NetworkCredential = New System.Net.NetworkCredential
                     Select Case UCase(lsSMTPServer)
                         Case "1" 'Anonymous Access
                             lmailClient.UseDefaultCredentials = False
-                        Case "3" 'NTLM (the account the site runs as)
+                        Case "3" 'NTLM (the saved login, else the account the site runs as)
                             lsAuthType = ""
                             lsPassword = ""
                             lmailClient.UseDefaultCredentials = True
@@ -219,6 +221,7 @@ Partial Public Class GlobalSettings
                                 ' before it goes into the credential.
                                 lNetworkCredential.Password = DoDecrypt(lsSMTPServer)
                             End If
+                            If lNetworkCredential.UserName <> "" Then lmailClient.Credentials = lNetworkCredential
                         Case Else 'Basic Authentication
                             lmailClient.UseDefaultCredentials = False
                             lsSMTPServer = gf_GetSettings(Session("cnGlobal"), "smtpLoginID", "", False, "", False)
@@ -229,7 +232,6 @@ Partial Public Class GlobalSettings
                             If lsSMTPServer <> "" Then
                                 lNetworkCredential.Password = DoDecrypt(lsSMTPServer)
                             End If
-                            ' Only this branch assigns the built credential to the client.
                             lmailClient.Credentials = lNetworkCredential
                     End Select
                 End If
