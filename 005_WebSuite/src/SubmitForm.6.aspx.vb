@@ -479,6 +479,7 @@ Partial Class SubmitForm
         Dim lo_cred As System.Net.NetworkCredential
         Dim ls_Login As String
         Dim ls_Password As String
+        Dim lb_Authenticate As Boolean
 
         ls_Login = Session("gs_UserID")
         Try
@@ -499,6 +500,8 @@ Partial Class SubmitForm
                 'Setting UseDefaultCredentials property to False for SmtpClient object to set password.
                 SmtpServer.UseDefaultCredentials = False
                 ls_Temp = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "SMTPUSEAUTHENTICATION", "", False, "", False)
+                'Authentication off ("0") sends no credentials; server, port and delivery are still read
+                lb_Authenticate = (ls_Temp.Trim <> "0")
 
                 If ls_Temp.Trim = "" Or ls_Temp.Trim = "0" Then ls_Temp = True
                 If ls_Temp <> "" AndAlso CBool(ls_Temp) = True Then
@@ -533,7 +536,7 @@ Partial Class SubmitForm
 
                     ls_Temp = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "SMTPAUTHTYPE", "", False, "", False)
 
-                    If ls_Temp <> "" Then
+                    If ls_Temp <> "" AndAlso lb_Authenticate Then
                         lo_cred = New System.Net.NetworkCredential
 
                         Select Case UCase(ls_Temp)
@@ -554,6 +557,7 @@ Partial Class SubmitForm
                                 If ls_Temp <> "" Then
                                     lo_cred.Password = DoDecrypt(ls_Temp)
                                 End If
+                                If lo_cred.UserName <> "" Then SmtpServer.Credentials = lo_cred
                             Case Else 'Network
                                 SmtpServer.UseDefaultCredentials = False
                                 ls_Temp = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "smtpLoginID", "", False, "", False)
