@@ -895,6 +895,7 @@ STARTEMAIL:
                             If lsFromAddress <> "" Then
                                 objNWCred.Password = DoDecrypt(lsFromAddress)
                             End If
+                            If objNWCred.UserName <> "" Then lSmtpClient.Credentials = objNWCred
                         Case Else
                             lSmtpClient.UseDefaultCredentials = False
 
