@@ -498,7 +498,7 @@ Partial Public Module mdlReports
                         Case "3", "NTLM"
                             TempAuthType = ""
                             TempAttachFilePath = ""
-                            'Use System user name which is running this service.  
+                            'Use System user name which is running this service, unless a login is saved.  
                             'This is set in the folder properties and the NT user must have access rights.
                             mailClient.UseDefaultCredentials = True
                             'Moving these two settings up from lower section.  
@@ -523,7 +523,7 @@ Partial Public Module mdlReports
                             If Not SmtpHost = "" Then
                                 objCredTemp.Password = DoDecrypt(SmtpHost)
                             End If
-                            mailClient.Credentials.GetCredential(FileLocation, Appname, "NTLM")
+                            If Not objCredTemp.UserName = "" Then mailClient.Credentials = objCredTemp
 
                         Case Else
                             mailClient.UseDefaultCredentials = False
