@@ -261,19 +261,12 @@ Start:
                 If lsCheck < llClosePos And lsCheck <> 0 Then llClosePos = lsCheck
                 li = CType(li + 1, Short)
             Loop
-            If llClosePos = 9999 Then
-                ' No letter or symbol was found, so the whole text is the number: "0042" becomes
-                ' "{42}".
+            If llClosePos = 9999 And llPos = 9999 Then
+                ' No digit and no letter or symbol: Val gives "{0}". Digits only go to the digit
+                ' run below, so "0042" keeps its padding as "{0042}".
                 pLastInvNum = "{" & Val(pLastInvNum) & "}"
             Else
                 Select Case llPos
-                    ' Digits lead the text: "1050-A" gives the number "1050" and the tail "-A", so
-                    ' the result is "{1050}-A". Val drops leading zeros.
-                    Case 1
-                        lsTempNum = Microsoft.VisualBasic.Right(lsTemp, Len(Trim(pLastInvNum)) - llClosePos + 1)
-                        lsNewNo = Microsoft.VisualBasic.Left(lsTemp, llClosePos - 1)
-                        lsNewNo = Val(lsNewNo)
-                        pLastInvNum = "{" & lsNewNo & "}" & lsTempNum
                     Case 9999
                         ' With no digit a 0 is appended, so "ABC" becomes "ABC{0}".
                         lsTemp = lsTemp & "0"
@@ -284,11 +277,16 @@ Start:
                         lsNewNo = Val(lsNewNo)
                         pLastInvNum = lsTempNum & "{" & lsNewNo & "}"
                     Case Else
-                        ' Digits follow a prefix: "INV77" becomes "INV{77}".
+                        ' Text before the first digit is the prefix. The digit run keeps its
+                        ' padding and any text after it is kept: "INV0077" becomes "INV{0077}" and
+                        ' "1050-A" becomes "{1050}-A".
                         lsTempNum = Microsoft.VisualBasic.Left(lsTemp, llPos - 1)
-                        lsNewNo = Microsoft.VisualBasic.Right(lsTemp, Len(Trim(pLastInvNum)) - llPos + 1)
-                        lsNewNo = Val(lsNewNo)
-                        pLastInvNum = lsTempNum & "{" & lsNewNo & "}"
+                        lsCheck = llPos
+                        Do While lsCheck <= Len(lsTemp) AndAlso Mid(lsTemp, lsCheck, 1) Like "[0-9]"
+                            lsCheck = CType(lsCheck + 1, Short)
+                        Loop
+                        lsNewNo = Mid(lsTemp, llPos, lsCheck - llPos)
+                        pLastInvNum = lsTempNum & "{" & lsNewNo & "}" & Mid(lsTemp, lsCheck)
                 End Select
             End If
             pLastInvNum = Trim(pLastInvNum)
