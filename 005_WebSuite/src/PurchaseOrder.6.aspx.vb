@@ -283,19 +283,12 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                 End If
             Next
 
-            ' With no counted non-digit character, the whole value goes through Val, which drops
-            ' leading zeros. For example, "0050" gives "{50}".
-            If liMinCurlyBr = 9999 Then
+            ' With no digit and no counted non-digit character, Val gives "{0}". Digits only go to
+            ' the digit run below, so "0050" keeps its padding as "{0050}".
+            If liMinCurlyBr = 9999 And liMin = 9999 Then
                 pLastPONum = "{" & Val(pLastPONum) & "}"
             Else
                 Select Case liMin
-                    ' When the value starts with a digit, the leading digits are bracketed and the
-                    ' rest is kept. For example, "123AB" gives "{123}AB".
-                    Case 1
-                        lsRight = Microsoft.VisualBasic.Right(lsTemp, Len(Trim(pLastPONum)) - liMinCurlyBr + 1)
-                        lsLeft = Microsoft.VisualBasic.Left(lsTemp, liMinCurlyBr - 1)
-                        lsLeft = Val(lsLeft)
-                        pLastPONum = "{" & lsLeft & "}" & lsRight
                     ' When there is no digit at all, a "0" is appended and bracketed. For example,
                     ' "PO" gives "PO{0}".
                     Case 9999
@@ -307,15 +300,17 @@ Partial Public Class PurchaseOrder_PurchaseOrder : Inherits BasePage
                         lsRight = Val(lsRight)
 
                         pLastPONum = lsLeft & "{" & lsRight & "}"
-                    ' When the digits start later, the text before them is kept and the rest goes
-                    ' through Val, which stops at the first non-digit. For example, "PO-0050"
-                    ' gives "PO-{50}" and "PO-12A" gives "PO-{12}".
+                    ' Otherwise the text before the first digit is kept, the digit run keeps its
+                    ' padding and any text after it is kept. For example, "PO-0050" gives
+                    ' "PO-{0050}", "PO-12A" gives "PO-{12}A" and "123AB" gives "{123}AB".
                     Case Else
                         lsLeft = Microsoft.VisualBasic.Left(lsTemp, liMin - 1)
-                        lsRight = Microsoft.VisualBasic.Right(lsTemp, Len(Trim(pLastPONum)) - liMin + 1)
-
-                        lsRight = Val(lsRight)
-                        pLastPONum = lsLeft & "{" & lsRight & "}"
+                        liInString = liMin
+                        Do While liInString <= Len(lsTemp) AndAlso Mid(lsTemp, liInString, 1) Like "[0-9]"
+                            liInString = CType(liInString + 1, Short)
+                        Loop
+                        lsRight = Mid(lsTemp, liMin, liInString - liMin)
+                        pLastPONum = lsLeft & "{" & lsRight & "}" & Mid(lsTemp, liInString)
                 End Select
             End If
             pLastPONum = Trim(pLastPONum)
