@@ -1990,18 +1990,11 @@ closing_options:
             Dim theEndChar As String = ""
             Dim theNumericPart As String = ""
 
-            If pos_end = 9999 Then
-                '   no symbol/letters: the number field is all integer
+            If pos_end = 9999 And pos_start = 9999 Then
+                '   no digits and no symbol/letters: the number field is zero
                 pLastInvNum = "{" & Val(pLastInvNum) & "}"
             Else
                 Select Case pos_start
-                    Case 1
-                        'Addition to handle only alphabets
-                        theEndChar = Right(ls_LastInvNum, Len(Trim(pLastInvNum)) - pos_end + 1)
-                        theStartChar = Left(ls_LastInvNum, pos_end - 1)
-                        theStartChar = Val(theStartChar)
-                        pLastInvNum = "{" & theStartChar & "}" & theEndChar
-
                     Case Else
 
                         'if the invoice starts with alphabet and the last part of the invoice is not numbers then
@@ -2011,10 +2004,15 @@ closing_options:
                             pLastInvNum = ls_LastInvNum
                             pos_start = Len(ls_LastInvNum)
                         End If
+                        'the digit run keeps its zero padding and the text after it is kept
                         theStartChar = Left(ls_LastInvNum, pos_start - 1)
-                        theNumericPart = Right(ls_LastInvNum, Len(Trim(pLastInvNum)) - pos_start + 1)
-                        theNumericPart = Val(theNumericPart)
-                        pLastInvNum = theStartChar + "{" + theNumericPart + "}"
+                        pos = pos_start
+                        Do While pos <= Len(ls_LastInvNum) AndAlso Mid(ls_LastInvNum, pos, 1) Like "[0-9]"
+                            pos = pos + 1
+                        Loop
+                        theNumericPart = Mid(ls_LastInvNum, pos_start, pos - pos_start)
+                        theEndChar = Mid(ls_LastInvNum, pos)
+                        pLastInvNum = theStartChar + "{" + theNumericPart + "}" + theEndChar
 
                 End Select
             End If
