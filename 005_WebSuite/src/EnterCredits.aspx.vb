@@ -191,7 +191,7 @@ Public Class EnterCredits
 
         Select Case UCase(Session("gs_DataProvider"))
             Case "SQL"
-                Sql = "SELECT EmployeeID + ' |. ' + coalesce(EmpLName,'') + ' |. '  + coalesce(EmpFName,'') + ' |. ' + coalesce(EmpMI,'') + ' |. ' +  coalesce(EmpTitle,'') + coalesce(EmpCompany,'')  as ID"
+                Sql = "SELECT EmployeeID + ' |. ' + coalesce(EmpLName,'') + ' |. '  + coalesce(EmpFName,'') + ' |. ' + coalesce(EmpMI,'') + ' |. ' +  coalesce(EmpTitle,'') + ' |. ' + coalesce(EmpCompany,'')  as ID"
             Case Else
                 Sql = "SELECT EmployeeID & "" |. "" & EmpLName & "" |. ""  & EmpFName & "" |. "" & EmpMI & "" |. "" &  EmpTitle  & "" |. "" &  EmpCompany as ID"
         End Select
