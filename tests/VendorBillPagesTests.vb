@@ -445,4 +445,13 @@ Public Class VendorBillPagesTests
         End Using
     End Sub
 
+    ' A last vendor bill number (setting VB_LASTVBNUM) saved without braces keeps its zero padding
+    ' when they are added, so the next bill after "0042" is "0043", not "43".
+    <Fact>
+    Public Sub LastVendorBillNumberKeepsItsPaddingInBraces()
+        Dim page As New WebSuite.frmVendorBills
+        Dim m = GetType(WebSuite.frmVendorBills).GetMethod("ff_AddCurlyBrackets", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Assert.Equal("{0042}", m.Invoke(page, New Object() {"0042", False}))
+    End Sub
+
 End Class
