@@ -645,6 +645,23 @@ Public Class TimeEntry
         _cb_TE.ConflictOption = ConflictOption.OverwriteChanges
     End Sub
     ''' <summary>
+    ''' Whether the entry is linked to a paid vendor bill or was created from a check, read on a
+    ''' connection of its own that is let go afterwards; the bill's provider type or the check's
+    ''' payee comes back in the arguments.
+    ''' </summary>
+    Private Function ff_IsLinkedToPaidAP(ByRef pProviderType As String, ByRef pProviderName As String) As Boolean
+        Dim connBills As New OleDbConnection("Provider=SQLOLEDB;" & _Connection.ConnectionString)
+        connBills.Open()
+        Dim accTransaction As New BQAccounting.BQAccounting("SQL", connBills, "C:\VelroVioData\AppLog\" & connBills.Database)
+        accTransaction.Connection = connBills
+        accTransaction.DataProvider = "SQL"
+        Try
+            Return accTransaction.IsLinkedToPaidAP(TEID, pProviderType, pProviderName)
+        Finally
+            connBills.Dispose()
+        End Try
+    End Function
+    ''' <summary>
     ''' Returns True when the entry must be refused, with the reason in _ReturnMessage. False lets
     ''' the entry through, but it may have switched a billable entry to non-billable.
     ''' </summary>
@@ -1498,19 +1515,7 @@ exitline:
                     'Chech if the time entry linked to paid bill or Created from check
                     Dim strProviderType As String = ""
                     Dim strProviderName As String = ""
-                    Dim connBills As New OleDbConnection("Provider=SQLOLEDB;" & _Connection.ConnectionString)
-                    connBills.Open()
-                    Dim accTransaction As New BQAccounting.BQAccounting("SQL", connBills, "C:\VelroVioData\AppLog\" & connBills.Database)
-                    accTransaction.Connection = connBills
-                    accTransaction.DataProvider = "SQL"
-
-                    Dim lb_LinkedToPaidAP As Boolean
-                    Try
-                        lb_LinkedToPaidAP = accTransaction.IsLinkedToPaidAP(TEID, strProviderType, strProviderName)
-                    Finally
-                        connBills.Dispose()
-                    End Try
-                    If lb_LinkedToPaidAP Then
+                    If ff_IsLinkedToPaidAP(strProviderType, strProviderName) Then
                         If strProviderType <> "" Then
                             _ReturnMessage = "Time entry cannot be updated as it is linked to paid Vendor Bill : " & strProviderType
                         Else
@@ -2200,19 +2205,7 @@ exitline:
                 'Chech if the time entry linked to paid bill or Created from check
                 Dim strProviderType As String = ""
                 Dim strProviderName As String = ""
-                Dim connBills As New OleDbConnection("Provider=SQLOLEDB;" & _Connection.ConnectionString)
-                connBills.Open()
-                Dim accTransaction As New BQAccounting.BQAccounting("SQL", connBills, "C:\VelroVioData\AppLog\" & connBills.Database)
-                accTransaction.Connection = connBills
-                accTransaction.DataProvider = "SQL"
-
-                Dim lb_LinkedToPaidAP As Boolean
-                Try
-                    lb_LinkedToPaidAP = accTransaction.IsLinkedToPaidAP(TEID, strProviderType, strProviderName)
-                Finally
-                    connBills.Dispose()
-                End Try
-                If lb_LinkedToPaidAP Then
+                If ff_IsLinkedToPaidAP(strProviderType, strProviderName) Then
                     If strProviderType <> "" Then
                         _ReturnMessage = "Time entry cannot be deleted as it is linked to paid Vendor Bill : " & strProviderType
                     Else
