@@ -190,28 +190,32 @@ Partial Public Module mdlGProc
     End Sub
 
 
+    ' Sets every client and client-contact right that gf_GetClientSecurity reads to one value.
+    Private Sub gp_SetClientRights(ByVal pAllowed As Boolean)
+        Current.Session("AllowToUse_Client") = pAllowed
+        Current.Session("AllowUpdate_Client") = pAllowed
+        Current.Session("AllowDelete_Client") = pAllowed
+        Current.Session("AllowAddNew_Client") = pAllowed
+        Current.Session("AllowGroupToUse_Client") = pAllowed
+        Current.Session("AllowGroupUpdate_Client") = pAllowed
+        Current.Session("AllowGroupDelete_Client") = pAllowed
+        Current.Session("AllowAccessToAccTab_Client") = pAllowed
+        Current.Session("AllowAutoAddProject") = pAllowed
+        Current.Session("AllowClientHistory") = pAllowed
+        Current.Session("giClient_SkipEmployeeControl") = pAllowed
+        Current.Session("showCostOnAccountTabclient") = pAllowed
+        Current.Session("AllowToUse_ClientCon") = pAllowed
+        Current.Session("AllowUpdate_ClientCon") = pAllowed
+        Current.Session("AllowDelete_ClientCon") = pAllowed
+        Current.Session("AllowAddNew_ClientCon") = pAllowed
+        Current.Session("AllowAcsessClientNotes") = pAllowed
+    End Sub
+
     Public Sub gf_GetClientSecurity(ByVal UID As String, ByVal objPage As System.Web.UI.Page)
         Dim i As Short, sSecurity As String, ii As Short
         Dim gbytSecurity(18) As Byte
         Try
-            Current.Session("AllowToUse_Client") = True
-            Current.Session("AllowUpdate_Client") = True
-            Current.Session("AllowDelete_Client") = True
-            Current.Session("AllowAddNew_Client") = True
-            Current.Session("AllowGroupToUse_Client") = True
-            Current.Session("AllowGroupUpdate_Client") = True
-            Current.Session("AllowGroupDelete_Client") = True
-            Current.Session("AllowAccessToAccTab_Client") = True
-            Current.Session("AllowAutoAddProject") = True
-            Current.Session("AllowClientHistory") = True
-            Current.Session("giClient_SkipEmployeeControl") = True
-            Current.Session("showCostOnAccountTabclient") = True
-
-            Current.Session("AllowToUse_ClientCon") = True
-            Current.Session("AllowUpdate_ClientCon") = True
-            Current.Session("AllowDelete_ClientCon") = True
-            Current.Session("AllowAddNew_ClientCon") = True
-            Current.Session("AllowAcsessClientNotes") = True
+            gp_SetClientRights(True)
 
             'initialize security to 1
             For i = 0 To 18
@@ -306,23 +310,7 @@ Partial Public Module mdlGProc
             End If
 
         Catch ex As Exception
-            Current.Session("AllowToUse_Client") = False
-            Current.Session("AllowUpdate_Client") = False
-            Current.Session("AllowDelete_Client") = False
-            Current.Session("AllowAddNew_Client") = False
-            Current.Session("AllowGroupToUse_Client") = False
-            Current.Session("AllowGroupUpdate_Client") = False
-            Current.Session("AllowGroupDelete_Client") = False
-            Current.Session("AllowAccessToAccTab_Client") = False
-            Current.Session("AllowAutoAddProject") = False
-            Current.Session("AllowClientHistory") = False
-            Current.Session("giClient_SkipEmployeeControl") = False
-            Current.Session("showCostOnAccountTabclient") = False
-            Current.Session("AllowToUse_ClientCon") = False
-            Current.Session("AllowUpdate_ClientCon") = False
-            Current.Session("AllowDelete_ClientCon") = False
-            Current.Session("AllowAddNew_ClientCon") = False
-            Current.Session("AllowAcsessClientNotes") = False
+            gp_SetClientRights(False)
             gp_LogExceptionHandler(ex)
         End Try
     End Sub
