@@ -100,12 +100,12 @@ Partial Public Class UserPreference
                 lo_Connection = Session("cnGlobal")
                 lb_Saved = lb_Saved And gf_WriteSettings(lo_Connection, "EMAIL_MESSAGE_PAYMENTRECEIPT", .txtPaymentRMessage.Text, True, UCase(Session.Item("gs_UserID")), True)
             End With
-            If Not lb_Saved Then Alert.Show("E-mail settings were not all saved.", "", False, "", Page.Title)
         Catch ex As Exception
             ' The exception is logged and the user is told that the save stopped partway.
             gp_LogExceptionHandler(ex, False, "")
-            Alert.Show("E-mail settings were not all saved.", "", False, "", Page.Title)
+            lb_Saved = False
         End Try
+        If Not lb_Saved Then Alert.Show("E-mail settings were not all saved.", "", False, "", Page.Title)
     End Sub
 
 End Class
