@@ -173,13 +173,7 @@ Partial Public Class InvReview
                 fp_keepListsAlive("hdnSelectedPM")
                 fp_keepListsAlive("hdnSelectedClient")
                 fp_keepListsAlive("hdnSelectedInvoices")
-                ' If ViewState holds no custom label, Replace receives Nothing and strips "Late
-                ' Fee" from the text. Once replaced, later calls find nothing to change unless the
-                ' label itself contains "Late Fee".
-                lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
-                lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
-                lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
-                chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
+                fp_ApplyLateFeeLabel()
             End If
 
             ' Runs after the stored user settings are restored, so reminder links override them.
@@ -213,10 +207,7 @@ Partial Public Class InvReview
             fp_keepListsAlive("hdnSelectedClient")
             fp_keepListsAlive("hdnSelectedInvoices")
 
-            lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
-            lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
-            lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
-            chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
+            fp_ApplyLateFeeLabel()
 
             Hdn_postback.Value = 1
             'JIRA-1208
@@ -289,19 +280,20 @@ Partial Public Class InvReview
         lnkClientFilters.Text = Session("Client_CustomLabel").ToString & " Filter"
         lnkProjFilter.Text = Session("gs_Project_CusLabels_0").ToString & " Filter"
 
-        lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
-        lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
-        lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
-        chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
-        lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
-        lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
-        lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
-        chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
+        fp_ApplyLateFeeLabel()
 
         'Bug 12701 Unselect grid when no invoice is bet populated
         gridIR.SelectedIndex = -1
         'even if no records got pulled in ,column header text and data set needs to be set to the grid to remove the default [Column0] text
         gridIR.DataBind()
+    End Sub
+    ' Puts the company's late-fee label into the late-fee controls. Called again, it changes
+    ' nothing more, even where the label itself holds "Late Fee".
+    Private Sub fp_ApplyLateFeeLabel()
+        lblLateFeeUpTo.Text = fp_ReplaceLateFeeLabel(lblLateFeeUpTo.Text)
+        lnkCalLateFee.Text = fp_ReplaceLateFeeLabel(lnkCalLateFee.Text)
+        lnkCalLateFee.ToolTip = fp_ReplaceLateFeeLabel(lnkCalLateFee.ToolTip)
+        chkShowLateFeeInv.Text = fp_ReplaceLateFeeLabel(chkShowLateFeeInv.Text)
     End Sub
     Private Function fp_ReplaceLateFeeLabel(ByVal sText As String) As String
         Dim sLabel As String = CStr(ViewState("Company_CL_LateFee"))
