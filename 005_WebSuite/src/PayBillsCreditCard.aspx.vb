@@ -141,12 +141,7 @@ Partial Public Class CreditCard
                 Else
                     ls_CreditSql = ls_CreditSql & "'{" & lstr_DiscountApTransID & "}'"
                 End If
-                ls_CreditSql = ls_CreditSql & " AND VendorBillID="
-                If UCase(Session("gs_DataProvider")) = "JET" Then
-                    ls_CreditSql = ls_CreditSql & "{guid {" & lstr_DiscountVendorBillID & "}}"
-                Else
-                    ls_CreditSql = ls_CreditSql & "'{" & lstr_DiscountVendorBillID & "}'"
-                End If
+                ls_CreditSql = ls_CreditSql & " AND VendorBillID=" & gf_GetBackendCompatibleGuidString(lstr_DiscountVendorBillID)
                 ls_CreditSql = ls_CreditSql & " AND TransactionType=" & 11
                 ls_CreditSql = ls_CreditSql & "  AND CreditAccountID IS NOT NULL;"
                 ls_DiscountCreditAcct = gf_ExecuteQueryScalar(ls_CreditSql, CType(Session("cnGlobal"), OleDb.OleDbConnection))
@@ -412,12 +407,7 @@ Partial Public Class CreditCard
             Else
                 ls_sql = ls_sql & "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(ln_Count).Item("APTransactionID").ToString & "}'"
             End If
-            ls_sql = ls_sql & " AND VendorBillID="
-            If UCase(Session("gs_DataProvider")) = "JET" Then
-                ls_sql = ls_sql & "{guid {" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(ln_Count).Item("VendorBillID").ToString & "}}"
-            Else
-                ls_sql = ls_sql & "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(ln_Count).Item("VendorBillID").ToString & "}'"
-            End If
+            ls_sql = ls_sql & " AND VendorBillID=" & gf_GetBackendCompatibleGuidString(ds_DiscountAPTD.Tables("DiscountAPTD").Rows(ln_Count).Item("VendorBillID").ToString)
             ls_sql = ls_sql & " AND TransactionType=" & 11
             ls_sql = ls_sql & "  AND CreditAccountID IS NOT NULL;"
 

@@ -115,12 +115,7 @@ Partial Public Class APWriteChecks
                 Else
                     strCreditSQL = strCreditSQL & "'{" & strAPTransactionID & "}'"
                 End If
-                strCreditSQL = strCreditSQL & " AND VendorBillID="
-                If UCase(Session("gs_DataProvider")) = "JET" Then
-                    strCreditSQL = strCreditSQL & "{guid {" & strVendorBillID & "}}"
-                Else
-                    strCreditSQL = strCreditSQL & "'{" & strVendorBillID & "}'"
-                End If
+                strCreditSQL = strCreditSQL & " AND VendorBillID=" & gf_GetBackendCompatibleGuidString(strVendorBillID)
                 strCreditSQL = strCreditSQL & " AND TransactionType=" & 11
                 strCreditSQL = strCreditSQL & "  AND CreditAccountID IS NOT NULL;"
 

@@ -63,12 +63,7 @@ Partial Public Class APWriteChecks
             Else
                 str_DebitAccount += "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(lint_Ctr)("APTransactionID").ToString & "}'"
             End If
-            str_DebitAccount += " AND VendorBillID="
-            If UCase(Session("gs_DataProvider")) = "JET" Then
-                str_DebitAccount += "{guid {" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(lint_Ctr)("VendorBillID").ToString & "}}"
-            Else
-                str_DebitAccount += "'{" & ds_DiscountAPTD.Tables("DiscountAPTD").Rows(lint_Ctr)("VendorBillID").ToString & "}'"
-            End If
+            str_DebitAccount += " AND VendorBillID=" & gf_GetBackendCompatibleGuidString(ds_DiscountAPTD.Tables("DiscountAPTD").Rows(lint_Ctr)("VendorBillID").ToString)
             str_DebitAccount += " AND TransactionType=" & TransactionType.Discount
             str_DebitAccount += "  AND CreditAccountID IS NOT NULL;"
             dr("AccountID") = gf_ExecuteQueryScalar(str_DebitAccount, Session("cnGlobal")) & ""
