@@ -39,15 +39,15 @@ Partial Public Module mdlReports
                         For Each DtRow As DataRow In ldtfilter.Rows
                             ' Rows whose first-column key is not selected (Sel is zero) are not
                             ' expanded.
-                            If ldtfilter.Select("Sel<>0 AND [" & ldtfilter.Columns(0).ColumnName & "] ='" & DtRow(0) & "'").Length = 0 Then
+                            If ldtfilter.Select("Sel<>0 AND [" & ldtfilter.Columns(0).ColumnName & "] ='" & DtRow(0).ToString().Replace("'", "''") & "'").Length = 0 Then
                                 Continue For
                             Else
                                 ' Single quotes are doubled so an ID containing an apostrophe
-                                ' stays inside the SQL literal. A project that is some row's
+                                ' stays inside the SQL literal. A project that is no row's
                                 ' ParentProjectID is skipped here.
-                                If Val(CStr(gf_ExecuteQuery(Current.Session.Item("cnGlobal"), "SELECT Count(ProjectID) " & " FROM Project" & " WHERE ParentProjectID='" & ldtfilter.Select("Sel<>0 AND [" & ldtfilter.Columns(0).ColumnName & "] ='" & DtRow(0) & "'")(0)(0).ToString().Replace("'", "''") & "'")) & "") > 0 Then Continue For
+                                If Val(CStr(gf_ExecuteQuery(Current.Session.Item("cnGlobal"), "SELECT Count(ProjectID) " & " FROM Project" & " WHERE ParentProjectID='" & ldtfilter.Select("Sel<>0 AND [" & ldtfilter.Columns(0).ColumnName & "] ='" & DtRow(0).ToString().Replace("'", "''") & "'")(0)(0).ToString().Replace("'", "''") & "'")) & "") = 0 Then Continue For
                             End If
-                            gf_GetSubLevelsOfProject(ldtfilter.Select("Sel<>0 AND [" & ldtfilter.Columns(0).ColumnName & "] ='" & DtRow(0) & "'")(0)(0), "", projectDt)
+                            gf_GetSubLevelsOfProject(ldtfilter.Select("Sel<>0 AND [" & ldtfilter.Columns(0).ColumnName & "] ='" & DtRow(0).ToString().Replace("'", "''") & "'")(0)(0), "", projectDt)
 
                             For lintRow = 0 To projectDt.Rows.Count - 1
                                 dr = ldtfilter.Select("[" & ldtfilter.Columns(0).ColumnName & "] ='" & projectDt.Rows(lintRow)(0).ToString & "'")
@@ -105,6 +105,8 @@ Partial Public Module mdlReports
                     bTransTableExist = True
                 End If
             Next
+            objRptTemp.Close()
+            objRptTemp.Dispose()
 
             If Not (bProjectExist) Or Not (bClientExist) Or Not (bPaymentExist) Or Not (bTransTableExist) Then
                 pReturnMessage = "This report file is not compatible with the Statements Screen.Please choose another template."
