@@ -50,7 +50,7 @@ Partial Public Module mdlReports
                             gf_GetSubLevelsOfProject(ldtfilter.Select("Sel<>0 AND [" & ldtfilter.Columns(0).ColumnName & "] ='" & DtRow(0).ToString().Replace("'", "''") & "'")(0)(0), "", projectDt)
 
                             For lintRow = 0 To projectDt.Rows.Count - 1
-                                dr = ldtfilter.Select("[" & ldtfilter.Columns(0).ColumnName & "] ='" & projectDt.Rows(lintRow)(0).ToString & "'")
+                                dr = ldtfilter.Select("[" & ldtfilter.Columns(0).ColumnName & "] ='" & projectDt.Rows(lintRow)(0).ToString.Replace("'", "''") & "'")
                                 SubProjectList.Add(projectDt.Rows(lintRow)(0).ToString)
                             Next
                         Next
@@ -58,7 +58,7 @@ Partial Public Module mdlReports
                         ' rows switched on here are never treated as chosen parents during the
                         ' same pass.
                         For iRow = 0 To SubProjectList.Count - 1
-                            dr = ldtfilter.Select("[" & ldtfilter.Columns(0).ColumnName & "] ='" & SubProjectList(iRow).ToString & "'")
+                            dr = ldtfilter.Select("[" & ldtfilter.Columns(0).ColumnName & "] ='" & SubProjectList(iRow).ToString.Replace("'", "''") & "'")
                             ' IDs with no row in the filter table are ignored, and only the first
                             ' matching row is marked.
                             If dr.Length > 0 Then dr(0)("SEL") = 1
