@@ -396,12 +396,12 @@ Partial Public Class MultiPurposeAJAXFunctions
     Public Function ff_GetAllChildAcccounts(ByVal pSelectedAccID As String) As String
         Dim strAccID As String = String.Empty
         Dim dTReader As IDataReader = Nothing
-        Dim OBJDIRASE As String = pSelectedAccID.Trim
+        Dim strSelectedAccID As String = pSelectedAccID.Trim
         Dim objStringBuilder As New Text.StringBuilder
         Dim counter As Integer = 1
         Dim _ArrayListAccountID As New ArrayList
-        _ArrayListAccountID.Add(OBJDIRASE)
-        objStringBuilder.Append("'" & Replace(OBJDIRASE, "'", "''") & "',")
+        _ArrayListAccountID.Add(strSelectedAccID)
+        objStringBuilder.Append("'" & Replace(strSelectedAccID, "'", "''") & "',")
         Dim dt As DataTable = Session("dtTempPnL")
         Try
             ' The list grows while it is scanned. counter is the 1-based index of the next account
