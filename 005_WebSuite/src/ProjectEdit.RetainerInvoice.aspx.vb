@@ -117,8 +117,8 @@ Partial Public Class Project_ProjectEdit
     ''' </summary>
     Private Function fp_getRetainerInvNum(Optional ls_UpdateInvNum As Boolean = True) As String
 
-        Dim strRetainerNumber As String = ""
         Dim strRetainerNumberSuffix As String = ""
+        Dim strRetainerNumberPrefix As String = ""
         Dim ls_RetainerInvNumber As String = ""
         Dim strReadCmdSQL As String
         Dim varTranNumAvailable As Object
@@ -128,16 +128,14 @@ Partial Public Class Project_ProjectEdit
         If ls_RetainerInvNumber.Trim() = "" Then
             ls_RetainerInvNumber = 1000
         End If
-        ' The PREFIX setting goes in front and the SUFIX setting goes after, whatever the variable
-        ' names say.
-        strRetainerNumberSuffix = gf_GetSettings(Session("cnGlobal"), "RETAINER_INV_NUMBER_PREFIX", "", False, "", False)
-        strRetainerNumber = gf_GetSettings(Session("cnGlobal"), "RETAINER_INV_NUMBER_SUFIX", "", False, "", False)
+        strRetainerNumberPrefix = gf_GetSettings(Session("cnGlobal"), "RETAINER_INV_NUMBER_PREFIX", "", False, "", False)
+        strRetainerNumberSuffix = gf_GetSettings(Session("cnGlobal"), "RETAINER_INV_NUMBER_SUFIX", "", False, "", False)
         ' Only braces are stripped before CInt; any other non-digit text makes CInt throw.
         ls_RetainerInvNumber = ls_RetainerInvNumber.Replace("{", "").Replace("}", "")
         ls_RetainerInvNumber = CInt(ls_RetainerInvNumber) + 1
         ViewState("ls_RetainerNumber") = ls_RetainerInvNumber
 
-        strTempRetainerInvoiceNumber = strRetainerNumberSuffix & ls_RetainerInvNumber & strRetainerNumber
+        strTempRetainerInvoiceNumber = strRetainerNumberPrefix & ls_RetainerInvNumber & strRetainerNumberSuffix
 
         ' Keeps counting up until no RetainerHistory row holds the full formatted number, so
         ' numbers already present are skipped.
@@ -150,7 +148,7 @@ Partial Public Class Project_ProjectEdit
             Else
                 ls_RetainerInvNumber = CInt(ls_RetainerInvNumber) + 1
                 ViewState("ls_RetainerNumber") = ls_RetainerInvNumber
-                strTempRetainerInvoiceNumber = strRetainerNumberSuffix & ls_RetainerInvNumber & strRetainerNumber
+                strTempRetainerInvoiceNumber = strRetainerNumberPrefix & ls_RetainerInvNumber & strRetainerNumberSuffix
             End If
         Loop
 
