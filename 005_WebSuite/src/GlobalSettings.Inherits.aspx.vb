@@ -1,4 +1,0 @@
-Partial Public Class GlobalSettings
-    Inherits BasePage
-
-End Class
