@@ -29,6 +29,52 @@ Public Class ApiServiceTests
         Assert.Equal("Not a valid Token", Service.GetConversionStatus(""))
     End Sub
 
+    <Fact>
+    Public Sub ValidateUserWithADatafileTakesThePasswordFirst()
+        ' A sign-in host that refuses the password and opens any datafile it is asked for.
+        Dim lo_Free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        lo_Free.Start()
+        Dim sUrl As String = "http://127.0.0.1:" & CType(lo_Free.LocalEndpoint, Net.IPEndPoint).Port & "/"
+        lo_Free.Stop()
+        Dim lo_Host As New Net.HttpListener, lo_Calls As New List(Of String)
+        lo_Host.Prefixes.Add(sUrl)
+        lo_Host.Start()
+        Dim soap As XNamespace = "http://schemas.xmlsoap.org/soap/envelope/"
+        Dim ns As XNamespace = CType(GetType(BQOHostWebServices.BQConnection).GetCustomAttributes(GetType(Xml.Serialization.XmlTypeAttribute), False)(0), Xml.Serialization.XmlTypeAttribute).Namespace
+        Dim lo_Thread As New Threading.Thread(
+            Sub()
+                Try
+                    Do
+                        Dim c = lo_Host.GetContext()
+                        Dim x = XDocument.Load(c.Request.InputStream).Root.Element(soap + "Body").Elements().First()
+                        lo_Calls.Add(x.Name.LocalName)
+                        Dim sReply = New XDocument(New XElement(soap + "Envelope", New XElement(soap + "Body", New XElement(x.Name.Namespace + (x.Name.LocalName & "Response"),
+                            New XElement(x.Name.Namespace + (x.Name.LocalName & "Result"), New XElement(ns + "Message", If(x.Name.LocalName = "GetConnection", "", "Password is incorrect")),
+                                         New XElement(ns + "HasMultipleDB", "false")))))).ToString()
+                        c.Response.ContentType = "text/xml; charset=utf-8"
+                        Dim b = Text.Encoding.UTF8.GetBytes(sReply)
+                        c.Response.OutputStream.Write(b, 0, b.Length)
+                        c.Response.Close()
+                    Loop
+                Catch ex As Exception ' stopped
+                End Try
+            End Sub) With {.IsBackground = True}
+        lo_Thread.Start()
+        Dim lo_Settings = GetType(BQOService).Assembly.GetType("BQWCFAPI.My.MySettings")
+        Dim lo_Url = lo_Settings.GetField("_BQOHostWebServices", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Dim lo_Default = lo_Settings.GetProperty("Default").GetValue(Nothing), sSaved = lo_Url.GetValue(lo_Default)
+        lo_Url.SetValue(lo_Default, sUrl)
+        Try
+            Dim v = Service.ValidateUser("jdoe", "wrong", "", "DF1")
+            Assert.Equal("Password is incorrect", v.StatusMessage)
+            Assert.True(String.IsNullOrEmpty(v.TokenString))
+            Assert.DoesNotContain("GetConnection", lo_Calls)
+        Finally
+            lo_Url.SetValue(lo_Default, sSaved)
+            lo_Host.Stop()
+        End Try
+    End Sub
+
     ' A token of encrypted parts (each ending in "=") naming a data host that is absent here.
     Friend Shared ReadOnly Token As String = String.Join("|]", {Enc.EncryptData("127.0.0.1,1"), Enc.EncryptData("BQWEBIS;Connect Timeout=2"), Enc.EncryptData("sa"), Enc.EncryptData("pw"), ""})
 

@@ -32,7 +32,8 @@ Public Class BQOService
                 oWebsuiteHostWS.Credentials = System.Net.CredentialCache.DefaultCredentials
                 Dim bqconnection As BQWCFAPI.BQOHostWebServices.BQConnection
                 If pDataFileID <> String.Empty Then
-                    bqconnection = oWebsuiteHostWS.GetConnection(pDataFileID)
+                    bqconnection = oWebsuiteHostWS.DBConnect(pUserID, pPassword, False)
+                    If bqconnection.Message.Equals(String.Empty) OrElse bqconnection.HasMultipleDB Then bqconnection = oWebsuiteHostWS.GetConnection(pDataFileID)
                 Else
                     bqconnection = oWebsuiteHostWS.DBConnect(pUserID, pPassword, False)
                 End If
