@@ -65,6 +65,20 @@ Public Class AdminTests
         End Try
     End Sub
 
+    ' A return path that names a folder holding no web suite (no Setting\BQWEBIS2017.ini) leaves the
+    ' admin on its own settings: nothing is read or written there.
+    <Fact>
+    Public Sub ReturnPathWithoutAWebSuiteKeepsTheAdminsOwnSettings()
+        Directory.CreateDirectory(Path.Combine(Root, "Setting"))
+        Dim admin = NewContext("http://127.0.0.1/Admin/frmStartupOptions.aspx?ReturnURL=" & HttpUtility.UrlEncode("http://127.0.0.1/default.aspx") & "&ReturnPath=" & HttpUtility.UrlEncode(Root))
+        Try
+            Call New StartupPage().Open()
+            Assert.Equal((admin.Server.MapPath(".") & "/Setting/BQWEBIS2017.ini").Replace("//", "/"), admin.Session("gs_SettingPath").Replace("\", "/").Replace("//", "/"))
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
     ' Runs the choice in a session of the admin site; returns the session, as 005's connection code left it.
     Private Function Choose(ByVal pMode As String, ByRef pMessage As String, ByVal ParamArray pArgs() As String) As HttpSessionState
         Directory.CreateDirectory(Path.Combine(Root, "Setting"))
@@ -104,6 +118,7 @@ Public Class AdminTests
     <Fact>
     Public Sub MissingReportsAndInvoicesFoldersAreTheSuitesOwn()
         Directory.CreateDirectory(Path.Combine(Root, "Setting"))
+        File.WriteAllText(Path.Combine(Root, "Setting", "BQWEBIS2017.ini"), "")
         InSite("003_WebSuiteAdmin", AddressOf New OpenFromTheSuite With {.Suite = Root}.Run)
         Dim ini = Root & "\Setting\BQWEBIS2017.ini"
         Assert.Equal(Root & "/Reports", WebSuite.TimeLockRegLic.ff_GetSettings("APPSETTINGS", "ReportsPath", ini).Replace("\", "/"))

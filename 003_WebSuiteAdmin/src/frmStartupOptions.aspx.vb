@@ -40,6 +40,10 @@ Public Class frmStartupOptions
                 If Not Request.QueryString("ReturnPath") Is Nothing Then
                     strReturnURLPath = Request.QueryString("ReturnPath").ToString
                 End If
+                ' Only the folder of a web suite, which holds its Setting\BQWEBIS2017.ini, is taken; otherwise the admin's own folder.
+                If Not File.Exists(strReturnURLPath.Replace("/", "\") & "\Setting\" & "BQWEBIS2017.ini") Then
+                    strReturnURLPath = Server.MapPath(".")
+                End If
                 Session("strRequestReturnURL") = strReturnURL
                 Session("strRequestReturnPath") = strReturnURLPath.Replace("/", "\")
 
