@@ -191,4 +191,27 @@ Public Class ReportCenterTests
         Assert.Contains("Format: PortableDocFormat", ls_Text)
     End Sub
 
+    ' A report exported by a user under employee control keeps the control when the check of the
+    ' user's rights fails (the company file can't be read).
+    <Fact>
+    Public Sub ExportKeepsTheEmployeeControlWhenTheRightsCantBeRead()
+        Dim lo_Report As New ReportDocument
+        lo_Report.Load("C:\Reports\Projects.rpt")
+        Dim lo_Table As New CrystalDecisions.ReportAppServer.DataDefModel.Table With {.Name = "Project", .[Alias] = "Project"}
+        lo_Table.DataFields.Add(New CrystalDecisions.ReportAppServer.DataDefModel.Field With {.Name = "ProjectID"})
+        lo_Report.ReportClientDocument.DataDefController.Database.Tables.Add(lo_Table)
+        lo_Report.ReportClientDocument.DatabaseController.Database.Tables.Add(lo_Table)
+        With NewContext("http://127.0.0.1/ReportCenter/ContextReportLanding.aspx").Session
+            .Item("gb_SecurityOn") = True
+            .Item("gs_UserID") = "E01"
+            .Item("gs_DataProvider") = "JET"
+        End With
+        Try
+            ValreLio.mdlReports.gp_CheckEmployeeControl(lo_Report)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Assert.Contains("{BRINOMEX_EmployeeControl_1.EmployeeID}='E01'", lo_Report.RecordSelectionFormula)
+    End Sub
+
 End Class

@@ -339,7 +339,8 @@ Partial Public Module mdlReports
 			End If
 
 		Catch ex As Exception
-			Return True
+			' A check that fails cannot show the user's rights: the report keeps the employee control.
+			Return gf_EmployeeControl_Reports(pObjReport)
 		End Try
 	End Function
 
