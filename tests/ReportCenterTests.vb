@@ -191,6 +191,30 @@ Public Class ReportCenterTests
         Assert.Contains("Format: PortableDocFormat", ls_Text)
     End Sub
 
+    ' The e-mail form opened for a report gets the recipient, subject and invoice number as they are
+    ' ("&" and "'" too).
+    <Fact>
+    Public Sub EmailFormOpensWithTheRecipientSubjectAndInvoiceNumberAsTheyAre()
+        Dim lo_Report As New ReportDocument
+        lo_Report.Load("C:\Reports\Made Up Report.rpt")
+        Dim lo_Output As New StringWriter
+        Dim lo_Context = NewContext("http://127.0.0.1/ReportCenter/ContextReportLanding.aspx", lo_Output)
+        lo_Context.Session("gs_DataProvider") = "SQL"
+        Try
+            GetType(ValreLio.mdlReports).GetMethod("gp_SendReportMail", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing,
+                {lo_Report, "EXCEL", "ann+x@example.com", "Fees & Costs for O'Brien", "INV&7", "INVOICE", True, False})
+            lo_Context.Response.Flush()
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Dim ls_Url = Regex.Match(lo_Output.ToString(), "window\.open\('([^']*)'").Groups(1).Value
+        Dim lo_Query = HttpUtility.ParseQueryString(ls_Url.Substring(ls_Url.IndexOf("?"c)))
+        Assert.Equal("ann+x@example.com", lo_Query("EmailTo"))
+        Assert.Equal("Fees & Costs for O'Brien", lo_Query("pSubject"))
+        Assert.Equal("INV&7", lo_Query("pInvNumber"))
+        Assert.Equal("Made Up Report", lo_Query("FileName"))
+    End Sub
+
     ' A report exported by a user under employee control keeps the control when the check of the
     ' user's rights fails (the company file can't be read).
     <Fact>

@@ -281,9 +281,9 @@ Public Class ContextReportLanding
 
                     Page.ClientScript.RegisterClientScriptBlock(GetType(ContextReportLanding), "MyWin", "<script language=Javascript>try{ window.close();}catch(e){};</script>")
                 ElseIf gbAttachInvtoSingleEmail AndAlso ViewState("BatchInitiate") = False Then
-                    pg.ClientScript.RegisterClientScriptBlock(GetType(mdlReports), "_blank", "<script language=Javascript> var RptWnd=window.open('ReportCenter/frmGlobalEmail.aspx?EmailType=0&pReportType=INVOICE&pMulInvNums=" + strInvNumber & "&EmailTo=" & strNewEmailTo & "&pSubject=" & Session("pSubject") & "','Email Multiple Invoice','status=0,top=300,left=250,toolbar=0,height=450,scrollbars=0,resizable=0, width=563,scrollbars=0,resizable=0');if(RptWnd!=null){ RptWnd.focus()} </script>")
+                    pg.ClientScript.RegisterClientScriptBlock(GetType(mdlReports), "_blank", "<script language=Javascript> var RptWnd=window.open('ReportCenter/frmGlobalEmail.aspx?EmailType=0&pReportType=INVOICE&pMulInvNums=" + HttpUtility.UrlEncode(strInvNumber) & "&EmailTo=" & HttpUtility.UrlEncode(strNewEmailTo) & "&pSubject=" & HttpUtility.UrlEncode(Session("pSubject") & "") & "','Email Multiple Invoice','status=0,top=300,left=250,toolbar=0,height=450,scrollbars=0,resizable=0, width=563,scrollbars=0,resizable=0');if(RptWnd!=null){ RptWnd.focus()} </script>")
                 Else
-                    Server.Transfer("ReportCenter/frmGlobalEmail.aspx?EmailType=0&pReportType=INVOICE&pMulInvNums=" + strInvNumber & "&EmailTo=" & strNewEmailTo & "&pSubject=" & Session("pSubject"), True)
+                    Server.Transfer("ReportCenter/frmGlobalEmail.aspx?EmailType=0&pReportType=INVOICE&pMulInvNums=" + HttpUtility.UrlEncode(strInvNumber) & "&EmailTo=" & HttpUtility.UrlEncode(strNewEmailTo) & "&pSubject=" & HttpUtility.UrlEncode(Session("pSubject") & ""), True)
                 End If
 
                 Exit Sub

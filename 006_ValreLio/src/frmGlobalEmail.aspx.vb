@@ -922,7 +922,7 @@ STARTEMAIL:
                 Try
                     lSmtpClient.Send(msg)
                     WriteToEventLogFile(HttpContext.Current.Session("gs_UserID").ToString(), "Email", "Email Send To", Attachments(0))
-                    Page.ClientScript.RegisterClientScriptBlock(GetType(GlobalEmail), "Info!", "<script language=Javascript> CheckAfterSend(window,'" & fp_FormatEmailString(txtTo.Text) & "');InitiateBatchEmailWindows();</script>")
+                    Page.ClientScript.RegisterClientScriptBlock(GetType(GlobalEmail), "Info!", "<script language=Javascript> CheckAfterSend(window,'" & HttpUtility.JavaScriptStringEncode(fp_FormatEmailString(txtTo.Text)) & "');InitiateBatchEmailWindows();</script>")
 
                     If Not Session("IR_TransNum") Is Nothing Then
                         tmpMessage = "UPDATE TransactionTable "

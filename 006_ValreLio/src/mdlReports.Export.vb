@@ -167,23 +167,23 @@ Partial Public Module mdlReports
                 End If
                 If OpenGlobalEmailForm = True Then
                     If pFromStatements Then
-                        HttpContext.Current.Response.Write("<script language=Javascript>var nwnd=window.open('frmGlobalEmail.aspx?EmailType=" & pFormat & "&EasyName=" & lsRptEasyName & "&FileName=" _
-                        & lsEasyName.Replace(".pdf", "").Replace(".xls", "") & "&ReportDoc=" & lsUniqueKey & "&EmailTo=" & pTo & "&pSubject=" & pSubject & "&pInvNumber=" _
-                          & InvoiceNum & "&pReportType=INVOICE&FullFileName=" _
-                         & lsReportFullFileName & "&isFromStatements=true" _
+                        HttpContext.Current.Response.Write("<script language=Javascript>var nwnd=window.open('frmGlobalEmail.aspx?EmailType=" & pFormat & "&EasyName=" & HttpUtility.UrlEncode(lsRptEasyName) & "&FileName=" _
+                        & HttpUtility.UrlEncode(lsEasyName.Replace(".pdf", "").Replace(".xls", "")) & "&ReportDoc=" & lsUniqueKey & "&EmailTo=" & HttpUtility.UrlEncode(pTo) & "&pSubject=" & HttpUtility.UrlEncode(pSubject) & "&pInvNumber=" _
+                          & HttpUtility.UrlEncode(InvoiceNum) & "&pReportType=INVOICE&FullFileName=" _
+                         & HttpUtility.UrlEncode(lsReportFullFileName) & "&isFromStatements=true" _
                           & "','', 'status=0,top=300,left=250,toolbar=0,height=500,scrollbars=0,resizable=0, width=600,scrollbars=0,resizable=0');</script>")
                     Else
-                        HttpContext.Current.Response.Write("<script language=Javascript>var nwnd=window.open('frmGlobalEmail.aspx?EmailType=" & pFormat & "&EasyName=" & lsRptEasyName & "&FileName=" _
-            & lsEasyName.Replace(".pdf", "").Replace(".xls", "") & "&ReportDoc=" & lsUniqueKey & "&EmailTo=" & pTo & "&pSubject=" & pSubject & "&pInvNumber=" _
-              & InvoiceNum & "&pReportType=INVOICE&FullFileName=" _
-             & lsReportFullFileName _
+                        HttpContext.Current.Response.Write("<script language=Javascript>var nwnd=window.open('frmGlobalEmail.aspx?EmailType=" & pFormat & "&EasyName=" & HttpUtility.UrlEncode(lsRptEasyName) & "&FileName=" _
+            & HttpUtility.UrlEncode(lsEasyName.Replace(".pdf", "").Replace(".xls", "")) & "&ReportDoc=" & lsUniqueKey & "&EmailTo=" & HttpUtility.UrlEncode(pTo) & "&pSubject=" & HttpUtility.UrlEncode(pSubject) & "&pInvNumber=" _
+              & HttpUtility.UrlEncode(InvoiceNum) & "&pReportType=INVOICE&FullFileName=" _
+             & HttpUtility.UrlEncode(lsReportFullFileName) _
                               & "','', 'status=0,top=300,left=250,toolbar=0,height=500,scrollbars=0,resizable=0, width=600,scrollbars=0,resizable=0');</script>")
                     End If
                 Else
-                    HttpContext.Current.Server.Transfer("ReportCenter/frmGlobalEmail.aspx?EmailType=" & pFormat & "&EasyName=" & lsRptEasyName & "&FileName=" _
-                          & lsEasyName.Replace(".pdf", "").Replace(".xls", "") & "&ReportDoc=" & lsUniqueKey & "&EmailTo=" & pTo & "&pSubject=" & pSubject & "&pInvNumber=" _
-                                            & InvoiceNum & "&pReportType=INVOICE&FullFileName=" _
-                                           & lsReportFullFileName)
+                    HttpContext.Current.Server.Transfer("ReportCenter/frmGlobalEmail.aspx?EmailType=" & pFormat & "&EasyName=" & HttpUtility.UrlEncode(lsRptEasyName) & "&FileName=" _
+                          & HttpUtility.UrlEncode(lsEasyName.Replace(".pdf", "").Replace(".xls", "")) & "&ReportDoc=" & lsUniqueKey & "&EmailTo=" & HttpUtility.UrlEncode(pTo) & "&pSubject=" & HttpUtility.UrlEncode(pSubject) & "&pInvNumber=" _
+                                            & HttpUtility.UrlEncode(InvoiceNum) & "&pReportType=INVOICE&FullFileName=" _
+                                           & HttpUtility.UrlEncode(lsReportFullFileName))
                 End If
 
             End If
