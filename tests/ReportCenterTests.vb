@@ -191,6 +191,52 @@ Public Class ReportCenterTests
         Assert.Contains("Format: PortableDocFormat", ls_Text)
     End Sub
 
+    ' The e-mail form for report "Made Up Report", opened under name pName as the report centre opens it.
+    Private Shared Function OpenEmailForm(ByVal pName As String) As PageHost.Response
+        PageHost.Session.Clear()
+        PageHost.Session("gs_UserID") = "SUPERVISOR"
+        PageHost.Session("gs_DataProvider") = "SQL"
+        Dim lo_Report As New ReportDocument
+        lo_Report.Load("C:\Reports\Made Up Report.rpt")
+        PageHost.Session("TempSession1") = lo_Report
+        Return PageHost.Open("ReportCenter/frmGlobalEmail.aspx?EmailType=0&EasyName=&FileName=" & HttpUtility.UrlEncode(pName) & "&ReportDoc=TempSession1&EmailTo=&pSubject=&pInvNumber=&pReportType=INVOICE&FullFileName=Made+Up+Report.rpt")
+    End Function
+
+    ' A file attached in the e-mail form is the one the upload page saved in the attachments folder
+    ' (LinkedFilePath), whatever folder the form's field names: the field only carries its name.
+    <Fact>
+    Public Sub EmailAttachmentIsTakenFromTheAttachmentsFolder()
+        InSite("006_ValreLio", AddressOf AttachUploadedFile)
+    End Sub
+    Private Shared Sub AttachUploadedFile()
+        Dim ls_Files = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(ls_Files)
+        File.WriteAllText(Path.Combine(ls_Files, "notes.txt"), "notes")
+        Try
+            Dim r = OpenEmailForm("Made Up Report")
+            PageHost.Session("LinkedFilePath") = ls_Files
+            ' As the upload page leaves the field (its "\" as "%2F"), and a file of another folder.
+            For Each ls_Field In {ls_Files & "%2Fnotes.txt", Path.GetTempPath().TrimEnd("/"c) & "%2Fnotes.txt"}
+                PageHost.Session.Remove("DynamicControls")
+                Dim lo_Box = CType(PostBack(r, "", New Specialized.NameValueCollection From {{"AttachmentTempName", ls_Field}}).Control(Of Web.UI.WebControls.Panel)("pnlUserAttachments").Controls(0), Web.UI.WebControls.CheckBox)
+                Assert.Equal("notes.txt", lo_Box.Text)
+                Assert.Equal(ls_Files & "\notes.txt", lo_Box.ToolTip)
+                Using lo_Attachment As New Net.Mail.Attachment(lo_Box.ToolTip) ' what the send attaches
+                    Assert.Equal("notes.txt", lo_Attachment.Name)
+                End Using
+            Next
+        Finally
+            Directory.Delete(ls_Files, True)
+            RemoveExports()
+        End Try
+    End Sub
+
+    Private Shared Sub RemoveExports()
+        Dim ls_Exports = Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports")
+        If Directory.Exists(Path.Combine(ls_Exports, "s")) Then Directory.Delete(Path.Combine(ls_Exports, "s"), True)
+        If Directory.Exists(ls_Exports) AndAlso Directory.GetFileSystemEntries(ls_Exports).Length = 0 Then Directory.Delete(ls_Exports)
+    End Sub
+
     ' The e-mail form opened for a report gets the recipient, subject and invoice number as they are
     ' ("&" and "'" too).
     <Fact>

@@ -146,7 +146,8 @@ Partial Public Class GlobalEmail
 
         Else
             If Me.AttachmentTempName.Value <> "" Then
-                fp_AddAttachments(Me.AttachmentTempName.Value)
+                ' The upload page saves into the attachments folder (LinkedFilePath): only the file name is taken from the field.
+                fp_AddAttachments((Session("LinkedFilePath") & "").TrimEnd("\"c) & "%2F" & Path.GetFileName(Me.AttachmentTempName.Value.Replace("%2F", "/").Replace("\", "/")))
             End If
         End If
 
