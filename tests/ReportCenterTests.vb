@@ -231,6 +231,28 @@ Public Class ReportCenterTests
         End Try
     End Sub
 
+    ' The e-mail form exports the report under the name it was given into the session's own export
+    ' folder, whatever folder the name points to.
+    <Fact>
+    Public Sub EmailedReportIsExportedIntoTheSessionsFolderUnderItsName()
+        InSite("006_ValreLio", AddressOf EmailReport)
+    End Sub
+    Private Shared Sub EmailReport()
+        Dim ls_Exports = Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports")
+        Directory.CreateDirectory(ls_Exports)
+        File.WriteAllText(Path.Combine(ls_Exports, "Notes.pdf"), "kept")
+        Try
+            For Each ls_Name In {"..\Notes"}
+                OpenEmailForm(ls_Name)
+                Dim ls_File = Path.GetFileName(ls_Name.Replace("\", "/")) & ".pdf"
+                Assert.Contains("Report: C:\Reports\Made Up Report.rpt", File.ReadAllText(Path.Combine(ls_Exports, "s", ls_File)))
+            Next
+            Assert.Equal("kept", File.ReadAllText(Path.Combine(ls_Exports, "Notes.pdf")))
+        Finally
+            File.Delete(Path.Combine(ls_Exports, "Notes.pdf"))
+            RemoveExports()
+        End Try
+    End Sub
     Private Shared Sub RemoveExports()
         Dim ls_Exports = Path.Combine(HttpRuntime.AppDomainAppPath, "ReportExports")
         If Directory.Exists(Path.Combine(ls_Exports, "s")) Then Directory.Delete(Path.Combine(ls_Exports, "s"), True)

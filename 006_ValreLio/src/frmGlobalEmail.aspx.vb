@@ -460,7 +460,7 @@ Partial Public Class GlobalEmail
                 Response.End()
             End Try
 
-            ls_Filename = txtAttachment.Text
+            ls_Filename = Path.GetFileName(txtAttachment.Text.Replace("\", "/"))
             Try
                 If gbAttachInvtoSingleEmail = False Then
                     If System.IO.File.Exists(ls_TempFolderName & "\" & ls_Filename) Then
