@@ -232,7 +232,7 @@ Public Class ReportCenterTests
     End Sub
 
     ' The e-mail form exports the report under the name it was given into the session's own export
-    ' folder, whatever folder the name points to.
+    ' folder, whatever folder the name points to, and links it under that name ("'" too).
     <Fact>
     Public Sub EmailedReportIsExportedIntoTheSessionsFolderUnderItsName()
         InSite("006_ValreLio", AddressOf EmailReport)
@@ -242,10 +242,12 @@ Public Class ReportCenterTests
         Directory.CreateDirectory(ls_Exports)
         File.WriteAllText(Path.Combine(ls_Exports, "Notes.pdf"), "kept")
         Try
-            For Each ls_Name In {"..\Notes"}
-                OpenEmailForm(ls_Name)
+            For Each ls_Name In {"..\Notes", "Client's Notes"}
+                Dim ls_Link = OpenEmailForm(ls_Name).Control(Of Web.UI.WebControls.Label)("lblAttachmentHyperLinked").Text
                 Dim ls_File = Path.GetFileName(ls_Name.Replace("\", "/")) & ".pdf"
                 Assert.Contains("Report: C:\Reports\Made Up Report.rpt", File.ReadAllText(Path.Combine(ls_Exports, "s", ls_File)))
+                Assert.Equal(ls_File, HttpUtility.ParseQueryString(New Uri(HttpUtility.HtmlDecode(Regex.Match(ls_Link, "href='([^']*)'").Groups(1).Value)).Query)("FileName"))
+                Assert.Contains(HttpUtility.HtmlEncode(ls_File), ls_Link)
             Next
             Assert.Equal("kept", File.ReadAllText(Path.Combine(ls_Exports, "Notes.pdf")))
         Finally

@@ -536,9 +536,9 @@ Partial Public Class GlobalEmail
                     lobjReport.Dispose()
                     g_ReportObject.Remove(lobjReport)
 
-                    Dim AttachmentDownloadPath As String = gf_CurrentAppURL() + "/ReportCenter/frmGlobalEmail.aspx?ExportFile=" + ls_ExportPath + "&ExportType=" + ls_Extension + "&FileName=" + ls_Filename
+                    Dim AttachmentDownloadPath As String = gf_CurrentAppURL() + "/ReportCenter/frmGlobalEmail.aspx?ExportFile=" + HttpUtility.UrlEncode(ls_ExportPath) + "&ExportType=" + ls_Extension + "&FileName=" + HttpUtility.UrlEncode(ls_Filename)
 
-                    lblAttachmentHyperLinked.Text &= "<a download href='" & AttachmentDownloadPath & "'  target='_self'>&nbsp; " & ls_Filename & "&nbsp; </a>"
+                    lblAttachmentHyperLinked.Text &= "<a download href='" & HttpUtility.HtmlEncode(AttachmentDownloadPath) & "'  target='_self'>&nbsp; " & HttpUtility.HtmlEncode(ls_Filename) & "&nbsp; </a>"
 
                 Catch ex As Exception
                     Response.Write(gf_BuildHTMLErrMsg(ex.Message, "", ""))
