@@ -196,6 +196,24 @@ Public Class TimeCardPagesTests
         End Using
     End Sub
 
+    ' A secured user who may read neither time nor expense entries opens the reviewer: it asks for neither.
+    <Fact>
+    Public Sub ReviewerReadsNoEntriesForAUserWhoMayReadNeither()
+        InSite("005_WebSuite", AddressOf ReviewerReadsNeither)
+    End Sub
+    Private Shared Sub ReviewerReadsNeither()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("gb_SecurityOn") = True
+            PageHost.Session("MainSecurity_TC") = False
+            PageHost.Session("MainSecurity_EL") = False
+            Open("TimeExpense/Reviewer.aspx")
+            Dim ls_Sent = host.Received()
+            Assert.DoesNotContain("FROM ((ExpenseLog", ls_Sent)
+            Assert.DoesNotContain("FROM ((TimeEntry", ls_Sent)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ReviewerOpenedFirstInTheSessionOffersItsPeriods()
         InSite("005_WebSuite", AddressOf ReviewerFirst)

@@ -361,7 +361,7 @@ Partial Public Class Reviewer
 			End If
 
 		ElseIf Session("TEAllowRead") = False Then
-			If Chck_ShowTEntryOnly.Checked = False Then
+			If Chck_ShowTEntryOnly.Checked = False And Session("ELAllowRead") = True Then
 				lsSelectStmt = ff_getELQuery()
 			End If
 
