@@ -253,6 +253,31 @@ Public Class WebSuiteSharedTests
         End Try
     End Sub
 
+    ' The employee look-up engine lists the session user's scope: the client's all-data flag or another
+    ' user's ID (culi) doesn't widen it; a user with the right to all employees' data still lists them all.
+    <Fact>
+    Public Sub EmployeeLookupListsTheSessionUsersScope()
+        InSite("005_WebSuite", AddressOf EmployeeLookupScope)
+    End Sub
+    Private Shared Sub EmployeeLookupScope()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("gb_SecurityOn") = True
+            PageHost.Session("giTERUDNUrTEs") = False
+            Open("TimeExpense/Script/EmpVen_Engine.aspx?ids=A&tn=E&AED=true&SnName=EmpA")
+            Assert.Contains("AND Employee.EmployeeID='ADMIN'", host.Received())
+            Open("TimeExpense/Script/EmpVen_Engine.aspx?ids=A&tn=E&AED=false&culi=BOSS&SnName=EmpB")
+            Dim ls_Sent = host.Received()
+            Assert.Contains("AND Employee.EmployeeID='ADMIN'", ls_Sent)
+            Assert.DoesNotContain("BOSS", ls_Sent)
+            PageHost.Session("giTERUDNUrTEs") = True
+            Open("TimeExpense/Script/EmpVen_Engine.aspx?ids=A&tn=E&AED=true&SnName=EmpC")
+            ls_Sent = host.Received()
+            Assert.Contains("FROM Employee", ls_Sent)
+            Assert.DoesNotContain("Employee.EmployeeID='", ls_Sent)
+        End Using
+    End Sub
+
     ' A numbering template whose braced field is no number is handed back as it is, not counted
     ' on from 0.
     <Fact>

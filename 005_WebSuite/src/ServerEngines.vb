@@ -43,15 +43,17 @@ Public Class ServerEngines_empVen
     If (Request.QueryString("tn") IsNot Nothing) Then
       m_TableName = Request.QueryString("tn").Trim()
     End If
-    If Request.QueryString("culi") IsNot Nothing Then
-      m_currentUserLoggedIn = Request.QueryString("culi")
-    End If
+    ' The employee scope is the session user's, whatever user the client names (culi).
+    m_currentUserLoggedIn = Session("gs_UserID") & ""
     SnName = Request.QueryString("SnName")
     If (Request.QueryString("AED") IsNot Nothing) Then
       m_allEmpData = Request.QueryString("AED")
     Else
       m_allEmpData = True
     End If
+    ' The client's all-data flag only narrows: with security on, a list of all employees takes the
+    ' session user's right to them (the simple expense log's, else the time card's).
+    If m_TableName <> "" AndAlso Session("gb_SecurityOn") = True AndAlso Session(If(Request.UrlReferrer IsNot Nothing AndAlso Request.UrlReferrer.LocalPath.Contains("SimpleEL.aspx"), "giELReadAllEmpData", "giTERUDNUrTEs")) <> True Then m_allEmpData = False
 
     If (Request.QueryString("pc") IsNot Nothing AndAlso Not Request.QueryString("pc") = "") Then
       m_ProjectControl = Request.QueryString("pc")
@@ -151,11 +153,11 @@ Public Class ServerEngines_empVen
     If Not m_allEmpData Then
       If (m_EmpManager) Then
         If m_TableName = "E" Then
-          m_Sql += " AND Employee.EmployeeID='" & Session("gs_UserID") & "'" & " OR (((Employee.EmployeeID) IN (SELECT EmployeeID FROM Employee WHERE Employee.EmpManager='" & m_currentUserLoggedIn.Replace("'", "''") & "' AND (Status = 'Active' AND IsSub <> -1)))) "
+          m_Sql += " AND Employee.EmployeeID='" & m_currentUserLoggedIn.Replace("'", "''") & "'" & " OR (((Employee.EmployeeID) IN (SELECT EmployeeID FROM Employee WHERE Employee.EmpManager='" & m_currentUserLoggedIn.Replace("'", "''") & "' AND (Status = 'Active' AND IsSub <> -1)))) "
         ElseIf m_TableName = "V" Then
-          m_Sql += " AND Employee.EmployeeID='" & Session("gs_UserID") & "'" & " OR (((Employee.EmployeeID) IN (SELECT EmployeeID FROM Employee WHERE Employee.EmpManager='" & m_currentUserLoggedIn.Replace("'", "''") & "' AND (Status = 'Active' AND IsSub = -1)))) "
+          m_Sql += " AND Employee.EmployeeID='" & m_currentUserLoggedIn.Replace("'", "''") & "'" & " OR (((Employee.EmployeeID) IN (SELECT EmployeeID FROM Employee WHERE Employee.EmpManager='" & m_currentUserLoggedIn.Replace("'", "''") & "' AND (Status = 'Active' AND IsSub = -1)))) "
         ElseIf m_TableName = "EV" Then
-          m_Sql += " AND Employee.EmployeeID='" & Session("gs_UserID") & "'" & " OR (((Employee.EmployeeID) IN (SELECT EmployeeID FROM Employee WHERE Employee.EmpManager='" & m_currentUserLoggedIn.Replace("'", "''") & "' AND (Status = 'Active')))) "
+          m_Sql += " AND Employee.EmployeeID='" & m_currentUserLoggedIn.Replace("'", "''") & "'" & " OR (((Employee.EmployeeID) IN (SELECT EmployeeID FROM Employee WHERE Employee.EmpManager='" & m_currentUserLoggedIn.Replace("'", "''") & "' AND (Status = 'Active')))) "
         End If
       Else
         m_Sql += " AND Employee.EmployeeID='" + m_currentUserLoggedIn.Replace("'", "''") + "' "
