@@ -278,6 +278,23 @@ Public Class WebSuiteSharedTests
         End Using
     End Sub
 
+    ' A secured session whose check rights can't be read (no user ID) is given none of them.
+    <Fact>
+    Public Sub CheckRightsAreWithheldWhenTheirCheckFails()
+        Dim context = NewContext("http://127.0.0.1/AccountsPayable/WriteChecks.aspx")
+        Try
+            context.Session("gb_SecurityOn") = True
+            Dim lo_Page As New WebSuite.APWriteChecks
+            Run(lo_Page, "SetContext", context)
+            Run(lo_Page, "fp_GetSecurity")
+            For Each ls_Right In {"AllowRead_Checks", "AllowAddNew_Checks", "AllowUpdate_Checks", "AllowDelete_Checks", "AllowDiscount_Checks"}
+                Assert.False(CBool(context.Session(ls_Right)), ls_Right)
+            Next
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
     ' A numbering template whose braced field is no number is handed back as it is, not counted
     ' on from 0.
     <Fact>

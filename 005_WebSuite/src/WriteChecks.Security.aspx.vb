@@ -192,6 +192,11 @@ Partial Public Class APWriteChecks
             End If
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Session("AllowRead_Checks") = False
+            Session("AllowAddNew_Checks") = False
+            Session("AllowUpdate_Checks") = False
+            Session("AllowDelete_Checks") = False
+            Session("AllowDiscount_Checks") = False
         End Try
     End Sub
     ''' <summary>
