@@ -295,6 +295,22 @@ Public Class WebSuiteSharedTests
         End Try
     End Sub
 
+    ' Write checks' print link opens the check of an account whose ID holds an apostrophe: the ID stays inside the script's string.
+    <Fact>
+    Public Sub WriteChecksPrintLinkKeepsTheAccountIDInItsString()
+        InSite("005_WebSuite", AddressOf WriteChecksPrintLink)
+    End Sub
+    Private Shared Sub WriteChecksPrintLink()
+        PageHost.LogIn()
+        PageHost.Session("CurrencySymbol") = "$"
+        Dim lo_Page = PageHost.Built("AccountsPayable/WriteChecks.aspx")
+        CType(lo_Page.FindControl("hdnMode"), System.Web.UI.WebControls.HiddenField).Value = "Edit"
+        CType(lo_Page.FindControl("hdnCheckId"), System.Web.UI.WebControls.HiddenField).Value = "C1"
+        CType(lo_Page.FindControl("hdnPayAcctID"), System.Web.UI.WebControls.HiddenField).Value = "Owner's Bank"
+        PageHost.PreRender(lo_Page)
+        Assert.Contains("PrintChecks.aspx?checkId=C1&accountID=Owner%27s%20Bank','PrintChecks'", CType(lo_Page.FindControl("lnkPrint"), System.Web.UI.WebControls.WebControl).Attributes("onclick"))
+    End Sub
+
     ' A numbering template whose braced field is no number is handed back as it is, not counted
     ' on from 0.
     <Fact>

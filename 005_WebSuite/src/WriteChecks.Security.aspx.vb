@@ -46,9 +46,9 @@ Partial Public Class APWriteChecks
         lnkHelpDisCredit.Attributes.Add("onclick", "javascript:DisplayHelp('/discounts_and_credits.htm',false);return false;")
 
         If hdnMode.Value = "Edit" Then
-            lnkPrint.Attributes.Add("onclick", "JavaScript:var Nwnd= window.open('../AccountsPayable/PrintChecks.aspx?checkId=" + hdnCheckId.Value + "&accountID=" + hdnPayAcctID.Value + "','PrintChecks','status=0,top=300,left=250,toolbar=0,height=750,scrollbars=0,resizable=0, width=980'); Nwnd.focus();return false;")
+            lnkPrint.Attributes.Add("onclick", "JavaScript:var Nwnd= window.open('../AccountsPayable/PrintChecks.aspx?checkId=" + Uri.EscapeDataString(hdnCheckId.Value) + "&accountID=" + Uri.EscapeDataString(hdnPayAcctID.Value) + "','PrintChecks','status=0,top=300,left=250,toolbar=0,height=750,scrollbars=0,resizable=0, width=980'); Nwnd.focus();return false;")
         ElseIf hdnIsSystem.Value = "-1" Or hdnIsSystem.Value = "0" Then
-            lnkPrint.Attributes.Add("onclick", "JavaScript:var Nwnd= window.open('../AccountsPayable/PrintChecks.aspx?checkId=" + hdnCheckId.Value + "&accountID=" + hdnPayAcctID.Value + "','PrintChecks','status=0,top=300,left=250,toolbar=0,height=750,scrollbars=0,resizable=0, width=980'); Nwnd.focus();return false;")
+            lnkPrint.Attributes.Add("onclick", "JavaScript:var Nwnd= window.open('../AccountsPayable/PrintChecks.aspx?checkId=" + Uri.EscapeDataString(hdnCheckId.Value) + "&accountID=" + Uri.EscapeDataString(hdnPayAcctID.Value) + "','PrintChecks','status=0,top=300,left=250,toolbar=0,height=750,scrollbars=0,resizable=0, width=980'); Nwnd.focus();return false;")
         Else
             lnkPrint.Attributes.Add("onclick", "javascript: return false;")
         End If
@@ -373,7 +373,7 @@ Partial Public Class APWriteChecks
             lc_AccountTextBox.Attributes.Add("onkeyup", "javascript:if(this.value.indexOf('[')>=0)this.value='';GetItemsGeneral(this,event,'../TimeExpense/Script/EmpVen_Engine.aspx?','BankAccounts','false','','" & lc_AccountTextBox.ClientID & "','" & CType(e.Row.FindControl("hdnAccountID"), HiddenField).ClientID & "','0',true,'',true);") 'BankAccounts
             lc_AccountTextBox.Attributes.Add("autocomplete", "off")
             lc_AccountTextBox.Attributes.Add("onblur", "javascript:ValidateTransaction(this," & CStr(e.Row.RowIndex) & ",true);hideListboxs('lstMatch','txtAccountID');")
-            lc_AccountImage.Attributes.Add("onclick", "javascript:SwapListMatch(this);GetFullList('WC=" + hdnPayAcctID.Value + "&txtBx=WriteCheckBankAccountAP&ReqObj=0&reqtextbxName=txtAccountID&flts=false','divFullList','" & lc_AccountTextBox.ClientID & "',false,'" & CType(e.Row.FindControl("hdnAccountID"), HiddenField).ClientID & "','0',false,true);")
+            lc_AccountImage.Attributes.Add("onclick", "javascript:SwapListMatch(this);GetFullList('WC=" + Uri.EscapeDataString(hdnPayAcctID.Value) + "&txtBx=WriteCheckBankAccountAP&ReqObj=0&reqtextbxName=txtAccountID&flts=false','divFullList','" & lc_AccountTextBox.ClientID & "',false,'" & CType(e.Row.FindControl("hdnAccountID"), HiddenField).ClientID & "','0',false,true);")
             If lc_AccountTextBox.Text <> "" Then
                 Dim lstr_Type As String = fp_PutAccountLineDetails(lc_AccountTextBox.Text.Split("."c)(0), String.Empty, False, "", True)
                 If lstr_Type = "1" Then
