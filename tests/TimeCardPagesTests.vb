@@ -214,6 +214,28 @@ Public Class TimeCardPagesTests
         End Using
     End Sub
 
+    ' A user restricted to their own entries whose ID holds an apostrophe refreshes the reviewer: it asks for their time and expenses.
+    <Fact>
+    Public Sub ReviewerRefreshAsksForTheOwnEntriesOfAUserWithAnApostrophe()
+        InSite("005_WebSuite", AddressOf ReviewerOwnEntries)
+    End Sub
+    Private Shared Sub ReviewerOwnEntries()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("gs_UserID") = "O'NEIL"
+            PageHost.Session("MainSecurity_TC") = True
+            Dim r = Open("TimeExpense/Reviewer.aspx")
+            For Each ls_Right In {"giTERUDNUrTEs", "gi_TEAllow_RUD_EmpMNGR", "giELReadAllEmpData", "gi_ELAllow_RUD_EmpMNGR"}
+                PageHost.Session(ls_Right) = False
+            Next
+            host.Received()
+            PostBack(r, "lnkRefresh")
+            Dim ls_Sent = host.Received()
+            Assert.Contains("(TimeEntry.EmployeeID = 'O''NEIL')", ls_Sent)
+            Assert.Contains("(ExpenseLog.EmployeeID = 'O''NEIL')", ls_Sent)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ReviewerOpenedFirstInTheSessionOffersItsPeriods()
         InSite("005_WebSuite", AddressOf ReviewerFirst)

@@ -115,9 +115,9 @@ Partial Public Class Reviewer
                 End If
                 If Session("giELReadAllEmpData") = False Then
                     If Session("gi_ELAllow_RUD_EmpMNGR") = True Then
-                        lstrWhere += " AND ((TEEL.EmployeeID = '" & Session("gs_UserID").ToString() & "') OR (TEEL.EmployeeID IN (SELECT EmployeeID FROM Employee WHERE EmpManager='" & Session("gs_UserID").ToString() & "'))) "
+                        lstrWhere += " AND ((TEEL.EmployeeID = '" & Session("gs_UserID").ToString().Replace("'", "''") & "') OR (TEEL.EmployeeID IN (SELECT EmployeeID FROM Employee WHERE EmpManager='" & Session("gs_UserID").ToString().Replace("'", "''") & "'))) "
                     Else
-                        lstrWhere += " AND (TEEL.EmployeeID = '" & Session("gs_UserID").ToString() & "') "
+                        lstrWhere += " AND (TEEL.EmployeeID = '" & Session("gs_UserID").ToString().Replace("'", "''") & "') "
                     End If
                 End If
                 If Me.cmbViewBy.Text = Session("gs_Project_CusLabels_0") & "s" Or Me.cmbViewBy.Text = Session("gs_Project_CusLabels_0") & " Groups" Then
@@ -142,7 +142,7 @@ Partial Public Class Reviewer
                     End If
                 End If
                 If Me.ViewState("giViewTEndExpForProjsImanage") = True Then
-                    lstrWhere += " AND ( TEEL.EmployeeID='" & Session("gs_UserID").ToString() & "' " & " OR (TEEL.ProjectID IN (SELECT ProjectID FROM Project WHERE EmployeeID='" & Session("gs_UserID").ToString() & "'))) "
+                    lstrWhere += " AND ( TEEL.EmployeeID='" & Session("gs_UserID").ToString().Replace("'", "''") & "' " & " OR (TEEL.ProjectID IN (SELECT ProjectID FROM Project WHERE EmployeeID='" & Session("gs_UserID").ToString().Replace("'", "''") & "'))) "
                 End If
             Else
                 lstrWhere = " WHERE (ExpenseLog.ELDate BETWEEN "
@@ -186,9 +186,9 @@ Partial Public Class Reviewer
                 End If
                 If Session("giELReadAllEmpData") = False Then
                     If Session("gi_ELAllow_RUD_EmpMNGR") = True Then
-                        lstrWhere += " AND ((ExpenseLog.EmployeeID = '" & Session("gs_UserID").ToString() & "') OR (ExpenseLog.EmployeeID in (Select EmployeeID from Employee where EmpManager='" & Session("gs_UserID").ToString() & "'))) "
+                        lstrWhere += " AND ((ExpenseLog.EmployeeID = '" & Session("gs_UserID").ToString().Replace("'", "''") & "') OR (ExpenseLog.EmployeeID in (Select EmployeeID from Employee where EmpManager='" & Session("gs_UserID").ToString().Replace("'", "''") & "'))) "
                     Else
-                        lstrWhere += " AND (ExpenseLog.EmployeeID = '" & Session("gs_UserID").ToString() & "') "
+                        lstrWhere += " AND (ExpenseLog.EmployeeID = '" & Session("gs_UserID").ToString().Replace("'", "''") & "') "
                     End If
                 End If
                 If Me.cmbViewBy.Text = Session("gs_Project_CusLabels_0") & "s" Or Me.cmbViewBy.Text = Session("gs_Project_CusLabels_0") & " Groups" Then
@@ -213,7 +213,7 @@ Partial Public Class Reviewer
                     End If
                 End If
                 If Me.ViewState("giViewTEndExpForProjsImanage") = True Then
-                    lstrWhere += " AND ( Expenselog.EmployeeID='" & Session("gs_UserID").ToString() & "' " & " OR (Expenselog.ProjectID IN (SELECT ProjectID FROM Project WHERE EmployeeID='" & Session("gs_UserID").ToString() & "'))) "
+                    lstrWhere += " AND ( Expenselog.EmployeeID='" & Session("gs_UserID").ToString().Replace("'", "''") & "' " & " OR (Expenselog.ProjectID IN (SELECT ProjectID FROM Project WHERE EmployeeID='" & Session("gs_UserID").ToString().Replace("'", "''") & "'))) "
                 End If
             End If
             Session("ELRevSqlWhere") = lstrWhere

@@ -218,9 +218,9 @@ Partial Public Class Reviewer
             End If
             If Session("giTERUDNUrTEs") = False Then
                 If Session("gi_TEAllow_RUD_EmpMNGR") = True Then
-                    fs_SQLWhere = fs_SQLWhere & " AND ((TimeEntry.EmployeeID = '" & Session("gs_UserID").ToString & "') OR (TimeEntry.EmployeeID IN (SELECT EmployeeID FROM Employee WHERE EmpManager='" & Session("gs_UserID").ToString & "'))) "
+                    fs_SQLWhere = fs_SQLWhere & " AND ((TimeEntry.EmployeeID = '" & Session("gs_UserID").ToString.Replace("'", "''") & "') OR (TimeEntry.EmployeeID IN (SELECT EmployeeID FROM Employee WHERE EmpManager='" & Session("gs_UserID").ToString.Replace("'", "''") & "'))) "
                 Else
-                    fs_SQLWhere = fs_SQLWhere & " AND (TimeEntry.EmployeeID = '" & Session("gs_UserID").ToString & "') "
+                    fs_SQLWhere = fs_SQLWhere & " AND (TimeEntry.EmployeeID = '" & Session("gs_UserID").ToString.Replace("'", "''") & "') "
                 End If
             End If
             If (cmbViewBy.Text = (Session("gs_Project_CusLabels_0") & "s")) Or (cmbViewBy.Text = Session("gs_Project_CusLabels_0") & " Groups") Then
@@ -244,7 +244,7 @@ Partial Public Class Reviewer
                 End If
             End If
             If Me.ViewState("giViewTEndExpForProjsImanage") = True Then
-                fs_SQLWhere = fs_SQLWhere & " AND ( TimeEntry.EmployeeID='" & Session("gs_UserID").ToString & "'  OR (TimeEntry.ProjectID IN (SELECT ProjectID FROM Project WHERE EmployeeID='" & Session("gs_UserID").ToString & "'))) "
+                fs_SQLWhere = fs_SQLWhere & " AND ( TimeEntry.EmployeeID='" & Session("gs_UserID").ToString.Replace("'", "''") & "'  OR (TimeEntry.ProjectID IN (SELECT ProjectID FROM Project WHERE EmployeeID='" & Session("gs_UserID").ToString.Replace("'", "''") & "'))) "
             End If
             Session("TERevSqlWhere") = fs_SQLWhere
 
