@@ -454,4 +454,17 @@ Public Class VendorBillPagesTests
         Assert.Equal("{0042}", m.Invoke(page, New Object() {"0042", False}))
     End Sub
 
+    ' The previous payments searched by reference with a chosen reference column and void payments
+    ' shown: the paid half and the archived (void) half both look in the chosen column.
+    <Fact>
+    Public Sub PreviousPaymentsByReferenceLookInTheChosenColumnInBothHalves()
+        Dim lo_Queries As New PaymentQueries With {.ReferenceNum = "R-1", .ReferenceMethod = "RFNumber", .ShowVoidPayments = True}
+        Dim ls_SQL = CStr(Run(lo_Queries, "GenerateQuery_PreviousPaymentByReferenceNum"))
+        Assert.Contains("WHERE (((TransactionTable.[RFNumber])='R-1'))", ls_SQL)
+        Assert.Contains("WHERE TransactionArchive.[RFNumber] = 'R-1'", ls_SQL)
+    End Sub
+    Private Class PaymentQueries
+        Inherits WebSuite.BQENUMS.BL_Payments_Queries
+    End Class
+
 End Class

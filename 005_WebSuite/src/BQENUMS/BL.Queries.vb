@@ -539,7 +539,11 @@ Public MustInherit Class BL_Payments_Queries
 			m_Query.Append(" TransactionArchive.ProjectID, PaymentArchive.PayID, TransactionArchive.TransactionPayAmtApplied,'1' AS IsVoid")
 			m_Query.Append(" FROM PaymentArchive INNER JOIN TransactionArchive ON PaymentArchive.PayID = TransactionArchive.PayID")
 			If m_ReferenceNum <> "" Then
-				m_Query.Append(" WHERE TransactionArchive.ReferenceNum = '" & SqlText(m_ReferenceNum) & "'")
+				If m_ReferenceField <> "" Then
+					m_Query.Append(" WHERE TransactionArchive." & SqlName(m_ReferenceField) & " = '" & SqlText(m_ReferenceNum) & "'")
+				Else
+					m_Query.Append(" WHERE TransactionArchive.ReferenceNum = '" & SqlText(m_ReferenceNum) & "'")
+				End If
 			End If
 		End If
 		m_Query.Append(" ORDER BY PayDate DESC")
