@@ -467,4 +467,24 @@ Public Class VendorBillPagesTests
         Inherits WebSuite.BQENUMS.BL_Payments_Queries
     End Class
 
+    ' The payment page's invoice details (time and expense lines) are each page's own: a page that
+    ' another request opens starts without the lines of the first, which keeps its own through its state.
+    <Fact>
+    Public Sub PaymentDetailsAreEachPagesOwn()
+        InSite("005_WebSuite", AddressOf PaymentDetailsOwn)
+    End Sub
+    Private Shared Sub PaymentDetailsOwn()
+        PageHost.LogIn()
+        Dim details = Function(p As Page) CType(GetType(WebSuite.BQWS_Payments.Payment).GetProperty("fdt_PayDetails", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(p), DataTable)
+        Dim lo_First = PageHost.Built("Payments/Payment.aspx")
+        Run(lo_First, "fp_CreateDataTableForDetails")
+        details(lo_First).Rows.Add(Today, "P-1", "E1", "A1", "", 100, 0, 100, 100, 1, "1", "INV-1", Guid.NewGuid, 0)
+        Dim ls_State = Text.RegularExpressions.Regex.Match(Redrawn(New PageHost.Response With {.Page = lo_First}).Output, "__VIEWSTATE"" value=""([^""]*)""").Groups(1).Value
+        Assert.Contains("INV-1", Text.Encoding.UTF8.GetString(Convert.FromBase64String(ls_State)))
+        Dim lo_Second = PageHost.Built("Payments/Payment.aspx")
+        Run(lo_Second, "fp_CreateDataTableForDetails")
+        Assert.Equal(0, details(lo_Second).Rows.Count)
+        Assert.Equal("INV-1", details(lo_First).Rows(0)("Inv #"))
+    End Sub
+
 End Class

@@ -8,10 +8,17 @@ Partial Public Class Payment
 #Region "INITIALIZE :"
     'Controls / VARIABLES
     ''' <summary>
-    ''' Shared, so a single table is held by the type and seen by every request and session in the
-    ''' application; fp_CreateDataTableForDetails rebuilds it on each load.
+    ''' Kept in the page's view state, so each user's page holds its own table from one post-back
+    ''' to the next; fp_CreateDataTableForDetails builds it when the page has none.
     ''' </summary>
-    Friend Shared fdt_PayDetails As DataTable
+    Friend Property fdt_PayDetails As DataTable
+        Get
+            Return ViewState("fdt_PayDetails")
+        End Get
+        Set(ByVal value As DataTable)
+            ViewState("fdt_PayDetails") = value
+        End Set
+    End Property
 #End Region
 
 #Region "START :"

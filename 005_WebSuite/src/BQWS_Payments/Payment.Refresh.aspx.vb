@@ -148,7 +148,7 @@ Namespace BQWS_Payments
 
                             'Get the TandE details                            
                             Obj_DL_Payment.PayMethod = PaymentMethod()
-                            ' The shared table is passed in and replaced by the table the data
+                            ' The page's table is passed in and replaced by the table the data
                             ' layer returns, so any other reference to the old table stops seeing
                             ' updates.
                             fdt_PayDetails = Obj_DL_Payment.GetTEandELDetails(fdt_PayDetails, AType, ascId)
@@ -192,9 +192,9 @@ Namespace BQWS_Payments
         ''' as it is.
         ''' </summary>
         Private Sub fp_CreateDataTableForDetails()
-            'voiding a paid invoice does cause the shared datatable to be nothing
+            'voiding a paid invoice does cause the page's datatable to be nothing
             If fdt_PayDetails Is Nothing OrElse fdt_PayDetails.Columns.Count = 0 Then
-                If fdt_PayDetails Is Nothing Then fdt_PayDetails = New DataTable()
+                If fdt_PayDetails Is Nothing Then fdt_PayDetails = New DataTable("PayDetails")
                 fdt_PayDetails.Columns.Add("Date", Type.GetType("System.DateTime"))
                 fdt_PayDetails.Columns.Add("ProjectID", Type.GetType("System.String"))
                 fdt_PayDetails.Columns.Add("EmployeeID", Type.GetType("System.String"))
