@@ -186,9 +186,9 @@ Partial Public Class EL1
             str = "SELECT APTransactionTable.ParentAccountID,APTransactionTable.APTransactionID " & _
                   " FROM APTransactionTable "
             str = str & " WHERE CheckID IS NULL" & _
-                  " AND APTransactionTable.TransactionType = " & CInt(TransactionType.CCCHARGE) & _
+                  " AND (APTransactionTable.TransactionType = " & CInt(TransactionType.CCCHARGE) & _
                   " OR  APTransactionTable.TransactionType = " & CInt(TransactionType.CCCREDIT) & _
-                  " OR  APTransactionTable.TransactionType = " & CInt(TransactionType.PayExpense)
+                  " OR  APTransactionTable.TransactionType = " & CInt(TransactionType.PayExpense) & ")"
 
             f_daCommon = New OleDb.OleDbDataAdapter(str, DirectCast(Session("cnGlobal"), OleDb.OleDbConnection))
 
