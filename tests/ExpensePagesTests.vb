@@ -204,4 +204,31 @@ Public Class ExpensePagesTests
         End Using
     End Sub
 
+    ' The allocations' calendar by project shows each project with its own allocations under it:
+    ' the project's row holds its ID and its nested grid the project's lines.
+    <Fact>
+    Public Sub AllocationsCalendarByProjectShowsEachProjectWithItsLines()
+        InSite("005_WebSuite", AddressOf CalendarByProject)
+    End Sub
+    Private Shared Sub CalendarByProject()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("gs_Project_CusLabels_0") = "Job"
+            PageHost.Session("Allocate_AllowViewAllProjects") = True
+            Dim ls_Weeks = String.Join(",", Enumerable.Range(1, 10).Select(Function(i) "WEEK" & i))
+            host.Answer("ProjectName AS EmpTitle", PageHost.Table("ID,EmpTitle,EmpName,StandardHours,Actual Hours,IsItemGroup,IsEmployeeGroup,SchHours," & ls_Weeks,
+                                                                  {"P1", "Bridge", "", "0", "8", "0", "0", "8", "8", "0", "0", "0", "0", "0", "0", "0", "0", "0"}))
+            host.Answer("ProjectID AS EID", PageHost.Table("EmployeeID,Name,EID,ProjectID,ID,EmployeeTitle,Actual Hours,IsItemGroup,IsEmployeeGroup,SchHours," & ls_Weeks,
+                                                           {"E1", "Ann Lee", "P1", "P1", "A1", "Design", "8", "0", "0", "8", "8", "0", "0", "0", "0", "0", "0", "0", "0", "0"}))
+            Dim lo_Page = PageHost.Built("AllocateHrsUnits/AllocateHrsUnits.aspx")
+            CType(lo_Page.FindControl("ddViewByCalView"), DropDownList).Items.Add("Job, Hours")
+            CType(lo_Page.FindControl("ddMode"), DropDownList).Items.Add("Start Week View")
+            CType(lo_Page.FindControl("txtPeriodIncluding"), TextBox).Text = "1/5/2026"
+            Run(lo_Page, "fp_fillCalViewByProject")
+            Dim lo_Rows = CType(lo_Page.FindControl("gridCalview"), GridView).Rows
+            Assert.Equal("P1", lo_Rows(0).Cells(1).Text)
+            Assert.Equal("Design", CType(lo_Rows(0).FindControl("gridChildCalview"), GridView).Rows(0).Cells(3).Text)
+        End Using
+    End Sub
+
 End Class
