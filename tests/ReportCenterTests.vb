@@ -11,11 +11,11 @@ Public Class ReportCenterTests
 
     <Fact>
     Public Sub ConnectorTakesDatabaseAndUserFromTheLinkOf005()
-        ' A user with no password, and one whose password has "+" and "%20" in it.
+        ' A user with no password, and one whose password has "+" and "%20" in it: the link hands on neither password.
         For Each ls_Password In {"", "p+w%201"}
             Dim lo_Session = SessionAfterTheLinkOf005("Data Source=127.0.0.1;Initial Catalog=Demo;User ID=sa;Password=p&w+1%20", "SUPER+VISOR", ls_Password)
             Assert.Equal("SUPER+VISOR", lo_Session("gs_UserID"))
-            Assert.Equal(ls_Password, lo_Session("gs_UserPassword"))
+            Assert.Equal("", lo_Session("gs_UserPassword"))
             Assert.Equal("en-US", lo_Session("gs_currentCulture"))
             Assert.Equal("/tmp/files", lo_Session("LinkedFilePath"))
             Assert.Equal("127.0.0.1", lo_Session("gs_ServerName"))

@@ -586,11 +586,10 @@ Public Module mdlReports
         'pass the selected language
         Dim currentCulture As String = CultureInfo.CurrentCulture.Name
 
-        'Encrypting the LogInName and Password
+        'Encrypting the LogInName (the report centre uses no password, so none goes into the URL)
         Dim pLoginName As String = Uri.EscapeDataString(DoEncryptSafeMode(HttpContext.Current.Session("gs_UserID")))
-        Dim pUserPassword As String = Uri.EscapeDataString(DoEncryptSafeMode(HttpContext.Current.Session("gs_UserPassword")))
 
-        Dim ls_CStr As String = "&DataProvider=" & HttpContext.Current.Session("gs_DataProvider") & "&DBConString=" & sqlconnectstring & "&IsSecurityOn=" & HttpContext.Current.Session("gb_SecurityOn") & "&UserID=" & pLoginName & "&UserPassword=" & pUserPassword
+        Dim ls_CStr As String = "&DataProvider=" & HttpContext.Current.Session("gs_DataProvider") & "&DBConString=" & sqlconnectstring & "&IsSecurityOn=" & HttpContext.Current.Session("gb_SecurityOn") & "&UserID=" & pLoginName
         ls_CStr &= "&currentCulture=" & currentCulture & "&FileAttachmentPath=" & HttpContext.Current.Session("LinkedFilePath") & "&DBID=" & HttpContext.Current.Session("DBID") & "&ReportExportsPath=" & HttpContext.Current.Session("gs_ReportExportsPath")
         ls_CStr += "&ProductFalvor=" & HttpContext.Current.Session("gs_ProdFlavor") & "&IsEvalMode=" & HttpContext.Current.Session("InEvalMode")
         ls_CStr = Uri.EscapeDataString(DoEncryptSafeMode(ls_CStr))
