@@ -32,10 +32,7 @@ Public Class ApiServiceTests
     <Fact>
     Public Sub ValidateUserWithADatafileTakesThePasswordFirst()
         ' A sign-in host that refuses the password and opens any datafile it is asked for.
-        Dim lo_Free As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        lo_Free.Start()
-        Dim sUrl As String = "http://127.0.0.1:" & CType(lo_Free.LocalEndpoint, Net.IPEndPoint).Port & "/"
-        lo_Free.Stop()
+        Dim sUrl As String = "http://127.0.0.1:" & SiteServer.FreePort() & "/"
         Dim lo_Host As New Net.HttpListener, lo_Calls As New List(Of String)
         lo_Host.Prefixes.Add(sUrl)
         lo_Host.Start()
