@@ -9,4 +9,17 @@ Public Class WebSuiteLibraryTests
         Assert.Equal("plain", WebSuite.mdlGProc.gf_RemoveRTFFormatting("plain"))
     End Sub
 
+    ' A check number is a duplicate only among the checks of the account it is entered for.
+    <Fact>
+    Public Sub CheckNumberIsCheckedForDuplicatesInItsOwnAccount()
+        InSite("005_WebSuite", AddressOf DuplicateCheckNo)
+    End Sub
+    Private Shared Sub DuplicateCheckNo()
+        Using host As New DataHost
+            LogIn(host)
+            WebSuite.mdlAP.gf_IsDuplicateCheckNo("101", "1010")
+            Assert.Contains("WHERE C.CheckNumber='101' AND AP.ParentAccountID='1010'", host.Received())
+        End Using
+    End Sub
+
 End Class

@@ -108,7 +108,7 @@ Partial Public Module mdlAP
             Else
 
                 If Val(gf_ExecuteQueryScalar("SELECT COUNT(C.CheckID)  FROM CheckDetails C INNER JOIN APTransactionTable AP ON AP.APTransactionID=C.APTransactionID" _
-                                                        & " WHERE C.CheckNumber='" & Replace(pCheckNo, "'", "''") & "'", HttpContext.Current.Session("cnGlobal")) & "") > pNumber Then
+                                                        & " WHERE C.CheckNumber='" & Replace(pCheckNo, "'", "''") & "'" & If(pAccountD <> "", " AND AP.ParentAccountID='" & Replace(pAccountD, "'", "''") & "'", ""), HttpContext.Current.Session("cnGlobal")) & "") > pNumber Then
                     Return True
                 Else
                     Return False
