@@ -435,7 +435,7 @@ Partial Public Module mdlAP
         End Try
     End Function
 
-    Public Function gf_DeleteMemorizedSchedule(ByVal pId As String, ByVal pBQTable As Integer, ByRef message As String, Optional ByVal pSecurityConstraint As Boolean = False, Optional ByVal pIsVoid As Boolean = False) As Boolean
+    Public Function gf_DeleteMemorizedSchedule(ByVal pId As String, ByVal pBQTable As Integer, ByRef message As String, Optional ByRef pSecurityConstraint As Boolean = False, Optional ByVal pIsVoid As Boolean = False) As Boolean
         Try
             Dim sql As String
             Dim pTrans As String
