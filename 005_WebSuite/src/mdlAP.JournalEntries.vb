@@ -273,6 +273,7 @@ Partial Public Module mdlAP
          clsAPTransaction.InsertAPTransaction()
       Catch ex As Exception
          gp_LogExceptionHandler(ex)
+         Throw
       End Try
    End Sub
    End Class
