@@ -165,7 +165,7 @@ Partial Public Module mdlAP
                 ' detail line that the record was merged into, matching on account and on class,
                 ' with a null class treated as ''.
                 strSql = String.Empty
-                strSql = "Select ap.APTransDetailID as TDID from TimeEntry as t join APTransactionDetails as ap on t.ApTransactionID=ap.ApTransactionID  where t.TEID="
+                strSql = "Select ap.APTransDetailID as TDID from TimeEntry as t inner join APTransactionDetails as ap on t.ApTransactionID=ap.ApTransactionID  where t.TEID="
 
                 If UCase(Current.Session("gs_DataProvider")) = "JET" Then
                     strSql += " {guid {" & RecordID & "}}"
@@ -173,12 +173,12 @@ Partial Public Module mdlAP
                     strSql += " '{" & RecordID & "}'"
                 End If
 
-                strSql += "and IsNull(Cast(t.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'') and t.ExpenseAccountID=ap.CreditAccountID and ap.HasTE=-1"
+                strSql += " and " & If(UCase(Current.Session("gs_DataProvider")) = "JET", "IIf(IsNull(t.ClassID),'',t.ClassID)=IIf(IsNull(ap.ClassID),'',ap.ClassID)", "IsNull(Cast(t.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'')") & " and t.ExpenseAccountID=ap.CreditAccountID and ap.HasTE=-1"
 
 
                 strSql += " Union "
 
-                strSql += "Select ap.APTransDetailID as TDID from ExpenseLog as e join APTransactionDetails as ap on e.ApTransactionID=ap.ApTransactionID  where e.ELID="
+                strSql += "Select ap.APTransDetailID as TDID from ExpenseLog as e inner join APTransactionDetails as ap on e.ApTransactionID=ap.ApTransactionID  where e.ELID="
 
                 If UCase(Current.Session("gs_DataProvider")) = "JET" Then
                     strSql += " {guid {" & RecordID & "}}"
@@ -186,7 +186,7 @@ Partial Public Module mdlAP
                     strSql += " '{" & RecordID & "}'"
                 End If
 
-                strSql += "and IsNull(Cast(e.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'') and e.ExpenseAccountID=ap.CreditAccountID and ap.HasTE=-1"
+                strSql += " and " & If(UCase(Current.Session("gs_DataProvider")) = "JET", "IIf(IsNull(e.ClassID),'',e.ClassID)=IIf(IsNull(ap.ClassID),'',ap.ClassID)", "IsNull(Cast(e.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'')") & " and e.ExpenseAccountID=ap.CreditAccountID and ap.HasTE=-1"
 
 
                 ' The scalar result is the APTransDetailID of that line, despite the variable
