@@ -45,6 +45,23 @@ Public Class WebSuiteSharedTests
         End Try
     End Sub
 
+    ' Under a culture with a decimal comma (fi-FI) a currency literal keeps its ".", as a number's does.
+    <Fact>
+    Public Sub CurrencyLiteralsKeepTheDecimalPointInACommaCulture()
+        Dim saved = Thread.CurrentThread.CurrentCulture
+        NewContext("http://127.0.0.1/default.aspx")
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("fi-FI")
+            WebSuite.mdlGProc.gp_InitializeGlobilization()
+            Assert.Equal("1234.50", WebSuite.mdlGProc.gf_AppendSQLInsertString("1234,5", "currency"))
+            Assert.Equal("Amount = -.25", WebSuite.mdlGProc.gf_AppendSQLUpdateString("Amount", "-0,25", "currency"))
+        Finally
+            Thread.CurrentThread.CurrentCulture = saved
+            WebSuite.mdlGProc.gp_InitializeGlobilization()
+            HttpContext.Current = Nothing
+        End Try
+    End Sub
+
     <Fact>
     Public Sub EmailSettingKeysFollowDocumentTypeAndField()
         Assert.Equal("EMAIL_ATTACHMENT_JINV", WebSuite.mdlGProc.gf_GetDefaultEmailSettingsKey(WebSuite.mdlGProc.EmailSettingType.Invoices, WebSuite.mdlGProc.EmailSettingFields.JointINVPDFFileName))

@@ -218,8 +218,9 @@ Partial Public Module mdlGProc
                     pReturnStr = "NULL"
                 Else
                     ' Currency values get two decimals, no group separators, a minus sign for
-                    ' negatives and no forced leading zero, so 0.5 gives ".50".
-                    pReturnStr = FormatNumber(CDec(pReturnStr), 2, TriState.False, TriState.False, TriState.False)
+                    ' negatives and no forced leading zero, so 0.5 gives ".50". As for numbers, a
+                    ' culture's decimal comma is turned back into "." for the literal.
+                    pReturnStr = gf_ConvertNumToUSDecimal(FormatNumber(CDec(pReturnStr), 2, TriState.False, TriState.False, TriState.False))
                 End If
             Case "date"
                 ' A field named LastUpdated always gets the current UTC time, whatever pValue
@@ -292,7 +293,7 @@ gf_AppendSQLUpdateString_Exit:
                 If pReturnStr = "" Then
                     pReturnStr = "NULL"
                 Else
-                    pReturnStr = FormatNumber(CDec(pReturnStr), 2, TriState.False, TriState.False, TriState.False)
+                    pReturnStr = gf_ConvertNumToUSDecimal(FormatNumber(CDec(pReturnStr), 2, TriState.False, TriState.False, TriState.False))
                 End If
             Case "date", "date2"
                 If pReturnStr = "" Then
