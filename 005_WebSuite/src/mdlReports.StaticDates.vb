@@ -183,11 +183,11 @@ Partial Module mdlReports
 
                 ld_StaticStartDate = DateAdd(DateInterval.Year, -1, Today)
 
-                ' The year is joined into date text and parsed by CDate with the current culture.
+                ' The year's first and last days are made from their numbers, in any culture.
                 ls_AddString = ld_StaticStartDate.Year
-                ld_StaticStartDate = CDate("1/1/" & ls_AddString)
+                ld_StaticStartDate = gf_ConvertDateToString("1", "1", ls_AddString)
                 ld_StaticStartDate = FormatDateTime(ld_StaticStartDate, DateFormat.ShortDate)
-                ld_StaticEndDate = CDate("December 31 " & ls_AddString)
+                ld_StaticEndDate = gf_ConvertDateToString("31", "12", ls_AddString)
                 ld_StaticEndDate = FormatDateTime(ld_StaticEndDate, DateFormat.ShortDate)
 
             Case "TODAY'S DATE", "TODAY"
@@ -225,7 +225,7 @@ Partial Module mdlReports
                 ld_StaticEndDate = DateAdd(DateInterval.Year, -1, Today)
 
                 ls_AddString = ld_StaticEndDate.Year
-                ld_StaticEndDate = CDate("December 31 " & ls_AddString)
+                ld_StaticEndDate = gf_ConvertDateToString("31", "12", ls_AddString)
                 ld_StaticEndDate = FormatDateTime(ld_StaticEndDate, DateFormat.ShortDate)
 
             Case "LAST FISCAL YEAR"
