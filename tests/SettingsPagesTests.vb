@@ -25,4 +25,19 @@ Public Class SettingsPagesTests
         End Using
     End Sub
 
+    ' The controls' first binding in a session shows the last invoice number stored, not a blank box.
+    <Fact>
+    Public Sub LastInvoiceNumberIsReadOnTheFirstLoad()
+        InSite("005_WebSuite", AddressOf LastInvoiceNumber)
+    End Sub
+    Private Shared Sub LastInvoiceNumber()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            host.Answer("FROM Miscellaneous", "LastInvNum", "INV-{1234}")
+            Dim lo_Page = Built("ApplicationSettings/GlobalSettings.aspx")
+            Run(lo_Page, "fp_BindControlsToPage")
+            Assert.Equal("INV-{1234}", CType(lo_Page.FindControl("itxtLastPrintInvoice"), System.Web.UI.WebControls.TextBox).Text)
+        End Using
+    End Sub
+
 End Class

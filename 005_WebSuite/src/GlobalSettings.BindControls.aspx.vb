@@ -145,7 +145,8 @@ Partial Public Class GlobalSettings
         If Session("LastInvNum") IsNot Nothing Then
             itxtLastPrintInvoice.Text = Session("LastInvNum").ToString()
         Else
-            Session("LastInvNum") = "{1000}"
+            gp_GetLastInvNum(Session, -1)
+            itxtLastPrintInvoice.Text = Session("LastInvNum").ToString()
         End If
         ' The date-range limits are shown as stored, 365 by default. The FORWARD keys hold the
         ' second limit for time entries and for expense entries.
