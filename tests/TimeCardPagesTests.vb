@@ -92,6 +92,24 @@ Public Class TimeCardPagesTests
         Assert.True(CDate(r.Control(Of TextBox)("txtDateTo").Text) > Today) ' All takes today's requests too
     End Sub
 
+    ' A user with the right to all employees changes the view twice: the look-up list keeps the last view's filter alone.
+    <Fact>
+    Public Sub PTOReviewViewByKeepsOnlyTheLastViewsFilter()
+        InSite("005_WebSuite", AddressOf PTOReviewViewBy)
+    End Sub
+    Private Shared Sub PTOReviewViewBy()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("MainSecurity_PTO") = True
+            PageHost.Session("gs_Employee_CusLabels_0") = "Employee"
+            PageHost.Session("VNDRCustonLabel") = "Vendor"
+            Dim r = PostBack(Open("PTO/PTOReview.aspx"), "ddViewBy", New NameValueCollection From {{"ddViewBy", "Employee Only"}})
+            host.Received()
+            PostBack(r, "ddViewBy", New NameValueCollection From {{"ddViewBy", "Vendor Only"}})
+            Assert.DoesNotContain("isSub=0", host.Received())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TimeGridsShowEachEntrysApprovalStatus()
         InSite("005_WebSuite", AddressOf StatusIcons)

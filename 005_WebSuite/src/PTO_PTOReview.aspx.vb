@@ -209,12 +209,12 @@ Partial Public Class PTO_PTOReview
         If ViewState("giPTO_AllowReadUpdateAllEmployeeData") = False Then
             If ViewState("giPTO_AllowReadUpdateEmployeeIManage") = True Then
                 ' show employees I manage
-                ViewState("gs_EmpFilter") += "AND ((EmployeeID = '" & Session("gs_UserID") & "') OR EmployeeID in ( SELECT EmployeeID FROM Employee WHERE EmpManager='" & Session("gs_UserID") & "')) "
+                ViewState("gs_EmpFilter") = "AND ((EmployeeID = '" & Session("gs_UserID") & "') OR EmployeeID in ( SELECT EmployeeID FROM Employee WHERE EmpManager='" & Session("gs_UserID") & "')) "
             Else
-                ViewState("gs_EmpFilter") += "AND (EmployeeID = '" & Session("gs_UserID") & "') "
+                ViewState("gs_EmpFilter") = "AND (EmployeeID = '" & Session("gs_UserID") & "') "
             End If
         Else
-            ViewState("gs_EmpFilter") += "AND (EmployeeID IN (" & ff_GetEmpQuery() & ") OR EmployeeID='SUPERVISOR') "
+            ViewState("gs_EmpFilter") = "AND (EmployeeID IN (" & ff_GetEmpQuery() & ") OR EmployeeID='SUPERVISOR') "
         End If
 
         Try
