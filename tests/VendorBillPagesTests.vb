@@ -445,6 +445,36 @@ Public Class VendorBillPagesTests
         End Using
     End Sub
 
+    ' A bill with a memorized schedule and payments: the schedule's and the payments' confirms are
+    ' each asked once, and the schedule is deleted only by the delete alert's OK, with the bill.
+    <Fact>
+    Public Sub MemorizedScheduleIsDeletedOnlyWithTheBill()
+        InSite("005_WebSuite", AddressOf MemorizedScheduleWithBill)
+    End Sub
+    Private Shared Sub MemorizedScheduleWithBill()
+        Using host As New DataHost
+            LogIn(host)
+            PageHost.Session("gs_ClosingDate") = WebSuite.mdlGProc.gf_ConvertDateToString("1", "1", "1900")
+            host.Answer("FROM RecurringSchedules", "n", "1")
+            host.Answer("FROM APTransactionDetails", "n", "1")
+            Dim lo_Page = PageHost.Built("VendorBills/frmVendorBills.aspx")
+            CType(lo_Page.FindControl("txtBillNo"), TextBox).Text = "B-1"
+            CType(lo_Page.FindControl("txtVendorID"), TextBox).Text = "V1"
+            CType(lo_Page.FindControl("txtDate"), TextBox).Text = "1/5/2026"
+            State(lo_Page)("VendorBillGuidID") = Guid.NewGuid().ToString()
+            For Each ls_Confirmed In {"hdnDeleteVBMemorized", "hdnDeleteVB"} ' each confirm's OK posts back, and the Load calls the delete
+                PageHost.Serve("VendorBills/frmVendorBills.aspx", New Collections.Specialized.NameValueCollection From {{ls_Confirmed, "1"}}).Handler = lo_Page
+                Run(lo_Page, "SetContext", HttpContext.Current)
+                PageHost.Click(lo_Page, "lnkDelete")
+            Next
+            Assert.False(lo_Page.ClientScript.IsStartupScriptRegistered(GetType(WebSuite.BQJavaScriptGlobalLib), "ConfirmhdnDeleteVBMemorized"))
+            Assert.True(lo_Page.FindControl("PanelAlert").Visible)
+            Assert.DoesNotContain("DELETE", host.Received())
+            Record.Exception(Sub() PageHost.Click(lo_Page, "cmdAlertOk")) ' the bill's delete reaches OleDb
+            Assert.Contains("DELETE FROM RecurringSchedules", host.Received())
+        End Using
+    End Sub
+
     ' A last vendor bill number (setting VB_LASTVBNUM) saved without braces keeps its zero padding
     ' when they are added, so the next bill after "0042" is "0043", not "43".
     <Fact>

@@ -43,8 +43,9 @@ Partial Public Class frmVendorBills
 
         Dim sJavaScriptBlock As String
         ' Two-pass confirm. The first click asks the user and exits. The confirm posts back with
-        ' the hidden field set to something other than "0", and the check is then skipped.
-        If Request.Form("hdnDeleteVBMemorized") Is Nothing OrElse Request.Form("hdnDeleteVBMemorized") = "0" Then
+        ' the hidden field set to something other than "0", and the check is then skipped, as it
+        ' is on the payments confirm's post-back, which comes only after it.
+        If (Request.Form("hdnDeleteVBMemorized") Is Nothing OrElse Request.Form("hdnDeleteVBMemorized") = "0") AndAlso Request.Form("hdnDeleteVB") <> "1" Then
             ls_SQL = "SELECT COUNT(*) FROM RecurringSchedules WHERE RecurringSchedules.TransactionId="
             Select Case UCase(Session("gs_DataProvider"))
                 Case "SQL"
@@ -63,10 +64,6 @@ Partial Public Class frmVendorBills
                 Exit Sub
             End If
         End If
-
-        ' Runs only after the memorized-schedule check has passed or been confirmed, and before
-        ' the payments check.
-        DeleteMemorizedBill(Me.ViewState("VendorBillGuidID").ToString)
 
         If Request.Form("hdnDeleteVB") Is Nothing OrElse Request.Form("hdnDeleteVB") = "0" Then
             'Check if particular bill has associated payments
@@ -357,7 +354,8 @@ Start:
             ' The flag is cleared after use so that a later OK on the same alert deletes only the
             ' selected item.
             If Me.ViewState("blnDeleteWholeVB") = True Then
-                'We proceed now with deleting all Bill data
+                'We proceed now with deleting all Bill data, its memorized schedule with it
+                DeleteMemorizedBill(Me.ViewState("VendorBillGuidID").ToString)
                 fp_DeleteWholeBill()
                 Me.ViewState("blnDeleteWholeVB") = False
 
