@@ -517,4 +517,23 @@ Public Class VendorBillPagesTests
         Assert.Equal("INV-1", details(lo_First).Rows(0)("Inv #"))
     End Sub
 
+    ' A previous payment applied to two invoices whose rows are on two pages of the grid: its
+    ' amount is the sum of both rows' applied amounts.
+    <Fact>
+    Public Sub PreviousPaymentAmountSumsItsRowsOnEveryPage()
+        InSite("005_WebSuite", AddressOf PaymentRowsOnTwoPages)
+    End Sub
+    Private Shared Sub PaymentRowsOnTwoPages()
+        PageHost.LogIn()
+        Dim lo_Page = PageHost.Built("Payments/Payment.aspx"), id = Guid.NewGuid().ToString()
+        Dim dt = Table("TransactionInvNum,PayID,ClientID,PayDate,PayAmt,TransactionPayAmtApplied,PaymentID,PayRef,PayMethod,PayMemo,PayRetainer,IsVoid,ProjectID",
+                       {"INV-1", id, "C1", "1/5/2026", "150", "100", "1", "", "1", "", "", "0", "P-1"}, {"INV-2", id, "C1", "1/5/2026", "150", "50", "2", "", "1", "", "", "0", "P-1"})
+        PageHost.Session("PreviousPayments") = dt ' as the grid's load keeps it
+        Dim grid = CType(lo_Page.FindControl("gridPreviousPayments"), DataGrid)
+        grid.PageSize = 1
+        grid.DataSource = dt
+        grid.DataBind()
+        Assert.Equal("150", Run(lo_Page, "TotalPaymentAmount", id))
+    End Sub
+
 End Class

@@ -350,11 +350,11 @@ Partial Public Class Payment
             Dim existAmt As Decimal = Decimal.Zero
             Dim CPayID As String
 
-            ' Items holds only the rows on the current grid page, so only those rows are summed.
+            ' The rows of every grid page (the whole table the grid pages through) are summed.
             ' For example, rows of 100 and 50 under the same PayID give "150".
-            For Each itm As DataGridItem In gridPreviousPayments.Items
-                CPayID = itm.Cells(7).Text
-                Dim CAmount As String = itm.Cells(mdlWebUI.gp_GetCellIndex(gridPreviousPayments, "TransactionPayAmtApplied")).Text
+            For Each itm As DataRow In CType(Session("PreviousPayments"), DataTable).Rows
+                CPayID = itm("PayID").ToString
+                Dim CAmount As String = itm("TransactionPayAmtApplied").ToString
                 If CPayID = payID Then
                     existAmt = Decimal.Add(existAmt, CAmount)
                 End If
