@@ -15,8 +15,8 @@ Partial Public Class Payment
     ''' <summary>
     ''' Builds one manual invoice in TransactionTable for ClientIDForNSF, charging the amount in
     ''' txtClientCharge. It adds one ManInvDetail line, posts to receivables and advances the
-    ''' invoice counter. Any exception is logged, not rethrown, and fb_SaveManualInvoice is still
-    ''' set to True. The function always returns Nothing.
+    ''' invoice counter. Any exception is logged and rethrown, so the caller shows no success
+    ''' message; fb_SaveManualInvoice is still set to True. The function always returns Nothing.
     ''' </summary>
     Private Function fp_CreateManualInvoice()
         'Ticket #11297 - create manual invoice when payment is NSF or Refund
@@ -242,6 +242,7 @@ Partial Public Class Payment
             End If
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Throw
         Finally
             fb_SaveManualInvoice = True
             lo_Command.Dispose()
