@@ -497,6 +497,13 @@ Public Class VendorBillPagesTests
         Inherits WebSuite.BQENUMS.BL_Payments_Queries
     End Class
 
+    ' The reference list with a chosen reference column takes the invoices that have a value in it.
+    <Fact>
+    Public Sub ReferenceListTakesInvoicesWithAValueInTheChosenColumn()
+        Dim ls_SQL = CStr(Run(New PaymentQueries With {.ReferenceMethod = "RFNumber"}, "GenerateQuery_GetReferenceNumbers"))
+        Assert.Contains("WHERE (isDraft IS NULL OR isDraft = 0) and ([RFNumber] IS NOT NULL)", ls_SQL)
+    End Sub
+
     ' The payment page's invoice details (time and expense lines) are each page's own: a page that
     ' another request opens starts without the lines of the first, which keeps its own through its state.
     <Fact>

@@ -780,7 +780,7 @@ Public MustInherit Class BL_Payments_Queries
 		End If
 
 
-		sbQuery.Append(" WHERE (isDraft IS NULL OR isDraft = 0) and (ReferenceNum IS NOT NULL)")
+		sbQuery.Append(" WHERE (isDraft IS NULL OR isDraft = 0) and (" & If(pReferenceField <> "", SqlName(pReferenceField), "ReferenceNum") & " IS NOT NULL)")
 		' An invoice stays in the list while nothing has been applied to it or it still has a
 		' balance. For example, billed 500 and paid 200 leaves 300 and is kept, while billed 500
 		' and paid 500 leaves 0 and is dropped.
