@@ -313,9 +313,6 @@ Public Class VendorBatchChange
 
                 If chkAutoOT.Checked = True Then       'existed
                     dt.Rows(li_i).Item("AutoOTCheck") = -1
-                ElseIf chkAutoOT.Checked = False Then
-                    dt.Rows(li_i).Item("AutoOTCheck") = 0
-
                 End If
                 If chkSecurity.Checked = True And ddEmpSecurity.SelectedItem.Text.Trim <> "" Then
                     Try
