@@ -553,8 +553,8 @@ Partial Public Class Project_ProjectEdit
             End If
 
             'Check if Total Labor Bill Amount was calculated
-            If lblTotLbrCostAmt.Text <> "" And IsNumeric((Val(lblTotLbrCostAmt.Text))) Then
-                drProjects("calc_TotalLaborBillAmt") = Val(lblTotLbrCostAmt.Text)
+            If lblTotLbrBillAmt.Text <> "" And IsNumeric((Val(lblTotLbrBillAmt.Text))) Then
+                drProjects("calc_TotalLaborBillAmt") = Val(lblTotLbrBillAmt.Text)
             End If
 
             'Check if Net Exp Cost was Calculated
