@@ -241,6 +241,28 @@ Public Class ProjectPagesTests
         End Using
     End Sub
 
+    ' A client that fails to load (here at a NULL invoice flag; the row holds the columns read up to it) is not
+    ' shown as loaded: the page says it could not load it and withholds Update, so the half-filled form can't be
+    ' saved over the client.
+    <Fact>
+    Public Sub ClientEditSaysWhenAClientFailsToLoad()
+        InSite("005_WebSuite", AddressOf ClientEditLoadFails)
+    End Sub
+    Private Shared Sub ClientEditLoadFails()
+        Using host As New DataHost
+            LogIn(host)
+            PageHost.Session("AllowUpdate_Client") = True
+            Dim ls_Columns = "ClientID,ClientCompany,ClientStreet,ClientStreet2,ClientCity,ClientState,ClientZip,ClientCountry,ClientPhone,ClientFax,ClientEmail,ClientURL,ClientFedID,ClientOther1,ClientOther2,ClientSince,Status,ClientMemo,EmployeeID,ClientMainSalt,ClientFName,ClientMI,ClientLName,ClientMainPhone,MobileNumber,ClientMainFax,ClientMainExt,MainServiceTax,MainExpenseTax,NoTax,MSTNoItemTax,METNoItemTax,ClientInvoiceType,ClientInvoiceFile,ClientJointInvType,ClientJointInvFile,ClientStatementType,ClientStatementFile,ClientMIType,ClientMIFile,ClientOther3,ClientOther4,ClientOther5,Joint_Invoice"
+            Dim lo_Row = ls_Columns.Split(","c).Select(Function(c) CObj(DBNull.Value)).ToArray()
+            lo_Row(0) = "C1" : lo_Row(16) = "Active"
+            host.Answer("FROM Client WHERE ClientID", Table(ls_Columns, lo_Row))
+            Dim page = PageHost.Built("Client/Client_Edit.aspx")
+            Run(page, "gridClient_EitIndexChanged", "C1")
+            Assert.True(page.ClientScript.IsClientScriptBlockRegistered(GetType(WebSuite.Client_Edit), "Alert Message"))
+            Assert.False(CType(page.FindControl("lnkUpdate"), LinkButton).Enabled)
+        End Using
+    End Sub
+
     ' The password dialogs' OK, posted before either is asked, is refused and sends nothing. Ticking DCAA
     ' Compliant opens its password dialog (here the first password's: Mono's OleDb reads no stored one) and
     ' locks the tool bar, the options and the tabs: Save is drawn without its post-back, and posted anyway

@@ -347,6 +347,8 @@ Partial Public Class Client_Edit
                 '----------------
 
             Catch ex As Exception
+                ' The caller reports the failed load and withholds Update.
+                Throw
             Finally
                 ' Closing here also covers an exception that leaves the loop before the normal
                 ' close.
