@@ -194,7 +194,8 @@ Public Class BillingPagesTests
     End Sub
 
     ' Processing, posted back, reads for a ticked row the Net Bill typed in it (as its change shows it, with the
-    ' write-up factor the change gives), its amounts and what the build gave the row.
+    ' write-up factor the change gives), its amounts and what the build gave the row; its invoice, which can't be
+    ' saved here (no data host), is not passed off as processed: the page says what failed.
     <Fact>
     Public Sub ProcessingTakesTheTickedRowsAsBuiltAndEntered()
         InSite("005_WebSuite", AddressOf ProcessingRows)
@@ -209,6 +210,7 @@ Public Class BillingPagesTests
             Assert.Equal({"P-2", "$250.00", "1", "1.1", "12", "1.2", "3", "0.3", "1", "40"},
                 {"fs_ProjID", "fs_AmtNextDue", "fs_WUD", "fs_ExpMarkup", "fs_VenServiceAmt", "fs_VenServiceTaxAmt", "fs_VenExpAmt", "fs_VenExpTaxAmt",
                  "fs_ExpensesPartOfContract", "fs_RetainagePayAmtToDate"}.Select(Function(a) CStr(Member(r.Page, a)(1))))
+            Assert.True(r.Page.ClientScript.IsStartupScriptRegistered(GetType(WebSuite.BQJavaScriptGlobalLib), "Alertalert"))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = lo_Culture
         End Try

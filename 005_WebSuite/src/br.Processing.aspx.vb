@@ -10,8 +10,8 @@ Partial Public Class br
     ''' subUpdateLastInvNum.
     ''' </summary>
     Private Sub fp_ProcessBills()
-        ' Any error jumps to ProcessBills_Error, which resumes with the statement after the
-        ' failing one, so later rows are still processed.
+        ' Any error jumps to ProcessBills_Error, which shows it to the user and resumes with the
+        ' statement after the failing one, so later rows are still processed.
         On Error GoTo ProcessBills_Error
 
         Call fp_InitializeDataAdapter()
@@ -391,13 +391,14 @@ Partial Public Class br
                     Dim dtOrigTran As DataTable = f_dsTransaction.Tables("Transaction")
                     dtOrigTran.Rows.Add(drNew)
 
-                    ' If the save fails, the row is left out of every later step: it is not
-                    ' printed, its entries are not marked, and it is not posted.
+                    ' If the save fails, the user is shown why and the row is left out of every
+                    ' later step: it is not printed, its entries are not marked, and it is not posted.
                     Err.Clear()
                     On Error Resume Next
                     f_daTransaction.Update(f_dsTransaction.Tables("Transaction"))
 
                     If Not Err.Number = 0 Then
+                        gp_LogExceptionHandler(Err.GetException(), True, "")
                         On Error GoTo ProcessBills_Error
                         dtOrigTran.Rows.Remove(drNew)
                     Else
@@ -685,6 +686,7 @@ Partial Public Class br
         Exit Sub
 
 ProcessBills_Error:
+        gp_LogExceptionHandler(Err.GetException(), True, "")
         Resume Next
         fcnLocal1.Dispose()
 
