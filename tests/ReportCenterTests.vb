@@ -171,6 +171,25 @@ Public Class ReportCenterTests
         Assert.Contains("Record selection: {Client.ClientID} = 'ACME'", ls_Text)
     End Sub
 
+    ' An export that can't be written (its name is longer than the file system takes) fails to its
+    ' caller, and the batch's file list does not take the file that is not there.
+    <Fact>
+    Public Sub ExportThatFailsIsReportedAndNotListedInTheBatch()
+        Dim lo_Report As New ReportDocument
+        lo_Report.Load("C:\Reports\" & New String("R"c, 250) & ".rpt")
+        Dim lo_Context = NewContext("http://127.0.0.1/ReportCenter/ContextReportLanding.aspx")
+        lo_Context.Session("BatchOnInvoiceTemplates") = True
+        lo_Context.Session("BatchPDF_Files") = ""
+        Dim ls_Exports = Path.Combine(lo_Context.Request.PhysicalApplicationPath, "ReportExports")
+        Try
+            Assert.ThrowsAny(Of IOException)(Function() ValreLio.mdlReports.gf_ConvertToExportFormat(lo_Report, "PDF"))
+            Assert.Equal("", lo_Context.Session("BatchPDF_Files"))
+        Finally
+            HttpContext.Current = Nothing
+            If Directory.GetFileSystemEntries(ls_Exports).Length = 0 Then Directory.Delete(ls_Exports)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ReportIsMailedByTheRuntimeWhenNoServerIsSet()
         Dim lo_Report As New ReportDocument

@@ -92,12 +92,13 @@ Partial Public Module mdlReports
                     loExportOpt.ExportDestinationType = ExportDestinationType.DiskFile
                     loExportOpt.ExportFormatType = ExportFormatType.Xml
             End Select
+            pRpt.Export(loExportOpt)
             If Not HttpContext.Current.Session("BatchOnInvoiceTemplates") Is Nothing AndAlso HttpContext.Current.Session("BatchOnInvoiceTemplates") = True Then
                 HttpContext.Current.Session("BatchPDF_Files") += lsFileName & Chr(254)
             End If
             HttpContext.Current.Session("FilenameWithoutExtension") = lsEasyName
-            pRpt.Export(loExportOpt)
         Catch loEx As Exception
+            Throw
         End Try
     End Function
 
