@@ -327,4 +327,23 @@ Public Class ReportCenterTests
         Assert.Contains("{BRINOMEX_EmployeeControl_1.EmployeeID}='E01'", lo_Report.RecordSelectionFormula)
     End Sub
 
+    ' A report's own filter "(A) or (B)" is kept whole under the employee control added to it.
+    <Fact>
+    Public Sub EmployeeControlIsAddedToTheWholeFilter()
+        Dim lo_Report As New ReportDocument
+        lo_Report.Load("C:\Reports\Projects.rpt")
+        lo_Report.RecordSelectionFormula = "({Project.Status}='A') or ({Project.Status}='B')"
+        Dim lo_Table As New CrystalDecisions.ReportAppServer.DataDefModel.Table With {.Name = "Project", .[Alias] = "Project"}
+        lo_Table.DataFields.Add(New CrystalDecisions.ReportAppServer.DataDefModel.Field With {.Name = "ProjectID"})
+        lo_Report.ReportClientDocument.DataDefController.Database.Tables.Add(lo_Table)
+        lo_Report.ReportClientDocument.DatabaseController.Database.Tables.Add(lo_Table)
+        NewContext("http://127.0.0.1/ReportCenter/ContextReportLanding.aspx").Session("gs_UserID") = "E01"
+        Try
+            ValreLio.mdlReports.gf_EmployeeControl_Reports(lo_Report)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Assert.StartsWith("(({Project.Status}='A') or ({Project.Status}='B')) And ({BRINOMEX_EmployeeControl_1.", lo_Report.RecordSelectionFormula)
+    End Sub
+
 End Class

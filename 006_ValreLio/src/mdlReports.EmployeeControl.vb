@@ -261,7 +261,7 @@ Partial Public Module mdlReports
 								pTableLinkInfo.IsDestionationTable,
 								"BRINOMEX_EmployeeControl_" & pControlType.ToString(), pArchiveString)
 
-			If (pRpt.RecordSelectionFormula.Trim <> "") AndAlso Not (pRpt.RecordSelectionFormula.Trim.StartsWith("(")) AndAlso Not (pRpt.RecordSelectionFormula.Trim.EndsWith(")")) Then
+			If (pRpt.RecordSelectionFormula.Trim <> "") Then
 				pRpt.RecordSelectionFormula = "(" & pRpt.RecordSelectionFormula.Trim & ")"
 			End If
 
