@@ -540,6 +540,7 @@ Public Class VendorBillPagesTests
         grid.PageSize = 1
         grid.DataSource = dt
         grid.DataBind()
+        Assert.Equal(id, grid.Items(0).Cells(7).Text) ' the PayID that choosing a row takes
         Assert.Equal("150", Run(lo_Page, "TotalPaymentAmount", id))
     End Sub
 

@@ -23,12 +23,12 @@
 <Columns>
 <asp:ButtonColumn CommandName="Select" Text="Select" />
 <asp:BoundColumn HeaderText="Invoice" DataField="TransactionInvNum" SortExpression="TransactionInvNum" />
-<asp:BoundColumn HeaderText="Pay ID" DataField="PayID" SortExpression="PayID" />
+<asp:BoundColumn HeaderText="PaymentID" DataField="PaymentID" SortExpression="PaymentID" />
 <asp:BoundColumn HeaderText="Client ID" DataField="ClientID" SortExpression="ClientID" />
 <asp:BoundColumn HeaderText="Date" DataField="PayDate" SortExpression="PayDate" />
 <asp:BoundColumn HeaderText="Amount" DataField="PayAmt" SortExpression="PayAmt" />
 <asp:BoundColumn HeaderText="Applied" DataField="TransactionPayAmtApplied" SortExpression="TransactionPayAmtApplied" />
-<asp:BoundColumn HeaderText="PaymentID" DataField="PaymentID" SortExpression="PaymentID" />
+<asp:BoundColumn HeaderText="Pay ID" DataField="PayID" SortExpression="PayID" />
 <asp:BoundColumn HeaderText="PayRef" DataField="PayRef" SortExpression="PayRef" />
 <asp:BoundColumn HeaderText="PayMethod" DataField="PayMethod" SortExpression="PayMethod" />
 <asp:BoundColumn HeaderText="PayMemo" DataField="PayMemo" SortExpression="PayMemo" />
