@@ -159,6 +159,25 @@ Public Class BankingPagesTests
         End Using
     End Sub
 
+    ' A bill of a credit card entry that no payment or discount line counts yet shows its whole
+    ' amount as due, and the paid bills grid is bound.
+    <Fact>
+    Public Sub CreditCardPaidBillWithNoPaymentLinesShowsItsWholeAmountDue()
+        InSite("005_WebSuite", AddressOf CreditCardBillUnpaid)
+    End Sub
+    Private Shared Sub CreditCardBillUnpaid()
+        Using host As New DataHost
+            LogIn(host)
+            Dim bills = PageHost.Table("Ref No,Vendor,Bill Number,Due Date,Type,VendorBillID,ApTransactionID", {"", "V1", "B1", "", "9", Guid.NewGuid().ToString(), ""})
+            bills.Columns.Add("Bill Amount", GetType(Double)) : bills.Columns.Add("Pay Amount", GetType(Double))
+            bills.Rows(0)("Bill Amount") = 40 : bills.Rows(0)("Pay Amount") = 10
+            host.Answer("Max(VendorBill.BillNumber)", bills) ' the sums of its payments are empty
+            Dim page = PageHost.Built("AccountsPayable/CreditCard.aspx")
+            Run(page, "fp_FillgridPaidBills", False, Guid.NewGuid().ToString())
+            Assert.Equal({"40"}, From r In CType(page.FindControl("gridPaidBills"), GridView).Rows.Cast(Of GridViewRow)() Select r.Cells(6).Text)
+        End Using
+    End Sub
+
     ' A transfer opened (as from a register) that is not among the previous transfers loads none:
     ' not the first row, whose detail ids a save would write over the transfer opened.
     <Fact>

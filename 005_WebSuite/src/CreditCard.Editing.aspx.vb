@@ -329,6 +329,7 @@ Partial Public Class CreditCard
                     lsQuery = lsQuery & "'{" & ldtAPReimbAccts.Rows(i).Item("VendorBillID").ToString & "}'"
                 End If
                 PaidAmount = mdlGDataAccess.gf_ExecuteQueryScalar(lsQuery, CType(Session("cnGlobal"), OleDbConnection))
+                If PaidAmount = "" Then PaidAmount = "0"
 
                 lsQuery = "SELECT SUM(Amount) FROM APCreditUsed WHERE VendorBillID="
                 If UCase(Session("gs_DataProvider")) = "JET" Then
