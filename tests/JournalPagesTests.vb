@@ -23,4 +23,25 @@ Public Class JournalPagesTests
         End Using
     End Sub
 
+    ' A split transaction whose amount is cleared is not synced into its splits as it stood: the
+    ' save is told the amount is missing.
+    <Fact>
+    Public Sub AccountJournalSplitRowWithItsAmountClearedIsAnAmountMissing()
+        InSite("005_WebSuite", AddressOf SplitAmountCleared)
+    End Sub
+    Private Shared Sub SplitAmountCleared()
+        PageHost.LogIn()
+        Dim lo_Page = PageHost.Built("AccountsPayable/Registers/AccountJournal.aspx")
+        Dim lo_Grid = CType(lo_Page.FindControl("gridAcctJournal"), DataGrid)
+        lo_Grid.DataSource = Table("Type,Transaction Memo,TransactionAmount,APTransactionID,CheckID,IS_CONSOLIDATED_ENTRY,IsSavedTransaction,IsVoid,ParentAccountID,PartTransaction",
+                                   {"0", "", "100", "T1", "", "", "", "", "", ""})
+        lo_Grid.DataBind()
+        CType(lo_Grid.Items(0).FindControl("hdnAccountID"), HiddenField).Value = "-split-"
+        Dim lo_Splits = CType(lo_Grid.Items(0).FindControl("gridSplitAccount"), DataGrid)
+        lo_Splits.DataSource = Table("APTransDetailID,TransactionType,HasTE", {"D1", "0", ""}, {"D2", "0", ""})
+        lo_Splits.DataBind()
+        Run(lo_Page, "fp_AcceptChangesIntoChildGrid", lo_Grid.Items(0), lo_Splits)
+        Assert.Equal(True, CType(Run(lo_Page, "get_ViewState"), StateBag)("AmountMissing"))
+    End Sub
+
 End Class

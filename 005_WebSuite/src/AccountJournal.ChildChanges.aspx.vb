@@ -122,7 +122,9 @@ Partial Public Class AccountJournal
             End If
 
         Catch ex As Exception
-
+            ' An amount that is empty or no number leaves the splits unsynced: the save reports
+            ' it as a missing amount and stops.
+            ViewState("AmountMissing") = True
         End Try
     End Sub
 
