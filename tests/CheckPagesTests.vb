@@ -248,6 +248,24 @@ Public Class CheckPagesTests
         End Using
     End Sub
 
+    ' OK keeps the window open when the numbers can't be written (here no connection to the Access
+    ' database can be made): it is not closed as if they were saved.
+    <Fact>
+    Public Sub AssignCheckNumbersOKThatFailsKeepsTheWindowOpen()
+        InSite("005_WebSuite", AddressOf CheckNumbersNotWritten)
+    End Sub
+    Private Shared Sub CheckNumbersNotWritten()
+        PageHost.LogIn()
+        PageHost.Session("gs_DataProvider") = "JET"
+        Dim lo_Page = PageHost.Built("AccountsPayable/AssignCheckNo.aspx")
+        Dim lo_Grid = CType(lo_Page.FindControl("gridCheck"), GridView)
+        lo_Grid.DataSource = Table("CheckID,Check Date,APTransactionID,Check Number,Payee,Amount,CreditAccountID", {"C1", "1/5/2026", "A1", "2001", "V1", "10", "1010"})
+        lo_Grid.DataBind()
+        CType(lo_Page.FindControl("rdManAssignChkNum"), RadioButton).Checked = True
+        PageHost.Click(lo_Page, "lnkOK")
+        Assert.False(lo_Page.ClientScript.IsClientScriptBlockRegistered(GetType(WebSuite.AssignCheckNo), "RefreshParent"))
+    End Sub
+
     ' The payee's reimbursable entries prompt (PnlUnbilledTes) and the alert (PanelAlert) are not on the
     ' page until the code asks; a payee with such entries asks, the question and its OK and Cancel in its panel.
     <Fact>

@@ -126,6 +126,7 @@ Public Class AssignCheckNo
             Next
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Throw
         End Try
     End Sub
 
