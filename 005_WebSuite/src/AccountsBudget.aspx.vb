@@ -839,10 +839,9 @@ Partial Class AccountsBudget
 
         ' The default period is the whole of next year. Example: on 6/10/2024 the start is
         ' 1/1/2025 and the end is 12/31/2025, twelve months on minus one day. History then comes
-        ' from 1/1/2024 to 12/31/2024. CDate parses with the current culture, so that culture must
-        ' accept the English month name.
+        ' from 1/1/2024 to 12/31/2024. The first day is made from its numbers, in any culture.
         Dim defaultTodayDate As Date = DateAdd(DateInterval.Year, 1, Today)
-        defaultTodayDate = CDate("January 1 " + defaultTodayDate.Year.ToString())
+        defaultTodayDate = gf_ConvertDateToString("1", "1", defaultTodayDate.Year.ToString())
 
 
         txtStartDate.Text = FormatDateTime(defaultTodayDate, DateFormat.ShortDate)
