@@ -252,10 +252,7 @@ Public Class ProjectPagesTests
         Using host As New DataHost
             LogIn(host)
             PageHost.Session("AllowUpdate_Client") = True
-            Dim ls_Columns = "ClientID,ClientCompany,ClientStreet,ClientStreet2,ClientCity,ClientState,ClientZip,ClientCountry,ClientPhone,ClientFax,ClientEmail,ClientURL,ClientFedID,ClientOther1,ClientOther2,ClientSince,Status,ClientMemo,EmployeeID,ClientMainSalt,ClientFName,ClientMI,ClientLName,ClientMainPhone,MobileNumber,ClientMainFax,ClientMainExt,MainServiceTax,MainExpenseTax,NoTax,MSTNoItemTax,METNoItemTax,ClientInvoiceType,ClientInvoiceFile,ClientJointInvType,ClientJointInvFile,ClientStatementType,ClientStatementFile,ClientMIType,ClientMIFile,ClientOther3,ClientOther4,ClientOther5,Joint_Invoice"
-            Dim lo_Row = ls_Columns.Split(","c).Select(Function(c) CObj(DBNull.Value)).ToArray()
-            lo_Row(0) = "C1" : lo_Row(16) = "Active"
-            host.Answer("FROM Client WHERE ClientID", Table(ls_Columns, lo_Row))
+            host.Answer("FROM Client WHERE ClientID", WebUITests.ClientRow(DBNull.Value))
             Dim page = PageHost.Built("Client/Client_Edit.aspx")
             Run(page, "gridClient_EitIndexChanged", "C1")
             Assert.True(page.ClientScript.IsClientScriptBlockRegistered(GetType(WebSuite.Client_Edit), "Alert Message"))

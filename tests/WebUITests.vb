@@ -203,16 +203,20 @@ Public Class WebUITests
             LogIn(host)
             PageHost.Session("MainSecurity_CLIENT") = True
             PageHost.Session("MaximumRecords") = "10000"
-            ' the client row as SELECT * gives it: every column the load reads
-            Dim ls_Columns = "ClientID,ClientFName,ClientLName,ClientCompany,Joint_Invoice,Email_Invoice,ClientCity,ClientCountry,ClientEmail,ClientFax,ClientFedID,ClientInvoiceFile,ClientInvoiceType,ClientJointInvFile,ClientJointInvType,ClientMI,ClientMIFile,ClientMIType,ClientMainExt,ClientMainFax,ClientMainPhone,ClientMainSalt,ClientMemo,ClientOther1,ClientOther2,ClientOther3,ClientOther4,ClientOther5,ClientPhone,ClientSince,ClientState,ClientStatementFile,ClientStatementType,ClientStreet,ClientStreet2,ClientURL,ClientZip,CurrencyID,DefaultGroupID,EmployeeID,FSExpID,FSID,METNoItemTax,MSTNoItemTax,MainExpenseTax,MainServiceTax,MessageOnInvoice,MobileNumber,NoTax,Status,TermID"
-            Dim lo_Row = ls_Columns.Split(","c).Select(Function(c) CObj(DBNull.Value)).ToArray()
-            lo_Row(0) = "C1" : lo_Row(1) = "A" : lo_Row(2) = "B" : lo_Row(3) = "Co" : lo_Row(4) = 0 : lo_Row(5) = 0
-            host.Answer("FROM Client WHERE ClientID", Table(ls_Columns, lo_Row))
+            host.Answer("FROM Client WHERE ClientID", ClientRow(0))
             host.Answer("FROM TimeEntry", Table("TEXtraWork,TEBillRate,TETax1,TETax2,TETax3,TEHours,aHours,TECostRate,TEBill,TEBillStatus",
                 {"0", "100", "0", "0", "0", "2", DBNull.Value, "50", "-1", "N"}, {"0", "100", "0", "0", "0", "3", "3", "50", "-1", "N"}))
             Dim r = Open("Client/Client_Edit.aspx?ClientID=C1")
             Assert.Equal(FormatCurrency(500, CInt(PageHost.Session("DecimalPlacesForAmounts"))), r.Control(Of TextBox)("lblServicesUnbilled").Text)
         End Using
     End Sub
+
+    ' Client C1's row as SELECT * gives it: every column the client's load reads, with its joint invoice flag.
+    Friend Shared Function ClientRow(ByVal pJointInvoice As Object) As DataTable
+        Dim ls_Columns = "ClientID,ClientFName,ClientLName,ClientCompany,Joint_Invoice,Email_Invoice,ClientCity,ClientCountry,ClientEmail,ClientFax,ClientFedID,ClientInvoiceFile,ClientInvoiceType,ClientJointInvFile,ClientJointInvType,ClientMI,ClientMIFile,ClientMIType,ClientMainExt,ClientMainFax,ClientMainPhone,ClientMainSalt,ClientMemo,ClientOther1,ClientOther2,ClientOther3,ClientOther4,ClientOther5,ClientPhone,ClientSince,ClientState,ClientStatementFile,ClientStatementType,ClientStreet,ClientStreet2,ClientURL,ClientZip,CurrencyID,DefaultGroupID,EmployeeID,FSExpID,FSID,METNoItemTax,MSTNoItemTax,MainExpenseTax,MainServiceTax,MessageOnInvoice,MobileNumber,NoTax,Status,TermID"
+        Dim lo_Row = ls_Columns.Split(","c).Select(Function(c) CObj(DBNull.Value)).ToArray()
+        lo_Row(0) = "C1" : lo_Row(1) = "A" : lo_Row(2) = "B" : lo_Row(3) = "Co" : lo_Row(4) = pJointInvoice : lo_Row(5) = 0
+        Return Table(ls_Columns, lo_Row)
+    End Function
 
 End Class
