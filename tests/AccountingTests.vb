@@ -55,6 +55,15 @@ Public Class AccountingTests
         Assert.True(acc.IsTimeEntryExpenseLogLinkedToPaidAP(Guid.NewGuid.ToString, bill, check, False))
     End Sub
 
+    ' A vendor bill, or an expense log paid by credit card, whose data can't be read (no database) is
+    ' not posted, and its caller is told so: it is not left to go on as if the AP rows were written.
+    <Fact>
+    Public Sub PostingsThatFailArePassedOn()
+        Dim acc = NewAccounting(Path.GetTempPath())
+        Assert.ThrowsAny(Of Exception)(Sub() acc.InsertVBIntoAPTables(Guid.NewGuid.ToString, PayeeType.VENDOR))
+        Assert.ThrowsAny(Of Exception)(Sub() acc.InsertCreditCardsIntoAP(New ArrayList From {Guid.NewGuid.ToString}, Guid.NewGuid.ToString))
+    End Sub
+
     <Fact>
     Public Sub ErrorsGoToTheDaysLogFileUnlessIgnored()
         Dim dir = Path.Combine(Path.GetTempPath(), "acclog" & Guid.NewGuid.ToString("N"))

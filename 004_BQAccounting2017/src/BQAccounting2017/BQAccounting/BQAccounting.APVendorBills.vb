@@ -647,9 +647,10 @@ Namespace BQAccounting2017.BQAccounting
                 gf_ExecuteQuery("DELETE FROM APTransactionDetails WHERE DebitAmount IS NULL AND CreditAmount IS NULL", Nothing, 90)
                 dtBillData.Dispose()
             Catch ex As Exception
-                ' Failures are logged and not passed to the caller. Statements that ran before the
+                ' Failures are logged and passed on to the caller. Statements that ran before the
                 ' failure are not undone here.
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             End Try
         End Sub
 

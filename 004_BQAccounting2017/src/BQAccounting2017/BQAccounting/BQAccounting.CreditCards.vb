@@ -466,9 +466,10 @@ Namespace BQAccounting2017.BQAccounting
                     str_ApTransTable_SQl.Clear()
                 Next
             Catch ex As Exception
-                ' Errors are logged and not rethrown. Statements already executed stay in place,
+                ' Errors are logged and rethrown. Statements already executed stay in place,
                 ' since nothing here groups them into one transaction.
                 gp_LogExceptionHandler(ex, False, "")
+                Throw
             Finally
                 If Not dt_ApTransTable Is Nothing Then dt_ApTransTable.Dispose()
             End Try
