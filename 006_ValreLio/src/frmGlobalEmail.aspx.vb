@@ -918,7 +918,7 @@ STARTEMAIL:
                     lsFromAddress = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), "SMTPUSESSL", "", False, "", False)
                 End If
 
-                lSmtpClient.EnableSsl = CBool(lsFromAddress)
+                If lsFromAddress <> "" Then lSmtpClient.EnableSsl = CBool(lsFromAddress)
 
                 Try
                     lSmtpClient.Send(msg)
