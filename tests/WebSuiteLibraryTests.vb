@@ -22,4 +22,21 @@ Public Class WebSuiteLibraryTests
         End Using
     End Sub
 
+    ' The employee lists with groups asked for with a status other than Active take the employees
+    ' whose status is set and is not Active.
+    <Fact>
+    Public Sub InactiveEmployeeListsLeaveActiveEmployeesOut()
+        InSite("005_WebSuite", AddressOf InactiveEmployees)
+    End Sub
+    Private Shared Sub InactiveEmployees()
+        Using host As New DataHost
+            LogIn(host)
+            Dim lo_Engine As New WebSuite.AJAXEngine.GetDataTables(Nothing, WebSuite.BQENUMS.BQWS_DataBaseType.SQL)
+            For Each lo_List In {WebSuite.BQENUMS.BQWS_TableName.EmpGroup, WebSuite.BQENUMS.BQWS_TableName.EmpVenGroup}
+                lo_Engine.GetDataTable(lo_List, WebSuite.BQENUMS.BQWS_Status.InActive)
+                Assert.Contains("WHERE (((Employee.Status)<>'Active' AND (Employee.Status) Is NOT Null))", host.Received(), StringComparison.OrdinalIgnoreCase)
+            Next
+        End Using
+    End Sub
+
 End Class

@@ -551,7 +551,7 @@ Public Class GetDataTables
                                  & " WHERE (((Employee.Status)='Active' Or (Employee.Status) Is Null)) and Employee.IsSub = 0 "
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + 'EMP' as ID FROM Employee" _
-                                 & " WHERE (((Employee.Status)<>'Active' Or (Employee.Status) Is NOT Null)) and Employee.IsSub = 0 "
+                                 & " WHERE (((Employee.Status)<>'Active' And (Employee.Status) Is NOT Null)) and Employee.IsSub = 0 "
                 End If
             ElseIf _DataBaseType = BQWS_DataBaseType.SQL Then
                 If _Status = BQWS_Status.Active Then
@@ -559,7 +559,7 @@ Public Class GetDataTables
                         " WHERE (((Employee.Status)='Active' Or (Employee.Status) Is Null)) AND Employee.IsSub = 0 "
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' +'EMP'  as ID FROM Employee" & _
-                        " WHERE (((Employee.Status)<>'Active' Or (Employee.Status) Is NOT Null)) AND Employee.IsSub = 0 "
+                        " WHERE (((Employee.Status)<>'Active' And (Employee.Status) Is NOT Null)) AND Employee.IsSub = 0 "
                 End If
             End If
             _ssql = _ssql & " UNION ALL "
@@ -572,7 +572,7 @@ Public Class GetDataTables
                                  & " WHERE (((Employee.Status)='Active' OR (Employee.Status) Is Null)) "
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' +iif(isnull(EmpFName),'',EmpFName) + ' ' + iif(isnull(EmpLName),'',EmpLName) + ' |. ' + 'EMP' as ID FROM Employee" _
-                                 & " WHERE (((Employee.Status)<>'Active' OR (Employee.Status) Is NOT Null)) "
+                                 & " WHERE (((Employee.Status)<>'Active' AND (Employee.Status) Is NOT Null)) "
                 End If
             ElseIf _DataBaseType = BQWS_DataBaseType.SQL Then
                 If _Status = BQWS_Status.Active Then
@@ -580,7 +580,7 @@ Public Class GetDataTables
                         " WHERE (((Employee.Status)='Active' OR (Employee.Status) Is Null)) "
                 Else
                     _ssql = "SELECT EmployeeID + ' |. ' + isnull(EmpFName,'') + ' ' + isnull(EmpLName,'') + ' |. ' +'EMP'  as ID FROM Employee" & _
-                        " WHERE (((Employee.Status)<>'Active' OR (Employee.Status) Is NOT Null)) "
+                        " WHERE (((Employee.Status)<>'Active' AND (Employee.Status) Is NOT Null)) "
                 End If
             End If
             _ssql = _ssql & " UNION ALL "
