@@ -39,4 +39,23 @@ Public Class WebSuiteLibraryTests
         End Using
     End Sub
 
+    ' The project control page's activities list, by employee control and by the project's control
+    ' entries: the activity groups after the UNION take the activities' columns (ID, then the text).
+    <Fact>
+    Public Sub ProjectControlActivityGroupsTakeTheActivitiesColumns()
+        InSite("005_WebSuite", AddressOf ProjectControlActivities)
+    End Sub
+    Private Shared Sub ProjectControlActivities()
+        Using host As New DataHost
+            LogIn(host)
+            host.Answer("SELECT Count(*) FROM ProjectControl", "n", "1")
+            For Each lb_SkipEmployeeControl In {False, True}
+                Dim lo_Engine As New WebSuite.AJAXEngine.GetDataTables(Nothing, WebSuite.BQENUMS.BQWS_DataBaseType.SQL) With {
+                    .SkipEmployeeControl = lb_SkipEmployeeControl, .ProjectControl = True, .CurrentProjectID = "P1"}
+                lo_Engine.GetDataTable(WebSuite.BQENUMS.BQWS_TableName.Activities, WebSuite.BQENUMS.BQWS_Status.Active, WebSuite.BQENUMS.BQWS_CallingPage.ProjectControl)
+                Assert.Contains("UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID ", host.Received())
+            Next
+        End Using
+    End Sub
+
 End Class

@@ -1159,7 +1159,7 @@ Public Class GetDataTables
                     _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
                       & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" _
                       & _CurrentProjectID & "')"
-                    _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID)  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
+                    _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
                     _ssql = _ssql & " INNER JOIN  EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID "
                     _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" & _CurrentProjectID & "') AND ((EmployeeControl.ControlType)=2)) "
                 Else
@@ -1207,7 +1207,7 @@ Public Class GetDataTables
                                   & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity " _
                                   & " where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" _
                                   & _CurrentProjectID & "')"
-                            _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
+                            _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID"
                             _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                             _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" & _CurrentProjectID & "') AND ((ProjectControl.ControlType)=2))"
                         Else
@@ -1221,7 +1221,7 @@ Public Class GetDataTables
                             _ssql = "SELECT ActivityID,ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
                             & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity  where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM ProjectControl WHERE ControlType= 2 AND ProjectID='" _
                             & _CurrentProjectID & "')"
-                            _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID,ActivityGroupDetail.AGID"
+                            _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID + ' |. ' + 'Service' + ' |. ' + 'IsGroup' AS ID"
                             _ssql = _ssql & " FROM ActivityGroupDetail INNER JOIN ProjectControl ON ActivityGroupDetail.ActivityID = ProjectControl.ControlID"
                             _ssql = _ssql & " WHERE (((ProjectControl.ProjectID)='" & _CurrentProjectID & "') AND ((ProjectControl.ControlType)=2))"
                         Else
@@ -1865,7 +1865,7 @@ Public Class GetDataTables
                         _ssql = "SELECT ActivityID, ActivityID & ' |. ' & ActivityDescription & ' |. ' & " _
                             & "(IIf(Activity.ActivityBillable=-1,'B','NB')) & ' |. ' &  AC_MinHours AS ID FROM Activity where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" _
                             & _CurrentProjectID & "')"
-                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID) & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID FROM ActivityGroupDetail"
+                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID & ' |. ' & 'Service' & ' |. ' & 'IsGroup' AS ID FROM ActivityGroupDetail"
                         _ssql = _ssql & " INNER JOIN  EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID "
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" & _CurrentProjectID & "') AND ((EmployeeControl.ControlType)=2)) "
                     Else
@@ -1879,7 +1879,7 @@ Public Class GetDataTables
                         _ssql = "SELECT ActivityID, ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN Activity.ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) " _
                               & "+ ' |. ' +  cast(AC_MinHours as varchar) AS ID FROM Activity where IsInActive<>-1 AND ActivityID IN (SELECT ControlID AS ID FROM EmployeeControl WHERE ControlType= 2 AND EmployeeID='" _
                               & _CurrentProjectID & "')"
-                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID)  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
+                        _ssql = _ssql & "UNION SELECT DISTINCT (ActivityGroupDetail.AGID),ActivityGroupDetail.AGID  + ' |. ' + 'Service'  + ' |. ' + 'IsGroup' AS ID FROM ActivityGroupDetail"
                         _ssql = _ssql & " INNER JOIN  EmployeeControl ON ActivityGroupDetail.ActivityID = EmployeeControl.ControlID "
                         _ssql = _ssql & " WHERE (((EmployeeControl.EmployeeID)='" & _CurrentProjectID & "') AND ((EmployeeControl.ControlType)=2)) "
                     Else
