@@ -159,23 +159,23 @@ Partial Public Module mdlAP
                 gf_ExecuteQuery(HttpContext.Current.Session("cnGlobal"), sqlQuery)
             Else
                 sqlQuery = String.Empty
-                sqlQuery = "Select ap.APTransDetailID as TDID from TimeEntry as t join APTransactionDetails as ap on t.ApTransactionID=ap.ApTransactionID " & _
+                sqlQuery = "Select ap.APTransDetailID as TDID from TimeEntry as t inner join APTransactionDetails as ap on t.ApTransactionID=ap.ApTransactionID " & _
                 " where t.TEID="
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                     sqlQuery += " {guid {" & GuidText(RecordID) & "}}"
                 Else
                     sqlQuery += " '{" & GuidText(RecordID) & "}'"
                 End If
-                sqlQuery += "and IsNull(Cast(t.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'') and t.ExpenseAccountID=ap.DebitAccountID and ap.HasTE=-1"
+                sqlQuery += " and " & If(UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET", "IIf(IsNull(t.ClassID),'',t.ClassID)=IIf(IsNull(ap.ClassID),'',ap.ClassID)", "IsNull(Cast(t.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'')") & " and t.ExpenseAccountID=ap.DebitAccountID and ap.HasTE=-1"
                 sqlQuery += " Union "
-                sqlQuery += "Select ap.APTransDetailID as TDID from ExpenseLog as e join APTransactionDetails as ap on e.ApTransactionID=ap.ApTransactionID " & _
+                sqlQuery += "Select ap.APTransDetailID as TDID from ExpenseLog as e inner join APTransactionDetails as ap on e.ApTransactionID=ap.ApTransactionID " & _
                 " where e.ELID="
                 If UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET" Then
                     sqlQuery += " {guid {" & GuidText(RecordID) & "}}"
                 Else
                     sqlQuery += " '{" & GuidText(RecordID) & "}'"
                 End If
-                sqlQuery += "and IsNull(Cast(e.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'') and e.ExpenseAccountID=ap.DebitAccountID and ap.HasTE=-1"
+                sqlQuery += " and " & If(UCase(HttpContext.Current.Session("gs_DataProvider")) = "JET", "IIf(IsNull(e.ClassID),'',e.ClassID)=IIf(IsNull(ap.ClassID),'',ap.ClassID)", "IsNull(Cast(e.ClassID as varchar(max)),'')=IsNull(Cast(ap.ClassID as varchar(max)),'')") & " and e.ExpenseAccountID=ap.DebitAccountID and ap.HasTE=-1"
                 Q1 = gf_ExecuteQueryScalar(sqlQuery, HttpContext.Current.Session("cnGlobal"))
                 sqlQuery = String.Empty
                 sqlQuery = "Update APTransactionDetails Set DebitAmount=DebitAmount-"
