@@ -539,6 +539,8 @@ Public Class BL_Payments
 
                 'Foreign
                 fs_CurMult(fi_TotRows) = CStr(Dr_Invoice("Multiplier") & "")
+                ' A null multiplier is taken as 1 (no conversion), as the payment's currency look-up takes it.
+                If fs_CurMult(fi_TotRows) = "" Then fs_CurMult(fi_TotRows) = "1"
                 ' The foreign amount is the balance times the currency multiplier. For example,
                 ' Bal 150 with Multiplier 1.25 gives 187.5.
                 fs_Foreign(fi_TotRows) = CStr(fs_Bal(fi_TotRows) * fs_CurMult(fi_TotRows))
@@ -607,7 +609,7 @@ Public Class BL_Payments
                 dr("IsLateFeeInvoice") = fs_IsLateFeeInvoice(fi_TotRows)
                 dr("cInvRetainerAmtApplied") = fs_InvRetainerAmountApplied(fi_TotRows)
                 dr("cTransactionInvDiscount") = fs_Discount(fi_TotRows)
-                dr("Multiplier") = Dr_Invoice("Multiplier") & ""
+                dr("Multiplier") = fs_CurMult(fi_TotRows)
                 dr("ARAccountID") = Dr_Invoice("ARAccountID") & ""
                 dr("cCurrencyDataFormat") = Dr_Invoice("cCurrencyDataFormat") & ""
                 ' PayID is copied as it is and may be DBNull.
