@@ -148,6 +148,20 @@ Public Class CheckPagesTests
         End Using
     End Sub
 
+    ' Refresh clears the credits applied on the page but not yet paid: this user's (LastUpdatedBy, as
+    ' they are written), not the pending credits of other users.
+    <Fact>
+    Public Sub PayBillsRefreshClearsOnlyThisUsersPendingCredits()
+        InSite("005_WebSuite", AddressOf PendingCreditsCleared)
+    End Sub
+    Private Shared Sub PendingCreditsCleared()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Click(PageHost.Built("AccountsPayable/PayVendorBills.aspx"), "lnkRefresh")
+            Assert.Contains("DELETE FROM APCreditUsed WHERE PayBillTransactionID is NULL AND LastUpdatedBy = @p0; @p0=ADMIN", host.Received())
+        End Using
+    End Sub
+
     <Fact>
     Public Sub APRegisterLeavesOutJournalParentEntriesUnlessThereIsNothingElse()
         Dim page As New WebSuite.APRegister

@@ -89,9 +89,22 @@ Partial Public Class PayVendorBills
 
     Private Sub fp_DeleteOrphanCredits()
         Try
-            ' Removes every APCreditUsed row not yet tied to a payment (PayBillTransactionID is
-            ' NULL), across the whole table and not only this user's rows.
-            gf_ExecuteQuery(CType(Session("cnGlobal"), OleDbConnection), "DELETE FROM APCreditUsed WHERE PayBillTransactionID is NULL;")
+            ' Removes this user's APCreditUsed rows not yet tied to a payment (PayBillTransactionID
+            ' is NULL; LastUpdatedBy is the user who applied them), leaving other users' pending
+            ' credits in place. The user ID goes as a parameter, on the connection gf_ExecuteQuery
+            ' would take.
+            Dim ls_SQL As String = "DELETE FROM APCreditUsed WHERE PayBillTransactionID is NULL AND LastUpdatedBy = @p0;"
+            If UCase(Session("gs_DataProvider")) = "SQL" Then
+                Using lo_Cn As New SqlClient.SqlConnection(Session("gs_ConnectStringSQLNative")), lo_Cmd As New SqlClient.SqlCommand(ls_SQL, lo_Cn)
+                    lo_Cmd.Parameters.AddWithValue("@p0", CStr(Session("gs_UserID")))
+                    lo_Cn.Open()
+                    lo_Cmd.ExecuteNonQuery()
+                End Using
+            Else
+                Using lo_Cmd As OleDbCommand = lf_Command(CType(Session("cnGlobal"), OleDbConnection), Replace(ls_SQL, "@p0", "?"), CStr(Session("gs_UserID")))
+                    lo_Cmd.ExecuteNonQuery()
+                End Using
+            End If
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
         End Try
