@@ -381,8 +381,8 @@ Partial Public Class BankRegister
 
             ' All detail rows of this transaction are deleted before the current lines are
             ' inserted below, so saving twice does not duplicate lines. If the later Update
-            ' throws, the error is only logged and the rows deleted here are not restored by
-            ' this method.
+            ' throws, the rows deleted here are not restored by this method: the error is passed
+            ' on, so the save is not reported done and the lines can be saved again.
             Dim sqlTransactionID As String = Replace(Replace(pAPTransactionID, "'", "''"), "}", "")
             gf_ExecuteQuery(CType(Session("cnGlobal"), OleDb.OleDbConnection), "delete from APTransactionDetails where ApTransactionID=" & If(UCase(Session("gs_DataProvider")) = "JET", " {guid {" & sqlTransactionID & "}}", " '{" & sqlTransactionID & "}'"))
 
@@ -427,6 +427,7 @@ Partial Public Class BankRegister
             daAPTransactionDetails_Update.Update(dsAP.Tables("APTransactionDetails_1"))
         Catch ex As Exception
             gp_LogExceptionHandler(ex, False, "")
+            Throw
         End Try
     End Sub
 
