@@ -146,6 +146,7 @@ Partial Public Class AccountJournal
 
 		Catch ex As Exception
 			gp_LogExceptionHandler(ex)
+			Throw
 		End Try
 	End Sub
 #End Region
