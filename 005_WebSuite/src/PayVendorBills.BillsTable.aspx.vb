@@ -22,13 +22,13 @@ Partial Public Class PayVendorBills
         Dim ls_SQLstring As String
         Dim lnCounter As Integer
 
-        ' Every call, even a schema-only one, first deletes APCreditUsed rows that have no
-        ' PayBillTransactionID. Credits applied but not yet tied to a payment are therefore
+        ' Every call, even a schema-only one, first deletes this user's APCreditUsed rows that have
+        ' no PayBillTransactionID. Their credits applied but not yet tied to a payment are therefore
         ' dropped before the paid, used and available credit sums below read that table.
         Try
 
             'Bug 6001 Fix
-            gf_ExecuteQuery(Session("cnGlobal"), "DELETE FROM APCreditUsed WHERE PayBillTransactionID is NULL;")
+            fp_DeleteOrphanCredits()
             ''*****End of modification
 
             'Excluding Items from the Grid
