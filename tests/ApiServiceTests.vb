@@ -100,6 +100,27 @@ Public Class ApiServiceTests
         End Using
     End Sub
 
+    ' A token naming the data host, with its pool of pSize connections.
+    Private Shared Function HostToken(ByVal host As DataHost, Optional ByVal pSize As Integer = 100) As String
+        Dim sServer = host.ConnectString.Split(";"c)(0).Substring("Data Source=".Length)
+        Return String.Join("|]", {Enc.EncryptData(sServer), Enc.EncryptData("BQWEBIS;Connect Timeout=2;Max Pool Size=" & pSize), Enc.EncryptData("u"), Enc.EncryptData("p"), ""})
+    End Function
+
+    <Fact>
+    Public Sub SecurityOffGivesTheDefaultsAndEachCallReleasesItsConnection()
+        ' The supervisor's main security starts with 0: security is off. One pooled connection serves every call.
+        Using host As New DataHost
+            host.Answer("@p1=SUPERVISOR", "Settings", "0|x|")
+            Dim sToken = HostToken(host, 1)
+            For i As Integer = 1 To 2
+                Assert.Equal("False", Service.GetIsSecurityOn(sToken).StringDataValue)
+                Dim v = Service.GetEmployeeSecurity(sToken, "E1", "8")
+                Assert.Equal("Success", v.Message)
+                Assert.Equal(BQWCFAPIClass.clsGlobalProc.getDefaultSecuritySettings(8), v.StringDataValue)
+            Next
+        End Using
+    End Sub
+
 End Class
 
 ' The service as the running program serves it at /API.

@@ -301,6 +301,7 @@ exitCmdLogin:
 
             Dim isSecurityOn As Boolean = True
             isSecurityOn = clsGlobalProc.CheckIsSecurityOn(cnGlobal)
+            cnGlobal.Close()
 
             isSecurityOnResult.StringDataValue = isSecurityOn.ToString
             isSecurityOnResult.Message = "Success"
@@ -321,11 +322,13 @@ exitCmdLogin:
 
             Dim pConnectionString As String = ValidateToken(pTokenID, False)
             Dim cnGlobal As SqlConnection = New SqlConnection(pConnectionString)
+            cnGlobal.Open()
 
             Dim isSecurityOn As Boolean = True
             If cnGlobal.State = ConnectionState.Open Then
                 isSecurityOn = clsGlobalProc.CheckIsSecurityOn(cnGlobal)
             End If
+            cnGlobal.Close()
 
             Dim strEmployeeSecurity As String = Nothing
             If isSecurityOn Then
