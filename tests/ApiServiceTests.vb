@@ -121,6 +121,26 @@ Public Class ApiServiceTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ExpenseWithoutMarkupReachesTheSaveWhenItsItemHasNone()
+        ' The project refuses expenses (PreventEL): the entry gets the save's answer, not an empty list.
+        Using host As New DataHost
+            host.Answer("@p1=SUPERVISOR", "Settings", "0|x|")
+            host.Answer("SELECT Count(*) FROM ExpenseLog", "n", "0")
+            host.Answer("FROM Employee WHERE", "EmployeeID", "E1")
+            Dim dtProject As New DataTable, dtExpense As New DataTable
+            dtProject.Columns.Add("ProjectID") : dtProject.Columns.Add("IncomeAccountID") : dtProject.Columns.Add("ExpenseAccountID") : dtProject.Columns.Add("PreventEL")
+            dtProject.Rows.Add("P1", DBNull.Value, DBNull.Value, "-1")
+            host.Answer("FROM Project WHERE", dtProject)
+            dtExpense.Columns.Add("ExpID") : dtExpense.Columns.Add("IncomeAccountID") : dtExpense.Columns.Add("ExpenseAccountID") : dtExpense.Columns.Add("ExpMarkup")
+            dtExpense.Rows.Add("X1", "", "", DBNull.Value)
+            host.Answer("FROM Expense WHERE", dtExpense)
+            Dim e As New SaveExpenseEntry With {.ELID = Guid.NewGuid(), .ELDate = #3/7/2017#, .EmployeeID = "E1", .ProjectID = "P1", .ExpID = "X1", .ELUnits = 1, .ELCostAmt = 10, .ELDescription = "Taxi"}
+            Dim lst = Service.SaveExpenseEntryData(HostToken(host), "E1", New List(Of SaveExpenseEntry) From {e})
+            Assert.Equal(e.ELID, Assert.Single(lst).ID)
+        End Using
+    End Sub
+
 End Class
 
 ' The service as the running program serves it at /API.

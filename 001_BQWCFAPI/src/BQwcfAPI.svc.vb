@@ -1038,7 +1038,7 @@ exitCmdLogin:
                                 End If
 
                                 If expenseEntry.Markup = 0 AndAlso Not expenseEntry.ExpenseTable Is Nothing AndAlso expenseEntry.ExpenseTable.Rows.Count > 0 Then
-                                    If IsDBNull(expenseEntry.ExpenseTable.Rows(0)("ExpMarkup")) = False OrElse expenseEntry.ExpenseTable.Rows(0)("ExpMarkup") > 0 Then
+                                    If IsDBNull(expenseEntry.ExpenseTable.Rows(0)("ExpMarkup")) = False AndAlso expenseEntry.ExpenseTable.Rows(0)("ExpMarkup") > 0 Then
                                         expenseEntry.Markup = expenseEntry.ExpenseTable.Rows(0)("ExpMarkup")
                                     End If
                                 End If
