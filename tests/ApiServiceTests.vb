@@ -93,8 +93,7 @@ Public Class ApiServiceTests
     Public Sub UnknownEmployeeHasNoAttributes()
         ' The data host has no row for the employee.
         Using host As New DataHost
-            Dim sServer = host.ConnectString.Split(";"c)(0).Substring("Data Source=".Length)
-            Dim v = Service.GetEmployeeAttributes(String.Join("|]", {Enc.EncryptData(sServer), Enc.EncryptData("BQWEBIS"), Enc.EncryptData("u"), Enc.EncryptData("p"), ""}), "NOONE")
+            Dim v = Service.GetEmployeeAttributes(HostToken(host), "NOONE")
             Assert.Equal("Success", v.Message)
             Assert.Equal("", v.StringDataValue)
         End Using
