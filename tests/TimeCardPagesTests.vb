@@ -110,6 +110,27 @@ Public Class TimeCardPagesTests
         End Using
     End Sub
 
+    ' Only the submitted box ticked: the list keeps the requests waiting for approval (1 submitted, 3 sent
+    ' again), not the approved (2) or rejected (4) ones.
+    <Fact>
+    Public Sub PTOReviewSubmittedOnlyListsTheRequestsWaitingForApproval()
+        InSite("005_WebSuite", AddressOf PTOReviewSubmitted)
+    End Sub
+    Private Shared Sub PTOReviewSubmitted()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("MainSecurity_PTO") = True
+            Dim r = Open("PTO/PTOReview.aspx")
+            host.Received()
+            PostBack(r, "lnkRefresh", New NameValueCollection From {{"chkSubmittedOnly", "on"}})
+            Dim ls_Status = Text.RegularExpressions.Regex.Match(host.Received(), "SELECT \* FROM PTORequests .*?\) +AND \((.+?)\)AND ").Groups(1).Value
+            Dim lo_Requests As New DataTable
+            lo_Requests.Columns.Add("ApprovalStatus", GetType(Integer))
+            For li_Status = 1 To 4 : lo_Requests.Rows.Add(li_Status) : Next
+            Assert.Equal({1, 3}, lo_Requests.Select(ls_Status).Select(Function(p) CInt(p(0))))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TimeGridsShowEachEntrysApprovalStatus()
         InSite("005_WebSuite", AddressOf StatusIcons)

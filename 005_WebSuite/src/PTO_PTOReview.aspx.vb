@@ -314,7 +314,7 @@ Partial Public Class PTO_PTOReview
                 ls_ApprovalStatus = "ApprovalStatus=2"
             End If
             If chkUnApprovedOnly.Checked = True Then ls_ApprovalStatus = ls_ApprovalStatus & If(ls_ApprovalStatus.Trim = "", "ApprovalStatus <> 2", " OR ApprovalStatus <> 2")
-            If chkSubmittedOnly.Checked = True Then ls_ApprovalStatus = ls_ApprovalStatus & If(ls_ApprovalStatus.Trim = "", "((ApprovalStatus IS NOT NULL) OR (ApprovalStatus > 0))", " OR ((ApprovalStatus IS NOT NULL) OR (ApprovalStatus > 0))")
+            If chkSubmittedOnly.Checked = True Then ls_ApprovalStatus = ls_ApprovalStatus & If(ls_ApprovalStatus.Trim = "", "(ApprovalStatus = 1 OR ApprovalStatus = 3)", " OR (ApprovalStatus = 1 OR ApprovalStatus = 3)")
             If chkRejectedOnly.Checked = True Then ls_ApprovalStatus = ls_ApprovalStatus & If(ls_ApprovalStatus.Trim = "", "ApprovalStatus = 4", " OR ApprovalStatus = 4")
             If ls_ApprovalStatus.Trim = "" Then ls_ApprovalStatus = "(ApprovalStatus IS NOT NULL) OR (ApprovalStatus > 0)"
             ls_SQLWhere = ls_SQLWhere & " AND (" & ls_ApprovalStatus & ")"
