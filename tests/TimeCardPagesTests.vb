@@ -131,6 +131,24 @@ Public Class TimeCardPagesTests
         End Using
     End Sub
 
+    ' A print while viewing a range of employee groups selects the employees of those groups, as the list does.
+    <Fact>
+    Public Sub PTOReviewPrintOfAGroupRangeSelectsItsEmployees()
+        InSite("005_WebSuite", AddressOf PTOReviewPrintGroups)
+    End Sub
+    Private Shared Sub PTOReviewPrintGroups()
+        Using host As New DataHost
+            PageHost.LogIn(host)
+            PageHost.Session("MainSecurity_PTO") = True
+            PageHost.Session("gs_Employee_CusLabels_0") = "Employee"
+            PageHost.Session("VNDRCustonLabel") = "Vendor"
+            host.Answer("LEFT JOIN employeeGroupDetail", "EmployeeID", "E1", "E2")
+            Dim r = PostBack(Open("PTO/PTOReview.aspx"), "ddViewBy", New NameValueCollection From {{"ddViewBy", "Employee Groups"}})
+            PostBack(r, "lnkPrintPTO2", New NameValueCollection From {{"txtFrom", "G1"}, {"txtTo", "G1"}})
+            Assert.Equal("({Employee.EmployeeID} IN ['E1','E2'])", PageHost.Session("ls_SelFormula"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TimeGridsShowEachEntrysApprovalStatus()
         InSite("005_WebSuite", AddressOf StatusIcons)

@@ -860,8 +860,20 @@ Partial Public Class PTO_PTOReview
 
         ' Selection Formula
 
-        If ddViewBy.SelectedIndex = 3 OrElse ddViewBy.SelectedIndex = 4 OrElse txtFrom.Text.Trim <> "" And txtTo.Text.Trim <> "" Then
-            ls_SelFormula = "({Employee.EmployeeID} >='" & txtFrom.Text.Trim & "' AND {Employee.EmployeeID} <='" & txtTo.Text.Trim & "')"
+        If txtFrom.Text.Trim <> "" And txtTo.Text.Trim <> "" Then
+            If ddViewBy.SelectedIndex = 3 OrElse ddViewBy.SelectedIndex = 4 Then
+                ' A range of groups: the employees of those groups, as the list's query selects them
+                Dim ls_EmpIDs As String = ""
+                Dim lt_Emp As DataTable = gf_GetDataTable(Session("CnGlobal"), ff_GetEmpQuery(), 0, 0, 0, True)
+                If lt_Emp IsNot Nothing Then
+                    For Each lo_Row As DataRow In lt_Emp.Rows
+                        ls_EmpIDs &= ",'" & lo_Row(0).ToString.Replace("'", "''") & "'"
+                    Next
+                End If
+                ls_SelFormula = "({Employee.EmployeeID} IN [" & If(ls_EmpIDs = "", "''", ls_EmpIDs.Substring(1)) & "])"
+            Else
+                ls_SelFormula = "({Employee.EmployeeID} >='" & txtFrom.Text.Trim & "' AND {Employee.EmployeeID} <='" & txtTo.Text.Trim & "')"
+            End If
         End If
 
         If ls_SelFormula <> "" Then
