@@ -241,6 +241,31 @@ Public Class ProjectPagesTests
         End Using
     End Sub
 
+    ' A project changed from Hourly to Overhead has its time entries marked non-billable, as a change to Marketing does.
+    <Fact>
+    Public Sub ProjectEditChangeToOverheadMarksItsTimeNonBillable()
+        InSite("005_WebSuite", AddressOf ProjectEditToOverhead)
+    End Sub
+    Private Shared Sub ProjectEditToOverhead()
+        Using host As New DataHost
+            LogIn(host)
+            Dim page = PageHost.Built("Project/ProjectEdit.aspx") ' the form as project P1's load fills it
+            For Each ls_Field In {"lblID", "txtCode", "txtName", "txtClientAjax", "txtMangr"}
+                CType(page.FindControl(ls_Field), TextBox).Text = "P1"
+            Next
+            CType(page.FindControl("hdnOldClient"), HiddenField).Value = "P1"
+            CType(page.FindControl("hdnPrjPhasesCustomInvoicenoChange"), HiddenField).Value = "False"
+            CType(page.FindControl("mskRetainerAmt"), TextBox).Text = "0"
+            CType(page.FindControl("cmbStatus"), DropDownList).Items.Add("Active")
+            Dim lo_Type = CType(page.FindControl("cmbContractType"), DropDownList)
+            lo_Type.Items.Add("Hourly") : lo_Type.Items.Add("Overhead") : lo_Type.SelectedValue = "Overhead"
+            PageHost.Session("ls_ConType") = "Hourly"
+            host.Answer("SELECT COUNT(", "Count", "1") ' the client and manager exist
+            Run(page, "fp_Update")
+            Assert.Contains("UPDATE TimeEntry SET TEBill = 0 WHERE ((ProjectID = 'P1')", host.Received())
+        End Using
+    End Sub
+
     ' A client that fails to load (here at a NULL invoice flag; the row holds the columns read up to it) is not
     ' shown as loaded: the page says it could not load it and withholds Update, so the half-filled form can't be
     ' saved over the client.

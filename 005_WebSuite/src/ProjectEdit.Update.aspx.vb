@@ -324,7 +324,7 @@ Partial Public Class Project_ProjectEdit
                     Page.ClientScript.RegisterClientScriptBlock(GetType(Project_ProjectEdit), "Alert Message", "<script language=Javascript>BRINOMEXShowModalAlert('" & Session("gs_Project_CusLabels_0") & "','" & strcontractTypeMessage & "' ); </script>")
                     fp_MarkTEBillableStatus(True)
                 End If
-                If Session("ls_ConType") <> cmbContractType.SelectedValue And ((Session("ls_ConType") = "Fixed" And cmbContractType.SelectedValue = "Overhead") Or cmbContractType.SelectedValue = "Marketing") Then
+                If Session("ls_ConType") <> cmbContractType.SelectedValue And (cmbContractType.SelectedValue = "Overhead" Or cmbContractType.SelectedValue = "Marketing") Then
                     Dim strcontractTypeMessage As String
                     strcontractTypeMessage = "Change detected to a marketing / overhead type " & Session("gs_Project_CusLabels_0") & ". "
                     strcontractTypeMessage &= " Time entries will automatically marked as NonBillable for this " & Session("gs_Project_CusLabels_0") & ""
