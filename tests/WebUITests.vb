@@ -211,6 +211,22 @@ Public Class WebUITests
         End Using
     End Sub
 
+    ' A merge that an error stops says so (here its first statement fails: the data host has gone away).
+    <Fact>
+    Public Sub MergeAccountsSaysWhenAnErrorStopsTheMerge()
+        InSite("005_WebSuite", AddressOf MergeStopped)
+    End Sub
+    Private Shared Sub MergeStopped()
+        Dim r As PageHost.Response
+        Using host As New DataHost
+            LogIn(host)
+            host.Answer("FROM AccountList", Table("AccountName,AccountID,Account", {"Sales 2", "4100", "4100 . Sales 2 | Income"}))
+            r = Open("AccountsPayable/MergeAccounts.aspx?ls_accountdetals=4000,3")
+        End Using
+        r = PostBack(r, "lnkOK")
+        Assert.Contains("The accounts could not be merged", r.Output)
+    End Sub
+
     ' Client C1's row as SELECT * gives it: every column the client's load reads, with its joint invoice flag.
     Friend Shared Function ClientRow(ByVal pJointInvoice As Object) As DataTable
         Dim ls_Columns = "ClientID,ClientFName,ClientLName,ClientCompany,Joint_Invoice,Email_Invoice,ClientCity,ClientCountry,ClientEmail,ClientFax,ClientFedID,ClientInvoiceFile,ClientInvoiceType,ClientJointInvFile,ClientJointInvType,ClientMI,ClientMIFile,ClientMIType,ClientMainExt,ClientMainFax,ClientMainPhone,ClientMainSalt,ClientMemo,ClientOther1,ClientOther2,ClientOther3,ClientOther4,ClientOther5,ClientPhone,ClientSince,ClientState,ClientStatementFile,ClientStatementType,ClientStreet,ClientStreet2,ClientURL,ClientZip,CurrencyID,DefaultGroupID,EmployeeID,FSExpID,FSID,METNoItemTax,MSTNoItemTax,MainExpenseTax,MainServiceTax,MessageOnInvoice,MobileNumber,NoTax,Status,TermID"

@@ -495,7 +495,9 @@ Partial Public Class MergeAccounts
 
         Catch ex As Exception
             ' Returning False makes lnkOK_Click keep the old account, even if some updates above
-            ' have already run.
+            ' have already run; the error is logged and the user told.
+            gp_LogExceptionHandler(ex, False)
+            Page.ClientScript.RegisterClientScriptBlock(GetType(MergeAccounts), "Alert Message", "<script language=Javascript> BRINOMEXShowModalAlert('" + Page.Title + "','The accounts could not be merged: an error stopped the merge. Any entries it had already moved stay on the new account, and the old account is kept.'); </script>")
             Return False
         End Try
     End Function
