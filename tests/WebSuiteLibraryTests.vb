@@ -58,4 +58,26 @@ Public Class WebSuiteLibraryTests
         End Using
     End Sub
 
+    ' A project that takes its activities and expenses from its budget only: the budget's filter is
+    ' bracketed whole, so the lists' inactive filter holds for the budget groups' items too.
+    <Fact>
+    Public Sub BudgetOnlyListsLeaveInactiveItemsOut()
+        InSite("005_WebSuite", AddressOf BudgetOnlyLists)
+    End Sub
+    Private Shared Sub BudgetOnlyLists()
+        Using host As New DataHost
+            LogIn(host)
+            host.Answer("SELECT BudgetID FROM Project", "BudgetID", "B1")
+            host.Answer("SELECT Use_ACfromBudgetOnly FROM Project", "u", "-1")
+            host.Answer("SELECT Use_ECfromBudgetOnly FROM Project", "u", "-1")
+            For Each lo_List In {WebSuite.BQENUMS.BQWS_TableName.Activities, WebSuite.BQENUMS.BQWS_TableName.ControlActivity,
+                                 WebSuite.BQENUMS.BQWS_TableName.Expenses, WebSuite.BQENUMS.BQWS_TableName.ControlExpenses}
+                Dim lo_Engine As New WebSuite.AJAXEngine.GetDataTables(Nothing, WebSuite.BQENUMS.BQWS_DataBaseType.SQL) With {
+                    .SkipEmployeeControl = True, .CurrentProjectID = "P1"}
+                lo_Engine.GetDataTable(lo_List, WebSuite.BQENUMS.BQWS_Status.Active, WebSuite.BQENUMS.BQWS_CallingPage.TimeCardPage)
+                Assert.Matches("AND \(\((ActivityID|ExpID) IN ?\(SELECT DISTINCT", host.Received())
+            Next
+        End Using
+    End Sub
+
 End Class

@@ -1048,9 +1048,9 @@ Public Class GetDataTables
             End If
 
             If sbudet = 0 And sBudgetID.Length <> 0 And bUseEcFromBudgetOnly = True Then
-                Dim sExp As String = "AND (ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" _
+                Dim sExp As String = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" _
                       & sBudgetID & "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" _
-                         & sBudgetID & "')) "
+                         & sBudgetID & "'))) "
                 _ssql = _ssql & sExp
             ElseIf sbudet = 0 And _FiltersONOFF = True Then
 
@@ -1235,9 +1235,9 @@ Public Class GetDataTables
         End If
 
         If sbudet = "0" And sBudgetID IsNot String.Empty And bUseAcFromBudgetOnly = True Then
-            Dim sAct As String = " AND (ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" _
+            Dim sAct As String = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" _
                       & sBudgetID & "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" _
-                         & sBudgetID & "'))"
+                         & sBudgetID & "')))"
             _ssql = _ssql & sAct
         Else
             If sbudet = "0" And _FiltersONOFF = True Then
@@ -1818,9 +1818,9 @@ Public Class GetDataTables
             End If
 
             If sbudet = 0 And sBudgetID.Length <> 0 And bUseEcFromBudgetOnly = True Then
-                Dim sExp As String = "AND (ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" _
+                Dim sExp As String = "AND ((ExpID IN (SELECT DISTINCT ExpID FROM BudgetExpense WHERE BudgetID = '" _
                       & sBudgetID & "')) OR (ExpID IN(SELECT ExpenseGroupDetail.ExpID FROM BudgetExpense INNER JOIN ExpenseGroupDetail ON BudgetExpense.XGID = ExpenseGroupDetail.XGID WHERE BudgetExpense.BudgetID = '" _
-                         & sBudgetID & "')) "
+                         & sBudgetID & "'))) "
                 _ssql = _ssql & sExp
             ElseIf sbudet = 0 And _FiltersONOFF = True Then
 
@@ -1976,9 +1976,9 @@ Public Class GetDataTables
             End If
 
             If sbudet = "0" And sBudgetID IsNot String.Empty And bUseAcFromBudgetOnly = True Then
-                Dim sAct As String = " AND (ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" _
+                Dim sAct As String = " AND ((ActivityID IN(SELECT DISTINCT ActivityID FROM BudgetActivity WHERE BudgetID = '" _
                       & sBudgetID & "')) OR (ActivityID IN(SELECT ActivityGroupDetail.ActivityID FROM BudgetActivity INNER JOIN ActivityGroupDetail ON BudgetActivity.AGID = ActivityGroupDetail.AGID WHERE BudgetActivity.BudgetID = '" _
-                         & sBudgetID & "'))"
+                         & sBudgetID & "')))"
                 _ssql = _ssql & sAct
             ElseIf sbudet = "0" And _FiltersONOFF = True Then
                 _FilterList = gf_GetSettings(_Connection, "ACTIVITY_FILTERS", "", True, _CurrentUserLoggedIn, False)
