@@ -83,7 +83,7 @@ Partial Public Class GlobalEmail
 
                 If Request.QueryString("FullFileName").Substring(Request.QueryString("FullFileName").LastIndexOf("\") + 1).ToUpper.EndsWith(".RPC") Then
                     txtMessage.Text = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), UCase(Session("gs_UserID")) & "_EMAIL_MESSAGE", "", True, "", False)
-                ElseIf Array.BinarySearch(lReportArray, Request.QueryString("FullFileName").Substring(Request.QueryString("FullFileName").LastIndexOf("\") + 1)) > 0 Then
+                ElseIf Array.IndexOf(lReportArray, Request.QueryString("FullFileName").Substring(Request.QueryString("FullFileName").LastIndexOf("\") + 1)) > -1 Then
                     txtMessage.Text = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), UCase(Session("gs_UserID")) & "_EMAIL_MESSAGESTATEMENTS", "", True, "", False)
                 Else
                     txtMessage.Text = gf_GetSettings(CType(Session("cnGlobal"), OleDbConnection), UCase(Session("gs_UserID")) & "_EMAIL_MESSAGEREPORTS", "", True, "", False)
